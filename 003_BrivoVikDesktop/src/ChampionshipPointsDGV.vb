@@ -1,0 +1,4 @@
+Partial Public Class ChampionshipPointsDGV
+    Inherits WinFormsControls.OptionsDGV(Of ChampionshipPointStructureItem)
+
+End Class

@@ -1,0 +1,8 @@
+Imports BrivoVik.StrategySimulation.StrategiesManagement
+
+''' <summary>
+''' Empty control; its designer part only sets name and size.
+''' </summary>
+Public Class FutureStintOptions
+
+End Class

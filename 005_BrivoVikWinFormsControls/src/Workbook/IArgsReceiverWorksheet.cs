@@ -1,0 +1,11 @@
+using BrivoVik.Desktop.Definitions.Worksheet;
+
+namespace BrivoVik.WinFormsControls.Workbook;
+
+public interface IArgsReceiverWorksheet
+{
+    /// <summary>
+    /// Args arrive as object, so each worksheet must check and cast the type.
+    /// </summary>
+    void ReceiveArgs(object args);
+}

@@ -1,0 +1,21 @@
+namespace VALRAVIA.RIS.Networking
+{
+    /// <summary>
+    /// Idle is the default. The last five states are terminal and allow a new Connect.
+    /// </summary>
+    public enum RisConnectionState
+    {
+        Idle,
+        Connecting,
+        Authenticating,
+        Streaming,
+        StoppedStreaming,
+        Reconnecting,
+        Disconnecting,
+        Disconnected,
+        DisconnectedEndPoint,
+        ConnectionFailed,
+        AuthenticationFailed,
+        ConnectionLost
+    }
+}

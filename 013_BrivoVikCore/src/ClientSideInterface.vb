@@ -1,0 +1,2 @@
+Imports BrivoVik.Core.CS
+Imports Websocket.Client

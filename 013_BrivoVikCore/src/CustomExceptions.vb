@@ -1,0 +1,3 @@
+#Region "Exceptions"
+
+#End Region

@@ -1,0 +1,6 @@
+''' <summary>
+''' This class declares no members, so it adds no behaviour.
+''' </summary>
+Public Class DatabaseCommands
+
+End Class

@@ -1,0 +1,7 @@
+Imports BrivoVik.Core.Definitions.Communication
+
+<TSMessageParser("{B1D65498-5305-41CD-A0AF-812FAB8924FF}", "iRacing", "1.0.0")>
+Partial Public Class IRacingMessageParser
+    Implements IMessageParser
+
+End Class

@@ -1,0 +1,17 @@
+using BeldeVel.StrategySimulation.Collections;
+using BeldeVel.StrategySimulation.Parameters;
+using BeldeVel.StrategySimulation.Parameters.IMSA;
+using BeldeVel.StrategySimulation.Simulations;
+using BeldeVel.StrategySimulation.Simulations.LiARBP;
+using BeldeVel.StrategySimulation.Strategy;
+
+namespace BeldeVel.StrategySimulation.Sensitivity;
+
+/// <summary>
+/// Chooses which input a sensitivity sweep varies.
+/// </summary>
+public enum ParameterSweepMode
+{
+    FuelConsumption,
+    TyreDegradation
+};
