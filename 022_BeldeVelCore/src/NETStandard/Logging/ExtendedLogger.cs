@@ -1,0 +1,32 @@
+using NLog;
+
+namespace BeldeVel.Core.NETStandard.Logging;
+
+/// <summary>
+/// NLog logger whose messages carry a fixed identifier (a GUID string) naming the place in the code
+/// that wrote them. Classes create it through LogManager.GetCurrentClassLogger(typeof(ExtendedLogger)).
+/// </summary>
+public class ExtendedLogger : Logger
+{
+    public void TraceExt(string id, string message) => WriteExt(LogLevel.Trace, id, message);
+
+    public void DebugExt(string id, string message) => WriteExt(LogLevel.Debug, id, message);
+
+    public void InfoExt(string id, string message) => WriteExt(LogLevel.Info, id, message);
+
+    public void WarnExt(string id, string message) => WriteExt(LogLevel.Warn, id, message);
+
+    public void ErrorExt(string id, string message) => WriteExt(LogLevel.Error, id, message);
+
+    private void WriteExt(LogLevel level, string id, string message)
+    {
+        if (!IsEnabled(level))
+        {
+            return;
+        }
+
+        var logEvent = new LogEventInfo(level, Name, message);
+        logEvent.Properties["MessageId"] = id;
+        Log(typeof(ExtendedLogger), logEvent);
+    }
+}
