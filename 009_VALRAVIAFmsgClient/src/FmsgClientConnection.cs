@@ -344,7 +344,7 @@ namespace VALRAVIA.Fmsg.Client
                 // and Error.
                 if (!_StoppingEventLoop && !_RequestedNewConnection &&
                     (this.ClientConnectionState != 0 && this.ClientConnectionState != FmsgClientConnectionState.Disconnected &&
-                     this.ClientConnectionState != FmsgClientConnectionState.DisconnectedEndPoint &&
+                     this.ClientConnectionState != FmsgClientConnectionState.DisconnectedByEndPoint &&
                      this.ClientConnectionState != FmsgClientConnectionState.Error))
                 {
                     throw new InvalidOperationException("Cannot connect, because state is not ready to connect");
@@ -391,7 +391,7 @@ namespace VALRAVIA.Fmsg.Client
                 switch (args.State)
                 {
                     case FmsgClientConnectionState.Error:
-                    case FmsgClientConnectionState.DisconnectedEndPoint:
+                    case FmsgClientConnectionState.DisconnectedByEndPoint:
                     case FmsgClientConnectionState.Disconnected:
 
                         if (args.Message.Length > 0)
@@ -405,7 +405,7 @@ namespace VALRAVIA.Fmsg.Client
                 }
                
                 if (args.State == FmsgClientConnectionState.Disconnected ||
-                    args.State == FmsgClientConnectionState.DisconnectedEndPoint ||
+                    args.State == FmsgClientConnectionState.DisconnectedByEndPoint ||
                     args.State == FmsgClientConnectionState.Error)
                 {
                     _DisconnectingDone.Set();
@@ -420,7 +420,7 @@ namespace VALRAVIA.Fmsg.Client
                 if (this._StoppingEventLoop || _RequestedDisconnect || (this.ClientConnectionState == 0 ||
                                            this.ClientConnectionState == FmsgClientConnectionState.Disconnecting ||
                                            this.ClientConnectionState == FmsgClientConnectionState.Disconnected ||
-                                           this.ClientConnectionState == FmsgClientConnectionState.DisconnectedEndPoint ||
+                                           this.ClientConnectionState == FmsgClientConnectionState.DisconnectedByEndPoint ||
                                            this.ClientConnectionState == FmsgClientConnectionState.Error))
                 {
                     throw new InvalidOperationException("Failed to disconnect, because state is not connected or busy connecting");
@@ -471,7 +471,7 @@ namespace VALRAVIA.Fmsg.Client
             EventHandler<FmsgClientConnectionStateChangedEventArgs> stateChangedHandler = (sender, args) =>
             {
                 if (args.State == FmsgClientConnectionState.Disconnected ||
-                    args.State == FmsgClientConnectionState.DisconnectedEndPoint ||
+                    args.State == FmsgClientConnectionState.DisconnectedByEndPoint ||
                     args.State == FmsgClientConnectionState.Error)
                 {
                     sendDone.Set();
@@ -528,7 +528,7 @@ namespace VALRAVIA.Fmsg.Client
             EventHandler<FmsgClientConnectionStateChangedEventArgs> stateChangedHandler = (_, args) =>
             {
                 if (args.State != FmsgClientConnectionState.Disconnected &&
-                    args.State != FmsgClientConnectionState.DisconnectedEndPoint && 
+                    args.State != FmsgClientConnectionState.DisconnectedByEndPoint && 
                     args.State != FmsgClientConnectionState.Error)
                 {
                     return;
@@ -767,7 +767,7 @@ namespace VALRAVIA.Fmsg.Client
                     case FmsgClientConnectionState.Error:
                     case FmsgClientConnectionState.Connected:
                     case FmsgClientConnectionState.Disconnected:
-                    case FmsgClientConnectionState.DisconnectedEndPoint:
+                    case FmsgClientConnectionState.DisconnectedByEndPoint:
                         _RequestedNewConnection = false;
                         break;
                 }
@@ -848,7 +848,7 @@ namespace VALRAVIA.Fmsg.Client
                     // the timer may still tick, but OnProbingConnectionEvent has no case for that
                     // state and does nothing.
                     StopProbingConnectionTimer();
-                    UpdateState(FmsgClientConnectionState.DisconnectedEndPoint, e.Message);
+                    UpdateState(FmsgClientConnectionState.DisconnectedByEndPoint, e.Message);
                     break;
                 case FmsgStreamState.Error:
                     HandleErrorState(e);

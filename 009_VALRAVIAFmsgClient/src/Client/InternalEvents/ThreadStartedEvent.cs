@@ -1,0 +1,6 @@
+namespace VALRAVIA.Fmsg.Client.InternalEvents
+{
+    internal class ThreadStartedEvent : IFmsgClientConnectionEvent
+    {
+    }
+}
