@@ -181,18 +181,18 @@ namespace VALRAVIA.RIS.Networking
         {
             switch (e.State)
             {
-                case FmsgClientConnectionState.TryingToConnect:
+                case FmsgClientConnectionState.Connecting:
                     UpdateConnectionState(RisConnectionState.Connecting, e.Message);
                     break;
                 case FmsgClientConnectionState.TryingToListen:
                     UpdateConnectionState(RisConnectionState.Connecting, e.Message);
                     break;
-                case FmsgClientConnectionState.Stopped:
+                case FmsgClientConnectionState.NotResponding:
                     UpdateConnectionState(RisConnectionState.StoppedStreaming, e.Message);
                     break;
                 // Returning from Reconnecting logs in again. Returning from StoppedStreaming
                 // resumes Streaming without a login. In any other state the event is ignored.
-                case FmsgClientConnectionState.Reconnected:
+                case FmsgClientConnectionState.Connected:
                     if (ConnectionState == RisConnectionState.Reconnecting)
                     {
                         DoAuthenticate();
@@ -314,7 +314,7 @@ namespace VALRAVIA.RIS.Networking
                             // A read error during a pause or a reconnect keeps the loop alive. Any
                             // other state ends it for good.
                             var state = _FmsgClientConnection.ClientConnectionState;
-                            if (state == FmsgClientConnectionState.Stopped ||
+                            if (state == FmsgClientConnectionState.NotResponding ||
                                 state == FmsgClientConnectionState.Reconnecting)
                                 continue;
 
