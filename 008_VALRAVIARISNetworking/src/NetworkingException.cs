@@ -16,6 +16,7 @@ namespace VALRAVIA.RIS.Networking
         public NetworkingException(string message, ErrorCodes code, Exception innerException) :
             base(string.Format("{0} ({1})", message, code), innerException)
         {
+            Code = code;
         }
 
         public ErrorCodes Code { get; set; }
