@@ -12,6 +12,7 @@ namespace BeldeVel.ReportGeneration
         public enum eChartType
         {
             Point = 0,
+            Scatter = 1,
             Line = 3
         }
 
@@ -88,13 +89,41 @@ namespace BeldeVel.ReportGeneration
             /// </summary>
             Plus,
 
-            Star
+            Star,
+
+            /// <summary>
+            /// Cross and plus drawn together
+            /// </summary>
+            Xor,
+
+            /// <summary>
+            /// Leaves the marker the control already shows
+            /// </summary>
+            DefaultMarkerStyle = -1,
+
+            // Other spellings of the members above, used across the parts
+            Default = DefaultMarkerStyle,
+            No_Marker = None,
+            FilledCircle = Circle,
+            Rhombus = Diamond,
+            X = Cross,
+            PlusSign = Plus,
+            Star5 = Star
         }
 
         public enum eFunctionReturnType
         {
+            Unknown = -1,
             Scalar = 0,
-            Vector = 1
+            Vector = 1,
+            Index = 2,
+
+            // Other spellings of the members above, used across the parts
+            NumericType = Scalar,
+            Points = Vector,
+            NumberSeries = Vector,
+            ImageType = Vector,
+            set = Vector
         }
 
         /// <summary>
@@ -103,8 +132,14 @@ namespace BeldeVel.ReportGeneration
         [Flags]
         public enum eReportFormat
         {
+            None = 0,
             HTML = 1,
-            PDF = 2
+            PDF = 2,
+
+            // Other spellings of the members above, used across the parts
+            HTML_Format = HTML,
+            PDF_Format = PDF,
+            Report_Document = HTML
         }
 
         /// <summary>
