@@ -1,7 +1,5 @@
 using NLog;
 
-using BeldeVel.Core.Extensions;
-using BeldeVel.Core.Logging;
 using BeldeVel.Core.NETFramework.Helpers;
 
 using System;
