@@ -1,14 +1,19 @@
 #region Directives
 
 using System;
+using System.ComponentModel;
+using System.Drawing;
+using System.Xml;
 
 #endregion
 
 namespace BeldeVel.ProjectFramework.Definitions;
 
-public interface IProjectObject
+public interface IProjectObject : INotifyPropertyChanged
 {
     event EventHandler<AddObjectToProjectEventArgs> AddObjectToProject;
+
+    event ObjectNameChangedEventHandler ObjectNameChanged;
 
     /// <summary>
     /// The identity has a setter, so whoever holds the object can reassign it after construction.
@@ -21,7 +26,29 @@ public interface IProjectObject
 
     bool KeepOpen { get; }
 
+    bool IsAddedToProject { get; set; }
+
+    bool CanBeSavedInLayout { get; }
+
+    bool RenameAllowed { get; }
+
+    string WorksheetName { get; set; }
+
+    Icon WorksheetIcon { get; }
+
     bool Load(string filePath);
 
     void Save(string filePath);
+
+    void LoadFromXML(XmlElement parentXMLElement);
+
+    void SaveToXML(XmlElement parentXMLElement);
+
+    IProjectObject Clone();
+
+    IProjectObject GetWorksheetProjectControl();
+
+    void RaiseAddObjectToProjectEvent();
+
+    bool CloseWorksheet();
 }
