@@ -1,4 +1,5 @@
 using System.IO;
+using System.IO.Compression;
 using System.Reflection;
 using System.Reflection.Emit;
 using BeldeVel.Core.NETCore.Helpers;
@@ -64,5 +65,24 @@ public class PluginFrameworkHelpersTests : IDisposable
 
         Assert.Empty(PluginFrameworkHelpers.LoadPlugins<IDisposable>(myPluginsFolder, p => p.GetType().FullName, new[] { "3.7" }, true));
         Assert.Empty(PluginFrameworkHelpers.LoadPlugins<IDisposable>(Path.Combine(myPluginsFolder, "Missing"), p => p.GetType().FullName, new[] { "3.7" }, true));
+    }
+
+    [Fact]
+    public void ArchivedPluginIsUnzippedBesideItsHashAndFoldersWithoutArchiveGo()
+    {
+        string zipFolder = Path.Combine(myPluginsFolder, "Zipped");
+        string unzipFolder = Path.Combine(myPluginsFolder, "Unzipped");
+        string content = Path.Combine(myPluginsFolder, "Content");
+        Directory.CreateDirectory(zipFolder);
+        Directory.CreateDirectory(content);
+        Directory.CreateDirectory(Path.Combine(unzipFolder, "Removed"));
+        File.WriteAllText(Path.Combine(content, "PluginInfo.json"), "{}");
+        ZipFile.CreateFromDirectory(content, Path.Combine(zipFolder, "Timing.zip"));
+
+        PluginFrameworkHelpers.UnzipArchivedPlugins(zipFolder, unzipFolder);
+
+        Assert.Equal("{}", File.ReadAllText(Path.Combine(unzipFolder, "Timing", "PluginInfo.json")));
+        Assert.True(File.Exists(Path.Combine(unzipFolder, "Timing", "ZipHash.txt")));
+        Assert.False(Directory.Exists(Path.Combine(unzipFolder, "Removed")));
     }
 }
