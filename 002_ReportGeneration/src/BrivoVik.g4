@@ -2,7 +2,8 @@
  * Formula language of the report functions (013: ReportFunctionContainer,
  * ReportFunctionEvaluatorVisitor, GetAllVariableAliasesListener, GetChildParamsListener).
  * The evaluator compares operator tokens by their implicit names: '/' must stay T__5 and
- * '+' T__6, so the literals keep their order of first appearance below.
+ * '+' T__6. Implicit tokens are numbered in order of first appearance, so the rules that hold
+ * ',' and '.' come before expr: ',' '.' '(' ')' '*' '/' '+' '-'.
  */
 grammar BrivoVik;
 
@@ -10,26 +11,26 @@ init
 	: expr
 	;
 
+functionParamList
+	: (functionParamRule (',' functionParamRule)*)?
+	;
+
+number
+	: digitSequence ('.' digitSequence)?
+	;
+
 expr
-	: ('(' expr ')' | '[' expr ']')							# parenthesis
+	: '(' expr ')'											# parenthesis
 	| expr op=('*'|'/') expr								# mulDiv
 	| expr op=('+'|'-') expr								# addSub
 	| number												# num
 	| functionName=ID '(' paramList=functionParamList ')'	# functionCall
 	;
 
-functionParamList
-	: (functionParamRule (',' functionParamRule)*)?
-	;
-
 functionParamRule
 	: anExperssion=expr
 	| anID=ID
 	| aParamValue=PARAMVALUE
-	;
-
-number
-	: digitSequence ('.' digitSequence)?
 	;
 
 digitSequence

@@ -48,6 +48,30 @@ public partial class BrivoVikBaseListener : IBrivoVikListener {
 	/// <param name="context">The parse tree.</param>
 	public virtual void ExitInit([NotNull] BrivoVikParser.InitContext context) { }
 	/// <summary>
+	/// Enter a parse tree produced by <see cref="BrivoVikParser.functionParamList"/>.
+	/// <para>The default implementation does nothing.</para>
+	/// </summary>
+	/// <param name="context">The parse tree.</param>
+	public virtual void EnterFunctionParamList([NotNull] BrivoVikParser.FunctionParamListContext context) { }
+	/// <summary>
+	/// Exit a parse tree produced by <see cref="BrivoVikParser.functionParamList"/>.
+	/// <para>The default implementation does nothing.</para>
+	/// </summary>
+	/// <param name="context">The parse tree.</param>
+	public virtual void ExitFunctionParamList([NotNull] BrivoVikParser.FunctionParamListContext context) { }
+	/// <summary>
+	/// Enter a parse tree produced by <see cref="BrivoVikParser.number"/>.
+	/// <para>The default implementation does nothing.</para>
+	/// </summary>
+	/// <param name="context">The parse tree.</param>
+	public virtual void EnterNumber([NotNull] BrivoVikParser.NumberContext context) { }
+	/// <summary>
+	/// Exit a parse tree produced by <see cref="BrivoVikParser.number"/>.
+	/// <para>The default implementation does nothing.</para>
+	/// </summary>
+	/// <param name="context">The parse tree.</param>
+	public virtual void ExitNumber([NotNull] BrivoVikParser.NumberContext context) { }
+	/// <summary>
 	/// Enter a parse tree produced by the <c>num</c>
 	/// labeled alternative in <see cref="BrivoVikParser.expr"/>.
 	/// <para>The default implementation does nothing.</para>
@@ -118,18 +142,6 @@ public partial class BrivoVikBaseListener : IBrivoVikListener {
 	/// <param name="context">The parse tree.</param>
 	public virtual void ExitMulDiv([NotNull] BrivoVikParser.MulDivContext context) { }
 	/// <summary>
-	/// Enter a parse tree produced by <see cref="BrivoVikParser.functionParamList"/>.
-	/// <para>The default implementation does nothing.</para>
-	/// </summary>
-	/// <param name="context">The parse tree.</param>
-	public virtual void EnterFunctionParamList([NotNull] BrivoVikParser.FunctionParamListContext context) { }
-	/// <summary>
-	/// Exit a parse tree produced by <see cref="BrivoVikParser.functionParamList"/>.
-	/// <para>The default implementation does nothing.</para>
-	/// </summary>
-	/// <param name="context">The parse tree.</param>
-	public virtual void ExitFunctionParamList([NotNull] BrivoVikParser.FunctionParamListContext context) { }
-	/// <summary>
 	/// Enter a parse tree produced by <see cref="BrivoVikParser.functionParamRule"/>.
 	/// <para>The default implementation does nothing.</para>
 	/// </summary>
@@ -141,18 +153,6 @@ public partial class BrivoVikBaseListener : IBrivoVikListener {
 	/// </summary>
 	/// <param name="context">The parse tree.</param>
 	public virtual void ExitFunctionParamRule([NotNull] BrivoVikParser.FunctionParamRuleContext context) { }
-	/// <summary>
-	/// Enter a parse tree produced by <see cref="BrivoVikParser.number"/>.
-	/// <para>The default implementation does nothing.</para>
-	/// </summary>
-	/// <param name="context">The parse tree.</param>
-	public virtual void EnterNumber([NotNull] BrivoVikParser.NumberContext context) { }
-	/// <summary>
-	/// Exit a parse tree produced by <see cref="BrivoVikParser.number"/>.
-	/// <para>The default implementation does nothing.</para>
-	/// </summary>
-	/// <param name="context">The parse tree.</param>
-	public virtual void ExitNumber([NotNull] BrivoVikParser.NumberContext context) { }
 	/// <summary>
 	/// Enter a parse tree produced by <see cref="BrivoVikParser.digitSequence"/>.
 	/// <para>The default implementation does nothing.</para>

@@ -36,22 +36,22 @@ public partial class BrivoVikParser : Parser {
 	protected static DFA[] decisionToDFA;
 	protected static PredictionContextCache sharedContextCache = new PredictionContextCache();
 	public const int
-		T__0=1, T__1=2, T__2=3, T__3=4, T__4=5, T__5=6, T__6=7, T__7=8, T__8=9, 
-		T__9=10, ID=11, DIGIT=12, PARAMVALUE=13, WS=14;
+		T__0=1, T__1=2, T__2=3, T__3=4, T__4=5, T__5=6, T__6=7, T__7=8, ID=9, 
+		DIGIT=10, PARAMVALUE=11, WS=12;
 	public const int
-		RULE_init = 0, RULE_expr = 1, RULE_functionParamList = 2, RULE_functionParamRule = 3, 
-		RULE_number = 4, RULE_digitSequence = 5, RULE_compileUnit = 6;
+		RULE_init = 0, RULE_functionParamList = 1, RULE_number = 2, RULE_expr = 3, 
+		RULE_functionParamRule = 4, RULE_digitSequence = 5, RULE_compileUnit = 6;
 	public static readonly string[] ruleNames = {
-		"init", "expr", "functionParamList", "functionParamRule", "number", "digitSequence", 
+		"init", "functionParamList", "number", "expr", "functionParamRule", "digitSequence", 
 		"compileUnit"
 	};
 
 	private static readonly string[] _LiteralNames = {
-		null, "'('", "')'", "'['", "']'", "'*'", "'/'", "'+'", "'-'", "','", "'.'"
+		null, "','", "'.'", "'('", "')'", "'*'", "'/'", "'+'", "'-'"
 	};
 	private static readonly string[] _SymbolicNames = {
-		null, null, null, null, null, null, null, null, null, null, null, "ID", 
-		"DIGIT", "PARAMVALUE", "WS"
+		null, null, null, null, null, null, null, null, null, "ID", "DIGIT", "PARAMVALUE", 
+		"WS"
 	};
 	public static readonly IVocabulary DefaultVocabulary = new Vocabulary(_LiteralNames, _SymbolicNames);
 
@@ -121,6 +121,147 @@ public partial class BrivoVikParser : Parser {
 			{
 			State = 14;
 			expr(0);
+			}
+		}
+		catch (RecognitionException re) {
+			_localctx.exception = re;
+			ErrorHandler.ReportError(this, re);
+			ErrorHandler.Recover(this, re);
+		}
+		finally {
+			ExitRule();
+		}
+		return _localctx;
+	}
+
+	public partial class FunctionParamListContext : ParserRuleContext {
+		[System.Diagnostics.DebuggerNonUserCode] public FunctionParamRuleContext[] functionParamRule() {
+			return GetRuleContexts<FunctionParamRuleContext>();
+		}
+		[System.Diagnostics.DebuggerNonUserCode] public FunctionParamRuleContext functionParamRule(int i) {
+			return GetRuleContext<FunctionParamRuleContext>(i);
+		}
+		public FunctionParamListContext(ParserRuleContext parent, int invokingState)
+			: base(parent, invokingState)
+		{
+		}
+		public override int RuleIndex { get { return RULE_functionParamList; } }
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override void EnterRule(IParseTreeListener listener) {
+			IBrivoVikListener typedListener = listener as IBrivoVikListener;
+			if (typedListener != null) typedListener.EnterFunctionParamList(this);
+		}
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override void ExitRule(IParseTreeListener listener) {
+			IBrivoVikListener typedListener = listener as IBrivoVikListener;
+			if (typedListener != null) typedListener.ExitFunctionParamList(this);
+		}
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override TResult Accept<TResult>(IParseTreeVisitor<TResult> visitor) {
+			IBrivoVikVisitor<TResult> typedVisitor = visitor as IBrivoVikVisitor<TResult>;
+			if (typedVisitor != null) return typedVisitor.VisitFunctionParamList(this);
+			else return visitor.VisitChildren(this);
+		}
+	}
+
+	[RuleVersion(0)]
+	public FunctionParamListContext functionParamList() {
+		FunctionParamListContext _localctx = new FunctionParamListContext(Context, State);
+		EnterRule(_localctx, 2, RULE_functionParamList);
+		int _la;
+		try {
+			EnterOuterAlt(_localctx, 1);
+			{
+			State = 24;
+			ErrorHandler.Sync(this);
+			_la = TokenStream.LA(1);
+			if ((((_la) & ~0x3f) == 0 && ((1L << _la) & 3592L) != 0)) {
+				{
+				State = 16;
+				functionParamRule();
+				State = 21;
+				ErrorHandler.Sync(this);
+				_la = TokenStream.LA(1);
+				while (_la==T__0) {
+					{
+					{
+					State = 17;
+					Match(T__0);
+					State = 18;
+					functionParamRule();
+					}
+					}
+					State = 23;
+					ErrorHandler.Sync(this);
+					_la = TokenStream.LA(1);
+				}
+				}
+			}
+
+			}
+		}
+		catch (RecognitionException re) {
+			_localctx.exception = re;
+			ErrorHandler.ReportError(this, re);
+			ErrorHandler.Recover(this, re);
+		}
+		finally {
+			ExitRule();
+		}
+		return _localctx;
+	}
+
+	public partial class NumberContext : ParserRuleContext {
+		[System.Diagnostics.DebuggerNonUserCode] public DigitSequenceContext[] digitSequence() {
+			return GetRuleContexts<DigitSequenceContext>();
+		}
+		[System.Diagnostics.DebuggerNonUserCode] public DigitSequenceContext digitSequence(int i) {
+			return GetRuleContext<DigitSequenceContext>(i);
+		}
+		public NumberContext(ParserRuleContext parent, int invokingState)
+			: base(parent, invokingState)
+		{
+		}
+		public override int RuleIndex { get { return RULE_number; } }
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override void EnterRule(IParseTreeListener listener) {
+			IBrivoVikListener typedListener = listener as IBrivoVikListener;
+			if (typedListener != null) typedListener.EnterNumber(this);
+		}
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override void ExitRule(IParseTreeListener listener) {
+			IBrivoVikListener typedListener = listener as IBrivoVikListener;
+			if (typedListener != null) typedListener.ExitNumber(this);
+		}
+		[System.Diagnostics.DebuggerNonUserCode]
+		public override TResult Accept<TResult>(IParseTreeVisitor<TResult> visitor) {
+			IBrivoVikVisitor<TResult> typedVisitor = visitor as IBrivoVikVisitor<TResult>;
+			if (typedVisitor != null) return typedVisitor.VisitNumber(this);
+			else return visitor.VisitChildren(this);
+		}
+	}
+
+	[RuleVersion(0)]
+	public NumberContext number() {
+		NumberContext _localctx = new NumberContext(Context, State);
+		EnterRule(_localctx, 4, RULE_number);
+		try {
+			EnterOuterAlt(_localctx, 1);
+			{
+			State = 26;
+			digitSequence();
+			State = 29;
+			ErrorHandler.Sync(this);
+			switch ( Interpreter.AdaptivePredict(TokenStream,2,Context) ) {
+			case 1:
+				{
+				State = 27;
+				Match(T__1);
+				State = 28;
+				digitSequence();
+				}
+				break;
+			}
 			}
 		}
 		catch (RecognitionException re) {
@@ -278,49 +419,28 @@ public partial class BrivoVikParser : Parser {
 		int _parentState = State;
 		ExprContext _localctx = new ExprContext(Context, _parentState);
 		ExprContext _prevctx = _localctx;
-		int _startState = 2;
-		EnterRecursionRule(_localctx, 2, RULE_expr, _p);
+		int _startState = 6;
+		EnterRecursionRule(_localctx, 6, RULE_expr, _p);
 		int _la;
 		try {
 			int _alt;
 			EnterOuterAlt(_localctx, 1);
 			{
-			State = 33;
+			State = 42;
 			ErrorHandler.Sync(this);
 			switch (TokenStream.LA(1)) {
-			case T__0:
 			case T__2:
 				{
 				_localctx = new ParenthesisContext(_localctx);
 				Context = _localctx;
 				_prevctx = _localctx;
 
-				State = 25;
-				ErrorHandler.Sync(this);
-				switch (TokenStream.LA(1)) {
-				case T__0:
-					{
-					State = 17;
-					Match(T__0);
-					State = 18;
-					expr(0);
-					State = 19;
-					Match(T__1);
-					}
-					break;
-				case T__2:
-					{
-					State = 21;
-					Match(T__2);
-					State = 22;
-					expr(0);
-					State = 23;
-					Match(T__3);
-					}
-					break;
-				default:
-					throw new NoViableAltException(this);
-				}
+				State = 32;
+				Match(T__2);
+				State = 33;
+				expr(0);
+				State = 34;
+				Match(T__3);
 				}
 				break;
 			case DIGIT:
@@ -328,7 +448,7 @@ public partial class BrivoVikParser : Parser {
 				_localctx = new NumContext(_localctx);
 				Context = _localctx;
 				_prevctx = _localctx;
-				State = 27;
+				State = 36;
 				number();
 				}
 				break;
@@ -337,39 +457,39 @@ public partial class BrivoVikParser : Parser {
 				_localctx = new FunctionCallContext(_localctx);
 				Context = _localctx;
 				_prevctx = _localctx;
-				State = 28;
+				State = 37;
 				((FunctionCallContext)_localctx).functionName = Match(ID);
-				State = 29;
-				Match(T__0);
-				State = 30;
+				State = 38;
+				Match(T__2);
+				State = 39;
 				((FunctionCallContext)_localctx).paramList = functionParamList();
-				State = 31;
-				Match(T__1);
+				State = 40;
+				Match(T__3);
 				}
 				break;
 			default:
 				throw new NoViableAltException(this);
 			}
 			Context.Stop = TokenStream.LT(-1);
-			State = 43;
+			State = 52;
 			ErrorHandler.Sync(this);
-			_alt = Interpreter.AdaptivePredict(TokenStream,3,Context);
+			_alt = Interpreter.AdaptivePredict(TokenStream,5,Context);
 			while ( _alt!=2 && _alt!=global::Antlr4.Runtime.Atn.ATN.INVALID_ALT_NUMBER ) {
 				if ( _alt==1 ) {
 					if ( ParseListeners!=null )
 						TriggerExitRuleEvent();
 					_prevctx = _localctx;
 					{
-					State = 41;
+					State = 50;
 					ErrorHandler.Sync(this);
-					switch ( Interpreter.AdaptivePredict(TokenStream,2,Context) ) {
+					switch ( Interpreter.AdaptivePredict(TokenStream,4,Context) ) {
 					case 1:
 						{
 						_localctx = new MulDivContext(new ExprContext(_parentctx, _parentState));
 						PushNewRecursionContext(_localctx, _startState, RULE_expr);
-						State = 35;
+						State = 44;
 						if (!(Precpred(Context, 4))) throw new FailedPredicateException(this, "Precpred(Context, 4)");
-						State = 36;
+						State = 45;
 						((MulDivContext)_localctx).op = TokenStream.LT(1);
 						_la = TokenStream.LA(1);
 						if ( !(_la==T__4 || _la==T__5) ) {
@@ -379,7 +499,7 @@ public partial class BrivoVikParser : Parser {
 							ErrorHandler.ReportMatch(this);
 						    Consume();
 						}
-						State = 37;
+						State = 46;
 						expr(5);
 						}
 						break;
@@ -387,9 +507,9 @@ public partial class BrivoVikParser : Parser {
 						{
 						_localctx = new AddSubContext(new ExprContext(_parentctx, _parentState));
 						PushNewRecursionContext(_localctx, _startState, RULE_expr);
-						State = 38;
+						State = 47;
 						if (!(Precpred(Context, 3))) throw new FailedPredicateException(this, "Precpred(Context, 3)");
-						State = 39;
+						State = 48;
 						((AddSubContext)_localctx).op = TokenStream.LT(1);
 						_la = TokenStream.LA(1);
 						if ( !(_la==T__6 || _la==T__7) ) {
@@ -399,16 +519,16 @@ public partial class BrivoVikParser : Parser {
 							ErrorHandler.ReportMatch(this);
 						    Consume();
 						}
-						State = 40;
+						State = 49;
 						expr(4);
 						}
 						break;
 					}
 					} 
 				}
-				State = 45;
+				State = 54;
 				ErrorHandler.Sync(this);
-				_alt = Interpreter.AdaptivePredict(TokenStream,3,Context);
+				_alt = Interpreter.AdaptivePredict(TokenStream,5,Context);
 			}
 			}
 		}
@@ -419,83 +539,6 @@ public partial class BrivoVikParser : Parser {
 		}
 		finally {
 			UnrollRecursionContexts(_parentctx);
-		}
-		return _localctx;
-	}
-
-	public partial class FunctionParamListContext : ParserRuleContext {
-		[System.Diagnostics.DebuggerNonUserCode] public FunctionParamRuleContext[] functionParamRule() {
-			return GetRuleContexts<FunctionParamRuleContext>();
-		}
-		[System.Diagnostics.DebuggerNonUserCode] public FunctionParamRuleContext functionParamRule(int i) {
-			return GetRuleContext<FunctionParamRuleContext>(i);
-		}
-		public FunctionParamListContext(ParserRuleContext parent, int invokingState)
-			: base(parent, invokingState)
-		{
-		}
-		public override int RuleIndex { get { return RULE_functionParamList; } }
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override void EnterRule(IParseTreeListener listener) {
-			IBrivoVikListener typedListener = listener as IBrivoVikListener;
-			if (typedListener != null) typedListener.EnterFunctionParamList(this);
-		}
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override void ExitRule(IParseTreeListener listener) {
-			IBrivoVikListener typedListener = listener as IBrivoVikListener;
-			if (typedListener != null) typedListener.ExitFunctionParamList(this);
-		}
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override TResult Accept<TResult>(IParseTreeVisitor<TResult> visitor) {
-			IBrivoVikVisitor<TResult> typedVisitor = visitor as IBrivoVikVisitor<TResult>;
-			if (typedVisitor != null) return typedVisitor.VisitFunctionParamList(this);
-			else return visitor.VisitChildren(this);
-		}
-	}
-
-	[RuleVersion(0)]
-	public FunctionParamListContext functionParamList() {
-		FunctionParamListContext _localctx = new FunctionParamListContext(Context, State);
-		EnterRule(_localctx, 4, RULE_functionParamList);
-		int _la;
-		try {
-			EnterOuterAlt(_localctx, 1);
-			{
-			State = 54;
-			ErrorHandler.Sync(this);
-			_la = TokenStream.LA(1);
-			if ((((_la) & ~0x3f) == 0 && ((1L << _la) & 14346L) != 0)) {
-				{
-				State = 46;
-				functionParamRule();
-				State = 51;
-				ErrorHandler.Sync(this);
-				_la = TokenStream.LA(1);
-				while (_la==T__8) {
-					{
-					{
-					State = 47;
-					Match(T__8);
-					State = 48;
-					functionParamRule();
-					}
-					}
-					State = 53;
-					ErrorHandler.Sync(this);
-					_la = TokenStream.LA(1);
-				}
-				}
-			}
-
-			}
-		}
-		catch (RecognitionException re) {
-			_localctx.exception = re;
-			ErrorHandler.ReportError(this, re);
-			ErrorHandler.Recover(this, re);
-		}
-		finally {
-			ExitRule();
 		}
 		return _localctx;
 	}
@@ -535,96 +578,32 @@ public partial class BrivoVikParser : Parser {
 	[RuleVersion(0)]
 	public FunctionParamRuleContext functionParamRule() {
 		FunctionParamRuleContext _localctx = new FunctionParamRuleContext(Context, State);
-		EnterRule(_localctx, 6, RULE_functionParamRule);
+		EnterRule(_localctx, 8, RULE_functionParamRule);
 		try {
-			State = 59;
+			State = 58;
 			ErrorHandler.Sync(this);
 			switch ( Interpreter.AdaptivePredict(TokenStream,6,Context) ) {
 			case 1:
 				EnterOuterAlt(_localctx, 1);
 				{
-				State = 56;
+				State = 55;
 				_localctx.anExperssion = expr(0);
 				}
 				break;
 			case 2:
 				EnterOuterAlt(_localctx, 2);
 				{
-				State = 57;
+				State = 56;
 				_localctx.anID = Match(ID);
 				}
 				break;
 			case 3:
 				EnterOuterAlt(_localctx, 3);
 				{
-				State = 58;
+				State = 57;
 				_localctx.aParamValue = Match(PARAMVALUE);
 				}
 				break;
-			}
-		}
-		catch (RecognitionException re) {
-			_localctx.exception = re;
-			ErrorHandler.ReportError(this, re);
-			ErrorHandler.Recover(this, re);
-		}
-		finally {
-			ExitRule();
-		}
-		return _localctx;
-	}
-
-	public partial class NumberContext : ParserRuleContext {
-		[System.Diagnostics.DebuggerNonUserCode] public DigitSequenceContext[] digitSequence() {
-			return GetRuleContexts<DigitSequenceContext>();
-		}
-		[System.Diagnostics.DebuggerNonUserCode] public DigitSequenceContext digitSequence(int i) {
-			return GetRuleContext<DigitSequenceContext>(i);
-		}
-		public NumberContext(ParserRuleContext parent, int invokingState)
-			: base(parent, invokingState)
-		{
-		}
-		public override int RuleIndex { get { return RULE_number; } }
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override void EnterRule(IParseTreeListener listener) {
-			IBrivoVikListener typedListener = listener as IBrivoVikListener;
-			if (typedListener != null) typedListener.EnterNumber(this);
-		}
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override void ExitRule(IParseTreeListener listener) {
-			IBrivoVikListener typedListener = listener as IBrivoVikListener;
-			if (typedListener != null) typedListener.ExitNumber(this);
-		}
-		[System.Diagnostics.DebuggerNonUserCode]
-		public override TResult Accept<TResult>(IParseTreeVisitor<TResult> visitor) {
-			IBrivoVikVisitor<TResult> typedVisitor = visitor as IBrivoVikVisitor<TResult>;
-			if (typedVisitor != null) return typedVisitor.VisitNumber(this);
-			else return visitor.VisitChildren(this);
-		}
-	}
-
-	[RuleVersion(0)]
-	public NumberContext number() {
-		NumberContext _localctx = new NumberContext(Context, State);
-		EnterRule(_localctx, 8, RULE_number);
-		try {
-			EnterOuterAlt(_localctx, 1);
-			{
-			State = 61;
-			digitSequence();
-			State = 64;
-			ErrorHandler.Sync(this);
-			switch ( Interpreter.AdaptivePredict(TokenStream,7,Context) ) {
-			case 1:
-				{
-				State = 62;
-				Match(T__9);
-				State = 63;
-				digitSequence();
-				}
-				break;
-			}
 			}
 		}
 		catch (RecognitionException re) {
@@ -674,7 +653,7 @@ public partial class BrivoVikParser : Parser {
 			int _alt;
 			EnterOuterAlt(_localctx, 1);
 			{
-			State = 67;
+			State = 61;
 			ErrorHandler.Sync(this);
 			_alt = 1;
 			do {
@@ -682,7 +661,7 @@ public partial class BrivoVikParser : Parser {
 				case 1:
 					{
 					{
-					State = 66;
+					State = 60;
 					Match(DIGIT);
 					}
 					}
@@ -690,9 +669,9 @@ public partial class BrivoVikParser : Parser {
 				default:
 					throw new NoViableAltException(this);
 				}
-				State = 69;
+				State = 63;
 				ErrorHandler.Sync(this);
-				_alt = Interpreter.AdaptivePredict(TokenStream,8,Context);
+				_alt = Interpreter.AdaptivePredict(TokenStream,7,Context);
 			} while ( _alt!=2 && _alt!=global::Antlr4.Runtime.Atn.ATN.INVALID_ALT_NUMBER );
 			}
 		}
@@ -739,7 +718,7 @@ public partial class BrivoVikParser : Parser {
 		try {
 			EnterOuterAlt(_localctx, 1);
 			{
-			State = 71;
+			State = 65;
 			Match(Eof);
 			}
 		}
@@ -756,7 +735,7 @@ public partial class BrivoVikParser : Parser {
 
 	public override bool Sempred(RuleContext _localctx, int ruleIndex, int predIndex) {
 		switch (ruleIndex) {
-		case 1: return expr_sempred((ExprContext)_localctx, predIndex);
+		case 3: return expr_sempred((ExprContext)_localctx, predIndex);
 		}
 		return true;
 	}
@@ -769,28 +748,26 @@ public partial class BrivoVikParser : Parser {
 	}
 
 	private static int[] _serializedATN = {
-		4,1,14,74,2,0,7,0,2,1,7,1,2,2,7,2,2,3,7,3,2,4,7,4,2,5,7,5,2,6,7,6,1,0,
-		1,0,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,1,3,1,26,8,1,1,1,1,1,1,1,1,1,1,1,
-		1,1,3,1,34,8,1,1,1,1,1,1,1,1,1,1,1,1,1,5,1,42,8,1,10,1,12,1,45,9,1,1,2,
-		1,2,1,2,5,2,50,8,2,10,2,12,2,53,9,2,3,2,55,8,2,1,3,1,3,1,3,3,3,60,8,3,
-		1,4,1,4,1,4,3,4,65,8,4,1,5,4,5,68,8,5,11,5,12,5,69,1,6,1,6,1,6,0,1,2,7,
-		0,2,4,6,8,10,12,0,2,1,0,5,6,1,0,7,8,77,0,14,1,0,0,0,2,33,1,0,0,0,4,54,
-		1,0,0,0,6,59,1,0,0,0,8,61,1,0,0,0,10,67,1,0,0,0,12,71,1,0,0,0,14,15,3,
-		2,1,0,15,1,1,0,0,0,16,25,6,1,-1,0,17,18,5,1,0,0,18,19,3,2,1,0,19,20,5,
-		2,0,0,20,26,1,0,0,0,21,22,5,3,0,0,22,23,3,2,1,0,23,24,5,4,0,0,24,26,1,
-		0,0,0,25,17,1,0,0,0,25,21,1,0,0,0,26,34,1,0,0,0,27,34,3,8,4,0,28,29,5,
-		11,0,0,29,30,5,1,0,0,30,31,3,4,2,0,31,32,5,2,0,0,32,34,1,0,0,0,33,16,1,
-		0,0,0,33,27,1,0,0,0,33,28,1,0,0,0,34,43,1,0,0,0,35,36,10,4,0,0,36,37,7,
-		0,0,0,37,42,3,2,1,5,38,39,10,3,0,0,39,40,7,1,0,0,40,42,3,2,1,4,41,35,1,
-		0,0,0,41,38,1,0,0,0,42,45,1,0,0,0,43,41,1,0,0,0,43,44,1,0,0,0,44,3,1,0,
-		0,0,45,43,1,0,0,0,46,51,3,6,3,0,47,48,5,9,0,0,48,50,3,6,3,0,49,47,1,0,
-		0,0,50,53,1,0,0,0,51,49,1,0,0,0,51,52,1,0,0,0,52,55,1,0,0,0,53,51,1,0,
-		0,0,54,46,1,0,0,0,54,55,1,0,0,0,55,5,1,0,0,0,56,60,3,2,1,0,57,60,5,11,
-		0,0,58,60,5,13,0,0,59,56,1,0,0,0,59,57,1,0,0,0,59,58,1,0,0,0,60,7,1,0,
-		0,0,61,64,3,10,5,0,62,63,5,10,0,0,63,65,3,10,5,0,64,62,1,0,0,0,64,65,1,
-		0,0,0,65,9,1,0,0,0,66,68,5,12,0,0,67,66,1,0,0,0,68,69,1,0,0,0,69,67,1,
-		0,0,0,69,70,1,0,0,0,70,11,1,0,0,0,71,72,5,0,0,1,72,13,1,0,0,0,9,25,33,
-		41,43,51,54,59,64,69
+		4,1,12,68,2,0,7,0,2,1,7,1,2,2,7,2,2,3,7,3,2,4,7,4,2,5,7,5,2,6,7,6,1,0,
+		1,0,1,1,1,1,1,1,5,1,20,8,1,10,1,12,1,23,9,1,3,1,25,8,1,1,2,1,2,1,2,3,2,
+		30,8,2,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,3,3,43,8,3,1,3,1,3,
+		1,3,1,3,1,3,1,3,5,3,51,8,3,10,3,12,3,54,9,3,1,4,1,4,1,4,3,4,59,8,4,1,5,
+		4,5,62,8,5,11,5,12,5,63,1,6,1,6,1,6,0,1,6,7,0,2,4,6,8,10,12,0,2,1,0,5,
+		6,1,0,7,8,70,0,14,1,0,0,0,2,24,1,0,0,0,4,26,1,0,0,0,6,42,1,0,0,0,8,58,
+		1,0,0,0,10,61,1,0,0,0,12,65,1,0,0,0,14,15,3,6,3,0,15,1,1,0,0,0,16,21,3,
+		8,4,0,17,18,5,1,0,0,18,20,3,8,4,0,19,17,1,0,0,0,20,23,1,0,0,0,21,19,1,
+		0,0,0,21,22,1,0,0,0,22,25,1,0,0,0,23,21,1,0,0,0,24,16,1,0,0,0,24,25,1,
+		0,0,0,25,3,1,0,0,0,26,29,3,10,5,0,27,28,5,2,0,0,28,30,3,10,5,0,29,27,1,
+		0,0,0,29,30,1,0,0,0,30,5,1,0,0,0,31,32,6,3,-1,0,32,33,5,3,0,0,33,34,3,
+		6,3,0,34,35,5,4,0,0,35,43,1,0,0,0,36,43,3,4,2,0,37,38,5,9,0,0,38,39,5,
+		3,0,0,39,40,3,2,1,0,40,41,5,4,0,0,41,43,1,0,0,0,42,31,1,0,0,0,42,36,1,
+		0,0,0,42,37,1,0,0,0,43,52,1,0,0,0,44,45,10,4,0,0,45,46,7,0,0,0,46,51,3,
+		6,3,5,47,48,10,3,0,0,48,49,7,1,0,0,49,51,3,6,3,4,50,44,1,0,0,0,50,47,1,
+		0,0,0,51,54,1,0,0,0,52,50,1,0,0,0,52,53,1,0,0,0,53,7,1,0,0,0,54,52,1,0,
+		0,0,55,59,3,6,3,0,56,59,5,9,0,0,57,59,5,11,0,0,58,55,1,0,0,0,58,56,1,0,
+		0,0,58,57,1,0,0,0,59,9,1,0,0,0,60,62,5,10,0,0,61,60,1,0,0,0,62,63,1,0,
+		0,0,63,61,1,0,0,0,63,64,1,0,0,0,64,11,1,0,0,0,65,66,5,0,0,1,66,13,1,0,
+		0,0,8,21,24,29,42,50,52,58,63
 	};
 
 	public static readonly ATN _ATN =
