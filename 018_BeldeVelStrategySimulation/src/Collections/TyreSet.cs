@@ -1,7 +1,4 @@
 using BeldeVel.StrategySimulation.Parameters;
-using BeldeVel.StrategySimulation.Parameters.IMSA;
-using BeldeVel.StrategySimulation.Simulations;
-using BeldeVel.StrategySimulation.Simulations.LiARBP;
 using BeldeVel.StrategySimulation.Strategy;
 using Newtonsoft.Json;
 using System.Collections;

@@ -576,7 +576,7 @@ public class Car
                 {
                     var fuelToEnd = this.Parameters.FuelTankCapacity;
                     double timeRemaining = this._Track.RaceDuration - currentTime;
-                    var distanceRemaining = this.TimeToDistance(Math.Max(timeRemaining, 0d), this.Parameters.BaseLapTime, this.GreenLapTimeChangePerLap);
+                    var distanceRemaining = TimeToDistance(Math.Max(timeRemaining, 0d), this.Parameters.BaseLapTime, this.GreenLapTimeChangePerLap);
                     // Laps to the finish are rounded up to a whole lap. Rounding to one decimal
                     // first stops float noise from adding a lap, e.g. 120.02 becomes 120, not 121.
                     // For example, Distance 100.3 with 20.55 laps remaining gives 121 − 100.3 =
@@ -594,7 +594,7 @@ public class Car
                     }
                     else if (this._Track.Parameters.MaximumStintDuration > 0.0 && this._Track.Parameters.BlancpainPitStopRules)
                     {
-	                    fuelToEnd = Math.Min(this.TimeToDistance(this._Track.Parameters.MaximumStintDuration * 60.0, this.GreenLapTime, this.GreenLapTimeChangePerLap) * this._currentGreenConsumption, fuelToEnd);
+	                    fuelToEnd = Math.Min(TimeToDistance(this._Track.Parameters.MaximumStintDuration * 60.0, this.GreenLapTime, this.GreenLapTimeChangePerLap) * this._currentGreenConsumption, fuelToEnd);
                     }
                     // Auto one more lap if cannot achieve same lap time before end while saving fuel
                     else if (8.0 * this.GreenLapTimeChangePerLap * timeRemaining + Math.Pow(this.GreenLapTimeChangePerLap - 2.0 * this.GreenLapTime, 2.0) < 0.0)

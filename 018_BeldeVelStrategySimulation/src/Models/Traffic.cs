@@ -1,9 +1,6 @@
 using BeldeVel.StrategySimulation.Collections;
 using BeldeVel.StrategySimulation.Models;
 using BeldeVel.StrategySimulation.Parameters;
-using BeldeVel.StrategySimulation.Parameters.IMSA;
-using BeldeVel.StrategySimulation.Simulations;
-using BeldeVel.StrategySimulation.Simulations.LiARBP;
 using BeldeVel.StrategySimulation.State;
 using BeldeVel.StrategySimulation.Strategy;
 

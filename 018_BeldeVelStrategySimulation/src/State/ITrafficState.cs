@@ -1,8 +1,5 @@
 using BeldeVel.StrategySimulation.Collections;
 using BeldeVel.StrategySimulation.Parameters;
-using BeldeVel.StrategySimulation.Parameters.IMSA;
-using BeldeVel.StrategySimulation.Simulations;
-using BeldeVel.StrategySimulation.Simulations.LiARBP;
 using BeldeVel.StrategySimulation.State;
 using BeldeVel.StrategySimulation.Strategy;
 

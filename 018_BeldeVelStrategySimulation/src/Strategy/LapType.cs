@@ -1,11 +1,15 @@
 namespace BeldeVel.StrategySimulation.Strategy;
 
 /// <summary>
-/// In and Out mark the laps entering and leaving the pits.
+/// In and Out mark the laps entering and leaving the pits. Lap, PitIn and PitOut are the
+/// same values under the names the planner uses.
 /// </summary>
 public enum LapType
 {
     Normal,
     In,
-    Out
+    Out,
+    Lap = Normal,
+    PitIn = In,
+    PitOut = Out
 }

@@ -6,11 +6,9 @@ using System.Linq;
 using System.Xml;
 using Newtonsoft.Json;
 using BeldeVel.StrategySimulation.Collections;
-using BeldeVel.StrategySimulation.Equations;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.StrategySimulation;
 using BeldeVel.StrategySimulation.State;
-using BeldeVel.StrategySimulation.Tracks;
 
 namespace BeldeVel.StrategySimulation.Strategy
 {

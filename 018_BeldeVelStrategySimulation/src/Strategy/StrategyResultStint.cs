@@ -120,7 +120,7 @@ namespace BeldeVel.StrategySimulation.Strategy
                 // Skips the first lap and any lap whose type is not Normal, and returns 0 when
                 // nothing remains. For example, Normal laps of 100, 90 and 92 s give 91.
                 IEnumerable<double> helper = from x in this.Laps
-                                             where x.LapType == eLapType.Normal && x != this.Laps.FirstOrDefault()
+                                             where x.LapType == LapType.Normal && x != this.Laps.FirstOrDefault()
                                              select x.Time;
                 if (helper.Count() > 0)
                     return helper.Average();
