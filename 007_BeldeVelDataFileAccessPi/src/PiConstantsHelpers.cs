@@ -8,7 +8,7 @@ namespace BeldeVel.DataFileAccess.Pi
 {
     internal static class PiConstantsHelpers
     {
-        public static PiConstantsFileInformation GetConstansListFromStream(BinaryReader binaryReader)
+        public static PiConstantsFileInformation GetConstansListFromStream(this BinaryReader binaryReader)
         {
             // Reading the version byte moves the stream position, so every read below seeks first.
             IPiReaderProperties properties = PiFileHelpers.GetReaderProperties(binaryReader);
@@ -137,7 +137,7 @@ namespace BeldeVel.DataFileAccess.Pi
 
             // AddressOfValueBlockStart holds the value's address, so this is 8 bytes past the
             // first block's start.
-            return constants.Select(item => item.AddressOfValueBlockStart).Min();
+            return constants.Select(item => item.AddressOfValue).Min();
         }
 
 
@@ -359,7 +359,7 @@ namespace BeldeVel.DataFileAccess.Pi
         /// Fills the given instance from fixed header fields and returns it. Each field is reached
         /// by an absolute seek, so the order is free.
         /// </summary>
-        public static PiFileProperties GetPropertiesFromFile(BinaryReader binaryReader, PiFileProperties properties)
+        public static PiFileProperties GetPropertiesFromFile(this BinaryReader binaryReader, PiFileProperties properties)
         {
             IPiReaderProperties readerProperties = PiFileHelpers.GetReaderProperties(binaryReader);
 

@@ -60,7 +60,7 @@ namespace BeldeVel.DataFileAccess.Pi
         /// Leaves the stream at byte 21, so callers must seek before reading. Any value other than
         /// 53 selects V10.
         /// </summary>
-        public static IPiReaderProperties GetReaderProperties(BinaryReader reader)
+        public static IPiReaderProperties GetReaderProperties(this BinaryReader reader)
         {
             // The byte that tells the version of R4 that the .pi file was created for
             // is located at byte 20
@@ -214,7 +214,7 @@ namespace BeldeVel.DataFileAccess.Pi
             return lapTimes;
         }
 
-        public static string GetDefaultUnitForDimension(eDimension dimensionType)
+        public static string GetDefaultUnitForDimension(this eDimension dimensionType)
         {
             // Returns null when no unit is listed for the dimension.
             return UnitData.PiUnitData.FirstOrDefault(item => item.HHDimension == dimensionType)?.HHUnit;

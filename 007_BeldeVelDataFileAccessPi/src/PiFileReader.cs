@@ -30,7 +30,7 @@ namespace BeldeVel.DataFileAccess.Pi
     /// <returns></returns>
     public IDataFile ReadDataFile(List<string> filePaths)
     {
-      return ReadDataFile(filePaths.GetDataFileStreamInfosFromPaths());
+      return ReadDataFile(FileReaderHelpers.GetDataFileStreamInfosFromPaths(filePaths));
     }
 
     /// <inheritdoc />
@@ -157,7 +157,7 @@ namespace BeldeVel.DataFileAccess.Pi
         
         var pcsi = new PiChannelSubInfo(Convert.ToInt32(id), Convert.ToInt32(frequency), dataLocation, sampleCount, startTime / 10000000.0);
 
-        var pcp = (PiChannelProperties)piDataFile.PiChannelProperties.Values.FirstOrDefault(p => p.Id == id);
+        var pcp = piDataFile.PiChannelProperties.Values.OfType<PiChannelProperties>().FirstOrDefault(p => p.ChannelNumber == id);
 
         if (pcp != null)
         {
@@ -278,7 +278,7 @@ namespace BeldeVel.DataFileAccess.Pi
       constantProperties.Reverse();
       piDataFile.ConstantProperties.AddRange(constantProperties);
 
-      var minP150Address = piDataFile.PiChannelProperties.Values.Min(i => i.PiChannelSubInfos.Min(s => s.Address));
+      var minP150Address = piDataFile.PiChannelProperties.Values.OfType<PiChannelProperties>().Min(i => i.SubInfos.Min(s => s.DataStartAddress));
 
       var stringToSearch = "FakeSend\\Sample.";
 
@@ -388,11 +388,11 @@ namespace BeldeVel.DataFileAccess.Pi
         foreach (var channelNode in pcodeData.AllChannelNodes)
         {
           // set channel nodes to higher level channel info objects
-          var channel = piDataFile.PiChannelProperties.Values.FirstOrDefault(i => i.Id == channelNode.ChannelId);
+          var channel = piDataFile.PiChannelProperties.Values.FirstOrDefault(i => i.Name == channelNode.ChannelName);
 
           if (channel == null)
           {
-            channel = pcodeDatas.FirstOrDefault(i => i.Id == channelNode.ChannelId);
+            channel = pcodeDatas.FirstOrDefault(i => i.Name == channelNode.ChannelName);
           }
 
           if (channel != null)
@@ -402,7 +402,7 @@ namespace BeldeVel.DataFileAccess.Pi
         }
       }
 
-      pcodeDatas.RemoveAll(p => p.Function == null);
+      pcodeDatas.RemoveAll(p => p.RootNode == null);
 
       foreach (var pcodeData in pcodeDatas)
       {

@@ -254,7 +254,7 @@ namespace BeldeVel.DataFileAccess.Pi
                         // Matches on Pi3Unit. With no match, gain is 1 and offset is 0, so values
                         // pass through unchanged. For example, value 20 with gain 2 and offset 5
                         // is written as 45.
-                        var unitMapping = UnitData.PiUnitData.FirstOrDefault(m => m.Pi3Unit == info.UnitName);
+                        var unitMapping = UnitData.PiUnitData.FirstOrDefault(m => m.HHUnit == info.OwningChannel.Unit);
                         var unitGain = 1.0;
                         var unitOffset = 0.0;
 
@@ -345,7 +345,7 @@ namespace BeldeVel.DataFileAccess.Pi
                         // Look for unit in list of known unit strings
                         if(channel.Dimension != BeldeVel.Core.Units.eDimension.eNumeric)
                         {
-                            var unitMapping = UnitData.PiUnitData.FirstOrDefault(m => m.DataFileAccessUnit == channel.UnitName);
+                            var unitMapping = UnitData.PiUnitData.FirstOrDefault(m => m.HHUnit == channel.Unit);
 
                             if(unitMapping != null)
                             {

@@ -14,4 +14,13 @@ public enum eChannelDataType
     Single = 6,
     Double = 7,
     Unkown = 8,
+    ContinuousIrregularDataRate = 9,
+    type_si8 = SByte,
+    type_ui8 = Byte,
+    type_si16 = Int16,
+    type_ui16 = UInt16,
+    type_si32 = Int32,
+    type_ui32 = UInt32,
+    type_f32 = Single,
+    type_f64 = Double,
 }

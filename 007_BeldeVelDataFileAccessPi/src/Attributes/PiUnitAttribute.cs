@@ -1,4 +1,3 @@
-using BeldeVelLib.Vehicles.DataFileAccess;
 
 namespace BeldeVel.DataFileAccess.Pi.Attributes
 {

@@ -24,6 +24,8 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
 
         public int Frequency => _freq;
 
+        public int SampleCount => _channel.SampleCount;
+
         public IPiChannel Channel
         {
             get

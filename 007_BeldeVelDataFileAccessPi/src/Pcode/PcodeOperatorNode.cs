@@ -1,4 +1,3 @@
-using BeldeVel.Core.Expression;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,6 +1,5 @@
 using BeldeVel.Core.Units;
 using BeldeVel.DataFileAccess.Core.Interfaces;
-using BeldeVel.DataFileAccess.Pi.Events.Args;
 using System;
 using System.Collections.Generic;
 using System.Linq;

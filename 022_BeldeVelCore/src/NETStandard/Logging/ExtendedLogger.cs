@@ -18,6 +18,22 @@ public class ExtendedLogger : Logger
 
     public void ErrorExt(string id, string message) => WriteExt(LogLevel.Error, id, message);
 
+    /// <summary>
+    /// Logs an exception at Info level under the identifier <paramref name="id"/>; the message is
+    /// formatted with <paramref name="args"/> when there are any.
+    /// </summary>
+    public void Info(Exception exception, string id, string message, params object[] args)
+    {
+        if (!IsEnabled(LogLevel.Info))
+        {
+            return;
+        }
+
+        var logEvent = new LogEventInfo(LogLevel.Info, Name, null, message, args, exception);
+        logEvent.Properties["MessageId"] = id;
+        Log(typeof(ExtendedLogger), logEvent);
+    }
+
     private void WriteExt(LogLevel level, string id, string message)
     {
         if (!IsEnabled(level))
