@@ -415,7 +415,7 @@ public class Car
                 // at the race start.
                 if (this.StintDistance <= 1.5 && this.Distance > 1.5)
                 {
-                    this.RecordLapResult(LapType.Out, currentTime);
+                    this.RecordLapResult(LapType.PitOut, currentTime);
                 }
                 else
                 {
@@ -437,7 +437,7 @@ public class Car
 
             if (this._stepMode == SimulatorStepMode.NormalStep)
             {
-                this.RecordLapResult(LapType.In, currentTime);
+                this.RecordLapResult(LapType.PitIn, currentTime);
             }
 
             this.RecordStintResult(currentTime);
