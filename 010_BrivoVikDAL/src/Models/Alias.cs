@@ -1,4 +1,4 @@
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 
 namespace BrivoVik.DAL.Models
 {
