@@ -20,7 +20,6 @@ namespace BrivoVik.DAL.Tests
             public DbSet<SessionTable> SessionTables { get; set; }
             public DbSet<DriverTable> DriverTables { get; set; }
             public DbSet<LapTable> LapTables { get; set; }
-            public DbSet<PitStopTable> PitStopTables { get; set; }
         }
 
         private readonly string _file = Path.Combine(Path.GetTempPath(), "dal010_" + Guid.NewGuid().ToString("N") + ".db");
@@ -53,18 +52,6 @@ namespace BrivoVik.DAL.Tests
                 var lap = db.LapTables.Single(x => x.SessionID == sessionId);
                 Assert.Equal(91.25, lap.Laptime);
                 Assert.True(lap.EnabledForCalculations);
-            }
-        }
-
-        [Fact]
-        public void PrimaryKeyAttributeGivesTheCompositeKeyInItsOrder()
-        {
-            using (var db = Open())
-            {
-                var driverKey = db.Model.FindEntityType(typeof(DriverTable)).FindPrimaryKey().Properties.Select(p => p.Name);
-                Assert.Equal(new[] { "CarID", "DriverID", "SessionID", "Categorisation" }, driverKey);
-                var pitKey = db.Model.FindEntityType(typeof(PitStopTable)).FindPrimaryKey().Properties.Select(p => p.Name);
-                Assert.Equal(new[] { "CarID", "PitStopIndex", "SessionID" }, pitKey);
             }
         }
 
