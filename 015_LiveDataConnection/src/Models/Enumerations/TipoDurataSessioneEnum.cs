@@ -1,0 +1,6 @@
+namespace LiveDataConnection.Models.Enumerations
+{
+    public enum TipoDurataSessioneEnum
+    {
+    }
+}

@@ -1,0 +1,7 @@
+namespace LiveDataConnection.Model.Enumerations
+{
+    public enum TipoStatoCronometraggioEnum
+    {
+        BandieraScacchi,
+    }
+}

@@ -1,0 +1,12 @@
+namespace LiveDataConnection.Model.Enumerations
+{
+    public enum TipoStatoPistaEnum
+    {
+        BandieraVerde,
+        BandieraGialla_FullCourseYellow,
+        BandieraGialla_SafetyCar,
+        BandieraGialla_VirtualSafetyCar,
+        BandieraRossa_AcquisizioneChiusa,
+        BandieraRossa_AcquisizioneAperta,
+    }
+}

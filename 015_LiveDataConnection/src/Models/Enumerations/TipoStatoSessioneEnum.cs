@@ -1,0 +1,8 @@
+namespace LiveDataConnection.Models.Enumerations
+{
+    public enum TipoStatoSessioneEnum
+    {
+        InCorso,
+        Terminata,
+    }
+}
