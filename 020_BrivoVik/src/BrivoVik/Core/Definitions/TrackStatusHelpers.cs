@@ -28,7 +28,7 @@ namespace BrivoVik.Core.Definitions
         {
             // GetName returns null for a numeric value with no enum member, which maps to
             // "Unknown".
-            return System.Enum.GetName<eTrackStatus>(aTrackStatus) ?? "Unknown";
+            return System.Enum.GetName(typeof(eTrackStatus), aTrackStatus) ?? "Unknown";
         }
 
         public static Boolean IsTrackStatusRed(eTrackStatus aTrackStatus)

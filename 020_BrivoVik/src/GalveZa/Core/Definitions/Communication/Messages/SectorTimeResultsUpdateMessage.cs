@@ -1,3 +1,4 @@
+using System;
 using BrivoVik.Core.Definitions.Enums;
 
 namespace GalveZa.Core.Definitions.Communication.Messages
@@ -9,6 +10,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("$SR")]
     public class SectorTimeResultsUpdateMessage : BaseTimingMessage
     {
+        public override string SerializeMessage()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool DeserializeMessage(string[] messageParams)
+        {
+            throw new NotImplementedException();
+        }
+
         
         #region Private Members
 

@@ -13,6 +13,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("$SE")]
     public class SessionInfoMessage : BaseTimingMessage
     {
+        public override string SerializeMessage()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool DeserializeMessage(string[] messageParams)
+        {
+            throw new NotImplementedException();
+        }
+
         #region MEMBERS
 
         protected string myRunID;

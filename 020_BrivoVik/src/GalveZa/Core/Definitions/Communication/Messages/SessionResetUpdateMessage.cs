@@ -5,6 +5,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("$RS")]
     public class SessionResetUpdateMessage : BaseTimingMessage
     {
+        public override string SerializeMessage()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool DeserializeMessage(string[] messageParams)
+        {
+            throw new NotImplementedException();
+        }
+
         /// <summary>
         /// The parameterless constructor stamps the message with local DateTime.Now, not UTC.
         /// </summary>

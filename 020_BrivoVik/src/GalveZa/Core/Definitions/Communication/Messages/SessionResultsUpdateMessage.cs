@@ -1,3 +1,4 @@
+using System;
 using System.Text.Json.Serialization;
 
 namespace GalveZa.Core.Definitions.Communication.Messages
@@ -5,6 +6,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("$SZ")]
     public class SessionResultsUpdateMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
         #region MEMBERS
 
         /// <summary>

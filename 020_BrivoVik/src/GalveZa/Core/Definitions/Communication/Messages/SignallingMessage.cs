@@ -7,6 +7,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 	[TimingMessage("SG")]
 	public class SignallingMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
         #region PROPERTIES
 
         /// <summary>

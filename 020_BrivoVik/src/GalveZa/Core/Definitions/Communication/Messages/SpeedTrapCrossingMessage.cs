@@ -1,3 +1,4 @@
+using System;
 using System.Text.Json.Serialization;
 
 namespace GalveZa.Core.Definitions.Communication.Messages
@@ -8,6 +9,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("$SP")]
 	public class SpeedTrapCrossingMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
 		#region PROPERTIES
 
 		private string myCarID;

@@ -1,3 +1,4 @@
+using System;
 using BrivoVik.Core.Definitions.DataContainers;
 using System.Text.Json.Serialization;
 
@@ -9,6 +10,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 	[TimingMessage("STM")]
 	public class StintTyresMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
 		#region MEMBERS
 
 		protected string myCarID;

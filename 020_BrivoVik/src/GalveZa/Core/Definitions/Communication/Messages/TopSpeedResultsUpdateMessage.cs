@@ -1,3 +1,4 @@
+using System;
 using System.Text.Json.Serialization;
 
 namespace GalveZa.Core.Definitions.Communication.Messages
@@ -9,6 +10,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("TU")]
     public class TopSpeedResultsUpdateMessage : BaseTimingMessage
     {
+        public override string SerializeMessage()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool DeserializeMessage(string[] messageParams)
+        {
+            throw new NotImplementedException();
+        }
+
         
         #region Private Members
 

@@ -1,3 +1,4 @@
+using System;
 using BrivoVik.Core.Definitions.DataContainers;
 using BrivoVik.Core.Definitions.Enums;
 using System.Text.Json.Serialization;
@@ -10,6 +11,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 	[TimingMessage("SS")]
 	public class TrackSectorStatusMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
 		#region PROPERTIES
 
 		[System.Text.Json.Serialization.JsonPropertyName("zn")]

@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Text.Json.Serialization;
 
@@ -9,6 +10,16 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     [TimingMessage("WE")]
 	public class WeatherTSMessage : BaseTimingMessage
 	{
+	    public override string SerializeMessage()
+	    {
+	        throw new NotImplementedException();
+	    }
+
+	    public override bool DeserializeMessage(string[] messageParams)
+	    {
+	        throw new NotImplementedException();
+	    }
+
         #region PROPERTIES
 
         [System.Text.Json.Serialization.JsonPropertyName("st")]

@@ -26,7 +26,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         /// <summary>
         /// The clone shares the same list and the same point objects.
         /// </summary>
-        public override BaseUIUpdateMessage Clone()
+        public override Interfaces.IUIUpdateMessage Clone()
         {
             return new BulkGpsUIUpdateMessage(ReceiveTime, GpsPoints);
         }

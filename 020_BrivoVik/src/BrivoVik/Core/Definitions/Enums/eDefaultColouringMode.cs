@@ -1,0 +1,8 @@
+namespace BrivoVik.Core.Definitions.Enums
+{
+    public enum eDefaultColouringMode
+    {
+        CarMake,
+        CarMakeOrTeam,
+    }
+}

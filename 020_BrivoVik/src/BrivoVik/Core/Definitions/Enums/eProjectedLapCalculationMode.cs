@@ -1,0 +1,10 @@
+namespace BrivoVik.Core.Definitions.Enums
+{
+    public enum eProjectedLapCalculationMode
+    {
+        BestLapSplits,
+        DriverAveragePercentage,
+        ProjectedLapFromAverageOfAllPreviousLaps,
+        StaticEstimate,
+    }
+}

@@ -1,0 +1,9 @@
+namespace BrivoVik.Core.Definitions.Enums
+{
+    public enum eSessionNoteOperation
+    {
+        Create,
+        Delete,
+        Update,
+    }
+}

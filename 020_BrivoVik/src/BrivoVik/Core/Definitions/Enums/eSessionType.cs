@@ -1,0 +1,31 @@
+namespace BrivoVik.Core.Definitions.Enums
+{
+    public enum eSessionType
+    {
+        Undefined,
+        Unknown,
+        eQualifying,
+        eRace,
+        eUnknown,
+        Green,
+        HeatRace,
+        NonMotorsport,
+        Other,
+        OTHER_SESSION,
+        OvalQual,
+        P1Practice,
+        Practice,
+        PRACTICE_SESSION,
+        Qualification,
+        Qualify,
+        Qualifying,
+        QualifyingOrPractice,
+        Race,
+        RACE_SESSION,
+        RaceSession,
+        RoadQual,
+        Timed,
+        TimedSession,
+        Training,
+    }
+}

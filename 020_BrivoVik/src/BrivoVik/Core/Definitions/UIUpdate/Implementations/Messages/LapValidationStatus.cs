@@ -1,0 +1,10 @@
+namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+{
+    public enum LapValidationStatus
+    {
+        Invalid,
+        OK,
+        Out,
+        Valid,
+    }
+}

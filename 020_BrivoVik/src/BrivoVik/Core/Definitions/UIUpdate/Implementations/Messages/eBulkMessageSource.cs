@@ -1,0 +1,11 @@
+namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+{
+    public enum eBulkMessageSource
+    {
+        Undefined,
+        BulkMessageFromHistoricalInitialization,
+        DatabaseInitialization,
+        FromMessageManager,
+        System,
+    }
+}

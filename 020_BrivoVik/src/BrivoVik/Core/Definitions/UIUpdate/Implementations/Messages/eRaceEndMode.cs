@@ -1,0 +1,12 @@
+namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+{
+    public enum eRaceEndMode
+    {
+        Distance,
+        Duration,
+        LapBased,
+        Laps,
+        LapsAndTime,
+        TimeBased,
+    }
+}

@@ -1,0 +1,11 @@
+namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+{
+    public enum eRaceFinishMode
+    {
+        Default,
+        DistanceLimited,
+        eRFM_NumberOfLaps,
+        NotFinished,
+        TimeLimited,
+    }
+}

@@ -1,0 +1,8 @@
+namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+{
+    public enum eTowLapGapType
+    {
+        LapGap,
+        PitGap,
+    }
+}

@@ -1,0 +1,62 @@
+using System.Xml;
+
+namespace BeldeVel.Core.NETStandard.Helpers;
+
+/// <summary>
+/// Writes values and lists of <see cref="ISaveableToXML"/> objects as child elements.
+/// </summary>
+public static class XMLHelperFunctions
+{
+    /// <summary>
+    /// Appends a child element named <paramref name="name"/> holding <paramref name="value"/> as its text.
+    /// </summary>
+    public static XmlElement WriteToXML(string name, string value, XmlElement element)
+    {
+        var child = element.OwnerDocument.CreateElement(name);
+        child.InnerText = value ?? "";
+        element.AppendChild(child);
+        return child;
+    }
+
+    /// <summary>
+    /// Saves each item into its own child element named <paramref name="itemName"/>.
+    /// </summary>
+    public static void SaveISaveableList(IEnumerable<ISaveableToXML> items, XmlElement element, string itemName)
+    {
+        foreach (var item in items)
+        {
+            var child = element.OwnerDocument.CreateElement(itemName);
+            element.AppendChild(child);
+            item.SaveToXML(child);
+        }
+    }
+
+    /// <summary>
+    /// Clears the list, then adds one item loaded from each child element named <paramref name="itemName"/>.
+    /// Items are made by <paramref name="create"/>, or by their parameterless constructor when none is given.
+    /// </summary>
+    public static void LoadISaveableList<T>(IList<T> list, XmlElement element, string itemName, Func<T> create = null) where T : ISaveableToXML
+    {
+        list.Clear();
+        foreach (XmlNode node in element.ChildNodes)
+        {
+            if (node is XmlElement child && child.Name == itemName)
+            {
+                var item = create != null ? create() : Activator.CreateInstance<T>();
+                item.LoadFromXML(child);
+                list.Add(item);
+            }
+        }
+    }
+
+    /// <summary>
+    /// Appends a child element named <paramref name="name"/>, made by <paramref name="doc"/>, holding <paramref name="value"/> as its text.
+    /// </summary>
+    public static XmlElement WriteToXML(XmlDocument doc, string name, string value, XmlElement element)
+    {
+        var child = doc.CreateElement(name);
+        child.InnerText = value ?? "";
+        element.AppendChild(child);
+        return child;
+    }
+}

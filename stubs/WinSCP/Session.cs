@@ -1,0 +1,8 @@
+// Stand-in for WinSCP .NET assembly (WinSCPnet.dll) class WinSCP.Session, which no package registry serves.
+// Only what the project names is here: the type itself, held by IHHFtpWebDAVClient.
+namespace WinSCP
+{
+    public class Session
+    {
+    }
+}
