@@ -1,0 +1,18 @@
+using System.Runtime.InteropServices;
+
+namespace BrivoVik.Core.Definitions.Communication.rF2.rFactor2Data
+{
+    /// <summary>
+    /// Plain stand-in for a block of the rFactor 2 shared-memory layout: it holds the fields the
+    /// program reads, not the simulator's full byte layout.
+    /// </summary>
+    [StructLayout(LayoutKind.Sequential, Pack = 4)]
+    public struct rF2ScoringInfo
+    {
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 64)]
+        public byte[] mTrackName;
+        public int mSession;
+        public double mCurrentET;
+        public int mNumVehicles;
+    }
+}
