@@ -1,6 +1,6 @@
 using System;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using System.Drawing;
 using Newtonsoft.Json;
 using BeldeVel.Core;
@@ -111,7 +111,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
             ReportName = aReportName;
             LineStyle = aLineStyle;
             LineWidth = aLineWidth;
-            MarkerStyle = eMarkerStyle.none;
+            MarkerStyle = eMarkerStyle.None;
             MarkerSize = 3;
             MarkerColour = Color.Empty;
         }
@@ -154,7 +154,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
             ReportName = aReportName;
             LineStyle = aLineStyle;
             LineWidth = aLineWidth;
-            MarkerStyle = eMarkerStyle.none;
+            MarkerStyle = eMarkerStyle.None;
             MarkerSize = 3;
             MarkerColour = Color.Empty;
         }

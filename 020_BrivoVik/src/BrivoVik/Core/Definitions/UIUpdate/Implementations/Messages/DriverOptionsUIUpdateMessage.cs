@@ -1,5 +1,5 @@
 using System;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using System.Drawing;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BeldeVel.Core;
