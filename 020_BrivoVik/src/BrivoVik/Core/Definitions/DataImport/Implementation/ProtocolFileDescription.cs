@@ -1,6 +1,6 @@
 namespace BrivoVik.Core.Definitions.DataImport.Implementation;
 
-public class ProtocolFileDescription
+public class ProtocolFileDescription : BrivoVik.Core.Definitions.DataImport.Interfaces.IProtocolImportDescription
 {
     public string Description { get; set; }
 

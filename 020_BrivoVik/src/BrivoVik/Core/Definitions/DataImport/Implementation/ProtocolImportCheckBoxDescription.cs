@@ -3,7 +3,7 @@ namespace BrivoVik.Core.Definitions.DataImport.Implementation;
 /// <summary>
 /// Carries one description string, set in the constructor and changeable afterwards.
 /// </summary>
-public class ProtocolImportCheckBoxDescription
+public class ProtocolImportCheckBoxDescription : BrivoVik.Core.Definitions.DataImport.Interfaces.IProtocolImportDescription
 {
     public string Description { get; set; }
     

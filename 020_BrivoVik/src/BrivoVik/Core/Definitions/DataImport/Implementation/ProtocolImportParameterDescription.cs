@@ -1,6 +1,6 @@
 namespace BrivoVik.Core.Definitions.DataImport.Implementation;
 
-public class ProtocolImportParameterDescription
+public class ProtocolImportParameterDescription : BrivoVik.Core.Definitions.DataImport.Interfaces.IProtocolImportDescription
 {
     /// <summary>
     /// Receives the parameter description and the raw input text, and returns whether the input is
