@@ -1,0 +1,7 @@
+namespace BrivoVik.Core.Definitions.Enums
+{
+    public enum eRowSortCategory
+    {
+        car,
+    }
+}
