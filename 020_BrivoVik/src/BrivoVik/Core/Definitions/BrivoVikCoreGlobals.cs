@@ -18,7 +18,16 @@ namespace BrivoVik.Core.Definitions
         public enum eSoftwareMode
         {
             Local,
-            Server
+            Server,
+            Analysis,
+            DEVELOPER,
+            FullSoftware,
+            Normal,
+            PC,
+            PRIMARY,
+            Remote,
+            STANDALONE_SOFTWARE,
+            ViewMode
         }
 
         public static bool ShowLapTimesAsSpeed;
