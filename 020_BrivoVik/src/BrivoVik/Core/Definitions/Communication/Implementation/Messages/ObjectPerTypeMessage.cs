@@ -12,12 +12,29 @@ namespace BrivoVik.Core.Definitions.Communication.Implementation.Messages
         None = 0,
         TrackPosition = 1 << 0,
         LiveTelemetry = 1 << 1,
-        All = TrackPosition | LiveTelemetry
+        All = TrackPosition | LiveTelemetry,
+        Corrected,
+        ValidPointFromGPS,
+        GPS,
+        GpsAntennaValid,
+        Valid,
+        Location,
+        Telemetry,
+        NotLocatedSatellite,
     }
     public enum ePitCommitAction
     {
         PitInCommit,
         StartPitOut,
-        EndPitOut
+        EndPitOut,
+        CommitPitIn,
+        CommitPitOutBlend,
+        CommitPitOutViaBlend,
+        PitIn,
+        INITIATE,
+        BLEND,
+        BlendOut,
+        PitCommit,
+        ReleaseBrake,
     }
 }

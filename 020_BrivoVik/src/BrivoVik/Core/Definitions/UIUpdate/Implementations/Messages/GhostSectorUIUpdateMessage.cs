@@ -17,7 +17,20 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         {
             Last,
             Best,
-            Definition
+            Definition,
+            Add,
+            eTriggerSectorSetup,
+            eFastestSectors,
+            eSectorTimesOfOtherCars,
+            None,
+            GhostSectorTime,
+            GhostSectorVisitation,
+            Lap,
+            Overall,
+            Mixed,
+            Init,
+            Final,
+            Current,
         }
 
         /// <summary>

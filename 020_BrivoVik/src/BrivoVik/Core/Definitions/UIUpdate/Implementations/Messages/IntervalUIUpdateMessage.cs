@@ -17,7 +17,11 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         public enum eIntervalType
         {
             ToCarAhead,
-            ToCarBehind
+            ToCarBehind,
+            GapAhead,
+            GapBehind,
+            behind,
+            infront,
         }
         public IntervalUIUpdateMessage () : base("")
         {

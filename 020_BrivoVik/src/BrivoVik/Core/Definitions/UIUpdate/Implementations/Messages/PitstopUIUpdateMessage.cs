@@ -145,6 +145,33 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         /// Newtonsoft.Json writes enums as numbers by default. Inserting a value before PitIn
         /// renumbers it, from 3 to 4.
         /// </summary>
-        public enum PitStopMessageType { NewStop, UpdateOutDriver, UpdateFuelOnly, PitIn, };
+        public enum PitStopMessageType { NewStop, UpdateOutDriver, UpdateFuelOnly, PitIn,
+        FinalPitDetails,
+        PitOut,
+        EnteredPit,
+        PitStop,
+        PitEntry,
+        PitLaneActivated,
+        PitOutOfTheRace,
+        Started,
+        InfoUpdate,
+        PitOutUpdate,
+        OutDriverUpdate,
+        ConfirmedPitStopMessage,
+        PitInStatusUpdate,
+        PitStopOverview,
+        In_And_Out,
+        Out,
+        TyreOnly,
+        FuelAndTyre,
+        Enter,
+        InPit,
+        Stopped,
+        DriverChange,
+        StillGarage,
+        Update,
+        FuelOnlyUpdate,
+        Added,
+    };
     }
 }

@@ -13,7 +13,17 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         public enum StintMessageTypeEnum
         {
             CurrentStint,
-            EndOfStint
+            EndOfStint,
+            InPitlane,
+            Stint_Last_Lap_Flag,
+            Finish,
+            Pits,
+            OnTrack,
+            StintEnded,
+            CompleteStint,
+            StartedNewStint,
+            Insert,
+            StintDataUpdate,
         }
 
         /// <summary>

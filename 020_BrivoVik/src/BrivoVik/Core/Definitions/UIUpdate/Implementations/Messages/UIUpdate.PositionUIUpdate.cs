@@ -24,7 +24,14 @@
         public enum PositionUpdateLocationEnum
         {
             Lap,
-            Sector
+            Sector,
+            eOSD,
+            eTimingPage,
+            Finished,
+            AtSector,
+            Leaderboard,
+            AllLocations,
+            ClassOnly,
         }
 
         [JsonProperty(PropertyName="p")]

@@ -7,7 +7,13 @@ public class XBestAverageUIUpdateMessage : BaseUIUpdateMessage
     public enum MessageTypeEnum
     {
         Update,
-        Invalidate
+        Invalidate,
+        CalculationValue,
+        XBestLapsAverage,
+        text,
+        Average,
+        CarData,
+        SpeedtrapMessage,
     };
 
     public enum ValueTypeEnum
@@ -15,14 +21,52 @@ public class XBestAverageUIUpdateMessage : BaseUIUpdateMessage
         Lap,
         Sector,
         NonTrackSector,
-        SpeedTrap
+        SpeedTrap,
+        Laps,
+        LapTime,
+        SectorTime,
+        SpeedTrapDelta,
+        BestLapTime,
+        FirstSector,
+        SecondSector,
+        X_Best,
+        X_Average,
+        Driver,
+        NonTrack,
+        TopSpeed,
+        AverageOfLap,
+        Time,
+        Valid,
+        eSpeed,
     };
 
     public enum CalculationTypeEnum
     {
         XBest,
         XBestPercent,
-        MovingAverage
+        MovingAverage,
+        BestXAverage,
+        BestXPercentAverage,
+        NormalAverage,
+        XPercentBestLapAverage,
+        ArithmeticMean,
+        GeometricMean,
+        ActualAverageTime,
+        QualifyingAverageTime,
+        NoSC_FCY_VSC_SweepClean_BestXAverageTime,
+        Time,
+        PercentBest,
+        InX,
+        X_Best_Lap_Average,
+        XBestLapsAverage,
+        XPercentBestLapsAverage,
+        xpercentBest,
+        BestLapAverage,
+        BestXPercentLapAverage,
+        ThirtySecondMovingAverage,
+        eBestX,
+        eBestXPercent,
+        eMovingAverage,
     };
 
     public double AverageValue { get; set; }
