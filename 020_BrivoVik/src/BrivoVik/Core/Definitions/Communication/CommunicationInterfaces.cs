@@ -83,6 +83,7 @@ namespace BrivoVik.Core.Definitions.Communication
         /// parser raises ErrorReceivedFromTSServer.
         /// </summary>
         void RaiseErrorReceivedFromTSServer(string message, string socketId);
+        BaseTimingMessage[] ReadEntryList(string[] aListOfFileNames, IHHFtpWebDAVClient anFtpClient);
     }
 
     public interface IHHFtpWebDAVClient
@@ -161,6 +162,7 @@ namespace BrivoVik.Core.Definitions.Communication
     {
         BaseTimingMessage[] GetInitializationMessages();
         BaseTimingMessage[] ProcessStream(MySqlConnector.MySqlConnection aConn);
+        string GetDateTimeFormatForUser();
     }
 
     /// <summary>
@@ -272,6 +274,8 @@ namespace BrivoVik.Core.Definitions.Communication
         void AddMessagesToQueue(List<BaseTimingMessage> aListOfMessages);
         void AddSingleMessageToQueue(BaseTimingMessage aMessage);
         bool GetInitializationFlag();
+        List<BaseTimingMessage> GetMessagesFromQueue();
+        int GetReplaySpeed();
     }
 
     public interface ITextReplayTSMessageParser : IReplayTSMessageParser
