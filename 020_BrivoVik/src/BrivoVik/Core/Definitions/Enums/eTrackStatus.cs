@@ -1,11 +1,23 @@
 namespace BrivoVik.Core.Definitions.Enums
 {
+    /// <summary>
+    /// The members that carry no flag state come before Green; displays treat a status at or
+    /// above Green as a flag state.
+    /// </summary>
     public enum eTrackStatus
     {
         None,
         NotSet,
         Undefined,
         Unknown,
+        NOT_DEFINED,
+        NotDefined,
+        NotAvailable,
+        Invalid,
+        InvalidStatus,
+        NoChange,
+        IgnoreUpdate,
+        Green,
         Active,
         AllClear,
         BlackFlag,
@@ -55,26 +67,18 @@ namespace BrivoVik.Core.Definitions.Enums
         Full_Course_Yellow,
         fullCourseCautionPeriod,
         FullCourseYellow,
-        Green,
         GreenFlag,
         GreenFlagAllCarsOnTrack,
         GreenFlagNormalSpeedRacing,
         GreenNormal,
-        IgnoreUpdate,
         Inactive,
         Init,
         inPit,
-        Invalid,
-        InvalidStatus,
         LastSector,
         LocalYellow,
         Message,
-        NoChange,
         NoFlags,
         nonTrackingGreen,
-        NOT_DEFINED,
-        NotAvailable,
-        NotDefined,
         NoTiming,
         NotStarted,
         Offline,
