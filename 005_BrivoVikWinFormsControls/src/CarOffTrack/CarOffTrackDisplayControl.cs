@@ -427,7 +427,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
                 {
                     return;
                 }
-                GetCar(pitMessage.ItemID).CarStatus = eCarStatus.PIT;
+                GetCar(pitMessage.ItemID).CarStatus = eCarStatus.Pit;
                 return;
             }
             // Because the list is shared, assigning BlackList here also fires BlackListChanged,

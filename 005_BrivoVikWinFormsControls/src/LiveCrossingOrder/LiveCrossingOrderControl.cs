@@ -933,7 +933,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                 var widthToBeUsed = myCombinedList.Max(x => x.StringDrawerCache.Width) + CELL_SPACING;
                 var widthOfDriver = myCombinedList.Max(x => x.DriverNameStringDrawerCache.Width) + 2 * CELL_SPACING;
                 var widthOfLapNumberInStint = myCombinedList.Max(x => x.StintLapNumberCache.Width) + CELL_SPACING;
-                var widthOfOutLapIndicator = myCombinedList.Any(x => x.carStatus == eCarStatus.Outlap) ? (int)heightPerCar + CELL_SPACING : 0;
+                var widthOfOutLapIndicator = myCombinedList.Any(x => x.carStatus == eCarStatus.OutLap) ? (int)heightPerCar + CELL_SPACING : 0;
 
                 var intervalWidths = new List<int>();
 
@@ -1755,7 +1755,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                             // the pits with no recorded time shows only its ID in the pit column.
                             car.IsInPits = true;
                             break;
-                        case eCarStatus.Outlap:
+                        case eCarStatus.OutLap:
                             // Starting an out lap resets the stint count to 1 and recalculates the
                             // pit-stop time loss, because the refuel-compensated loss uses the
                             // car's state for the new stint.
@@ -2039,7 +2039,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
         public void HandleSectorUIUpdateMessage(SectorUIUpdateMessage aMessage, bool anIsBulkRefresh)
         {
             // This is for display of the number of sector lines on a track, which is distince from the number of sectors recorded (if in India's case they don't record the first and last sectors)
-            if (aMessage.SectorMode == eSectorTypes.Speedtrap && aMessage.SectorIndex > myNumberOfSectors)
+            if (aMessage.SectorMode == eSectorTypes.SpeedTrap && aMessage.SectorIndex > myNumberOfSectors)
                 myNumberOfSectors = aMessage.SectorIndex;
 
             // A re-sort happens only when the order manager reports a change, and never during

@@ -2364,7 +2364,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
         protected Color[] PaintBestableTimeDataType(DataGridViewCellFormattingEventArgs e, TimeDataType aTimeDataTypeObject)
         {
-            eBestType aBestType = eBestType.none;
+            eBestType aBestType = eBestType.None;
 
             if (aTimeDataTypeObject != null)
             {
@@ -2382,7 +2382,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
         {
             switch (aBestType)
             {
-                case eBestType.overall:
+                case eBestType.Overall:
                     {
                         Color returnColour1 = WinFormsControlsUserOptions.BestTimeOverallColour;
                         if (returnColour1 == System.Drawing.Color.Empty || returnColour1 == System.Drawing.Color.Transparent)
@@ -2424,7 +2424,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                         }
                     }
 
-                case eBestType.driver:
+                case eBestType.Driver:
                     {
                         Color returnColour1 = WinFormsControlsUserOptions.BestTimeForDriverColour;
                         if (returnColour1 == System.Drawing.Color.Empty || returnColour1 == System.Drawing.Color.Transparent)
@@ -2438,7 +2438,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                         }
                     }
 
-                case eBestType.stint:
+                case eBestType.Stint:
                     {
                         Color returnColour1 = WinFormsControlsUserOptions.BestTimeForStintColour;
                         if (returnColour1 == System.Drawing.Color.Empty || returnColour1 == System.Drawing.Color.Transparent)
@@ -2499,9 +2499,9 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             if (aTimeDataType != null)
             {
-                if (aTimeDataType.IsBestable && aTimeDataType.InstanceBestType > eBestType.none)
+                if (aTimeDataType.IsBestable && aTimeDataType.InstanceBestType > eBestType.None)
                 {
-                    eBestType aBestType = eBestType.none;
+                    eBestType aBestType = eBestType.None;
                     aBestType = aTimeDataType.InstanceBestType;
                     return GetColourArrayForBestType(aBestType, e);
                 }
@@ -2578,9 +2578,9 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             if (aTimeDataType != null)
             {
-                if (aTimeDataType.IsBestable && aTimeDataType.InstanceBestType > eBestType.none)
+                if (aTimeDataType.IsBestable && aTimeDataType.InstanceBestType > eBestType.None)
                 {
-                    eBestType aBestType = eBestType.none;
+                    eBestType aBestType = eBestType.None;
                     aBestType = aTimeDataType.InstanceBestType;
                     return GetColourArrayForBestType(aBestType, e);
                 }

@@ -1429,7 +1429,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
             // The lap numeric tags requested are the same ones offered as axis modes, so every tag
             // mode can receive data.
             return [
-                new DatabaseRequest(eDatabaseRequestType.getAllCars, [], _controlID),
+                new DatabaseRequest(eDatabaseRequestType.GetAllCars, [], _controlID),
                 new DatabaseRequest(eDatabaseRequestType.getAllSectors, [], _controlID),
                 new DatabaseRequest(eDatabaseRequestType.getDriverInfo, [], _controlID),
                 new DatabaseRequest(eDatabaseRequestType.getLapNumericTagsForControl, Globals.LAP_NUMERIC_TAG_INFOS.Select(x => x.IDString).ToArray(), _controlID)];

@@ -29,7 +29,6 @@ namespace BrivoVik.Core.Definitions.Enums
         ClassBest,
         ClassBestLap,
         ClassSession,
-        driver,
         Driver,
         DriverBestLap,
         DriverSession,
@@ -41,8 +40,6 @@ namespace BrivoVik.Core.Definitions.Enums
         NewDriverBest,
         NewSessionBest,
         NoBest,
-        none,
-        overall,
         Overall,
         OverallBestTime,
         OverallFastest,
@@ -51,7 +48,6 @@ namespace BrivoVik.Core.Definitions.Enums
         PersonalFastest,
         Sector,
         Stint,
-        stint,
         Worse,
     }
 }

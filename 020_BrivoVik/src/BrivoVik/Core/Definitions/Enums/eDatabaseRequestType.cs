@@ -19,7 +19,6 @@ namespace BrivoVik.Core.Definitions.Enums
         Get_Historic_Numeric_Tags_By_Competitor_And_Category,
         Get_Session_Status,
         GetAllCars,
-        getAllCars,
         GetAllCategories,
         GetAllMeasurementSystems,
         GetAllNumericTags,

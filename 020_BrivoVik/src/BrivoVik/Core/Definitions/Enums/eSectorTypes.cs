@@ -99,7 +99,6 @@ namespace BrivoVik.Core.Definitions.Enums
         SpeedSectorPitFastest,
         SpeedSectorPitLast,
         SpeedTrap,
-        Speedtrap,
         SpeedTrapLapBest,
         SpeedTrapLapLast,
         SpeedTrapLast,
