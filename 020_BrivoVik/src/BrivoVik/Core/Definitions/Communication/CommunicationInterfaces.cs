@@ -18,11 +18,6 @@ namespace BrivoVik.Core.Definitions.Communication
         void HandleSocketConnectionMade(HandleSocketConnectionMadeArgs args);
         void HandleSocketConnectionEnded();
         int Timeout { get; }
-        /// <summary>
-        /// Several parser contracts declare this same signature, so a class implementing more than
-        /// one of them meets them all with a single public method.
-        /// </summary>
-        BaseTimingMessage[] GetInitializationMessages();
     }
 
     public interface IByteArraySocketTSMessageParser : IBaseSocketTSMessageParser
@@ -72,7 +67,6 @@ namespace BrivoVik.Core.Definitions.Communication
     public interface IFtpWebDAVTSMessageParser : IMessageParser
     {
         event ErrorReceivedFromTSServerHandler ErrorReceivedFromTSServer;
-        BaseTimingMessage[] GetInitializationMessages();
         /// <summary>
         /// The parser is given the client rather than the data, so it does its own listing and
         /// downloading through it.
@@ -109,7 +103,6 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IHTMLScrapeTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         BaseTimingMessage[] ProcessHTMLPage(string aPageHTMl);
     }
 
@@ -133,7 +126,6 @@ namespace BrivoVik.Core.Definitions.Communication
     public interface IKafkaMessageParser : IMessageParser
     {
         BaseTimingMessage[] ProcessKafkaMessage(string topic, string payload, DateTime messageTime);
-        BaseTimingMessage[] GetInitializationMessages();
         bool IsTopicReinitComplete(string topic);
         IReadOnlyList<string> Topics { get; }
         string KafkaConnectionString { get; }
@@ -160,7 +152,6 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IMySQLTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         BaseTimingMessage[] ProcessStream(MySqlConnector.MySqlConnection aConn);
         string GetDateTimeFormatForUser();
     }
@@ -210,7 +201,6 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IReplayTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         int FastForwardToBeginningOfSession(List<BaseTimingMessage> completeMessageList);
     }
 
@@ -255,7 +245,6 @@ namespace BrivoVik.Core.Definitions.Communication
         event EventHandler<SubmitBaseTimingMessageEventArgs> SubmitBaseTimingMessage;
         int Timeout { get; }
         BaseTimingMessage[] ProcessSocketServerStream(string streamData, string socketID);
-        BaseTimingMessage[] GetInitializationMessages();
     }
 
     public interface ISocketTSMessageParser : IBaseSocketTSMessageParser
