@@ -13,14 +13,14 @@ namespace BrivoVik.Core.Definitions.Communication.Implementation.Messages
         TrackPosition = 1 << 0,
         LiveTelemetry = 1 << 1,
         All = TrackPosition | LiveTelemetry,
-        Corrected,
-        ValidPointFromGPS,
-        GPS,
-        GpsAntennaValid,
-        Valid,
-        Location,
-        Telemetry,
-        NotLocatedSatellite,
+        Corrected = 1 << 2,
+        ValidPointFromGPS = 1 << 3,
+        GPS = 1 << 4,
+        GpsAntennaValid = 1 << 5,
+        Valid = 1 << 6,
+        Location = 1 << 7,
+        Telemetry = 1 << 8,
+        NotLocatedSatellite = 1 << 9,
     }
     public enum ePitCommitAction
     {
