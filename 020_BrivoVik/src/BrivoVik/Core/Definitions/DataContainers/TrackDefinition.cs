@@ -465,7 +465,20 @@ namespace BrivoVik.Core.Definitions.DataContainers
             Pit,
             SpeedSector,
             NonTrack,
-            SpeedTrap
+            SpeedTrap,
+            TimedSector,
+            MiniSector,
+            ClosedSector,
+            TrackSector,
+            Sector,
+            Point,
+            Apex,
+            LPRASpeedTrap,
+            eTrackSector,
+            eNonTrackSector,
+            SectorBeforeFinishLine,
+            FinishLine,
+            NON_TRACK_SECTOR,
         }
 
         public enum eLoopType
@@ -481,7 +494,20 @@ namespace BrivoVik.Core.Definitions.DataContainers
             SpeedTrap,
             OnTrackFL,
             OnPitFL,
-            All
+            All,
+            StartFinish,
+            Forward,
+            Normal,
+            AdvancedSection,
+            Intermediate,
+            MiniSector,
+            ALL_LOOPS,
+            SectorLineTime,
+            FinishLine,
+            NonScoringLoop,
+            SectorLoop,
+            PitIn,
+            PitOut,
         }
     }
 }

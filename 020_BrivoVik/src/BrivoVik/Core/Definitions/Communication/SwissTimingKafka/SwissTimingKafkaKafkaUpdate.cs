@@ -95,13 +95,16 @@ public class Session : SessionItemBase
     {
         None,
         Active,
-        Finished
+        Finished,
+        Scheduled,
+        Running,
     }
 
     public enum SessionType
     {
         Training,
-        Race
+        Race,
+        Practice,
     }
 
     /// <summary>
@@ -112,7 +115,11 @@ public class Session : SessionItemBase
         Time = 0,
         NumLaps = 1,
         TimeOrNumLaps = 2,
-        TimeAndNumLaps = 3
+        TimeAndNumLaps = 3,
+        Timed,
+        MaximumLapAndTimeExpires,
+        LapCountAndLeader,
+        LapCountAndOrTime,
     }
 
     /// <summary>

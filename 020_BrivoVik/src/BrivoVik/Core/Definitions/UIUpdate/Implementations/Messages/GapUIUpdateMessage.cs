@@ -43,7 +43,12 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         public enum PositionType
         {
             Overall = 0,
-            Category = 1
+            Category = 1,
+            OverallPosition,
+            GapToCarInFront,
+            PositionClass,
+            PositionOverall,
+            ClassPosition,
         }
 
         public GapUIUpdateMessage(): base("")

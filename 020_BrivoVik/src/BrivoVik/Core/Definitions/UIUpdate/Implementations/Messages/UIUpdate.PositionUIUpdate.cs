@@ -18,7 +18,23 @@
         public enum PositionType
         {
             Overall,
-            Category
+            Category,
+            Position,
+            OAP,
+            OwnPosition,
+            PositionInClass,
+            ClassPosition,
+            OverallPosition,
+            ClassOverall,
+            SpecialClassPosition,
+            Class,
+            Normal,
+            InClass,
+            PositionOverall,
+            PositionClass,
+            ePositionUpdate_Overall,
+            ePositionUpdate_Class,
+            PositionInCategory,
         }
 
         public enum PositionUpdateLocationEnum
