@@ -1,0 +1,3 @@
+namespace BrivoVik.Core.Definitions.Communication.SwissTimingKafka;
+
+public class SessionCompetitorResultList : SessionListBase<SessionCompetitorResult> { }
