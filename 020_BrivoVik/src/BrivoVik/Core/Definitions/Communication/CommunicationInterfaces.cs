@@ -18,11 +18,6 @@ namespace BrivoVik.Core.Definitions.Communication
         void HandleSocketConnectionMade(HandleSocketConnectionMadeArgs args);
         void HandleSocketConnectionEnded();
         int Timeout { get; }
-        /// <summary>
-        /// Several parser contracts declare this same signature, so a class implementing more than
-        /// one of them meets them all with a single public method.
-        /// </summary>
-        BaseTimingMessage[] GetInitializationMessages();
     }
 
     public interface IByteArraySocketTSMessageParser : IBaseSocketTSMessageParser
@@ -72,7 +67,6 @@ namespace BrivoVik.Core.Definitions.Communication
     public interface IFtpWebDAVTSMessageParser : IMessageParser
     {
         event ErrorReceivedFromTSServerHandler ErrorReceivedFromTSServer;
-        BaseTimingMessage[] GetInitializationMessages();
         /// <summary>
         /// The parser is given the client rather than the data, so it does its own listing and
         /// downloading through it.
@@ -83,6 +77,7 @@ namespace BrivoVik.Core.Definitions.Communication
         /// parser raises ErrorReceivedFromTSServer.
         /// </summary>
         void RaiseErrorReceivedFromTSServer(string message, string socketId);
+        BaseTimingMessage[] ReadEntryList(string[] aListOfFileNames, IHHFtpWebDAVClient anFtpClient);
     }
 
     public interface IHHFtpWebDAVClient
@@ -108,7 +103,6 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IHTMLScrapeTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         BaseTimingMessage[] ProcessHTMLPage(string aPageHTMl);
     }
 
@@ -132,7 +126,6 @@ namespace BrivoVik.Core.Definitions.Communication
     public interface IKafkaMessageParser : IMessageParser
     {
         BaseTimingMessage[] ProcessKafkaMessage(string topic, string payload, DateTime messageTime);
-        BaseTimingMessage[] GetInitializationMessages();
         bool IsTopicReinitComplete(string topic);
         IReadOnlyList<string> Topics { get; }
         string KafkaConnectionString { get; }
@@ -159,8 +152,8 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IMySQLTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         BaseTimingMessage[] ProcessStream(MySqlConnector.MySqlConnection aConn);
+        string GetDateTimeFormatForUser();
     }
 
     /// <summary>
@@ -208,7 +201,6 @@ namespace BrivoVik.Core.Definitions.Communication
 
     public interface IReplayTSMessageParser : IMessageParser
     {
-        BaseTimingMessage[] GetInitializationMessages();
         int FastForwardToBeginningOfSession(List<BaseTimingMessage> completeMessageList);
     }
 
@@ -253,7 +245,6 @@ namespace BrivoVik.Core.Definitions.Communication
         event EventHandler<SubmitBaseTimingMessageEventArgs> SubmitBaseTimingMessage;
         int Timeout { get; }
         BaseTimingMessage[] ProcessSocketServerStream(string streamData, string socketID);
-        BaseTimingMessage[] GetInitializationMessages();
     }
 
     public interface ISocketTSMessageParser : IBaseSocketTSMessageParser
@@ -272,6 +263,8 @@ namespace BrivoVik.Core.Definitions.Communication
         void AddMessagesToQueue(List<BaseTimingMessage> aListOfMessages);
         void AddSingleMessageToQueue(BaseTimingMessage aMessage);
         bool GetInitializationFlag();
+        List<BaseTimingMessage> GetMessagesFromQueue();
+        int GetReplaySpeed();
     }
 
     public interface ITextReplayTSMessageParser : IReplayTSMessageParser
@@ -305,6 +298,46 @@ namespace BrivoVik.Core.Definitions.Communication
         ErrorFromServer,
         ErrorFromServerRetryFailed,
         ReplayFailed,
-        MissingConfiguration
+        MissingConfiguration,
+        Active,
+        AwaitingConnection,
+        Busy,
+        Closed,
+        ConfigError,
+        ConnectFailed,
+        ConnectTimeout,
+        ConnectingFailed,
+        ConnectionError,
+        ConnectionFailed,
+        ConnectionLost,
+        ConnectionRetryFailed,
+        ConnectionTimedOut,
+        DISCONNECTED,
+        Error,
+        ErrorReceived,
+        ErrorReceivedFromServer,
+        Failed,
+        FailedAfterRetry,
+        FileNotFound,
+        Inactive,
+        Init,
+        Initialized,
+        InterfaceError,
+        NeverConnected,
+        Ok,
+        Paused,
+        ReadTimeOut,
+        Reconnecting,
+        ReconnectionAttemptsExhausted,
+        ReplayCompleted,
+        ReplaySocketAccepted,
+        Retrying,
+        Running,
+        Starting,
+        StartingUp,
+        Stopped,
+        Unknown,
+        Waiting,
+        WaitingForErrorRecovery
     }
 }

@@ -1,6 +1,6 @@
 using System;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using System.Drawing;
 using Newtonsoft.Json;
 using BeldeVel.Core;
@@ -59,6 +59,34 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
             Add = 0,
             OnlyUpdate = 1,
             OnlyUpdateCarOptions = 2,
+            AddCar,
+            Create,
+            Edit,
+            Delete,
+            Rename,
+            CarAdd,
+            Car_Add,
+            Category_Change,
+            CarReportName_Change,
+            AddNew,
+            Update,
+            Remove,
+            CarUpdate,
+            UpdateCategoryColour,
+            UpdateCarColour,
+            CarCreated,
+            CarDeleted,
+            CarOptionsUpdated,
+            CleanStart,
+            Configuration,
+            Setup,
+            Quit,
+            Removed,
+            ChangeCategory,
+            NORMAL,
+            UpdateCar,
+            NewCar,
+            All,
         }
 
         /// <summary>
@@ -111,7 +139,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
             ReportName = aReportName;
             LineStyle = aLineStyle;
             LineWidth = aLineWidth;
-            MarkerStyle = eMarkerStyle.none;
+            MarkerStyle = eMarkerStyle.None;
             MarkerSize = 3;
             MarkerColour = Color.Empty;
         }
@@ -154,7 +182,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
             ReportName = aReportName;
             LineStyle = aLineStyle;
             LineWidth = aLineWidth;
-            MarkerStyle = eMarkerStyle.none;
+            MarkerStyle = eMarkerStyle.None;
             MarkerSize = 3;
             MarkerColour = Color.Empty;
         }

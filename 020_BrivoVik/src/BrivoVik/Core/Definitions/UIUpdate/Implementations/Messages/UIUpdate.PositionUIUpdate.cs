@@ -18,13 +18,36 @@
         public enum PositionType
         {
             Overall,
-            Category
+            Category,
+            Position,
+            OAP,
+            OwnPosition,
+            PositionInClass,
+            ClassPosition,
+            OverallPosition,
+            ClassOverall,
+            SpecialClassPosition,
+            Class,
+            Normal,
+            InClass,
+            PositionOverall,
+            PositionClass,
+            ePositionUpdate_Overall,
+            ePositionUpdate_Class,
+            PositionInCategory,
         }
 
         public enum PositionUpdateLocationEnum
         {
             Lap,
-            Sector
+            Sector,
+            eOSD,
+            eTimingPage,
+            Finished,
+            AtSector,
+            Leaderboard,
+            AllLocations,
+            ClassOnly,
         }
 
         [JsonProperty(PropertyName="p")]
