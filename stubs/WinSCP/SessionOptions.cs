@@ -1,0 +1,17 @@
+// Stand-in for WinSCP .NET assembly (WinSCPnet.dll) class WinSCP.SessionOptions, which no package registry serves.
+// Only what the project names is here: the type itself, held by IHHFtpWebDAVClient.
+namespace WinSCP
+{
+    public class SessionOptions
+    {
+        public Protocol Protocol { get; set; }
+        public string HostName { get; set; }
+        public int PortNumber { get; set; }
+        public string UserName { get; set; }
+        public string Password { get; set; }
+        public int TimeoutInMilliseconds { get; set; } = 15000;
+        public FtpMode FtpMode { get; set; }
+        public FtpSecure FtpSecure { get; set; }
+        public SshHostKeyPolicy SshHostKeyPolicy { get; set; }
+    }
+}
