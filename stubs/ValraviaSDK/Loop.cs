@@ -1,0 +1,9 @@
+// Stand-in for the Valravia X2 vendor SDK (ValraviaSDK.dll), which no package registry serves.
+namespace ValraviaSDK.Objects
+{
+    public class Loop
+    {
+        public uint ID { get; set; }
+        public string Name { get; set; }
+    }
+}
