@@ -1,0 +1,13 @@
+// Stand-in for the licence library Desaware MachineLicense (Desaware.MachineLicense40.dll), which no package registry serves.
+namespace Desaware.MachineLicense40
+{
+    public enum ValidationStatus
+    {
+        Unlicensed,
+        Licensed,
+        Demo,
+        DemoExpired,
+        LicenseDisabled,
+        LicenseExpired,
+    }
+}
