@@ -4,10 +4,5 @@ namespace Desaware.MachineLicense40
     public enum ValidationStatus
     {
         Unlicensed,
-        Licensed,
-        Demo,
-        DemoExpired,
-        LicenseDisabled,
-        LicenseExpired,
     }
 }

@@ -24,10 +24,10 @@ namespace System.Net.FtpClient
                 Port = Port,
                 Credentials = Credentials ?? new NetworkCredential("anonymous", "")
             };
-            client.Config.ConnectTimeout = ConnectTimeout;
-            client.Config.ReadTimeout = ReadTimeout;
-            client.Config.DataConnectionConnectTimeout = DataConnectionConnectTimeout;
-            client.Config.DataConnectionReadTimeout = DataConnectionReadTimeout;
+            client.ConnectTimeout = ConnectTimeout;
+            client.ReadTimeout = ReadTimeout;
+            client.DataConnectionConnectTimeout = DataConnectionConnectTimeout;
+            client.DataConnectionReadTimeout = DataConnectionReadTimeout;
             client.Connect();
             _client = client;
         }
@@ -46,7 +46,7 @@ namespace System.Net.FtpClient
         public Stream OpenRead(string path)
         {
             var buffer = new MemoryStream();
-            if (!_client.DownloadStream(buffer, path))
+            if (!_client.Download(buffer, path))
                 throw new IOException("Download of " + path + " failed");
             buffer.Position = 0;
             return buffer;

@@ -19,16 +19,16 @@ namespace WinSCP
             if (sessionOptions.Protocol != Protocol.Ftp)
                 throw new NotSupportedException("The WinSCP stand-in only serves FTP, not " + sessionOptions.Protocol);
 
-            var client = new FtpClient(sessionOptions.HostName, sessionOptions.UserName ?? "anonymous", sessionOptions.Password ?? "", sessionOptions.PortNumber);
+            var client = new FtpClient(sessionOptions.HostName, sessionOptions.PortNumber, sessionOptions.UserName ?? "anonymous", sessionOptions.Password ?? "");
             if (sessionOptions.TimeoutInMilliseconds > 0)
             {
-                client.Config.ConnectTimeout = sessionOptions.TimeoutInMilliseconds;
-                client.Config.ReadTimeout = sessionOptions.TimeoutInMilliseconds;
-                client.Config.DataConnectionConnectTimeout = sessionOptions.TimeoutInMilliseconds;
-                client.Config.DataConnectionReadTimeout = sessionOptions.TimeoutInMilliseconds;
+                client.ConnectTimeout = sessionOptions.TimeoutInMilliseconds;
+                client.ReadTimeout = sessionOptions.TimeoutInMilliseconds;
+                client.DataConnectionConnectTimeout = sessionOptions.TimeoutInMilliseconds;
+                client.DataConnectionReadTimeout = sessionOptions.TimeoutInMilliseconds;
             }
-            client.Config.DataConnectionType = sessionOptions.FtpMode == FtpMode.Active ? FtpDataConnectionType.AutoActive : FtpDataConnectionType.AutoPassive;
-            client.Config.EncryptionMode = sessionOptions.FtpSecure == FtpSecure.Implicit ? FtpEncryptionMode.Implicit
+            client.DataConnectionType = sessionOptions.FtpMode == FtpMode.Active ? FtpDataConnectionType.AutoActive : FtpDataConnectionType.AutoPassive;
+            client.EncryptionMode = sessionOptions.FtpSecure == FtpSecure.Implicit ? FtpEncryptionMode.Implicit
                 : sessionOptions.FtpSecure == FtpSecure.Explicit ? FtpEncryptionMode.Explicit : FtpEncryptionMode.None;
             client.Connect();
             _client = client;
@@ -111,7 +111,7 @@ namespace WinSCP
         {
             Name = item.Name,
             FullName = item.FullName,
-            IsDirectory = item.Type == FtpObjectType.Directory,
+            IsDirectory = item.Type == FtpFileSystemObjectType.Directory,
             LastWriteTime = item.Modified
         };
     }
