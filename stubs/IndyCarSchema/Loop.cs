@@ -9,5 +9,7 @@ namespace IndyCarSchema.Types
         public string Name { get; set; }
         public bool IsInPit { get; set; }
         public bool IsLapCounter { get; set; }
+        public bool IsPitIn { get; set; }
+        public bool IsPitOut { get; set; }
     }
 }
