@@ -1,5 +1,5 @@
 // Stand-in for WinSCP .NET assembly (WinSCPnet.dll) class WinSCP.Session, which no package registry serves.
-// Only what the project names is here: the type itself, held by IHHFtpWebDAVClient.
+// Only the members the project calls (HHWinSCPFtpClient, SwissTimingMessageParser, FtpInterface through IHHFtpWebDAVClient).
 // The FTP work is handed on to FluentFTP; SFTP/SCP/WebDAV/S3 are not served by this stand-in.
 using System.IO;
 using System.Text.RegularExpressions;

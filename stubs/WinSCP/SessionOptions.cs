@@ -1,5 +1,5 @@
 // Stand-in for WinSCP .NET assembly (WinSCPnet.dll) class WinSCP.SessionOptions, which no package registry serves.
-// Only what the project names is here: the type itself, held by IHHFtpWebDAVClient.
+// Only the members the project calls (HHWinSCPFtpClient, SwissTimingMessageParser, FtpInterface through IHHFtpWebDAVClient).
 namespace WinSCP
 {
     public class SessionOptions
