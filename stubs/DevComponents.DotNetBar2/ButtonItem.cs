@@ -75,6 +75,12 @@ namespace DevComponents.DotNetBar
         /// <summary>What a click on the button does: open the sub-items, toggle Checked where asked, raise Click.</summary>
         public void PerformClick()
         {
+            if (PopupType == ePopupType.Container && HasView)
+            {
+                ShowContainerPopup(View);
+                RaiseClick();
+                return;
+            }
             if (SubItems.Count > 0 && HasView)
             {
                 var menu = new ContextMenuStrip();
