@@ -57,7 +57,7 @@ namespace DevComponents.DotNetBar
 
         protected override Control CreateView()
         {
-            var b = new Button { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(1), FlatStyle = FlatStyle.Flat };
+            var b = new Button { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new System.Windows.Forms.Padding(1), FlatStyle = FlatStyle.Flat };
             b.Click += (s, e) => PerformClick();
             return b;
         }

@@ -22,8 +22,8 @@ namespace DevComponents.DotNetBar
         {
             PopupContainerControl = new PopupContainerControl();
             OnPopupContainerLoad(EventArgs.Empty);
-            var host = new ToolStripControlHost(PopupContainerControl) { Margin = Padding.Empty, Padding = Padding.Empty, AutoSize = true };
-            var drop = new ToolStripDropDown { Padding = Padding.Empty };
+            var host = new ToolStripControlHost(PopupContainerControl) { Margin = System.Windows.Forms.Padding.Empty, Padding = System.Windows.Forms.Padding.Empty, AutoSize = true };
+            var drop = new ToolStripDropDown { Padding = System.Windows.Forms.Padding.Empty };
             drop.Items.Add(host);
             drop.Closed += (s, e) =>
             {

@@ -29,7 +29,7 @@ namespace DevComponents.DotNetBar
 
         protected override Control CreateView()
         {
-            var c = new CheckBox { AutoSize = true, Appearance = Appearance.Button, Margin = new Padding(2) };
+            var c = new CheckBox { AutoSize = true, Appearance = Appearance.Button, Margin = new System.Windows.Forms.Padding(2) };
             c.CheckedChanged += (s, e) => { if (!_updating) Value = c.Checked; };
             return c;
         }

@@ -24,7 +24,7 @@ namespace DevComponents.DotNetBar.Controls
                 BackColor = BackColorOf(colorScheme),
                 ForeColor = colorScheme == eDesktopAlertColor.White || colorScheme == eDesktopAlertColor.Yellow ? Color.Black : Color.White
             };
-            var label = new Label { Dock = DockStyle.Fill, Text = message, TextAlign = ContentAlignment.MiddleLeft, Padding = new Padding(10) };
+            var label = new Label { Dock = DockStyle.Fill, Text = message, TextAlign = ContentAlignment.MiddleLeft, Padding = new System.Windows.Forms.Padding(10) };
             form.Controls.Add(label);
             EventHandler click = (s, e) =>
             {
