@@ -33,6 +33,9 @@ namespace DevComponents.DotNetBar
         public eSymbolSet SymbolSet { get; set; }
         public float SymbolSize { get; set; }
         public Color SymbolColor { get; set; }
+        public int ImagePaddingHorizontal { get; set; }
+        public int ImagePaddingVertical { get; set; }
+        public bool EnableImageAnimation { get; set; }
         public System.Collections.Generic.List<eShortcut> Shortcuts { get; } = new System.Collections.Generic.List<eShortcut>();
 
         public Image Image

@@ -33,6 +33,10 @@ namespace DevComponents.DotNetBar
         public Color HotGripLightColor { get; set; }
         public eColorSchemePart HotGripLightColorSchemePart { get; set; }
         public eColorSchemePart BackColorSchemePart { get; set; }
+        public Color BackColor2 { get; set; }
+        public eColorSchemePart BackColor2SchemePart { get; set; }
+        public Color HotBackColor2 { get; set; }
+        public eColorSchemePart HotBackColor2SchemePart { get; set; }
         public bool ExpandableControlDockOnCollapse { get; set; }
 
         public bool Expanded

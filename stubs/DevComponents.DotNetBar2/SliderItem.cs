@@ -17,7 +17,7 @@ namespace DevComponents.DotNetBar
             _track.ValueChanged += (s, e) =>
             {
                 if (_updating) return;
-                var args = new CancelIntValueEventArgs { NewValue = _track.Value };
+                var args = new CancelIntValueEventArgs { NewValue = _track.Value, EventSource = eEventSource.Mouse };
                 ValueChanging?.Invoke(this, args);
                 OnValueChanged();
             };

@@ -56,6 +56,8 @@ namespace DevComponents.DotNetBar
         public Color WatermarkColor { get => _textBox.WatermarkColor; set => _textBox.WatermarkColor = value; }
         public string WatermarkText { get => _textBox.WatermarkText; set => _textBox.WatermarkText = value; }
         public int MaxLength { get => _textBox.MaxLength; set => _textBox.MaxLength = value; }
+        public InputButtonSettings ButtonCustom => _textBox.ButtonCustom;
+        public InputButtonSettings ButtonCustom2 => _textBox.ButtonCustom2;
 
         protected override Control CreateView()
         {

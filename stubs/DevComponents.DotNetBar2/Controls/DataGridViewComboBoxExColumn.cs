@@ -10,5 +10,6 @@ namespace DevComponents.DotNetBar.Controls
         public bool FormattingEnabled { get; set; }
         public int DropDownHeight { get; set; }
         public eDotNetBarStyle Style { get; set; }
+        public bool DisplayControlForCurrentCellOnly { get; set; } = true;
     }
 }
