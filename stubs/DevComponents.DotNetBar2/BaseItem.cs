@@ -45,7 +45,6 @@ namespace DevComponents.DotNetBar
         public string AccessibleName { get; set; }
         public string AccessibleDescription { get; set; }
         public eItemAlignment ItemAlignment { get; set; }
-        public bool BeginGroup { get; set; }
         public bool Stretch { get; set; }
 
         /// <summary>Space around the item's view.</summary>
@@ -55,7 +54,6 @@ namespace DevComponents.DotNetBar
             set { _margin = value; if (_view != null && value != null) _view.Margin = value; }
         }
         public bool Expanded { get; set; }
-        public bool AutoCollapseOnClick { get; set; } = true;
         public Cursor Cursor { get; set; }
         public SubItemsCollection SubItems { get; }
         public BaseItem Parent { get; internal set; }
@@ -110,7 +108,6 @@ namespace DevComponents.DotNetBar
 
         public Rectangle Bounds => _view == null ? Rectangle.Empty : _view.Bounds;
 
-        public int WidthInternal => _view?.Width ?? 0;
 
         /// <summary>The control this item shows itself as; made on first use.</summary>
         protected internal Control View
@@ -158,7 +155,6 @@ namespace DevComponents.DotNetBar
 
         public void Invalidate() => _view?.Invalidate();
 
-        public void RecalcSize() => _view?.PerformLayout();
 
         public void Focus() => _view?.Focus();
 

@@ -57,10 +57,8 @@ namespace DevComponents.DotNetBar
         public HorizontalAlignment TextAlign { get => _textBox.TextAlign; set => _textBox.TextAlign = value; }
         public Color WatermarkColor { get => _textBox.WatermarkColor; set => _textBox.WatermarkColor = value; }
         public string WatermarkText { get => _textBox.WatermarkText; set => _textBox.WatermarkText = value; }
-        public int MaxLength { get => _textBox.MaxLength; set => _textBox.MaxLength = value; }
         public string SelectedText { get => _textBox.SelectedText; set => _textBox.SelectedText = value; }
         public int SelectionStart { get => _textBox.SelectionStart; set => _textBox.SelectionStart = value; }
-        public int SelectionLength { get => _textBox.SelectionLength; set => _textBox.SelectionLength = value; }
         public InputButtonSettings ButtonCustom => _textBox.ButtonCustom;
         public InputButtonSettings ButtonCustom2 => _textBox.ButtonCustom2;
 
