@@ -18,7 +18,7 @@ namespace DevComponents.DotNetBar
         private bool _enabled = true;
         private string _tooltip = "";
         private Control _view;
-        private Padding _margin;
+        private System.Windows.Forms.Padding? _margin;
 
         public BaseItem()
         {
@@ -48,10 +48,10 @@ namespace DevComponents.DotNetBar
         public bool Stretch { get; set; }
 
         /// <summary>Space around the item's view.</summary>
-        public Padding Margin
+        public System.Windows.Forms.Padding Margin
         {
-            get => _margin;
-            set { _margin = value; if (_view != null && value != null) _view.Margin = value; }
+            get => _margin ?? System.Windows.Forms.Padding.Empty;
+            set { _margin = value; if (_view != null) _view.Margin = value; }
         }
         public bool Expanded { get; set; }
         public Cursor Cursor { get; set; }
@@ -119,7 +119,7 @@ namespace DevComponents.DotNetBar
                     _view = CreateView();
                     _view.Visible = _visible;
                     _view.Enabled = _enabled;
-                    if (_margin != null) _view.Margin = _margin;
+                    if (_margin.HasValue) _view.Margin = _margin.Value;
                     UpdateView(_view);
                 }
                 return _view;
