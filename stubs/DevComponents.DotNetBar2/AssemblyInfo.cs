@@ -1,2 +1,4 @@
-// Part of the DevComponents DotNetBar stand-in: the program (BrivoVikDesktop) may see the internal DotNetBar Padding its designer names.
+// Part of the DevComponents DotNetBar stand-in: the parts that name DotNetBar's Padding (BrivoVikDesktop) and TabControl
+// (BrivoVikStrategySimulation) see those internal types.
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("BrivoVikDesktop")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("BrivoVikStrategySimulation")]
