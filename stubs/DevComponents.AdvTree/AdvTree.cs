@@ -16,7 +16,7 @@ using DevComponents.DotNetBar.Controls;
 namespace DevComponents.AdvTree
 {
     [ToolboxItem(true)]
-    public class AdvTree : ScrollableControl
+    public class AdvTree : ScrollableControl, ISupportInitialize
     {
         private const int Indent = 16;
         private readonly NodeCollection _nodes;
@@ -102,6 +102,7 @@ namespace DevComponents.AdvTree
         public bool SelectionBox { get; set; } = true;
         public bool ExpandButtonVisible { get; set; } = true;
         public bool AutoExpandOnClick { get; set; }
+        public eScrollBarAppearance ScrollBarAppearance { get; set; }
         public object ImageList { get; set; }
 
         /// <summary>The selected node; setting it raises BeforeNodeSelect, AfterNodeSelect and SelectionChanged.</summary>
@@ -145,6 +146,9 @@ namespace DevComponents.AdvTree
             set
             {
                 _displayMembers = value ?? "";
+                string[] members = _displayMembers.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
+                for (int i = _columns.Count; i < members.Length; i++)
+                    _columns.Add(new ColumnHeader(members[i].Trim()) { DataFieldName = members[i].Trim() });
                 BuildDataNodes();
             }
         }
@@ -219,6 +223,10 @@ namespace DevComponents.AdvTree
         #endregion
 
         #region Updating, finding, expanding
+
+        public void BeginInit() => BeginUpdate();
+
+        public void EndInit() => EndUpdate();
 
         public void BeginUpdate() => _updateCount++;
 

@@ -1,0 +1,11 @@
+// Stand-in for DevComponents.DotNetBar.CancelIntValueEventArgs (DevComponents DotNetBar): data of SliderItem.ValueChanging.
+using System;
+
+namespace DevComponents.DotNetBar
+{
+    public class CancelIntValueEventArgs : EventArgs
+    {
+        public int NewValue { get; set; }
+        public bool Cancel { get; set; }
+    }
+}

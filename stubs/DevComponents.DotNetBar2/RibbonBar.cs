@@ -1,0 +1,81 @@
+// Stand-in for DevComponents.DotNetBar.RibbonBar (DevComponents DotNetBar): a bar that shows its Items side by side as plain
+// clickable controls (buttons, check boxes, text boxes, lists, sliders; containers as nested flow panels) with its Text as a
+// title line below.
+using System;
+using System.ComponentModel;
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace DevComponents.DotNetBar
+{
+    public class RibbonBar : ContainerControl
+    {
+        private readonly ItemPanel _panel;
+        private readonly Label _title;
+        private bool _titleVisible = true;
+
+        public RibbonBar()
+        {
+            _panel = new ItemPanel { Dock = DockStyle.Fill, AutoScroll = false, FlowDirection = FlowDirection.LeftToRight };
+            _title = new Label { Dock = DockStyle.Bottom, Height = 16, TextAlign = ContentAlignment.MiddleCenter, ForeColor = SystemColors.GrayText };
+            Controls.Add(_panel);
+            Controls.Add(_title);
+            Items = new SubItemsCollection(RecalcLayout);
+        }
+
+        public SubItemsCollection Items { get; }
+
+        public string LicenseKey { get; set; }
+        public eDotNetBarStyle Style { get; set; }
+        public bool AutoOverflowEnabled { get; set; }
+        public bool ContainerControlProcessDialogKey { get; set; }
+        public bool DragDropSupport { get; set; }
+        public int ItemSpacing { get; set; }
+        public bool ResizeItemsToFit { get; set; }
+        public bool AutoSizeItems { get; set; }
+        public eOrientation LayoutOrientation { get; set; }
+        public eHorizontalItemsAlignment HorizontalItemAlignment { get; set; }
+        public eVerticalItemsAlignment VerticalItemAlignment { get; set; }
+        public ElementStyle BackgroundStyle { get; } = new ElementStyle();
+        public ElementStyle BackgroundMouseOverStyle { get; } = new ElementStyle();
+        public ElementStyle TitleStyle { get; } = new ElementStyle();
+        public ElementStyle TitleStyleMouseOver { get; } = new ElementStyle();
+
+        public bool TitleVisible
+        {
+            get => _titleVisible;
+            set { _titleVisible = value; _title.Visible = value && !string.IsNullOrEmpty(Text); }
+        }
+
+        public override string Text
+        {
+            get => base.Text;
+            set
+            {
+                base.Text = value;
+                _title.Text = value;
+                _title.Visible = _titleVisible && !string.IsNullOrEmpty(value);
+            }
+        }
+
+        /// <summary>Shows the current items again, in their order.</summary>
+        public void RecalcLayout()
+        {
+            _panel.FlowDirection = LayoutOrientation == eOrientation.Vertical ? FlowDirection.TopDown : FlowDirection.LeftToRight;
+            _panel.ShowItems(Items);
+        }
+
+        public BaseItem GetItem(string name)
+        {
+            foreach (BaseItem i in Items)
+                if (i.Name == name) return i;
+            return null;
+        }
+
+        protected override void OnHandleCreated(EventArgs e)
+        {
+            base.OnHandleCreated(e);
+            RecalcLayout();
+        }
+    }
+}
