@@ -1,0 +1,13 @@
+// Stand-in for DevComponents.DotNetBar.SuperGrid.GridTextBoxXEditControl (DevComponents SuperGrid): the text box cell editor. As a GridColumn's EditorType it
+// tells the stand-in grid which kind of cell to show.
+using System.ComponentModel;
+using System.Windows.Forms;
+
+namespace DevComponents.DotNetBar.SuperGrid
+{
+    [ToolboxItem(false)]
+    public class GridTextBoxXEditControl : TextBox
+    {
+
+    }
+}
