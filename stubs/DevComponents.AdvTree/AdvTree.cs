@@ -20,7 +20,7 @@ namespace DevComponents.AdvTree
     {
         private const int Indent = 16;
         private readonly NodeCollection _nodes;
-        private readonly List<Node> _selectedNodes = new List<Node>();
+        private readonly NodeCollection _selectedNodes = new NodeCollection(true);
         private readonly List<Node> _rows = new List<Node>();
         private readonly ElementStyleCollection _styles = new ElementStyleCollection();
         private readonly ColumnHeaderCollection _columns = new ColumnHeaderCollection();
@@ -114,7 +114,7 @@ namespace DevComponents.AdvTree
         }
 
         [Browsable(false)]
-        public List<Node> SelectedNodes => _selectedNodes;
+        public NodeCollection SelectedNodes => _selectedNodes;
 
         [Browsable(false)]
         public int SelectedIndex
@@ -279,7 +279,8 @@ namespace DevComponents.AdvTree
         internal void NodeRemoved(Node node)
         {
             if (IsInside(SelectedNode, node)) SelectNode(null, eTreeAction.Code);
-            _selectedNodes.RemoveAll(n => IsInside(n, node));
+            for (int i = _selectedNodes.Count - 1; i >= 0; i--)
+                if (IsInside(_selectedNodes[i], node)) _selectedNodes.RemoveAt(i);
             OnAfterNodeRemove(new TreeNodeCollectionEventArgs(eTreeAction.Code, node, null));
         }
 
@@ -706,7 +707,17 @@ namespace DevComponents.AdvTree
                     BeginCellEdit(n.Cells[0]);
                     return;
                 }
-                SelectNode(n, eTreeAction.Mouse);
+                if (MultiSelect && (ModifierKeys & Keys.Control) == Keys.Control && SelectedNode != null)
+                {
+                    // Ctrl+click adds the node to, or takes it out of, the selection.
+                    if (_selectedNodes.Contains(n)) _selectedNodes.Remove(n); else _selectedNodes.Add(n);
+                    SelectionChanged?.Invoke(this, EventArgs.Empty);
+                    Invalidate();
+                }
+                else
+                {
+                    SelectNode(n, eTreeAction.Mouse);
+                }
             }
             if (e.Clicks == 2)
             {

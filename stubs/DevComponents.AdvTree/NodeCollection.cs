@@ -25,6 +25,14 @@ namespace DevComponents.AdvTree
             TreeOwner = tree;
         }
 
+        /// <summary>A collection that only lists nodes (a tree's SelectedNodes): it does not become their parent.</summary>
+        internal NodeCollection(bool listOnly)
+        {
+            ListOnly = listOnly;
+        }
+
+        internal bool ListOnly { get; }
+
         public Node this[int index] => (Node)List[index];
 
         /// <summary>The first node whose Name is the given name, or Nothing.</summary>
@@ -101,6 +109,11 @@ namespace DevComponents.AdvTree
             if (!(value is Node))
                 throw new ArgumentException("Only Node objects can stand in a NodeCollection.");
             Node node = (Node)value;
+            if (ListOnly)
+            {
+                base.OnInsert(index, value);
+                return;
+            }
             if (node.OwnerCollection != null && node.OwnerCollection != this)
                 node.OwnerCollection.Remove(node);
             base.OnInsert(index, value);
@@ -109,6 +122,7 @@ namespace DevComponents.AdvTree
         protected override void OnInsertComplete(int index, object value)
         {
             Node node = (Node)value;
+            if (ListOnly) return;
             node.OwnerCollection = this;
             node.Parent = ParentNode;
             base.OnInsertComplete(index, value);
@@ -119,6 +133,7 @@ namespace DevComponents.AdvTree
         protected override void OnRemoveComplete(int index, object value)
         {
             Node node = (Node)value;
+            if (ListOnly) return;
             AdvTree tree = Tree;
             node.OwnerCollection = null;
             node.Parent = null;
@@ -129,6 +144,7 @@ namespace DevComponents.AdvTree
 
         protected override void OnClear()
         {
+            if (ListOnly) return;
             foreach (Node n in InnerList)
             {
                 n.OwnerCollection = null;
@@ -140,6 +156,7 @@ namespace DevComponents.AdvTree
         protected override void OnClearComplete()
         {
             base.OnClearComplete();
+            if (ListOnly) return;
             AdvTree tree = Tree;
             if (tree != null) tree.NodesCleared();
             NotifyChanged();

@@ -18,6 +18,7 @@ namespace DevComponents.DotNetBar
         private bool _enabled = true;
         private string _tooltip = "";
         private Control _view;
+        private Padding _margin;
 
         public BaseItem()
         {
@@ -46,6 +47,13 @@ namespace DevComponents.DotNetBar
         public eItemAlignment ItemAlignment { get; set; }
         public bool BeginGroup { get; set; }
         public bool Stretch { get; set; }
+
+        /// <summary>Space around the item's view.</summary>
+        public Padding Margin
+        {
+            get => _margin;
+            set { _margin = value; if (_view != null && value != null) _view.Margin = value; }
+        }
         public bool Expanded { get; set; }
         public bool AutoCollapseOnClick { get; set; } = true;
         public Cursor Cursor { get; set; }
@@ -114,6 +122,7 @@ namespace DevComponents.DotNetBar
                     _view = CreateView();
                     _view.Visible = _visible;
                     _view.Enabled = _enabled;
+                    if (_margin != null) _view.Margin = _margin;
                     UpdateView(_view);
                 }
                 return _view;
@@ -125,7 +134,7 @@ namespace DevComponents.DotNetBar
         /// <summary>Makes the control that shows the item; a plain item shows its text.</summary>
         protected virtual Control CreateView()
         {
-            var l = new Label { AutoSize = true, Margin = new Padding(2) };
+            var l = new Label { AutoSize = true, Margin = new System.Windows.Forms.Padding(2) };
             return l;
         }
 

@@ -33,6 +33,9 @@ namespace DevComponents.DotNetBar
         public eSymbolSet SymbolSet { get; set; }
         public float SymbolSize { get; set; }
         public Color SymbolColor { get; set; }
+        public int ImagePaddingHorizontal { get; set; }
+        public int ImagePaddingVertical { get; set; }
+        public bool EnableImageAnimation { get; set; }
         public System.Collections.Generic.List<eShortcut> Shortcuts { get; } = new System.Collections.Generic.List<eShortcut>();
 
         public Image Image
@@ -57,7 +60,7 @@ namespace DevComponents.DotNetBar
 
         protected override Control CreateView()
         {
-            var b = new Button { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(1), FlatStyle = FlatStyle.Flat };
+            var b = new Button { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new System.Windows.Forms.Padding(1), FlatStyle = FlatStyle.Flat };
             b.Click += (s, e) => PerformClick();
             return b;
         }
@@ -75,6 +78,12 @@ namespace DevComponents.DotNetBar
         /// <summary>What a click on the button does: open the sub-items, toggle Checked where asked, raise Click.</summary>
         public void PerformClick()
         {
+            if (PopupType == ePopupType.Container && HasView)
+            {
+                ShowContainerPopup(View);
+                RaiseClick();
+                return;
+            }
             if (SubItems.Count > 0 && HasView)
             {
                 var menu = new ContextMenuStrip();

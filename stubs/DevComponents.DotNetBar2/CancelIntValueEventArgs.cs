@@ -7,5 +7,6 @@ namespace DevComponents.DotNetBar
     {
         public int NewValue { get; set; }
         public bool Cancel { get; set; }
+        public eEventSource EventSource { get; set; }
     }
 }

@@ -54,7 +54,7 @@ namespace DevComponents.DotNetBar
 
         protected override Control CreateView()
         {
-            var c = new CheckBox { AutoSize = true, Margin = new Padding(2) };
+            var c = new CheckBox { AutoSize = true, Margin = new System.Windows.Forms.Padding(2) };
             c.CheckedChanged += (s, e) =>
             {
                 if (_updating) return;

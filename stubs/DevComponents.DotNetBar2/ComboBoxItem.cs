@@ -8,7 +8,7 @@ namespace DevComponents.DotNetBar
 {
     public class ComboBoxItem : BaseItem
     {
-        private readonly Controls.ComboBoxEx _combo = new Controls.ComboBoxEx { Width = 96, Margin = new Padding(1), DropDownStyle = ComboBoxStyle.DropDownList };
+        private readonly Controls.ComboBoxEx _combo = new Controls.ComboBoxEx { Width = 96, Margin = new System.Windows.Forms.Padding(1), DropDownStyle = ComboBoxStyle.DropDownList };
 
         public ComboBoxItem()
         {

@@ -18,6 +18,7 @@ namespace DevComponents.DotNetBar
         public bool ResizeItemsToFit { get; set; } = true;
         public Size MinimumSize { get; set; }
         public string TitleText { get; set; }
+        public Size FixedSize { get; set; }
 
         public eOrientation LayoutOrientation
         {

@@ -11,8 +11,8 @@ namespace DevComponents.DotNetBar
         public ItemPanel()
         {
             WrapContents = false;
-            Margin = new Padding(0);
-            Padding = new Padding(1);
+            Margin = new System.Windows.Forms.Padding(0);
+            Padding = new System.Windows.Forms.Padding(1);
         }
 
         /// <summary>Shows exactly the views of the given items, in their order.</summary>

@@ -39,7 +39,7 @@ namespace DevComponents.DotNetBar
             set { _width = value; if (HasView) UpdateView(View); }
         }
 
-        protected override Control CreateView() => new Label { AutoSize = true, Margin = new Padding(2, 4, 2, 2) };
+        protected override Control CreateView() => new Label { AutoSize = true, Margin = new System.Windows.Forms.Padding(2, 4, 2, 2) };
 
         protected override void UpdateView(Control view)
         {

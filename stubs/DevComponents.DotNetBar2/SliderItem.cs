@@ -17,7 +17,7 @@ namespace DevComponents.DotNetBar
             _track.ValueChanged += (s, e) =>
             {
                 if (_updating) return;
-                var args = new CancelIntValueEventArgs { NewValue = _track.Value };
+                var args = new CancelIntValueEventArgs { NewValue = _track.Value, EventSource = eEventSource.Mouse };
                 ValueChanging?.Invoke(this, args);
                 OnValueChanged();
             };
@@ -54,8 +54,8 @@ namespace DevComponents.DotNetBar
 
         protected override Control CreateView()
         {
-            var p = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Margin = new Padding(1) };
-            p.Controls.Add(new Label { AutoSize = false, Height = 20, Margin = new Padding(2, 4, 2, 2) });
+            var p = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Margin = new System.Windows.Forms.Padding(1) };
+            p.Controls.Add(new Label { AutoSize = false, Height = 20, Margin = new System.Windows.Forms.Padding(2, 4, 2, 2) });
             p.Controls.Add(_track);
             return p;
         }

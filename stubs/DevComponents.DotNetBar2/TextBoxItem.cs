@@ -9,7 +9,7 @@ namespace DevComponents.DotNetBar
 {
     public class TextBoxItem : BaseItem
     {
-        private readonly Controls.TextBoxX _textBox = new Controls.TextBoxX { Width = 64, Margin = new Padding(1) };
+        private readonly Controls.TextBoxX _textBox = new Controls.TextBoxX { Width = 64, Margin = new System.Windows.Forms.Padding(1) };
         private string _caption = "";
         private bool _updating;
 
@@ -56,11 +56,13 @@ namespace DevComponents.DotNetBar
         public Color WatermarkColor { get => _textBox.WatermarkColor; set => _textBox.WatermarkColor = value; }
         public string WatermarkText { get => _textBox.WatermarkText; set => _textBox.WatermarkText = value; }
         public int MaxLength { get => _textBox.MaxLength; set => _textBox.MaxLength = value; }
+        public InputButtonSettings ButtonCustom => _textBox.ButtonCustom;
+        public InputButtonSettings ButtonCustom2 => _textBox.ButtonCustom2;
 
         protected override Control CreateView()
         {
-            var p = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Margin = new Padding(1) };
-            var caption = new Label { AutoSize = true, Margin = new Padding(2, 4, 2, 2) };
+            var p = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Margin = new System.Windows.Forms.Padding(1) };
+            var caption = new Label { AutoSize = true, Margin = new System.Windows.Forms.Padding(2, 4, 2, 2) };
             p.Controls.Add(caption);
             p.Controls.Add(_textBox);
             return p;

@@ -12,7 +12,7 @@ namespace DevComponents.DotNetBar.Controls
         public GroupPanel()
         {
             SetStyle(ControlStyles.ResizeRedraw | ControlStyles.OptimizedDoubleBuffer, true);
-            Padding = new Padding(2, TitleHeight + 2, 2, 2);
+            Padding = new System.Windows.Forms.Padding(2, TitleHeight + 2, 2, 2);
         }
 
         public ElementStyle Style { get; } = new ElementStyle();

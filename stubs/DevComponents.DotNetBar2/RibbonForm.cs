@@ -1,0 +1,8 @@
+// Stand-in for DevComponents.DotNetBar.RibbonForm (DevComponents DotNetBar): the main window's base, a plain Form.
+namespace DevComponents.DotNetBar
+{
+    public class RibbonForm : Metro.MetroForm
+    {
+        public bool EnableGlass { get; set; }
+    }
+}
