@@ -640,7 +640,12 @@ namespace DevComponents.AdvTree
                 }
             }
             if (n.CheckBoxVisible)
-                ControlPaint.DrawCheckBox(g, CheckLeft(n), mid - 6, 13, 13, n.Checked ? ButtonState.Checked | ButtonState.Flat : ButtonState.Flat);
+            {
+                if (n.CheckState == CheckState.Indeterminate)
+                    ControlPaint.DrawMixedCheckBox(g, CheckLeft(n), mid - 6, 13, 13, ButtonState.Checked | ButtonState.Flat);
+                else
+                    ControlPaint.DrawCheckBox(g, CheckLeft(n), mid - 6, 13, 13, n.Checked ? ButtonState.Checked | ButtonState.Flat : ButtonState.Flat);
+            }
             Image img = n.Cells[0].Images.Current(n.Expanded);
             if (img != null)
             {

@@ -48,7 +48,6 @@ namespace DevComponents.DotNetBar
         public bool IsMaximized { get; set; }
         public bool Stretch { get; set; }
         public eTabStripAlignment DockTabAlignment { get; set; }
-        public string AccessibleDescriptionText { get; set; }
         internal DotNetBarManager Manager { get; set; }
 
         public bool DockTabCloseButtonVisible

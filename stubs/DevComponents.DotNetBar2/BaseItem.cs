@@ -18,7 +18,7 @@ namespace DevComponents.DotNetBar
         private bool _enabled = true;
         private string _tooltip = "";
         private Control _view;
-        private Padding _margin;
+        private System.Windows.Forms.Padding? _margin;
 
         public BaseItem()
         {
@@ -45,17 +45,15 @@ namespace DevComponents.DotNetBar
         public string AccessibleName { get; set; }
         public string AccessibleDescription { get; set; }
         public eItemAlignment ItemAlignment { get; set; }
-        public bool BeginGroup { get; set; }
         public bool Stretch { get; set; }
 
         /// <summary>Space around the item's view.</summary>
-        public Padding Margin
+        public System.Windows.Forms.Padding Margin
         {
-            get => _margin;
-            set { _margin = value; if (_view != null && value != null) _view.Margin = value; }
+            get => _margin ?? System.Windows.Forms.Padding.Empty;
+            set { _margin = value; if (_view != null) _view.Margin = value; }
         }
         public bool Expanded { get; set; }
-        public bool AutoCollapseOnClick { get; set; } = true;
         public Cursor Cursor { get; set; }
         public SubItemsCollection SubItems { get; }
         public BaseItem Parent { get; internal set; }
@@ -110,7 +108,6 @@ namespace DevComponents.DotNetBar
 
         public Rectangle Bounds => _view == null ? Rectangle.Empty : _view.Bounds;
 
-        public int WidthInternal => _view?.Width ?? 0;
 
         /// <summary>The control this item shows itself as; made on first use.</summary>
         protected internal Control View
@@ -122,7 +119,7 @@ namespace DevComponents.DotNetBar
                     _view = CreateView();
                     _view.Visible = _visible;
                     _view.Enabled = _enabled;
-                    if (_margin != null) _view.Margin = _margin;
+                    if (_margin.HasValue) _view.Margin = _margin.Value;
                     UpdateView(_view);
                 }
                 return _view;
@@ -158,7 +155,6 @@ namespace DevComponents.DotNetBar
 
         public void Invalidate() => _view?.Invalidate();
 
-        public void RecalcSize() => _view?.PerformLayout();
 
         public void Focus() => _view?.Focus();
 

@@ -26,13 +26,7 @@ namespace DevComponents.DotNetBar
         public bool AutoCheckOnClick { get; set; }
         public bool AutoExpandOnClick { get; set; }
         public bool SplitButton { get; set; }
-        public string OptionGroup { get; set; }
         public int FixedSize { get; set; }
-        public bool HotTrackingStyle { get; set; }
-        public string Symbol { get; set; }
-        public eSymbolSet SymbolSet { get; set; }
-        public float SymbolSize { get; set; }
-        public Color SymbolColor { get; set; }
         public int ImagePaddingHorizontal { get; set; }
         public int ImagePaddingVertical { get; set; }
         public bool EnableImageAnimation { get; set; }

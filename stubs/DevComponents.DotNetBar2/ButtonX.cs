@@ -28,15 +28,8 @@ namespace DevComponents.DotNetBar
         public bool SplitButton { get; set; }
         public string Tooltip { get; set; } = "";
         public Size ImageFixedSize { get; set; }
-        public eCornerType Shape { get; set; }
-        public string Symbol { get; set; }
-        public eSymbolSet SymbolSet { get; set; }
-        public float SymbolSize { get; set; }
-        public Color SymbolColor { get; set; }
         public Color TextColor { get => ForeColor; set => ForeColor = value; }
         public SubItemsCollection SubItems { get; }
-        public Color FocusCuesEnabledColor { get; set; }
-        public bool FocusCuesEnabled { get; set; } = true;
 
         public eImagePosition ImagePosition
         {

@@ -20,8 +20,6 @@ namespace DevComponents.DotNetBar
         public event EventHandler CheckedBindableChanged;
 
         public eCheckBoxPosition CheckBoxPosition { get; set; }
-        public eCheckBoxStyle CheckBoxStyle { get; set; }
-        public bool ThreeState { get; set; }
 
         public bool Checked
         {

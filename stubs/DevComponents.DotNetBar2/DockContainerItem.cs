@@ -18,7 +18,6 @@ namespace DevComponents.DotNetBar
         public Icon Icon { get; set; }
         public Image Image { get; set; }
         public Size MinimumSize { get; set; }
-        public eTabItemColor PredefinedTabColor { get; set; }
 
         public Control Control
         {

@@ -37,7 +37,6 @@ namespace DevComponents.DotNetBar
         public eColorSchemePart BackColor2SchemePart { get; set; }
         public Color HotBackColor2 { get; set; }
         public eColorSchemePart HotBackColor2SchemePart { get; set; }
-        public bool ExpandableControlDockOnCollapse { get; set; }
 
         public bool Expanded
         {

@@ -11,6 +11,5 @@ namespace DevComponents.DotNetBar
         public string Tooltip { get; set; } = "";
         public Image Image { get; set; }
         public eShortcut Shortcut { get; set; }
-        public int DisplayPosition { get; set; }
     }
 }

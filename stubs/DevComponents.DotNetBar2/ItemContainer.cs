@@ -14,10 +14,7 @@ namespace DevComponents.DotNetBar
         public int ItemSpacing { get; set; }
         public eVerticalItemsAlignment VerticalItemAlignment { get; set; }
         public eHorizontalItemsAlignment HorizontalItemAlignment { get; set; }
-        public bool MultiLine { get; set; }
-        public bool ResizeItemsToFit { get; set; } = true;
         public Size MinimumSize { get; set; }
-        public string TitleText { get; set; }
         public Size FixedSize { get; set; }
 
         public eOrientation LayoutOrientation

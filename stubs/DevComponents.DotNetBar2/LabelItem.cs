@@ -20,7 +20,6 @@ namespace DevComponents.DotNetBar
         public Image Image { get; set; }
         public Font Font { get; set; }
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
-        public eBorderType BorderType { get; set; }
         public bool WordWrap { get; set; }
         public int Height { get; set; }
         public int PaddingLeft { get; set; }

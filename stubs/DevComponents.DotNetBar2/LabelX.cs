@@ -19,10 +19,7 @@ namespace DevComponents.DotNetBar
 
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
         public bool WordWrap { get; set; }
-        public bool SingleLineColor { get; set; }
-        public Color DisabledForeColor { get; set; }
         public eDotNetBarStyle Style { get; set; }
-        public string Symbol { get; set; }
 
         public StringAlignment TextAlignment
         {

@@ -1,8 +1,10 @@
-// Stand-in for DevComponents.DotNetBar.Padding (DevComponents DotNetBar): four distances, usable wherever a Windows Forms
-// Padding is expected.
+// Stand-in for DevComponents.DotNetBar.Padding (DevComponents DotNetBar): four distances (left, right, top, bottom), turned into a
+// Windows Forms Padding where one is expected. It is internal and shown only to the program (BrivoVikDesktop), whose designer
+// names it; the C# parts that import DevComponents.DotNetBar next to System.Windows.Forms mean the Windows Forms Padding by
+// "Padding", which a public type of this name would make ambiguous.
 namespace DevComponents.DotNetBar
 {
-    public class Padding
+    internal class Padding
     {
         public Padding(int left, int right, int top, int bottom)
         {

@@ -18,7 +18,6 @@ namespace DevComponents.DotNetBar
         public eDotNetBarStyle ColorSchemeStyle { get; set; }
         public Color CanvasColor { get; set; }
         public Color DisabledBackColor { get; set; } = Color.Empty;
-        public bool ThemeAware { get; set; }
 
         protected override void OnPaintBackground(PaintEventArgs e)
         {

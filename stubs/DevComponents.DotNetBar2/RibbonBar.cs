@@ -31,8 +31,6 @@ namespace DevComponents.DotNetBar
         public bool ContainerControlProcessDialogKey { get; set; }
         public bool DragDropSupport { get; set; }
         public int ItemSpacing { get; set; }
-        public bool ResizeItemsToFit { get; set; }
-        public bool AutoSizeItems { get; set; }
         public eOrientation LayoutOrientation { get; set; }
         public eHorizontalItemsAlignment HorizontalItemAlignment { get; set; }
         public eVerticalItemsAlignment VerticalItemAlignment { get; set; }

@@ -4,7 +4,6 @@ namespace DevComponents.DotNetBar
 {
     public class RibbonBarMergeContainer : RibbonPanel
     {
-        public string RibbonTabText { get; set; }
         public ElementStyle StyleMouseOver { get; } = new ElementStyle();
         public ElementStyle StyleMouseDown { get; } = new ElementStyle();
     }

@@ -3,6 +3,5 @@ namespace DevComponents.DotNetBar
 {
     public class RibbonForm : Metro.MetroForm
     {
-        public bool EnableGlass { get; set; }
     }
 }

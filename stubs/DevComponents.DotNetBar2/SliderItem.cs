@@ -45,7 +45,6 @@ namespace DevComponents.DotNetBar
         public int Width { get => _track.Width; set => _track.Width = value; }
         public bool LabelVisible { get => _labelVisible; set { _labelVisible = value; if (HasView) UpdateView(View); } }
         public int LabelWidth { get => _labelWidth; set { _labelWidth = value; if (HasView) UpdateView(View); } }
-        public eSliderLabelPosition LabelPosition { get; set; }
 
         private void OnValueChanged()
         {

@@ -26,7 +26,6 @@ namespace DevComponents.DotNetBar
         public Rendering.SuperTabColorTable TabStripColor { get; set; }
         public bool ReorderTabsEnabled { get; set; }
         public eSuperTabStyle TabStyle { get; set; }
-        public eTabStripAlignment TabAlignment { get; set; }
         public Font TabFont { get => _strip.Font; set => _strip.Font = value; }
         public Font SelectedTabFont { get => _strip.SelectedTabFont; set => _strip.SelectedTabFont = value; }
         public bool CloseButtonOnTabsVisible { get => _strip.CloseButtonOnTabsVisible; set => _strip.CloseButtonOnTabsVisible = value; }

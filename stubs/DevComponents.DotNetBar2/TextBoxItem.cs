@@ -18,6 +18,7 @@ namespace DevComponents.DotNetBar
             _textBox.TextChanged += (s, e) => { if (!_updating) base.Text = _textBox.Text; };
             _textBox.KeyUp += (s, e) => KeyUp?.Invoke(this, e);
             _textBox.KeyDown += (s, e) => KeyDown?.Invoke(this, e);
+            _textBox.KeyPress += (s, e) => KeyPress?.Invoke(this, e);
         }
 
         public TextBoxItem(string name) : this() { Name = name; }
@@ -28,6 +29,7 @@ namespace DevComponents.DotNetBar
 
         public event KeyEventHandler KeyUp;
         public event KeyEventHandler KeyDown;
+        public event KeyPressEventHandler KeyPress;
 
         /// <summary>The text box the item shows.</summary>
         public Controls.TextBoxX TextBox => _textBox;
@@ -55,7 +57,8 @@ namespace DevComponents.DotNetBar
         public HorizontalAlignment TextAlign { get => _textBox.TextAlign; set => _textBox.TextAlign = value; }
         public Color WatermarkColor { get => _textBox.WatermarkColor; set => _textBox.WatermarkColor = value; }
         public string WatermarkText { get => _textBox.WatermarkText; set => _textBox.WatermarkText = value; }
-        public int MaxLength { get => _textBox.MaxLength; set => _textBox.MaxLength = value; }
+        public string SelectedText { get => _textBox.SelectedText; set => _textBox.SelectedText = value; }
+        public int SelectionStart { get => _textBox.SelectionStart; set => _textBox.SelectionStart = value; }
         public InputButtonSettings ButtonCustom => _textBox.ButtonCustom;
         public InputButtonSettings ButtonCustom2 => _textBox.ButtonCustom2;
 

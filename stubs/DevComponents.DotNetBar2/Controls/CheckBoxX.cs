@@ -16,10 +16,7 @@ namespace DevComponents.DotNetBar.Controls
 
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
         public eDotNetBarStyle Style { get; set; }
-        public eCheckBoxStyle CheckBoxStyle { get; set; }
         public eCheckBoxPosition CheckBoxPosition { get; set; }
-        public object CheckValueChecked { get; set; } = "Y";
-        public object CheckValueUnchecked { get; set; } = "N";
         public bool CheckedBindable { get => Checked; set => Checked = value; }
     }
 }

@@ -9,10 +9,7 @@ namespace DevComponents.DotNetBar.Controls
     {
         public eDotNetBarStyle Style { get; set; }
         public Color DisabledBackColor { get; set; } = Color.Empty;
-        public Color DisabledForeColor { get; set; } = Color.Empty;
         public string WatermarkText { get; set; } = "";
-        public bool FocusCuesEnabled { get; set; } = true;
-        public bool RenderBorder { get; set; } = true;
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
     }
 }

@@ -19,10 +19,7 @@ namespace DevComponents.DotNetBar.Controls
         public bool Checked { get => CheckState == CheckState.Checked; set => CheckState = value ? CheckState.Checked : CheckState.Unchecked; }
         public string Text { get; set; } = "";
         public Color TextColor { get; set; } = Color.Empty;
-        public eCheckBoxStyle CheckBoxStyle { get; set; }
         public eCheckBoxPosition CheckBoxPosition { get; set; }
-        public object CheckValueChecked { get; set; }
-        public object CheckValueUnchecked { get; set; }
 
         internal void OnBeforeCellPaint(int rowIndex, int columnIndex) =>
             BeforeCellPaint?.Invoke(this, new BeforeCellPaintEventArgs(rowIndex, columnIndex));

@@ -15,8 +15,6 @@ namespace DevComponents.DotNetBar.Controls
         public int MaxValue { get; set; } = int.MaxValue;
         public bool ShowUpDown { get; set; }
         public int Increment { get; set; } = 1;
-        public bool AllowEmptyState { get; set; }
-        public string DisplayFormat { get; set; }
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
 
         public override object Clone()

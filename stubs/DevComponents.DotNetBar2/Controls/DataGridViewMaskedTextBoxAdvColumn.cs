@@ -6,7 +6,6 @@ namespace DevComponents.DotNetBar.Controls
 {
     public class DataGridViewMaskedTextBoxAdvColumn : DataGridViewTextBoxColumn
     {
-        public string Mask { get; set; } = "";
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
     }
 }

@@ -11,11 +11,5 @@ namespace DevComponents.DotNetBar.Controls
 
         public DataGridViewX(System.ComponentModel.IContainer container) { container?.Add(this); }
 
-        public bool HighlightSelectedColumnHeaders { get; set; }
-        public bool SelectAllSignVisible { get; set; }
-        public bool PaintEnhancedSelection { get; set; }
-        public bool UseCustomBackgroundColor { get; set; }
-        public bool EnableCellMerging { get; set; }
-        public Color HighlightedRowBackColor { get; set; }
     }
 }

@@ -21,8 +21,6 @@ namespace DevComponents.DotNetBar.Controls
         public eDotNetBarStyle ColorSchemeStyle { get; set; }
         public Color CanvasColor { get; set; }
         public Color DisabledBackColor { get; set; } = Color.Empty;
-        public bool DrawTitleBox { get; set; } = true;
-        public bool IsShadowEnabled { get; set; }
 
         public override string Text
         {

@@ -8,7 +8,6 @@ namespace DevComponents.DotNetBar.Controls
     {
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
         public new eDotNetBarStyle Style { get; set; }
-        public bool TextVisible { get; set; }
 
         public eProgressItemType ProgressType
         {

@@ -15,7 +15,6 @@ namespace DevComponents.DotNetBar.Controls
         public Color DisabledBackColor { get; set; } = Color.Empty;
         public bool PreventEnterBeep { get; set; }
         public Color WatermarkColor { get; set; } = SystemColors.GrayText;
-        public bool WatermarkEnabled { get; set; } = true;
         public InputButtonSettings ButtonCustom { get; } = new InputButtonSettings();
         public InputButtonSettings ButtonCustom2 { get; } = new InputButtonSettings();
 
@@ -34,7 +33,7 @@ namespace DevComponents.DotNetBar.Controls
         protected override void WndProc(ref Message m)
         {
             base.WndProc(ref m);
-            if (m.Msg == WM_PAINT && WatermarkEnabled && _watermarkText.Length > 0 && TextLength == 0 && !Focused)
+            if (m.Msg == WM_PAINT && _watermarkText.Length > 0 && TextLength == 0 && !Focused)
             {
                 using (Graphics g = CreateGraphics())
                     TextRenderer.DrawText(g, _watermarkText, Font, ClientRectangle, WatermarkColor, TextFormatFlags.Left | TextFormatFlags.VerticalCenter);

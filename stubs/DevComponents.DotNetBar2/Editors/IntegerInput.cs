@@ -24,8 +24,6 @@ namespace DevComponents.Editors
         public int MinValue { get => (int)Minimum; set => Minimum = value; }
         public int MaxValue { get => (int)Maximum; set => Maximum = value; }
         public bool ShowUpDown { get; set; }
-        public bool AllowEmptyState { get; set; }
-        public string DisplayFormat { get; set; }
         public new int Increment { get => (int)base.Increment; set => base.Increment = value; }
         public DevComponents.DotNetBar.ElementStyle BackgroundStyle { get; } = new DevComponents.DotNetBar.ElementStyle();
         public DevComponents.DotNetBar.InputButtonSettings ButtonFreeText { get; } = new DevComponents.DotNetBar.InputButtonSettings();

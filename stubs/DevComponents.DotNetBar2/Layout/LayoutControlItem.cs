@@ -10,13 +10,12 @@ namespace DevComponents.DotNetBar.Layout
         private Label _label;
 
         public Control Control { get; set; }
-        public bool TextVisible { get; set; } = true;
 
         internal Label GetLabel()
         {
             if (_label == null) _label = new Label { AutoSize = false, TextAlign = ContentAlignment.MiddleLeft };
             _label.Text = Text;
-            _label.Visible = TextVisible && !string.IsNullOrEmpty(Text);
+            _label.Visible = !string.IsNullOrEmpty(Text);
             return _label;
         }
 

@@ -17,7 +17,7 @@ namespace DevComponents.DotNetBar.Layout
                 if (!i.Visible) continue;
                 int w = i.WidthType == eLayoutSizeType.Percent ? bounds.Width * i.Width / 100 : i.Width;
                 w = Math.Max(w, i.MinSize.Width);
-                int h = i.HeightType == eLayoutSizeType.Percent ? bounds.Height * i.Height / 100 : i.Height;
+                int h = i.Height;
                 h = Math.Max(h, i.MinSize.Height);
                 if (x > bounds.X && x + w > bounds.Right + 1)
                 {

@@ -13,7 +13,6 @@ namespace DevComponents.DotNetBar.Layout
         public int Width { get; set; } = 100;
         public int Height { get; set; } = 24;
         public eLayoutSizeType WidthType { get; set; }
-        public eLayoutSizeType HeightType { get; set; }
         public Size MinSize { get; set; }
         public bool Visible { get; set; } = true;
         public eLayoutPosition TextPosition { get; set; }

@@ -6,8 +6,5 @@ namespace DevComponents.DotNetBar.Metro
 {
     public class MetroForm : Form
     {
-        public bool RenderFormIcon { get; set; } = true;
-        public bool RenderFormText { get; set; } = true;
-        public bool CloseBoxVisible { get => ControlBox; set => ControlBox = value; }
     }
 }
