@@ -48,6 +48,8 @@ public interface IProjectObject : INotifyPropertyChanged
 
     IProjectObject GetWorksheetProjectControl();
 
+    DevComponents.DotNetBar.RibbonBar[] GetRibbonBar();
+
     void RaiseAddObjectToProjectEvent();
 
     bool CloseWorksheet();

@@ -30,6 +30,10 @@ Public Interface IProjectFactory
 
     Function GetProjectTreeSorter() As IComparer
 
+    Function GetRootNodeIdForProjectObject(objectType As Type) As String
+
+    Sub UpgradeProjectFromV1toV2(aProject As Project)
+
 
 End Interface
 

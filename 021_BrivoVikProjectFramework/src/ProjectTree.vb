@@ -1029,6 +1029,11 @@ Public Class ProjectTree
 		RecursiveSaveAll(MainTree.Nodes)
 	End Sub
 
+	Public Sub LoadAll()
+		'Open all from main to the last node
+		RecursiveOpenAll(MainTree.Nodes, New List(Of IProjectObject))
+	End Sub
+
 	Public Sub SaveAllModified()
 
 		'Save all from main to the last node
@@ -1343,7 +1348,7 @@ Public Class ProjectTree
 		Dim batlePlan As String = ""
 		Dim newLongName As String = batlePlan
 		'full code to get foldername
-		Dim splittedPath As String() = sourceSystemPath.Split("\", StringSplitOptions.None) ' String split
+		Dim splittedPath As String() = sourceSystemPath.Split(New String() {"\"}, StringSplitOptions.None) ' String split
 
 		If splittedPath IsNot Nothing AndAlso splittedPath.Count > 0 Then
 			batlePlan = splittedPath(splittedPath.Count - 1)

@@ -73,11 +73,11 @@ Implements IComparer
                     AndAlso myAdvNodeY.Parent.Tag IsNot Nothing _
                     AndAlso TypeOf myAdvNodeY.Parent.Tag Is ProjectTreeFolder) Then
                     Select Case CType(myAdvNodeX.Parent.Tag, ProjectTreeFolder).ChildrenSortMode
-                        Case ProjectFolderChildSortMode.alphabetic : Return String.Compare(myAdvNodeX.Text, myAdvNodeY.Text)
+                        Case ProjectFolderChildSortMode.Alphabetical : Return String.Compare(myAdvNodeX.Text, myAdvNodeY.Text)
                         ' Numbers compare by value, so "2" comes before "10", whereas alphabetic
                         ' order puts "10" first. A parseable text sorts before an unparseable one.
                         ' TryParse uses the current culture.
-                        Case ProjectFolderChildSortMode.numeric
+                        Case ProjectFolderChildSortMode.Numerical
                             Dim myDoubleX As Double
                             Dim myDoubleY As Double
                             If Double.TryParse(myAdvNodeX.Text, myDoubleX) Then
