@@ -153,7 +153,7 @@ Public MustInherit Class AbstractBaseAverge(Of IdType)
     ''' <summary>
     ''' use this to register our request and know which statement result is for us
     ''' </summary>
-    Public ReadOnly Property TransactionIDList As List(Of Guid)
+    Public ReadOnly Property TransactionIDList As List(Of Guid) Implements ISelectStatementReceiver.TransactionIDList
         Get
             ' Returns the live list, not a copy, so added IDs persist.
             Return myTransactionIDList
@@ -168,7 +168,7 @@ Public MustInherit Class AbstractBaseAverge(Of IdType)
     ''' <summary>
     ''' Drops any pending reload and the items held for it.
     ''' </summary>
-    Public Sub HandleRecipientDeregistration()
+    Public Sub HandleRecipientDeregistration() Implements ISelectStatementReceiver.HandleRecipientDeregistration
 
         myWaitingForDatabase = False
         myDatabaseHoldingList.Clear()
@@ -195,7 +195,7 @@ Public MustInherit Class AbstractBaseAverge(Of IdType)
         myDatabaseHoldingList.Clear()
     End Sub
 
-    Public ReadOnly Property ClientID As Guid
+    Public ReadOnly Property ClientID As Guid Implements ISelectStatementReceiver.ClientID
         Get
             Return myClientID
         End Get

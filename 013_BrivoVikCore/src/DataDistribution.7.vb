@@ -180,7 +180,7 @@ Partial Public Class DataDistribution
         RefreshAllUIControls()
         EndCommunication()
 
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Database recover completed.  Please reconnect without clearing the scoreboard.", True, eMessageStyleToShowToUser.MessageBox))
+        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Database recover completed.  Please reconnect without clearing the scoreboard.", True, eMessageStyleToShowToUser.ShowMessageBox))
         ' Recovery mode is cleared only after the finished event is raised, and processing
         ' restarts after that.
         myRecoveryMode = False
@@ -272,7 +272,7 @@ Partial Public Class DataDistribution
 
     Private Sub RunReplayBGWorkerFinished(sender As Object, e As RunWorkerCompletedEventArgs)
         'raise a worker completed event to tell everyone that we are done and they can do any cleanup work
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.MessageBox, False))
+        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.ShowMessageBox, False))
 
         StartScoreboardMessageProcessingTimer()
         myDatabaseInterface.StartTimer()

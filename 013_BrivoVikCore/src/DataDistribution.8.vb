@@ -476,7 +476,7 @@ Partial Public Class DataDistribution
 
             logger.Error(e.Error, "{1487C741-C611-486A-92E3-F2DF0503452E}", "Exception thrown during import.")
 
-            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("The import has not completed successfully for unknown reasons.  Please contact support to report the issue if this keeps happening.", False, eMessageStyleToShowToUser.MessageBox))
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("The import has not completed successfully for unknown reasons.  Please contact support to report the issue if this keeps happening.", False, eMessageStyleToShowToUser.ShowMessageBox))
 
         ElseIf e.Result IsNot Nothing AndAlso TypeOf e.Result Is DataImportResult Then
 
@@ -501,11 +501,11 @@ Partial Public Class DataDistribution
                     Next
 
                 End If
-                RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs(aStringBuilder.ToString, False, eMessageStyleToShowToUser.MessageBox))
+                RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs(aStringBuilder.ToString, False, eMessageStyleToShowToUser.ShowMessageBox))
 
             Else
 
-                RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Data import completed.", True, eMessageStyleToShowToUser.MessageBox))
+                RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Data import completed.", True, eMessageStyleToShowToUser.ShowMessageBox))
 
             End If
 
@@ -513,7 +513,7 @@ Partial Public Class DataDistribution
 
             ' Reached when DoWork left no DataImportResult, which covers a run that finished every
             ' group.
-            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Data import completed.", True, eMessageStyleToShowToUser.MessageBox))
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Data import completed.", True, eMessageStyleToShowToUser.ShowMessageBox))
 
         End If
 
@@ -585,7 +585,7 @@ Partial Public Class DataDistribution
         StartScoreboardMessageProcessingTimer()
         Me.myDatabaseInterface.StartTimer()
 
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Entry list import completed.", True, eMessageStyleToShowToUser.MessageBox))
+        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Entry list import completed.", True, eMessageStyleToShowToUser.ShowMessageBox))
 
     End Sub
 

@@ -1,4 +1,5 @@
 Imports BrivoVik.Core.Definitions
+Imports BrivoVik.Core.Definitions.Enums
 
 
 Public Class DrivingTimeCalculationSettingsContainer
