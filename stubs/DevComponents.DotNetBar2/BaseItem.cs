@@ -58,17 +58,6 @@ namespace DevComponents.DotNetBar
         public SubItemsCollection SubItems { get; }
         public BaseItem Parent { get; internal set; }
 
-        /// <summary>The control that shows this item (the bar, container or form it stands in).</summary>
-        public Control ContainerControl
-        {
-            get
-            {
-                Control c = _view?.Parent;
-                while (c != null && c is ItemPanel) c = c.Parent;
-                return c;
-            }
-        }
-
         public virtual string Text
         {
             get => _text;
@@ -103,10 +92,6 @@ namespace DevComponents.DotNetBar
             get => _tooltip;
             set { _tooltip = value ?? ""; }
         }
-
-        public bool Displayed => _view != null && _view.Visible && _view.IsHandleCreated;
-
-        public Rectangle Bounds => _view == null ? Rectangle.Empty : _view.Bounds;
 
 
         /// <summary>The control this item shows itself as; made on first use.</summary>
@@ -155,8 +140,6 @@ namespace DevComponents.DotNetBar
 
         public void Invalidate() => _view?.Invalidate();
 
-
-        public void Focus() => _view?.Focus();
 
         public override string ToString() => string.IsNullOrEmpty(Name) ? Text : Name;
 
