@@ -111,7 +111,7 @@ namespace DevComponents.DotNetBar
             ShowSelected();
         }
 
-        private BaseItem _shown;
+        private DockContainerItem _shown;
 
         private void ShowSelected()
         {
@@ -134,7 +134,7 @@ namespace DevComponents.DotNetBar
             item?.Control?.BringToFront();
             if (!ReferenceEquals(_shown, item))
             {
-                BaseItem old = _shown;
+                DockContainerItem old = _shown;
                 _shown = item;
                 var e = new DockTabChangeEventArgs(old, item);
                 DockTabChange?.Invoke(this, e);

@@ -5,14 +5,14 @@ namespace DevComponents.DotNetBar
 {
     public class DockTabChangeEventArgs : EventArgs
     {
-        public DockTabChangeEventArgs(BaseItem oldTab, BaseItem newTab)
+        public DockTabChangeEventArgs(DockContainerItem oldTab, DockContainerItem newTab)
         {
             OldTab = oldTab;
             NewTab = newTab;
         }
 
-        public BaseItem OldTab { get; }
-        public BaseItem NewTab { get; }
+        public DockContainerItem OldTab { get; }
+        public DockContainerItem NewTab { get; }
         public bool Cancel { get; set; }
     }
 }

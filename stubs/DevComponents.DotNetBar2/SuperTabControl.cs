@@ -57,6 +57,7 @@ namespace DevComponents.DotNetBar
                 foreach (BaseItem i in Tabs)
                 {
                     var t = new TabItem { Text = i.Text, Name = i.Name, AttachedItem = i, Visible = i.Visible };
+                    if (i is SuperTabItem st) t.ColorTable = st.TabColor;
                     _strip.Tabs.Add(t);
                     if (ReferenceEquals(i, selected)) toSelect = t;
                     i.TextChanged -= OnTabTextChanged;

@@ -11,6 +11,7 @@ namespace DevComponents.DotNetBar
         public Image Image { get; set; }
         public eTabItemColor PredefinedColor { get; set; }
         public bool CloseButtonVisible { get; set; }
+        public Rendering.SuperTabItemColorTable TabColor { get; } = new Rendering.SuperTabItemColorTable();
 
         /// <summary>Whether this tab is the selected one of its control.</summary>
         public bool IsSelected => AttachedControl?.Parent is SuperTabControl c && ReferenceEquals(c.SelectedTab, this);

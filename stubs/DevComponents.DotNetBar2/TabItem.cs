@@ -35,6 +35,12 @@ namespace DevComponents.DotNetBar
 
         public Rectangle DisplayRectangle { get; internal set; }
 
+        /// <summary>Colours of a SuperTabItem's tab, where the tab stands for one.</summary>
+        internal Rendering.SuperTabItemColorTable ColorTable { get; set; }
+
+        /// <summary>Where the tab's close mark is drawn (empty where the strip shows none).</summary>
+        public Rectangle CloseButtonBounds { get; internal set; }
+
         public string Text
         {
             get => _text;

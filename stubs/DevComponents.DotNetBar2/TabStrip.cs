@@ -60,10 +60,11 @@ namespace DevComponents.DotNetBar
             int x = 2;
             foreach (TabItem t in Tabs)
             {
-                if (!t.Visible) { t.DisplayRectangle = Rectangle.Empty; continue; }
+                if (!t.Visible) { t.DisplayRectangle = Rectangle.Empty; t.CloseButtonBounds = Rectangle.Empty; continue; }
                 Font f = ReferenceEquals(t, _selected) && SelectedTabFont != null ? SelectedTabFont : Font;
                 int w = TextRenderer.MeasureText(g, t.Text, f).Width + 12 + (CloseButtonOnTabsVisible ? CloseSize + 4 : 0);
                 t.DisplayRectangle = new Rectangle(x, 2, w, Height - 2);
+                t.CloseButtonBounds = CloseButtonOnTabsVisible ? CloseRect(t) : Rectangle.Empty;
                 x += w + 1;
             }
         }
@@ -88,7 +89,13 @@ namespace DevComponents.DotNetBar
                 bool sel = ReferenceEquals(t, _selected);
                 Rectangle r = t.DisplayRectangle;
                 e.Graphics.FillRectangle(sel ? SystemBrushes.Window : SystemBrushes.Control, r);
-                e.Graphics.DrawRectangle(SystemPens.ControlDark, r.X, r.Y, r.Width - 1, r.Height - 1);
+                Color border = SystemColors.ControlDark;
+                if (t.ColorTable != null)
+                {
+                    Color c = (sel ? t.ColorTable.Default.Selected : t.ColorTable.Default.Normal).OuterBorder;
+                    if (!c.IsEmpty) border = c;
+                }
+                using (var pen = new Pen(border)) e.Graphics.DrawRectangle(pen, r.X, r.Y, r.Width - 1, r.Height - 1);
                 Font f = sel && SelectedTabFont != null ? SelectedTabFont : Font;
                 var tr = new Rectangle(r.X + 6, r.Y, r.Width - 12 - (CloseButtonOnTabsVisible ? CloseSize + 4 : 0), r.Height);
                 TextRenderer.DrawText(e.Graphics, t.Text, f, tr, ForeColor, TextFormatFlags.VerticalCenter | TextFormatFlags.Left);
