@@ -51,7 +51,7 @@ namespace BrivoVik.CalvaLor
 
         private DataGridView _carStatsGrid;
 
-        private TabControl _carLapsTabs;
+        private System.Windows.Forms.TabControl _carLapsTabs;
 
         private readonly Guid _controlID = Guid.NewGuid();
 
@@ -362,7 +362,7 @@ namespace BrivoVik.CalvaLor
             _carPitsGrid.Columns.Add(_carPitsDriverChangedColumn);
             // The compounds for this row are painted in a 26-pixel strip at the right edge of this
             // cell.
-            _carPitsTyreTimeColumn = new DataGridViewTextBoxColumn { DataPropertyName = "TyreTime", HeaderText = "Gomme", FillWeight = 60.0f, DefaultCellStyle = new DataGridViewCellStyle { Format = "F1", Padding = new Padding(26, 1, 1, 1) } };
+            _carPitsTyreTimeColumn = new DataGridViewTextBoxColumn { DataPropertyName = "TyreTime", HeaderText = "Gomme", FillWeight = 60.0f, DefaultCellStyle = new DataGridViewCellStyle { Format = "F1", Padding = new System.Windows.Forms.Padding(26, 1, 1, 1) } };
             _carPitsGrid.Columns.Add(_carPitsTyreTimeColumn);
             _carPitsGrid.CellPainting += CarPitsGrid_CellPainting;
             _carPitsGrid.CellFormatting += CarPitsGrid_CellFormatting;
@@ -407,7 +407,7 @@ namespace BrivoVik.CalvaLor
             });
             TabPage tabStats = new TabPage("Stats");
             tabStats.Controls.Add(_carStatsGrid);
-            _carLapsTabs = new TabControl
+            _carLapsTabs = new System.Windows.Forms.TabControl
             {
                 Dock = DockStyle.Fill
             };

@@ -462,7 +462,7 @@ namespace BrivoVik.CalvaLor
 			_grid.ColumnHeadersBorderStyle = DataGridViewHeaderBorderStyle.None;
 			_grid.DefaultCellStyle.SelectionBackColor = Color.FromArgb(45, 55, 72);
 			_grid.DefaultCellStyle.SelectionForeColor = Color.White;
-			_grid.DefaultCellStyle.Padding = new Padding(1);
+			_grid.DefaultCellStyle.Padding = new System.Windows.Forms.Padding(1);
 			_grid.RowTemplate.Height = 26;
 
 			_posColumn = new DataGridViewTextBoxColumn { DataPropertyName = "Position", HeaderText = "Pos", FillWeight = 40F };
@@ -489,7 +489,7 @@ namespace BrivoVik.CalvaLor
 			_grid.Columns.Add(lastPitTimeColumn);
 			// The left padding keeps the number clear of the symbol that PaintTyreTimeCell draws
 			// at the left of the cell.
-			_tyreTimeColumn = new DataGridViewTextBoxColumn { DataPropertyName = "TyreTime", HeaderText = "Tyre Time", FillWeight = 60F, DefaultCellStyle = new DataGridViewCellStyle { Format = "F1", Padding = new Padding(26, 1, 1, 1) } };
+			_tyreTimeColumn = new DataGridViewTextBoxColumn { DataPropertyName = "TyreTime", HeaderText = "Tyre Time", FillWeight = 60F, DefaultCellStyle = new DataGridViewCellStyle { Format = "F1", Padding = new System.Windows.Forms.Padding(26, 1, 1, 1) } };
 			_grid.Columns.Add(_tyreTimeColumn);
 			// CALVALOR: four mini coloured circles (Soft white, Medium yellow, Hard red, Wet blue)
 			_pitCompoundColumn = new DataGridViewTextBoxColumn { DataPropertyName = "PitCompounds", HeaderText = "Mescole", FillWeight = 40F };

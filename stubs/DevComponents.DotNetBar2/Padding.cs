@@ -1,10 +1,8 @@
 // Stand-in for DevComponents.DotNetBar.Padding (DevComponents DotNetBar): four distances (left, right, top, bottom), turned into a
-// Windows Forms Padding where one is expected. It is internal and shown only to the program (BrivoVikDesktop), whose designer
-// names it; the C# parts that import DevComponents.DotNetBar next to System.Windows.Forms mean the Windows Forms Padding by
-// "Padding", which a public type of this name would make ambiguous.
+// Windows Forms Padding where one is expected.
 namespace DevComponents.DotNetBar
 {
-    internal class Padding
+    public class Padding
     {
         public Padding(int left, int right, int top, int bottom)
         {

@@ -1,7 +1,5 @@
 // Stand-in for DevComponents.DotNetBar.TabControl (DevComponents DotNetBar): a TabStrip above the control of the selected tab
-// (its AttachedControl, filling the rest). It is internal and shown only to the strategy part (BrivoVikStrategySimulation),
-// whose designer names it; C# parts that import DevComponents.DotNetBar next to System.Windows.Forms mean the Windows Forms
-// TabControl by "TabControl", which a public type of this name would make ambiguous.
+// (its AttachedControl, filling the rest).
 using System;
 using System.ComponentModel;
 using System.Drawing;
@@ -9,7 +7,7 @@ using System.Windows.Forms;
 
 namespace DevComponents.DotNetBar
 {
-    internal class TabControl : ContainerControl, ISupportInitialize
+    public class TabControl : ContainerControl, ISupportInitialize
     {
         private readonly TabStrip _strip = new TabStrip { Dock = DockStyle.Top };
 

@@ -616,7 +616,7 @@ partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksheetCont
             Dock = DockStyle.Fill,
             ForeColor = Color.White,
             Font = new Font("Microsoft Sans Serif", 10),
-            Margin = new Padding(0),
+            Margin = new System.Windows.Forms.Padding(0),
             ReferenceText = "",
             TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         };

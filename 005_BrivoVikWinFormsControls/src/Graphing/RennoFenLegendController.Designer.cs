@@ -81,7 +81,7 @@ namespace BrivoVik.WinFormsControls.Graphing
             rib_Legend.Items.AddRange(new DevComponents.DotNetBar.BaseItem[] { ItemContainer16, ItemContainer20, itemContainer1 });
             rib_Legend.LicenseKey = "F962CEC7-CD8F-4911-A9E9-CAB39962FC1F";
             rib_Legend.Location = new System.Drawing.Point(18, 16);
-            rib_Legend.Margin = new Padding(4, 3, 4, 3);
+            rib_Legend.Margin = new System.Windows.Forms.Padding(4, 3, 4, 3);
             rib_Legend.Name = "rib_Legend";
             rib_Legend.Size = new System.Drawing.Size(608, 113);
             rib_Legend.Style = DevComponents.DotNetBar.eDotNetBarStyle.Office2007;
@@ -471,7 +471,7 @@ namespace BrivoVik.WinFormsControls.Graphing
             AutoScaleDimensions = new System.Drawing.SizeF(7F, 15F);
             AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             Controls.Add(rib_Legend);
-            Margin = new Padding(4, 3, 4, 3);
+            Margin = new System.Windows.Forms.Padding(4, 3, 4, 3);
             Name = "RennoFenLegendController";
             Size = new System.Drawing.Size(680, 142);
             ResumeLayout(false);

@@ -782,7 +782,7 @@ namespace BrivoVik.WinFormsControls.Push2Pass
             this.BackColor = Color.LightGray;
             this.Controls.Add(this.RibbonBar2);
             this.DoubleBuffered = true;
-            this.Margin = new Padding(0);
+            this.Margin = new System.Windows.Forms.Padding(0);
             this.Name = "Push2PassDashboardControl";
             this.Size = new Size(793, 360);
             this.ResumeLayout(false);
