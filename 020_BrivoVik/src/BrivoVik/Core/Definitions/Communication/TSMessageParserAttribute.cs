@@ -24,11 +24,11 @@ namespace BrivoVik.Core.Definitions.Communication
         /// Guid.Parse throws FormatException on a malformed id. Attribute constructors run when
         /// reflection reads them, so a bad id fails at lookup, not at compile time.
         /// </summary>
-        public TSMessageParserAttribute(string anID, string aName, string aVersion)
+        public TSMessageParserAttribute(string sId, string sTypeName, string sMessageVersion)
         {
-            this.ID = Guid.Parse(anID);
-            this.Name = aName;
-            this.Version = aVersion;
+            this.ID = Guid.Parse(sId);
+            this.Name = sTypeName;
+            this.Version = sMessageVersion;
         }
 
         public TSMessageParserAttribute(string anID, string aName, string aVersion, bool anHTMLRequiresRefresh)
