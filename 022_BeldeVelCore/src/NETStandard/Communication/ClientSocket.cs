@@ -93,7 +93,6 @@ public class ClientSocket : IClientSocket
             myErrorCount++;
             myErrorPending = true;
             myErrorMessage = aMessage ?? "";
-            myWakeUp.Set();
             CloseConnection();
         }
     }
