@@ -1,5 +1,4 @@
 using BeldeVel.ProjectFramework.Definitions;
-using BrivoVik.DAL.API;
 using System;
 
 namespace BrivoVik.Desktop.Definitions.PlugInFramework

@@ -1,7 +1,6 @@
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.DAL;
-using BrivoVik.DAL.API;
 using BrivoVik.DAL.Entities;
 using BrivoVik.Desktop.Definitions.Worksheet;
 using BeldeVel.ProjectFramework.Definitions;

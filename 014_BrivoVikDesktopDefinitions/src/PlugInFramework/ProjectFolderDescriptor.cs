@@ -14,7 +14,7 @@ namespace BrivoVik.Desktop.Definitions.PlugInFramework
         public string ParentId { get; }
         public ProjectFolderChildSortMode ChildSortMode { get; }
 
-        public ProjectFolderDescriptor(String aName, String anId, String aParentId, ProjectFolderChildSortMode aChildSortMode)
+        public ProjectFolderDescriptor(String aName, String anId, String aParentId, ProjectFolderChildSortMode aChildSortMode = ProjectFolderChildSortMode.Alphabetical)
         {
             Name = aName;
             Id = anId;

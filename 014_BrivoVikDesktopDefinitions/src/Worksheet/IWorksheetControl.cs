@@ -41,6 +41,8 @@ namespace BrivoVik.Desktop.Definitions.Worksheet
 
         MibeRio[] GetRibbonBars();
 
+        DevComponents.DotNetBar.RibbonBar[] GetRibbonBar();
+
         Icon WorksheetIcon { get; }
 
         Control WorksheetControl { get; }
