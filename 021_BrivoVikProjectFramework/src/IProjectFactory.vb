@@ -34,6 +34,12 @@ Public Interface IProjectFactory
 
     Sub UpgradeProjectFromV1toV2(aProject As Project)
 
+    Sub AddIWorksheetControlManager(aWorksheetControlManager As BrivoVik.Desktop.Definitions.PlugInFramework.IWorksheetControlManager)
+
+    Function GetNewWorksheetControl(objectType As Type) As BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
+
+    Function GetWorksheetControlForProjectObject(aProjectObject As IProjectObject) As BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
+
 
 End Interface
 

@@ -64,4 +64,15 @@ Public Class TestProjectFactory
     Public Sub UpgradeProjectFromV1toV2(aProject As Project) Implements IProjectFactory.UpgradeProjectFromV1toV2
     End Sub
 
+    Public Sub AddIWorksheetControlManager(aWorksheetControlManager As BrivoVik.Desktop.Definitions.PlugInFramework.IWorksheetControlManager) Implements IProjectFactory.AddIWorksheetControlManager
+    End Sub
+
+    Public Function GetNewWorksheetControl(objectType As Type) As BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl Implements IProjectFactory.GetNewWorksheetControl
+        Return Nothing
+    End Function
+
+    Public Function GetWorksheetControlForProjectObject(aProjectObject As IProjectObject) As BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl Implements IProjectFactory.GetWorksheetControlForProjectObject
+        Return Nothing
+    End Function
+
 End Class
