@@ -1,11 +1,10 @@
 using System.Globalization;
 using System.Text;
 using System.Text.Json;
-using BeldeVel.Core.Logging;
+using BeldeVel.Core.NETStandard.Logging;
 using BeldeVel.Core.NETStandard.Helpers;
 using BrivoVik.Core.Definitions.Communication;
 using BrivoVik.Core.Definitions.Communication.Implementation.Messages;
-using BrivoVik.Core.Definitions.Communication.Implementation.Messages.HubMessages;
 using BrivoVik.Core.Definitions.Communication.Messages;
 using BrivoVik.Core.Definitions.DataContainers;
 using BrivoVik.Core.Definitions.Enums;
@@ -21,9 +20,9 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
     /// clock, lap and sector state carry across calls, so lines must arrive in feed order.
     /// </summary>
     [TSMessageParser(
-        sId: "{538575A5-C35B-498F-A6FD-D0EE84413D51}",
-        sTypeName: "F2/F3 Signalr",
-        sMessageVersion: "1.0.0"
+        anID: "{538575A5-C35B-498F-A6FD-D0EE84413D51}",
+        aName: "F2/F3 Signalr",
+        aVersion: "1.0.0"
     )]
     public class F2F3SignalrMessageProcessor : ISignalrMessageParser, IMessageParser, IDatabaseReplayTSMessageParser, IReplayTSMessageParser, ITextReplayTSMessageParser, IChromeCDPMessageParser
     {
@@ -327,11 +326,11 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 }
                 
                 HeartbeatMessage heartbeatMessage = new HeartbeatMessage(
-                    trackstatus: eTrackStatus.Unknown,
-                    longlapnumber: -1,
-                    timeremaining: thisTimeRemaining,
-                    timestamp: _sessionTime,
-                    timeofday: _timeOfDay
+                    eTrackStatus.Unknown,
+                    -1,
+                    thisTimeRemaining,
+                    _sessionTime,
+                    _timeOfDay
                 );
                 messages.Add(item: heartbeatMessage);
             }
@@ -367,11 +366,11 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 // One heartbeat is sent per flag entry, in array order, with the last known clock
                 // values.
                 HeartbeatMessage heartbeatMessage = new HeartbeatMessage(
-                    trackstatus: trackStatus,
-                    longlapnumber: -1,
-                    timeremaining: _previousTimeRemaining,
-                    timestamp: _sessionTime,
-                    timeofday: _timeOfDay
+                    trackStatus,
+                    -1,
+                    _previousTimeRemaining,
+                    _sessionTime,
+                    _timeOfDay
                 );
                 messages.Add(item: heartbeatMessage);
             }
@@ -486,11 +485,11 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                     if (trackStatus != eTrackStatus.YellowFlag) // Only emit if it's not the default
                     {
                         HeartbeatMessage heartbeatMessage = new HeartbeatMessage(
-                            trackstatus: trackStatus,
-                            longlapnumber: -1,
-                            timeremaining: _previousTimeRemaining,
-                            timestamp: _sessionTime,
-                            timeofday: _timeOfDay
+                            trackStatus,
+                            -1,
+                            _previousTimeRemaining,
+                            _sessionTime,
+                            _timeOfDay
                         );
                         messages.Add(item: heartbeatMessage);
                     }
@@ -498,9 +497,9 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             }
 
             GeneralRaceControlMessage raceControlMessage = new GeneralRaceControlMessage(
-                messagetext: msgText,
-                timeofday: _sessionTime,
-                sessiontime: messageTimeOfDaySeconds
+                msgText,
+                _sessionTime,
+                messageTimeOfDaySeconds
             );
             messages.Add(item: raceControlMessage);
 
@@ -576,12 +575,12 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             if (!isNext)
             {
                 yield return new TrackLimitsWarningMessage(
-                    carId: carId,
-                    eventsessiontime: eventSessionTime,
-                    timeofday: timeOfDaySeconds,
-                    location: turn,
-                    eventType: "TLW",
-                    comments: string.Empty);
+                    carId,
+                    eventSessionTime,
+                    timeOfDaySeconds,
+                    turn,
+                    "TLW",
+                    string.Empty);
             }
 
             // The date part is the date at which this runs, not the event date. MinValue is used
@@ -591,10 +590,10 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 : DateTime.MinValue;
 
             yield return new DeletedLapMessage(
-                carId: carId,
-                lapNumber: lapNumber,
-                timeOfDay: timeOfDayDateTime,
-                eventSessionTime: eventSessionTime);
+                carId,
+                lapNumber,
+                timeOfDayDateTime,
+                eventSessionTime);
         }
 
         private List<BaseTimingMessage> HandleTyreTypesUpdate(string json)
@@ -675,15 +674,15 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                         continue;
 
                     messages.Add(item: new WeatherTSMessage(
-                        timestamp: _sessionTime,
-                        timeOfDaySeconds: epochTime,
-                        windspeed: TryParseDoubleProperty(element: element, propertyName: "WindSpeed"),
-                        winddirection: TryParseDoubleProperty(element: element, propertyName: "WindDirection"),
-                        airtemp: TryParseDoubleProperty(element: element, propertyName: "AirTemp"),
-                        airpressure: TryParseDoubleProperty(element: element, propertyName: "Pressure") / 10,
-                        humidity: TryParseDoubleProperty(element: element, propertyName: "Humidity"),
-                        tracktemp: TryParseDoubleProperty(element: element, propertyName: "TrackTemp"),
-                        tracketemps: null
+                        _sessionTime,
+                        epochTime,
+                        TryParseDoubleProperty(element: element, propertyName: "WindSpeed"),
+                        TryParseDoubleProperty(element: element, propertyName: "WindDirection"),
+                        TryParseDoubleProperty(element: element, propertyName: "AirTemp"),
+                        TryParseDoubleProperty(element: element, propertyName: "Pressure") / 10,
+                        TryParseDoubleProperty(element: element, propertyName: "Humidity"),
+                        TryParseDoubleProperty(element: element, propertyName: "TrackTemp"),
+                        null
                     ));
                 }
             }
@@ -795,28 +794,28 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             string tla = line.Driver?.TLA ?? "";
 
             driver = new FOMDriver(
-                carID: carNumber,
-                series: _serie,
-                driverBroadcastName: broadcastName,
-                surname: surname,
-                tla: tla
+                carNumber,
+                _serie,
+                broadcastName,
+                surname,
+                tla
             );
 
             // This is sent for every new driver, so the class message repeats once per car.
-            messages.Add(item: new ClassInformationMessage(classificationname: _serie, classificationid: _serie));
+            messages.Add(item: new ClassInformationMessage(_serie, _serie));
             messages.Add(item: new CompetitorMessage(
-                competitorNumber: carNumber,
-                competitorid: carNumber,
-                teamid: 1,
-                manufacturerid: 10,
-                classificationid: _serie,
-                countryOfOrigin: "Unknown",
-                vehicleName: _serie));
+                carNumber,
+                carNumber,
+                1,
+                10,
+                _serie,
+                "Unknown",
+                _serie));
             messages.Add(item: new DriverMessage(
-                driverID: "",
-                driverName: driver.DriverBroadcastName,
-                driverNumber: carNumber,
-                isStartDriver: true));
+                "",
+                driver.DriverBroadcastName,
+                carNumber,
+                true));
 
             // Send the starting tyre if it is known for this car
             if (_startingTyresByCar.TryGetValue(key: carNumber, value: out string startingCompound))
@@ -832,9 +831,9 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
         private void SendTyreMessage(string carNumber, string compound, List<BaseTimingMessage> messages)
         {
             // The same compound fills all four slots.
-            StintTyre tyre = new StintTyre(name: compound, code: compound, supportsWetConditions: true);
-            StintTyreSet curTyreSet = new StintTyreSet(new_tyre: tyre, worn_tyre: tyre, spare_tyre: tyre, unknown_tyre: tyre);
-            StintTyresMessage stintTyresMessage = new StintTyresMessage(competitornumber: carNumber, curstinttyres: curTyreSet);
+            StintTyre tyre = new StintTyre(compound, compound, true);
+            StintTyreSet curTyreSet = new StintTyreSet(tyre, tyre, tyre, tyre);
+            StintTyresMessage stintTyresMessage = new StintTyresMessage(carNumber, curTyreSet);
             messages.Add(item: stintTyresMessage);
         }
 
@@ -848,9 +847,9 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             if (!driver.InPit && newInPit && _sessionStarted)
             {
                 messages.Add(item: new PitInMessage(
-                    carId: driver.CarID,
-                    sessionSeconds: _sessionTime,
-                    sessionNanos: -1));
+                    driver.CarID,
+                    _sessionTime,
+                    -1));
 
                 // Send a crossing for the SF line if configured
                 if (_sFAtPitIn)
@@ -873,22 +872,22 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                     if (numberOfLaps > 0)
                     {
                         messages.Add(item: new LaptimeResultsUpdateMessage(
-                            competitornumber: driver.CarID,
-                            numberOfLaps: numberOfLaps + 1,
-                            bestLapTime: -1,
-                            qualifyingtime: -1,
-                            longestlapnumber: -1,
-                            sessiontime: _sessionTime));
+                            driver.CarID,
+                            numberOfLaps + 1,
+                            -1,
+                            -1,
+                            -1,
+                            _sessionTime));
                     }
                 }
             }
             else if (driver.InPit && newPitOut && _sessionStarted)
             {
                 messages.Add(item: new PitOutMessage(
-                    carId: driver.CarID,
-                    sessionSeconds: _sessionTime,
-                    sessionTimeNanos: -1,
-                    timeOfDay: -1));
+                    driver.CarID,
+                    _sessionTime,
+                    -1,
+                    -1));
 
                 // Only with exactly two compounds is the new tyre known, so the pit stop flips to
                 // the other one. For example, with "Soft;Hard" a car on Soft becomes Hard. If the
@@ -981,21 +980,21 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 });
                 
                 var heartbeat = new HeartbeatMessage(
-                        trackstatus: eTrackStatus.Unknown,
-                        longlapnumber: -1,
-                        timeremaining: _previousTimeRemaining,
-                        timestamp: sessionTime,
-                        timeofday: GetTimeOfDay(sessionTime: sessionTime)
+                        eTrackStatus.Unknown,
+                        -1,
+                        _previousTimeRemaining,
+                        sessionTime,
+                        GetTimeOfDay(sessionTime: sessionTime)
                     );
                     messages.Add(item: heartbeat);
 
                 messages.Add(item: new LaptimeResultsUpdateMessage(
-                    competitornumber: carNumber,
-                    numberOfLaps: numberOfLaps,
-                    bestLapTime: -1,
-                    qualifyingtime: -1,
-                    longestlapnumber: -1,
-                    sessiontime: sessionTime));
+                    carNumber,
+                    numberOfLaps,
+                    -1,
+                    -1,
+                    -1,
+                    sessionTime));
 
                 _lastLapSent[key: carNumber] = numberOfLaps;
             }
@@ -1063,12 +1062,12 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 if (_sFAtPitIn && sector.Id == 1 && newLap > 0)
                 {
                     messages.Add(item: new LaptimeResultsUpdateMessage(
-                        competitornumber: driver.CarID,
-                        numberOfLaps: newLap,
-                        bestLapTime: -1,
-                        qualifyingtime: -1,
-                        longestlapnumber: -1,
-                        sessiontime: sessionTime));
+                        driver.CarID,
+                        newLap,
+                        -1,
+                        -1,
+                        -1,
+                        sessionTime));
                 }
                 
                 messages.Add(item: new AdvSectorTimeLineCrossing
@@ -1098,13 +1097,13 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             // Use message timestamp for event session time
             DateTime seenTime = DateTimeOffset.FromUnixTimeMilliseconds(milliseconds: (long)(messageTime * 1000)).UtcDateTime;
 
-            messages.Add(item: new EventMessage(ceventname: _eventName, serversenttime: seenTime));
+            messages.Add(item: new EventMessage(_eventName, seenTime));
             messages.Add(item: new SessionInfoMessage(
-                sessionid: sessionName,
-                sessionname: sessionName,
-                sessiontype: isRace ? eSessionType.Race : eSessionType.Practice,
-                messageparser: this,
-                serersenttime: seenTime
+                sessionName,
+                sessionName,
+                isRace ? eSessionType.Race : eSessionType.Practice,
+                this,
+                seenTime
             ));
             messages.Add(item: CreateDefault3SectorTrack());
             
@@ -1117,49 +1116,49 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             
             // Define the 3 sectors
             SectorInfo sector1 = new SectorInfo(
-                lss_type: "S1",
-                timelinesourceid: "3",
-                timelinedestinationid: "1",
-                interPointsDistance: 1000.0,
-                mandatorysplitonpit: false,
-                isfinishline: true);
+                "S1",
+                "3",
+                "1",
+                1000.0,
+                false,
+                true);
             
             SectorInfo sector2 = new SectorInfo(
-                lss_type: "S2",
-                timelinesourceid: "1",
-                timelinedestinationid: "2",
-                interPointsDistance: 1000.0,
-                mandatorysplitonpit: false,
-                isfinishline: false);
+                "S2",
+                "1",
+                "2",
+                1000.0,
+                false,
+                false);
             
             SectorInfo sector3 = new SectorInfo(
-                lss_type: "S3",
-                timelinesourceid: "2",
-                timelinedestinationid: "3",
-                interPointsDistance: 1000.0,
-                mandatorysplitonpit: true,
-                isfinishline: false);
+                "S3",
+                "2",
+                "3",
+                1000.0,
+                true,
+                false);
             
             List<SectorInfo> curSectors = new List<SectorInfo> { sector1, sector2, sector3 };
             List<SectorInfo> speedSectors = new List<SectorInfo>();
             List<SectorInfo> timeLines = new List<SectorInfo>();
 
-            SpeedTrapInfo speed1 = new SpeedTrapInfo(lss_type: "Speed1", timeLineId: 0);
+            SpeedTrapInfo speed1 = new SpeedTrapInfo("Speed1", 0);
             List<SpeedTrapInfo> speedTraps = new List<SpeedTrapInfo>();
             speedTraps.Add(item: speed1); 
             
             // Create the AdvInfo message
             return new AdvTrackInformationMessage(
-                cursectors: curSectors,
-                speedsectors: speedSectors,
-                cptsectors: timeLines,
-                speedtrapsectors: speedTraps,
-                pitchangesectors: new List<SectorInfo>(),
-                trackname: $"Default FOM Track {Guid.NewGuid()}",
-                tracklength: 3000,
-                mandatoryminislots: 3,
-                speedtrapamount: "3",
-                isalgorithmcalculationactive: false
+                curSectors,
+                speedSectors,
+                timeLines,
+                speedTraps,
+                new List<SectorInfo>(),
+                $"Default FOM Track {Guid.NewGuid()}",
+                3000,
+                3,
+                "3",
+                false
             );
         }
 

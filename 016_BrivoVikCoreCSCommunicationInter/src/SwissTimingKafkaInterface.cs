@@ -3,6 +3,7 @@ using BeldeVel.Core.NETStandard.Logging;
 using BrivoVik.Core.Definitions.Communication;
 using GalveZa.Core.Definitions.Communication.Messages;
 using BrivoVik.Core.Definitions.Communication.SwissTimingKafka;
+using KafkaSession = BrivoVik.Core.Definitions.Communication.SwissTimingKafka.Session;
 using BrivoVik.Core.CS.CommunicationInterfaces.MessageParsers;
 using NLog;
 using System;
@@ -573,7 +574,7 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                     }
 
                     // Priority 0: ACTIVE state
-                    if (list.Items.Any(s => s.State == Session.SessionState.Active))
+                    if (list.Items.Any(s => s.State == KafkaSession.SessionState.Active))
                     {
                         bestIndex = i;
                         break; // most recent ACTIVE session list, stop scanning
@@ -607,20 +608,20 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
         /// 1. The last non-deleted session in Scheduled state
         /// Returns null if no session qualifies.
         /// </summary>
-        private static Session? SelectScheduledFallbackSession(List<Session>? items)
+        private static KafkaSession? SelectScheduledFallbackSession(List<KafkaSession>? items)
         {
             if (items == null) return null;
             var now = DateTimeOffset.UtcNow;
 
-            Session? bestPastStart = null;
-            Session? lastScheduled = null;
+            KafkaSession? bestPastStart = null;
+            KafkaSession? lastScheduled = null;
 
             foreach (var session in items)
             {
                 if (session == null || session.IsDelete) continue;
                 if (string.IsNullOrWhiteSpace(session.Id)) continue;
 
-                if (session.State == Session.SessionState.Scheduled)
+                if (session.State == KafkaSession.SessionState.Scheduled)
                     lastScheduled = session;
 
                 if (session.EstimatedStartTime != default
@@ -660,10 +661,10 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                     // 1. Forced session ID if configured
                     // 2. ACTIVE session
                     // 3. If neither exists, use the fallback selection.
-                    Session? session = null;
+                    KafkaSession? session = null;
                     if (!string.IsNullOrWhiteSpace(forcedId))
                         session = sessionList?.Items?.FirstOrDefault(s => string.Equals(s.Id, forcedId, StringComparison.OrdinalIgnoreCase));
-                    session ??= sessionList?.Items?.FirstOrDefault(s => s.State == Session.SessionState.Active);
+                    session ??= sessionList?.Items?.FirstOrDefault(s => s.State == KafkaSession.SessionState.Active);
                     session ??= SelectScheduledFallbackSession(sessionList?.Items);
 
                     if (session != null)

@@ -219,7 +219,7 @@ public class BaseDoubleFeedManager
         }
 
         if (sectorTime > 0)
-            return new AdvSectorTimeLineCrossing(carId, sector.SectorName, timeOfCrossing, sectorTime, false, elapsedSessionTime);
+            return new AdvSectorTimeLineCrossing(carId, sector.SectorName, timeOfCrossing, sectorTime, false, elapsedSessionTime, false);
         return null;
     }
 

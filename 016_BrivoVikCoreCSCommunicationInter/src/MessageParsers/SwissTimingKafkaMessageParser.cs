@@ -18,6 +18,8 @@ using GalveZa.Core.Definitions.Communication.Messages;
 
 namespace BrivoVik.Core.CS.CommunicationInterfaces.MessageParsers;
 
+using Session = BrivoVik.Core.Definitions.Communication.SwissTimingKafka.Session;
+
 [TSMessageParser( "{8F5A7D7C-6F8C-4B88-9C7E-7C8B16B5D0C3}", "Swiss Timing Kafka", "2.6.0", NumberOfEndPoints = 1 )]
 public class SwissTimingKafkaMessageParser : IKafkaMessageParser, IDatabaseReplayTSMessageParser, ITextReplayTSMessageParser
 {

@@ -17,4 +17,30 @@ public static class LapTimeStrings
             return sign + ((int)time.TotalHours).ToString() + ":" + time.ToString(@"mm\:ss\.fff");
         return sign + time.Minutes.ToString() + ":" + time.ToString(@"ss\.fff");
     }
+
+    /// <summary>
+    /// Reads a time written as ss.fff, m:ss.fff or h:mm:ss.fff (the form GetTimeString writes) as
+    /// seconds; a leading minus makes it negative. Text that does not read as a time gives -1.
+    /// For example "1:23.456" gives 83.456 and "00:45:00" gives 2700.
+    /// </summary>
+    public static double ConvertTimeStringToDouble(string strTime)
+    {
+        if (string.IsNullOrWhiteSpace(strTime))
+            return -1;
+        var text = strTime.Trim();
+        var sign = 1.0;
+        if (text.StartsWith("-"))
+        {
+            sign = -1.0;
+            text = text.Substring(1);
+        }
+        var seconds = 0.0;
+        foreach (var part in text.Split(':'))
+        {
+            if (!double.TryParse(part, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var value))
+                return -1;
+            seconds = seconds * 60.0 + value;
+        }
+        return sign * seconds;
+    }
 }
