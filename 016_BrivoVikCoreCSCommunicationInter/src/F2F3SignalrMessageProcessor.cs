@@ -20,9 +20,9 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
     /// clock, lap and sector state carry across calls, so lines must arrive in feed order.
     /// </summary>
     [TSMessageParser(
-        anID: "{538575A5-C35B-498F-A6FD-D0EE84413D51}",
-        aName: "F2/F3 Signalr",
-        aVersion: "1.0.0"
+        sId: "{538575A5-C35B-498F-A6FD-D0EE84413D51}",
+        sTypeName: "F2/F3 Signalr",
+        sMessageVersion: "1.0.0"
     )]
     public class F2F3SignalrMessageProcessor : ISignalrMessageParser, IMessageParser, IDatabaseReplayTSMessageParser, IReplayTSMessageParser, ITextReplayTSMessageParser, IChromeCDPMessageParser
     {
