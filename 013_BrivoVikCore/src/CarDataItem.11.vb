@@ -121,7 +121,7 @@ Partial Public Class CarDataItem
 #Region "UI Update Implementation"
 
 #Region "Kilowatts"
-    Public Sub HandleKilowattMessage(message As Definitions.Communication.Messages.KilowattMessage)
+    Public Sub HandleKilowattMessage(message As GalveZa.Core.Definitions.Communication.Messages.KilowattMessage)
         ' Keeps the highest power mode seen, because it only ever rises here.
         If message.PowerMode > myLatchedLapPowerMode Then
             myLatchedLapPowerMode = message.PowerMode
@@ -136,7 +136,7 @@ Partial Public Class CarDataItem
 
 #Region "Attack Mode"
 
-    Public Sub HandleAttackModeMessage(aMessage As Definitions.Communication.Messages.AttackModeMessage,
+    Public Sub HandleAttackModeMessage(aMessage As GalveZa.Core.Definitions.Communication.Messages.AttackModeMessage,
                                        sessionTime As Double)
         ' A second active message during a running attack mode neither restarts the timer nor
         ' counts again, and an inactive message with no start recorded is ignored.
@@ -165,7 +165,7 @@ Partial Public Class CarDataItem
 #End Region
 
 #Region "Joker"
-    Public Sub HandleJokerMessage(aMessage As Definitions.Communication.Messages.JokerMessage)
+    Public Sub HandleJokerMessage(aMessage As GalveZa.Core.Definitions.Communication.Messages.JokerMessage)
         ' Any joker message marks the car as having done its joker lap, and a later message
         ' replaces the lap number.
         myDidJokerLap = True

@@ -7,12 +7,6 @@ Partial Public Class CarDataItem
 
 #Region " Getters / Setters "
 
-    ''' <summary>
-    ''' Holds the ID of the Lap that is currently active
-    ''' </summary>
-    ''' <value>A unique Guid</value>
-    ''' <returns>The ID of the current Lap that is active</returns>
-    Property CurrentLapID As Guid
 
 #End Region
 

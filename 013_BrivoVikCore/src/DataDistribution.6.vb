@@ -416,7 +416,7 @@ Partial Public Class DataDistribution
         UpdateSoftwareState()
     End Sub
 
-    Public Event CommunicationDisconnected As CommunicationDisconnectedEventHandler
+    Public Event CommunicationDisconnected()
 
     ''' <summary>
     ''' Call to disconnect

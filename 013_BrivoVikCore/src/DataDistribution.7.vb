@@ -163,7 +163,7 @@ Partial Public Class DataDistribution
     End Sub
 
     'Reporting progress for recover threads
-    Public Event UpdateProgressOfBackgroundProcess As UpdateProgressOfBackgroundProcessEventHandler
+    Public Event UpdateProgressOfBackgroundProcess(aProgressPercentage As Integer)
 
     ''' <summary>
     ''' BackgroundWorker raises ProgressChanged on the thread that called RunWorkerAsync when that
@@ -174,7 +174,7 @@ Partial Public Class DataDistribution
         RaiseEvent UpdateProgressOfBackgroundProcess(e.ProgressPercentage)
     End Sub
 
-    Public Event BackgroundProcessFinished As BackgroundProcessFinishedEventHandler
+    Public Event BackgroundProcessFinished(sender As Object, e As BackgroundWorkerFinishedEventArgs)
 
     Public Sub DatabaseRecoverBackgroundWorkerFinished(sender As Object, e As RunWorkerCompletedEventArgs)
         RefreshAllUIControls()
@@ -282,7 +282,7 @@ Partial Public Class DataDistribution
 
 #End Region
 
-    Public Event ReadSessionType As ReadSessionTypeEventHandler
+    Public Event ReadSessionType()
     Public Sub ActivateSession(ByVal aSessionID As Guid, ByVal aSessionNameFromNetwork As String, ByVal aUserAppliedSessionName As String, ByVal aDatabaseConnectionString As String, ByVal aSessionIdFromNetwork As String)
         myDatabaseInterface.StopTimer()
         StopScoreboardMessageProcessingThread()

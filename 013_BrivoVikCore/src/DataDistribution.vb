@@ -26,7 +26,7 @@ Partial Public Class DataDistribution
 	''' </summary>
 	Public Shared ReadOnly DATA_DISTRIBUTION_UI_ID As Guid = Guid.Parse("CBE8CA12-15DD-4DE5-A394-F5FD1D9C6A8D")
 
-	Public Event ShowMessageBoxToUser As ShowMessageBoxToUserEventHandler
+	Public Event ShowMessageBoxToUser(aMessage As String, aCaption As String)
 	Private myLockObject As New Object
 
 	Private myRecoveryMode As Boolean = False
@@ -48,7 +48,7 @@ Partial Public Class DataDistribution
 
 	Private myUIUpdateManager As UIUpdateMessageManager
 
-	Public Event ClassLeaderChangedEvent As ClassLeaderChangedEventEventHandler
+	Public Event ClassLeaderChangedEvent()
 	Private BLOCK_UI_UPDATE_MESSAGES As Boolean = False
 
 	Private mySortScoreboardAtSectors As Boolean = True

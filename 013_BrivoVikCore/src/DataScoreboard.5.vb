@@ -3,6 +3,7 @@ Option Explicit On
 
 Imports BeldeVel.Core.NETStandard.Helpers
 Imports BeldeVel.Core.NETStandard.Misc
+Imports GalveZa.Core.Definitions.Communication.Messages
 Imports BrivoVik.Core.Definitions.Communication.Messages
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums

@@ -3,6 +3,7 @@ Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports System.Threading
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Communication.Messages
+Imports GalveZa.Core.Definitions.Communication.Messages
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations
 Imports BrivoVik.Core.Definitions.Communication.Data
 Imports BrivoVik.Core.Definitions.Session

@@ -157,7 +157,7 @@ Partial Public Class DataScoreboard
     ''' the matching car is on an in-lap, so callers must handle Nothing. When the change is
     ''' accepted, the UI update is queued before the database message is returned.
     ''' </summary>
-    Public Function HandleStintTyresMessage(ByVal aMessage As Core.Definitions.Communication.Messages.StintTyresMessage) As Definitions.UIUpdate.Database.DbStintTyreMessage
+    Public Function HandleStintTyresMessage(ByVal aMessage As GalveZa.Core.Definitions.Communication.Messages.StintTyresMessage) As Definitions.UIUpdate.Database.DbStintTyreMessage
         For Each iCar As CarDataItem In myListOfAllCars
             If iCar.CarID = aMessage.CarID Then
                 ' Both are fetched before the in-lap check but are only used when the change is
@@ -386,11 +386,6 @@ Partial Public Class DataScoreboard
         Next
     End Sub
 
-    ''' <summary>
-    ''' Set to True when a class's first car after sorting was not previously in class position 1.
-    ''' This file only ever sets it to True and never clears it.
-    ''' </summary>
-    Public Property ClassLeaderChanged As Boolean
     ''' <summary>
     ''' Re-sorts only the class of the car just updated, in place with myScoreboardSorter, then
     ''' assigns class positions index + 1 in that order.

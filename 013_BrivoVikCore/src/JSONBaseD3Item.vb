@@ -12,6 +12,17 @@ Public MustInherit Class JSONBaseD3Item
 
 	<JsonIgnore()>
 	Public Property ElementTitle As String = "" Implements IReportContent.ElementTitle
+	<Newtonsoft.Json.JsonIgnore()>
+	Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
+	<Newtonsoft.Json.JsonIgnore()>
+	Public Property TableTitle As String Implements IReportContent.TableTitle
+		Get
+			Return Me.ElementTitle
+		End Get
+		Set(value As String)
+			Me.ElementTitle = value
+		End Set
+	End Property
 
 	''' <summary>
 	''' The id is fixed once per instance, so the svg id and any lookups by id stay stable.

@@ -14,6 +14,8 @@ Public Class JSONBestSectorScoreboard
     <Newtonsoft.Json.JsonIgnore()>
     Public Property ElementTitle As String = "" Implements IReportContent.ElementTitle
     <Newtonsoft.Json.JsonIgnore()>
+    Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
+    <Newtonsoft.Json.JsonIgnore()>
     Property TableTitle As String Implements IReportContent.TableTitle
         Get
             Return Me.ElementTitle
@@ -24,7 +26,7 @@ Public Class JSONBestSectorScoreboard
     End Property
 
     Private myID As String
-    Public ReadOnly Property id() As String
+    Public ReadOnly Property id() As String Implements IReportContent.id
         Get
             Return Me.myID
         End Get

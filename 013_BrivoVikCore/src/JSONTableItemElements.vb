@@ -45,7 +45,7 @@ Public Class JSONTableItem
     ''' </summary>
     Private myID As String = Globals.GetRandomID
 
-    ReadOnly Property id As String
+    ReadOnly Property id As String Implements IReportContent.id
         Get
             Return myID
         End Get
@@ -67,6 +67,8 @@ Public Class JSONTableItem
     Property maxTableHeight As Integer = 0
     <Newtonsoft.Json.JsonIgnore()>
     Public Property ElementTitle As String = "" Implements IReportContent.ElementTitle
+    <Newtonsoft.Json.JsonIgnore()>
+    Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
     <Newtonsoft.Json.JsonIgnore()>
     Property TableTitle As String Implements IReportContent.TableTitle
         Get

@@ -12,6 +12,15 @@ Public Class ReportSectionDivider
 	''' This and TextToShow read the same field. Setting the title changes the displayed text too.
 	''' </summary>
 	Public Property ElementTitle As String Implements IReportContent.ElementTitle
+	<Newtonsoft.Json.JsonIgnore()>
+	Public Property TableTitle As String Implements IReportContent.TableTitle
+		Get
+			Return Me.ElementTitle
+		End Get
+		Set(value As String)
+			Me.ElementTitle = value
+		End Set
+	End Property
 		Get
 			Return myTextToShow
 		End Get

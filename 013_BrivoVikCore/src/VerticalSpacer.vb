@@ -73,6 +73,17 @@ Public Class VerticalSpacer
     Public Property PageBreakAfter As Boolean = False Implements IReportContent.PageBreakAfter
 
     Public Property ElementTitle As String Implements IReportContent.ElementTitle
+    <Newtonsoft.Json.JsonIgnore()>
+    Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
+    <Newtonsoft.Json.JsonIgnore()>
+    Public Property TableTitle As String Implements IReportContent.TableTitle
+        Get
+            Return Me.ElementTitle
+        End Get
+        Set(value As String)
+            Me.ElementTitle = value
+        End Set
+    End Property
         Get
             ' An empty title keeps spacers out of the bookmark list.
             Return ""
