@@ -37,7 +37,7 @@ Public Class DatabaseTextFileReplayInterface
     Try
       Using reader As New StreamReader(File.OpenRead(myFilePath))
         Do While reader.Peek() >= 0
-          Dim MessageSplit() As String = reader.ReadLine.Split("|", StringSplitOptions.None)
+          Dim MessageSplit() As String = reader.ReadLine.Split({"|"}, StringSplitOptions.None)
           ' Lines whose first field is "!!!" carry no message and are skipped.
           If MessageSplit(0) = "!!!" Then
             Continue Do

@@ -142,7 +142,7 @@ Public Class GP2GP3pdfImporter
             For Each lap In lapTimeImportCars
                 ' CarID is built as "number_shortname", so only the number part is compared with
                 ' the race history car number.
-                If car.CarID.Split("_", StringSplitOptions.None).FirstOrDefault.Trim = lap.CarID Then
+                If car.CarID.Split({"_"}, StringSplitOptions.None).FirstOrDefault.Trim = lap.CarID Then
                     If car.ListOfLaps.Count <= 0 Then
                         Exit For
                     End If
@@ -192,7 +192,7 @@ Public Class GP2GP3pdfImporter
                         Dim carNumber = lines(i).Trim.Substring(0, lines(i).Trim.IndexOf(" "))
                         Dim importCar As ImportCar
                         For Each item In myListOfCars
-                            If item.CarID.Split("_", StringSplitOptions.None).FirstOrDefault.Trim = carNumber Then
+                            If item.CarID.Split({"_"}, StringSplitOptions.None).FirstOrDefault.Trim = carNumber Then
                                 importCar = item
                             End If
                         Next

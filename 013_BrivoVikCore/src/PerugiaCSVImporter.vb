@@ -106,7 +106,7 @@ Public Class PerugiaCSVImporter
 
                     If Not String.IsNullOrEmpty(line) Then
                         'Split the line into fields
-                        Dim fields = line.Split(","c, StringSplitOptions.None)
+                        Dim fields = line.Split({","c}, StringSplitOptions.None)
 
                         ' The Length > 1 check guards fields(1) when the local-time index is 0.
                         ' Summary rows whose lap field is exactly PB or ALL are dropped; the match
@@ -125,7 +125,7 @@ Public Class PerugiaCSVImporter
     ''' Names are trimmed and matched case-insensitively. If a name repeats, its last position wins.
     ''' </summary>
     Private Sub ParseHeader(headerLine As String)
-        Dim headers() As String = headerLine.Split(","c, StringSplitOptions.None)
+        Dim headers() As String = headerLine.Split({","c}, StringSplitOptions.None)
 
         ' Create dictionary for faster lookup
         Dim headerIndexes As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)

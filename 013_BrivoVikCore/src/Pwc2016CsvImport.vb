@@ -57,7 +57,7 @@ Public Class Pwc2016CsvImport
 
             ' No quoting is handled, so values must not contain commas. A row shorter than 14
             ' fields throws, and nothing here catches it, so the exception leaves StartDataImport.
-            Dim strData = strFileData(i).Split(",", StringSplitOptions.None)
+            Dim strData = strFileData(i).Split({","}, StringSplitOptions.None)
 
             Dim lLapNumber As Integer
 

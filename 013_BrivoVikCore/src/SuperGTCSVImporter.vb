@@ -206,7 +206,7 @@ Public Class SuperGTCSVImporter
       ' Lines without a comma, such as blank ones, are skipped without ending the section.
       If Not aCurrentLine.Contains(",") Then Continue While
 
-      Dim aSplit() As String = aCurrentLine.Split(",", StringSplitOptions.None)
+      Dim aSplit() As String = aCurrentLine.Split({","}, StringSplitOptions.None)
 
       ' Column 10 is read below, so a row needs at least 11 fields.
       If aSplit.Length <= 10 Then Continue While
@@ -242,7 +242,7 @@ Public Class SuperGTCSVImporter
 
       If Not aCurrentLine.Contains(",") Then Continue While
 
-      Dim aSplit() As String = aCurrentLine.Split(",", StringSplitOptions.None)
+      Dim aSplit() As String = aCurrentLine.Split({","}, StringSplitOptions.None)
 
       ' Column 6 holds the car number, so a row needs at least 7 fields.
       If aSplit.Length <= 6 Then Continue While
@@ -310,7 +310,7 @@ Public Class SuperGTCSVImporter
         Continue While
       End If
       ' Sectors will start at index 5 with a field named "Sector1"
-      Dim aSplit = aCurrentLine.Split(",", StringSplitOptions.None)
+      Dim aSplit = aCurrentLine.Split({","}, StringSplitOptions.None)
 
       ' Records the position of every header field from column 5 on that starts with "Sector",
       ' for example Sector1 to Sector3 at 5, 6 and 7.
@@ -332,7 +332,7 @@ Public Class SuperGTCSVImporter
 
       If Not aCurrentLine.Contains(",") Then Continue While
 
-      Dim aSplit() As String = aCurrentLine.Split(",", StringSplitOptions.None)
+      Dim aSplit() As String = aCurrentLine.Split({","}, StringSplitOptions.None)
 
       ' Fixed columns are 0 lap, 2 box flag, 3 driver index and 4 lap time. An apostrophe minute
       ' separator is turned into a colon, so 1'23.456 becomes 1:23.456.

@@ -66,7 +66,7 @@ Public Class TslTimingCsvImport
 
   Private myCategoryAlias As New CategoryAlias
 
-  Public Overridable ReadOnly Property ProtocolImportDescriptionsTimedSession() As IEnumerable(Of IProtocolImportDescription) Implements IDataImporter.ProtocolImportDescriptionsTimedSession
+  Public Overridable ReadOnly Property ProtocolImportDescriptionsTimedSession() As Object() Implements IDataImporter.ProtocolImportDescriptionsTimedSession
     Get
       Dim list As IProtocolImportDescription() =
           {
@@ -76,7 +76,7 @@ Public Class TslTimingCsvImport
     End Get
   End Property
 
-  Public Overridable ReadOnly Property ProtocolImportDescriptionsRaceSession() As IEnumerable(Of IProtocolImportDescription) Implements IDataImporter.ProtocolImportDescriptionsRaceSession
+  Public Overridable ReadOnly Property ProtocolImportDescriptionsRaceSession() As Object() Implements IDataImporter.ProtocolImportDescriptionsRaceSession
     Get
       Dim list As IProtocolImportDescription() =
           {

@@ -41,7 +41,7 @@ Public Class USACCSVImport
   Private myFlagColumnIndex As Integer = 10
   Private myTimeOfPitInColumnIndex As Integer = -1
 
-  Public ReadOnly Property ProtocolImportDescriptionsTimedSession() As IEnumerable(Of Definitions.DataImport.Interfaces.IProtocolImportDescription) Implements Definitions.DataImport.Interfaces.IDataImporter.ProtocolImportDescriptionsTimedSession
+  Public ReadOnly Property ProtocolImportDescriptionsTimedSession() As Object() Implements Definitions.DataImport.Interfaces.IDataImporter.ProtocolImportDescriptionsTimedSession
     Get
       Dim list As Definitions.DataImport.Interfaces.IProtocolImportDescription() =
           {
@@ -51,7 +51,7 @@ Public Class USACCSVImport
     End Get
   End Property
 
-  Public ReadOnly Property ProtocolImportDescriptionsRaceSession() As IEnumerable(Of Definitions.DataImport.Interfaces.IProtocolImportDescription) Implements Definitions.DataImport.Interfaces.IDataImporter.ProtocolImportDescriptionsRaceSession
+  Public ReadOnly Property ProtocolImportDescriptionsRaceSession() As Object() Implements Definitions.DataImport.Interfaces.IDataImporter.ProtocolImportDescriptionsRaceSession
     Get
       Dim list As Definitions.DataImport.Interfaces.IProtocolImportDescription() =
           {

@@ -21,14 +21,14 @@ Public Class WigeSectorXMLImport
 
 
 	Public ReadOnly Property ProtocolImportDescriptionsTimedSession() _
-	  As IProtocolFileDescription() Implements IDataImporter.ProtocolImportDescriptionsTimedSession
+	  As Object() Implements IDataImporter.ProtocolImportDescriptionsTimedSession
 		Get
                Return {New ProtocolFileDescription("Sector Analysis File", "XML|*.xml", True)}
 		End Get
 	End Property
 
 	Public ReadOnly Property ProtocolImportDescriptionsRaceSession() _
-	  As IProtocolFileDescription() Implements IDataImporter.ProtocolImportDescriptionsRaceSession
+	  As Object() Implements IDataImporter.ProtocolImportDescriptionsRaceSession
 		Get
                Return {New ProtocolFileDescription("Sector Analysis File", "XML|*.xml", True)}
 		End Get

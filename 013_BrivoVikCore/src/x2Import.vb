@@ -141,7 +141,7 @@ Imports Newtonsoft.Json
         For Each myLine In myContent
             ' Every comma splits a field, and quotes are trimmed from each field afterwards. Rows
             ' with fewer than 6 fields are ignored.
-            Dim myItemArray As String() = myLine.Split(",", StringSplitOptions.None)
+            Dim myItemArray As String() = myLine.Split({","}, StringSplitOptions.None)
             If myItemArray.Count >= 6 Then
                 Dim myTimeLine As String = myItemArray(0).Trim().Trim(CChar("""")) 'time of day
                 Dim myCarID As String = myItemArray(1).Trim().Trim(CChar(""""))
