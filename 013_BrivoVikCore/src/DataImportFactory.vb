@@ -18,4 +18,31 @@ Public Class DataImportFactory
 
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' Fills DataImporterDefinitions from the types that carry DataImporterAttribute and implement
+    ''' IDataImporter: the program's start passes this assembly's types, then each plug-in's
+    ''' GetDataImporters. One instance of each is made to read the files it asks for; an importer
+    ''' with an ID already listed replaces the earlier one.
+    ''' </summary>
+    Public Shared Sub LoadDataImporterDefinitions(aTypes As IEnumerable(Of Type))
+        For Each myType As Type In aTypes
+            If myType.IsAbstract OrElse Not GetType(IDataImporter).IsAssignableFrom(myType) Then
+                Continue For
+            End If
+
+            Dim myAttribute = CType(Attribute.GetCustomAttribute(myType, GetType(DataImporterAttribute), False), DataImporterAttribute)
+            If myAttribute Is Nothing Then
+                Continue For
+            End If
+
+            Dim myImporter = CType(Activator.CreateInstance(myType), IDataImporter)
+            DataImporterDefinitions(myAttribute.ID) = New DataImporterDefinition With {
+                .ID = myAttribute.ID,
+                .Name = myAttribute.Name,
+                .InterfaceType = myType,
+                .ProtocolImportDescriptionsTimedSession = myImporter.ProtocolImportDescriptionsTimedSession,
+                .ProtocolImportDescriptionsRaceSession = myImporter.ProtocolImportDescriptionsRaceSession}
+        Next
+    End Sub
 End Class
