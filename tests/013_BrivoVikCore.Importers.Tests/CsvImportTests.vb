@@ -1,0 +1,107 @@
+Imports System.IO
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.DataImport.Implementation
+Imports BrivoVik.Core.Definitions.Enums
+Imports GalveZa.Core.Definitions.Communication.Messages
+
+''' <summary>
+''' The importer tests share DataImportFactory's registry, which each fills as the start does, so
+''' they do not run side by side.
+''' </summary>
+<Collection("DataImportFactory")>
+Public Class CsvImportTests
+
+    Private Shared ReadOnly AlKamelID As New Guid("335AF1CC-835F-477F-8D1A-321478172E7B")
+
+    ''' <summary>
+    ''' As the program's start fills the registry and the import dialog picks an importer by ID.
+    ''' </summary>
+    Friend Shared Function Import(anImporterID As Guid, aFileName As String, aLines As String(), Optional aSessionType As eSessionType = eSessionType.Race) As DataImportResult
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), aFileName)
+        Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+        ' Timing services hand out Windows files: CR LF at each line end.
+        File.WriteAllText(path, String.Join(vbCrLf, aLines) & vbCrLf)
+        Try
+            Return DataImportFactory.GetDataImporter(anImporterID).StartDataImport({path}, True, aSessionType, False)
+        Finally
+            Directory.Delete(IO.Path.GetDirectoryName(path), True)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub StartFillsTheRegistryFromTheImportersAttributes()
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+
+        Dim alKamel = DataImportFactory.DataImporterDefinitions(AlKamelID)
+        Assert.Equal("WEC/ELMS Al Kamel", alKamel.Name)
+        Assert.Equal("CSV|*.csv", Assert.IsType(Of ProtocolFileDescription)(Assert.Single(alKamel.ProtocolImportDescriptionsRaceSession)).FileType)
+        ' The abstract base carries no attribute and is not listed.
+        Assert.DoesNotContain(DataImportFactory.DataImporterDefinitions.Values, Function(d) d.InterfaceType Is GetType(AbstractCSVImporter))
+        Assert.Null(DataImportFactory.GetDataImporter(Guid.NewGuid()))
+    End Sub
+
+    <Fact>
+    Public Sub AlKamelCsvGivesCarsLapsAndCrossingsInRaceOrder()
+        Dim result = Import(AlKamelID, "Race.csv", {
+            "NUMBER;DRIVER_NUMBER;LAP_NUMBER;LAP_TIME;LAP_IMPROVEMENT;CROSSING_FINISH_LINE_IN_PIT;S1;S2;S3;ELAPSED;HOUR;DRIVER_NAME;PIT_TIME;CATEGORY;TEAM;MANUFACTURER;FLAG_AT_FL",
+            "7;1;1;1:40.000;0;;30.000;40.000;30.000;1:40.000;12:01:40.000;Anna BERG;;LMP2;Team Red;Oreca;GF",
+            "7;1;2;1:39.000;0;;29.000;40.000;30.000;3:19.000;12:03:19.000;Anna BERG;;LMP2;Team Red;Oreca;GF",
+            "12;1;1;1:42.000;0;;31.000;41.000;30.000;1:42.000;12:01:42.000;Eva FORS;;GT3;Team Blue;Porsche;GF",
+            "12;1;2;1:41.000;0;;31.000;40.000;30.000;3:23.000;12:03:23.000;Eva FORS;;GT3;Team Blue;Porsche;FCY"})
+
+        Dim messages = result.TimingMessages
+        Dim session = Assert.IsType(Of SessionInfoMessage)(messages(0))
+        Dim cars = messages.OfType(Of CompetitorMessage).ToList()
+        Assert.Equal({"7", "12"}, cars.Select(Function(c) c.CompetitorID))
+        Assert.Equal({"LMP2", "GT3"}, cars.Select(Function(c) c.CategoryID))
+        Assert.Equal({"Team Red", "Team Blue"}, cars.Select(Function(c) c.TeamName))
+
+        ' Laps of all cars in the order they crossed the line: the race order lap by lap.
+        Dim crossings = messages.OfType(Of BasicTimeCrossingMessage).ToList()
+        Assert.Equal({"7", "12", "7", "12"}, crossings.Select(Function(c) c.CarID))
+        Assert.Equal({100.0, 102.0, 199.0, 203.0}, crossings.Select(Function(c) c.SessionTime))
+        Assert.Equal(3 * 4, messages.OfType(Of AdvSectorTimeLineCrossing).Count())
+        ' The flag at the line of car 12's second lap turns that lap's heartbeat to full course yellow.
+        Assert.Equal(eTrackStatus.FullCourseYellow, messages.OfType(Of HeartbeatMessage).Last().TrackStatus)
+    End Sub
+
+    <Fact>
+    Public Sub ImsaTimingCsvGivesEachLapAsItCrossedWithPitStops()
+        Dim result = Import(New Guid("DCC37CBB-FBAD-4BEF-9C1D-AB5363FAF5DB"), "Race.csv", {
+            "NUMBER,CLASS,DRIVER,LAP,LAP_TIME,ELAPSED,FLAG,LOCATION,S01,S02,S03",
+            "3,GTP,A. Berg,1,1:40.000,1:40.000,green,,30.000,40.000,30.000",
+            "9,GTD,E. Fors,1,1:42.000,1:42.000,yellow,,31.000,41.000,30.000",
+            "3,GTP,A. Berg,2,1:39.000,3:19.000,green,pit,29.000,40.000,30.000"})
+
+        Dim messages = result.TimingMessages
+        Assert.Equal("Race", Assert.IsType(Of SessionInfoMessage)(messages(0)).SessionDescription)
+        Assert.Equal(3, Assert.IsType(Of AdvTrackInformationMessage)(messages(1)).OrderedListOfOnTrackSectors.Count)
+        Assert.Equal({"3", "9"}, messages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID).Distinct())
+        Dim crossings = messages.OfType(Of BasicTimeCrossingMessage).ToList()
+        Assert.Equal({"3", "9", "3"}, crossings.Select(Function(c) c.CarID))
+        Assert.Equal({100.0, 102.0, 199.0}, crossings.Select(Function(c) c.SessionTime))
+        Assert.Equal({"Green", "Yellow", "Green"}, messages.OfType(Of HeartbeatMessage).Select(Function(h) h.TrackStatus.ToString()))
+        ' The pit row gives a pit in before its crossing and a pit out after it.
+        Dim pitIn = messages.IndexOf(Assert.Single(messages.OfType(Of PitInMessage)))
+        Dim pitOut = messages.IndexOf(Assert.Single(messages.OfType(Of PitOutMessage)))
+        Assert.True(pitIn < messages.IndexOf(crossings(2)) AndAlso messages.IndexOf(crossings(2)) < pitOut)
+    End Sub
+
+    <Fact>
+    Public Sub ImsaRowsWithMissingColumnsOrNoLapTimeGiveNoCrossing()
+        Dim result = Import(New Guid("DCC37CBB-FBAD-4BEF-9C1D-AB5363FAF5DB"), "Race.csv", {
+            "NUMBER,CLASS,DRIVER,LAP,LAP_TIME,ELAPSED,FLAG,LOCATION,S01,S02,S03",
+            "3,GTP,A. Berg,1,1:40.000,1:40.000,green,,30.000,40.000,30.000",
+            "9,GTD,E. Fors",
+            "3,GTP,A. Berg,2,,3:19.000,green,,29.000,40.000,30.000",
+            "no commas here"})
+
+        Dim messages = result.TimingMessages
+        Assert.Equal({100.0}, messages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) c.SessionTime))
+        ' The short row still names its car; the row without a comma gives nothing.
+        Assert.Equal({"3", "9", "3"}, messages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
+        ' Sector times stand for each full row, with the lap time missing or not.
+        Assert.Equal(6, messages.OfType(Of AdvSectorTimeLineCrossing).Count())
+    End Sub
+End Class
