@@ -367,11 +367,11 @@ Public Class BestLapItem
 
     End Sub
 
-    Public Property DriverFromDatabase() As String = "" Implements ISelectStatementReceiver.DriverFromDatabase
+    Public Property DriverFromDatabase() As String = ""
 
-    Public Property CarFromDatabase() As String = "" Implements ISelectStatementReceiver.CarFromDatabase
+    Public Property CarFromDatabase() As String = ""
 
-    Public Property CategoryFromDatabase() As String = "" Implements ISelectStatementReceiver.CategoryFromDatabase
+    Public Property CategoryFromDatabase() As String = ""
 
     Public Function ReceiveData(ByVal message As DB_SelectStatementResultMessage) As Boolean Implements ISelectStatementReceiver.ReceiveData
         If Not (message.DataStruct Is Nothing) Then

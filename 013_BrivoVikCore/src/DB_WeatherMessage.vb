@@ -34,6 +34,10 @@ Public Class DB_WeatherMessage
         Me.Humidity = aHumidity
     End Sub
 
+    Public Overrides Function GenerateInsertCommand_SQLServer() As SqlCommand
+        Throw New NotSupportedException()
+    End Function
+
     Public Overrides Function GenerateInsertCommand_SQLite() As SqliteCommand
         ' The column list and the VALUES list must stay in the same order. Parameters bind by
         ' name, so the order of the AddWithValue calls below does not matter.

@@ -725,7 +725,7 @@ Public Class UIUpdateMessageManager
 
 	End Function
 
-	Public Sub HandleRecipientDeregistration()
+	Public Sub HandleRecipientDeregistration() Implements ISelectStatementReceiver.HandleRecipientDeregistration
 
 	End Sub
 
@@ -1315,7 +1315,7 @@ Public Class UIUpdateMessageManager
 	''' The returned list is the live one. Every read adds an entry, and nothing in this class
 	''' removes them.
 	''' </summary>
-	Public ReadOnly Property TransactionIDList As List(Of Guid)
+	Public ReadOnly Property TransactionIDList As List(Of Guid) Implements ISelectStatementReceiver.TransactionIDList
 		Get
 			Return myTransactionIDList
 		End Get
@@ -1722,7 +1722,7 @@ Public Class UIUpdateMessageManager
 		Return tempToReturn
 	End Function
 
-	Public ReadOnly Property ClientID As Guid
+	Public ReadOnly Property ClientID As Guid Implements ISelectStatementReceiver.ClientID
 		Get
 			Return myClientID
 		End Get
