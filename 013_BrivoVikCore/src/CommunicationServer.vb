@@ -1,6 +1,7 @@
 Imports System.Reflection
 Imports BeldeVel.Core.Logging
 Imports BeldeVel.Core.NETStandard
+Imports BeldeVel.Core.NETStandard.Logging
 Imports BeldeVel.Core.NETStandard.Communication
 Imports BeldeVel.Core.NETStandard.Serialization
 Imports BrivoVik.Core.Definitions

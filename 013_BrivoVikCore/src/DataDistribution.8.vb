@@ -676,7 +676,7 @@ Partial Public Class DataDistribution
     End Function
 
 
-    Public Sub HandleChampionshipParametersUIUpdateMessage(message As ChampionshipParametersUIUpdateMessage) Implements IUIUpdateControl.HandleChampionshipParametersUIUpdateMessage
+    Public Sub HandleChampionshipParametersUIUpdateMessage(message As ChampionshipParametersUIUpdateMessage)
 
         ' Only stored in the container. It is not forwarded to the scoreboard in this method.
         Me.RaceProjSettingsContainer.FuelTyresInParallel = message.CanChangeTyresAndReFuelInParallel
@@ -690,7 +690,7 @@ Partial Public Class DataDistribution
                                                           aLapTimeDegradation As BrivoVik.Core.Definitions.DataContainers.StrategyParameterContainer(Of Double),
                                                           aRefuelRates As BrivoVik.Core.Definitions.DataContainers.StrategyParameterContainer(Of Double),
                                                           aPitLaneTime As Double,
-                                                          aTimeForTyreAndDriverChange As Double) Implements IUIUpdateControl.HandleUpdatedManualStrategyParameterValues
+                                                          aTimeForTyreAndDriverChange As Double)
 
         ' These assignments happen outside the lock. Only the handover to the scoreboard is
         ' locked.

@@ -740,7 +740,7 @@ Public Class ReportFunctionEvaluator
         End Get
     End Property
 
-    Public ReadOnly Property ClientID As Guid
+    Public ReadOnly Property ClientID As Guid Implements ISelectStatementReceiver.ClientID
         Get
             Return myClientID
         End Get
