@@ -11,8 +11,8 @@ Partial Public Class AlKamelPremiumProtocol
     ''' session, analysis, live events, race control, signalling, weather, GPS, telemetry, attack
     ''' mode, FiaWEC, tyres, then x2 passings.
     ''' </summary>
-    Protected Function HandleDataMessage(ByVal aJsonString As String, aMessageReceiveTime As Date) As Messages.BaseTimingMessage()
-        Dim lResList As New List(Of Messages.BaseTimingMessage)
+    Protected Function HandleDataMessage(ByVal aJsonString As String, aMessageReceiveTime As Date) As BaseTimingMessage()
+        Dim lResList As New List(Of BaseTimingMessage)
         Dim lParsedObject As JObject
         Dim lTimingTokenObject As JToken
 
@@ -67,7 +67,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                     'Handle the "info" message
                     If lTokenInfo IsNot Nothing AndAlso TypeOf (lTokenInfo) Is JObject Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleSessionInfoMessage(lTokenInfo, aMessageReceiveTime)
+                        Dim lRes As BaseTimingMessage() = HandleSessionInfoMessage(lTokenInfo, aMessageReceiveTime)
                         If lRes IsNot Nothing Then
                             ' Re-arms the null timing reset once a session has been announced
                             ' again.
@@ -78,7 +78,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                     'Handle the "entry" message
                     If lTokenEntry IsNot Nothing AndAlso TypeOf (lTokenEntry) Is JObject Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleSessionEntryMessage(lTokenEntry)
+                        Dim lRes As BaseTimingMessage() = HandleSessionEntryMessage(lTokenEntry)
                         If lRes IsNot Nothing Then
                             lResList.AddRange(lRes)
                         End If
@@ -86,7 +86,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                     'Handle the "track" message
                     If lTokenTrack IsNot Nothing AndAlso TypeOf (lTokenTrack) Is JObject Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleTrackMessage(lTokenTrack)
+                        Dim lRes As BaseTimingMessage() = HandleTrackMessage(lTokenTrack)
                         If lRes IsNot Nothing Then
                             lResList.AddRange(lRes)
                         End If
@@ -105,7 +105,7 @@ Partial Public Class AlKamelPremiumProtocol
                                 Dim lOverallCombinedStandings As JObject = lTokenOverallStandings(STANDINGS_TYPE_TO_USE)
                                 If lOverallCombinedStandings IsNot Nothing AndAlso TypeOf (lTokenStandings) Is JObject Then
                                     'We have an overall "standings" object
-                                    Dim lRes As Messages.BaseTimingMessage() = HandleStandingsMessage(lOverallCombinedStandings)
+                                    Dim lRes As BaseTimingMessage() = HandleStandingsMessage(lOverallCombinedStandings)
                                     If lRes IsNot Nothing Then
                                         lResList.AddRange(lRes)
                                     End If
@@ -117,7 +117,7 @@ Partial Public Class AlKamelPremiumProtocol
                                 Dim lOverallCombinedParticipantDetails As JObject = lTokenOverallStandings("participantDetails")
                                 If lOverallCombinedParticipantDetails IsNot Nothing AndAlso TypeOf (lOverallCombinedParticipantDetails) Is JObject Then
                                     'We have an overall "participantDetails" object
-                                    Dim lRes As Messages.BaseTimingMessage() = HandleParticipantDetailsMessage(lOverallCombinedParticipantDetails)
+                                    Dim lRes As BaseTimingMessage() = HandleParticipantDetailsMessage(lOverallCombinedParticipantDetails)
                                     If lRes IsNot Nothing Then
                                         lResList.AddRange(lRes)
                                     End If
@@ -130,7 +130,7 @@ Partial Public Class AlKamelPremiumProtocol
                             Dim lTokenByClassStandings As JObject = lTokenStandings("byClass")
                             If lTokenByClassStandings(STANDINGS_TYPE_TO_USE) IsNot Nothing AndAlso TypeOf (lTokenByClassStandings(STANDINGS_TYPE_TO_USE)) Is JObject Then
                                 Dim lCombinedByClassStandings As JObject = lTokenByClassStandings(STANDINGS_TYPE_TO_USE)
-                                Dim lRes As Messages.BaseTimingMessage() = HandleStandingsByClassMessage(lCombinedByClassStandings)
+                                Dim lRes As BaseTimingMessage() = HandleStandingsByClassMessage(lCombinedByClassStandings)
                                 If lRes IsNot Nothing Then
                                     lResList.AddRange(lRes)
                                 End If
@@ -139,7 +139,7 @@ Partial Public Class AlKamelPremiumProtocol
                     End If
 
                     'Handle the "status" message
-                    Dim lSessionStatusMessagesList As Messages.BaseTimingMessage() = Nothing
+                    Dim lSessionStatusMessagesList As BaseTimingMessage() = Nothing
                     If lTokenStatus IsNot Nothing AndAlso TypeOf (lTokenStatus) Is JObject Then
                         ' The status messages are only computed here. They are added to the output
                         ' further down, and only when the flags branch is not taken.
@@ -291,7 +291,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                                     ' Pending track limit messages are emitted only after history
                                     ' is complete, in the order they were queued.
-                                    Dim lRes As Messages.BaseTimingMessage() = HandleTrackLimitsMessage(lPendingTrackLimitObject)
+                                    Dim lRes As BaseTimingMessage() = HandleTrackLimitsMessage(lPendingTrackLimitObject)
                                     If lRes IsNot Nothing Then
                                         lResList.AddRange(lRes)
                                     End If
@@ -340,7 +340,7 @@ Partial Public Class AlKamelPremiumProtocol
             If lRaceControlObject IsNot Nothing Then
                 Dim lRaceControlMessages As JObject = lRaceControlObject("messages")
                 If lRaceControlMessages IsNot Nothing Then
-                    Dim lRes As Messages.BaseTimingMessage() = HandleRaceControlMessagesObject(lRaceControlMessages)
+                    Dim lRes As BaseTimingMessage() = HandleRaceControlMessagesObject(lRaceControlMessages)
                     If lRes IsNot Nothing Then
                         lResList.AddRange(lRes)
                     End If
@@ -348,7 +348,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                 Dim lSlowZonesMessage As JObject = lRaceControlObject("slowZones")
                 If lSlowZonesMessage IsNot Nothing Then
-                    Dim lRes As Messages.BaseTimingMessage() = HandleSlowZonesMessage(lSlowZonesMessage)
+                    Dim lRes As BaseTimingMessage() = HandleSlowZonesMessage(lSlowZonesMessage)
                     If lRes IsNot Nothing Then
                         lResList.AddRange(lRes)
                     End If
@@ -363,7 +363,7 @@ Partial Public Class AlKamelPremiumProtocol
         Try
             Dim lSignallingObject As JObject = lParsedObject("signalling")
             If lSignallingObject IsNot Nothing Then
-                Dim lRes As Messages.BaseTimingMessage() = HandleSignallingMessagesObject(lSignallingObject)
+                Dim lRes As BaseTimingMessage() = HandleSignallingMessagesObject(lSignallingObject)
                 If lRes IsNot Nothing Then
                     lResList.AddRange(lRes)
                 End If
@@ -382,7 +382,7 @@ Partial Public Class AlKamelPremiumProtocol
                 If myReadHistoryMode > eReadHistory.No AndAlso myHasReceivedWeatherMessage = False Then
                     Dim lCurrentWeatherMessages As JObject = lWeatherObject("sessionData")
                     If lCurrentWeatherMessages IsNot Nothing Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleWeatherMessagesObject(lCurrentWeatherMessages, False)
+                        Dim lRes As BaseTimingMessage() = HandleWeatherMessagesObject(lCurrentWeatherMessages, False)
                         If lRes IsNot Nothing Then
                             lResList.AddRange(lRes)
                         End If
@@ -391,7 +391,7 @@ Partial Public Class AlKamelPremiumProtocol
                 Else
                     Dim lCurrentWeatherMessages As JObject = lWeatherObject("currentData")
                     If lCurrentWeatherMessages IsNot Nothing Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleWeatherMessagesObject(lCurrentWeatherMessages, True)
+                        Dim lRes As BaseTimingMessage() = HandleWeatherMessagesObject(lCurrentWeatherMessages, True)
                         If lRes IsNot Nothing Then
                             lResList.AddRange(lRes)
                         End If
@@ -424,7 +424,7 @@ Partial Public Class AlKamelPremiumProtocol
         Try
             Dim lTelemEventObject As JObject = lParsedObject("telemEvent")
             If lTelemEventObject IsNot Nothing Then
-                Dim lRes As Messages.BaseTimingMessage() = HandleTelemEventMessages(lTelemEventObject)
+                Dim lRes As BaseTimingMessage() = HandleTelemEventMessages(lTelemEventObject)
                 If lRes IsNot Nothing Then
                     lResList.AddRange(lRes)
                 End If
@@ -436,7 +436,7 @@ Partial Public Class AlKamelPremiumProtocol
         Try
             Dim lAttackModeObject As JObject = lParsedObject("attackMode")
             If lAttackModeObject IsNot Nothing Then
-                Dim lRes As Messages.BaseTimingMessage() = HandleAttackModeMessages(lAttackModeObject)
+                Dim lRes As BaseTimingMessage() = HandleAttackModeMessages(lAttackModeObject)
                 If lRes IsNot Nothing Then
                     lResList.AddRange(lRes)
                 End If
@@ -448,7 +448,7 @@ Partial Public Class AlKamelPremiumProtocol
         Try
             Dim lFiaWECObject As JObject = TryCast(lParsedObject("FiaWEC"), JObject)
             If lFiaWECObject IsNot Nothing Then
-                Dim lRes As Messages.BaseTimingMessage() = HandleFiaWECMessages(lFiaWECObject)
+                Dim lRes As BaseTimingMessage() = HandleFiaWECMessages(lFiaWECObject)
                 If lRes IsNot Nothing Then
                     lResList.AddRange(lRes)
                 End If
@@ -460,7 +460,7 @@ Partial Public Class AlKamelPremiumProtocol
         Try
             Dim lTyresObject As JObject = TryCast(lParsedObject("tyres"), JObject)
             If lTyresObject IsNot Nothing Then
-                Dim lRes As Messages.BaseTimingMessage() = HandleTyresMessages(lTyresObject)
+                Dim lRes As BaseTimingMessage() = HandleTyresMessages(lTyresObject)
                 If lRes IsNot Nothing Then
                     lResList.AddRange(lRes)
                 End If
@@ -479,7 +479,7 @@ Partial Public Class AlKamelPremiumProtocol
 
                 Try
                     If lTokenX2Object IsNot Nothing AndAlso TypeOf (lTokenX2Object) Is JObject Then
-                        Dim lRes As Messages.BaseTimingMessage() = HandleX2Messages(lTokenX2Object)
+                        Dim lRes As BaseTimingMessage() = HandleX2Messages(lTokenX2Object)
                         If lRes IsNot Nothing Then
                             lResList.AddRange(lRes)
                         End If

@@ -716,7 +716,7 @@ Public Class AlKamelStandardProtocol
     ''' <summary>
     ''' Returns Nothing for an empty message or one whose first field does not start with '$'.
     ''' </summary>
-    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage() Implements ISocketTSMessageParser.ProcessSingleRawMessage
+    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage() 
         '    Process a Raw Timing Message
         '$RC;START RACE;20062719553# - example of per-race specific alert (raise alert and send original message to box for display). DB = 'Race'   @param1 = 'Start Race'
         '$RC;SLOWZONE-1;20062520132# - example of per-lap / per-car specific alert (raise alert and send original message to box for display). DB = ?   @param1 = 'Zone 1 full course yellow'
@@ -745,7 +745,7 @@ Public Class AlKamelStandardProtocol
     ''' Returns the index of the first lap, sector or speed trap crossing in the list, or the list
     ''' count if there is none. If reading the list throws, the index reached so far is returned.
     ''' </summary>
-    Public Overridable Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements ISocketTSMessageParser.FastForwardToBeginningOfSession
+    Public Overridable Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
         'Now we try to locate where the start of the race is by simply counting the number of messages in each group and checking for large time differences
         Dim aMessageTypeLoadIndex = 0
         Try
@@ -766,7 +766,7 @@ Public Class AlKamelStandardProtocol
     ''' Only the default three-sector track, which supplies the line and trap IDs that the crossings
     ''' refer to.
     ''' </summary>
-    Protected Function GetInitializationMessages() As BaseTimingMessage()
+    Protected Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketTSMessageParser.GetInitializationMessages
         Dim aReturnMessages As New List(Of BaseTimingMessage)
         aReturnMessages.Add(CreateDefault3SectorTrack())
         Return aReturnMessages.ToArray

@@ -34,7 +34,7 @@ Public Class BrivoVikJSONInterface
     ''' </summary>
     Private mySerializerSettings As New JsonSerializerSettings() With {.TypeNameHandling = TypeNameHandling.All, .SerializationBinder = New TimingMessageSerializationBinder()}
     Private myIsReplay As Boolean
-    Public ReadOnly Property Timeout As Integer Implements IBaseTSMessageParser.Timeout
+    Public ReadOnly Property Timeout As Integer Implements IBaseSocketTSMessageParser.Timeout
         Get
             Return 10 * 1000
         End Get
@@ -102,7 +102,7 @@ Public Class BrivoVikJSONInterface
     ''' Don't believe we need anything in here
     ''' </summary>
     ''' <returns></returns>
-    Public Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketTSMessageParser.GetInitializationMessages, IScreenPlayTSMessageParser.GetInitializationMessages
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketTSMessageParser.GetInitializationMessages
         ' Returns Nothing, not an empty array.
         Return Nothing
     End Function
@@ -243,7 +243,7 @@ Public Class BrivoVikJSONInterface
     End Function
 
 
-    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements IScreenPlayTSMessageParser.ParseFile
+    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements ITextReplayTSMessageParser.ParseFile
         ' Marks the data as replay, so session resets are dropped as in ProcessDatabaseStream.
         myIsReplay = True
         Dim myMessageList As New List(Of BaseTimingMessage)

@@ -60,7 +60,7 @@ Public Class CommunicationInterfaceSharedMem
         Return lReplaySpeed
     End Function
 
-    Public Property ReplaySpeed() As Integer
+    Public Property ReplaySpeed() As Integer Implements Communication.ITandSMessageRecevier.ReplaySpeed
         Get
             Return myReplaySpeed
         End Get
@@ -81,7 +81,7 @@ Public Class CommunicationInterfaceSharedMem
     ''' Reads and clears in one locked step, so each SetInitializationFlag is reported once; several
     ''' sets before a read collapse into one True.
     ''' </summary>
-    Public Function GetInitializationFlag() As Boolean
+    Public Function GetInitializationFlag() As Boolean Implements Communication.ITandSMessageRecevier.GetInitializationFlag
         Dim lReturnFlag As Boolean
         SyncLock myLockObject
             lReturnFlag = myInitializationRequiredFlag

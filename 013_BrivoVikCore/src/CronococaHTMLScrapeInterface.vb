@@ -75,7 +75,7 @@ Public Class CronococaHTMLScrapeInterface
         mySessionStartTime = aNewTime
     End Sub
 
-    Public Function GetDateTimeFormatForUser() As String Implements IMessageParser.GetDateTimeFormatForUser
+    Public Function GetDateTimeFormatForUser() As String Implements ISetSessionStartTimeMessageParser.GetDateTimeFormatForUser
         Return "dd/MM/yyyy HH:mm:ss"
     End Function
 

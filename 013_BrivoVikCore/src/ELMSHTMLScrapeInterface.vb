@@ -81,7 +81,7 @@ Public Class ELMSHTMLScrapeInterface
         mySessionStartTime = aNewTime
     End Sub
 
-    Public Function GetDateTimeFormatForUser() As String Implements IHTMLScrapeTSMessageParser.GetDateTimeFormatForUser
+    Public Function GetDateTimeFormatForUser() As String Implements ISetSessionStartTimeMessageParser.GetDateTimeFormatForUser
         Return "dd/MM/yyyy HH:mm:ss.fff"
     End Function
 

@@ -70,7 +70,7 @@ Public MustInherit Class GenericMultiloopProtocol
         Return Encoding.GetEncoding(65001)
     End Function
 
-    Public ReadOnly Property Timeout As Integer Implements ITextProtocol.Timeout
+    Public ReadOnly Property Timeout As Integer Implements ISocketTSMessageParser.Timeout
         Get
             Return 5000
         End Get
@@ -79,11 +79,11 @@ Public MustInherit Class GenericMultiloopProtocol
     Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements ISocketTSMessageParser.ErrorReceivedFromTSServer
     Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements ISocketTSMessageParser.SendDataToServer
 
-    Public Sub HandleSocketConnectionEnded() Implements ISocketProtocol.HandleSocketConnectionEnded
+    Public Sub HandleSocketConnectionEnded() Implements ISocketTSMessageParser.HandleSocketConnectionEnded
 
     End Sub
 
-    Public Sub HandleSocketConnectionMade(args As HandleSocketConnectionMadeArgs) Implements ISocketProtocol.HandleSocketConnectionMade
+    Public Sub HandleSocketConnectionMade(args As HandleSocketConnectionMadeArgs) Implements ISocketTSMessageParser.HandleSocketConnectionMade
 
     End Sub
 
@@ -141,7 +141,7 @@ Public MustInherit Class GenericMultiloopProtocol
     ''' </summary>
     Protected Overridable Property TIME_PRECISION As Integer = 10000
 
-    Public Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements ITextProtocol.FastForwardToBeginningOfSession
+    Public Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
         Dim counter As Integer = 0
 
         ' Returns the index of the first crossing or speed-trap message; advanced crossings at
@@ -153,11 +153,11 @@ Public MustInherit Class GenericMultiloopProtocol
         Return counter
     End Function
 
-    Public Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketProtocol.GetInitializationMessages
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketTSMessageParser.GetInitializationMessages
         Return Nothing
     End Function
 
-    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements IFileProtocol.ParseFile
+    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements ITextReplayTSMessageParser.ParseFile
 
         Dim en = GetEncodingForReplay()
         Dim lines() = File.ReadAllLines(aFilePath, en)
@@ -177,7 +177,7 @@ Public MustInherit Class GenericMultiloopProtocol
         Return ReadMessage(streamData)
     End Function
 
-    Public Function ProcessSocketStream(streamData As String, socketID As String) As BaseTimingMessage() Implements ITextSocketProtocol.ProcessSocketStream
+    Public Function ProcessSocketStream(streamData As String, socketID As String) As BaseTimingMessage() Implements ISocketTSMessageParser.ProcessSocketStream
         ' Socket chunks go through the buffer so that ReadMessage sees one line at a time.
         ' Database records are parsed directly.
         Dim msgs = myBuffer.ReceiveData(streamData)

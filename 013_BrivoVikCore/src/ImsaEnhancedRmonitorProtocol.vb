@@ -140,7 +140,7 @@ Public Class ImsaEnhancedRMonitorProtocol
     End Sub
 
 
-    Protected Overrides Function ProcessIndividualString(aString As String) As Messages.BaseTimingMessage()
+    Protected Overrides Function ProcessIndividualString(aString As String) As BaseTimingMessage()
         aString = aString.Trim
 
         Dim aStringParts() As String = aString.Split(","c.ToString, StringSplitOptions.None)

@@ -122,9 +122,9 @@ Public Class MultiloopProtocol
         End Get
     End Property
 
-    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements IBaseTSMessageParser.ErrorReceivedFromTSServer
+    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements ISocketTSMessageParser.ErrorReceivedFromTSServer
 
-    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IBaseTSMessageParser.SendDataToServer
+    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements ISocketTSMessageParser.SendDataToServer
 
     Public Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
         Dim Idx As Integer = 0
@@ -456,7 +456,7 @@ Public Class MultiloopProtocol
 
         tempList.AddRange(myFeedManager.ProcessExternalLoopCrossing(competitorID, timelineName, mySessionStartTime, GetSecondsSinceStartOfDay(sessionTime + mySessionStartTime)))
         Dim speedTrapCalcResult = mySpeedTrapCalculator.HandleTimelineCrossing(competitorID, timelineName, sessionTime)
-        For Each str In speedTrapCalcResult
+        For Each str As SpeedTrapCalculatorResult In speedTrapCalcResult
             tempList.Add(New SpeedTrapCrossingMessage(competitorID, str.SpeedTrapName, str.Speed, -1, -1, sessionTime, True))
         Next
 

@@ -182,16 +182,16 @@ Public Class NatSoftXmlMessageParser
     Private mySessionStartTime As Double = -1
     Private mySessionType As eSessionType = eSessionType.Practice
 
-    Public ReadOnly Property Timeout As Integer Implements IMessageParser.Timeout
+    Public ReadOnly Property Timeout As Integer Implements ISocketTSMessageParser.Timeout
         Get
             Return 10000
         End Get
     End Property
 
     'This message is sent by the message parser when we have data to send to the server
-    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IOutgoingIoConnection.SendDataToServer
+    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements ISocketTSMessageParser.SendDataToServer
 
-    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements IIncomingIoConnection.ErrorReceivedFromTSServer
+    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements ISocketTSMessageParser.ErrorReceivedFromTSServer
 
 
     ''' <summary>
@@ -317,10 +317,10 @@ Public Class NatSoftXmlMessageParser
     End Function
 
 
-    Public Sub HandleSocketConnectionMade(args As HandleSocketConnectionMadeArgs) Implements IIncomingIoConnection.HandleSocketConnectionMade
+    Public Sub HandleSocketConnectionMade(args As HandleSocketConnectionMadeArgs) Implements ISocketTSMessageParser.HandleSocketConnectionMade
 
     End Sub
-    Public Sub HandleSocketConnectionEnded() Implements IIncomingIoConnection.HandleSocketConnectionEnded
+    Public Sub HandleSocketConnectionEnded() Implements ISocketTSMessageParser.HandleSocketConnectionEnded
 
     End Sub
 

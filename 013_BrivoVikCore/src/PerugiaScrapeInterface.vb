@@ -69,7 +69,7 @@ Public Class PerugiaScrapeInterface
   ''' Returns Nothing for an empty page or when parsing throws. Otherwise it returns an array, which
   ''' may be empty.
   ''' </summary>
-  Public Function ProcessHTMLPage(aPageHTMl As String) As Messages.BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.ProcessHTMLPage
+  Public Function ProcessHTMLPage(aPageHTMl As String) As BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.ProcessHTMLPage
 
     If aPageHTMl <> "" Then
       Dim tHTMLDoc As New HtmlAgilityPack.HtmlDocument
@@ -102,7 +102,7 @@ Public Class PerugiaScrapeInterface
   Dim s2Index As Integer = -1
   Dim s3Index As Integer = -1
 
-  Private Function ProcessHTMLDoc(aDoc As HtmlAgilityPack.HtmlDocument) As Messages.BaseTimingMessage()
+  Private Function ProcessHTMLDoc(aDoc As HtmlAgilityPack.HtmlDocument) As BaseTimingMessage()
 
     Dim tReturnList As New List(Of BaseTimingMessage)
 

@@ -22,7 +22,7 @@ Public Class RaceNowMessageParser
 	Private Shared logger As BeldeVel.Core.NETStandard.Logging.ExtendedLogger = NLog.LogManager.GetCurrentClassLogger(GetType(BeldeVel.Core.NETStandard.Logging.ExtendedLogger))
 	Private Shared PROTOCOL_ID As Guid = Guid.Parse("{327A4958-B6F0-4200-8DD1-A65D825F575F}")
 
-	Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IMessageParser.SendDataToServer
+	Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IWebSocketMessageParser.SendDataToServer
 
 	Protected _feedManager As BaseDoubleFeedManager = New BaseDoubleFeedManager
 
@@ -93,10 +93,10 @@ Public Class RaceNowMessageParser
 		_feedManager.Initialize(aConnectionOptions, 1)
 	End Sub
 
-	Public Sub HandleSocketConnectionMade() Implements IMessageParser.HandleSocketConnectionMade
+	Public Sub HandleSocketConnectionMade() Implements IWebSocketMessageParser.HandleSocketConnectionMade
 	End Sub
 
-	Public Sub HandleSocketConnectionEnded() Implements IMessageParser.HandleSocketConnectionEnded
+	Public Sub HandleSocketConnectionEnded() Implements IWebSocketMessageParser.HandleSocketConnectionEnded
 	End Sub
 
 	Public Function ProcessWebSocketData(aWebSocketData As String) As GalveZa.Core.Definitions.Communication.Messages.BaseTimingMessage() Implements IWebSocketMessageParser.ProcessWebSocketData

@@ -228,7 +228,7 @@ Public Class SocketCommunicationInterface
         Next
     End Sub
 
-    Public Sub EndConnection() Implements ICommunicationInterface.EndConnection
+    Public Sub EndConnection()
         ' The flag is set first, so a tick that fires while the sockets are closing queues no more
         ' start-up messages.
         myStopInitializationRequestTimer = True
@@ -264,7 +264,7 @@ Public Class SocketCommunicationInterface
         If TypeOf myMessageParser Is IByteArraySocketTSMessageParser Then
             lMessages = CType(myMessageParser, IByteArraySocketTSMessageParser).ProcessSocketStream(streamData.ToArray(), lClientSocket.ID)
         ElseIf TypeOf myMessageParser Is ISocketTSMessageParser Then
-            Dim lStreamString As String = System.Text.Encoding.UTF8.GetString(streamData.Span)
+            Dim lStreamString As String = System.Text.Encoding.UTF8.GetString(streamData.ToArray())
             lMessages = CType(myMessageParser, ISocketTSMessageParser).ProcessSocketStream(lStreamString, lClientSocket.ID)
         End If
 

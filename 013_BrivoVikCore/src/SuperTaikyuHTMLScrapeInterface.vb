@@ -78,7 +78,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
     ''' Returns Nothing, not an empty array, for empty input or any exception raised while
     ''' parsing, so callers must check for Nothing.
     ''' </summary>
-    Public Function ProcessHTMLPage(aPageHTMl As String) As Messages.BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.ProcessHTMLPage
+    Public Function ProcessHTMLPage(aPageHTMl As String) As BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.ProcessHTMLPage
 
         Dim myHTMLDoc As HtmlAgilityPack.HtmlDocument
 
@@ -97,9 +97,9 @@ Public Class SuperTaikyuHTMLScrapeInterface
 
     End Function
 
-    Private Function ProcessHTMLDoc(aDoc As HtmlAgilityPack.HtmlDocument) As Messages.BaseTimingMessage()
+    Private Function ProcessHTMLDoc(aDoc As HtmlAgilityPack.HtmlDocument) As BaseTimingMessage()
 
-        Dim myMessageList As New List(Of Messages.BaseTimingMessage)
+        Dim myMessageList As New List(Of BaseTimingMessage)
         ' Session time is the real time elapsed since the datum plus the session time held at
         ' the datum. For example, a datum set 90 s ago holding 12.5 gives 102.5.
         Dim mySessionTime As Double = (Date.Now - SessionTimeDatum_RealTime).TotalSeconds + SessionTimeDatum_SessionTime
@@ -181,7 +181,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
             ' for the new session.
             myListOfCars.Clear()
             myKnownClasses.Clear()
-            myMessageList.Add(New Messages.SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, myNewSessionType, Me, Date.Now))
+            myMessageList.Add(New SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, myNewSessionType, Me, Date.Now))
             newSession = True
 
         End If
@@ -225,8 +225,8 @@ Public Class SuperTaikyuHTMLScrapeInterface
             ' myTableInitialized is set below and is not cleared on a session change.
             If newSession OrElse Not myTableInitialized Then
                 If Not newSession AndAlso myTrackMessageSent Then
-                    myMessageList.Add(New Messages.SessionInfoMessage(Guid.NewGuid.ToString, Guid.NewGuid.ToString, myNewSessionType, Me, Date.Now))
-                    myMessageList.Add(New Messages.SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, myNewSessionType, Me, Date.Now))
+                    myMessageList.Add(New SessionInfoMessage(Guid.NewGuid.ToString, Guid.NewGuid.ToString, myNewSessionType, Me, Date.Now))
+                    myMessageList.Add(New SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, myNewSessionType, Me, Date.Now))
                 End If
 
                 ' The layout follows the sector columns found. S1 to S4 give four sectors, S1
@@ -370,7 +370,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 ' Each class name is announced once per session. "Unknown" is
                                 ' never announced, and that includes classes that were blank.
                                 If aClassname <> "" AndAlso aClassname <> "Unknown" AndAlso Not myKnownClasses.Contains(aClassname) Then
-                                    myMessageList.Add(New Messages.ClassInformationMessage(aClassname, aClassname))
+                                    myMessageList.Add(New ClassInformationMessage(aClassname, aClassname))
                                     myKnownClasses.Add(aClassname)
                                 End If
 
@@ -386,13 +386,13 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                     End If
 
                                     myListOfCars.Add(aCar)
-                                    myMessageList.Add(New Messages.CompetitorMessage(aCar.ID, aCar.ID, 0, Messages.CompetitorMessage.eParticipantCategory.Competitor, aClassname, aTeam, aMessageMake))
+                                    myMessageList.Add(New CompetitorMessage(aCar.ID, aCar.ID, 0, CompetitorMessage.eParticipantCategory.Competitor, aClassname, aTeam, aMessageMake))
                                     wasNewCar = True
                                 Else
                                     If aMessageMake <> aCar.CarMake OrElse aTeam <> aCar.Team Then
                                         aCar.CarMake = aMessageMake
                                         aCar.Team = aTeam
-                                        myMessageList.Add(New Messages.CompetitorMessage(aCar.ID, aCar.ID, 0, Messages.CompetitorMessage.eParticipantCategory.Competitor, aClassname, aTeam, aMessageMake))
+                                        myMessageList.Add(New CompetitorMessage(aCar.ID, aCar.ID, 0, CompetitorMessage.eParticipantCategory.Competitor, aClassname, aTeam, aMessageMake))
                                     End If
                                 End If
 
@@ -401,7 +401,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                     ' changes, so a driver swap produces exactly one.
                                     If aDriverName <> aCar.DriverName Then
                                         aCar.DriverName = aDriverName
-                                        myMessageList.Add(New Messages.DriverMessage("", aDriverName, aCar.ID, True))
+                                        myMessageList.Add(New DriverMessage("", aDriverName, aCar.ID, True))
                                     End If
                                 End If
 
@@ -413,7 +413,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 If s1Time > 0 Then
                                     If aCar.LastSectorTimes(0) <> s1Time Then
                                         aCar.LastSectorTimes(0) = s1Time
-                                        myMessageList.Add(New Messages.AdvSectorTimeLineCrossing(aCar.ID, "1", -1, s1Time, False, mySessionTime, False))
+                                        myMessageList.Add(New AdvSectorTimeLineCrossing(aCar.ID, "1", -1, s1Time, False, mySessionTime, False))
                                     End If
                                 ElseIf s1Time < 0 Then
                                     aCar.LastSectorTimes(0) = -1
@@ -422,7 +422,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 If s2Time > 0 Then
                                     If aCar.LastSectorTimes(1) <> s2Time Then
                                         aCar.LastSectorTimes(1) = s2Time
-                                        myMessageList.Add(New Messages.AdvSectorTimeLineCrossing(aCar.ID, "2", -1, s2Time, False, mySessionTime, False))
+                                        myMessageList.Add(New AdvSectorTimeLineCrossing(aCar.ID, "2", -1, s2Time, False, mySessionTime, False))
                                     End If
                                 ElseIf s2Time < 0 Then
                                     aCar.LastSectorTimes(1) = -1
@@ -431,7 +431,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 If s3Time > 0 Then
                                     If aCar.LastSectorTimes(2) <> s3Time Then
                                         aCar.LastSectorTimes(2) = s3Time
-                                        myMessageList.Add(New Messages.AdvSectorTimeLineCrossing(aCar.ID, "3", -1, s3Time, True, mySessionTime, False))
+                                        myMessageList.Add(New AdvSectorTimeLineCrossing(aCar.ID, "3", -1, s3Time, True, mySessionTime, False))
                                     End If
                                 ElseIf s3Time < 0 Then
                                     aCar.LastSectorTimes(2) = -1
@@ -441,7 +441,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                     If s4Time > 0 Then
                                         If aCar.LastSectorTimes(3) <> s4Time Then
                                             aCar.LastSectorTimes(3) = s4Time
-                                            myMessageList.Add(New Messages.AdvSectorTimeLineCrossing(aCar.ID, "4", -1, s4Time, True, mySessionTime, False))
+                                            myMessageList.Add(New AdvSectorTimeLineCrossing(aCar.ID, "4", -1, s4Time, True, mySessionTime, False))
                                         End If
                                     ElseIf s4Time < 0 Then
                                         aCar.LastSectorTimes(3) = -1
@@ -452,16 +452,16 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 ' Speed-trap values are not deduplicated, so the same value is
                                 ' sent on every page while it is shown.
                                 If speedTrapTime > 0 Then
-                                    myMessageList.Add(New Messages.SpeedTrapCrossingMessage(aCar.ID, "Speed1", speedTrapTime, -1, -1, mySessionTime, True))
+                                    myMessageList.Add(New SpeedTrapCrossingMessage(aCar.ID, "Speed1", speedTrapTime, -1, -1, mySessionTime, True))
                                 End If
 
                                 ' Pit messages are sent only on a change of state, never on
                                 ' every page while the car stays in or out.
                                 If isInPits AndAlso Not aCar.IsInPits Then
-                                    myMessageList.Add(New Messages.PitInMessage(aCar.ID, mySessionTime, -1))
+                                    myMessageList.Add(New PitInMessage(aCar.ID, mySessionTime, -1))
                                     aCar.IsInPits = True
                                 ElseIf Not isInPits AndAlso aCar.IsInPits Then
-                                    myMessageList.Add(New Messages.PitOutMessage(aCar.ID, mySessionTime, -1, -1))
+                                    myMessageList.Add(New PitOutMessage(aCar.ID, mySessionTime, -1, -1))
                                     aCar.IsInPits = False
                                 End If
 
@@ -471,7 +471,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                 ' crossing.
                                 If aLastLaptime > 0 AndAlso aCar.LastLapTime <> aLastLaptime Then
                                     aCar.LastLapTime = aLastLaptime
-                                    myMessageList.Add(New Messages.BasicTimeCrossingMessage(aCar.ID, aLastLaptime, mySessionTime, False, False))
+                                    myMessageList.Add(New BasicTimeCrossingMessage(aCar.ID, aLastLaptime, mySessionTime, False, False))
                                     addedLaptime = True
                                 End If
 
@@ -493,14 +493,14 @@ Public Class SuperTaikyuHTMLScrapeInterface
                                         End If
 
                                         If LapNumber > 0 Then
-                                            myMessageList.Add(New Messages.LaptimeResultsUpdateMessage(aCar.ID, LapNumber, aLastLaptime, -1, -1, -1))
+                                            myMessageList.Add(New LaptimeResultsUpdateMessage(aCar.ID, LapNumber, aLastLaptime, -1, -1, -1))
                                         End If
                                     End If
 
                                     ' A best-lap update needs both the best time and the lap
                                     ' it was set on.
                                     If aBestLaptime <> -1 AndAlso aBestLapIn <> -1 Then
-                                        myMessageList.Add(New Messages.LaptimeResultsUpdateMessage(aCar.ID, -1, -1, aBestLaptime, aBestLapIn, -1))
+                                        myMessageList.Add(New LaptimeResultsUpdateMessage(aCar.ID, -1, -1, aBestLaptime, aBestLapIn, -1))
                                     End If
                                 End If
 
@@ -522,7 +522,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
 
         ' Every page that has a session name ends with a heartbeat carrying the flag and the
         ' current session time.
-        myMessageList.Add(New Messages.HeartbeatMessage(myTrackStatus, -1, -1, mySessionTime, -1))
+        myMessageList.Add(New HeartbeatMessage(myTrackStatus, -1, -1, mySessionTime, -1))
 
         Return myMessageList.ToArray
 
@@ -532,7 +532,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
     ''' Fallback layout of three equal sectors, 1000 each, with a total of 3000 to match.
     ''' Overridable so a subclass can supply a real track.
     ''' </summary>
-    Protected Overridable Function CreateDefault3SectorTrack() As Messages.AdvTrackInformationMessage
+    Protected Overridable Function CreateDefault3SectorTrack() As AdvTrackInformationMessage
 
         Dim s1Info As New DataContainers.SectorInfo("S1", "3", "1", 1000, False, True)
         Dim s2Info As New DataContainers.SectorInfo("S2", "1", "2", 1000, False, False)
@@ -546,7 +546,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
         Dim speedTrap1 As New DataContainers.SpeedTrapInfo("Speed1", 0)
         Dim speedTraps As New List(Of DataContainers.SpeedTrapInfo)
         speedTraps.Add(speedTrap1)
-        Return New Messages.AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 3000, 3, "3", False)
+        Return New AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 3000, 3, "3", False)
 
     End Function
 
@@ -554,7 +554,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
     ''' Four-sector fallback layout, 1000 each, with a total of 4000 to match. Overridable like
     ''' the three-sector one.
     ''' </summary>
-    Protected Overridable Function CreateDefault4SectorTrack() As Messages.AdvTrackInformationMessage
+    Protected Overridable Function CreateDefault4SectorTrack() As AdvTrackInformationMessage
 
         Dim s1Info As New DataContainers.SectorInfo("S1", "4", "1", 1000, False, True)
         Dim s2Info As New DataContainers.SectorInfo("S2", "1", "2", 1000, False, False)
@@ -570,7 +570,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
         Dim speedTrap1 As New DataContainers.SpeedTrapInfo("Speed1", 0)
         Dim speedTraps As New List(Of DataContainers.SpeedTrapInfo)
         speedTraps.Add(speedTrap1)
-        Return New Messages.AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 4000, 4, "4", False)
+        Return New AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 4000, 4, "4", False)
 
     End Function
 
@@ -578,7 +578,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
     ''' Used when the table has no full S1 to S3 set of columns. The single sector is both the
     ''' first and the last.
     ''' </summary>
-    Protected Function CreateDefault1SectorTrack() As Messages.AdvTrackInformationMessage
+    Protected Function CreateDefault1SectorTrack() As AdvTrackInformationMessage
 
         Dim s1Info As New DataContainers.SectorInfo("S1", "1", "1", 1000, True, True)
         Dim myStartFinishSectors As New List(Of DataContainers.SectorInfo)
@@ -588,7 +588,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
         Dim speedTrap1 As New DataContainers.SpeedTrapInfo("Speed1", 0)
         Dim speedTraps As New List(Of DataContainers.SpeedTrapInfo)
         speedTraps.Add(speedTrap1)
-        Return New Messages.AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 1000, 1, "1", False)
+        Return New AdvTrackInformationMessage(myStartFinishSectors, myPitInSectors, myPitOutSectors, speedTraps, New List(Of DataContainers.SectorInfo), "Default Super GT Track", 1000, 1, "1", False)
 
     End Function
 
@@ -596,7 +596,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
     ''' Returns Nothing. All setup messages for a session come from ProcessHTMLPage once a page
     ''' is read.
     ''' </summary>
-    Public Function GetInitializationMessages() As Messages.BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.GetInitializationMessages
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements IHTMLScrapeTSMessageParser.GetInitializationMessages
 
         Return Nothing
 

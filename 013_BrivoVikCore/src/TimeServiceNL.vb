@@ -9,7 +9,7 @@ Public Class TimeServiceNL
     Implements ISocketTSMessageParser
     Implements ISocketServerTSMessageParser
     Implements IDatabaseReplayTSMessageParser
-    Public Event SubmitBaseTimingMessage As EventHandler(Of SubmitBaseTimingMessageEventArgs) Implements IMessageParser.SubmitBaseTimingMessage
+    Public Event SubmitBaseTimingMessage As EventHandler(Of SubmitBaseTimingMessageEventArgs) Implements ISocketServerTSMessageParser.SubmitBaseTimingMessage
     Private Shared logger As BeldeVel.Core.NETStandard.Logging.ExtendedLogger = DirectCast(NLog.LogManager.GetCurrentClassLogger(GetType(BeldeVel.Core.NETStandard.Logging.ExtendedLogger)), BeldeVel.Core.NETStandard.Logging.ExtendedLogger)
 
     Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements ISocketTSMessageParser.SendDataToServer
@@ -36,7 +36,7 @@ Public Class TimeServiceNL
         End Get
     End Property
 
-    Public Overridable Function GetInitializationMessages() As BaseTimingMessage()
+    Public Overridable Function GetInitializationMessages() As BaseTimingMessage() Implements ISocketTSMessageParser.GetInitializationMessages
         Dim ret As New List(Of BaseTimingMessage)
 
         ' The single-sector track is sent before any timing so that sector "1" exists when the
@@ -46,7 +46,7 @@ Public Class TimeServiceNL
         Return ret.ToArray()
     End Function
 
-    Public Function ProcessStream(ByVal streamData As String, ByVal socketID As String) As BaseTimingMessage() Implements IMessageParser.ProcessStream
+    Public Function ProcessStream(ByVal streamData As String, ByVal socketID As String) As BaseTimingMessage()
         Dim aMessage As String = streamData
         Dim Ret As New List(Of BaseTimingMessage)
         Dim aRawTextMessage As RawTextMessage = New RawTextMessage(aMessage)
@@ -521,7 +521,7 @@ Public Class TimeServiceNL
 
 #Region "ISocketServerTSMessageParser"
 
-    Private ReadOnly Property ISocketServerTSMessageParser_Timeout As Integer Implements ISocketServerTSMessageParser.Timeout
+    Private ReadOnly Property ISocketServerTSMessageParser_Timeout As Integer Implements ISocketServerTSMessageParser.Timeout, ISocketTSMessageParser.Timeout
         Get
             Return 10000
         End Get
@@ -542,7 +542,7 @@ Public Class TimeServiceNL
         Return New AdvTrackInformationMessage(aTrackStartFinish, aTrackMarcoSector, aMiniSectors, aSpeedTraps, New List(Of SectorInfo), "Default TimeService Track", 1000.0, 1, "1", False)
     End Function
 
-    Public Function FastForwardToBeginningOfSession(ByVal completeMessageList As List(Of BaseTimingMessage)) As Integer
+    Public Function FastForwardToBeginningOfSession(ByVal completeMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
 
         Return 0
     End Function

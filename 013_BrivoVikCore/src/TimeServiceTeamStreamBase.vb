@@ -82,7 +82,7 @@ Public MustInherit Class TimeServiceTeamStreamBase
 
 #Region "Public Methods"
 
-    Public Function ListOfConnectionMessages() As List(Of SendDataToServerEventArgs) Implements IDatabaseReplayTSMessageParser.ListOfConnectionMessages
+    Public Function ListOfConnectionMessages() As List(Of SendDataToServerEventArgs)
         Dim ReturnList As New List(Of SendDataToServerEventArgs)
         ' With no resume point, a full refresh is requested in one <all/>, or in separate requests
         ' when refresh is disabled.
@@ -121,17 +121,17 @@ Public MustInherit Class TimeServiceTeamStreamBase
         Return Nothing
     End Function
 
-    Public ReadOnly Property TimeoutLength As Integer Implements IDatabaseReplayTSMessageParser.TimeoutLength
+    Public ReadOnly Property TimeoutLength As Integer
         Get
             Return 40000
         End Get
     End Property
 
-    Public Function IsAuthDenied(ByVal streamData As String) As Boolean Implements IDatabaseReplayTSMessageParser.IsAuthDenied
+    Public Function IsAuthDenied(ByVal streamData As String) As Boolean
         Return streamData.StartsWith("AUTH DENIED")
     End Function
 
-    Public Function ProcessIndividualString(ByVal aString As String, ByVal messageTime As Date) As BaseTimingMessage() Implements IDatabaseReplayTSMessageParser.ProcessIndividualString
+    Public Function ProcessIndividualString(ByVal aString As String, ByVal messageTime As Date) As BaseTimingMessage()
         Try
             Dim TeamStreamDoc As XDocument = XDocument.Parse(aString)
             Dim ListOfReturnMessages As New List(Of BaseTimingMessage)

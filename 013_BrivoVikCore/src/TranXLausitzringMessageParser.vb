@@ -78,13 +78,13 @@ Public Class TranXLausitzringMessageParser
         myTimer.Change(5 * 60 * 1000, -1)
     End Sub
 
-    Public ReadOnly Property Timeout As Integer Implements TSMessageParserBase.Timeout
+    Public ReadOnly Property Timeout As Integer Implements IByteArraySocketTSMessageParser.Timeout
         Get
             Return 60000 '1 minute =  60 seconds => 60'000 ms
         End Get
     End Property
 
-    Public Event SendDataToServer As EventHandler(Of SendByteArrayDataToServerEventArgs) Implements TSMessageParserBase.SendDataToServer
+    Public Event SendDataToServer As EventHandler(Of SendByteArrayDataToServerEventArgs) Implements IByteArraySocketTSMessageParser.SendDataToServer
 
 
     Public Sub HandleSocketConnectionMade(args As HandleSocketConnectionMadeArgs) Implements IByteArraySocketTSMessageParser.HandleSocketConnectionMade

@@ -422,7 +422,7 @@ Public Class TranXMessageParser
 
     End Function
 
-    Public Function GetInitializationMessages() As BaseTimingMessage() Implements ITimingSystemMessageParser.GetInitializationMessages
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements IByteArraySocketTSMessageParser.GetInitializationMessages
         Dim rval As New List(Of BaseTimingMessage) From {New HeartbeatMessage(eTrackStatus.GreenFlag, -1, -1, -1, -1), X2Helpers.GetTrackMessage(myX2Config)}
         If Not String.IsNullOrEmpty(mySessionName) Then
             ' Session info is sent only when a session name was supplied.
@@ -507,7 +507,7 @@ Public Class TranXMessageParser
         Return ProcessSocketStream(result, data(1))
     End Function
 
-    Public Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements ITimingSystemMessageParser.FastForwardToBeginningOfSession
+    Public Function FastForwardToBeginningOfSession(aRawMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
         Dim rval As Integer = 0
         Try
             ' Returns the index of the first crossing of any kind (basic, sector or speed trap).

@@ -98,7 +98,7 @@ Public Class USACWebSocketProtocol
     ''' <summary>
     ''' Each line is parsed as one JSON message, and lines that yield Nothing add nothing.
     ''' </summary>
-    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements IMessageParser.ParseFile
+    Public Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements ITextReplayTSMessageParser.ParseFile
         Dim lLines = System.IO.File.ReadAllLines(aFilePath)
         Dim lMessageHolder As New List(Of BaseTimingMessage)
         For Each lMessage In lLines
@@ -117,7 +117,7 @@ Public Class USACWebSocketProtocol
         Return ReadMessage(streamData)
     End Function
 
-    Public Function ReadExternalMessage(aMessage As String) As BaseTimingMessage() Implements ITextReplayTSMessageParser.ReadExternalMessage
+    Public Function ReadExternalMessage(aMessage As String) As BaseTimingMessage()
         Return ReadMessage(aMessage)
     End Function
 
@@ -1048,7 +1048,7 @@ Public Class USACWebSocketProtocol
         Return lMessageHolder.ToArray
     End Function
 
-    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IMessageParser.SendDataToServer
+    Public Event SendDataToServer As EventHandler(Of SendDataToServerEventArgs) Implements IWebSocketMessageParser.SendDataToServer
 
     Public Function GetInitializationMessages() As BaseTimingMessage() Implements IMessageParser.GetInitializationMessages
         Return Nothing

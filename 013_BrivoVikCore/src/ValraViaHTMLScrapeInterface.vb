@@ -610,7 +610,7 @@ Public Class ValraViaHTMLScrapeInterface
         Return Nothing
     End Function
 
-    Private Function GetInitializationMessagesOBS() As BaseTimingMessage() Implements IReplayTSMessageParser.GetInitializationMessages
+    Private Function GetInitializationMessagesOBS() As BaseTimingMessage()
         Return Nothing
     End Function
 

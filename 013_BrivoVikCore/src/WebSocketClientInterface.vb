@@ -32,7 +32,7 @@ Public Class WebSocketClientInterface
 
         ' This handler is attached once, for the object's whole life. Each send goes to whichever
         ' client StartInterface created most recently.
-        AddHandler CType(myMessageParser, IMessageParser).SendDataToServer, AddressOf HandleSendDataToServer
+        AddHandler CType(myMessageParser, IWebSocketMessageParser).SendDataToServer, AddressOf HandleSendDataToServer
     End Sub
 
 

@@ -9,7 +9,7 @@ Imports WebSocketSharp
 Public Class WebSocketSharpInterface
     Implements ICommunicationInterface
 
-    Private myWebSocket As WebSocket
+    Private myWebSocket As WebSocketSharp.WebSocket
 
     Private myHost As String
     Private myMessageParser As IWebSocketMessageParser
@@ -70,7 +70,7 @@ Public Class WebSocketSharpInterface
         ' The flag is set only in HandleWebSocketOnOpen. A connect that fails before opening
         ' is therefore reported as DISCONNECTED instead of retried.
         myIsInitializaed = False
-        myWebSocket = New WebSocket(myHost)
+        myWebSocket = New WebSocketSharp.WebSocket(myHost)
         AddHandler myWebSocket.OnMessage, AddressOf HandleWebSocketMessageRecevied
         AddHandler myWebSocket.OnClose, AddressOf HandleWebSocketOnClose
         AddHandler myWebSocket.OnError, AddressOf HandleWebSocketOnError

@@ -469,7 +469,7 @@ Public Class WigeProtocol
         mySessionStartTime = aNewTime
     End Sub
 
-    Public Function GetDateTimeFormatForUser() As String Implements ISetSessionStartTimeMessageParser.GetDateTimeFormat
+    Public Function GetDateTimeFormatForUser() As String Implements ISetSessionStartTimeMessageParser.GetDateTimeFormatForUser
         Return "HH:mm:ss.fff"
     End Function
 
