@@ -1,0 +1,100 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports BeldeVel.Core.NETStandard.Communication
+Imports BrivoVik.Core.Definitions.Enums
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports Xunit
+
+Public Class FeedTests
+
+    Private Shared Function WaitForMessages(aQueue As CommunicationInterfaceSharedMem, aCount As Integer) As List(Of BaseTimingMessage)
+        Dim lResult As New List(Of BaseTimingMessage)
+        Dim lEnd = DateTime.UtcNow.AddSeconds(10)
+        While lResult.Count < aCount AndAlso DateTime.UtcNow < lEnd
+            Dim lBatch = aQueue.GetMessagesFromQueue()
+            If lBatch IsNot Nothing Then lResult.AddRange(lBatch)
+            Thread.Sleep(20)
+        End While
+        Return lResult
+    End Function
+
+    Private Shared Function Cells(ParamArray aPairs As Object()) As String
+        Dim lCells(22) As String
+        For i = 0 To 22
+            lCells(i) = "-"
+        Next
+        For i = 0 To aPairs.Length - 1 Step 2
+            lCells(CInt(aPairs(i))) = CStr(aPairs(i + 1))
+        Next
+        Return String.Concat(lCells.Select(Function(x) "<td>" & x & "</td>"))
+    End Function
+
+    <Fact>
+    Public Sub VlnResultsPageReadByTheScrapeInterfaceGivesSessionCarDriverAndLapMessages()
+        Dim lRow = Cells(2, "7", 4, "SP9", 6, "Max Muster", 7, "3", 9, "8:30.123", 11, "0", 12, "Porsche", 14, "2:00.000", 16, "1:30.000", 18, "1:40.000", 20, "1:50.000", 22, "1:30.123")
+        Dim lPage = "<body><div><div><div><div><div><div><span>Rennen 1</span></div></div>" &
+                    "<div><div><div><table><tbody>" & vbLf & "<tr>" & lRow & "</tr>" & vbLf & "</tbody></table></div></div></div>" &
+                    "</div></div></div></div></body>"
+        Dim lQueue As New CommunicationInterfaceSharedMem()
+        Dim lInterface As New HTMLScrapingInterface(lQueue, New VLNHTMLScrapeInterface(), lQueue)
+        lQueue.ReceiveString(lPage)
+
+        lInterface.StartInterface()
+        Dim lMessages = WaitForMessages(lQueue, 12)
+        lInterface.StopInterface()
+
+        Dim lSession = lMessages.OfType(Of SessionInfoMessage).Single()
+        Assert.Equal("Rennen 1", lSession.SessionDescription)
+        Assert.Equal(eSessionType.eRace, lSession.SessionType)
+        Dim lCompetitor = lMessages.OfType(Of CompetitorMessage).Single()
+        Assert.Equal("7", lCompetitor.CompetitorID)
+        Assert.Equal("SP9", lCompetitor.CategoryID)
+        Assert.Equal("Porsche", lCompetitor.CarMake)
+        Assert.Equal("Max Muster", lMessages.OfType(Of DriverMessage).Single().LastName)
+        Assert.Equal(5, lMessages.OfType(Of AdvSectorTimeLineCrossing).Count())
+        Assert.Equal(510.123, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
+    End Sub
+
+    <Fact>
+    Public Sub RMonitorRecordsSentByAListenerArriveInTheSharedQueue()
+        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
+        lListener.Start()
+        Dim lPort = CType(lListener.LocalEndpoint, IPEndPoint).Port
+        Dim lQueue As New CommunicationInterfaceSharedMem()
+        Dim lParser As New RMonitorProtocol()
+        Dim lSocket As New ClientSocket(New SocketConnectionInformation("127.0.0.1", lPort, False), 5000, False, Encoding.UTF8, 0)
+        AddHandler lSocket.HandleDataReceived, Sub(s, data)
+                                                   Dim lMessages = lParser.ProcessSocketStream(Encoding.UTF8.GetString(data.ToArray()), lSocket.ID)
+                                                   If lMessages IsNot Nothing Then lQueue.AddMessagesToQueue(lMessages.ToList())
+                                               End Sub
+        lSocket.ConnectToSocket()
+        Using lServer = lListener.AcceptTcpClient()
+            Dim lData = Encoding.UTF8.GetBytes("$B,5,""Race 1""" & vbCrLf & "$A,""12"",""52474"",1,""Muster"",""Max"",""GER"",2" & vbCrLf)
+            lServer.GetStream().Write(lData, 0, lData.Length)
+            Dim lMessages = WaitForMessages(lQueue, 7)
+
+            Assert.Equal("Race 1", lMessages.OfType(Of SessionInfoMessage).Single().SessionDescription)
+            Dim lCompetitor = lMessages.OfType(Of CompetitorMessage).Single()
+            Assert.Equal("12", lCompetitor.CompetitorID)
+            Assert.Equal(New String() {"Muster", "Max"}, lMessages.OfType(Of DriverMessage).Select(Function(x) x.LastName).ToArray())
+            Assert.Equal(2, lMessages.OfType(Of RawTextMessage).Count())
+        End Using
+        lSocket.EndConnection()
+        lListener.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub RMonitorRecordThatFailsToParseGivesOnlyItsRawTextAndShortRecordsAreDropped()
+        Dim lParser As New RMonitorProtocol()
+
+        ' One name without a space cannot be split into first and last name.
+        Dim lBad = lParser.ProcessSocketStream("$A,""12"",""52474"",1,"""",""Max"",""GER"",2" & vbCrLf, "test")
+        Dim lShort = lParser.ProcessSocketStream("$A,""12""" & vbCrLf & "no dollar" & vbCrLf, "test")
+
+        Assert.IsType(Of RawTextMessage)(lBad.Single())
+        Assert.Empty(lShort)
+    End Sub
+
+End Class
