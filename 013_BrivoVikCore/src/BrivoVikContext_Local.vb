@@ -27,6 +27,15 @@ Public Class BrivoVikContext_Local
         MyBase.OnConfiguring(optionsBuilder)
         optionsBuilder.UseSqlite(_connectionString)
     End Sub
+
+    ''' <summary>
+    ''' EF Core 3.1 does not read the entities' [PrimaryKey] attribute, so the keys it names are set
+    ''' up here.
+    ''' </summary>
+    Protected Overrides Sub OnModelCreating(modelBuilder As ModelBuilder)
+        MyBase.OnModelCreating(modelBuilder)
+        modelBuilder.ApplyPrimaryKeyAttributes()
+    End Sub
     ''' <summary>
     ''' EF Core assigns each DbSet property when the context is created, so none of them needs
     ''' initialising here.
