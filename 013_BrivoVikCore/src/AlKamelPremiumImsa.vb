@@ -123,7 +123,7 @@ Public Class AlKamelPremiumImsa
         ' While history is still awaited in read-history mode (and this is not a file replay),
         ' telemetry data is consumed with no messages, so live samples are not applied ahead of
         ' the history.
-        If Not myReadHistoryMode = ReadHistoryMode.None AndAlso Not myHasReceivedReadHistory AndAlso Not myIsFileReplay Then
+        If Not myReadHistoryMode = eReadHistory.None AndAlso Not myHasReceivedReadHistory AndAlso Not myIsFileReplay Then
             Return True
         End If
         ' Returning True with Nothing still claims the stream, so telemetry data never reaches the

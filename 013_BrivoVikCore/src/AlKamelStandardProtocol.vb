@@ -716,7 +716,7 @@ Public Class AlKamelStandardProtocol
     ''' <summary>
     ''' Returns Nothing for an empty message or one whose first field does not start with '$'.
     ''' </summary>
-    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage() 
+    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage()
         '    Process a Raw Timing Message
         '$RC;START RACE;20062719553# - example of per-race specific alert (raise alert and send original message to box for display). DB = 'Race'   @param1 = 'Start Race'
         '$RC;SLOWZONE-1;20062520132# - example of per-lap / per-car specific alert (raise alert and send original message to box for display). DB = ?   @param1 = 'Zone 1 full course yellow'

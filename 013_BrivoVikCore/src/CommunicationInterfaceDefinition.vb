@@ -22,6 +22,45 @@ Public Class CommunicationInterfaceFactory
         End Set
     End Property
 
+    ''' <summary>
+    ''' Fills the registry from every concrete class of anAssembly that carries TSMessageParserAttribute,
+    ''' as the program's start does for its own assemblies and plug-ins. A later class with an ID already
+    ''' registered replaces the earlier one. The parser is made with its constructor that takes the
+    ''' connection options where it has one, else with its parameterless constructor.
+    ''' </summary>
+    Public Shared Sub RegisterMessageParsers(ByVal anAssembly As Reflection.Assembly)
+        For Each lType As Type In anAssembly.GetTypes()
+            If lType.IsAbstract OrElse Not GetType(IMessageParser).IsAssignableFrom(lType) Then Continue For
+            Dim lAttribute = CType(Attribute.GetCustomAttribute(lType, GetType(TSMessageParserAttribute), False), TSMessageParserAttribute)
+            If lAttribute Is Nothing Then Continue For
+
+            Dim lParserType As Type = lType
+            Dim lOptionsConstructor = lParserType.GetConstructor({GetType(CommunicationInterfaceOptions)})
+            Dim lDefinition As New CommunicationInterfaceDefinition With {
+                .ID = lAttribute.ID,
+                .Name = lAttribute.Name,
+                .InterfaceType = lParserType,
+                .HTMLRequiresRefresh = lAttribute.HTMLRequiresRefresh,
+                .HTMLRequiresIFrameRead = lAttribute.HTMLRequiresIFrameRead,
+                .IsResetScoreboardRequiredWhenReadHistory = lAttribute.IsResetScoreboardRequiredWhenReadHistory,
+                .NumberOfEndPoints = lAttribute.NumberOfEndPoints,
+                .SocketUseSsl = lAttribute.IsSocketSslRequired,
+                .ErrorRetryAttempts = lAttribute.ErrorRetryAttempts,
+                .CustomExternalReplayLogic = lAttribute.CustomExternalReplayLogic,
+                .MessageParserCreator = Function(anOptions As CommunicationInterfaceOptions) As IMessageParser
+                                            If lOptionsConstructor IsNot Nothing Then
+                                                Return CType(lOptionsConstructor.Invoke({anOptions}), IMessageParser)
+                                            End If
+                                            Return CType(Activator.CreateInstance(lParserType), IMessageParser)
+                                        End Function
+            }
+            For i As Integer = 0 To Math.Max(lAttribute.NumberOfEndPoints, 1) - 1
+                lDefinition.SocketConnectionDefinitions.Add(New SocketConnectionDefinition(i))
+            Next
+            CommunicationInterfaceDefinitions(lAttribute.ID) = lDefinition
+        Next
+    End Sub
+
     Public Shared Function IsProtocolValidForDatabaseReplay(ByVal aProtocolID As Guid) As Boolean
         Dim lcidi As CommunicationInterfaceDefinition = Nothing
 
@@ -447,6 +486,11 @@ Public Class CommunicationInterfaceDefinition
             _ErrorRetryAttempts = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' One entry per endpoint, in endpoint order: the setting keys that endpoint reads.
+    ''' </summary>
+    Public ReadOnly Property SocketConnectionDefinitions As New List(Of SocketConnectionDefinition)
 
     Private _CustomExternalReplayLogic As Boolean = False
     Public Property CustomExternalReplayLogic() As Boolean

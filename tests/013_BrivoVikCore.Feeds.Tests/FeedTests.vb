@@ -3,6 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 Imports BeldeVel.Core.NETStandard.Communication
+Imports BrivoVik.Core.Definitions.Communication
 Imports BrivoVik.Core.Definitions.Enums
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
@@ -95,6 +96,45 @@ Public Class FeedTests
 
         Assert.IsType(Of RawTextMessage)(lBad.Single())
         Assert.Empty(lShort)
+    End Sub
+
+    <Fact>
+    Public Sub AlKamelClassicRecordsSentByAListenerArriveInTheSharedQueue()
+        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
+        lListener.Start()
+        Dim lPort = CType(lListener.LocalEndpoint, IPEndPoint).Port
+        Dim lQueue As New CommunicationInterfaceSharedMem()
+        Dim lParser As ISocketTSMessageParser = New AlKamelStandardProtocol()
+        Dim lSocket As New ClientSocket(New SocketConnectionInformation("127.0.0.1", lPort, False), 5000, True, Encoding.UTF8, 0)
+        AddHandler lSocket.HandleDataReceived, Sub(s, data)
+                                                   Dim lMessages = lParser.ProcessSocketStream(Encoding.UTF8.GetString(data.ToArray()), lSocket.ID)
+                                                   If lMessages IsNot Nothing Then lQueue.AddMessagesToQueue(lMessages.ToList())
+                                               End Sub
+        lSocket.ConnectToSocket()
+        Using lServer = lListener.AcceptTcpClient()
+            Dim lData = Encoding.UTF8.GetBytes("$ST;1;Spa 6h;Free practice;FP1;14/12/2026;10:00:00;1#")
+            lServer.GetStream().Write(lData, 0, lData.Length)
+            Dim lMessages = WaitForMessages(lQueue, 3)
+
+            Dim lSession = lMessages.OfType(Of SessionInfoMessage).Single()
+            Assert.Equal("FP1", lSession.SessionDescription)
+            Assert.Equal(eSessionType.Practice, lSession.SessionType)
+            Assert.Single(lMessages.OfType(Of EventMessage))
+        End Using
+        lSocket.EndConnection()
+        lListener.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub AlKamelClassicShortRecordIsDroppedAndAServerErrorIsRaised()
+        Dim lParser As ISocketTSMessageParser = New AlKamelStandardProtocol()
+        Dim lErrors As New List(Of String)
+        AddHandler lParser.ErrorReceivedFromTSServer, Sub(s, e) lErrors.Add(e.MessageFromServer)
+
+        Dim lMessages = lParser.ProcessSocketStream("$ST;1#$ERROR;Bad login#", "test")
+
+        Assert.IsType(Of RawTextMessage)(lMessages.Single())
+        Assert.Equal(New String() {"Bad login"}, lErrors.ToArray())
     End Sub
 
 End Class
