@@ -687,7 +687,7 @@ Public Class TSLProtocol
 
         returnValue.Add(New EventMessage(myEventName, aTimeOfReceipt))
 
-        Dim sessionInfo As New SessionInfoMessage(CStr(sessionID), sessionName, sessionType, Me, aTimeOfReceipt, New Integer?(-1), New Double?(myLengthTime))
+        Dim sessionInfo As New SessionInfoMessage(CStr(sessionID), sessionName, sessionType, Me, aTimeOfReceipt, New Integer?(-1), New Double?(myLengthTime), Nothing)
         sessionInfo.UTCOffset = myUTCOffset
 
         sessionInfo.SessionTimeOfDayMode = eSessionTimeOfDayMode.Unix
@@ -843,7 +843,8 @@ Public Class TSLProtocol
                                  ParseDecimalField(ajObj("AirTemp")),
                                  airPressure,
                                  ParseDecimalField(ajObj("Humidity")),
-                                 ParseDecimalField(ajObj("TrackTemp"))
+                                 ParseDecimalField(ajObj("TrackTemp")),
+                                 Nothing
             )
         }
     End Function
