@@ -163,7 +163,7 @@ Partial Public Class DataDistribution
     End Sub
 
     'Reporting progress for recover threads
-    Public Event UpdateProgressOfBackgroundProcess As UpdateProgressOfBackgroundProcessEventHandler
+    Public Event UpdateProgressOfBackgroundProcess(aProgressPercentage As Integer)
 
     ''' <summary>
     ''' BackgroundWorker raises ProgressChanged on the thread that called RunWorkerAsync when that
@@ -174,13 +174,13 @@ Partial Public Class DataDistribution
         RaiseEvent UpdateProgressOfBackgroundProcess(e.ProgressPercentage)
     End Sub
 
-    Public Event BackgroundProcessFinished As BackgroundProcessFinishedEventHandler
+    Public Event BackgroundProcessFinished(sender As Object, e As BackgroundWorkerFinishedEventArgs)
 
     Public Sub DatabaseRecoverBackgroundWorkerFinished(sender As Object, e As RunWorkerCompletedEventArgs)
         RefreshAllUIControls()
         EndCommunication()
 
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Database recover completed.  Please reconnect without clearing the scoreboard.", True, eMessageStyleToShowToUser.MessageBox))
+        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Database recover completed.  Please reconnect without clearing the scoreboard.", True, eMessageStyleToShowToUser.ShowMessageBox))
         ' Recovery mode is cleared only after the finished event is raised, and processing
         ' restarts after that.
         myRecoveryMode = False
@@ -272,7 +272,7 @@ Partial Public Class DataDistribution
 
     Private Sub RunReplayBGWorkerFinished(sender As Object, e As RunWorkerCompletedEventArgs)
         'raise a worker completed event to tell everyone that we are done and they can do any cleanup work
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.MessageBox, False))
+        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.ShowMessageBox, False))
 
         StartScoreboardMessageProcessingTimer()
         myDatabaseInterface.StartTimer()
@@ -282,7 +282,7 @@ Partial Public Class DataDistribution
 
 #End Region
 
-    Public Event ReadSessionType As ReadSessionTypeEventHandler
+    Public Event ReadSessionType()
     Public Sub ActivateSession(ByVal aSessionID As Guid, ByVal aSessionNameFromNetwork As String, ByVal aUserAppliedSessionName As String, ByVal aDatabaseConnectionString As String, ByVal aSessionIdFromNetwork As String)
         myDatabaseInterface.StopTimer()
         StopScoreboardMessageProcessingThread()

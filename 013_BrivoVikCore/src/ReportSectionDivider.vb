@@ -19,6 +19,15 @@ Public Class ReportSectionDivider
 			myTextToShow = aValue
 		End Set
 	End Property
+	<Newtonsoft.Json.JsonIgnore()>
+	Public Property TableTitle As String Implements IReportContent.TableTitle
+		Get
+			Return Me.ElementTitle
+		End Get
+		Set(value As String)
+			Me.ElementTitle = value
+		End Set
+	End Property
 
 	Public ReadOnly Property TextToShow() As String
 		Get

@@ -81,6 +81,17 @@ Public Class VerticalSpacer
 
         End Set
     End Property
+    <Newtonsoft.Json.JsonIgnore()>
+    Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
+    <Newtonsoft.Json.JsonIgnore()>
+    Public Property TableTitle As String Implements IReportContent.TableTitle
+        Get
+            Return Me.ElementTitle
+        End Get
+        Set(value As String)
+            Me.ElementTitle = value
+        End Set
+    End Property
 
     Public ReadOnly Property id As String Implements IReportContent.id
         Get
