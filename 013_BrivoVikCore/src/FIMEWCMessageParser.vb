@@ -26,7 +26,7 @@ Public Class FIMEWCMessageParser
     ''' <remarks></remarks>
     Private _isStopping As Boolean = False
 
-    Public Event SendTimingMessagesEvent As EventHandler(Of SendTimingMessagesEventArgs) Implements ICommonLiveMessageParser.SendTimingMessagesEvent
+    Public Event SendTimingMessagesEvent As EventHandler(Of SendTimingMessagesEventArgs) Implements IHttpEndPointMessageParser.SendTimingMessagesEvent
     Private Shared ReadOnly logger As ExtendedLogger = DirectCast(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
     Private Event ErrorReceivedFromHttpEndPoint As ErrorReceivedFromHttpEndPointServerHandler Implements IHttpEndPointMessageParser.ErrorReceivedFromHttpEndPointServer
 
@@ -135,7 +135,7 @@ Public Class FIMEWCMessageParser
                 ' does not parse or is not listed falls back to the first session returned.
                 If String.IsNullOrEmpty(_userDefinedSessionId) OrElse String.Equals(_userDefinedSessionId, "auto", StringComparison.OrdinalIgnoreCase) Then
                     ' Auto-select: pick the session with the highest last_update
-                    selectedSession = sessionDataList.MaxBy(Function(s) s.last_update)
+                    selectedSession = sessionDataList.OrderByDescending(Function(s) s.last_update).FirstOrDefault()
                 Else
                     Dim requestedId As Integer
                     If Integer.TryParse(_userDefinedSessionId, requestedId) Then
@@ -269,7 +269,7 @@ Public Class FIMEWCMessageParser
                 ' order. OrderBy is stable, so messages with equal times keep their fetch
                 ' order. Messages without a session time sort as 0.
                 RaceInfosChangeTempCollection = RaceInfosChangeTempCollection.OrderBy(Function(x) SessionTimeFromMessage(x)).ToList()
-                messageList.AddRange(RaceInfosChangeTempCollection.ToList(Of BaseTimingMessage)())
+                messageList.AddRange(RaceInfosChangeTempCollection.ToList())
 
                 ' Check if we want to keep the race information
                 If rawDataList.Count > 0 Then
@@ -344,7 +344,7 @@ Public Class FIMEWCMessageParser
         If socketID = "LAST" Then
             ' This is the last race finished in the database - Send the complete list of messages back
             timedDBMessages = timedDBMessages.OrderBy(Function(x) SessionTimeFromMessage(x)).ToList
-            finalDBMessages.AddRange(timedDBMessages.ToList(Of BaseTimingMessage))
+            finalDBMessages.AddRange(timedDBMessages.ToList())
             finalDBMessages.Insert(0, New RawTextMessage(streamData))
             Return finalDBMessages.ToArray
         Else

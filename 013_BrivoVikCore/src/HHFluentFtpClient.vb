@@ -8,8 +8,8 @@ Public Class HHFluentFtpClient
     Implements IHHFtpWebDAVClient
 
 
-    Public Property Session As Session
-    Public Property SessionOptions As SessionOptions
+    Public Property Session As Session Implements IHHFtpWebDAVClient.Session
+    Public Property SessionOptions As SessionOptions Implements IHHFtpWebDAVClient.SessionOptions
 
     Private Shared logger As ExtendedLogger = CType(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
 

@@ -10,11 +10,11 @@ Public Class HHWebDavClient
 
     End Sub
 
-    Public Property Host As String Implements IHHFtpWebDAVClient.Host
+    Public Property Host As String
 
-    Public Property Credentials As NetworkCredential Implements IHHFtpWebDAVClient.Credentials
+    Public Property Credentials As NetworkCredential
 
-    Public Property DefaultFolder As String = "/remote.php/dav/files/" Implements IHHFtpWebDAVClient.DefaultFolder
+    Public Property DefaultFolder As String = "/remote.php/dav/files/"
 
     Public Property Session As Session Implements IHHFtpWebDAVClient.Session
     Public Property SessionOptions As SessionOptions Implements IHHFtpWebDAVClient.SessionOptions
@@ -104,7 +104,7 @@ Public Class HHWebDavClient
 
     End Function
 
-    Public Function GetDetailedListing(aWorkingDirectory As String) As List(Of IHHFtpWebDAVListItem)
+    Public Function GetDetailedListing(aWorkingDirectory As String) As List(Of IHHFtpWebDAVListItem) Implements IHHFtpWebDAVClient.GetDetailedListing
 
         Dim itemList As New List(Of IHHFtpWebDAVListItem)
         Try

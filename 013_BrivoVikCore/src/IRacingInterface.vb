@@ -5,7 +5,7 @@ Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
 Imports Newtonsoft.Json
 Imports System.Text.Json
-Imports BeldeVel.Core.Logging
+Imports BeldeVel.Core.NETStandard.Logging
 Imports iRacingSdkWrapper
 Imports NLog
 

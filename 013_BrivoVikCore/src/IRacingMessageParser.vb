@@ -4,4 +4,8 @@ Imports BrivoVik.Core.Definitions.Communication
 Partial Public Class IRacingMessageParser
     Implements IMessageParser
 
+    ' The game's data arrives through IRacingInterface, so there is nothing to send at the start.
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements IMessageParser.GetInitializationMessages
+        Return Nothing
+    End Function
 End Class

@@ -381,7 +381,7 @@ Public Class ITSMessageParser
         Return aCount
     End Function
 
-    Public Event SendTimingMessagesEvent As EventHandler(Of SendTimingMessagesEventArgs) Implements IDatabaseReplayTSMessageParser.SendTimingMessagesEvent
+    Public Event SendTimingMessagesEvent As EventHandler(Of SendTimingMessagesEventArgs) Implements IHttpEndPointMessageParser.SendTimingMessagesEvent
 
     Public Function GetInitializationMessages() As BaseTimingMessage() Implements IDatabaseReplayTSMessageParser.GetInitializationMessages
         Return Nothing

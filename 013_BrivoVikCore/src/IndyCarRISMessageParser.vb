@@ -161,7 +161,7 @@ Public Class IndyCarRISMessageParser
         Return Nothing
     End Function
 
-    Public Function FastForwardToBeginningOfSession(completeMessageList As List(Of BaseTimingMessage)) As Integer Implements IMessageParser.FastForwardToBeginningOfSession
+    Public Function FastForwardToBeginningOfSession(completeMessageList As List(Of BaseTimingMessage)) As Integer Implements IDatabaseReplayTSMessageParser.FastForwardToBeginningOfSession
         Dim i As Integer = 0
         Try
             While i < completeMessageList.Count AndAlso

@@ -59,7 +59,7 @@ Public Class RISMessageParser
         mySessionStartTimestamp = mySessionStartTime.GetUnixTimestampMillisecond
     End Sub
 
-    Public Function GetDateTimeFormatForUser() As String Implements IMySQLTSMessageParser.GetDateTimeFormatForUser
+    Public Function GetDateTimeFormatForUser() As String Implements IMySQLTSMessageParser.GetDateTimeFormatForUser, ISetSessionStartTimeMessageParser.GetDateTimeFormatForUser
         Return "dd/MM/yyyy HH:mm:ss.fff"
     End Function
 
@@ -753,7 +753,7 @@ Public Class RISMessageParser
 
     Protected mySessionStartTime As Date
 
-    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage() Implements IDatabaseReplayTSMessageParser.ProcessSingleRawMessage
+    Public Function ProcessSingleRawMessage(aRawString As String, aSocketID As String) As BaseTimingMessage()
         aRawString = aRawString.Trim()
         Dim anArray = aRawString.Split(";")
 
@@ -992,7 +992,7 @@ Public Class RISMessageParser
         Return lListOfMessages.ToArray
     End Function
 
-    Protected Function GetInitializationMessages() As BaseTimingMessage()
+    Protected Function GetInitializationMessages() As BaseTimingMessage() Implements IMessageParser.GetInitializationMessages
         Return {CreateDefault3SectorTrack()}
     End Function
 

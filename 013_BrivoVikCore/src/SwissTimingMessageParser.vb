@@ -31,7 +31,7 @@ Public Class SwissTimingMessageParser
 
     Protected myInterfaceID As Guid
 
-    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements IMessageParser.ErrorReceivedFromTSServer
+    Public Event ErrorReceivedFromTSServer As ErrorReceivedFromTSServerHandler Implements IFtpWebDAVTSMessageParser.ErrorReceivedFromTSServer
 
     Private myTempDirectory As String
     Private myConnectionOptions As CommunicationInterfaceOptions
@@ -550,7 +550,7 @@ Public Class SwissTimingMessageParser
     ''' <summary>
     ''' Function that will retrieve the date-time format as the user sees it
     ''' </summary>
-    Public Function GetDateTimeFormatForUser() As String
+    Public Function GetDateTimeFormatForUser() As String Implements ISetSessionStartTimeMessageParser.GetDateTimeFormatForUser
         Return "dd/MM/yyyy HH:mm:ss.fff"
     End Function
 
@@ -849,7 +849,7 @@ Public Class SwissTimingMessageParser
 
                 If myDirectoryListing Is Nothing Then Return aWorkingDirectory
 
-                Dim myNewest As IHHFtpWebDAVListItem = MoreLinq.MoreEnumerable.MaxBy(myDirectoryListing, Function(x) If(x IsNot Nothing, x.Modified, New DateTime(1970, 1, 1, 0, 0, 0)))
+                Dim myNewest As IHHFtpWebDAVListItem = myDirectoryListing.OrderByDescending(Function(x) If(x IsNot Nothing, x.Modified, New DateTime(1970, 1, 1, 0, 0, 0))).First()
 
                 If myNewest Is Nothing Then Return aWorkingDirectory
 
@@ -2146,7 +2146,7 @@ Public Class SwissTimingMessageParser
         Return myCompleteMessageList.ToArray
     End Function
 
-    Public Sub RaiseErrorReceivedFromTSServer(message As String, socketId As String) Implements IMessageParser.RaiseErrorReceivedFromTSServer
+    Public Sub RaiseErrorReceivedFromTSServer(message As String, socketId As String) Implements IFtpWebDAVTSMessageParser.RaiseErrorReceivedFromTSServer
         RaiseEvent ErrorReceivedFromTSServer(Me, New ErrorReceivedFromTSServerEventArgs(message, socketId))
     End Sub
 

@@ -88,10 +88,10 @@ Public Class TimingRisSdkWrapper
         Dim track = _trackClientDataSet.All(Of Track).FirstOrDefault(Function(x) x.Item2.Id = vm.TrackId).Item2
         ' Sections are made unique first by Id, then by Name, so a second section with the same
         ' name is dropped.
-        Dim sections = _trackClientDataSet.All(Of Section).Where(Function(x) x.Item2.TrackSolutionId = vm.Id).Select(Function(x) x.Item2).DistinctBy(Function(x) x.Id).DistinctBy(Function(x) x.Name)
+        Dim sections = _trackClientDataSet.All(Of Section).Where(Function(x) x.Item2.TrackSolutionId = vm.Id).Select(Function(x) x.Item2).GroupBy(Function(x) x.Id).Select(Function(g) g.First()).GroupBy(Function(x) x.Name).Select(Function(g) g.First())
         ' Loops are made unique by Id, which keeps the Dictionary.Add in
         ' HandleFullSessionInformation from throwing on this path.
-        Dim loops = _trackClientDataSet.All(Of [Loop]).Select(Function(x) x.Item2).DistinctBy(Function(x) x.Id).DistinctBy(Function(x) x.Name)
+        Dim loops = _trackClientDataSet.All(Of [Loop]).Select(Function(x) x.Item2).GroupBy(Function(x) x.Id).Select(Function(g) g.First()).GroupBy(Function(x) x.Name).Select(Function(g) g.First())
         Dim competitors = _clientDataSet.All(Of Competitor).Where(Function(x) x.Item2.RunId.HasValue AndAlso x.Item2.RunId.Value = _activeRun.Id).Select(Function(x) x.Item2)
         Dim receiveTime As DateTime = DateTime.Now
         Dim fullSessionInformation As New FullSessionInformation(_activeRun, vm, thisEvent, competitors.ToList, thisDriverList.ToList, thisEntrantList.ToList, thisTeamList.ToList, track, sections.ToList, loops.ToList)
@@ -117,7 +117,7 @@ Public Class TimingRisSdkWrapper
                 ' Keeps weather whose UTC ticks since the Unix epoch are at or after the UTC
                 ' session start. With no session start, weatherItems stays Nothing and no weather
                 ' is replayed.
-                weatherItems = weatherItems.Where(Function(x) x.MessageTime.UtcDateTime.Ticks - DateTime.UnixEpoch.Ticks >= sessionStartTimeTicksUtc)
+                weatherItems = weatherItems.Where(Function(x) x.MessageTime.UtcDateTime.Ticks - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).Ticks >= sessionStartTimeTicksUtc)
             End If
 
 
@@ -394,7 +394,7 @@ Public Class TimingRisSdkWrapper
             If results.NonTow.Rank = 0 Then
                 ret.Add(New BasicTowInformationMessage(results.CarNo, Nothing, Nothing, Nothing))
             Else
-                ret.Add(New BasicTowInformationMessage(results.CarNo, CInt(results.NonTow.Rank), CInt(results.NonTow.Lap), TimeSpan.FromMicroseconds(CDbl(results.NonTow.Time)).TotalSeconds()))
+                ret.Add(New BasicTowInformationMessage(results.CarNo, CInt(results.NonTow.Rank), CInt(results.NonTow.Lap), TimeSpan.FromTicks(CLng((CDbl(results.NonTow.Time)) * 10)).TotalSeconds()))
             End If
         End If
 
@@ -407,7 +407,7 @@ Public Class TimingRisSdkWrapper
 
             Dim dhRank1Exit As String = results.OvalQualifying.Status.ToString
             Dim dhRank2Exit As String = results.OvalQualifying.Status.ToString
-            Dim qTime1 As Double? = TimeSpan.FromMicroseconds(CDbl(results.OvalQualifying.TotalTime)).TotalSeconds
+            Dim qTime1 As Double? = TimeSpan.FromTicks(CLng((CDbl(results.OvalQualifying.TotalTime)) * 10)).TotalSeconds
             ' A total of 0 means no qualifying time.
             If qTime1 = 0 Then qTime1 = Nothing
             If results.OvalQualifying.OvalDHQualifying IsNot Nothing Then
@@ -446,13 +446,13 @@ Public Class TimingRisSdkWrapper
         Dim bestLapTime As Double? = Nothing
         ' Long.MaxValue means no best lap. Times are in microseconds.
         If results.BestLap?.Time IsNot Nothing AndAlso results.BestLap.Time < Long.MaxValue Then
-            Dim t As TimeSpan = TimeSpan.FromMicroseconds(Convert.ToInt64(results.BestLap.Time))
+            Dim t As TimeSpan = TimeSpan.FromTicks(CLng((Convert.ToInt64(results.BestLap.Time)) * 10))
             bestLapTime = t.TotalSeconds()
         End If
 
         Dim SpeedDiff As Double? = Nothing
         If results.LiveDiff?.Ahead IsNot Nothing Then
-            Dim Test = TimeSpan.FromMicroseconds(results.LiveDiff.Ahead)
+            Dim Test = TimeSpan.FromTicks(CLng((results.LiveDiff.Ahead) * 10))
             SpeedDiff = Test.TotalSeconds()
         Else
             SpeedDiff = Nothing
@@ -479,7 +479,7 @@ Public Class TimingRisSdkWrapper
             If lapTimes.ContainsKey(index) = False Then
                 Return Nothing
             Else
-                Return TimeSpan.FromMicroseconds(CDbl(lapTimes(index))).TotalSeconds()
+                Return TimeSpan.FromTicks(CLng((CDbl(lapTimes(index))) * 10)).TotalSeconds()
             End If
         End If
     End Function
@@ -645,7 +645,7 @@ Public Class TimingRisSdkWrapper
             Return ret.ToArray()
         End If
 
-        Dim lapTimeSeconds As Double = TimeSpan.FromMicroseconds(CDbl(lap.LapTime)).TotalSeconds
+        Dim lapTimeSeconds As Double = TimeSpan.FromTicks(CLng((CDbl(lap.LapTime)) * 10)).TotalSeconds
 
         ' Lap end time of day is entry time plus lap time. LapTime is in microseconds. Example:
         ' entry at 36000 s plus 92.5 s gives 36092.5 s local, before the UTC shift.
@@ -1011,7 +1011,7 @@ Public Class TimingRisSdkWrapper
         Dim sessionStartTimeTicksUtc As Long = _sessionStartTimeTicks - CLng(_timeZoneOffset * 3600 * 10000000.0)
         If weatherItems IsNot Nothing Then
             For Each weather As Weather In weatherItems
-                msgs.Add(New TimeStampedMessageContainer(TimeSpan.FromTicks(weather.MessageTime.UtcDateTime.Ticks - DateTime.UnixEpoch.Ticks - sessionStartTimeTicksUtc), weather))
+                msgs.Add(New TimeStampedMessageContainer(TimeSpan.FromTicks(weather.MessageTime.UtcDateTime.Ticks - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).Ticks - sessionStartTimeTicksUtc), weather))
             Next
         End If
 
@@ -1122,7 +1122,7 @@ Public Class TimingRisSdkWrapper
         Dim PassingSectors As New List(Of SectorInfo)
         Dim orderedSectionList = sections.OrderBy(Function(x) x.Order)
         Dim orderedLapSections = sections.Where(Function(x) x.LapSection = True).OrderBy(Function(x) x.Order)
-        Dim orderedSpeedTrapSections = sections.Where(Function(x) x.UseSpeed = True).DistinctBy(Function(x) x.Name).OrderBy(Function(x) x.Order)
+        Dim orderedSpeedTrapSections = sections.Where(Function(x) x.UseSpeed = True).GroupBy(Function(x) x.Name).Select(Function(g) g.First()).OrderBy(Function(x) x.Order)
         ' Loops inside the pit lane are not listed as track loops.
         Dim loopList = loops.Where(Function(x) x.IsInPit = False).Select(Function(x) New LoopInfo(x.Name)).ToList()
 
@@ -1231,7 +1231,7 @@ Public Class TimingRisSdkWrapper
 
             ' TryAdd keeps an existing Car, so a resent entry list does not lose its queued
             ' crossings or SF state.
-            myListOfCars.TryAdd(competitor.CarNo, New Car(competitor.CarNo))
+            If Not myListOfCars.ContainsKey(competitor.CarNo) Then myListOfCars.Add(competitor.CarNo, New Car(competitor.CarNo))
             ret.Add(New CompetitorMessage(competitor.CarNo, competitor.CarNo, 1, 10, competitor.Class, teamName, engineName))
             ret.Add(New ClassInformationMessage(competitor.Class, competitor.Class))
             If thisDriver IsNot Nothing Then

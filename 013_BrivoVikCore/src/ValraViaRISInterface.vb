@@ -192,7 +192,7 @@ Public Class ValraViaRISInterface
     ''' <summary>
     ''' The wrapper fields are not cleared, so ConnectionStatus still lists stopped wrappers.
     ''' </summary>
-    Sub StopInterface()
+    Sub StopInterface() Implements ICommunicationInterface.StopInterface
         StopTimingSdk()
         StopTelemSdk()
     End Sub

@@ -25,7 +25,7 @@ Public Class WebDavInterface
   Private myConnectionStatus As eSocketConnectionStatus = eSocketConnectionStatus.NotConnected
   Public ReadOnly Property ConnectionStatus As List(Of CommunicationInterfaceConnectionStatusChangedItem) Implements ICommunicationInterface.ConnectionStatus
     Get
-      Return New List(Of CommunicationInterfaceConnectionStatusChangedItem) From {New CommunicationInterfaceConnectionStatusChangedItem(myConnectionStatus)}
+      Return New List(Of CommunicationInterfaceConnectionStatusChangedItem) From {New CommunicationInterfaceConnectionStatusChangedItem(myConnectionStatus, "", "")}
     End Get
   End Property
 
@@ -65,7 +65,7 @@ Public Class WebDavInterface
     Catch ex As Exception
 
       logger.Error(ex, "{FC6779F4-F851-4194-8668-287006767E79}", "Error connecting to WebDav Interface")
-      myConnectionStatus = eSocketConnectionStatus.ConnectError
+      myConnectionStatus = eSocketConnectionStatus.ConnectionError
 
     End Try
 

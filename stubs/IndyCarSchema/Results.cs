@@ -18,5 +18,6 @@ namespace IndyCarSchema.Types
         public LiveDiff LiveDiff { get; set; }
         public NonTow NonTow { get; set; }
         public OvalQualifying OvalQualifying { get; set; }
+        public Points Points { get; set; }
     }
 }

@@ -12,4 +12,13 @@ public static class DateTimeExtensions
     {
         return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(unixTimeStamp);
     }
+
+    /// <summary>
+    /// Seconds (with their milliseconds as fraction) from 1 January 1970 00:00 to the given date and
+    /// time, read as it stands: callers convert to UTC or take off their UTC offset themselves.
+    /// </summary>
+    public static double GetUnixTimestampMillisecond(this DateTime aDateTime)
+    {
+        return Math.Round((aDateTime - new DateTime(1970, 1, 1)).TotalMilliseconds) / 1000.0;
+    }
 }

@@ -43,4 +43,13 @@ public static class LapTimeStrings
         }
         return sign * seconds;
     }
+
+    /// <summary>
+    /// As ConvertTimeStringToDouble, with aSeparator between the hours, minutes and seconds in place
+    /// of ':' (e.g. 1'23.456 with '\'').
+    /// </summary>
+    public static double ConvertTimeStringToDouble(string strTime, char aSeparator)
+    {
+        return ConvertTimeStringToDouble(strTime?.Replace(aSeparator, ':'));
+    }
 }

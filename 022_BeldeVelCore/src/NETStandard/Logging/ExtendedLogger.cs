@@ -14,6 +14,13 @@ public class ExtendedLogger : Logger
 
     public void InfoExt(string id, string message) => WriteExt(LogLevel.Info, id, message);
 
+    /// <summary>
+    /// As DebugExt and InfoExt, the message formatted with <paramref name="args"/>.
+    /// </summary>
+    public void DebugExt(string id, string message, params object[] args) => WriteExt(LogLevel.Debug, id, message, args);
+
+    public void InfoExt(string id, string message, params object[] args) => WriteExt(LogLevel.Info, id, message, args);
+
     public void WarnExt(string id, string message) => WriteExt(LogLevel.Warn, id, message);
 
     public void ErrorExt(string id, string message) => WriteExt(LogLevel.Error, id, message);
@@ -34,14 +41,14 @@ public class ExtendedLogger : Logger
         Log(typeof(ExtendedLogger), logEvent);
     }
 
-    private void WriteExt(LogLevel level, string id, string message)
+    private void WriteExt(LogLevel level, string id, string message, object[] args = null)
     {
         if (!IsEnabled(level))
         {
             return;
         }
 
-        var logEvent = new LogEventInfo(level, Name, message);
+        var logEvent = args == null ? new LogEventInfo(level, Name, message) : new LogEventInfo(level, Name, null, message, args);
         logEvent.Properties["MessageId"] = id;
         Log(typeof(ExtendedLogger), logEvent);
     }
