@@ -17,8 +17,8 @@ Public Class PerugiaAPIMessageProcessor
 
 #Region "Events"
 
-    Public Event SendTimingMessagesEvent(sender As Object, e As SendTimingMessagesEventArgs) Implements IMessageParser.SendTimingMessagesEvent
-    Public Event ErrorReceivedFromHttpEndPointServer(sender As Object, e As ErrorReceivedFromHttpEndPointEventArgs) Implements IMessageParser.ErrorReceivedFromHttpEndPointServer
+    Public Event SendTimingMessagesEvent(sender As Object, e As SendTimingMessagesEventArgs) Implements IHttpEndPointMessageParser.SendTimingMessagesEvent
+    Public Event ErrorReceivedFromHttpEndPointServer(sender As Object, e As ErrorReceivedFromHttpEndPointEventArgs) Implements IHttpEndPointMessageParser.ErrorReceivedFromHttpEndPointServer
 
 #End Region
 
@@ -319,6 +319,10 @@ Public Class PerugiaAPIMessageProcessor
                                               New List(Of SpeedTrapInfo), New List(Of SectorInfo), "Perugia API Track", 3000, 3, "0", False)
     End Function
 
+    Public Function GetInitializationMessages() As BaseTimingMessage() Implements IHttpEndPointMessageParser.GetInitializationMessages
+        Return Nothing
+    End Function
+
     Public Sub Initialize(makeRequestCallback As Func(Of BaseHttpRequest, BaseHttpResponse)) Implements IHttpEndPointMessageParser.Initialize
         _httpRequestCallback = makeRequestCallback
     End Sub
@@ -327,7 +331,7 @@ Public Class PerugiaAPIMessageProcessor
         _timer.Change(_timerInterval, -1)
     End Sub
 
-    Public Sub Start() Implements IMessageParser.Start
+    Public Sub Start() Implements IHttpEndPointMessageParser.Start
         ' The period of -1 makes this a one-shot timer. Each callback re-arms it in its
         ' Finally, so polls never overlap and the next one starts a second after the previous
         ' one finished.
@@ -339,7 +343,7 @@ Public Class PerugiaAPIMessageProcessor
     ''' Only sets the flag. A tick already running still completes, and the next tick returns
     ''' without re-arming the timer.
     ''' </summary>
-    Public Sub [Stop]() Implements IMessageParser.Stop
+    Public Sub [Stop]() Implements IHttpEndPointMessageParser.Stop
         _isStopping = True
     End Sub
 

@@ -113,7 +113,7 @@ Public Class PerugiaLiveDataConnection
     ''' Trailing slashes are stripped, so the base can be joined with a path that starts with "/". A
     ''' blank value restores the default.
     ''' </summary>
-    Public Sub SetBaseUri(baseUri As String)
+    Public Sub SetBaseUri(baseUri As String) Implements IPerugiaMessageParser.SetBaseUri
         If String.IsNullOrWhiteSpace(baseUri) Then
             _apiBaseUri = _signalRBaseUri
         Else
@@ -124,7 +124,7 @@ Public Class PerugiaLiveDataConnection
     ''' <summary>
     ''' Blank arguments leave the current identifier unchanged; they never clear it.
     ''' </summary>
-    Public Sub UpdateIdentifiers(eventId As String, championshipId As String, sessionId As String)
+    Public Sub UpdateIdentifiers(eventId As String, championshipId As String, sessionId As String) Implements IPerugiaMessageParser.UpdateIdentifiers
         If Not String.IsNullOrWhiteSpace(eventId) Then
             myEventId = eventId
         End If
@@ -140,7 +140,7 @@ Public Class PerugiaLiveDataConnection
     ''' The first in-progress session in the list wins and overwrites the current gara and session
     ''' ids. Returns True only when a live session was found and both ids are non-blank.
     ''' </summary>
-    Public Function ProcessSessionData(sessionData As SessioniManifestazione) As Boolean
+    Public Function ProcessSessionData(sessionData As SessioniManifestazione) As Boolean Implements IPerugiaMessageParser.ProcessSessionData
         If sessionData Is Nothing OrElse sessionData.SessioniGara Is Nothing Then
             Return False
         End If
@@ -183,7 +183,7 @@ Public Class PerugiaLiveDataConnection
         Return isLiveSession AndAlso Not String.IsNullOrWhiteSpace(myGaraId) AndAlso Not String.IsNullOrWhiteSpace(mySessionId)
     End Function
 
-    Public Sub UpdateSessionDefinitionSnapshot(sessionData As SessioniManifestazione)
+    Public Sub UpdateSessionDefinitionSnapshot(sessionData As SessioniManifestazione) Implements IPerugiaMessageParser.UpdateSessionDefinitionSnapshot
         If sessionData Is Nothing Then
             Return
         End If
@@ -192,7 +192,7 @@ Public Class PerugiaLiveDataConnection
         End SyncLock
     End Sub
 
-    Public Sub UpdateManifestazioneDetails(manifestazione As Manifestazione)
+    Public Sub UpdateManifestazioneDetails(manifestazione As Manifestazione) Implements IPerugiaMessageParser.UpdateManifestazioneDetails
         If manifestazione Is Nothing Then
             Return
         End If
@@ -201,7 +201,7 @@ Public Class PerugiaLiveDataConnection
         End SyncLock
     End Sub
 
-    Public Sub UpdateEntrants(entrants As IscrittiGara)
+    Public Sub UpdateEntrants(entrants As IscrittiGara) Implements IPerugiaMessageParser.UpdateEntrants
         If entrants Is Nothing Then
             Return
         End If
@@ -210,7 +210,7 @@ Public Class PerugiaLiveDataConnection
         End SyncLock
     End Sub
 
-    Public Function BuildMessages(resultsPage As TransitiSessione, responseString As String, messageTime As Date) As List(Of BaseTimingMessage)
+    Public Function BuildMessages(resultsPage As TransitiSessione, responseString As String, messageTime As Date) As List(Of BaseTimingMessage) Implements IPerugiaMessageParser.BuildMessages
         Dim retMessages As New List(Of BaseTimingMessage)
         If resultsPage Is Nothing Then
             Return retMessages
@@ -221,11 +221,11 @@ Public Class PerugiaLiveDataConnection
         Return retMessages
     End Function
 
-    Public Sub EmitMessages(messages As IEnumerable(Of BaseTimingMessage))
+    Public Sub EmitMessages(messages As IEnumerable(Of BaseTimingMessage)) Implements IPerugiaMessageParser.EmitMessages
         RaiseEvent SendTimingMessagesEvent(Me, New Core.Definitions.Communication.SendTimingMessagesEventArgs(messages.ToArray))
     End Sub
 
-    Public Sub NotifyError(message As String)
+    Public Sub NotifyError(message As String) Implements IPerugiaMessageParser.NotifyError
         RaiseEvent ErrorReceivedFromPerugiaServer(Me, New ErrorReceivedFromHttpEndPointEventArgs(message))
     End Sub
 
