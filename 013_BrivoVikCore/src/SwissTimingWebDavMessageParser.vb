@@ -1,3 +1,4 @@
+<BrivoVik.Core.Definitions.Communication.TSMessageParserAttribute("{C3B32D0C-3B60-484E-A4DE-A9BA5D7F4528}", "Swiss Timing WebDAV", "1.0.0")>
 Public Class SwissTimingWebDavMessageParser
     Inherits SwissTimingMessageParser
     Implements Definitions.Communication.IWebDAVTSMessageParser

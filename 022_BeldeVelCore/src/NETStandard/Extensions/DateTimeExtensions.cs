@@ -21,4 +21,12 @@ public static class DateTimeExtensions
     {
         return Math.Round((aDateTime - new DateTime(1970, 1, 1)).TotalMilliseconds) / 1000.0;
     }
+
+    /// <summary>
+    /// The UTC date and time that lies the given number of milliseconds after 1 January 1970 00:00 UTC.
+    /// </summary>
+    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this double unixTimeStampMilliseconds)
+    {
+        return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(unixTimeStampMilliseconds);
+    }
 }

@@ -52,4 +52,27 @@ public static class LapTimeStrings
     {
         return ConvertTimeStringToDouble(strTime?.Replace(aSeparator, ':'));
     }
+
+    /// <summary>
+    /// As ConvertTimeStringToDouble, the seconds read with aFormatProvider's decimal separator.
+    /// </summary>
+    public static double ConvertTimeStringToDouble(string strTime, IFormatProvider aFormatProvider)
+    {
+        var separator = System.Globalization.NumberFormatInfo.GetInstance(aFormatProvider).NumberDecimalSeparator;
+        return ConvertTimeStringToDouble(separator == "." ? strTime : strTime?.Replace(separator, "."));
+    }
+
+    /// <summary>
+    /// Seconds as HH:mm:ss.fff, the fraction cut (not rounded) to milliseconds; with aIncludeHours
+    /// False the hours are left off below one hour (mm:ss.fff). For example 3725.5 gives
+    /// "01:02:05.500".
+    /// </summary>
+    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aIncludeHours, IFormatProvider aFormatProvider)
+    {
+        var time = TimeSpan.FromMilliseconds(Math.Truncate(Math.Abs(seconds) * 1000.0));
+        var sign = seconds < 0 ? "-" : "";
+        if (aIncludeHours || time.TotalHours >= 1.0)
+            return sign + ((int)time.TotalHours).ToString("00", aFormatProvider) + ":" + time.ToString(@"mm\:ss\.fff", aFormatProvider);
+        return sign + time.ToString(@"mm\:ss\.fff", aFormatProvider);
+    }
 }

@@ -1,0 +1,70 @@
+Imports System.Collections.ObjectModel
+Imports BeldeVel.Core.NETStandard.Communication
+Imports BrivoVik.Core
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports MySqlConnector
+Imports Xunit
+
+''' <summary>
+''' The RIS feed: MySQLInterface polls the ris_data.trame table of a MariaDB server on 127.0.0.1
+''' (user brivovik, password brivovik, set up by .ci/run) and RISMessageParser turns new rows into
+''' timing messages.
+''' </summary>
+Public Class RisMySqlFeedTests
+    Private Const Host As String = "127.0.0.1"
+    Private Const Port As Integer = 3306
+    Private Const User As String = "brivovik"
+    Private Const Password As String = "brivovik"
+
+    Private Shared Function OpenDatabase() As MySqlConnection
+        Dim conn As New MySqlConnection($"Server={Host};Port={Port};User ID={User};Password={Password};Database=ris_data;SslMode=None")
+        conn.Open()
+        Return conn
+    End Function
+
+    Private Shared Sub Execute(conn As MySqlConnection, sql As String, ParamArray values() As Object)
+        Using cmd As New MySqlCommand(sql, conn)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Shared Function SessionLine(aSessionName As String) As String
+        Return "$ST;1;EV1;Test Event;" & aSessionName & ";01/06/2024;45296789;3"
+    End Function
+
+    <Fact>
+    Public Sub NewRowsOfTheChosenSessionBecomeTimingMessages()
+        Using conn = OpenDatabase()
+            Execute(conn, "DROP TABLE IF EXISTS trame")
+            Execute(conn, "CREATE TABLE trame (id INT PRIMARY KEY AUTO_INCREMENT, car_index INT NOT NULL, message TEXT NOT NULL, id_session VARCHAR(20) NOT NULL)")
+            Execute(conn, "INSERT INTO trame (car_index, message, id_session) VALUES (0, @p0, '7')", SessionLine("Race 1"))
+            Execute(conn, "INSERT INTO trame (car_index, message, id_session) VALUES (0, @p0, '8')", SessionLine("Other session"))
+            Execute(conn, "INSERT INTO trame (car_index, message, id_session) VALUES (0, 'no dollar line', '7')")
+
+            Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"Session ID", "7"}}))
+            Dim receiver As New CollectingReceiver()
+            Dim feed As New MySQLInterface(receiver, New RISMessageParser(options), New SocketConnectionInformation(Host, Port, User, Password, False))
+            feed.StartInterface()
+            Try
+                Assert.True(receiver.WaitFor(Function(m) m.OfType(Of SessionInfoMessage).Any()))
+                ' The start hands over the default track before any row.
+                Assert.IsType(Of AdvTrackInformationMessage)(receiver.GetMessagesFromQueue().First())
+
+                Execute(conn, "INSERT INTO trame (car_index, message, id_session) VALUES (0, @p0, '7')", SessionLine("Race 2"))
+                Assert.True(receiver.WaitFor(Function(m) m.OfType(Of SessionInfoMessage).Count() >= 2))
+                Threading.Thread.Sleep(1200)
+
+                Dim sessions = receiver.GetMessagesFromQueue().OfType(Of SessionInfoMessage).Select(Function(s) s.SessionDescription).ToList()
+                ' Each row is read once, rows of other sessions not at all.
+                Assert.Equal(New String() {"Race 1", "Race 2"}, sessions.ToArray())
+                Dim raw = receiver.GetMessagesFromQueue().OfType(Of RawTextMessage).Select(Function(r) r.MessageString).ToList()
+                Assert.DoesNotContain("no dollar line", raw)
+            Finally
+                feed.StopInterface()
+            End Try
+        End Using
+    End Sub
+End Class
