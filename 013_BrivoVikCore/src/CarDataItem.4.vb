@@ -317,8 +317,8 @@ Partial Public Class CarDataItem
 
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ElapsedTime) = myStartFinishElapsedTime
 
-        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfCarsPassedOnLap) = myNumberOfCarsPassedOnLap
-        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfCarsPassedByOnLap) = myNumberOfCarsPassedByOnLap
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfCarsPassed) = myNumberOfCarsPassedOnLap
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfCarsPassedBy) = myNumberOfCarsPassedByOnLap
 
         Return theResult
     End Function
@@ -349,19 +349,19 @@ Partial Public Class CarDataItem
         ' Both stint results are needed for the averages. Without them degradation is 0 and both
         ' averages fall back to the last lap time.
         If myCurrentStint.FullStintResult IsNot Nothing AndAlso myCurrentStint.SanitizedStintResult IsNot Nothing Then
-            myStintGraphCurrentData(Enums.StintGraphTypes.AverageLapTime) = myCurrentStint.FullStintResult.AverageLaptime
-            myStintGraphCurrentData(Enums.StintGraphTypes.DegredationPerLap) = myCurrentStint.SanitizedStintResult.Degredation
-            myStintGraphCurrentData(Enums.StintGraphTypes.NumberOfLapsInStint) = GetNumberOfLapsInCurrentStint()
-            myStintGraphCurrentData(Enums.StintGraphTypes.AverageGreenLapTime) = myCurrentStint.SanitizedStintResult.AverageLaptime
-            myStintGraphCurrentData(Enums.StintGraphTypes.RunNumber) = myCurrentStint.StintIndex + 1
+            myStintGraphCurrentData(StintGraphTypes.ActualAverage) = myCurrentStint.FullStintResult.AverageLaptime
+            myStintGraphCurrentData(StintGraphTypes.Degradation) = myCurrentStint.SanitizedStintResult.Degredation
+            myStintGraphCurrentData(StintGraphTypes.NumberOfLaps) = GetNumberOfLapsInCurrentStint()
+            myStintGraphCurrentData(StintGraphTypes.SanitizedAverage) = myCurrentStint.SanitizedStintResult.AverageLaptime
+            myStintGraphCurrentData(StintGraphTypes.StintNumber) = myCurrentStint.StintIndex + 1
 
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageDegredation) = myCurrentStint.SanitizedStintResult.Degredation
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageGreenLapTime) = myCurrentStint.SanitizedStintResult.AverageLaptime
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageLapTime) = myCurrentStint.FullStintResult.AverageLaptime
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Degradation) = myCurrentStint.SanitizedStintResult.Degredation
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.SanitizedAverage) = myCurrentStint.SanitizedStintResult.AverageLaptime
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ActualAverage) = myCurrentStint.FullStintResult.AverageLaptime
         Else
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageDegredation) = 0
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageGreenLapTime) = myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.LapTime)
-            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageLapTime) = myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.LapTime)
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Degradation) = 0
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.SanitizedAverage) = myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.LapTime)
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ActualAverage) = myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.LapTime)
         End If
 
         Dim theStintMessageType As StintUIUpdateMessage.StintMessageTypeEnum
@@ -408,9 +408,9 @@ Partial Public Class CarDataItem
                                                    myCurrentStint.StartingLap,
                                                    GetNumberOfLapsInCurrentStint(),
                                                    GetNumberOfGreenLapsInCurrentStint(),
-                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageLapTime),
-                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageGreenLapTime),
-                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageDegredation),
+                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ActualAverage),
+                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.SanitizedAverage),
+                                                   myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Degradation),
                                                    GetCurrentDriverID(),
                                                    theStintMessageType,
                                                    myCurrentStint.StartTime,
@@ -432,9 +432,9 @@ Partial Public Class CarDataItem
                                                                   myCurrentStint.StartingLap,
                                                                   GetNumberOfLapsInCurrentStint(),
                                                                   GetNumberOfGreenLapsInCurrentStint(),
-                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageLapTime),
-                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageGreenLapTime),
-                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.AverageDegredation),
+                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ActualAverage),
+                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.SanitizedAverage),
+                                                                  myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Degradation),
                                                                   GetCurrentDriverID(),
                                                                   aSessionID,
                                                                   myCurrentStint.StintIndex,
@@ -444,9 +444,9 @@ Partial Public Class CarDataItem
 
 
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ClassPosition) = myClassPosition
-        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.OverallPosition) = myOverallPosition
-        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.RunNumber) = myCurrentStint.StintIndex + 1
-        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfLapsInStint) = GetNumberOfLapsInCurrentStint()
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Position) = myOverallPosition
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.StintNumber) = myCurrentStint.StintIndex + 1
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.NumberOfLaps) = GetNumberOfLapsInCurrentStint()
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.LapNumber) = myNumberOfLapsCompleted
 
 

@@ -279,7 +279,7 @@ Partial Public Class CarDataItem
             ' positions.
             AddNewDBSessionResultMessage(New DB_SessionResultsMessage(aSessionID, myCarID, myOverallPosition, myClassPosition))
 
-            myBasicGraphCurrentData(BasicGraphDataIndexEnumeration.ClassPosition) = myClassPosition
+            myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.ClassPosition) = myClassPosition
         End If
 
     End Sub
@@ -329,7 +329,7 @@ Partial Public Class CarDataItem
 
                 AddNewDBSessionResultMessage(New DB_SessionResultsMessage(aSessionID, myCarID, myOverallPosition, myClassPosition))
 
-                myBasicGraphCurrentData(BasicGraphDataIndexEnumeration.ScoringInfo) = myOverallPosition
+                myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Position) = myOverallPosition
                 myLastStartFinishPosition = myOverallPosition
                 ' True means something the caller displays has changed. The end of the function
                 ' returns False when nothing changed.
@@ -359,7 +359,7 @@ Partial Public Class CarDataItem
 
                 AddNewDBSessionResultMessage(New DB_SessionResultsMessage(aSessionID, myCarID, myOverallPosition, myClassPosition))
 
-                myBasicGraphCurrentData(BasicGraphDataIndexEnumeration.ScoringInfo) = myOverallPosition
+                myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.Position) = myOverallPosition
                 Return True
             End If
         End If
@@ -398,7 +398,7 @@ Partial Public Class CarDataItem
         myNumberOfLapsBehind = numberOfLapsBehind
 
         ' The gap, not anInterval, is stored under IntervalOverall.
-        myBasicGraphCurrentData(BasicGraphDataIndexEnumeration.IntervalOverall) = gap
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.GapToLeader) = gap
 
         Dim lNumberOfLapsCompleted As Integer = myNumberOfLapsCompleted
         Dim lNumberOfLapsInCurrentStint As Integer = GetNumberOfLapsInCurrentStint()
@@ -441,7 +441,7 @@ Partial Public Class CarDataItem
         myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.infront, GapUIUpdateMessage.PositionType.ClassPosition, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
 
         ' As in the overall version, the gap is stored under IntervalClass.
-        myBasicGraphCurrentData(BasicGraphDataIndexEnumeration.IntervalClass) = gap
+        myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.GapToClassLeader) = gap
 
     End Sub
 
