@@ -600,7 +600,7 @@ Partial Public Class CarDataItem
     ''' </summary>
     Public Sub CheckSectorDuringActivate(dbm As LapSectorDTO)
         If Me.myBestLap.BestLapID = dbm.LapID Then
-            Me.myBestLap.AddSectorForBestLap(dbm.SectorTime, dbm.SectorName, dbm.SectorType = SectorType.STANDARD_SECTOR, New BestLapExtraInfo)
+            Me.myBestLap.AddSectorForBestLap(dbm.SectorTime, dbm.SectorName, dbm.SectorType = SectorType.OnTrack, New BestLapExtraInfo)
         End If
     End Sub
 

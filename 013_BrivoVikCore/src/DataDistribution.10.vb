@@ -149,7 +149,7 @@ Partial Public Class DataDistribution
         Dim carIDs As String() = Nothing
         If Not String.IsNullOrEmpty(CarIDList) Then
             CarIDList = CarIDList.Replace(",", "|").Replace(";", "|")
-            carIDs = CarIDList.Split("|", StringSplitOptions.None)
+            carIDs = CarIDList.Split({"|"}, StringSplitOptions.None)
         End If
 
         Dim messages As New List(Of BaseTimingMessage)

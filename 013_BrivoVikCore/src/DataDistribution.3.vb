@@ -417,7 +417,7 @@ Partial Public Class DataDistribution
                 If (Not (myDBCategoryMessage) Is Nothing And Not myRecoveryMode) Then
                     Me.myDatabaseSharedMem.AddInsertMessageToQueue(myDBCategoryMessage)
                 End If
-                Dim myCategory As CategoryCorrelationItem = myDataScoreboard.CategoryList.FirstOrDefault(Function(x) x.ClassID = message.ClassID)
+                Dim myCategory As CategoryCorrelationItem = myDataScoreboard.CategoryList.FirstOrDefault(Function(x) x.CategoryID = message.ClassID)
                 If Not myCategory Is Nothing Then
                     SendUIUpdateMessage(New CategoryUIUpdateMessage(message.ClassID, myCategory.ClassColor))
                 End If

@@ -76,7 +76,7 @@ Partial Public Class DataDistribution
                     ' EndingLoop is held as text, so the loop number is compared in its string
                     ' form. One loop can end several sectors, and each match raises its own
                     ' crossing.
-                    Dim matchingSectors = From sect In allSectors Where sect.EndingLoop = loopNumberString
+                    Dim matchingSectors = From sect In allSectors Where sect.EndTimeLine = loopNumberString
 
                     For Each item In matchingSectors
                         'calculate isfinishline
@@ -388,9 +388,9 @@ Partial Public Class DataDistribution
         End If
         If aProtocolID = Guid.Parse("{CF10CA3B-522D-4CB8-835A-761A1C2908BE}") OrElse aProtocolID = Guid.Parse("{8FB05E94-F054-4334-B83A-B5A36FE51E8D}") Then
             'Handle the timing protocols in another way
-            Dim additionalInfo As Dictionary(Of String, String) = anOptions.AdditionalConnectionInformation.ToDictionary()
+            Dim additionalInfo As Dictionary(Of String, String) = anOptions.AdditionalConnectionInformation.ToDictionary(Function(p) p.Key, Function(p) p.Value)
             additionalInfo.Item("resetscoreboard") = If(aResetScoreboard, "1", "0")
-            anOptions.AdditionalConnectionInformation = additionalInfo.AsReadOnly()
+            anOptions.AdditionalConnectionInformation = New System.Collections.ObjectModel.ReadOnlyDictionary(Of String, String)(additionalInfo)
         End If
 
         ' The status text names only the first connection setting, even when several are given.

@@ -84,7 +84,7 @@ Partial Public Class DataDistribution
                         ' Uses the car's current category. If no category matches, the category
                         ' check is skipped.
                         Dim aCategoryItem As CategoryCorrelationItem =
-                           Me.myDataScoreboard.CategoryList.FirstOrDefault(Function(s) s.CategoryID = aCarItem.CurrentCategory)
+                           Me.myDataScoreboard.CategoryList.FirstOrDefault(Function(s) s.CategoryID = aCarItem.CurrentCategoryID)
                         If aCategoryItem IsNot Nothing Then
 
 

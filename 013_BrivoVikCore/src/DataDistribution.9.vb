@@ -461,7 +461,7 @@ Partial Public Class DataDistribution
         SyncLock myLockObject
             ' The query is deferred and runs again for Count and for each ElementAtOrDefault. That
             ' is consistent only because the lock is held throughout.
-            Dim lResults = From Categories In CategoryList Where Categories.Id.Equals(anID)
+            Dim lResults = From Categories In CategoryList Where Categories.CategoryID.Equals(anID)
             If lResults.Count = 0 Then
                 ' False covers both an unknown ID and a category in use; callers cannot tell them
                 ' apart.

@@ -239,7 +239,7 @@ Partial Public Class DataScoreboard
                                                                                                                               lCategoryCorrelation.ListOfCompetitors(index).NumberOfLapsCompleted + 1) - lTimeOfLeadingCarsPreviousCrossing
 
                     'car ahead in class 
-                    lCategoryCorrelation.ListOfCompetitors(index - 1).UpdateIntervalToCarBehindClass(lIntervalToCarBehindClass)
+                    lCategoryCorrelation.ListOfCompetitors(index - 1).UpdateIntervalToCarBehindClass(lIntervalToCarBehindClass, False)
                 Else
                     ' The class leader has no car ahead, so its interval is 0.
                     lIntervalToCarBehindClass = 0
@@ -252,7 +252,7 @@ Partial Public Class DataScoreboard
                 ' Double.MaxValue.
                 If index = lCategoryCorrelation.ListOfCompetitors.Count - 1 Then
                     'Last car in order has no car to update
-                    lCategoryCorrelation.ListOfCompetitors(index).UpdateIntervalToCarBehindClass(Double.MaxValue)
+                    lCategoryCorrelation.ListOfCompetitors(index).UpdateIntervalToCarBehindClass(Double.MaxValue, False)
                 End If
             Next
         Next
