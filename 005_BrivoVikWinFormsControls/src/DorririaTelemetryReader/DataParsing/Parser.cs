@@ -1,7 +1,7 @@
-using BrivoVik.WinFormsControls.DorririaTelemetryReader.Models;
-using MoreLinq.Extensions;
+using BrivoVik.WinFormsControls.IndycarTelemetryReader.Models;
+using static MoreLinq.Extensions.ForEachExtension;
 
-namespace BrivoVik.WinFormsControls.DorririaTelemetryReader.DataParsing
+namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.DataParsing
 {
     /// <summary>
     /// Builds per-car laps from records in arrival order. State carries across records, so they

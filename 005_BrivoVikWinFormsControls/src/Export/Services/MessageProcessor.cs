@@ -4,7 +4,6 @@ using System.Linq;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.WinFormsControls.Export.Interfaces;
-using BrivoVik.WinFormsControls.Export.Interfaces.SessionData;
 
 namespace BrivoVik.WinFormsControls.Export.Services
 {
