@@ -1,5 +1,4 @@
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
-using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.RaceOffice;
 
 using System;
 using System.Collections.Generic;
