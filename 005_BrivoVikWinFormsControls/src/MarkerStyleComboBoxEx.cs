@@ -3,7 +3,7 @@
 using DevComponents.DotNetBar;
 
 using BeldeVel.Core.WinForms;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 
 using System;
 using System.ComponentModel;

@@ -102,6 +102,8 @@ namespace BrivoVik.WinFormsControls.Counters
 
         public MibeRio[] GetRibbonBars() => null;
 
+        public DevComponents.DotNetBar.RibbonBar[] GetRibbonBar() => null;
+
         public IProjectObject GetWorksheetProjectControl() => null;
 
         public void LoadFromXML(XmlElement parentXMLElement)

@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
-using BrivoVik.Core.Definitions.Element;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
-using BrivoVik.WinFormsControls.Elements;
 
 
 namespace BrivoVik.WinFormsControls.ElementConfiguration;

@@ -6,7 +6,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BrivoVik.Core.Definitions.UIUpdate.Interfaces.Controls;
 using System.Xml;
 
 namespace BrivoVik.WinFormsControls.Filtering
@@ -597,6 +596,22 @@ namespace BrivoVik.WinFormsControls.Filtering
         public bool KeepOpen => false;
 
         public event System.EventHandler FilterTreeStructureChanged;
+
+        // The rest of IProjectObject: a filter is stored as a "Filter" element under the given
+        // parent, as Load and GetFilterString read and write it.
+        public event ObjectNameChangedEventHandler ObjectNameChanged;
+        public event System.ComponentModel.PropertyChangedEventHandler PropertyChanged;
+        public bool IsAddedToProject { get; set; }
+        public bool CanBeSavedInLayout => false;
+        public bool RenameAllowed => true;
+        public string WorksheetName { get => FilterName; set => FilterName = value; }
+        public Icon WorksheetIcon => null;
+        public void LoadFromXML(XmlElement parentXMLElement) => LoadXML(parentXMLElement.SelectSingleNode("Filter"));
+        public void SaveToXML(XmlElement parentXMLElement) => SaveXML((XmlElement)parentXMLElement.AppendChild(parentXMLElement.OwnerDocument.CreateElement("Filter")));
+        public IProjectObject GetWorksheetProjectControl() => this;
+        public DevComponents.DotNetBar.RibbonBar[] GetRibbonBar() => new DevComponents.DotNetBar.RibbonBar[0];
+        public void RaiseAddObjectToProjectEvent() => AddObjectToProject?.Invoke(this, new AddObjectToProjectEventArgs(this, FilterName));
+        public bool CloseWorksheet() => true;
         #endregion
 
 

@@ -1,7 +1,3 @@
-using BrivoVik.WinFormsControls.DorririaTelemetryReader.Gps;
-using BrivoVik.WinFormsControls.DorririaTelemetryReader.Models;
-using MoreLinq.Extensions;
-using NodaTime.Extensions;
 using OxyPlot;
 namespace BrivoVik.WinFormsControls.Helpers
 {

@@ -12,8 +12,6 @@ using System.Text.RegularExpressions;
 using BeldeVel.Core;
 using BeldeVel.ProjectFramework.Definitions;
 using System.Linq;
-using BrivoVik.Messages.Definitions;
-using BeldeVel.Core.NETStandard.Comparers;
 using System.Reflection;
 
 namespace BrivoVik.WinFormsControls.Scoreboards

@@ -63,7 +63,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
     /// <summary>
     /// Property-only marker that records a Type for the property's update value.
     /// </summary>
-    [AttributeUsage(AttributeTargets.Property)]
+    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field)]
     public class TimeDataTypeUpdateValueDataTypeAttribute : Attribute
     {
         public TimeDataTypeUpdateValueDataTypeAttribute(Type variableType)

@@ -9,8 +9,6 @@ using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.Core.NETStandard.Logging;
 using static BrivoVik.WinFormsControls.Scoreboards.ScoreboardAppearanceViewModel;
 using BrivoVik.WinFormsControls.Properties;
-using BeldeVel.Core.WinForms.Extentions;
-using BeldeVel.DataFileAccess.Core.Serialization;
 using BrivoVik.Core.Definitions;
 using PropertyChanged;
 

@@ -1,5 +1,3 @@
-using BeldeVel.Core.Logging;
-using BeldeVel.Core.Logging.Extensions;
 using BeldeVel.Core.NETFramework.Helpers;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.Core.WinForms.Helpers;
@@ -52,7 +50,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
         private bool _isCustomSort;
         private int _previousSortColumnIndex;
         private Random rand = new Random();
-        private Timer myTimer;
+        private System.Windows.Forms.Timer myTimer;
         #region User options variables
 
         private string myDefaultNameForSectorListColumn;
@@ -233,7 +231,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             // created at the same moment from ticking in lockstep.
             if (aTimerRefreshRequired)
             {
-                myTimer = new Timer();
+                myTimer = new System.Windows.Forms.Timer();
                 myTimer.Interval = 1000 + RandomNumberGenerator.GetRandomNumber(0, 200);
                 this.Disposed += HandleDispose;
                 myTimer.Tick += HandleTimerTick;

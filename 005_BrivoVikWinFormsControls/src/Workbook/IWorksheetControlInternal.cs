@@ -9,8 +9,4 @@ namespace BrivoVik.WinFormsControls.Workbook;
 /// </summary>
 public interface IWorksheetControlInternal : IWorksheetControl
 {
-    /// <summary>
-    /// Returns an array, so a worksheet can supply several ribbon bars.
-    /// </summary>
-    RibbonBar[] GetRibbonBar();
 }

@@ -5,14 +5,9 @@ using System.Linq;
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.SuperGrid;
 using BeldeVel.Core.WinForms;
-using BrivoVik.Core.Definitions.Object;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BrivoVik.Core.SessionEvents;
 using BrivoVik.WinFormsControls.ElementConfiguration;
-using BrivoVik.WinFormsControls.SuperGridExt.GridPanelExt.AdvUnboundDataSource;
-using BrivoVik.WinFormsControls.SuperGridExt.GridPanelExt.SuperGridBuilder;
-using TypedElementObserver;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
 {

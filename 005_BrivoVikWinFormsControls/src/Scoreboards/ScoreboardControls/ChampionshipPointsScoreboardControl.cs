@@ -11,7 +11,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
-using BrivoVik.WinFormsControls.SuperGridExt.GridPanelExt.AdvUnboundDataSource;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
 {

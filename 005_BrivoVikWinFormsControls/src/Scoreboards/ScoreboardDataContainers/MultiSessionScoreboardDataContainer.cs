@@ -3,7 +3,6 @@ using BeldeVel.Core.NETStandard.Helpers;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using BrivoVik.WinFormsControls.Filtering;
 using BrivoVik.WinFormsControls.Scoreboards;
-using BrivoVik.WinFormsControls.Scoreboards.ConfigUIItems;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers
 {

@@ -1,7 +1,6 @@
 using System.ComponentModel;
 using BeldeVel.Core.NETStandard.Helpers;
 using BrivoVik.WinFormsControls.Scoreboards;
-using BrivoVik.WinFormsControls.Scoreboards.ConfigUIItems;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers
 {

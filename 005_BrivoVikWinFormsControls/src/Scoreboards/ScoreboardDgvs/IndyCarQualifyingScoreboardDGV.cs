@@ -1,8 +1,6 @@
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.WinFormsControls.ElementConfiguration;
-using BrivoVik.WinFormsControls.Persons;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
-using BrivoVik.WinFormsControls.Timelines;
 using System;
 using System.Diagnostics.CodeAnalysis;
 using System.Drawing;

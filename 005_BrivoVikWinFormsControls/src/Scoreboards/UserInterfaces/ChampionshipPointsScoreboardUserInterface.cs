@@ -24,8 +24,8 @@ using BrivoVik.WinFormsControls.Scoreboards.AdditionalForms;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
 using BrivoVik.WinFormsControls.Workbook;
-using LostTechnology.Miscellaneous;
-using MoreLinq;
+
+using ChampionshipScoreboard = BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers.ChampionshipScoreboard;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces;
 
