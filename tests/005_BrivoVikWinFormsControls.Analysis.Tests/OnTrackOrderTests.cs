@@ -1,0 +1,52 @@
+using BrivoVik.Core.Definitions.Enums;
+using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
+using BrivoVik.WinFormsControls.LiveCrossingOrder;
+using Xunit;
+
+namespace BrivoVikWinFormsControls.Analysis.Tests;
+
+public class OnTrackOrderTests
+{
+    private class Car : IOnTrackOrderedCar
+    {
+        public Car(string id) => CarID = id;
+        public string CarID { get; }
+        public int LastSectorIndexCrossing { get; set; }
+        public double LastSectorTimeCrossing { get; set; }
+        public double SFCrossing1 { get; set; }
+        public double SFCrossing2 { get; set; }
+        public bool IsStoppedOnTrack { get; set; }
+    }
+
+    private static SectorUIUpdateMessage Crossing(string car, int nextSector, double time, eSectorTypes mode = eSectorTypes.FlyingSector) =>
+        new SectorUIUpdateMessage(car, Guid.Empty, Guid.Empty, 1, 30, nextSector - 1, "S" + nextSector, "", eTrackStatus.Green, time, time, mode, 1, 1, Guid.Empty) { NextSectorIndex = nextSector };
+
+    // Cars are put in track order from their loop crossings: the one furthest round the lap
+    // first, within one sector the earlier crossing first, stopped cars last.
+    [Fact]
+    public void CarsAreOrderedByTheirLastLoopCrossings()
+    {
+        var cars = new List<Car> { new("1"), new("2"), new("3"), new("4") };
+        var manager = new OnTrackOrderManager<Car>(cars);
+        Assert.True(manager.HandleSectorUIUpdateMessage(Crossing("1", 2, 100)));
+        manager.HandleSectorUIUpdateMessage(Crossing("2", 3, 105));
+        manager.HandleSectorUIUpdateMessage(Crossing("3", 2, 98));
+        manager.HandleSectorUIUpdateMessage(Crossing("4", 3, 101));
+        cars[1].IsStoppedOnTrack = true;
+
+        cars.Sort(manager.CompareCarsForOnTrackOrder);
+
+        Assert.Equal(new[] { "4", "3", "1", "2" }, cars.Select(c => c.CarID));
+    }
+
+    // Only flying-sector crossings move a car; an unknown car is reported as not found.
+    [Fact]
+    public void OtherSectorModesAndUnknownCarsAreIgnored()
+    {
+        var cars = new List<Car> { new("1") };
+        var manager = new OnTrackOrderManager<Car>(cars);
+        Assert.False(manager.HandleSectorUIUpdateMessage(Crossing("1", 2, 100, eSectorTypes.LastSector)));
+        Assert.False(manager.HandleSectorUIUpdateMessage(Crossing("9", 2, 100)));
+        Assert.Equal(0, cars[0].LastSectorIndexCrossing);
+    }
+}
