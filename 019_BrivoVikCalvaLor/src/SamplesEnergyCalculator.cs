@@ -1,7 +1,6 @@
 using System.Net.Http;
 using System.Text.Json;
 using System.Text.Json.Serialization;
-using BeldeVel.ProjectFramework.HHNextNetworkService;
 
 namespace BrivoVik.CalvaLor;
 

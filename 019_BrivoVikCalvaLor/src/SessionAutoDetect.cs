@@ -2,8 +2,6 @@ using System.Net.Http;
 using System.Text.Json;
 using System.Text.Json.Serialization;
 using System.Text.RegularExpressions;
-using BeldeVel.ProjectFramework.Constants;
-using BeldeVel.TimingSoftware.Controls.Services;
 using BrivoVik.Desktop.Definitions;
 
 namespace BrivoVik.CalvaLor;
