@@ -319,7 +319,7 @@ namespace BrivoVik.CalvaLor
 			// CALVALOR: the column shows the tyres of the latest pit up to the current lap.
 			var pits = _history.GetCarPits(car, lap);
 			// With no pit yet, pit 0 is asked for.
-			int currentPit = pits.Count > 0 ? pits.Max(p => p.pit) : 0;
+			int currentPit = pits.Count > 0 ? pits.Max(p => p.PitNumber) : 0;
 			int[] pitTyres = _history.GetTyres(car, currentPit);
 			// "Missing" (no tyre set known yet for that pit) is drawn differently from an empty code.
 			string pitCompounds = pitTyres == null
@@ -1485,7 +1485,7 @@ namespace BrivoVik.CalvaLor
 		private void HandleGapMessage(string car, GapUIUpdateMessage m)
 		{
 			// Only next-car gaps are used; every other gap type is ignored.
-			if (m.GapType != eGapTypes.NextCar) return;
+			if (m.GapType != GapUIUpdateMessage.PositionType.GapToCarInFront) return;
 			bool firstGap;
 			lock (_sync)
 			{
@@ -1684,7 +1684,7 @@ namespace BrivoVik.CalvaLor
 			if (!string.Equals((session ?? "").Trim(), (_sessionID ?? "").Trim(), StringComparison.OrdinalIgnoreCase)) return null;
 			string key = car == null ? null : car.Trim();
 			return _history.GetAllTyres(key)
-				.Select(t => new LocalSamplesService.TyreValues { car = t.car, pit = t.pit, num_tyres = t.numTyres ?? 0, tyre_fl = t.codes[0], tyre_fr = t.codes[1], tyre_rl = t.codes[2], tyre_rr = t.codes[3] })
+				.Select(t => new LocalSamplesService.TyreValues { car = t.Car, pit = t.Pit, num_tyres = t.Ps ?? 0, tyre_fl = t.Tyres[0], tyre_fr = t.Tyres[1], tyre_rl = t.Tyres[2], tyre_rr = t.Tyres[3] })
 				.ToList();
 		}
 
@@ -1732,7 +1732,7 @@ namespace BrivoVik.CalvaLor
 		{
 			_btnToggle.Checked = _running;
 			_btnToggle.Text = _running ? "Excel ON" : "Excel OFF";
-			_btnToggle.Image = _running ? IconFactory.Stop(20, light: true) : IconFactory.Play(20, light: true);
+			_btnToggle.Image = _running ? IconFactory.Stop(20, enabled: true) : IconFactory.Play(20, enabled: true);
 		}
 
 		private void BrowseForFile()
@@ -2197,7 +2197,7 @@ namespace BrivoVik.CalvaLor
 					if (!string.IsNullOrWhiteSpace(m.SessionName) || !string.IsNullOrWhiteSpace(m.UserAppliedSessionName))
 					{
 						double? hhStart = HhStartUnix();
-						int? hhYear = hhStart.HasValue ? DateTime.UnixEpoch.AddSeconds(hhStart.Value).Year : (int?)null;
+						int? hhYear = hhStart.HasValue ? new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(hhStart.Value).Year : (int?)null;
 						AppendLog("Sessione HH: nome '" + m.UserAppliedSessionName + "' (feed '" + m.SessionName
 							+ "'), anno " + (hhYear?.ToString(CultureInfo.InvariantCulture) ?? "n/d") + ".");
 						_ = DetectSessionAsync(m.SessionName, m.UserAppliedSessionName, m.SessionType.ToString(), hhYear, key);
@@ -2219,7 +2219,7 @@ namespace BrivoVik.CalvaLor
 			// Moves of 1 s or less are ignored, so clock jitter does not re-log the start.
 			if (_realStartUnix.HasValue && Math.Abs(candidate - _realStartUnix.Value) <= 1) return;
 			_realStartUnix = candidate;
-			AppendLog("Partenza vera sessione HH: " + DateTime.UnixEpoch.AddSeconds(candidate).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
+			AppendLog("Partenza vera sessione HH: " + new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(candidate).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
 				+ " UTC (time of day - elapsed " + FormatSession(m.SessionTime) + ").");
 		}
 

@@ -21,6 +21,7 @@ namespace DevComponents.DotNetBar
 
         public eButtonStyle ButtonStyle { get; set; }
         public eImagePosition ImagePosition { get; set; }
+        public Size ImageFixedSize { get; set; }
         public eButtonColor ColorTable { get; set; }
         public int SubItemsExpandWidth { get; set; }
         public bool AutoCheckOnClick { get; set; }
