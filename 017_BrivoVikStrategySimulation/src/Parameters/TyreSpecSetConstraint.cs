@@ -79,6 +79,25 @@ namespace BrivoVik.StrategySimulation.Parameters
             element.AppendChild(rrE);
         }
 
+        /// <summary>
+        /// Reads back what SaveToXML writes; the names are not stored, so they stay null.
+        /// </summary>
+        public void LoadFromXML(System.Xml.XmlElement element)
+        {
+            foreach (System.Xml.XmlElement e in element.ChildNodes)
+            {
+                var item = new TyreSpecSetConstraintItem(bool.Parse(e.GetAttribute("Reused")), Guid.Parse(e.InnerText), null);
+                switch (e.Name)
+                {
+                    case "FL": FL = item; break;
+                    case "FR": FR = item; break;
+                    case "RL": RL = item; break;
+                    case "RR": RR = item; break;
+                }
+            }
+            AnyReused = FL.IsReused || FR.IsReused || RL.IsReused || RR.IsReused;
+        }
+
         public static bool operator ==(TyreSpecSetConstraint lhs, TyreSpecSetConstraint rhs)
         {
             if (lhs is null)

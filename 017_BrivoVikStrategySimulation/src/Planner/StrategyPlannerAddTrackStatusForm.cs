@@ -6,6 +6,7 @@ using BrivoVik.Core.Definitions;
 using BrivoVik.WinFormsControls;
 
 using DotNetControl = DevComponents.DotNetBar;
+using Enums = BrivoVik.Core.Definitions.Enums;
 
 namespace BrivoVik.StrategySimulation.Planner
 {
