@@ -14,7 +14,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         /// <summary>
         /// Alpha is dropped. For example, (R 255, G 128, B 0) gives "#FF8000".
         /// </summary>
-        public static string GetHTMLOfColour(Color c)
+        public static string GetHTMLOfColour(this Color c)
         {
             string red = "" + c.R.ToString("X2");
             string green = "" + c.G.ToString("X2");

@@ -906,7 +906,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     {
                         eFilterManualOverride rc = ((IFilterManualOverride)item).FilterManualOverride;
 
-                        if (rc == eFilterManualOverride.NotSet)
+                        if (rc == eFilterManualOverride.Disabled)
                         {
                             int a = ((IComparable)value).CompareTo(filterParts.CompareValue);
                             if ((filterParts.OperatorValue == FilterOperatorResolver(FilterOperator.EqualTo) & (a == 0)))

@@ -331,8 +331,8 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             List<JSONTableColumnInfo> myColumnInfo = new List<JSONTableColumnInfo>();
             // The "car" and "time" evaluation names must match the row keys added below.
-            myColumnInfo.Add(new JSONTableColumnInfo("#", op_ColumnType: ReportingConstants.ColumnTypeEnum.TEXT, op_Width: 10.0, op_DataEvaluation: "car"));
-            myColumnInfo.Add(new JSONTableColumnInfo(mySectorName, op_ColumnType: ReportingConstants.ColumnTypeEnum.TIME, op_Width: 10.0, op_DataEvaluation: "time"));
+            myColumnInfo.Add(new JSONTableColumnInfo("#", ReportingConstants.ColumnTypeEnum.String_, 10.0, "car"));
+            myColumnInfo.Add(new JSONTableColumnInfo(mySectorName, ReportingConstants.ColumnTypeEnum.Number, 10.0, "time"));
 
             List<Dictionary<string, object>> myRowsData = new List<Dictionary<string, object>>();
             foreach (BestSectorScoreboardDataContainer item in myList)

@@ -2037,7 +2037,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             this.AllowUserToOrderColumns = true;
             this.AutoGenerateColumns = false;
             this.AllowUserToResizeRows = false;
-            this.ScrollBars = ScrollBars.Both;
+            this.ScrollBars = System.Windows.Forms.ScrollBars.Both;
             this.BackgroundColor = (BlackBackground ? Color.Black : Color.White) ;
 
             this.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter;
@@ -3710,7 +3710,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             {
                 if (aValue < aTimeDataType.MinValue || aValue > aTimeDataType.MaxValue)
                 {
-                    UpdateAllDeltas(aPropertyName);
+                    UpdateAllDeltas(aPropertyName, aTimeDataType.GetReferenceValue());
                 }
             }
 
@@ -3819,7 +3819,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
 				if (aCol != null && aCol.Visible && aCol.Name != "AverageLaptime" && aCol.HeaderText.Length != 0)
 				{
-					safeList.Add(new JSONTableColumnInfo(aCol.HeaderText, (typeof(TimeDataType).IsAssignableFrom(aCol.ValueType) || aCol.ValueType == typeof(double) || aCol.ValueType == typeof(int)) ? ReportingConstants.ColumnTypeEnum.number : ReportingConstants.ColumnTypeEnum.tSComparer, charLengthsOfStrings[columnCounter] / listTotal * 100, aCol.DataPropertyName.Replace("[", "").Replace("]", "")));
+					safeList.Add(new JSONTableColumnInfo(aCol.HeaderText, (typeof(TimeDataType).IsAssignableFrom(aCol.ValueType) || aCol.ValueType == typeof(double) || aCol.ValueType == typeof(int)) ? ReportingConstants.ColumnTypeEnum.Number : ReportingConstants.ColumnTypeEnum.String_, charLengthsOfStrings[columnCounter] / listTotal * 100, aCol.DataPropertyName.Replace("[", "").Replace("]", "")));
 
 					// sortIndex counts only exported columns, not grid columns.
 					if (aCol.DataPropertyName == myList.SortString)

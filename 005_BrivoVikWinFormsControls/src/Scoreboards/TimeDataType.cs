@@ -458,6 +458,92 @@ public partial class TimeDataType : IComparable, IDisposable
     }
 
     /// <summary>
+    /// The cell's text: blank for no value; a delta cell shows its difference to the reference
+    /// (absolute with a sign, or in percent); the reference cell shows what RefDisplayMode asks
+    /// (the value, nothing, or its position); otherwise speed, whole numbers, seconds or m:ss.fff
+    /// (h:mm:ss.fff from an hour with AlwaysShowHours, else minutes past 59), cut or rounded to the
+    /// set decimals.
+    /// </summary>
+    public string ToString(IFormatProvider aFormatProvider)
+    {
+        if (IsValueInvalid()) return "";
+        string text;
+        if (myIsDeltaAble && myIsReference && myRefDisplayMode == RefDisplayMode.Blank)
+        {
+            text = "";
+        }
+        else if (myIsDeltaAble && myIsReference && myRefDisplayMode == RefDisplayMode.Position)
+        {
+            text = myPosition == double.MaxValue ? "" : myPosition.ToString("0", aFormatProvider);
+        }
+        else if (myIsDeltaAble && !myIsReference && myDeltaValueDisplayMode == eDeltaValueDisplayMode.Absolute)
+        {
+            double delta = myValue - myReferenceValue;
+            text = myIsCustomZeroValue && delta == 0 ? myCustomZeroValue : (delta > 0 ? "+" : "") + FormatNumber(delta, aFormatProvider);
+        }
+        else if (myIsDeltaAble && !myIsReference && myDeltaValueDisplayMode == eDeltaValueDisplayMode.Percentage)
+        {
+            double percent = myReferenceValue == 0 ? 0 : (myValue - myReferenceValue) / myReferenceValue * 100;
+            text = (percent > 0 ? "+" : "") + percent.ToString("0.0", aFormatProvider) + "%";
+        }
+        else if (myIsCustomZeroValue && myValue == 0)
+        {
+            text = myCustomZeroValue;
+        }
+        else if (_isTimeOfDay)
+        {
+            text = TimeSpan.FromSeconds(Math.Floor(myValue) % 86400).ToString(@"hh\:mm\:ss", aFormatProvider);
+        }
+        else if (_isInSpeed)
+        {
+            text = ConvertTimeToSpeed(myValue).ToString(myDoubleFormatString, aFormatProvider);
+        }
+        else if (myNoDecimals)
+        {
+            text = myValue.ToString("0", aFormatProvider);
+        }
+        else if (myIsInSeconds || !myIsAllowedMinutes)
+        {
+            text = FormatNumber(myValue, aFormatProvider);
+        }
+        else
+        {
+            text = FormatTime(myValue, aFormatProvider);
+        }
+        return myIsInBrackets && text != "" ? "(" + text + ")" : text;
+    }
+
+    private double CutToDecimals(double aValue)
+    {
+        double factor = Math.Pow(10, myNumberOfDecimals);
+        return myUseTruncated ? Math.Truncate(Math.Round(aValue * factor, 6)) / factor : Math.Round(aValue, myNumberOfDecimals, MidpointRounding.AwayFromZero);
+    }
+
+    private string FormatNumber(double aValue, IFormatProvider aFormatProvider)
+    {
+        string format = myNumberOfDecimals == 3 ? myDoubleFormatString : "0" + (myNumberOfDecimals > 0 ? "." + new string('0', myNumberOfDecimals) : "");
+        return CutToDecimals(aValue).ToString(format, aFormatProvider);
+    }
+
+    private string FormatTime(double aSeconds, IFormatProvider aFormatProvider)
+    {
+        double value = CutToDecimals(Math.Abs(aSeconds));
+        int hours = _alwaysShowHours ? (int)(value / 3600) : 0;
+        int minutes = (int)((value - hours * 3600) / 60);
+        double seconds = value - hours * 3600 - minutes * 60;
+        string secondsFormat = "00" + (myNumberOfDecimals > 0 ? "." + new string('0', myNumberOfDecimals) : "");
+        string text = hours > 0
+            ? hours.ToString(aFormatProvider) + ":" + minutes.ToString("00", aFormatProvider) + ":" + seconds.ToString(secondsFormat, aFormatProvider)
+            : minutes.ToString(aFormatProvider) + ":" + seconds.ToString(secondsFormat, aFormatProvider);
+        return (aSeconds < 0 ? "-" : "") + text;
+    }
+
+    /// <summary>
+    /// The value deltas are taken from: the reference's own value, else the stored reference.
+    /// </summary>
+    public double GetReferenceValue() => myIsReference ? myValue : myReferenceValue;
+
+    /// <summary>
     /// Uses the length from SetLengthForSpeedCalculation, which starts at 0, together with the
     /// global units scheme.
     /// </summary>

@@ -10,4 +10,6 @@ public static class InvariantStringExtensions
     public static string ToStringInvariant(this double value) => value.ToString(CultureInfo.InvariantCulture);
 
     public static string ToStringInvariant(this Guid value) => value.ToString();
+
+    public static string ToStringInvariant(this object value) => Convert.ToString(value, CultureInfo.InvariantCulture);
 }

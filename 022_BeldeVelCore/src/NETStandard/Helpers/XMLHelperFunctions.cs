@@ -21,7 +21,7 @@ public static class XMLHelperFunctions
     /// <summary>
     /// Saves each item into its own child element named <paramref name="itemName"/>.
     /// </summary>
-    public static void SaveISaveableList(IEnumerable<ISaveableToXML> items, XmlElement element, string itemName)
+    public static void SaveISaveableList(this IEnumerable<ISaveableToXML> items, XmlElement element, string itemName)
     {
         foreach (var item in items)
         {
@@ -35,7 +35,7 @@ public static class XMLHelperFunctions
     /// Clears the list, then adds one item loaded from each child element named <paramref name="itemName"/>.
     /// Items are made by <paramref name="create"/>, or by their parameterless constructor when none is given.
     /// </summary>
-    public static void LoadISaveableList<T>(IList<T> list, XmlElement element, string itemName, Func<T> create = null) where T : ISaveableToXML
+    public static void LoadISaveableList<T>(this IList<T> list, XmlElement element, string itemName, Func<T> create = null) where T : ISaveableToXML
     {
         list.Clear();
         foreach (XmlNode node in element.ChildNodes)

@@ -1,0 +1,17 @@
+using System.Reflection;
+
+namespace BeldeVel.Core.NETStandard.Extensions;
+
+/// <summary>
+/// Reads the attributes put on enum members, e.g. [Display(Name = "...")] for the text a list shows.
+/// </summary>
+public static class EnumExtensions
+{
+    /// <summary>
+    /// The member's attribute of type T, or null where it has none.
+    /// </summary>
+    public static T GetAttribute<T>(this Enum value) where T : Attribute
+    {
+        return value.GetType().GetField(value.ToString())?.GetCustomAttribute<T>();
+    }
+}
