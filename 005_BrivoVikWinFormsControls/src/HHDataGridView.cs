@@ -100,7 +100,7 @@ namespace BrivoVik.WinFormsControls
 			ScrollBar oldBar;
 			// Reads the base grid's private scroll bar field by name. If the field, its value or
 			// the scroll handler is missing, construction throws before anything is changed.
-			var fieldInfo = dgvType.GetField("_vertScrollBar", BindingFlags.NonPublic | BindingFlags.Instance);
+			var fieldInfo = dgvType.GetField("verticalScrollBar", BindingFlags.NonPublic | BindingFlags.Instance);
 			if (fieldInfo == null)
 			{
 				throw new Exception("Could not get vertScrollBar field");
@@ -110,7 +110,7 @@ namespace BrivoVik.WinFormsControls
 			{
 				throw new Exception("Could not get vertScrollBar value");
 			}
-			var eventInf = dgvType.GetMethod("DataGridViewVScrolled", BindingFlags.NonPublic | BindingFlags.Instance);
+			var eventInf = dgvType.GetMethod("OnVScrollBarScroll", BindingFlags.NonPublic | BindingFlags.Instance);
 			if (eventInf == null)
 			{
 				throw new Exception("Could not get DataGridViewVScrolled method");
@@ -140,7 +140,7 @@ namespace BrivoVik.WinFormsControls
 			Controls.Remove(oldBar);
 			Controls.Add(newBar);
 
-			fieldInfo = dgvType.GetField("_horizScrollBar", BindingFlags.NonPublic | BindingFlags.Instance);
+			fieldInfo = dgvType.GetField("horizontalScrollBar", BindingFlags.NonPublic | BindingFlags.Instance);
 			if (fieldInfo == null)
 			{
 				throw new Exception("Could not get horizScrollBar field");
@@ -150,7 +150,7 @@ namespace BrivoVik.WinFormsControls
 			{
 				throw new Exception("Could not get horizScrollBar value");
 			}
-			eventInf = dgvType.GetMethod("DataGridViewHScrolled", BindingFlags.NonPublic | BindingFlags.Instance);
+			eventInf = dgvType.GetMethod("OnHScrollBarScroll", BindingFlags.NonPublic | BindingFlags.Instance);
 			if (eventInf == null)
 			{
 				throw new Exception("Could not get DataGridViewHScrolled method");
