@@ -103,7 +103,7 @@ public class DictionaryDGV<T> : SafeDataGridViewX
     /// <summary>
     ///     Must set the datasource for this grid inside this function
     /// </summary>
-    public void SetDataSource(BindingListWithRemove<KeyValuePair<T>> aList, string[] aColumnNames)
+    public void SetDataSource(BindingListWithRemove<KeyValuePair<T>> aList, params string[] aColumnNames)
     {
         _boundList      = aList;
         myColumnNames   = aColumnNames;

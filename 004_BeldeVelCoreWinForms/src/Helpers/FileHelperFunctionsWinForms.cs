@@ -25,7 +25,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         /// <summary>
         /// Returns "" when the dialog is cancelled.
         /// </summary>
-        public static string GetLoadFilePath(string fileTypeString, string baseDirectory)
+        public static string GetLoadFilePath(string fileTypeString, string baseDirectory = "")
         {
             OpenFileDialog theDialog = new OpenFileDialog();
 
@@ -41,7 +41,7 @@ namespace BeldeVel.Core.WinForms.Helpers
             }
         }
 
-        public static string GetLoadFilePathWithSafetyTest(string fileTypeString, string baseDirectory)
+        public static string GetLoadFilePathWithSafetyTest(string fileTypeString, string baseDirectory = "")
         {
             OpenFileDialog theDialog = new OpenFileDialog();
 
@@ -114,7 +114,7 @@ namespace BeldeVel.Core.WinForms.Helpers
             }
         }
 
-        public static string GetSaveFilePath(string fileTypeString, string extension, string baseDirectory)
+        public static string GetSaveFilePath(string fileTypeString, string extension, string baseDirectory = "")
         {
             return FileHelperFunctionsWinForms.GetSaveFilePath(fileTypeString, extension, baseDirectory, true);
         }

@@ -417,7 +417,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
             eCarMessageResult distributionCode =
             _uiCarManager.HandleCarUIUpdateMessage(carMessage);
 
-            if (distributionCode == eCarMessageResult.NoAction)
+            if (distributionCode == eCarMessageResult.NoChange)
             {
                 return;
             }

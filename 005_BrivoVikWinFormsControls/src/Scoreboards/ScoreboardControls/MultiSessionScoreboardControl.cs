@@ -179,7 +179,7 @@ public class MultiSessionScoreboardControl : BaseScoreboardControl<MultiSessionS
 
     public void HandleCarUIUpdateMessage (CarUIUpdateMessage aMessage, bool anAllowRefresh)
     {
-        var changed = myUICarManager.HandleCarUIUpdateMessage(aMessage) != UICarManager<MultiSessionScoreboardDataContainer>.eNewCarUIResult.NoChangesMade;
+        var changed = myUICarManager.HandleCarUIUpdateMessage(aMessage) != eCarMessageResult.NoChange;
 
         // A message carrying this marker string never changes the row's category.
         if (changed && aMessage.CategoryString != "%^&*&^%")

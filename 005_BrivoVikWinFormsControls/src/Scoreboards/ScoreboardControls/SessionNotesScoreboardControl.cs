@@ -1,5 +1,6 @@
 using System.ComponentModel;
 using BeldeVel.Core.NETStandard.Helpers;
+using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;

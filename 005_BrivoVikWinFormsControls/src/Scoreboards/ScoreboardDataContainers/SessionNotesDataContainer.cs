@@ -48,9 +48,12 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers
         public Guid NoteId => _noteId;
 
         /// <summary>
-        /// The session time is fixed at construction; no member changes it.
+        /// The session time is set at construction; an update of the note from another
+        /// client moves it with SetElapsedTime.
         /// </summary>
         public double GetElapsedTime() => _sessionTime;
+
+        public void SetElapsedTime(double aSessionTime) => _sessionTime = aSessionTime;
         
         //Fields
         private Guid _noteId;
