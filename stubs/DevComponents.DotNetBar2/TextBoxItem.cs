@@ -47,6 +47,12 @@ namespace DevComponents.DotNetBar
 
         public string ControlText { get => Text; set => Text = value; }
 
+        /// <summary>Takes the input focus away from the text box (to the control that shows it).</summary>
+        public void ReleaseFocus()
+        {
+            if (_textBox.Focused) _textBox.Parent?.Focus();
+        }
+
         public string Caption
         {
             get => _caption;
