@@ -7,7 +7,7 @@ Imports BeldeVel.ReportGeneration
 ''' <remarks></remarks>
 Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
     Inherits BaseFunctionEvaluator
-    Implements ISelectStatementReceiver
+    Implements BeldeVel.ReportGeneration.ISelectStatementReceiver
     Protected myComponentName As String
     ''' <summary>
     ''' Double.MaxValue means no average has been computed yet. In that state NumberOfElements is 0
@@ -37,9 +37,9 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
     ''' </summary>
     Protected myClientID As Guid = Guid.NewGuid
 
-    Public MustOverride Function ReceiveData(message As DB_SelectStatementResultMessage) As Boolean Implements ISelectStatementReceiver.ReceiveData
+    Public MustOverride Function ReceiveData(message As DB_SelectStatementResultMessage) As Boolean Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.ReceiveData
 
-    Public ReadOnly Property Name As String Implements ISelectStatementReceiver.Name
+    Public ReadOnly Property Name As String Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.Name
         Get
             Return myComponentName
         End Get
@@ -65,7 +65,7 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
             Throw New ArgumentException("First parameter must be of type ExpressionParameter")
         End If
         myFunctionEvaluator = CType(par1, ExpressionParameter).FunctionEvaluator
-        myFunctionReturnType = Globals.eFunctionReturnType.set
+        myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.set
         AddHandler myFunctionEvaluator.EvaluatorReadyChanged, AddressOf HandleEvaluatorReadyChanged
     End Sub
 
@@ -94,7 +94,7 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
             Return lRetVal
         End If
     End Function
-    Public ReadOnly Property TransactionIDList As List(Of Guid)
+    Public ReadOnly Property TransactionIDList As List(Of Guid) Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.TransactionIDList
         Get
             Return myTransactionIDList
         End Get
@@ -103,12 +103,12 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
     ''' <summary>
     ''' Only the pending state is dropped. myAverage and the transaction IDs are kept.
     ''' </summary>
-    Public Sub HandleRecipientDeregistration() Implements ISelectStatementReceiver.HandleRecipientDeregistration
+    Public Sub HandleRecipientDeregistration() Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.HandleRecipientDeregistration
         myWaitingForDatabase = False
         myDatabaseHoldingList.Clear()
     End Sub
 
-    Public Sub UpdateSubjectIDAndColumn(aSubjectId() As String, aSubjectIdColumn() As String) Implements ISelectStatementReceiver.UpdateSubjectIDAndColumn
+    Public Sub UpdateSubjectIDAndColumn(aSubjectId() As String, aSubjectIdColumn() As String) Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.UpdateSubjectIDAndColumn
         mySubjectId = aSubjectId
         mySubjectIdColumn = aSubjectIdColumn
     End Sub
@@ -116,12 +116,12 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
     ''' <summary>
     ''' Same as deregistration: myAverage and the transaction IDs survive a reset.
     ''' </summary>
-    Public Overridable Sub Reset() Implements ISelectStatementReceiver.Reset
+    Public Overridable Sub Reset() Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.Reset
         myWaitingForDatabase = False
         myDatabaseHoldingList.Clear()
     End Sub
 
-    Public ReadOnly Property ClientID() As Guid Implements ISelectStatementReceiver.ClientID
+    Public ReadOnly Property ClientID() As Guid Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.ClientID, BeldeVel.ReportGeneration.ISelectStatementReceiver.receiverId
         Get
             Return myClientID
         End Get

@@ -8,7 +8,7 @@ Imports OxyPlot.Series
 ''' </summary>
 Public MustInherit Class BaseMathSeriesMC
     Inherits BaseFunctionEvaluator
-    Implements ISelectStatementReceiver
+    Implements BeldeVel.ReportGeneration.ISelectStatementReceiver
 
     Public Enum BaseMathSeriesTypes
         RaisingAverage
@@ -52,13 +52,13 @@ Public MustInherit Class BaseMathSeriesMC
 
     Private myClientID As Guid = Guid.NewGuid()
 
-    Public ReadOnly Property Name() As String Implements ISelectStatementReceiver.Name
+    Public ReadOnly Property Name() As String Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.Name
         Get
             Return myComponentName
         End Get
     End Property
 
-    Public ReadOnly Property GraphID() As Guid Implements ISelectStatementReceiver.receiverId
+    Public ReadOnly Property GraphID() As Guid Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.receiverId
         Get
             Return myGraphID
         End Get
@@ -77,7 +77,7 @@ Public MustInherit Class BaseMathSeriesMC
     ''' </summary>
     Sub New(ByVal aFunctionName As String, ByVal aParamManager As ParameterManager, ByVal anAliasDictionary As Dictionary(Of String, String()), ByVal aDBContainer As ReportDatabaseClassContainer)
         MyBase.New(aFunctionName, aParamManager, anAliasDictionary, aDBContainer)
-        myFunctionReturnType = Globals.eFunctionReturnType.NumberSeries
+        myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumberSeries
         Dim firstParam As BaseParameterElement
         firstParam = myParameterManager.GetParameterByIndex(0)
         If TypeOf firstParam Is ExpressionParameter = False Then
@@ -198,7 +198,7 @@ Public MustInherit Class BaseMathSeriesMC
     End Sub
 
 
-    Overridable Overloads Sub Reset()
+    Overridable Overloads Sub Reset() Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.Reset
         Call GraphSeries.Points.Clear()
         myListOfPostProcessedValues.Clear()
     End Sub
@@ -214,6 +214,11 @@ Public MustInherit Class BaseMathSeriesMC
                 Exit Sub
             End If
         Next
+    End Sub
+
+    Public Sub UpdateSubjectIDAndColumn(aSubjectId() As String, aSubjectIdColumn() As String) Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.UpdateSubjectIDAndColumn
+        mySubjectId = aSubjectId
+        mySubjectIdColumn = aSubjectIdColumn
     End Sub
 
     Public Sub HandleRecipientDeregistration() Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.HandleRecipientDeregistration
@@ -324,7 +329,7 @@ Public MustInherit Class BaseMathSeriesMC
         Return GetType(Double)
     End Function
 
-    Public ReadOnly Property ClientID() As Guid Implements ISelectStatementReceiver.ClientID
+    Public ReadOnly Property ClientID() As Guid Implements BeldeVel.ReportGeneration.ISelectStatementReceiver.ClientID
         Get
             Return myClientID
         End Get

@@ -228,7 +228,7 @@ Public Class BasicMathEvaluator
         Return myValueType
     End Function
 
-    Public Overrides ReadOnly Property FunctionReturnType As Globals.eFunctionReturnType
+    Public Overrides ReadOnly Property FunctionReturnType As BeldeVel.ReportGeneration.Globals.eFunctionReturnType
         Get
             ' Only two scalar operands give a scalar. Any index operand makes the result an index,
             ' matching the branches in the handler.

@@ -33,7 +33,7 @@ Public Class ConstantValueEvaluator
         End Get
     End Property
 
-    Public Overrides ReadOnly Property FunctionReturnType As Globals.eFunctionReturnType
+    Public Overrides ReadOnly Property FunctionReturnType As BeldeVel.ReportGeneration.Globals.eFunctionReturnType
         Get
             Return eFunctionReturnType.Scalar
         End Get

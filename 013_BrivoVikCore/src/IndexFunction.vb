@@ -64,7 +64,7 @@ Public Class IndexFunction
         Return (GetType(Integer))
     End Function
 
-    Public Overrides ReadOnly Property FunctionReturnType As Globals.eFunctionReturnType
+    Public Overrides ReadOnly Property FunctionReturnType As BeldeVel.ReportGeneration.Globals.eFunctionReturnType
         Get
             Return eFunctionReturnType.Index
         End Get

@@ -328,7 +328,7 @@ Public Class Report
             ' The format is a bit set, so HTML and PDF can both be produced in one call. With
             ' neither set, nothing is written or opened and only the temporary files are
             ' removed.
-            If (aReportProfile.ReportFormat And ReportProfile.eReportFormat.HTML_Format) = ReportProfile.eReportFormat.HTML_Format Then
+            If (aReportProfile.ReportFormat And BeldeVel.ReportGeneration.Globals.eReportFormat.HTML_Format) = BeldeVel.ReportGeneration.Globals.eReportFormat.HTML_Format Then
                 logger.Trace("Creating HTML file.")
                 lStartTime = DateTime.Now
                 lHTMLDoc.Save(lHTMLTempFilePath, System.Text.Encoding.UTF8)
@@ -337,7 +337,7 @@ Public Class Report
                 logger.Trace("HTML file completed: " & (lEndTime - lStartTime).TotalSeconds & ".")
                 ProcessHelpers.StartProcessWithShell(lHTMLFilePath)
             End If
-            If (aReportProfile.ReportFormat And ReportProfile.eReportFormat.PDF_Format) = ReportProfile.eReportFormat.PDF_Format Then
+            If (aReportProfile.ReportFormat And BeldeVel.ReportGeneration.Globals.eReportFormat.PDF_Format) = BeldeVel.ReportGeneration.Globals.eReportFormat.PDF_Format Then
                 logger.Trace("Creating PDF file.")
                 lStartTime = DateTime.Now
                 ' The PDF is built from the myJsonData object, not the .jstmp file, so it

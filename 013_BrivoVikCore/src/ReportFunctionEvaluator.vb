@@ -740,7 +740,7 @@ Public Class ReportFunctionEvaluator
         End Get
     End Property
 
-    Public ReadOnly Property ClientID As Guid
+    Public ReadOnly Property ClientID As Guid Implements ISelectStatementReceiver.ClientID
         Get
             Return myClientID
         End Get
@@ -764,9 +764,7 @@ Public Class ReportFunctionEvaluator
             myEvaluatorReady = True
             RaiseEvaluatorReadyChanged()
         Else
-            Dim lConnClient As ConnectionClient = ConnectionClient.Instance
-            lConnClient.SendMessage(lSQLMessage)
-            myTransactionIDList.Add(lSQLMessage.ID)
+            myDBContainer.SubmitSelectStatement(lSQLMessage, Me)
         End If
     End Function
 

@@ -28,7 +28,7 @@ Public Class ReportProfile : Implements INotifyPropertyChanged
     ''' Auto properties raise no PropertyChanged, so bound listeners are not told when ReportFormat
     ''' or LastUsedCategoryID change.
     ''' </summary>
-    Property ReportFormat As Globals.eReportFormat = Globals.eReportFormat.Report_Document
+    Property ReportFormat As BeldeVel.ReportGeneration.Globals.eReportFormat = BeldeVel.ReportGeneration.Globals.eReportFormat.Report_Document
     Property LastUsedCategoryID As String = ""
     ''' <summary>
     ''' Leaves CustomLogoPath and TrackMapPath as Nothing.

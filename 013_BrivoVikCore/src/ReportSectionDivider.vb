@@ -12,6 +12,13 @@ Public Class ReportSectionDivider
 	''' This and TextToShow read the same field. Setting the title changes the displayed text too.
 	''' </summary>
 	Public Property ElementTitle As String Implements IReportContent.ElementTitle
+		Get
+			Return myTextToShow
+		End Get
+		Set(aValue As String)
+			myTextToShow = aValue
+		End Set
+	End Property
 	<Newtonsoft.Json.JsonIgnore()>
 	Public Property TableTitle As String Implements IReportContent.TableTitle
 		Get
@@ -19,13 +26,6 @@ Public Class ReportSectionDivider
 		End Get
 		Set(value As String)
 			Me.ElementTitle = value
-		End Set
-	End Property
-		Get
-			Return myTextToShow
-		End Get
-		Set(aValue As String)
-			myTextToShow = aValue
 		End Set
 	End Property
 

@@ -167,17 +167,17 @@ Public Class ReportStructure
         Dim comparisonShortVsLongStint_LapTimes As New ReportTableElement("Comparison Short vs. Long Stints - Lap Times", BaseReportElement.eSeriesDisplayMode.ScalarSeries, "{CarColour(mainCars)}", {}, "position", "asc")
         ' Each inner array names one item of required data. This table lists bestQuali and
         ' bestRace.
-        comparisonShortVsLongStint_LapTimes.RequiredData = {{"bestQuali"}, {"bestRace"}}
+        comparisonShortVsLongStint_LapTimes.RequiredData = {New String() {"bestQuali"}, New String() {"bestRace"}}
         ReportElements.Add(comparisonShortVsLongStint_LapTimes)
         comparisonShortVsLongStint_LapTimes.AddNewTemplate(New TemplateInformation With {.TemplateID = Guid.Parse("8820f0fe-b069-42ea-a708-265f449fe6b3")})
 
         Dim comparisonShortVsLongStint_SectorTimes As New ReportTableElement("Comparison Short vs. Long Stints - Sector Times", BaseReportElement.eSeriesDisplayMode.ScalarSeries, "{CarColour(mainCars)}", {"mainCars", "mainCars_Driver", "mainCars_AllShortStints", "mainCars_LongStints"}, "position", "asc")
-        comparisonShortVsLongStint_SectorTimes.RequiredData = {{"position"}, {"numLaps"}}
+        comparisonShortVsLongStint_SectorTimes.RequiredData = {New String() {"position"}, New String() {"numLaps"}}
         ReportElements.Add(comparisonShortVsLongStint_SectorTimes)
         comparisonShortVsLongStint_SectorTimes.AddNewTemplate(New TemplateInformation With {.TemplateID = Guid.Parse("e84420e5-861c-461a-99c6-7e9ab6723fec")})
 
         Dim shortStint_BestLaps As New ReportTableElement("Best Laps - Short Stints", BaseReportElement.eSeriesDisplayMode.ScalarSeries, "{CarColour(mainCars)}", {"mainCars", "mainCars_Driver"}, "bestLap", "asc")
-        shortStint_BestLaps.RequiredData = {{"bestLap"}}
+        shortStint_BestLaps.RequiredData = {New String() {"bestLap"}}
         ReportElements.Add(shortStint_BestLaps)
         shortStint_BestLaps.AddNewTemplate(New TemplateInformation With {.TemplateID = Guid.Parse("4f0b0e81-8660-4ddd-8c1f-3fad5110103b")})
 
@@ -191,7 +191,7 @@ Public Class ReportStructure
         sectorRasingAverage_ShortStint.AddNewTemplate(New TemplateInformation With {.TemplateID = Guid.Parse("9451fd3d-629d-4c2c-b4fe-0c947e47c05f"), .TemplateOptions = GetSeriesOptionsForMainCars(Nothing)})
 
         Dim longStint_BestLaps As New ReportTableElement("Best Laps - Long Stints", BaseReportElement.eSeriesDisplayMode.ScalarSeries, "{CarColour(mainCars)}", {"mainCars", "mainCars_Driver", "mainCars_LongStints"}, "bestLap", "asc")
-        longStint_BestLaps.RequiredData = {{"bestLap"}}
+        longStint_BestLaps.RequiredData = {New String() {"bestLap"}}
         ReportElements.Add(longStint_BestLaps)
         longStint_BestLaps.AddNewTemplate(New TemplateInformation With {.TemplateID = Guid.Parse("ee0e7a41-d9a3-416d-8f1e-02d68ff8b855")})
 

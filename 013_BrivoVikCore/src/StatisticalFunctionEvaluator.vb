@@ -40,7 +40,7 @@ Public Class StatisticalFunctionEvaluator
         If Me.myFunctionEvaluator.EvaluatorReady = True Then
             Select Case Me.myFunctionName
                 Case "Average"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
@@ -64,7 +64,7 @@ Public Class StatisticalFunctionEvaluator
 
 
                 Case "StandardDev"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
 
@@ -93,7 +93,7 @@ Public Class StatisticalFunctionEvaluator
 
                 Case "Clean"
                     'Cleaned filters out all data outside of 1 Standard Dev from the average
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.ImageType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.ImageType
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
                     Dim allData As New List(Of Double)
@@ -136,7 +136,7 @@ Public Class StatisticalFunctionEvaluator
 
                 Case "CleanUpper"
                     'Remove all data that is consistently slower than the winning time
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.ImageType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.ImageType
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
                     Dim allData As New List(Of Double)
@@ -187,7 +187,7 @@ Public Class StatisticalFunctionEvaluator
 
                 Case "CleanLower"
                     'Remove all data that is faster than the winning time
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.ImageType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.ImageType
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
                     Dim allData As New List(Of Double)
@@ -231,7 +231,7 @@ Public Class StatisticalFunctionEvaluator
 
 
                 Case "Count"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     'Count returns the number of non empty elements in the array
                     Dim theNumElements = Me.myFunctionEvaluator.NumberOfElements
@@ -253,7 +253,7 @@ Public Class StatisticalFunctionEvaluator
                     RaiseEvaluatorReadyChanged()
 
                 Case "Min"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     ' Starts at Double.MaxValue so the first non-null value replaces it. If every
                     ' value is Nothing, the result is Double.MaxValue.
@@ -280,7 +280,7 @@ Public Class StatisticalFunctionEvaluator
                     RaiseEvaluatorReadyChanged()
 
                 Case "Max"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     ' Double.MinValue is the most negative double, so any real value replaces it.
                     ' If every value is Nothing, the result is Double.MinValue.
@@ -305,7 +305,7 @@ Public Class StatisticalFunctionEvaluator
                     RaiseEvaluatorReadyChanged()
 
                 Case "Last"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
                     Me.myData.Clear()
 
                     'Although tecnicaly an image transform,  a filter is applied to the date. The Last function simply works out
@@ -327,7 +327,7 @@ Public Class StatisticalFunctionEvaluator
                     RaiseEvaluatorReadyChanged()
 
                 Case "Sum"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.ImageType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.ImageType
 
                     Dim theNumElements = Me.myFunctionEvaluator.NumberOfElements
                     If theNumElements > 0 Then
@@ -362,7 +362,7 @@ Public Class StatisticalFunctionEvaluator
 
 
                 Case "Histogram"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.ImageType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.ImageType
 
                     'Find value within limit
                     Dim theBinSize = 2.0

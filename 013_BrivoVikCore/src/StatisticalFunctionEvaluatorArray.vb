@@ -42,7 +42,7 @@ Public Class StatisticalFunctionEvaluatorArray
 
             Select Case Me.myFunctionName
                 Case "MinFromArray"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     ' If no source yields a non-null value, the result stays Double.MaxValue.
                     Dim theMinValue As Double = Double.MaxValue
@@ -68,7 +68,7 @@ Public Class StatisticalFunctionEvaluatorArray
                     RaiseEvaluatorReadyChanged()
 
                 Case "MaxFromArray"
-                    Me.myFunctionReturnType = Globals.eFunctionReturnType.NumericType
+                    Me.myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.NumericType
 
                     ' Double.MinValue is the most negative double, so any real value replaces it.
                     Dim theMaxValue As Double = Double.MinValue

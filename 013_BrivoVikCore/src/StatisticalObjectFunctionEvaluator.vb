@@ -34,7 +34,7 @@ Public Class StatisticalObjectFunctionEvaluator
         If myFunctionEvaluator.EvaluatorReady Then
             Select Case myFunctionName
                 Case "MinByValue"
-                    myFunctionReturnType = Globals.eFunctionReturnType.scalar
+                    myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.scalar
                     'The second (value) parameter must be a value (cannot be.
                     Dim par2 As BaseParameterElement = myParameterManager.GetParameterByIndex(1)
                     If Not TypeOf (par2) Is ValueParameter Then
@@ -61,7 +61,7 @@ Public Class StatisticalObjectFunctionEvaluator
 
                     RaiseEvaluatorReadyChanged()
                 Case "MonotonicByValue"
-                    myFunctionReturnType = Globals.eFunctionReturnType.set
+                    myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.set
                     'The second (value) parameter must be a value (cannot be.
                     Dim par2 As BaseParameterElement = myParameterManager.GetParameterByIndex(1)
                     If Not TypeOf (par2) Is ValueParameter Then
@@ -122,7 +122,7 @@ Public Class StatisticalObjectFunctionEvaluator
 
                     RaiseEvaluatorReadyChanged()
                 Case "CleanUpperByValue"
-                    myFunctionReturnType = Globals.eFunctionReturnType.set
+                    myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.set
                     'The second (value) parameter must be a value (cannot be.
                     Dim par2 As BaseParameterElement = myParameterManager.GetParameterByIndex(1)
                     If Not TypeOf (par2) Is ValueParameter Then
@@ -173,7 +173,7 @@ Public Class StatisticalObjectFunctionEvaluator
                     RaiseEvaluatorReadyChanged()
 
                 Case "SumByValue"
-                    myFunctionReturnType = Globals.eFunctionReturnType.scalar
+                    myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.scalar
                     'The second (value) parameter must be a value (cannot be.
                     Dim par2 As BaseParameterElement = myParameterManager.GetParameterByIndex(1)
                     If Not TypeOf (par2) Is ValueParameter Then

@@ -8,7 +8,7 @@ Public Class StringWithVarsEvaluator
     Public Sub New(ByVal aFunctionName As String, ByVal aParamManager As ParameterManager, ByVal anAliasDictionary As Dictionary(Of String, String()), ByVal aDBContainer As ReportDatabaseClassContainer, ByVal aCarProfileManager As BaseCarProfileManager)
         MyBase.New(aFunctionName, aParamManager, anAliasDictionary, aDBContainer)
         myCarProfileManager = aCarProfileManager
-        myFunctionReturnType = Globals.eFunctionReturnType.scalar
+        myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.scalar
     End Sub
 
     ''' <summary>

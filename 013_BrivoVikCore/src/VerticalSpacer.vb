@@ -73,6 +73,14 @@ Public Class VerticalSpacer
     Public Property PageBreakAfter As Boolean = False Implements IReportContent.PageBreakAfter
 
     Public Property ElementTitle As String Implements IReportContent.ElementTitle
+        Get
+            ' An empty title keeps spacers out of the bookmark list.
+            Return ""
+        End Get
+        Set(value As String)
+
+        End Set
+    End Property
     <Newtonsoft.Json.JsonIgnore()>
     Public Property TOCEntry As JSONReportTableOfContentsItem Implements IReportContent.TOCEntry
     <Newtonsoft.Json.JsonIgnore()>
@@ -82,14 +90,6 @@ Public Class VerticalSpacer
         End Get
         Set(value As String)
             Me.ElementTitle = value
-        End Set
-    End Property
-        Get
-            ' An empty title keeps spacers out of the bookmark list.
-            Return ""
-        End Get
-        Set(value As String)
-
         End Set
     End Property
 

@@ -252,10 +252,10 @@ Public Class XBestAverageMC
         whereClause &= mySubjectIdColumn(mySubjectIdColumn.Count - 1).ToString & "=" & aliasStr2
 
         ''' Add Valid Laps filter to give X Best of the selection
-        whereClause &= " AND (LapTable.TrackStatus = " & TimingSystemTrackStatusEnum.GREEN_TRACK &
-                             " OR LapTable.TrackStatus = " & TimingSystemTrackStatusEnum.YELLOW_TRACK &
-                             " OR LapTable.TrackStatus = " & TimingSystemTrackStatusEnum.YELLOW_TRACK &
-                             " OR LapTable.TrackStatus = " & TimingSystemTrackStatusEnum.GREEN_TO_REDTRACK & ")" &
+        whereClause &= " AND (LapTable.TrackStatus = " & Definitions.Enums.eTrackStatus.Green &
+                             " OR LapTable.TrackStatus = " & Definitions.Enums.eTrackStatus.Yellow &
+                             " OR LapTable.TrackStatus = " & Definitions.Enums.eTrackStatus.Yellow &
+                             " OR LapTable.TrackStatus = " & Definitions.Enums.eTrackStatus.RedNotStopped & ")" &
                              " AND (LapTable.Pit = 0 AND LapTable.InLap = 0 AND LapTable.OutLap = 0) AND LapTable.LapNumber > 1"
 
         Dim selectMessage As New DB_SubmitSelectMessage(myClientID, newTransactionID, myTableName, {myIdColumnName, myValueColumnName}, {GetType(Integer), GetType(Double)}, whereClause &

@@ -137,7 +137,7 @@ Public Class XPercentBestAverage
 
             ' Only laps under Green, Yellow, Checkered or VSC_SC status count, and lap 1 is
             ' always excluded.
-            WhereStatement += " AND (LapTable.TrackStatus = " & CInt(TrackStatus.Green) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.Yellow) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.Checkered) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.VSC_SC) & ") AND LapTable.LapNumber > 1"
+            WhereStatement += " AND (LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Green) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Yellow) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Checkered) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.VirtualSafetyCar) & ") AND LapTable.LapNumber > 1"
             If myBlockInLap = True Then WhereStatement = WhereStatement & " AND LapTable.InLap = 0"
             If myBlockOutLap = True Then WhereStatement = WhereStatement & " AND LapTable.OutLap = 0"
             ' Pit laps are dropped whenever either in-laps or out-laps are blocked.
@@ -282,7 +282,7 @@ Public Class XPercentBestAverage
 
         WhereStatement &= mySubjectIdColumn(mySubjectIdColumn.Count - 1).ToString & "=" & Parameter0
 
-        WhereStatement += " AND (LapTable.TrackStatus = " & CInt(TrackStatus.Green) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.Yellow) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.Checkered) & " OR LapTable.TrackStatus = " & CInt(TrackStatus.VSC_SC) & ") AND LapTable.LapNumber > 1"
+        WhereStatement += " AND (LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Green) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Yellow) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Checkered) & " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.VirtualSafetyCar) & ") AND LapTable.LapNumber > 1"
         If myBlockInLap = True Then WhereStatement = WhereStatement & " AND LapTable.InLap = 0"
         If myBlockOutLap = True Then WhereStatement = WhereStatement & " AND LapTable.OutLap = 0"
         If myBlockInLap = True OrElse myBlockOutLap = True Then WhereStatement = WhereStatement & " AND LapTable.Pit = 0"

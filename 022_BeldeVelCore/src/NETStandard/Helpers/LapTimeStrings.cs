@@ -43,4 +43,22 @@ public static class LapTimeStrings
         }
         return sign * seconds;
     }
+
+    /// <summary>
+    /// m:ss.fff below one hour, h:mm:ss.fff from one hour on, with the milliseconds cut off
+    /// (truncated, not rounded); a negative time gets a leading minus. With aPadLeadingUnit the
+    /// first unit has two digits as in the column heads "mm:ss.ddd" / "hh:mm:ss.ddd" ("01:23.456"),
+    /// without it not ("1:23.456"). The culture gives the decimal separator (current culture if none).
+    /// </summary>
+    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aPadLeadingUnit = false, System.Globalization.CultureInfo culture = null)
+    {
+        var separator = (culture ?? System.Globalization.CultureInfo.CurrentCulture).NumberFormat.NumberDecimalSeparator;
+        var sign = seconds < 0 ? "-" : "";
+        var time = TimeSpan.FromMilliseconds(Math.Floor(Math.Abs(seconds) * 1000.0));
+        var lead = time.TotalHours >= 1.0 ? (int)time.TotalHours : time.Minutes;
+        var text = lead.ToString(aPadLeadingUnit ? "00" : "0") + ":";
+        if (time.TotalHours >= 1.0)
+            text += time.Minutes.ToString("00") + ":";
+        return sign + text + time.Seconds.ToString("00") + separator + time.Milliseconds.ToString("000");
+    }
 }
