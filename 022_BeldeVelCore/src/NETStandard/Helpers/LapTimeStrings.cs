@@ -63,16 +63,20 @@ public static class LapTimeStrings
     }
 
     /// <summary>
-    /// Seconds as HH:mm:ss.fff, the fraction cut (not rounded) to milliseconds; with aIncludeHours
-    /// False the hours are left off below one hour (mm:ss.fff). For example 3725.5 gives
-    /// "01:02:05.500".
+    /// m:ss.fff below one hour, h:mm:ss.fff from one hour on, with the milliseconds cut off
+    /// (truncated, not rounded); a negative time gets a leading minus. With aPadLeadingUnit the
+    /// first unit has two digits as in the column heads "mm:ss.ddd" / "hh:mm:ss.ddd" ("01:23.456"),
+    /// without it not ("1:23.456"). The culture gives the decimal separator (current culture if none).
     /// </summary>
-    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aIncludeHours, IFormatProvider aFormatProvider)
+    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aPadLeadingUnit = false, System.Globalization.CultureInfo culture = null)
     {
-        var time = TimeSpan.FromMilliseconds(Math.Truncate(Math.Abs(seconds) * 1000.0));
+        var separator = (culture ?? System.Globalization.CultureInfo.CurrentCulture).NumberFormat.NumberDecimalSeparator;
         var sign = seconds < 0 ? "-" : "";
-        if (aIncludeHours || time.TotalHours >= 1.0)
-            return sign + ((int)time.TotalHours).ToString("00", aFormatProvider) + ":" + time.ToString(@"mm\:ss\.fff", aFormatProvider);
-        return sign + time.ToString(@"mm\:ss\.fff", aFormatProvider);
+        var time = TimeSpan.FromMilliseconds(Math.Floor(Math.Abs(seconds) * 1000.0));
+        var lead = time.TotalHours >= 1.0 ? (int)time.TotalHours : time.Minutes;
+        var text = lead.ToString(aPadLeadingUnit ? "00" : "0") + ":";
+        if (time.TotalHours >= 1.0)
+            text += time.Minutes.ToString("00") + ":";
+        return sign + text + time.Seconds.ToString("00") + separator + time.Milliseconds.ToString("000");
     }
 }
