@@ -1,22 +1,15 @@
 using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.WinFormsControls.LiveCrossingOrder;
+using BrivoVik.WinFormsControls.Push2Pass;
 using Xunit;
 
 namespace BrivoVikWinFormsControls.Analysis.Tests;
 
 public class OnTrackOrderTests
 {
-    private class Car : IOnTrackOrderedCar
-    {
-        public Car(string id) => CarID = id;
-        public string CarID { get; }
-        public int LastSectorIndexCrossing { get; set; }
-        public double LastSectorTimeCrossing { get; set; }
-        public double SFCrossing1 { get; set; }
-        public double SFCrossing2 { get; set; }
-        public bool IsStoppedOnTrack { get; set; }
-    }
+    // The push-to-pass dashboard's cars, which it sorts with this manager in track-position mode.
+    private static Push2PassCarModel Car(string id) => new Push2PassCarModel(id, System.Drawing.Color.Red, "", "");
 
     private static SectorUIUpdateMessage Crossing(string car, int nextSector, double time, eSectorTypes mode = eSectorTypes.FlyingSector) =>
         new SectorUIUpdateMessage(car, Guid.Empty, Guid.Empty, 1, 30, nextSector - 1, "S" + nextSector, "", eTrackStatus.Green, time, time, mode, 1, 1, Guid.Empty) { NextSectorIndex = nextSector };
@@ -26,8 +19,8 @@ public class OnTrackOrderTests
     [Fact]
     public void CarsAreOrderedByTheirLastLoopCrossings()
     {
-        var cars = new List<Car> { new("1"), new("2"), new("3"), new("4") };
-        var manager = new OnTrackOrderManager<Car>(cars);
+        var cars = new List<Push2PassCarModel> { Car("1"), Car("2"), Car("3"), Car("4") };
+        var manager = new OnTrackOrderManager<Push2PassCarModel>(cars);
         Assert.True(manager.HandleSectorUIUpdateMessage(Crossing("1", 2, 100)));
         manager.HandleSectorUIUpdateMessage(Crossing("2", 3, 105));
         manager.HandleSectorUIUpdateMessage(Crossing("3", 2, 98));
@@ -43,8 +36,8 @@ public class OnTrackOrderTests
     [Fact]
     public void OtherSectorModesAndUnknownCarsAreIgnored()
     {
-        var cars = new List<Car> { new("1") };
-        var manager = new OnTrackOrderManager<Car>(cars);
+        var cars = new List<Push2PassCarModel> { Car("1") };
+        var manager = new OnTrackOrderManager<Push2PassCarModel>(cars);
         Assert.False(manager.HandleSectorUIUpdateMessage(Crossing("1", 2, 100, eSectorTypes.LastSector)));
         Assert.False(manager.HandleSectorUIUpdateMessage(Crossing("9", 2, 100)));
         Assert.Equal(0, cars[0].LastSectorIndexCrossing);

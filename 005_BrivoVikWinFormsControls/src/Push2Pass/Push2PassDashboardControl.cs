@@ -3,13 +3,10 @@ using DevComponents.Editors;
 using BeldeVel.Core.NETStandard.Extensions;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.ProjectFramework.Definitions;
-using BrivoVik.Core.Definitions.TimingCore;
 using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
-using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.MessageHelpers;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BrivoVik.Core.Definitions.UIUpdate.Interfaces.Data;
 using BrivoVik.Desktop.Definitions.PlugInFramework;
 using BrivoVik.Desktop.Definitions.Worksheet;
 using BrivoVik.WinFormsControls.ElementConfiguration;
@@ -25,6 +22,7 @@ using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 using System.Xml;
+using Timer = System.Windows.Forms.Timer;
 
 namespace BrivoVik.WinFormsControls.Push2Pass
 {
