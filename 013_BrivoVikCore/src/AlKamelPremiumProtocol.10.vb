@@ -141,7 +141,7 @@ Partial Public Class AlKamelPremiumProtocol
     ''' Only checks that each key exists. With Newtonsoft, a key present with a JSON null value
     ''' returns a JValue rather than Nothing, so it passes.
     ''' </summary>
-    Protected Function MessageHasRequiredFields(ByVal ajObj As JObject, ByVal aFields As String()) As Boolean
+    Protected Function MessageHasRequiredFields(ByVal ajObj As JObject, ByVal ParamArray aFields As String()) As Boolean
         For Each field As String In aFields
             If ajObj(field) Is Nothing Then
                 Return False
@@ -375,6 +375,13 @@ Partial Public Class AlKamelPremiumProtocol
         Public Property SectorName As String
         Public Property SectorStartLine As String
         Public Property SectorEndLine As String
+
+        ''' <summary>
+        ''' A crossing of the given loop ends this micro sector.
+        ''' </summary>
+        Public Function Loop1Triggers(ByVal aLoopName As String) As Boolean
+            Return SectorEndLine = aLoopName
+        End Function
     End Class
 
     Private Class AlKamelPremimumCar

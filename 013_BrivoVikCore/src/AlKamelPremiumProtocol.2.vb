@@ -261,7 +261,7 @@ Partial Public Class AlKamelPremiumProtocol
         Dim carsWithCompleteStintLaps = 0
         If laps IsNot Nothing AndAlso laps.Count > 0 Then
             'cars with complete stint laps - typical in x2 history
-            carsWithCompleteStintLaps = laps.Values.Count(Function(car) car?.laps Is Nothing OrElse car.laps.Count = 0 OrElse (car.laps.Keys.Min = 1 AndAlso car.laps.Count = car.laps.Keys.Max))
+            carsWithCompleteStintLaps = laps.Values.AsEnumerable().Count(Function(car) car?.laps Is Nothing OrElse car.laps.Count = 0 OrElse (car.laps.Keys.Min = 1 AndAlso car.laps.Count = car.laps.Keys.Max))
             ' Half the cars, rounded up, is enough on lap data alone. With 7 cars the threshold is
             ' Ceiling(3.5) = 4.
             If carsWithCompleteStintLaps >= Math.Ceiling(myCars.Count / 2) Then Return True

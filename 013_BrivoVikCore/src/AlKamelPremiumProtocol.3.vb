@@ -39,7 +39,7 @@ Partial Public Class AlKamelPremiumProtocol
                 ' this order.
                 ManageAllLiveMessages("LEAVE")
                 myCurrentSessionName = "TO BE RESET"
-                lResList.Add(New Messages.ResetMessage())
+                lResList.Add(New ResetMessage())
                 ManageAllLiveMessages("JOIN")
                 logger.InfoExt("{0ED22C60-6069-4DF0-892E-E96EC6565648}", "Reset Session (timing:null received)")
             End If
@@ -174,7 +174,7 @@ Partial Public Class AlKamelPremiumProtocol
                                     ' This follows dictionary iteration order, so it holds the
                                     ' last flag visited, not necessarily the latest one.
                                     myLastFlagMessageTime = lSessionTime
-                                    lMessageWrapper.Message.Add(New Messages.HeartbeatMessage(lNewTrackStatus, myNumberOfRemainingLaps, mySessionLength - lSessionTime, lSessionTime, lSessionTimeString))
+                                    lMessageWrapper.Message.Add(New HeartbeatMessage(lNewTrackStatus, myNumberOfRemainingLaps, mySessionLength - lSessionTime, lSessionTime, lSessionTimeString))
                                     ' These heartbeats are only buffered. They reach the output
                                     ' when an analysis section sorts and flushes the history
                                     ' collection.

@@ -60,7 +60,7 @@ Partial Public Class AlKamelPremiumProtocol
     End Sub
 
     Private Sub ProcessPitInData(carPitIns As AlKamelCarPitInsAnalysisObject, hasReceivedReadHistory As Boolean)
-        Dim carRecord As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carPitIns.carNum)
+        Dim carRecord As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carPitIns.participant)
         If carRecord IsNot Nothing Then
             For Each pit In carPitIns.pits.Values.Where(Function(x) x IsNot Nothing)
                 'pit.dayTime is in milliseconds
@@ -78,7 +78,7 @@ Partial Public Class AlKamelPremiumProtocol
     End Sub
 
     Private Sub ProcessPitOutData(carPitOuts As AlKamelCarPitOutsAnalysisObject, hasReceivedReadHistory As Boolean)
-        Dim carRecord As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carPitOuts.carNum)
+        Dim carRecord As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carPitOuts.participant)
         If carRecord IsNot Nothing Then
             For Each pit In carPitOuts.pits.Values.Where(Function(x) x IsNot Nothing)
                 'pit.dayTime is in milliseconds

@@ -202,7 +202,7 @@ Partial Public Class AlKamelPremiumProtocol
             Dim carId As String = carProperty.Name
             ' Cars are matched on Number and the first match wins. Unknown numbers are passed on
             ' unchanged as the car ID.
-            Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.Number = carId)
+            Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carId)
             If car IsNot Nothing Then
                 carId = car.FullCarID
             End If
@@ -266,7 +266,7 @@ Partial Public Class AlKamelPremiumProtocol
             ' considered.
             If carProperty.Value IsNot Nothing AndAlso GetType(JObject).IsAssignableFrom(carProperty.Value.GetType()) AndAlso JsonHelpers.MessageHasRequiredFields(DirectCast(carProperty.Value, JObject), New String() {STANDINGS_TYPE_TO_USE}) Then
                 Dim carId As String = carProperty.Name
-                Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.Number = carId)
+                Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carId)
                 If car IsNot Nothing Then
                     carId = car.FullCarID
                 End If
@@ -304,7 +304,7 @@ Partial Public Class AlKamelPremiumProtocol
                     ' or unparsable energy values are skipped.
                     If Double.TryParse(energyToken.ToString(), NumberStyles.Any, CultureInfo.InvariantCulture, energyRemaining) AndAlso Not energyRemaining < 0 Then
                         Dim carId As String = carProperty.Name
-                        Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.Number = carId)
+                        Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carId)
                         If car IsNot Nothing Then
                             carId = car.FullCarID
                         End If
@@ -343,12 +343,12 @@ Partial Public Class AlKamelPremiumProtocol
         Dim loopName As String = CStr(ajObj("loop"))
         ' Loops listed in myTrackLoops produce an empty array here. Only other loops become
         ' LoopCrossingMessages.
-        If myTrackLoops.Any(Function(x) x.LoopName = loopName) Then
+        If myTrackLoops.Any(Function(x) x.Name = loopName) Then
             Return retList.ToArray()
         End If
 
         Dim carId As String = CStr(ajObj("participant"))
-        Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.Number = carId)
+        Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carId)
         If car IsNot Nothing Then
             carId = car.FullCarID
         End If
@@ -378,7 +378,7 @@ Partial Public Class AlKamelPremiumProtocol
         For Each carProperty As JProperty In ajObj.Properties()
             If carProperty.Value IsNot Nothing AndAlso GetType(JObject).IsAssignableFrom(carProperty.Value.GetType()) AndAlso JsonHelpers.MessageHasRequiredFields(DirectCast(carProperty.Value, JObject), New String() {"powerMode", "dayTime"}) Then
                 Dim carId As String = carProperty.Name
-                Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.Number = carId)
+                Dim car As AlKamelPremimumCar = myCars.FirstOrDefault(Function(x) x.CarID = carId)
                 If car IsNot Nothing Then
                     carId = car.FullCarID
                 End If

@@ -230,7 +230,7 @@ Partial Public Class AlKamelPremiumProtocol
         If myUseMicroSectorsAsMainSectors Then
             ' Handle microSectors
             Dim microSectors As IEnumerable(Of MicroSectorDefinition) = myListOfMicroSectorDefinitions.Where(Function(s) s.SectorEndLine = loopName)
-            For Each ms In microSectors
+            For Each ms As MicroSectorDefinition In microSectors
                 ' Ids starting with "SC" report microsector passings as SafetyCarMessage. This
                 ' applies after the id may have been replaced by FullCarID.
                 If carId.StartsWith("SC") Then

@@ -119,11 +119,11 @@ Partial Public Class AlKamelPremiumProtocol
                    GetType(JObject).IsAssignableFrom(sectionProp.Value.GetType()) AndAlso
                    JsonHelpers.MessageHasRequiredFields(CType(sectionProp.Value, JObject), "name") Then
 
-                    sectorInfos.Add(New SectorInfo(name:=CStr(sectionProp.Value!name),
-                                                   startTimeLine:=CStr(sectionProp.Value!name),
-                                                   endTimeLine:=CStr(sectionProp.Value!name),
-                                                   defaultSpeed:=1,
-                                                   isFinishSector:=True, isStartSector:=True))
+                    sectorInfos.Add(New SectorInfo(aSectorName:=CStr(sectionProp.Value!name),
+                                                   aStartTimeLine:=CStr(sectionProp.Value!name),
+                                                   aEndTimeLine:=CStr(sectionProp.Value!name),
+                                                   aSectorLength:=1,
+                                                   aBlockBestOnInLap:=True, aBlockBestOnOutLap:=True))
 
                 End If
 
@@ -142,34 +142,34 @@ Partial Public Class AlKamelPremiumProtocol
 
                 Dim microSectorDef As MicroSectorDefinition = myListOfMicroSectorDefinitions(msi)
 
-                microSectorInfos.Add(New SectorInfo(name:=microSectorDef.SectorName,
-                                                    startTimeLine:=microSectorDef.SectorStartLine,
-                                                    endTimeLine:=microSectorDef.SectorEndLine,
-                                                    defaultSpeed:=1000,
-                                                    isFinishSector:=msi = myListOfMicroSectorDefinitions.Count - 1, isStartSector:=msi = 0))
+                microSectorInfos.Add(New SectorInfo(aSectorName:=microSectorDef.SectorName,
+                                                    aStartTimeLine:=microSectorDef.SectorStartLine,
+                                                    aEndTimeLine:=microSectorDef.SectorEndLine,
+                                                    aSectorLength:=1000,
+                                                    aBlockBestOnInLap:=msi = myListOfMicroSectorDefinitions.Count - 1, aBlockBestOnOutLap:=msi = 0))
 
             Next
 
-            sectorInfos.Add(New SectorInfo(name:="S1",
-                                           startTimeLine:="S" & microSectorsPerLap,
-                                           endTimeLine:="S1",
-                                           defaultSpeed:=1000,
-                                           isFinishSector:=False, isStartSector:=True))
+            sectorInfos.Add(New SectorInfo(aSectorName:="S1",
+                                           aStartTimeLine:="S" & microSectorsPerLap,
+                                           aEndTimeLine:="S1",
+                                           aSectorLength:=1000,
+                                           aBlockBestOnInLap:=False, aBlockBestOnOutLap:=True))
 
             For i As Integer = 1 To microSectorsPerLap - 2
-                sectorInfos.Add(New SectorInfo(name:="S" & (i + 1).ToString(),
-                                               startTimeLine:="S" & (i).ToString(),
-                                               endTimeLine:="S" & (i + 1).ToString(),
-                                               defaultSpeed:=1000,
-                                               isFinishSector:=False, isStartSector:=False))
+                sectorInfos.Add(New SectorInfo(aSectorName:="S" & (i + 1).ToString(),
+                                               aStartTimeLine:="S" & (i).ToString(),
+                                               aEndTimeLine:="S" & (i + 1).ToString(),
+                                               aSectorLength:=1000,
+                                               aBlockBestOnInLap:=False, aBlockBestOnOutLap:=False))
             Next
 
             If microSectorsPerLap > 1 Then
-                sectorInfos.Add(New SectorInfo(name:="S" & microSectorsPerLap,
-                                               startTimeLine:="S" & (microSectorsPerLap - 1).ToString(),
-                                               endTimeLine:="S" & microSectorsPerLap,
-                                               defaultSpeed:=1000,
-                                               isFinishSector:=True, isStartSector:=False))
+                sectorInfos.Add(New SectorInfo(aSectorName:="S" & microSectorsPerLap,
+                                               aStartTimeLine:="S" & (microSectorsPerLap - 1).ToString(),
+                                               aEndTimeLine:="S" & microSectorsPerLap,
+                                               aSectorLength:=1000,
+                                               aBlockBestOnInLap:=True, aBlockBestOnOutLap:=False))
             End If
 
             ' Must come after the S-lines above, which need the feed's sector count. From here on
@@ -268,8 +268,8 @@ Partial Public Class AlKamelPremiumProtocol
 
         End If
 
-        loopInfos.Add(New LoopInfo("PitIn", -1, loopInfos.Count, eLoopType.Pit_In))
-        loopInfos.Add(New LoopInfo("PitOut", -1, loopInfos.Count, eLoopType.Pit_Out))
+        loopInfos.Add(New LoopInfo("PitIn", -1, loopInfos.Count, eLoopType.PitIn))
+        loopInfos.Add(New LoopInfo("PitOut", -1, loopInfos.Count, eLoopType.PitOut))
 
         myTrackLoops = loopInfos
 

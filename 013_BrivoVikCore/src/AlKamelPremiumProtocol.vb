@@ -87,7 +87,7 @@ Partial Public Class AlKamelPremiumProtocol
     Private myLastWeatherMessageTime As Double = Double.MinValue
     Private myDefaultCategoryName As String = "Unknown" 'Used when the feed does not provide a category
     Protected myUseSsl As Boolean = True
-    Private ReadOnly myListOfLoopsToExclude As New List(Of String) 'used to exclude loops if needed
+    Private myListOfLoopsToExclude As New List(Of String) 'used to exclude loops if needed
     ' ******* Session Properties ********
     Private mySessionLength As Integer = -1
     ''' <summary>
@@ -132,7 +132,7 @@ Partial Public Class AlKamelPremiumProtocol
     ''' </summary>
     ''' <remarks>This field used to be a static but that meant that sometimes when we opened multiple controls on viewer mode we generated multiple loops.
     ''' This is now becoming a class level field.</remarks>
-    Private ReadOnly myTrackLoops As New List(Of LoopInfo)
+    Private myTrackLoops As New List(Of LoopInfo)
 
 #End Region
 

@@ -261,7 +261,7 @@ Public Class CommunicationServer
     Dim myServerClient As CommunicationServerClient = Nothing
     ' Close runs only when an entry was actually removed, so a repeated disconnect for the same ID
     ' does nothing.
-    If myListOfClients.Remove(e.ClientId, myServerClient) Then
+    If myListOfClients.TryRemove(e.ClientId, myServerClient) Then
       myServerClient.Close()
       _logger.DebugExt("{E8E5EA1B-43C1-4BBE-9F0F-300925DB1FB5}", $"Client disconnected: {e.ClientId} (total: {myListOfClients.Count})")
     End If
@@ -271,7 +271,7 @@ Public Class CommunicationServer
     Dim myServerClient As CommunicationServerClient = Nothing
     ' Data from a client that is not in the list is discarded.
     If myListOfClients.TryGetValue(e.ClientId, myServerClient) Then
-      Dim myMessage = System.Text.Encoding.UTF8.GetString(e.Message.Span)
+      Dim myMessage = System.Text.Encoding.UTF8.GetString(e.Message.ToArray())
       myServerClient.AddIncomingMessage(myMessage)
     End If
 

@@ -29,4 +29,12 @@ public static class DateTimeExtensions
     {
         return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(unixTimeStampMilliseconds);
     }
+
+    /// <summary>
+    /// The UTC date and time that lies the given number of milliseconds after 1 January of the given year, 00:00 UTC.
+    /// </summary>
+    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this int year, double unixTimeStampMilliseconds)
+    {
+        return new DateTime(year, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(unixTimeStampMilliseconds);
+    }
 }

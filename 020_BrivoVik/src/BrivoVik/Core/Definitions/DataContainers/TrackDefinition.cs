@@ -508,6 +508,7 @@ namespace BrivoVik.Core.Definitions.DataContainers
             SectorLoop,
             PitIn,
             PitOut,
+            Other,
         }
     }
 }
