@@ -398,9 +398,9 @@ Public Class PorscheSupercupScrapeInterface
     Protected Overridable Function CreateDefault3SectorTrack() As AdvTrackInformationMessage
         ' S1 runs from "3" to "1" and is the finish line, and S3 starts a new lap. Each sector is
         ' 1000 long, matching the 3000 total passed below.
-        Dim lDefaultSector1 As New Core.Definitions.DataContainers.SectorInfo("S1", "3", "1", 1000, isNewLap:=False, isFinishLine:=True)
-        Dim lDefaultSector2 As New Core.Definitions.DataContainers.SectorInfo("S2", "1", "2", 1000, isNewLap:=False, isFinishLine:=False)
-        Dim lDefaultSector3 As New Core.Definitions.DataContainers.SectorInfo("S3", "2", "3", 1000, isNewLap:=True, isFinishLine:=False)
+        Dim lDefaultSector1 As New Core.Definitions.DataContainers.SectorInfo("S1", "3", "1", 1000, aBlockBestOnInLap:=False, aBlockBestOnOutLap:=True)
+        Dim lDefaultSector2 As New Core.Definitions.DataContainers.SectorInfo("S2", "1", "2", 1000, aBlockBestOnInLap:=False, aBlockBestOnOutLap:=False)
+        Dim lDefaultSector3 As New Core.Definitions.DataContainers.SectorInfo("S3", "2", "3", 1000, aBlockBestOnInLap:=True, aBlockBestOnOutLap:=False)
         Dim lDefaultSectors As New List(Of Core.Definitions.DataContainers.SectorInfo)
         lDefaultSectors.Add(lDefaultSector1)
         lDefaultSectors.Add(lDefaultSector2)

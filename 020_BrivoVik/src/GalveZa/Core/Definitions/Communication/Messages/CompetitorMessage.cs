@@ -83,6 +83,14 @@ namespace GalveZa.Core.Definitions.Communication.Messages
         public string ReportName { get; set; }
 		#endregion
 
+		/// <summary>
+		/// What a participant is, as the scrape parsers give it in Status.
+		/// </summary>
+		public enum eParticipantCategory
+		{
+			Competitor,
+		}
+
 		#region Constructors
 		public CompetitorMessage()
 		{

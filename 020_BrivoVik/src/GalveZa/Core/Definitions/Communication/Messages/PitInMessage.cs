@@ -74,6 +74,12 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		}
 
 		/// <summary>
+		/// For feeds that give no time of day: the day time is -1 (unknown).
+		/// </summary>
+		public PitInMessage(string aCarID, double aTimeInSession) : this(aCarID, aTimeInSession, -1) {
+		}
+
+		/// <summary>
 		/// Chains to set car, session and day times first, then adds the flag.
 		/// </summary>
 		public PitInMessage(string aCarID, double aTimeInSession, double aTimeInDay, bool forcePitInOnRaceSessions) : this(aCarID, aTimeInSession, aTimeInDay) {

@@ -74,6 +74,12 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 			myTimeOutDay = aTimeOutDay;
 		}
 
+		/// <summary>
+		/// For feeds that give neither pit time nor time of day: both are -1 (unknown).
+		/// </summary>
+		public PitOutMessage(string aCarID, double aTimeOutSession) : this(aCarID, aTimeOutSession, -1, -1) {
+		}
+
 		public override string SerializeMessage() {
 			throw new System.NotImplementedException();
 		}
