@@ -405,7 +405,7 @@ Public Class PorscheSupercupScrapeInterface
         lDefaultSectors.Add(lDefaultSector1)
         lDefaultSectors.Add(lDefaultSector2)
         lDefaultSectors.Add(lDefaultSector3)
-        Return New AdvTrackInformationMessage(lDefaultSectors, New List(Of SectorInfo), New List(Of SectorInfo), New List(Of SpeedTrapInfo), New List(Of SectorInfo), "Default SportResult Track", 3000, 3, "3", clearCurrentInformation:=False)
+        Return New AdvTrackInformationMessage(lDefaultSectors, New List(Of SectorInfo), New List(Of SectorInfo), New List(Of SpeedTrapInfo), New List(Of SectorInfo), "Default SportResult Track", 3000, 3, "3", isOverridden:=False)
     End Function
 
     ''' <summary>

@@ -135,6 +135,13 @@ namespace GalveZa.Core.Definitions.Communication.Messages
             AllowFirstLapAsBest = anAllowFirstLapAsBest;
         }
 
+        /// <summary>
+        /// AllowFirstLapAsBest keeps its default, false.
+        /// </summary>
+        public AdvSectorTimeLineCrossing(string aCompetitorNumber, string aTimelineNumber, double aTimelineCrossingTimeOfDay, double aSectorTime, bool aIsStartFinish, double aTimeLineCrossingSessionTime) : this(aCompetitorNumber, aTimelineNumber, aTimelineCrossingTimeOfDay, aSectorTime, aIsStartFinish, aTimeLineCrossingSessionTime, false)
+        {
+        }
+
         public AdvSectorTimeLineCrossing(string aCompetitorNumber, string aTimelineNumber, double aTimelineCrossingTimeOfDay, double aSectorTime, bool aIsStartFinish, double aTimeLineCrossingSessionTime, bool anAllowFirstLapAsBest, eTrackStatus aTrackStatus)
         {
             myCompetitorNumber = aCompetitorNumber;

@@ -103,6 +103,14 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		
 		public HeartbeatMessage() {}
 
+		/// <summary>
+		/// For feeds that give no time of day: it is -1 (unknown), so the message is not used to
+		/// correlate session time and time of day.
+		/// </summary>
+		public HeartbeatMessage(eTrackStatus aTrackStatus, int aLapsToGo, double aTimeToGo, double aRaceTime) : this(aTrackStatus, aLapsToGo, aTimeToGo, aRaceTime, -1, false)
+		{
+		}
+
 		public HeartbeatMessage(eTrackStatus aTrackStatus, int aLapsToGo, double aTimeToGo, double aRaceTime, double aTimeOfDay)
 		{
 			myTrackStatus = aTrackStatus;

@@ -79,6 +79,12 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		#region Constructors
 		public LaptimeResultsUpdateMessage() {}
 
+		/// <summary>
+		/// Without the lap the best time was set in and the last elapsed time: both are -1 (unknown).
+		/// </summary>
+		public LaptimeResultsUpdateMessage(string aCarID, int aNumberOfLaps, double aLastLaptime, double aBestLaptime) : this(aCarID, aNumberOfLaps, aLastLaptime, aBestLaptime, -1, -1) {
+		}
+
 		public LaptimeResultsUpdateMessage(string aCarID, int aNumberOfLaps, double aLastLaptime, double aBestLaptime, int aBestLapIn, double aLastElapsedTime) {
 			myCarID = aCarID;
 			myNumberOfLaps = aNumberOfLaps;
