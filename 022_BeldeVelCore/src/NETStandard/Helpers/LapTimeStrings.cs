@@ -45,20 +45,34 @@ public static class LapTimeStrings
     }
 
     /// <summary>
-    /// m:ss.fff below one hour, h:mm:ss.fff from one hour on, with the milliseconds cut off
-    /// (truncated, not rounded); a negative time gets a leading minus. With aPadLeadingUnit the
-    /// first unit has two digits as in the column heads "mm:ss.ddd" / "hh:mm:ss.ddd" ("01:23.456"),
-    /// without it not ("1:23.456"). The culture gives the decimal separator (current culture if none).
+    /// As ConvertTimeStringToDouble, with aSeparator between the hours, minutes and seconds in place
+    /// of ':' (e.g. 1'23.456 with '\'').
     /// </summary>
-    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aPadLeadingUnit = false, System.Globalization.CultureInfo culture = null)
+    public static double ConvertTimeStringToDouble(string strTime, char aSeparator)
     {
-        var separator = (culture ?? System.Globalization.CultureInfo.CurrentCulture).NumberFormat.NumberDecimalSeparator;
+        return ConvertTimeStringToDouble(strTime?.Replace(aSeparator, ':'));
+    }
+
+    /// <summary>
+    /// As ConvertTimeStringToDouble, the seconds read with aFormatProvider's decimal separator.
+    /// </summary>
+    public static double ConvertTimeStringToDouble(string strTime, IFormatProvider aFormatProvider)
+    {
+        var separator = System.Globalization.NumberFormatInfo.GetInstance(aFormatProvider).NumberDecimalSeparator;
+        return ConvertTimeStringToDouble(separator == "." ? strTime : strTime?.Replace(separator, "."));
+    }
+
+    /// <summary>
+    /// Seconds as HH:mm:ss.fff, the fraction cut (not rounded) to milliseconds; with aIncludeHours
+    /// False the hours are left off below one hour (mm:ss.fff). For example 3725.5 gives
+    /// "01:02:05.500".
+    /// </summary>
+    public static string ConvertSecondsToTruncatedStringTimeFormat(double seconds, bool aIncludeHours, IFormatProvider aFormatProvider)
+    {
+        var time = TimeSpan.FromMilliseconds(Math.Truncate(Math.Abs(seconds) * 1000.0));
         var sign = seconds < 0 ? "-" : "";
-        var time = TimeSpan.FromMilliseconds(Math.Floor(Math.Abs(seconds) * 1000.0));
-        var lead = time.TotalHours >= 1.0 ? (int)time.TotalHours : time.Minutes;
-        var text = lead.ToString(aPadLeadingUnit ? "00" : "0") + ":";
-        if (time.TotalHours >= 1.0)
-            text += time.Minutes.ToString("00") + ":";
-        return sign + text + time.Seconds.ToString("00") + separator + time.Milliseconds.ToString("000");
+        if (aIncludeHours || time.TotalHours >= 1.0)
+            return sign + ((int)time.TotalHours).ToString("00", aFormatProvider) + ":" + time.ToString(@"mm\:ss\.fff", aFormatProvider);
+        return sign + time.ToString(@"mm\:ss\.fff", aFormatProvider);
     }
 }
