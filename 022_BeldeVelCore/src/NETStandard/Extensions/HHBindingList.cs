@@ -35,4 +35,39 @@ public class HHBindingList<T> : BindingList<T>
         }
         ResetBindings();
     }
+
+    /// <summary>
+    /// Puts the items in the order the comparison gives and raises one reset.
+    /// </summary>
+    public void Sort(Comparison<T> comparison)
+    {
+        var sorted = this.ToList();
+        sorted.Sort(comparison);
+        ReplaceAll(sorted);
+    }
+
+    /// <summary>
+    /// Puts the items in the order of the key (stable) and raises one reset.
+    /// </summary>
+    public void Sort<TKey>(Func<T, TKey> keySelector)
+    {
+        ReplaceAll(this.OrderBy(keySelector).ToList());
+    }
+
+    private void ReplaceAll(List<T> items)
+    {
+        var raise = RaiseListChangedEvents;
+        RaiseListChangedEvents = false;
+        try
+        {
+            ClearItems();
+            foreach (var item in items)
+                Add(item);
+        }
+        finally
+        {
+            RaiseListChangedEvents = raise;
+        }
+        ResetBindings();
+    }
 }
