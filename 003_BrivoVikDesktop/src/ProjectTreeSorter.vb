@@ -57,11 +57,11 @@ Public Class ProjectTreeSorter
                     (yNode.Parent IsNot Nothing AndAlso yNode.Parent.Tag IsNot Nothing AndAlso TypeOf (yNode.Parent.Tag) Is ProjectTreeFolder) Then
                 Dim aSortBy As ProjectFolderChildSortMode = CType(xNode.Parent.Tag, ProjectTreeFolder).ChildrenSortMode
                 Select Case aSortBy
-                    Case ProjectFolderChildSortMode.ByName
+                    Case ProjectFolderChildSortMode.Alphabetical
                         Return String.Compare(xNode.Text, yNode.Text)
                     ' Texts are parsed as Double, so "2" sorts before "10", whereas text order
                     ' puts "10" first. Parseable texts come before unparseable ones.
-                    Case ProjectFolderChildSortMode.ByNumber
+                    Case ProjectFolderChildSortMode.Numerical
                         Dim x_iOwnerID As Double
                         Dim y_iOwnerID As Double
                         If Double.TryParse(xNode.Text, x_iOwnerID) Then

@@ -156,8 +156,8 @@ Public Class TimingAndScoringDataImportForm
                 myInputControl = myParaInputControl
             End If
 
-            myInputControl.Location = New Point(9, control_row + myControlHeight * control_column)
-            myInputControl.Dock = DockStyle.Fill
+            CType(myInputControl, Control).Location = New Point(9, control_row + myControlHeight * control_column)
+            CType(myInputControl, Control).Dock = DockStyle.Fill
 
             Dim myRowStyle As RowStyle = New RowStyle(SizeType.Percent)
 

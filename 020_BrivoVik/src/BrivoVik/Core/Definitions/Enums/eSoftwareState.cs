@@ -13,5 +13,6 @@ namespace BrivoVik.Core.Definitions.Enums
         RunningReplay,
         SessionRecording,
         Simulation,
+        New,
     }
 }
