@@ -327,7 +327,7 @@ Partial Public Class CarDataItem
                     ' The old best is captured before SetBestTime replaces it, so it can move down
                     ' to second best. With best 90.0, a new 89.5 gives best 89.5 and second 90.0.
                     Dim cur2ndBest As Double = Me.BestLap
-                    Dim listOfLastSectorTimes As List(Of Double) = BaseCompetitorItem.GetListOfLastSectorTimes(Me.mySectorInfoList, Me.myNonTrackSectorInfoList, Me.mySpeedTrapList)
+                    Dim listOfLastSectorTimes As BestLapBestSectorsInformation = BaseCompetitorItem.GetListOfLastSectorTimes(Me.mySectorInfoList, Me.myNonTrackSectorInfoList, Me.mySpeedTrapList)
 
                     If Me.myBestLap.SetBestTime(aLapTime, aLapIn, aLapElapsedTime, drive.DriverID, aLapID, aStintID, anAllowFirstLapAsBest, aBestLapExtraInfo, listOfLastSectorTimes) Then
                         Me.SecondBestLap = cur2ndBest

@@ -129,7 +129,7 @@ Partial Public Class CarDataItem
     ''' <param name="trackStatusRecord">The new track status record</param>
     Public Sub UpdateCurrentRedTrackStatusRecord(trackStatusRecord As CurrentTrackStatusRecord)
         ' Find the track status records that matches this red status record
-        Dim matchingRedStatusRecord As CurrentTrackStatusRecord = myListOfRedTrackStatusses.FirstOrDefault(Function(x) x.SessionID.Equals(trackStatusRecord.SessionID) AndAlso x.RecordID.Equals(trackStatusRecord.RecordID))
+        Dim matchingRedStatusRecord As CurrentTrackStatusRecord = myListOfRedTrackStatusses.FirstOrDefault(Function(x) x.SessionID.Equals(trackStatusRecord.SessionID) AndAlso x.ID.Equals(trackStatusRecord.ID))
 
         ' Records are matched on SessionID and RecordID. For a known record only EndTime is
         ' copied. An unknown record is added as the same object the caller passed in.

@@ -2,6 +2,7 @@ Imports BrivoVik.Core.Definitions
 
 Public Class CurrentTrackStatusRecord
     Public Property ID As Guid
+    Public Property SessionID As Guid
     Public Property TrackStatus As Enums.eTrackStatus
     Public Property StartTime As Double
     Public Property EndTime As Double

@@ -41,7 +41,7 @@ Public Class DB_SubmitDeleteMessage
     ' If constructor called with just DB table name perform delete on all
     ' rows else add in the where condition.
     ''' <param name="anArrayOfParameters">full constructor which also accepts parameters</param>
-    Public Sub New(aTableName As String, aWhereCondition As String, anArrayOfParameters As GenericParameter())
+    Public Sub New(aTableName As String, aWhereCondition As String, ParamArray anArrayOfParameters As GenericParameter())
         myTableName = aTableName
         myWhereCondition = aWhereCondition
         myParameters = anArrayOfParameters

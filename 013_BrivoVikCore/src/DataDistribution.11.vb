@@ -41,7 +41,7 @@ Implements IUIUpdateControl
         Dim sessionID As Guid = state(1)
         Dim reportName As String = state(2)
         Dim carProfileManager As BaseCarProfileManager = state(3)
-        Dim softwareMode As eSoftwareMode = state(4)
+        Dim softwareMode As BrivoVikCoreGlobals.eSoftwareMode = state(4)
         Dim inbox As SelectResultInbox = state(5)
         Dim databaseSharedMem As DatabaseSharedMem = state(6)
         Dim newDatabaseInterface As BaseDatabaseInterface = state(7)

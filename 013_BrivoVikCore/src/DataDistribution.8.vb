@@ -345,7 +345,7 @@ Partial Public Class DataDistribution
 
             aStartTime = Date.Now
 
-            Dim aDataImporter As BaseDataImporter = DataImportFactory.GetDataImporter(aProtocolID)
+            Dim aDataImporter As DataImport.Interfaces.IDataImporter = DataImportFactory.GetDataImporter(aProtocolID)
             ' The second argument is True for every group when sessions are not merged, but only
             ' for the first group (i = 0) when they are.
             Dim aResult As DataImportResult = aDataImporter.StartDataImport(aListOfFiles(i).ToArray, (Not aMergeSessions) Or (i = 0), aSessionType, aMergeSessions)
@@ -572,6 +572,27 @@ Partial Public Class DataDistribution
 
         ' Index 0 holds the file paths and index 1 the protocol ID, for ImportEntryList_DoWork.
         aCommBackgroundWorker.RunWorkerAsync(New Object() {aFilePaths, aProtocolID})
+
+    End Sub
+
+    ''' <summary>
+    ''' Runs on the BackgroundWorker thread with the array built in ImportEntryList: 0 file paths,
+    ''' 1 protocol ID. The entry list goes into the current session, so no new session is started.
+    ''' </summary>
+    Private Sub ImportEntryList_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
+
+        Dim aFilePaths As String() = CType(e.Argument(0), String())
+        Dim aProtocolID As Guid = CType(e.Argument(1), Guid)
+
+        Dim aDataImporter As DataImport.Interfaces.IDataImporter = DataImportFactory.GetDataImporter(aProtocolID)
+        Dim aResult As DataImportResult = aDataImporter.StartDataImport(aFilePaths, False, SessionInfo.CurrentSessionType, False)
+
+        If aResult IsNot Nothing AndAlso aResult.TimingMessages IsNot Nothing Then
+            MassReadListOfMessages(aResult.TimingMessages, CType(sender, System.ComponentModel.BackgroundWorker))
+            Me.myDatabaseInterface.ProcessAllDataBaseTimingMessages(sender, e)
+        End If
+
+        e.Result = aResult
 
     End Sub
 

@@ -225,7 +225,7 @@ Public Class TowAnalysisUIUpdateControl
 
         ' This relies on the enum order: only ranking types at or above BestRollingLap send a lap
         ' gap.
-        If bestLapMessage.BestType >= eBestRankingType.BestRollingLap Then
+        If bestLapMessage.BestType >= eBestType.BestRollingLap Then
             Me.SendMesssage(New TowLapGapUIUpdateMessage(bestLapMessage.CarID, Nothing, Nothing, bestLapMessage.BestLapIn, myCarItem.GetMinimumGapByLap(bestLapMessage.BestLapIn), eTowLapGapType.LapGap))
         End If
 

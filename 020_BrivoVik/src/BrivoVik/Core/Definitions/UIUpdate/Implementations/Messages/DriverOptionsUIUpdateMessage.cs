@@ -64,7 +64,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         /// at their type defaults: size 0, colour Color.Empty. This differs from the car message's
         /// default size of 3.
         /// </summary>
-        public DriverOptionsUIUpdateMessage(Guid aSourceID, string aCarID, string aDriverID, eDashStyle aLineType, int aLineWidth, Color aDriverColour, string aReportName, double? maxDrivingTime, double? minDrivingTime, bool anIsActiveDriver)
+        public DriverOptionsUIUpdateMessage(Guid aSourceID, string aCarID, string aDriverID, eDashStyle aLineType, int aLineWidth, Color aDriverColour, string aReportName, double? maxDrivingTime = null, double? minDrivingTime = null, bool anIsActiveDriver = false)
             : base(aCarID, Guid.Empty, aSourceID)
         {
             DriverID = aDriverID;

@@ -78,7 +78,7 @@
                                         int aPosition, 
                                         PositionType aPosType, 
                                         PositionUpdateLocationEnum aPositionUpdateLocation,
-                                        int aPosGained) : 
+                                        int aPosGained = int.MaxValue) : 
                                             base (aCarID,
                                                   aTargetControlID,
                                                   Guid.Empty)
