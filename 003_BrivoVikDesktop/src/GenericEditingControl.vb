@@ -31,7 +31,7 @@ Public Class GenericEditingControl
         myIcon = anIcon
     End Sub
 
-    Public Function GetWorksheetProjectControl() As IProjectObject
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
         ' Returns Nothing for objects that are not project objects.
         If TypeOf myObject Is IProjectObject Then
             Return CType(myObject, IProjectObject)
@@ -123,7 +123,7 @@ Public Class GenericEditingControl
 
     Public Event RequestCloseWorksheet(worksheet As IWorksheetControl) Implements IWorksheetControl.RequestCloseWorksheet
     Public Event WorksheetNameChanged(worksheet As IWorksheetControl, newName As String) Implements IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet(worksheet As IWorksheetControl) Implements IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon
         Get

@@ -369,7 +369,7 @@ Public Class GhostSectorPlugIn
 
     Private myClientID As Guid = Guid.NewGuid
 
-    Public ReadOnly Property ClientID As Guid Implements Interfaces.IUIUpdateControl.ClientID
+    Public ReadOnly Property ClientID As Guid Implements ISelectStatementReceiver.ClientID
         Get
             Return myClientID
         End Get

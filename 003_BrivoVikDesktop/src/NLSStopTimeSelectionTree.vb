@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports DevComponents.AdvTree
-Imports BeldeVel.Core.Logging
+Imports BeldeVel.Core.NETStandard.Logging
 
 ''' <summary>
 ''' Tree of stored stop-time .json files from the shared data folder and the documents folder. At

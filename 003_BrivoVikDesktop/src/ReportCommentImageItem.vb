@@ -9,8 +9,8 @@ Public Class ReportCommentImageItem
   Implements IReportCommentImageItem
 
 
-  Public Property ImageName As String Implements BrivoVik.Core.Definitions.IReportCommentImageItem.ImageName
-  Public Property ImageString As String Implements BrivoVik.Core.Definitions.IReportCommentImageItem.ImageString
+  Public Property ImageName As String Implements IReportCommentImageItem.ImageName
+  Public Property ImageString As String Implements IReportCommentImageItem.ImageString
   Public Property ImageWidth As Double
   Public Property ImageHeight As Double
   Private AddFunction As ReportCommentsImagesControl.AddComment

@@ -73,6 +73,8 @@ Public Module Globals
       Yes = 128
       No = 256
       ErrorEncountered = 512
+      Failed = 1024
+      InternalError1 = 2048
    End Enum
 
    Public Enum DatabaseConnectionStatus
