@@ -48,7 +48,7 @@ Public Class CarProjectItem
     Private myUIControlID As Guid
 
     Private myCarImage As String = ""
-    Public Property CarImage As String Implements IProjectObject.CarImage
+    Public Property CarImage As String
         Get
             Return myCarImage
         End Get
@@ -60,7 +60,7 @@ Public Class CarProjectItem
         End Set
     End Property
 
-    Public Property ListOfExcelExportParameters As New BindingList(Of ExcelExportParameter) Implements IProjectObject.ListOfExcelExportParameters
+    Public Property ListOfExcelExportParameters As New BindingList(Of ExcelExportParameter)
 
     Private myTyreManufacturerID As Guid = Guid.Empty
     <TypeConverter(GetType(ExpandableObjectConverter))>
@@ -439,7 +439,7 @@ Public Class CarProjectItem
     <Browsable(False)>
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
 #Region "WPF"
-    Public Sub Save(filePath As String)
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
         Dim xmlSetting As New XmlWriterSettings With {
             .Indent = True,
             .CloseOutput = True
@@ -509,7 +509,7 @@ Public Class CarProjectItem
         End Using
     End Sub
 
-    Public Function Load(filePath As String) As Boolean
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         Dim aXMLDocument As New XmlDocument
         aXMLDocument.Load(filePath)
         ' Selected from the document node, so CarProjectItem must be the root element.
@@ -787,4 +787,69 @@ Public Class CarProjectItem
 
 #End Region
 
+
+#Region " IProjectObject (worksheet members) "
+    ' The item is kept in its own file through Save/Load; it opens no worksheet and is not saved in layouts.
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    <Browsable(False)>
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+
+    <Browsable(False)>
+    Public Property WorksheetName As String Implements IProjectObject.WorksheetName
+        Get
+            Return Name
+        End Get
+        Set(value As String)
+            Name = value
+        End Set
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+        Get
+            Return False
+        End Get
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+        Get
+            Return False
+        End Get
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property WorksheetIcon As Icon Implements IProjectObject.WorksheetIcon
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IProjectObject.LoadFromXML
+    End Sub
+
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IProjectObject.SaveToXML
+    End Sub
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+        Return Me
+    End Function
+
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar
+        Return Nothing
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+    Public Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet
+        Return True
+    End Function
+#End Region
 End Class

@@ -87,7 +87,7 @@ Public Class TyreManufacturerItem
     ''' Reads three lines in the order Save writes them: ID, name, ARGB colour. A missing or
     ''' malformed line throws, so the function never returns False.
     ''' </summary>
-    Public Function Load(filePath As String) As Boolean
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         Using aReader As New StreamReader(filePath)
             myID = Guid.Parse(aReader.ReadLine)
             myName = aReader.ReadLine
@@ -99,7 +99,7 @@ Public Class TyreManufacturerItem
         Return True
     End Function
 
-    Public Sub Save(filePath As String)
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
         ' False overwrites any existing file.
         Using aWriter As New StreamWriter(filePath, False)
             aWriter.WriteLine(myID)
@@ -133,6 +133,73 @@ Public Class TyreManufacturerItem
             Return False
         End Get
     End Property
+
+#Region " IProjectObject (worksheet members) "
+    ' The item is kept in its own file through Save/Load; it opens no worksheet and is not saved in layouts.
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+    <Browsable(False)>
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+
+    <Browsable(False)>
+    Public Property WorksheetName As String Implements IProjectObject.WorksheetName
+        Get
+            Return Name
+        End Get
+        Set(value As String)
+            Name = value
+        End Set
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+        Get
+            Return False
+        End Get
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+        Get
+            Return False
+        End Get
+    End Property
+
+    <Browsable(False)>
+    Public ReadOnly Property WorksheetIcon As Icon Implements IProjectObject.WorksheetIcon
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.LoadFromXML
+    End Sub
+
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.SaveToXML
+    End Sub
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+        Return Me
+    End Function
+
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar
+        Return Nothing
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+    Public Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet
+        Return True
+    End Function
+#End Region
 End Class
 Public Class TyreTypeConverter
     Inherits TypeConverter
