@@ -37,6 +37,13 @@ Public Class DesktopCarProfileManager
 
 
     ''' <summary>
+    ''' The project lists are in memory, so the profiles are ready at once.
+    ''' </summary>
+    Public Overrides Function GetCarProfilesAsync() As Task(Of List(Of CarProfileItem))
+        Return Task.FromResult(GetCarProfiles())
+    End Function
+
+    ''' <summary>
     ''' Builds a new CarProfileItem for every car on each call, in project-list order.
     ''' </summary>
     Public Overrides Function GetCarProfiles() As System.Collections.Generic.List(Of CarProfileItem)

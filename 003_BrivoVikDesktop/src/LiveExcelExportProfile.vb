@@ -1191,7 +1191,7 @@ Public Class LiveExcelExportProfile
     ''' Bulk contents are replayed through the normal dispatcher, with the bulk flag set so that
     ''' bulk-only exclusions apply.
     ''' </summary>
-    Public Sub HandleBulkRefreshDataUIUpdateMessage(message As BulkRefreshDataUIUpdateMessage) Implements IUIUpdateControl.HandleBulkRefreshDataUIUpdateMessage
+    Public Sub HandleBulkRefreshDataUIUpdateMessage(message As BulkRefreshDataUIUpdateMessage)
         For Each aMessage As BaseUIUpdateMessage In message.ListOfUIUpdateMessages
             Me.ReceiveUIUpdateMessage(aMessage, True)
         Next
@@ -1327,7 +1327,7 @@ Public Class LiveExcelExportProfile
     Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
     Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
 
-    ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon
+    ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.Excel
         End Get
@@ -1336,17 +1336,17 @@ Public Class LiveExcelExportProfile
     ''' <summary>
     ''' Excluded from saved layouts, so the profile is restored only through Load.
     ''' </summary>
-    ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return False
         End Get
     End Property
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         Return New DevComponents.DotNetBar.RibbonBar() {rbn_1, rbn_2, rbn_3}
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
@@ -1354,23 +1354,23 @@ Public Class LiveExcelExportProfile
 
 #Region "IProjectItem Implementation"
 
-    Property IsAddedToProject As Boolean = True Implements IProjectObject.IsAddedToProject
+    Property IsAddedToProject As Boolean = True Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
 
     ''' <summary>
     ''' XML project storage leaves the element untouched. The profile is persisted only as JSON
     ''' through Save and Load.
     ''' </summary>
-    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.LoadFromXML, IWorksheetControl.LoadFromXML
 
     End Sub
 
-    ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.SaveToXML, IWorksheetControl.SaveToXML
 
     End Sub
 
@@ -1384,7 +1384,26 @@ Public Class LiveExcelExportProfile
 
     Property InMemoryID As Guid Implements IProjectObject.InMemoryId
 
-    Public Function Load(filePath As String) As Boolean Implements IUIUpdateControl.Load
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Property WorksheetName As String Implements IProjectObject.WorksheetName, IWorksheetControl.WorksheetName
+        Get
+            Return Name
+        End Get
+        Set(value As String)
+            Name = value
+        End Set
+    End Property
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         Try
             Dim deserializedProfile As LiveExcelExportProfile
 
@@ -1415,7 +1434,7 @@ Public Class LiveExcelExportProfile
         End Try
     End Function
 
-    Public Sub Save(filePath As String) Implements IUIUpdateControl.Save
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
         Dim aJSONfile As String
 
         ' Only members marked JsonProperty are written, because the class opts in. These are the
@@ -1426,9 +1445,9 @@ Public Class LiveExcelExportProfile
         System.IO.File.WriteAllText(filePath, aJSONfile)
     End Sub
 
-    Public Property UpdatedSinceOpen As Boolean = True Implements IUIUpdateControl.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean = True Implements IProjectObject.UpdatedSinceOpen
 
-    ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myUIControlID
         End Get
@@ -1470,7 +1489,7 @@ Public Class LiveExcelExportProfile
 
     End Sub
 
-    Public Sub ReceiveUIUpdateMessage(anUpdateMessage As IUIUpdateMessage, isFromBulkMessage As Boolean) Implements IUIUpdateControl.ReceiveUIUpdateMessage
+    Public Sub ReceiveUIUpdateMessage(anUpdateMessage As IUIUpdateMessage, isFromBulkMessage As Boolean)
         ' Only the first matching TypeOf branch runs. A message type that derives from one tested
         ' earlier would never reach its own branch.
         If TypeOf (anUpdateMessage) Is LapUIUpdateMessage Then
@@ -1645,7 +1664,7 @@ Public Class LiveExcelExportProfile
 
     End Sub
 
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         If myIsExporting Then
             ' Answering No keeps the worksheet open and the export running. Yes stops the export
             ' before the close goes ahead.
@@ -1701,7 +1720,7 @@ Public Class LiveExcelExportProfile
     End Sub
 
 #Region "IUIUpdateControl"
-    ReadOnly Property WorksheetControl As Windows.Forms.Control Implements IUIUpdateControl.WorksheetControl
+    ReadOnly Property WorksheetControl As Windows.Forms.Control Implements IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get

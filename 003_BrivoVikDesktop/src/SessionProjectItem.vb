@@ -15,7 +15,7 @@ Public Class SessionProjectItem
 
     Public Event NameChanged(sender As SessionProjectItem)
     Private mySessionID As Guid
-    Public ReadOnly Property SessionID As Guid
+    Public ReadOnly Property SessionID As Guid Implements Definitions.ProjectItems.ISessionProjectItem.SessionID
         Get
             Return mySessionID
         End Get
@@ -47,7 +47,7 @@ Public Class SessionProjectItem
     End Property
     Private _SessionProtocolID As Guid
     <ComponentModel.ReadOnly(True)>
-    Public Property SessionProtocolID As Guid
+    Public Property SessionProtocolID As Guid Implements Definitions.ProjectItems.ISessionProjectItem.SessionProtocolID
         Get
             Return _SessionProtocolID
         End Get
@@ -59,7 +59,7 @@ Public Class SessionProjectItem
     End Property
     Private mySessionStartTime As DateTime = DateTime.Now
     <ComponentModel.ReadOnly(True)>
-    Public Property SessionStartTime As DateTime
+    Public Property SessionStartTime As DateTime Implements Definitions.ProjectItems.ISessionProjectItem.SessionStartTime
         Get
             Return mySessionStartTime
         End Get
@@ -78,7 +78,7 @@ Public Class SessionProjectItem
         End Set
     End Property
     Private myReportName As String
-    Public Property ReportName As String
+    Public Property ReportName As String Implements Definitions.ProjectItems.ISessionProjectItem.ReportName
         Get
             Return myReportName
         End Get
@@ -263,7 +263,7 @@ Public Class SessionProjectItem
     ''' save this item to a XML file
     ''' </summary>
     ''' <param name="filePath"></param>
-    Public Sub Save(filePath As String)
+    Public Sub Save(filePath As String) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.Save
         Try
             Dim settings As New System.Xml.XmlWriterSettings With {
                     .Indent = True,
@@ -309,7 +309,7 @@ Public Class SessionProjectItem
         End Try
     End Sub
 
-    Public Function Load(filePath As String) As Boolean
+    Public Function Load(filePath As String) As Boolean Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.Load
         Try
             Dim xmlDoc As New System.Xml.XmlDocument()
 
@@ -367,4 +367,65 @@ Public Class SessionProjectItem
 
 #End Region
 
+
+#Region " IProjectObject (worksheet members) "
+    ' The session is kept in its own file through Save/Load; it opens no worksheet and is not saved in layouts.
+    Public Event ObjectNameChanged As BeldeVel.ProjectFramework.Definitions.ObjectNameChangedEventHandler Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.ObjectNameChanged
+
+    <ComponentModel.Browsable(False)>
+    Public Property IsAddedToProject As Boolean Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.IsAddedToProject
+
+    <ComponentModel.Browsable(False)>
+    Public Property WorksheetName As String Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.WorksheetName
+        Get
+            Return Name
+        End Get
+        Set(value As String)
+            Name = value
+        End Set
+    End Property
+
+    <ComponentModel.Browsable(False)>
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.CanBeSavedInLayout
+        Get
+            Return False
+        End Get
+    End Property
+
+    <ComponentModel.Browsable(False)>
+    Public ReadOnly Property RenameAllowed As Boolean Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.RenameAllowed
+        Get
+            Return False
+        End Get
+    End Property
+
+    <ComponentModel.Browsable(False)>
+    Public ReadOnly Property WorksheetIcon As Icon Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.WorksheetIcon
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.LoadFromXML
+    End Sub
+
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.SaveToXML
+    End Sub
+
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.GetWorksheetProjectControl
+        Return Me
+    End Function
+
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.GetRibbonBar
+        Return Nothing
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New BeldeVel.ProjectFramework.Definitions.AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+    Public Function CloseWorksheet() As Boolean Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.CloseWorksheet
+        Return True
+    End Function
+#End Region
 End Class
