@@ -147,11 +147,11 @@ Public Class SessionProjectItemUI
     ''' <summary>
     ''' Return or set the marker style
     ''' </summary>
-    Public Property MarkerStyle() As Globals.eMarkerStyle Implements IObjectPlotAppearance.MarkerStyle
+    Public Property MarkerStyle() As BeldeVel.ReportGeneration.Globals.eMarkerStyle Implements IObjectPlotAppearance.MarkerStyle
         Get
             Return mySessionProjectItem.MarkerStyle
         End Get
-        Set(ByVal Value As Globals.eMarkerStyle)
+        Set(ByVal Value As BeldeVel.ReportGeneration.Globals.eMarkerStyle)
             If mySessionProjectItem.MarkerStyle <> Value Then
                 mySessionProjectItem.MarkerStyle = Value
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("MarkerStyle"))

@@ -183,7 +183,7 @@ Partial Public Class TrackProjectItem
     ''' Shadows the control's Name so that renaming also raises WorksheetNameChanged. That event
     ''' fires only when the base name actually differs.
     ''' </summary>
-    Public Shadows Property Name As String
+    Public Shadows Property Name As String Implements IProjectObject.Name
         Get
             Return MyBase.Name
         End Get
@@ -431,7 +431,7 @@ Partial Public Class TrackProjectItem
     End Sub
 
 
-    Public Sub SetTrackProfile(parameters As TrackPathUIUpdateMessage) Implements IWorksheetControlInternal.SetTrackProfile
+    Public Sub SetTrackProfile(parameters As TrackPathUIUpdateMessage)
 
         ' A null message is ignored.
         If parameters Is Nothing Then

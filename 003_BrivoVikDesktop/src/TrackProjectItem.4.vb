@@ -197,7 +197,7 @@ Partial Public Class TrackProjectItem
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IProjectObject.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IProjectObject.WorksheetIcon, IWorksheetControl.WorksheetIcon
         Get
             Return My.Resources.TrackInformationIcon
         End Get
@@ -206,14 +206,24 @@ Partial Public Class TrackProjectItem
     ''' <summary>
     ''' With no body, the function returns Nothing, so no ribbon bar is provided.
     ''' </summary>
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar, IWorksheetControl.GetRibbonBar
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl, IWorksheetControl.GetWorksheetProjectControl
         Return Me
     End Function
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout, IWorksheetControl.CanBeSavedInLayout
         Get
             Return False
         End Get
@@ -222,7 +232,7 @@ Partial Public Class TrackProjectItem
     ''' Same pattern as UpdatedSinceOpen: the getter is always True, and only a False assignment
     ''' raises the notification.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
         Set(value As Boolean)
             If IsAddedToProject = value Then Exit Property
 
@@ -233,7 +243,7 @@ Partial Public Class TrackProjectItem
         End Get
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As XmlElement)
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IProjectObject.LoadFromXML, IWorksheetControl.LoadFromXML
 
         ' Children are matched by name, so their order in the file does not matter. Unknown names
         ' are skipped, and missing ones leave the current values in place. Numbers are read with
@@ -316,7 +326,7 @@ Partial Public Class TrackProjectItem
     End Sub
 
 
-    Public Sub SaveToXML(aTopElem As System.Xml.XmlElement) Implements IProjectObject.SaveToXML
+    Public Sub SaveToXML(aTopElem As System.Xml.XmlElement) Implements IProjectObject.SaveToXML, IWorksheetControl.SaveToXML
         Dim aChildElem As XmlElement
 
         aChildElem = aTopElem.OwnerDocument.CreateElement("FuelOnlyPitThreshold")
@@ -462,11 +472,11 @@ Partial Public Class TrackProjectItem
         End If
     End Sub
 
-    Private Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Private Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         Return True
     End Function
 
-    Public Sub ResetLastSentContainers() Implements IWorksheetControlInternal.ResetLastSentContainers
+    Public Sub ResetLastSentContainers()
         ManualValuesForStrategyPrediction1.StintLengthManualParameterEntryControl1.ResetLastSentContainer()
         ManualValuesForStrategyPrediction1.RefuelRateManualParameterEntryControl1.ResetLastSentContainer()
         ManualValuesForStrategyPrediction1.AverageLapTimeManualParameterEntryControl1.ResetLastSentContainer()

@@ -69,13 +69,13 @@ Partial Public Class TrackProjectItem
         End If
     End Sub
 
-    Public Function GetRibbonBars() As MibeRio()
+    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
         ' This worksheet contributes no ribbon bars; the array is empty, not Nothing.
         Return {}
     End Function
 
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed, IWorksheetControl.RenameAllowed
         Get
             Return True
         End Get
@@ -86,7 +86,7 @@ Partial Public Class TrackProjectItem
         End Get
     End Property
 
-    Public Property WorksheetName As String Implements IProjectObject.WorksheetName
+    Public Property WorksheetName As String Implements IProjectObject.WorksheetName, IWorksheetControl.WorksheetName
         Get
             Return Me.Name
         End Get
@@ -100,7 +100,7 @@ Partial Public Class TrackProjectItem
             NotifyPropertyChanged(New PropertyChangedEventArgs("WorksheetName"))
         End Set
     End Property
-    Public ReadOnly Property WorksheetControl As Control Implements IWorksheet.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements IWorksheetControl.WorksheetControl
         Get
             ' The worksheet is its own control; no wrapper is created.
             Return Me

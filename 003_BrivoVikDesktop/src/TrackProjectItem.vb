@@ -148,11 +148,11 @@ Partial Public Class TrackProjectItem : Inherits UserControl : Implements IProje
     ''' This implements an IWorksheet member, so IWorksheet has to be part of one of the interfaces
     ''' this class declares. Renaming or removing members there breaks these Implements clauses.
     ''' </summary>
-    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheet.RequestCloseWorksheet
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
 
-    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheet.WorksheetNameChanged
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
 
-    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheet.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Private myControlID As Guid
 

@@ -59,4 +59,22 @@ public static class XMLHelperFunctions
         element.AppendChild(child);
         return child;
     }
+
+    /// <summary>
+    /// Writes <paramref name="value"/> to the file at <paramref name="filePath"/> with the XmlSerializer.
+    /// </summary>
+    public static void Serialize<T>(T value, string filePath)
+    {
+        using var stream = File.Create(filePath);
+        new System.Xml.Serialization.XmlSerializer(typeof(T)).Serialize(stream, value);
+    }
+
+    /// <summary>
+    /// Reads a <typeparamref name="T"/> back from a file written by <see cref="Serialize{T}"/>.
+    /// </summary>
+    public static T Deserialize<T>(string filePath)
+    {
+        using var stream = File.OpenRead(filePath);
+        return (T)new System.Xml.Serialization.XmlSerializer(typeof(T)).Deserialize(stream);
+    }
 }
