@@ -142,7 +142,7 @@ Partial Public Class TrackProjectItem : Inherits UserControl : Implements IProje
     ''' </summary>
     Private Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
 
-    Private myListOfTrackContourSelectionTrees As List(Of TrackContourSelectionTree)
+    Private myListOfTrackContourSelectionTrees As New List(Of TrackContourSelectionTree)
 
     ''' <summary>
     ''' This implements an IWorksheet member, so IWorksheet has to be part of one of the interfaces

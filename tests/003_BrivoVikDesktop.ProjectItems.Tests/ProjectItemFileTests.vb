@@ -92,4 +92,28 @@ Public Class ProjectItemFileTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TrackSavedToItsFileLoadsBackWithWhatTheUserSet()
+        Dim myFile As String = TempFile()
+        Try
+            Using myTrack As New TrackProjectItem(New List(Of String) From {"SF", "PitIn", "PitOut"})
+                myTrack.TyreChangePitTimeThreshold = 42.5
+                myTrack.TyreChangePitTimeThresholdEnabled = True
+                myTrack.MaxTotalDrivingTime = 9000
+                myTrack.PitStopThresholdTimesEnabled = True
+                myTrack.Save(myFile)
+            End Using
+
+            Using myLoaded As New TrackProjectItem(New List(Of String) From {"SF", "PitIn", "PitOut"})
+                Assert.True(myLoaded.Load(myFile))
+                Assert.Equal(42.5, myLoaded.TyreChangePitTimeThreshold)
+                Assert.True(myLoaded.TyreChangePitTimeThresholdEnabled)
+                Assert.Equal(9000.0, myLoaded.MaxTotalDrivingTime)
+                Assert.True(myLoaded.PitStopThresholdTimesEnabled)
+            End Using
+        Finally
+            File.Delete(myFile)
+        End Try
+    End Sub
+
 End Class
