@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using BeldeVel.Core.NETStandard.Enums;
 using BeldeVel.Core.NETStandard.Graphing;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using BrivoVik.Core;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using OxyPlot;

@@ -1,5 +1,5 @@
 using BeldeVel.Core.NETStandard.Enums;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using OxyPlot;
 using System.Drawing;
 

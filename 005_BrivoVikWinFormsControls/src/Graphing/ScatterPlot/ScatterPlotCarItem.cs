@@ -1,7 +1,7 @@
 using BeldeVel.Core.NETStandard.Enums;
 using BeldeVel.Core.NETStandard.Extensions;
 using BeldeVel.Core.NETStandard.Graphing;
-using BeldeVel.ReportGeneration.Globals;
+using static BeldeVel.ReportGeneration.Globals;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.WinFormsControls.Annotations;
