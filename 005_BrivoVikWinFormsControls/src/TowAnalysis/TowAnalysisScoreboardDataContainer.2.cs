@@ -247,6 +247,22 @@ namespace BrivoVik.WinFormsControls.TowAnalysis
             UpdateTowSeries();
         }
         
+        /// <summary>
+        /// Refills the car's points of the lap speed vs gap graph: one point per valid crossing,
+        /// the gap to the car in front against the rolling lap speed, leaving out crossings slower
+        /// than MinSpeedThreshold.
+        /// </summary>
+        public void UpdateTowSeries()
+        {
+            Series.Points.Clear();
+            foreach (TowSectionCrossingItem crossing in GetValidLoopCrossings())
+            {
+                double speed = GetSpeedForCrossingRollingLapTime(crossing);
+                if (speed < MinSpeedThreshold) continue;
+                Series.Points.Add(new ScatterPoint(crossing.MinimumRollingGapInFront, speed));
+            }
+        }
+
         private double GetSpeedForCrossingRollingLapTime(TowSectionCrossingItem crossing)
         {
             // Rolling lap time is in seconds and track length in metres, and a mile is 1609.344
