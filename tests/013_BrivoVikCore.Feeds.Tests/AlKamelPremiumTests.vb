@@ -1,0 +1,44 @@
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.DataContainers
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports Xunit
+
+''' <summary>
+''' The Al Kamel premium (V2) feed: "JSON:::" lines whose timing.session object carries the track.
+''' </summary>
+Public Class AlKamelPremiumTests
+
+    <Fact>
+    Public Sub TrackFrameGivesNumberedSectorsNamedSectionsAndTheFeedLoops()
+        Dim lParser As New AlKamelPremiumProtocol()
+        Dim lJson = "{""timing"":{""session"":{""track"":{""info"":{""shortName"":""Spa"",""numberOfSectors"":3," &
+                    """timingLoops"":{""a"":{""index"":0,""name"":""SF""},""b"":{""index"":1,""name"":""I1""}}," &
+                    """sections"":{""x"":{""name"":""PitLane""}}}}}}}"
+
+        Dim lMessages = lParser.ProcessSocketStream("JSON:::" & lJson & vbCrLf, "test")
+
+        ' The raw line comes first so that a replay keeps it.
+        Assert.IsType(Of RawTextMessage)(lMessages.First())
+        Dim lTrack = lMessages.OfType(Of AdvTrackInformationMessage).Single()
+        Assert.StartsWith("Spa", lTrack.TrackName)
+        Assert.Equal(New String() {"S1 3>1", "S2 1>2", "S3 2>3"}, lTrack.OrderedListOfOnTrackSectors.Select(Function(s) $"{s.SectorName} {s.StartTimeLine}>{s.EndTimeLine}").ToArray())
+        ' A section is its own start and end line, blocked as best on both in- and out-laps.
+        Dim lSection = lTrack.ListOfNonTrackSectors.Single()
+        Assert.Equal("PitLane PitLane>PitLane", $"{lSection.SectorName} {lSection.StartTimeLine}>{lSection.EndTimeLine}")
+        Assert.True(lSection.BlockBestOnInLap AndAlso lSection.BlockBestOnOutLap)
+        ' Feed loops keep their index; the speed trap and pit loops follow in that order.
+        Assert.Equal(New String() {"SF 0 Other", "I1 1 Other", "Speed1 2 SpeedTrap", "PitIn 3 PitIn", "PitOut 4 PitOut"},
+                     lTrack.OnTrackLoops.Select(Function(l) $"{l.Name} {l.LoopIndex} {l.LoopType}").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub LinesWithoutAMessageNameOrWithBrokenJsonGiveOnlyTheirRawText()
+        Dim lParser As New AlKamelPremiumProtocol()
+
+        Dim lMessages = lParser.ProcessSocketStream("no name here" & vbCrLf & "JSON:::{broken" & vbCrLf, "test")
+
+        Assert.Equal(2, lMessages.Length)
+        Assert.All(lMessages, Sub(m) Assert.IsType(Of RawTextMessage)(m))
+    End Sub
+
+End Class
