@@ -39,6 +39,19 @@ Partial Public Class DataDistribution
     End Sub
 
     ''' <summary>
+    ''' Connects a project whose engine is not "sqlite". IxbeRenConnection opens only .ixberen2
+    ''' (SQLite) files, so such a project records into the SQLite file named after the database in
+    ''' its database folder, the file CreateNewDatabase makes for every new project.
+    ''' </summary>
+    Public Sub ConnectToExistingDatabase(ByVal aDatabaseName As String, ByVal aConnectionString As String, ByVal aDatabasePath As String, ByVal anIsNewDatabase As Boolean)
+        Dim lConnectionString As String = aConnectionString
+        If Not aConnectionString.Contains(".ixberen2") Then
+            lConnectionString = "Data Source='" & aDatabasePath & "\" & aDatabaseName & ".ixberen2';"
+        End If
+        ConnectToExistingDatabase_SQLite(aDatabaseName, lConnectionString, anIsNewDatabase)
+    End Sub
+
+    ''' <summary>
     ''' This will disconnect from the currently connected database and do all the required cleanup.
     ''' </summary>
     Public Sub DisconnectDatabase()
