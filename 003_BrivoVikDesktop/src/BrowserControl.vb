@@ -488,7 +488,7 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Definitions.
                 If String.IsNullOrEmpty(payloadData) Then Return
                 Dim unixNow = DateTimeOffset.UtcNow.ToUnixTimeSeconds()
                 ' Split on SignalR record separator (ASCII 30) - a single frame may contain multiple records
-                For Each rawRecord In payloadData.Split(ChrW(30), StringSplitOptions.RemoveEmptyEntries)
+                For Each rawRecord In payloadData.Split({ChrW(30)}, StringSplitOptions.RemoveEmptyEntries)
                     Dim recordObj As JsonElement = Nothing
                     If Not TryParseJsonElement(rawRecord, recordObj) Then Continue For
                     ' type 1 = Invocation
