@@ -162,7 +162,7 @@ Public Class SessionClock
         Return Nothing
     End Function
 
-    Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Property IsAddedToProject As Boolean Implements IWorksheetControl.IsAddedToProject
         Get
             Return False
         End Get
@@ -467,7 +467,7 @@ Public Class SessionClock
 
 #End Region
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar()
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControl.GetRibbonBar
         Return New DevComponents.DotNetBar.RibbonBar() {RibbonBar2}
     End Function
 
@@ -480,7 +480,7 @@ Public Class SessionClock
     ''' <summary>
     ''' Saves the control to the projject file
     ''' </summary>
-    Public Sub SaveToXML(ParentXMLElement As System.Xml.XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.SaveToXML
+    Public Sub SaveToXML(ParentXMLElement As System.Xml.XmlElement) Implements IWorksheetControl.SaveToXML
         Dim lDoc As System.Xml.XmlDocument = ParentXMLElement.OwnerDocument
         Dim lChildElement As System.Xml.XmlElement
         lChildElement = lDoc.CreateElement("ClockMode")
@@ -504,7 +504,7 @@ Public Class SessionClock
     ''' <summary>
     ''' Loads the control from the projject file
     ''' </summary>
-    Public Sub LoadFromXML(ParentXMLElement As XmlElement) Implements BeldeVel.ProjectFramework.Definitions.IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(ParentXMLElement As XmlElement) Implements IWorksheetControl.LoadFromXML
 
         For i As Integer = 0 To ParentXMLElement.ChildNodes.Count - 1
             Select Case ParentXMLElement.ChildNodes(i).Name
@@ -523,7 +523,7 @@ Public Class SessionClock
         Next
     End Sub
 
-    Public ReadOnly Property ControlID As System.Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As System.Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myID
         End Get
@@ -613,6 +613,15 @@ Public Class SessionClock
         End Get
     End Property
 
+    ''' <summary>
+    ''' The update framework's paint pulse: the session's time, time remaining and laps remaining
+    ''' go to the label, its track status to the colours, flashing for ten seconds after a change.
+    ''' </summary>
+    Public Sub PaintControl(aSessionUIUpdateMessage As SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements IUIUpdateControl.PaintControl
+        UpdateSessionTime(aSessionUIUpdateMessage.SessionTime, aSessionUIUpdateMessage.TimeRemaining, aSessionUIUpdateMessage.NumberOfLapsRemaining)
+        UpdateSessionStatus(aSessionUIUpdateMessage.TrackStatus, aFlashFlag, aSessionUIUpdateMessage.SecondsSinceLastStatusChange < 10)
+    End Sub
+
     Public Function GetInitializationMessages(aTargetControlID As Guid) As List(Of Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.GetInitializationMessages
 
     End Function
@@ -633,7 +642,7 @@ Public Class SessionClock
         End Get
     End Property
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IWorksheetControl.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return False
         End Get
@@ -643,7 +652,7 @@ Public Class SessionClock
 
     Public Event WorksheetNameChanged(obj As IWorksheetControl, aNewString As String) Implements IWorksheetControl.WorksheetNameChanged
 
-    Public Event AddNewWorksheet(obj As IWorksheetControl, CompareToName As String) Implements IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public Event PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
@@ -682,7 +691,7 @@ Public Class SessionClock
     ''' <summary>
     ''' Returns the live list, so callers see later additions.
     ''' </summary>
-    Public Function BroadcastUIUpdateMessages() As List(Of Interfaces.IUIUpdateMessage)
+    Public Function BroadcastUIUpdateMessages() As List(Of Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return myListOfMessagesForBroadcast
     End Function
 
