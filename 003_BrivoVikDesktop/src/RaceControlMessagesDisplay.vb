@@ -388,7 +388,7 @@ Partial Public Class RaceControlMessagesDisplay
         Me.DataGridViewX1.Columns.Add(BuildColum)
     End Sub
 
-    Public Sub UpdateControl(updateFlashTicker As Boolean, aFlag As Boolean) Implements IUIUpdateControl.UpdateControl
+    Public Sub UpdateControl(updateFlashTicker As Boolean, aFlag As Boolean)
     End Sub
 
 
@@ -436,7 +436,7 @@ Partial Public Class RaceControlMessagesDisplay
     Public Shadows Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
     Public Shadows Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
     Public Shadows Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-    ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return Me.myID
         End Get
@@ -651,10 +651,10 @@ Partial Public Class RaceControlMessagesDisplay
             Return Me
         End Get
     End Property
-    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IWorksheetControlInternal.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControlInternal.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 
@@ -683,7 +683,7 @@ Partial Public Class RaceControlMessagesDisplay
     ''' </summary>
     Private Sub FilterMessages()
         Me.myBindingList.ApplyFilter(Function(x)
-                                         Return x.MessageText.Contains(Me.mySearch.Trim, StringComparison.OrdinalIgnoreCase)
+                                         Return x.MessageText.IndexOf(Me.mySearch.Trim, StringComparison.OrdinalIgnoreCase) >= 0
                                      End Function)
 
 
