@@ -764,9 +764,7 @@ Public Class ReportFunctionEvaluator
             myEvaluatorReady = True
             RaiseEvaluatorReadyChanged()
         Else
-            Dim lConnClient As ConnectionClient = ConnectionClient.Instance
-            lConnClient.SendMessage(lSQLMessage)
-            myTransactionIDList.Add(lSQLMessage.ID)
+            myDBContainer.SubmitSelectStatement(lSQLMessage, Me)
         End If
     End Function
 
