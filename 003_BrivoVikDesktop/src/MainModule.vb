@@ -1,5 +1,8 @@
+Imports System.IO
 Imports System.Threading
+Imports BeldeVel.Core.NETCore.Helpers
 Imports BeldeVel.Core.NETStandard.Logging
+Imports BrivoVik.Core
 Imports BrivoVik.Desktop.Definitions.PlugInFramework
 Imports CommandLine
 
@@ -30,6 +33,8 @@ Partial Public Module MainModule
     ''' </summary>
     Public CustomRibbonTabs As New List(Of HHRibbonTab)
 
+    Public ReadOnly PLUGIN_FOLDER As String = Path.Combine(Application.StartupPath, "PlugIns")
+
     <STAThread>
     Public Sub Main(args As String())
         Application.EnableVisualStyles()
@@ -56,12 +61,16 @@ Partial Public Module MainModule
                 Exit Sub
             End If
 
+            Dim myKnownPlugins As Dictionary(Of Guid, PlugInInformation)
             Using mySplashScreen As New SplashScreen(Application.ProductVersion)
                 mySplashScreen.Show()
                 Application.DoEvents()
 
-                StartProgram(mySplashScreen, myStartupOptions.ProjectFilePath)
+                myKnownPlugins = LoadPlugIns()
+                FillRegistries(myKnownPlugins)
             End Using
+
+            RunMain(myKnownPlugins, myStartupOptions.ProjectFilePath)
         End Using
     End Sub
 
@@ -86,11 +95,58 @@ Partial Public Module MainModule
     End Function
 
     ''' <summary>
-    ''' Loads the plug-ins, fills the protocol and importer registries, closes the splash screen
-    ''' and runs Main until its last workbook closes (MainModule.2.vb: waits on the plug-in
-    ''' interface, CommunicationInterfaceFactory and Main in the build).
+    ''' Every subfolder of the plug-in folder is one plug-in, loaded through PluginFrameworkHelpers;
+    ''' the enabled ones bring their ribbon tabs.
     ''' </summary>
-    Partial Private Sub StartProgram(aSplashScreen As SplashScreen, aProjectPath As String)
+    Private Function LoadPlugIns() As Dictionary(Of Guid, PlugInInformation)
+        Dim myKnownPlugins As New Dictionary(Of Guid, PlugInInformation)
+        Dim myPlugins As ICollection(Of IBrivoVikPlugin) = PluginFrameworkHelpers.LoadPlugins(Of IBrivoVikPlugin)(PLUGIN_FOLDER, Function(p) p.PluginID.ToString(), PluginFrameworkHelpers.GetDefaultTargetVersionNumbers(Globals.CURRENT_VERSION_NUMBER), Globals.VERSION_NUMBER_CHECK_STRICT_MODE)
+        For Each myPlugin As IBrivoVikPlugin In myPlugins
+            If myKnownPlugins.ContainsKey(myPlugin.PluginID) Then Continue For
+            Dim myInformation As New PlugInInformation(myPlugin.Name, myPlugin.GetType().Assembly.GetName().Version.ToString(), True, myPlugin.PluginID) With {.Plugin = myPlugin}
+            myKnownPlugins.Add(myPlugin.PluginID, myInformation)
+            Dim myTabs As List(Of HHRibbonTab) = myPlugin.GetRibbonTabs()
+            If myTabs IsNot Nothing Then CustomRibbonTabs.AddRange(myTabs)
+        Next
+        Return myKnownPlugins
+    End Function
+
+    ''' <summary>
+    ''' The importer registry from the core's DataImporterAttribute classes and the plug-ins'
+    ''' importers; the protocol registry in RegisterMessageParsers.
+    ''' </summary>
+    Private Sub FillRegistries(aKnownPlugins As Dictionary(Of Guid, PlugInInformation))
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        For Each myInformation As PlugInInformation In aKnownPlugins.Values
+            Dim myImporters As List(Of Type) = myInformation.Plugin.GetDataImporters()
+            If myImporters IsNot Nothing Then DataImportFactory.LoadDataImporterDefinitions(myImporters)
+        Next
+        RegisterMessageParsers(aKnownPlugins)
+    End Sub
+
+    Private Sub RegisterMessageParsers(aKnownPlugins As Dictionary(Of Guid, PlugInInformation))
+        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(CommunicationInterfaceFactory).Assembly)
+        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(BrivoVik.Core.CS.CommunicationInterfaces.MessageParsers.SwissTimingKafkaMessageParser).Assembly)
+        For Each myInformation As PlugInInformation In aKnownPlugins.Values
+            Dim myParsers As List(Of MessageParserDefinition) = myInformation.Plugin.GetMessageParsers()
+            If myParsers Is Nothing Then Continue For
+            For Each myParser As MessageParserDefinition In myParsers
+                CommunicationInterfaceFactory.RegisterMessageParsers(myParser.Type.Assembly)
+                ' The plug-in's own creator builds its parser.
+                For Each myDefinition As CommunicationInterfaceDefinition In CommunicationInterfaceFactory.CommunicationInterfaceDefinitions.Values
+                    If myDefinition.InterfaceType Is myParser.Type AndAlso myParser.MessageParserCreator IsNot Nothing Then
+                        myDefinition.MessageParserCreator = myParser.MessageParserCreator
+                    End If
+                Next
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Creates Main, which runs until its last workbook closes, then saves Main's settings
+    ''' (MainModule.2.vb: waits on Main in the build).
+    ''' </summary>
+    Partial Private Sub RunMain(aKnownPlugins As Dictionary(Of Guid, PlugInInformation), aProjectPath As String)
     End Sub
 
 End Module
