@@ -1,0 +1,223 @@
+Imports System.Threading
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+Imports BrivoVik.Core.Definitions.UIUpdate.Interfaces
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports Microsoft.Data.Sqlite
+Imports Xunit
+
+' One class after the other: run beside the session database tests, the race's laps did not
+' reach its store within the wait.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Timing messages go into DataDistribution through its T and S receiver, the queue a feed
+''' writes to, and its scoreboard thread turns them into the race model and UI updates.
+''' </summary>
+Public Class DataDistributionTests
+    Implements IDisposable
+
+    Private ReadOnly myDirectory As String = Path.Combine(Path.GetTempPath(), "BrivoVikCore.Tests", Guid.NewGuid().ToString("N"))
+    Private ReadOnly myDataDistribution As New DataDistribution()
+
+    Public Sub New()
+        Directory.CreateDirectory(myDirectory)
+        myDataDistribution.StartScoreboardMessageProcessingThread()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        myDataDistribution.StopScoreboardMessageProcessingThread()
+        myDataDistribution.DisconnectDatabase()
+        Try
+            Directory.Delete(myDirectory, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Session, class, three cars and their drivers, as a feed announces them before the laps.
+    ''' </summary>
+    Private Shared Function RaceStart() As List(Of BaseTimingMessage)
+        Return New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+            New ClassInformationMessage("GT3", "GT3"),
+            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
+            New CompetitorMessage("2", "2", 0, 0, "GT3", "Team B", "Audi"),
+            New CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+            New DriverMessage("Anna", "Alpha", "1", True),
+            New DriverMessage("Ben", "Beta", "2", True),
+            New DriverMessage("Carl", "Gamma", "3", True),
+            New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
+            New BasicTimeCrossingMessage("1", 100.0, 1, 100.0, False, True),
+            New BasicTimeCrossingMessage("2", 101.0, 1, 101.0, False, True),
+            New BasicTimeCrossingMessage("3", 103.0, 1, 103.0, False, True)}
+    End Function
+
+    ''' <summary>
+    ''' Laps 2 and 3: car 3 stops in the pits on lap 2 under a yellow, car 2 sets the fastest lap.
+    ''' </summary>
+    Private Shared Function RaceRest() As List(Of BaseTimingMessage)
+        Return New List(Of BaseTimingMessage) From {
+            New PitInMessage("3", 190.0),
+            New BasicTimeCrossingMessage("1", 95.0, 2, 195.0, False, True),
+            New BasicTimeCrossingMessage("2", 94.5, 2, 195.5, False, True),
+            New HeartbeatMessage(eTrackStatus.Yellow, -1, 3400, 200),
+            New BasicTimeCrossingMessage("3", 110.0, 2, 213.0, True, True),
+            New PitOutMessage("3", 215.0, 25.0, -1),
+            New BasicTimeCrossingMessage("1", 96.0, 3, 291.0, False, True),
+            New BasicTimeCrossingMessage("2", 96.0, 3, 291.5, False, True),
+            New BasicTimeCrossingMessage("3", 100.0, 3, 313.0, False, True)}
+    End Function
+
+    Private Sub Feed(aMessages As List(Of BaseTimingMessage))
+        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(aMessages)
+    End Sub
+
+    Private Shared Sub WaitFor(aCondition As Func(Of Boolean))
+        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until aCondition() OrElse DateTime.Now > lDeadline
+            Thread.Sleep(50)
+        Loop
+        Assert.True(aCondition())
+    End Sub
+
+    Private Function Car(aCarID As String) As CarDataItem
+        Return myDataDistribution.ListOfCars.FirstOrDefault(Function(x) x.CarID = aCarID)
+    End Function
+
+    Private Function AllCarsCompleted(aLaps As Integer) As Boolean
+        Return myDataDistribution.ListOfCars.Count = 3 AndAlso myDataDistribution.ListOfCars.All(Function(x) x.NumberOfLapsCompleted >= aLaps)
+    End Function
+
+    Private Shared Function LastOf(Of T As IUIUpdateMessage)(aControl As UIControlRecorder, aCarID As String, Optional aFilter As Func(Of T, Boolean) = Nothing) As T
+        Return aControl.Received.OfType(Of T).Where(Function(x) x.ItemID = aCarID AndAlso (aFilter Is Nothing OrElse aFilter(x))).LastOrDefault()
+    End Function
+
+    <Fact>
+    Public Sub AShortRaceGivesPositionsGapsBestLapsAndStints()
+        Dim lControl As New UIControlRecorder
+        myDataDistribution.RegisterIUIUpdateControl(lControl)
+        Feed(RaceStart())
+        Feed(RaceRest())
+        WaitFor(Function() AllCarsCompleted(3) AndAlso LastOf(Of GapUIUpdateMessage)(lControl, "3", Function(x) x.LapNumber = 3) IsNot Nothing)
+
+        Assert.Equal({1, 2, 3}, {Car("1").Position, Car("2").Position, Car("3").Position})
+        ' Gaps to the leader at the line on lap 3: 291.5 - 291 and 313 - 291.
+        Assert.Equal(0.5, LastOf(Of GapUIUpdateMessage)(lControl, "2").Gap, 3)
+        Assert.Equal(22.0, LastOf(Of GapUIUpdateMessage)(lControl, "3").Gap, 3)
+
+        ' Car 3's in-lap (110) and out-lap (100) do not count: its best stays the first lap.
+        Assert.Equal({95.0, 94.5, 103.0}, {Car("1").BestLap, Car("2").BestLap, Car("3").BestLap})
+        Assert.Equal({2, 2, 1}, {Car("1").BestLapIn, Car("2").BestLapIn, Car("3").BestLapIn})
+        Assert.Contains(lControl.Received.OfType(Of BestLapUIUpdateMessage), Function(x) x.BestDriver = "Beta" AndAlso x.BestLapIn = 2 AndAlso x.BestType = eBestType.OverallBestTime)
+
+        ' The pit stop closes car 3's first stint at the pit-in and opens the second at lap 3.
+        Assert.Equal(1, Car("3").NumberOfPitStops)
+        Assert.Equal(25.0, LastOf(Of PitstopUIUpdateMessage)(lControl, "3").StopTime, 3)
+        Dim lFirstStint = LastOf(Of StintUIUpdateMessage)(lControl, "3", Function(x) x.StintNumber = 0)
+        Dim lSecondStint = LastOf(Of StintUIUpdateMessage)(lControl, "3", Function(x) x.StintNumber = 1)
+        Assert.Equal(103.0, lFirstStint.BestLapTime, 3)
+        Assert.Equal(3, lSecondStint.StartingLap)
+        Assert.Equal(215.0, lSecondStint.StartTime, 3)
+        Assert.Equal(0, LastOf(Of StintUIUpdateMessage)(lControl, "1").StintNumber)
+        Assert.Equal(3, LastOf(Of StintUIUpdateMessage)(lControl, "1").TotalNumberOfLaps)
+
+        Assert.Equal(eTrackStatus.Yellow, myDataDistribution.SessionInfo.GetTrackStatus())
+    End Sub
+
+    <Fact>
+    Public Sub ARegisteredControlReceivesItsInitializationAndThenTheUpdates()
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+
+        ' Registered mid-race: the control is first brought up to the present state.
+        Dim lControl As New UIControlRecorder
+        Dim lGone As New UIControlRecorder
+        myDataDistribution.RegisterIUIUpdateControl(lControl)
+        myDataDistribution.RegisterIUIUpdateControl(lGone)
+        WaitFor(Function() lControl.Received.OfType(Of CarUIUpdateMessage).Select(Function(x) x.ItemID).Distinct().Count() = 3)
+        Assert.Contains(lControl.Received.OfType(Of LapUIUpdateMessage), Function(x) x.ItemID = "1" AndAlso x.LapNumber = 1)
+
+        myDataDistribution.DeregisterIUIUpdateControl(lGone)
+        Dim lGoneCount As Integer = lGone.Received.Count
+        Feed(RaceRest())
+        WaitFor(Function() LastOf(Of LapUIUpdateMessage)(lControl, "3", Function(x) x.LapNumber = 3) IsNot Nothing)
+
+        Assert.Contains(lControl.Received.OfType(Of LapUIUpdateMessage), Function(x) x.ItemID = "2" AndAlso x.LapNumber = 2 AndAlso x.Laptime = 94.5)
+        Assert.Contains(lControl.Received.OfType(Of TrackStatusChangedUIUpdateMessage), Function(x) x.TrackStatus = eTrackStatus.Yellow)
+        ' A deregistered control gets nothing more.
+        Assert.Equal(lGoneCount, lGone.Received.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AFirstLapIsABestLapOnlyWhenTheFeedAllowsIt()
+        Feed(New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+            New ClassInformationMessage("GT3", "GT3"),
+            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
+            New CompetitorMessage("2", "2", 0, 0, "GT3", "Team B", "Audi"),
+            New DriverMessage("Anna", "Alpha", "1", True),
+            New DriverMessage("Ben", "Beta", "2", True),
+            New BasicTimeCrossingMessage("1", 90.0, 1, 90.0, False, False),
+            New BasicTimeCrossingMessage("2", 91.0, 1, 91.0, False, True),
+            New BasicTimeCrossingMessage("1", 95.0, 2, 185.0, False, False),
+            New BasicTimeCrossingMessage("2", 96.0, 2, 187.0, False, True)})
+        WaitFor(Function() myDataDistribution.ListOfCars.Count = 2 AndAlso myDataDistribution.ListOfCars.All(Function(x) x.NumberOfLapsCompleted = 2))
+
+        Assert.Equal(95.0, Car("1").BestLap)
+        Assert.Equal(91.0, Car("2").BestLap)
+    End Sub
+
+    <Fact>
+    Public Sub TheRaceIsRecordedIntoASessionDatabaseMadeFromTheTemplate()
+        ' A new project copies the shipped template into its database folder.
+        Dim lFile As String = Path.Combine(myDirectory, "HHDatabase.ixberen2")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "HHDatabase_v24.ixberen2"), lFile)
+        Dim lConnectionString As String = SQLiteDatabaseInterface.GetDatabaseConnectionStringFromFilePath(lFile)
+        myDataDistribution.ConnectToExistingDatabase_SQLite("HHDatabase", lConnectionString, True)
+        Assert.Equal(lConnectionString, myDataDistribution.CurrentDatabaseConnectionString)
+
+        Feed(RaceStart())
+        Feed(RaceRest())
+        WaitFor(Function() AllCarsCompleted(3))
+        Dim lSessionID As String = myDataDistribution.SessionInfo.CurrentSessionID.ToString()
+
+        Dim lLaps As New List(Of Tuple(Of String, Long, Double))
+        WaitFor(Function()
+                    lLaps = ReadLaps(lConnectionString, lSessionID)
+                    Return lLaps.Count >= 12
+                End Function)
+        ' Three laps a car, and the lap each car is on stands with the time -1 until it ends.
+        Assert.Equal(12, lLaps.Count)
+        Assert.Equal({100.0, 95.0, 96.0, -1.0}, lLaps.Where(Function(x) x.Item1 = "1").Select(Function(x) x.Item3))
+        Assert.Equal({103.0, 110.0, 100.0, -1.0}, lLaps.Where(Function(x) x.Item1 = "3").Select(Function(x) x.Item3))
+        Assert.Equal({1L, 2L, 3L, 4L}, lLaps.Where(Function(x) x.Item1 = "3").Select(Function(x) x.Item2))
+    End Sub
+
+    <Fact>
+    Public Sub AProjectOnAnotherEngineRecordsIntoTheSQLiteFileInItsDatabaseFolder()
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "HHDatabase_v24.ixberen2"), Path.Combine(myDirectory, "HHDatabase.ixberen2"))
+
+        myDataDistribution.ConnectToExistingDatabase("HHDatabase", "DataSource='" & myDirectory & "\HHDatabase.ixberen';Max Database Size=4091", myDirectory, True)
+
+        Assert.Contains("HHDatabase.ixberen2", myDataDistribution.CurrentDatabaseConnectionString)
+        Assert.True(myDataDistribution.IsDatabaseTheCurrentDatabase(myDataDistribution.CurrentDatabaseConnectionString))
+    End Sub
+
+    Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
+        Dim lResult As New List(Of Tuple(Of String, Long, Double))
+        Using lConnection As New SqliteConnection(aConnectionString)
+            lConnection.Open()
+            Using lCommand As New SqliteCommand("SELECT CarID, LapNumber, Laptime FROM LapTable WHERE SessionID = @SessionID ORDER BY CarID, LapNumber", lConnection)
+                lCommand.Parameters.AddWithValue("@SessionID", aSessionID)
+                Using lReader = lCommand.ExecuteReader()
+                    While lReader.Read()
+                        lResult.Add(Tuple.Create(CStr(lReader.GetValue(0)), CLng(lReader.GetValue(1)), CDbl(lReader.GetValue(2))))
+                    End While
+                End Using
+            End Using
+        End Using
+        Return lResult
+    End Function
+End Class
