@@ -103,7 +103,7 @@ Public Class ChampionshipProjectItem
         Return New ChampionshipParametersUIUpdateMessage(Guid.Empty, Guid.Empty, myCanChangeTyresAndRefuelInParallel, myChampionshipPointsDictionary)
     End Function
 
-    Public Function GetUIInitializationMessages(aTargetControlID As Guid, aSourceID As Guid) As List(Of IUIUpdateMessage) Implements IWorksheetControlInternal.GetUIInitializationMessages
+    Public Function GetUIInitializationMessages(aTargetControlID As Guid, aSourceID As Guid) As List(Of IUIUpdateMessage)
         Dim myList As New List(Of IUIUpdateMessage)
         myList.Add(GetChampionshipParametersUIUpdateMessage())
         Return myList
@@ -874,26 +874,26 @@ Public Class ChampionshipProjectItem
 
 #Region " IWorksheetControl Implementation "
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         ' We are the project control as well as the worksheet control so return ourselves
         Return Me
     End Function
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         ' We don't have any custom ribbon bars so we don't need to override this method and just return "Nothing"
         Return Nothing
     End Function
 
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         ' We have nothing custom to do when closing so just return True
         Return True
     End Function
 
-    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControlInternal.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControlInternal.SaveToXML, IProjectObject.SaveToXML
         ' We don't support being saved to the project XML - this is done internally for the connection information etc.
     End Sub
 
-    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControlInternal.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControlInternal.LoadFromXML, IProjectObject.LoadFromXML
         ' We don't support being loaded to the project XML - this is done internally for the connection information etc.
     End Sub
 
@@ -902,7 +902,7 @@ Public Class ChampionshipProjectItem
         Return Nothing
     End Function
 
-    Public Property WorksheetName As String Implements IWorksheetControlInternal.Name
+    Public Property WorksheetName As String Implements IWorksheetControlInternal.WorksheetName, IProjectObject.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -915,19 +915,19 @@ Public Class ChampionshipProjectItem
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return False
         End Get
     End Property
 
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControlInternal.IsAddedToProject
         Get
             Return True
         End Get
@@ -947,6 +947,16 @@ Public Class ChampionshipProjectItem
 
     <Browsable(False)>
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
+
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
         Get
             Return _InMemoryId
         End Get
@@ -987,7 +997,7 @@ Public Class ChampionshipProjectItem
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.Championship_161
         End Get

@@ -370,5 +370,65 @@ Public Class LayoutProjectObject
   End Property
 
 
-  Public Event PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Implements IProjectObject.PropertyChanged
+  Public Event PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Implements IProjectObject.PropertyChanged
+
+#Region " IProjectObject (worksheet members) "
+  ' The layout is kept in its own file through Save/Load; it opens no worksheet of its own and is not saved in layouts.
+  Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+  Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+
+  Public Property WorksheetName As String Implements IProjectObject.WorksheetName
+    Get
+      Return Name
+    End Get
+    Set(value As String)
+      Name = value
+    End Set
+  End Property
+
+  Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+    Get
+      Return False
+    End Get
+  End Property
+
+  Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+    Get
+      Return False
+    End Get
+  End Property
+
+  Public ReadOnly Property WorksheetIcon As Icon Implements IProjectObject.WorksheetIcon
+    Get
+      Return Nothing
+    End Get
+  End Property
+
+  Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.LoadFromXML
+  End Sub
+
+  Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.SaveToXML
+  End Sub
+
+  Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+    Return DirectCast(MemberwiseClone(), IProjectObject)
+  End Function
+
+  Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+    Return Me
+  End Function
+
+  Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar
+    Return Nothing
+  End Function
+
+  Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+    RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+  End Sub
+
+  Public Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet
+    Return True
+  End Function
+#End Region
 End Class
