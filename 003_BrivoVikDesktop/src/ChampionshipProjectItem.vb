@@ -687,8 +687,8 @@ Public Class ChampionshipProjectItem
         ' ConnectionProtocolID immediately, which runs RefreshConnectionInformationControls.
         cmb_Protocol.DataBindings.Add("SelectedValue", Me, "ConnectionProtocolID", False, DataSourceUpdateMode.OnPropertyChanged)
 
-        dgv_ChampionshipFilterAllowStrings.SetDataSource(myChampionshipFilterAllowStringList, "Allow String")
-        dgv_ChampionshipFilterBlockStrings.SetDataSource(myChampionshipFilterBlockStringList, "Block String")
+        dgv_ChampionshipFilterAllowStrings.SetDataSource(myChampionshipFilterAllowStringList, {"Allow String"})
+        dgv_ChampionshipFilterBlockStrings.SetDataSource(myChampionshipFilterBlockStringList, {"Block String"})
 
         AddHandler dgv_Options.ListUpdated, AddressOf HandleDgvOptionsListUpdated
         AddHandler dgv_ChampionshipFilterAllowStrings.ListUpdated, AddressOf HandleChampionshipFilterListChanged
@@ -945,9 +945,6 @@ Public Class ChampionshipProjectItem
 
     Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
 
-    <Browsable(False)>
-    Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
-
     Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
 
     Public Function Clone() As IProjectObject Implements IProjectObject.Clone
@@ -957,6 +954,9 @@ Public Class ChampionshipProjectItem
     Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
         RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
     End Sub
+
+    <Browsable(False)>
+    Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
         Get
             Return _InMemoryId
         End Get

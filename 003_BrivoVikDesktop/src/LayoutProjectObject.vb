@@ -11,7 +11,6 @@ Imports PropertyChanged
 ''' WorkbookList.txt, an XML list of window settings, and one .wbd file per workbook that holds its
 ''' layout string.
 ''' </summary>
-<AddINotifyPropertyChangedInterface>
 Public Class LayoutProjectObject
   Implements IProjectObject
 
@@ -25,7 +24,7 @@ Public Class LayoutProjectObject
     Set(Value As String)
       If Value <> myLayoutName Then
         myLayoutName = Value
-        RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("LayoutName"))
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("LayoutName"))
       End If
     End Set
   End Property
