@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports BrivoVik.Core
 Imports BrivoVik.Desktop
+Imports BrivoVik
 Imports Xunit
 
 ''' <summary>
@@ -110,6 +111,29 @@ Public Class ProjectItemFileTests
                 Assert.True(myLoaded.TyreChangePitTimeThresholdEnabled)
                 Assert.Equal(9000.0, myLoaded.MaxTotalDrivingTime)
                 Assert.True(myLoaded.PitStopThresholdTimesEnabled)
+            End Using
+        Finally
+            File.Delete(myFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChampionshipSavedToItsFileLoadsBackWithWhatTheUserSet()
+        ' No filter strings: under Mono, adding rows to the filter grid's bound list (a grid that lets
+        ' the user add rows) while loading makes Mono's DataGridView add a row of its own and throw.
+        Dim myProtocol As Guid = Guid.NewGuid()
+        Dim myFile As String = TempFile()
+        Try
+            Using myChampionship As New ChampionshipProjectItem(myProtocol, New List(Of WinFormsControls.KeyValuePair(Of String)), True, Nothing, Nothing)
+                myChampionship.CanChangeTyresAndRefuelInParallel = True
+                myChampionship.Save(myFile)
+            End Using
+
+            Using myLoaded As New ChampionshipProjectItem()
+                Assert.True(myLoaded.Load(myFile))
+                Assert.True(myLoaded.ChampionshipFilterEnabled)
+                Assert.True(myLoaded.CanChangeTyresAndRefuelInParallel)
+                Assert.Equal(myProtocol, myLoaded.ConnectionProtocolID)
             End Using
         Finally
             File.Delete(myFile)
