@@ -331,7 +331,7 @@ namespace BrivoVik.WinFormsControls.Graphing
             }
 
             //update the x axis formats to match if th axis has changed
-            ReformatXAxis();
+            SetxAxisFormats();
         }
         private void _yAxis_AxisChanged(object sender, AxisChangedEventArgs e)
         {
@@ -1091,7 +1091,7 @@ namespace BrivoVik.WinFormsControls.Graphing
         private void AdjustXExtent(OxyPlot.Axes.LinearAxis xaxis, Tuple<double, double> xExtent)
         {
             xaxis.Zoom(xExtent.Item1, xExtent.Item2);
-            ReformatXAxis();
+            SetxAxisFormats();
         }
 
         private Tuple<double, double> GetXExtent(OxyPlot.Axes.LinearAxis xaxis, double aWindowSize)
@@ -1223,7 +1223,7 @@ namespace BrivoVik.WinFormsControls.Graphing
                 // formatter and uses the default labels.
                 case eAxisFormat.Time:
                     _xAxis.LabelFormatter = new Func<double, string>(x =>
-                    LapTimeStrings.GetTimeStringTruncated(x));
+                    LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(x));
                     break;
             }
         }

@@ -9,6 +9,7 @@ using System;
 using System.Drawing;
 using System.Windows;
 using System.Windows.Forms;
+using Point = System.Drawing.Point;
 
 namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
 {

@@ -7,7 +7,6 @@ using BrivoVik.WinFormsControls.StringDrawing;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
-using BeldeVel.Core.WinForms.Events;
 using System.ComponentModel;
 using System.Linq;
 

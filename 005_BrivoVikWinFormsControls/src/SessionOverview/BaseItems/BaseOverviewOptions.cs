@@ -1,5 +1,3 @@
-using BrivoVik.Core.Definitions.Database;
-using BrivoVik.Core.Definitions.Options;
 using System.Runtime.CompilerServices;
 
 namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems

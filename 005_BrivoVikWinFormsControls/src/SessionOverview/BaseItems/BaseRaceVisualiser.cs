@@ -3,7 +3,6 @@ using DevComponents.DotNetBar.Controls;
 using BeldeVel.Core.NETStandard.Extensions;
 using BeldeVel.Core.WinForms.InteractiveShapes;
 using BrivoVik.WinFormsControls.SessionOverview.StrategyOverview;
-using BrivoVik.WinFormsControls.SessionOverview.Timings;
 using MoreLinq.Extensions;
 using System;
 using System.Collections.Generic;
@@ -17,17 +16,6 @@ using NLog;
 
 namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
 {
-    /// <summary>
-    /// The Display names are the texts shown in the auto scale mode combo box.
-    /// </summary>
-    public enum eAutoScaleMode
-    {
-        [Display(Name = "1 Lap")]
-        Lap,
-        [Display(Name = "Window")]
-        Window,        
-    }
-
     public partial class BaseRaceVisualiser<optionsType> : UserControl, INotifyPropertyChanged where optionsType : IBaseOverviewOptions
     {
         private static readonly ExtendedLogger logger = LogManager.LogFactory.GetCurrentClassLogger<ExtendedLogger>();

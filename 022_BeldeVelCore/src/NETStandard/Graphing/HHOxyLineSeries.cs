@@ -1,3 +1,4 @@
+using OxyPlot;
 using OxyPlot.Series;
 
 namespace BeldeVel.Core.NETStandard.Graphing
@@ -10,6 +11,15 @@ namespace BeldeVel.Core.NETStandard.Graphing
     public class HHOxyLineSeries : LineSeries
     {
         public event EventHandler HHOxyLineSeriesUpdated;
+
+        /// <summary>
+        /// The points the series draws (from Points, or from ItemsSource through its mapping),
+        /// for the plot wrapper's axis limits when Points is empty.
+        /// </summary>
+        public List<DataPoint> ActualPointsPublic
+        {
+            get { return ActualPoints; }
+        }
 
         public void OnSeriesUpdated()
         {
