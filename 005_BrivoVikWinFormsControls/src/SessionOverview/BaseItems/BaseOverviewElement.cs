@@ -297,7 +297,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
             {
                 // The error is logged with the geometry and swallowed, so the remaining elements
                 // of the row still paint.
-                _logger.Error(e, errorID: "{400C5BA4-396D-42F9-A2B8-B071A753E6E3}", message: $"Error in PaintDrawableElement myTopLeftLocation: {myTopLeftLocation.X}, {myTopLeftLocation.Y}; width: {myWidth}; height: {myHeight}");
+                _logger.Error(e, "{400C5BA4-396D-42F9-A2B8-B071A753E6E3}", $"Error in PaintDrawableElement myTopLeftLocation: {myTopLeftLocation.X}, {myTopLeftLocation.Y}; width: {myWidth}; height: {myHeight}");
             }
         }
 

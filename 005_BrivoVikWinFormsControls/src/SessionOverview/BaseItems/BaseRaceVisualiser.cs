@@ -445,6 +445,42 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
             }
         }
 
+        /// <summary>
+        /// Fits the x axis into the visible width right of the titles, by the auto scale mode:
+        /// the whole race (FullSession), the part run so far (ElapsedTime, DisplayTime), the share
+        /// AutoScaleWindowSize of the race (Window) or one lap (Lap). Repaints when isRedRequired.
+        /// </summary>
+        protected void RefreshHorizontalScale(bool isRedRequired)
+        {
+            if (myOptions == null)
+            {
+                return;
+            }
+
+            double visibleWidth = (Parent != null ? Parent.Width : Width) - myOptions.ElementsXOffset;
+            double raceDuration = GetRaceDurationBasedOnXAxisMode(includePadding: false);
+            double current = myOptions.XAxisMode == eXAxisMode.Time ? myCurrentSessionTime : myCurrentLapNumber;
+            double span = _autoScaleMode switch
+            {
+                eAutoScaleMode.ElapsedTime or eAutoScaleMode.DisplayTime => Math.Min(current, raceDuration),
+                eAutoScaleMode.Window => raceDuration * _autoScaleWindow,
+                eAutoScaleMode.Lap => myOptions.XAxisMode == eXAxisMode.Time ? raceDuration / Math.Max(1, myRaceDurationLaps) : 1,
+                _ => raceDuration
+            };
+            if (visibleWidth <= 0 || span <= 0)
+            {
+                return;
+            }
+
+            myOptions.XAxisScaling = span / visibleWidth;
+            HandleHorizontalResolutionChanged(myOptions);
+            OnPropertyChanged(nameof(HorizontalResolution));
+            if (isRedRequired)
+            {
+                Refresh();
+            }
+        }
+
         private void SetHorizontalScale(bool shouldScale, double scale)
         {
             if (myOptions == null)
@@ -929,7 +965,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
         {
             // The scale is drawn up to the race end without padding, while the control width
             // includes the padding.
-            myScale.PaintScale(g: g, rect: Size, maxTimeScale: GetRaceDurationBasedOnXAxisMode(false), scaleHeight: myScaleHeight, topControlHeight: myTopControlHeight);
+            myScale.PaintScale(g, Size, GetRaceDurationBasedOnXAxisMode(false), myScaleHeight, myTopControlHeight);
         }
 
         protected void DrawFinishLine(Graphics g)
@@ -943,9 +979,9 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
             using (Pen penLineLeft = new Pen(color: baseColor, width: lineWidth))
             {
                 double offset = GetRaceDurationBasedOnXAxisMode(includePadding: false) * (1 / myOptions.XAxisScaling) + myOptions.ElementsXOffset;
-                g.DrawLine(pen: penLineLeft, point1: new Point(x: (int)(offset - lineWidth), y: HeaderHeight), point2: new Point(x: (int)(offset - lineWidth), y: Height));
-                g.DrawLine(pen: penLineLeft, point1: new Point(x: (int)offset, y: HeaderHeight), point2: new Point(x: (int)offset, y: Height));
-                g.DrawLine(pen: penLineLeft, point1: new Point(x: (int)(offset + lineWidth), y: HeaderHeight), point2: new Point(x: (int)(offset + lineWidth), y: Height));
+                g.DrawLine(pen: penLineLeft, pt1: new Point(x: (int)(offset - lineWidth), y: HeaderHeight), pt2: new Point(x: (int)(offset - lineWidth), y: Height));
+                g.DrawLine(pen: penLineLeft, pt1: new Point(x: (int)offset, y: HeaderHeight), pt2: new Point(x: (int)offset, y: Height));
+                g.DrawLine(pen: penLineLeft, pt1: new Point(x: (int)(offset + lineWidth), y: HeaderHeight), pt2: new Point(x: (int)(offset + lineWidth), y: Height));
             }
 
             baseColor = Color.Black;
@@ -960,11 +996,11 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
             {
                 double offset = GetRaceDurationBasedOnXAxisMode(includePadding: false) * (1 / myOptions.XAxisScaling) + myOptions.ElementsXOffset;
                 penLineRight.DashPattern = dashValues;
-                g.DrawLine(pen: penLineRight, point1: new Point(x: (int)(offset - lineWidth), y: HeaderHeight), point2: new Point(x: (int)(offset - lineWidth), y: Height));
+                g.DrawLine(pen: penLineRight, pt1: new Point(x: (int)(offset - lineWidth), y: HeaderHeight), pt2: new Point(x: (int)(offset - lineWidth), y: Height));
                 // The middle dashed line starts one line width lower than the outer two, which
                 // offsets its dashes from theirs.
-                g.DrawLine(pen: penLineRight, point1: new Point(x: (int)offset, y: HeaderHeight + lineWidth), point2: new Point(x: (int)offset, y: Height));
-                g.DrawLine(pen: penLineRight, point1: new Point(x: (int)(offset + lineWidth), y: HeaderHeight), point2: new Point(x: (int)(offset + lineWidth), y: Height));
+                g.DrawLine(pen: penLineRight, pt1: new Point(x: (int)offset, y: HeaderHeight + lineWidth), pt2: new Point(x: (int)offset, y: Height));
+                g.DrawLine(pen: penLineRight, pt1: new Point(x: (int)(offset + lineWidth), y: HeaderHeight), pt2: new Point(x: (int)(offset + lineWidth), y: Height));
             }
         }
 
@@ -974,7 +1010,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
             {
                 // The border is shifted by the scroll offset passed in, starting from
                 // ElementsXOffset.
-                g.DrawLine(pen: penLineRight, point1: new Point(x: myOptions.ElementsXOffset + aScrollOffset, y: 0), point2: new Point(x: myOptions.ElementsXOffset + aScrollOffset, y: Height));
+                g.DrawLine(pen: penLineRight, pt1: new Point(x: myOptions.ElementsXOffset + aScrollOffset, y: 0), pt2: new Point(x: myOptions.ElementsXOffset + aScrollOffset, y: Height));
             }
         }
         #endregion

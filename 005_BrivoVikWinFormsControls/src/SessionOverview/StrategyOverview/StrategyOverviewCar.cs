@@ -109,7 +109,7 @@ public class StrategyOverviewCar : BaseOverviewElementOwner<Guid, StrategyOvervi
 
     protected override Color GetBackgroundColor(StrategyOverviewOptions anOptions)
     {
-        if (anOptions.StrategyOverviewStintColourMode == eStintColourMode.Category)
+        if (anOptions.StrategyOverviewStintColourMode == eStrategyOverviewStintColourMode.Category)
         {
             return CategoryColor;
         }
@@ -396,6 +396,31 @@ public class StrategyOverviewCar : BaseOverviewElementOwner<Guid, StrategyOvervi
     int myEstimatedNumberOfLaps = -1;
     double myEstimatedTotalTime = Double.MaxValue;
     bool myShowAlternateStrategy = true;
+    /// <summary>
+    /// Keeps the car's estimated finish (position, laps, total time, gap to the leader) for the
+    /// race result column and rebuilds the estimated stints of the primary strategy and of the
+    /// alternate one (upper and lower half of the row while the alternate one is shown).
+    /// </summary>
+    public void HandleEstimatedTimeRemainingMessage(EstimatedTimeRemainingUIUpdateMessage aMessage, StrategyOverviewOptions anOptions, bool aLapTimeInSeconds, double aYCoordinate)
+    {
+        myEstimatedFinishingPosition = aMessage.EstimatedFinishingPosition;
+        myEstimatedGapToLeader = aMessage.EstimatedGapToLeader;
+        myEstimatedNumberOfLaps = aMessage.EstimatedNumberOfTotalLaps;
+        myEstimatedTotalTime = aMessage.EstimatedRaceFinishTime;
+        myRaceFinishString1.StringValue = myEstimatedFinishingPosition > 0 ? "P" + myEstimatedFinishingPosition : "";
+        myRaceFinishString2.StringValue = myEstimatedNumberOfLaps >= 0 ? myEstimatedNumberOfLaps + " Laps" : "";
+        myRaceFinishString3.StringValue = myEstimatedGapToLeader != Double.MaxValue ? "+" + BeldeVel.Core.NETStandard.Helpers.LapTimeStrings.GetTimeString(myEstimatedGapToLeader) : "";
+
+        if (aMessage.CurrentEstimatedRace != null)
+        {
+            BuildStrategyFromEstimatedRace(aMessage.CurrentEstimatedRace, myListOfEstimatedStints, anOptions, aLapTimeInSeconds, aYCoordinate, new BaseOverviewElementVerticalPlacement(0d, myShowAlternateStrategy ? 0.5d : 1d));
+        }
+        if (aMessage.AlternateEstimatedRace != null)
+        {
+            BuildStrategyFromEstimatedRace(aMessage.AlternateEstimatedRace, myListOfEstimatedStintsStrategy2, anOptions, aLapTimeInSeconds, aYCoordinate, new BaseOverviewElementVerticalPlacement(0.5d, 0.5d));
+        }
+    }
+
     private void BuildStrategyFromEstimatedRace(EstimatedRace er, List<StrategyOverviewStint> stintList, StrategyOverviewOptions anOptions, bool aLapTimeInSeconds, double aYCoordinate, BaseOverviewElementVerticalPlacement upEltType)
     {
         StrategyOverviewStint currentEstimatedStintList = null;

@@ -7,7 +7,6 @@ using BrivoVik.WinFormsControls.SessionOverview.BaseItems;
 using NodaTime;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.WinFormsControls.StringDrawing;
-using BrivoVik.Core.Display;
 
 namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview;
 

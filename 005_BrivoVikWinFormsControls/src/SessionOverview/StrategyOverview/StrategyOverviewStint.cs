@@ -1,7 +1,5 @@
 using BeldeVel.Core.NETStandard.Extensions;
 using BeldeVel.Core.NETStandard.Helpers;
-using BeldeVel.Core.NETStandard.Helpers.StringFormatting;
-using BeldeVel.Core.NETStandard.UnitSchemes;
 using BeldeVel.Core.WinForms.Helpers;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.DataContainers;
