@@ -34,14 +34,14 @@ public partial class RennoFenAxisLimitsController : UserControl, INotifyProperty
         // The auto-limit check boxes bind to this controller rather than to the plot, so the side
         // effects in AutoScaleXAxis and AutoScaleYAxis run. The other settings bind straight to
         // the plot.
-        chb_AutoXLimits.DataBindings.Add("CheckedBindable", this, nameof(AutoScaleXAxis), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        chb_AutoYLimits.DataBindings.Add("CheckedBindable", this, nameof(AutoScaleYAxis), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        chb_MovingXWindowEnabled.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.MovingWindowForXAxisEnabled), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        tb_MovingXWindowSize.DataBindings.Add("Text", plot, nameof(RennoFen.MovingWindowForXAxis), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        chb_SetYAxisMaxAsPercentageOfMinimum.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.SetYAxisMaxAsPercentOfMinIsEnabled), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        chb_SetYAxisMinAsPercentageOfMaximum.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.SetYAxisMinAsPercentOfMaxIsEnabled), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        tb_YAxisMaxAsPercentOfMin.DataBindings.Add("Text", plot, nameof(RennoFen.YAxisMaxPercentDifferenceFromMinimum), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
-        tb_YAxisMinAsPercentOfMax.DataBindings.Add("Text", plot, nameof(RennoFen.YAxisMinPercentDifferenceFromMaximum), formattingEnabled: false, dataSourceUpdateMode: DataSourceUpdateMode.OnPropertyChanged);
+        chb_AutoXLimits.DataBindings.Add("CheckedBindable", this, nameof(AutoScaleXAxis), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        chb_AutoYLimits.DataBindings.Add("CheckedBindable", this, nameof(AutoScaleYAxis), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        chb_MovingXWindowEnabled.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.MovingWindowForXAxisEnabled), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        tb_MovingXWindowSize.DataBindings.Add("Text", plot, nameof(RennoFen.MovingWindowForXAxis), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        chb_SetYAxisMaxAsPercentageOfMinimum.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.SetYAxisMaxAsPercentOfMinIsEnabled), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        chb_SetYAxisMinAsPercentageOfMaximum.DataBindings.Add("CheckedBindable", plot, nameof(RennoFen.SetYAxisMinAsPercentOfMaxIsEnabled), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        tb_YAxisMaxAsPercentOfMin.DataBindings.Add("Text", plot, nameof(RennoFen.YAxisMaxPercentDifferenceFromMinimum), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
+        tb_YAxisMinAsPercentOfMax.DataBindings.Add("Text", plot, nameof(RennoFen.YAxisMinPercentDifferenceFromMaximum), formattingEnabled: false, updateMode: DataSourceUpdateMode.OnPropertyChanged);
 
         // These Enabled bindings must be added before the Text bindings below, because
         // HandleXAxisChanged and HandleYAxisChanged address them as DataBindings[0] and [1].
@@ -53,10 +53,10 @@ public partial class RennoFenAxisLimitsController : UserControl, INotifyProperty
         // Text changes reach XAxisMaximum and the other limits only on validation, so a half-typed
         // number does not zoom the axis on every keystroke. Values are shown with one decimal
         // ("F1"), and an empty box maps to 0.
-        tb_ManualXMaximum.DataBindings.Add("Text", this, nameof(XAxisMaximum), formattingEnabled: true, dataSourceUpdateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
-        tb_ManualXMinimum.DataBindings.Add("Text", this, nameof(XAxisMinimum), formattingEnabled: true, dataSourceUpdateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
-        tb_ManualYMaximum.DataBindings.Add("Text", this, nameof(YAxisMaximum), formattingEnabled: true, dataSourceUpdateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
-        tb_ManualYMinimum.DataBindings.Add("Text", this, nameof(YAxisMinimum), formattingEnabled: true, dataSourceUpdateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
+        tb_ManualXMaximum.DataBindings.Add("Text", this, nameof(XAxisMaximum), formattingEnabled: true, updateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
+        tb_ManualXMinimum.DataBindings.Add("Text", this, nameof(XAxisMinimum), formattingEnabled: true, updateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
+        tb_ManualYMaximum.DataBindings.Add("Text", this, nameof(YAxisMaximum), formattingEnabled: true, updateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
+        tb_ManualYMinimum.DataBindings.Add("Text", this, nameof(YAxisMinimum), formattingEnabled: true, updateMode: DataSourceUpdateMode.OnValidation, nullValue: 0, formatString: "F1");
 
         _xAxis.AxisChanged += HandleXAxisChanged;
         _yAxis.AxisChanged += HandleYAxisChanged;

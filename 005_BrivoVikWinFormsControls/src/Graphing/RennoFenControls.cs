@@ -4,7 +4,7 @@ using System.IO;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
-using BeldeVel.Core.Helpers;
+using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.Core.NETStandard.Graphing;
 using BeldeVel.Core.NETStandard.Logging;
 using BeldeVel.Core.WinForms.Helpers;

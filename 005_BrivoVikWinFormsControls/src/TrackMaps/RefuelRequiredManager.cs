@@ -105,7 +105,7 @@ public class RefuelRequiredManager
             return;
         }
 
-        if (carStatusUIUpdateMessage.CarStatus == Enums.eCarStatus.DriverInCar || carStatusUIUpdateMessage.CarStatus == Enums.eCarStatus.Racing)
+        if (carStatusUIUpdateMessage.CarStatus == BrivoVik.Core.Definitions.Enums.eCarStatus.DriverInCar || carStatusUIUpdateMessage.CarStatus == BrivoVik.Core.Definitions.Enums.eCarStatus.Racing)
         {
             myCarContainer.StintLapNumber = 1; //set so only one lap is added to stint due to lap UIUpdate messages
             myCarContainer.UpdateRefuelTimeRequired(_refuelRates, _stintLengths);

@@ -4,6 +4,7 @@ using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
+using BrivoVik.Core.Definitions.UIUpdate.Database;
 using System;
 using System.Collections.Generic;
 using System.Linq;
