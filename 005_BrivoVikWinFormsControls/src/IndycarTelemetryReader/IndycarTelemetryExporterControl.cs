@@ -1,6 +1,6 @@
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
-using BeldeVel.Core.Logging;
+using BeldeVel.Core.NETStandard.Logging;
 using BeldeVel.Core.NETStandard.Extensions;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.ProjectFramework.Definitions;
@@ -13,8 +13,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.DAL;
 using BrivoVik.DAL.Entities;
-using BrivoVik.DAL.Helpers.Extensions;
-using BrivoVik.DAL.Interfaces;
 using BrivoVik.Desktop.Definitions;
 using BrivoVik.Desktop.Definitions.PlugInFramework;
 using BrivoVik.Desktop.Definitions.Worksheet;

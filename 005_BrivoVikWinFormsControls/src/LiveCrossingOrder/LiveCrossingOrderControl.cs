@@ -1,5 +1,5 @@
 using DevComponents.DotNetBar.Layout;
-using BeldeVel.Core.Logging;
+using BeldeVel.Core.NETStandard.Logging;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.ProjectFramework;
 using BeldeVel.ProjectFramework.Definitions;
@@ -26,6 +26,7 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Linq;
 using System.Windows.Forms;
+using Timer = System.Windows.Forms.Timer;
 using System.Xml;
 
 namespace BrivoVik.WinFormsControls.LiveCrossingOrder

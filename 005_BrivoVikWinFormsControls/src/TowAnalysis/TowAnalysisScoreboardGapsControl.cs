@@ -14,7 +14,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 
 using System.Xml;
 using Clipboard = System.Windows.Forms.Clipboard;
-using BrivoVik.Core.Definitions.RelayObjectData;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using BrivoVik.WinFormsControls.Filtering;
 using BrivoVik.WinFormsControls.Scoreboards;
@@ -157,7 +156,7 @@ namespace BrivoVik.WinFormsControls.TowAnalysis
             // makes every scoreboard show deltas against the same car.
             foreach (TowScoreboardGapItemControl control in _listOfControls)
             {
-                if (aDeltaMode == TimeDataType.eDeltaValueDisplayMode.Off)
+                if (aDeltaMode == TimeDataType.eDeltaValueDisplayMode.None)
                 {
                     control.ClearAllColumnsDelta();
                 }

@@ -69,7 +69,7 @@ public class TowAnalysisScoreboardUserInterface : UserControl, IWorksheetControl
 
     private void ScoreboardAppearanceViewModel_ChangeBlackBackground(bool aBlackBackground)
     {
-        myScoreboardControl.TowGraph.UpdateTheme(aBlackBackground ? eRennoFenTheme.BlackTheme : eRennoFenTheme.Light);
+        myScoreboardControl.TowGraph.UpdateTheme(aBlackBackground ? eRennoFenTheme.Black : eRennoFenTheme.White);
         myScoreboardControl.TowGraph.RefreshChart();
     }
 

@@ -75,7 +75,7 @@ public class GapTrackMapCar : BaseTrackMapCar
 
     public class SectorLoopsContainer
     {
-        public Enums.eTrackStatus SectorTrackStatus;
+        public BrivoVik.Core.Definitions.Enums.eTrackStatus SectorTrackStatus;
         public Dictionary<string, LoopCrossingItem> LoopCrossingsLookUp { get; set; } = [];
 
         /// <summary>
@@ -186,7 +186,7 @@ public class GapTrackMapCar : BaseTrackMapCar
         }
     }
 
-    public void UpdateTrackStatusOnSector(Enums.eTrackStatus trackStatus)
+    public void UpdateTrackStatusOnSector(BrivoVik.Core.Definitions.Enums.eTrackStatus trackStatus)
     {
         if (!_sectorLoopsContainer.ContainsKey(myCurrentSector))
         {

@@ -14,7 +14,6 @@ using BrivoVik.Core.Definitions;
 using BrivoVik.Core.Definitions.DataContainers;
 using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.Helpers;
-using BrivoVik.Core.Definitions.Interfaces;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.WinFormsControls.ElementConfiguration;
