@@ -59,4 +59,34 @@ public static class XMLHelperFunctions
         element.AppendChild(child);
         return child;
     }
+
+    /// <summary>
+    /// Appends a child element named <paramref name="name"/> holding one "String" element per
+    /// value, in order.
+    /// </summary>
+    public static XmlElement SaveListOfStrings(IEnumerable<string> values, string name, XmlElement element)
+    {
+        var listElement = element.OwnerDocument.CreateElement(name);
+        element.AppendChild(listElement);
+        foreach (var value in values)
+        {
+            WriteToXML("String", value, listElement);
+        }
+        return listElement;
+    }
+
+    /// <summary>
+    /// Adds the text of each child element of <paramref name="element"/> (a list written by
+    /// SaveListOfStrings) to <paramref name="list"/>.
+    /// </summary>
+    public static void LoadListOfStrings(IList<string> list, XmlElement element)
+    {
+        foreach (XmlNode node in element.ChildNodes)
+        {
+            if (node is XmlElement child)
+            {
+                list.Add(child.InnerText);
+            }
+        }
+    }
 }
