@@ -6,11 +6,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.Core;
 using BrivoVik.WinFormsControls.Filtering;
 using BrivoVik.WinFormsControls.Workbook;
-using BeldeVel.Core.UICore;
-using BeldeVel.ReportGeneration.Progress;
-using BrivoVik.Core.DataPlotting.Interfaces;
-using BrivoVik.Core.DataPlotting.Implementations;
-using BrivoVik.Core.DataPlotting;
 using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BeldeVel.Core;
 using OxyPlot.WindowsForms;
@@ -477,7 +472,7 @@ namespace BrivoVik.WinFormsControls.Graphing
             {
                 if (car.CarID == carMsg.ItemID)
                 {
-                    if (car.UpdateSeriesAppearance(carMsg.LineWidth, EnumConversions.ConvertHHDashToOxyLineStyle(carMsg.LineStyle)))
+                    if (car.UpdateSeriesAppearance(carMsg.LineWidth, OxyPlotHelpers.GetOxyLineStyle(carMsg.LineStyle)))
                     {
                         RefreshChart();
                     }

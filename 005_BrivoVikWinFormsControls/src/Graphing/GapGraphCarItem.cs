@@ -127,7 +127,7 @@ namespace BrivoVik.WinFormsControls.Graphing
                 Series.Color = oxyColor;
             }
 
-            LineStyle style = EnumConversions.ConvertHHDashToOxyLineStyle(lineStyle);
+            LineStyle style = OxyPlotHelpers.GetOxyLineStyle(lineStyle);
             if (Series.LineStyle != style)
             {
                 returnValue = true;

@@ -5,7 +5,6 @@ using System.Data;
 using System.Linq;
 using System.Windows.Forms;
 using DevComponents.AdvTree;
-using BeldeVel.Core.Interfaces;
 using BeldeVel.Core.NETStandard.Extensions;
 using BrivoVik.Desktop.Definitions.PlugInFramework;
 

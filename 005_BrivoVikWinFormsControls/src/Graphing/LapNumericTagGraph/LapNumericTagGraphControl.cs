@@ -42,17 +42,17 @@ namespace BrivoVik.WinFormsControls.Graphing.LapNumericTagGraph
             // argument array is empty.
             return [
                 new DatabaseRequest(
-                    queryType: eDatabaseRequestType.AllCarInfo,
-                    arguments: [],
-                    sender: ControlID),
+                    eDatabaseRequestType.AllCarInfo,
+                    [],
+                    ControlID),
                 new DatabaseRequest(
-                    queryType: eDatabaseRequestType.CurrentSessionInfo,
-                    arguments: [],
-                    sender: ControlID),
+                    eDatabaseRequestType.CurrentSessionInfo,
+                    [],
+                    ControlID),
                 new DatabaseRequest(
-                    queryType: eDatabaseRequestType.LapNumericTimeTypeDescriptors,
-                    arguments: _currentLapNumericTagIds.Select(x => x.ToString()).ToArray(),
-                    sender: ControlID)];
+                    eDatabaseRequestType.LapNumericTimeTypeDescriptors,
+                    _currentLapNumericTagIds.Select(x => x.ToString()).ToArray(),
+                    ControlID)];
         }
         protected override LapNumericTagGraphCar GetNewCar(CarUIUpdateMessage message)
         {

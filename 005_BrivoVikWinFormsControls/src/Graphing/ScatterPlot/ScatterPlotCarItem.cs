@@ -158,7 +158,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 			CarMovingAverageSeries.Series.Color=clr;
 			CarRaisingAverageSeries.Series.Color=clr;
 		}
-		LineStyle line = EnumConversions.ConvertHHDashToOxyLineStyle(lineStyle);
+		LineStyle line = OxyPlotHelpers.GetOxyLineStyle(lineStyle);
 		if(CarSeries.Series.LineStyle!=line) {
 			result = true;
 			CarSeries.Series.LineStyle=line;
@@ -535,7 +535,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 				newRaSeries.Series.Color=clr;
 				newRegression.Color=clr;
 			}
-			LineStyle line = EnumConversions.ConvertHHDashToOxyLineStyle(driverMessage.LineType);
+			LineStyle line = OxyPlotHelpers.GetOxyLineStyle(driverMessage.LineType);
 			if(newSeries.Series.LineStyle!=line) {
 				reassignItems=true;
 				newSeries.Series.LineStyle=line;
