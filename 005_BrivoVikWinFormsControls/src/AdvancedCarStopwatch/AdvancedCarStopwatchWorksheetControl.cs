@@ -2,7 +2,6 @@ using DevComponents.DotNetBar;
 using BeldeVel.Core.NETStandard.Helpers;
 using BeldeVel.Core.WinForms;
 using BeldeVel.Core.WinForms.Controls;
-using BeldeVel.Core.WinForms.ExtensionMethods;
 using BeldeVel.Core.WinForms.Helpers;
 using BeldeVel.ProjectFramework.Definitions;
 using BrivoVik.Core;

@@ -6,7 +6,6 @@ using System.Linq;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
-using BeldeVel.Core.WinForms.ErrorReporting;
 using NLog;
 using BeldeVel.Core.NETStandard.Logging;
 

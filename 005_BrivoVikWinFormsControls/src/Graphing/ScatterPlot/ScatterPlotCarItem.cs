@@ -4,7 +4,6 @@ using BeldeVel.Core.NETStandard.Graphing;
 using static BeldeVel.ReportGeneration.Globals;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
-using BrivoVik.WinFormsControls.Annotations;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using BrivoVik.WinFormsControls.Filtering;
 using Meta.Numerics.Statistics;

@@ -7,7 +7,7 @@ using BrivoVik.Core.Definitions;
 using BrivoVik.Core.Definitions.DataContainers;
 using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.Helpers;
-using BrivoVik.Core.Definitions.Messages.Responses;
+using BeldeVel.ProjectFramework.Definitions;
 using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
