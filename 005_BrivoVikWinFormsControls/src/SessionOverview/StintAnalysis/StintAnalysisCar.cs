@@ -10,7 +10,6 @@ using OxyPlot.Series;
 using BeldeVel.Core.NETStandard.Graphing;
 
 using BrivoVik.Core;
-using BrivoVik.Core.Definitions.Cars;
 using BrivoVik.Core.Definitions.DataContainers;
 using BrivoVik.Core.Definitions.UIUpdate.Database;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
@@ -106,6 +105,49 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
                 stint.StintRaisingAverageSeries.Color = BrivoVik.Core.OxyPlotHelpers.GetOxyColor(aNewColour);
             }
             _carSeries.Color = BrivoVik.Core.OxyPlotHelpers.GetOxyColor(aNewColour);
+        }
+
+        /// <summary>
+        /// Rebuilds the car series from its enabled stints by CarSeriesMode: the lap times over the
+        /// race lap number (LapTimes; only the laps enabled for calculations unless
+        /// CarSeriesPlotsAllPoints), or one point per stint over the stint number with its average
+        /// lap time, base lap time or degradation (values not yet calculated are left out). A
+        /// disabled car has an empty series.
+        /// </summary>
+        public void UpdateCarSeries(bool aRefreshAllowed)
+        {
+            _carSeries.Points.Clear();
+            if (this.IsEnabled)
+            {
+                foreach (StintAnalysisStint stint in this.DrawableElements.Cast<StintAnalysisStint>().Where(x => x.IsEnabled && !x.IsHidden).OrderBy(x => x.StintIndex))
+                {
+                    StintLapContainer laps = stint.StintLapContainer;
+                    if (CarSeriesMode == eCarSeriesMode.LapTimes)
+                    {
+                        foreach (StintLapV2 lap in laps.StintLaps.Where(x => CarSeriesPlotsAllPoints || x.Enabled))
+                        {
+                            _carSeries.Points.Add(new OxyPlot.DataPoint(lap.LapNumber, lap.LapTime));
+                        }
+                        continue;
+                    }
+
+                    double value = CarSeriesMode switch
+                    {
+                        eCarSeriesMode.AverageLapTime => laps.AverageLapTime,
+                        eCarSeriesMode.BaseLapTime => laps.BaseLapTime,
+                        _ => laps.TyreDegradation
+                    };
+                    if (value != double.MaxValue)
+                    {
+                        _carSeries.Points.Add(new OxyPlot.DataPoint(stint.StintIndex, value));
+                    }
+                }
+            }
+
+            if (aRefreshAllowed)
+            {
+                _carSeries.OnSeriesUpdated();
+            }
         }
 
         public void UpdateAllStintCalculations()

@@ -220,6 +220,35 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
 		public event EventHandler AverageLapTimeChanged;
 		public event EventHandler PitLapNumberChanged;
 
+		/// <summary>
+		/// Adds the lap of the message to the stint, or updates the lap with its ID when the stint
+		/// holds it already, keeps the laps in lap order and recalculates. Returns true: the
+		/// stint's graph series need rebuilding.
+		/// </summary>
+		public bool HandleLapUIUpdateMessage(LapUIUpdateMessage aMessage)
+		{
+			StintLapV2 lap = _stintLaps.FirstOrDefault(x => x.ID == aMessage.LapID);
+			if (lap == null)
+			{
+				_stintLaps.Add(new StintLapV2(aMessage.LapID, aMessage.ElapsedTime, aMessage.LapNumber, aMessage.StintLapNumber, aMessage.Laptime, aMessage.TrackStatus, aMessage.IsInLap, aMessage.IsOutLap, aMessage.EnabledForCalculations));
+				_stintLaps.Sort((x, y) => x.LapNumber.CompareTo(y.LapNumber));
+			}
+			else
+			{
+				lap.ElapsedTime = aMessage.ElapsedTime;
+				lap.LapNumber = aMessage.LapNumber;
+				lap.StintLapNumber = aMessage.StintLapNumber;
+				lap.LapTime = aMessage.Laptime;
+				lap.TrackStatus = aMessage.TrackStatus;
+				lap.InLap = aMessage.IsInLap;
+				lap.OutLap = aMessage.IsOutLap;
+				lap.Enabled = aMessage.EnabledForCalculations;
+			}
+
+			FullRefreshOfCalculations();
+			return true;
+		}
+
 		public void HandleLapEnabledUIUpdateMessage(LapEnabledUIUpdateMessage aMessage)
 		{
 			// An unknown lap ID changes nothing, but the full recalculation still runs.
