@@ -4,7 +4,6 @@ using BeldeVel.Core.NETStandard.Graphing;
 using static BeldeVel.ReportGeneration.Globals;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
-using BrivoVik.WinFormsControls.Annotations;
 using BrivoVik.WinFormsControls.ElementConfiguration;
 using BrivoVik.WinFormsControls.Filtering;
 using Meta.Numerics.Statistics;
@@ -158,7 +157,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 			CarMovingAverageSeries.Series.Color=clr;
 			CarRaisingAverageSeries.Series.Color=clr;
 		}
-		LineStyle line = EnumConversions.ConvertHHDashToOxyLineStyle(lineStyle);
+		LineStyle line = OxyPlotHelpers.GetOxyLineStyle(lineStyle);
 		if(CarSeries.Series.LineStyle!=line) {
 			result = true;
 			CarSeries.Series.LineStyle=line;
@@ -535,7 +534,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 				newRaSeries.Series.Color=clr;
 				newRegression.Color=clr;
 			}
-			LineStyle line = EnumConversions.ConvertHHDashToOxyLineStyle(driverMessage.LineType);
+			LineStyle line = OxyPlotHelpers.GetOxyLineStyle(driverMessage.LineType);
 			if(newSeries.Series.LineStyle!=line) {
 				reassignItems=true;
 				newSeries.Series.LineStyle=line;
