@@ -202,7 +202,13 @@ Public Class DataDistributionTests
         myDataDistribution.ConnectToExistingDatabase("HHDatabase", "DataSource='" & myDirectory & "\HHDatabase.ixberen';Max Database Size=4091", myDirectory, True)
 
         Assert.Contains("HHDatabase.ixberen2", myDataDistribution.CurrentDatabaseConnectionString)
-        Assert.True(myDataDistribution.IsDatabaseTheCurrentDatabase(myDataDistribution.CurrentDatabaseConnectionString))
+        ' The copied template was opened as a new store and taken on to the current version.
+        Using lConnection As New SqliteConnection(myDataDistribution.CurrentDatabaseConnectionString)
+            lConnection.Open()
+            Using lCommand As New SqliteCommand("SELECT DatabaseVersion FROM DatabaseInfo", lConnection)
+                Assert.Equal("38", CStr(lCommand.ExecuteScalar()))
+            End Using
+        End Using
     End Sub
 
     Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
