@@ -26,6 +26,13 @@ Public Class PleaseWaitForm
 
     End Sub
 
+    ''' <summary>
+    ''' Shows a download's progress report on the bar, held within the bar's range.
+    ''' </summary>
+    Public Sub SetProgressValue(aProgressInfo As ProgressInfo)
+        ProgressBar.Value = Math.Max(ProgressBar.Minimum, Math.Min(ProgressBar.Maximum, aProgressInfo.Percentage))
+    End Sub
+
     Public Sub CloseWithoutCancel()
         _programmaticClose = True
         Close()

@@ -75,6 +75,9 @@ Public Module Globals
       ErrorEncountered = 512
       Failed = 1024
       InternalError1 = 2048
+      Accept = 4096
+      Reject = 8192
+      Cancel = 16384
    End Enum
 
    Public Enum DatabaseConnectionStatus
