@@ -1,5 +1,6 @@
 // Stand-in for DevComponents.AdvTree.NodeCollection (DevComponents AdvTree): the child nodes of a node or the root
-// nodes of a tree. Adding a node takes it out of any collection it stood in before.
+// nodes of a tree. Adding a node takes it out of the node or tree it stood in before; a free-standing
+// collection (new NodeCollection()) keeps listing it.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -114,7 +115,7 @@ namespace DevComponents.AdvTree
                 base.OnInsert(index, value);
                 return;
             }
-            if (node.OwnerCollection != null && node.OwnerCollection != this)
+            if (node.OwnerCollection != null && node.OwnerCollection != this && (node.OwnerCollection.ParentNode != null || node.OwnerCollection.TreeOwner != null))
                 node.OwnerCollection.Remove(node);
             base.OnInsert(index, value);
         }
