@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports BrivoVik.Core
 Imports BrivoVik.Desktop
+Imports BrivoVik
 Imports Xunit
 
 ''' <summary>
@@ -87,6 +88,53 @@ Public Class ProjectItemFileTests
             Assert.Equal(myTyre.ID, myLoaded.ID)
             Assert.Equal("Michelin", myLoaded.TyreManufacturerName)
             Assert.Equal(Color.Yellow.ToArgb(), myLoaded.TyreManufacturerColor.ToArgb())
+        Finally
+            File.Delete(myFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TrackSavedToItsFileLoadsBackWithWhatTheUserSet()
+        Dim myFile As String = TempFile()
+        Try
+            Using myTrack As New TrackProjectItem(New List(Of String) From {"SF", "PitIn", "PitOut"})
+                myTrack.TyreChangePitTimeThreshold = 42.5
+                myTrack.TyreChangePitTimeThresholdEnabled = True
+                myTrack.MaxTotalDrivingTime = 9000
+                myTrack.PitStopThresholdTimesEnabled = True
+                myTrack.Save(myFile)
+            End Using
+
+            Using myLoaded As New TrackProjectItem(New List(Of String) From {"SF", "PitIn", "PitOut"})
+                Assert.True(myLoaded.Load(myFile))
+                Assert.Equal(42.5, myLoaded.TyreChangePitTimeThreshold)
+                Assert.True(myLoaded.TyreChangePitTimeThresholdEnabled)
+                Assert.Equal(9000.0, myLoaded.MaxTotalDrivingTime)
+                Assert.True(myLoaded.PitStopThresholdTimesEnabled)
+            End Using
+        Finally
+            File.Delete(myFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChampionshipSavedToItsFileLoadsBackWithWhatTheUserSet()
+        ' No filter strings: under Mono, adding rows to the filter grid's bound list (a grid that lets
+        ' the user add rows) while loading makes Mono's DataGridView add a row of its own and throw.
+        Dim myProtocol As Guid = Guid.NewGuid()
+        Dim myFile As String = TempFile()
+        Try
+            Using myChampionship As New ChampionshipProjectItem(myProtocol, New List(Of WinFormsControls.KeyValuePair(Of String)), True, Nothing, Nothing)
+                myChampionship.CanChangeTyresAndRefuelInParallel = True
+                myChampionship.Save(myFile)
+            End Using
+
+            Using myLoaded As New ChampionshipProjectItem()
+                Assert.True(myLoaded.Load(myFile))
+                Assert.True(myLoaded.ChampionshipFilterEnabled)
+                Assert.True(myLoaded.CanChangeTyresAndRefuelInParallel)
+                Assert.Equal(myProtocol, myLoaded.ConnectionProtocolID)
+            End Using
         Finally
             File.Delete(myFile)
         End Try
