@@ -15,4 +15,12 @@ public static class WindowsFileHelpers
         Directory.CreateDirectory(lDirectory);
         return lDirectory;
     }
+
+    /// <summary>
+    /// Opens Windows Explorer on the folder of aFilePath with the file selected.
+    /// </summary>
+    public static void OpenWindowsExplorerAndSelectFile(string aFilePath)
+    {
+        System.Diagnostics.Process.Start("explorer.exe", "/select,\"" + aFilePath + "\"");
+    }
 }
