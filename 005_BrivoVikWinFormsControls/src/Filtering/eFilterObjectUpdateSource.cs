@@ -7,5 +7,9 @@ public enum eFilterObjectUpdateSource
 {
     TreeCheck,
     Code,
-    GlobalFilter
+    GlobalFilter,
+    DoNotRefilter,
+    FilterObjectUpdated,
+    FilterTreeUpdated,
+    FilterWizardUpdated
 }
