@@ -169,7 +169,7 @@ namespace BrivoVik.WinFormsControls.StringDrawing
 
 		public static Rectangle WriteStringToStint(float aWidthAvailable, IStringDrawerCache aStringCache, double aHeightForText,
 										Graphics g, float anXOffsetForText, float aYOffsetForText, Color aTextColour,
-										float aMaxFontSize, HorizontalAlignment aTextJustification, FontStyle aFontStyle)
+										float aMaxFontSize, HorizontalAlignment aTextJustification, FontStyle aFontStyle = FontStyle.Regular)
 		{
 			DictionaryContainer containerToUse = null;
 			if (!DictionaryOfContainers.TryGetValue(aFontStyle, out containerToUse))

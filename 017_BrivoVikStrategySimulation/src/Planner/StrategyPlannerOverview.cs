@@ -836,7 +836,7 @@ public class StrategyPlannerOverview :
 
         foreach (var strategy in ElementOwners)
         {
-            strategy.RefreshStints(resolveMissingLapTime: true); // resolve missing stint lap time should work since all strategies should have load by now...
+            strategy.RefreshStints(); // resolve missing stint lap time should work since all strategies should have load by now...
 
             foreach (var stint in strategy.Stints)
             {

@@ -232,7 +232,7 @@ namespace BrivoVik.StrategySimulation.Planner
             if (StintRemoved != null) { StintRemoved(this, e); }
         }
 
-        public void RefreshStints(bool blockWhileDragging, bool blockResultsChangedEvent)
+        public void RefreshStints(bool blockWhileDragging = false, bool blockResultsChangedEvent = false)
         {
             // With no stints, Result, Laps and the cached strings keep their previous values.
             if (Stints.Count == 0) { return; }
@@ -637,7 +637,7 @@ namespace BrivoVik.StrategySimulation.Planner
         {
             XMLHelperFunctions.WriteToXML("StrategyName", CarID, element);
             XMLHelperFunctions.WriteToXML("StrategyColour", DrawingColour.ToArgb().ToString(), element);
-            XMLHelperFunctions.SaveISaveableList<StrategyPlannerStint>(DrawableElements, element, "StrategyPlannerStint");
+            XMLHelperFunctions.SaveISaveableList(DrawableElements, element, "StrategyPlannerStint");
         }
     }
 

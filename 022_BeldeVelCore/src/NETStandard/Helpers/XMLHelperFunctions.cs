@@ -50,6 +50,44 @@ public static class XMLHelperFunctions
     }
 
     /// <summary>
+    /// Saves each item into its own child element named <paramref name="itemName"/>; with
+    /// <paramref name="saveType"/> the element also carries the item's type in a "Type" attribute,
+    /// so that a list of mixed types can be loaded back by the overload that creates items by type.
+    /// </summary>
+    public static void SaveISaveableList(this IEnumerable<ISaveableToXML> items, XmlElement element, string itemName, bool saveType)
+    {
+        foreach (var item in items)
+        {
+            var child = element.OwnerDocument.CreateElement(itemName);
+            element.AppendChild(child);
+            if (saveType) { child.SetAttribute("Type", item.GetType().FullName); }
+            item.SaveToXML(child);
+        }
+    }
+
+    /// <summary>
+    /// Clears the list, then adds one item loaded from each child element named <paramref name="itemName"/>.
+    /// Each item is made by <paramref name="create"/> from the type named in the element's "Type"
+    /// attribute (null when there is none or it is unknown); elements for which it returns null are skipped.
+    /// </summary>
+    public static void LoadISaveableList<T>(this IList<T> list, XmlElement element, string itemName, Func<Type, T> create) where T : ISaveableToXML
+    {
+        list.Clear();
+        foreach (XmlNode node in element.ChildNodes)
+        {
+            if (node is XmlElement child && child.Name == itemName)
+            {
+                var typeName = child.GetAttribute("Type");
+                var type = typeName.Length == 0 ? null : AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName)).FirstOrDefault(t => t != null);
+                var item = create(type);
+                if (item == null) { continue; }
+                item.LoadFromXML(child);
+                list.Add(item);
+            }
+        }
+    }
+
+    /// <summary>
     /// Appends a child element named <paramref name="name"/>, made by <paramref name="doc"/>, holding <paramref name="value"/> as its text.
     /// </summary>
     public static XmlElement WriteToXML(XmlDocument doc, string name, string value, XmlElement element)
