@@ -1,0 +1,58 @@
+using System.Linq;
+using System.Xml;
+using BeldeVel.StrategySimulation;
+using BrivoVik.StrategySimulation.Parameters;
+using BrivoVik.StrategySimulation.Planner;
+using Xunit;
+
+namespace BrivoVik.StrategySimulation.Tests;
+
+public class PlannerOverviewTests
+{
+    private static StrategyPlannerOptions MakeOptions()
+    {
+        var parameters = new StrategyToolsParameters();
+        var car7 = new StrategyToolsParameterSet { Name = "7", RaceDurationHours = 4 };
+        car7.TyreSpecsBindable.Add(new TyreSpecParameters { Name = "Soft" });
+        car7.EngineMapsBindable.Add(new EngineMapParameters { Name = "Race" });
+        parameters.StrategyToolsParameterSets.Add(car7);
+        return new StrategyPlannerOptions(parameters);
+    }
+
+    [Fact]
+    public void OverviewGeneratesAStrategyForTheCarThroughTheSimulator()
+    {
+        var scenario = new StrategyPlannerControl(MakeOptions(), 4);
+
+        scenario.Overview.GenerateStrategy();
+
+        var strategy = scenario.Overview.SelectedStrategy;
+        Assert.Equal("7", strategy.CarID);
+        Assert.True(strategy.Stints.Count >= 2);
+        Assert.All(strategy.Stints, s => Assert.NotNull(s.Result));
+        Assert.Equal(0, strategy.Stints[0].StartTime, 6);
+        Assert.True(strategy.Stints.Last().EndTime >= 4 * 3600);
+        Assert.Equal(strategy.Stints.Sum(s => s.NumberOfLaps), strategy.NumberOfLaps);
+    }
+
+    [Fact]
+    public void SavedScenarioLoadsBackWithItsStrategyAndStints()
+    {
+        var options = MakeOptions();
+        var scenario = new StrategyPlannerControl(options, 4) { StrategyName = "Dry" };
+        scenario.Overview.GenerateStrategy();
+        var doc = new XmlDocument();
+        var element = doc.CreateElement("Scenario");
+        doc.AppendChild(element);
+        scenario.SaveToXML(element);
+
+        var loaded = new StrategyPlannerControl(options, 4);
+        loaded.LoadFromXML(element);
+
+        Assert.Equal("Dry", loaded.StrategyName);
+        var strategy = Assert.Single(loaded.Overview.ElementOwners);
+        Assert.Equal("7", strategy.CarID);
+        Assert.Equal(scenario.Overview.SelectedStrategy.Stints.Count, strategy.Stints.Count);
+        Assert.Equal(scenario.Overview.SelectedStrategy.NumberOfLaps, strategy.NumberOfLaps);
+    }
+}
