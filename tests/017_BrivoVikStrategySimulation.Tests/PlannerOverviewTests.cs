@@ -36,11 +36,25 @@ public class PlannerOverviewTests
     }
 
     [Fact]
-    public void SavedScenarioLoadsBackWithItsStrategyAndStints()
+    public void ProjectedFullCourseYellowCostsTheStrategyLaps()
+    {
+        var options = MakeOptions();
+        var scenario = new StrategyPlannerControl(options, 4);
+        scenario.Overview.GenerateStrategy();
+        int greenLaps = scenario.Overview.SelectedStrategy.NumberOfLaps;
+
+        scenario.Overview.AddTrackStatusPlan(new StrategyPlannerProjectedFcyPeriod(System.Guid.NewGuid(), 1800, 1800, options));
+
+        Assert.True(scenario.Overview.SelectedStrategy.NumberOfLaps < greenLaps);
+    }
+
+    [Fact]
+    public void SavedScenarioLoadsBackWithItsStrategyStintsAndTrackStatusPlan()
     {
         var options = MakeOptions();
         var scenario = new StrategyPlannerControl(options, 4) { StrategyName = "Dry" };
         scenario.Overview.GenerateStrategy();
+        scenario.Overview.AddTrackStatusPlan(new StrategyPlannerProjectedFcyPeriod(System.Guid.NewGuid(), 1800, 1800, options));
         var doc = new XmlDocument();
         var element = doc.CreateElement("Scenario");
         doc.AppendChild(element);
@@ -53,6 +67,7 @@ public class PlannerOverviewTests
         var strategy = Assert.Single(loaded.Overview.ElementOwners);
         Assert.Equal("7", strategy.CarID);
         Assert.Equal(scenario.Overview.SelectedStrategy.Stints.Count, strategy.Stints.Count);
+        Assert.IsType<StrategyPlannerProjectedFcyPeriod>(Assert.Single(loaded.Overview.ListOfTrackStatusRecords));
         Assert.Equal(scenario.Overview.SelectedStrategy.NumberOfLaps, strategy.NumberOfLaps);
     }
 }

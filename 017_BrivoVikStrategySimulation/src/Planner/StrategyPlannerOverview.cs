@@ -538,7 +538,7 @@ public class StrategyPlannerOverview :
                 continue;
 
             // I need to convert the TrackStatus codes to the representative stratgey simulator TrackStatusChange records
-            if (plan.TrackStatus == eTrackStatus.eFullCourseYellow)
+            if (plan.TrackStatus == eTrackStatus.FCYRegular)
             {
                 _trackStatusChanges.Add(new TrackStatusChange.FullCourseYellow(plan.StartTime));
                 _trackStatusChanges.Add(new TrackStatusChange.Green(plan.EndTime));
@@ -548,7 +548,7 @@ public class StrategyPlannerOverview :
                 _trackStatusChanges.Add(new TrackStatusChange.VirtualSafetyCar(plan.StartTime));
                 _trackStatusChanges.Add(new TrackStatusChange.Green(plan.EndTime));
             }
-            else if (plan.TrackStatus == eTrackStatus.eSafetyCar)
+            else if (plan.TrackStatus == eTrackStatus.SafetyCar)
             {
                 _trackStatusChanges.Add(new TrackStatusChange.SafetyCar(plan.StartTime));
                 _trackStatusChanges.Add(new TrackStatusChange.Green(plan.EndTime));
