@@ -15,12 +15,14 @@ Public Class SessionDatabase
     Public ReadOnly Property SharedMem As New DatabaseSharedMem
     Public ReadOnly Property Container As ReportDatabaseClassContainer
     Public ReadOnly Property SessionID As Guid = Guid.NewGuid()
+    Public ReadOnly Property ConnectionString As String
 
     Public Sub New()
         Directory.CreateDirectory(myDirectory)
         Dim lFile As String = Path.Combine(myDirectory, "HHDatabase.ixberen2")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "HHDatabase_v24.ixberen2"), lFile)
-        myDatabase = New SQLiteDatabaseInterface(SharedMem, SQLiteDatabaseInterface.GetDatabaseConnectionStringFromFilePath(lFile), True)
+        ConnectionString = SQLiteDatabaseInterface.GetDatabaseConnectionStringFromFilePath(lFile)
+        myDatabase = New SQLiteDatabaseInterface(SharedMem, ConnectionString, True)
         Container = New ReportDatabaseClassContainer(New SelectResultInbox(SharedMem), SharedMem, myDatabase)
     End Sub
 
