@@ -22,11 +22,10 @@ Imports NLog
 Public Class F1SignalrMessageParser
     Implements ISignalrMessageParser
     Implements ITextReplayTSMessageParser
-    Implements ICustomReplayLoader
 
     Private Shared logger As ExtendedLogger = LogManager.GetCurrentClassLogger(GetType(ExtendedLogger))
 
-    Public Property SessionStartTime As Double Implements IMessageParser.SessionStartTime
+    Public Property SessionStartTime As Double
         Get
             ' This is seconds since midnight of the session start. It stays 0 until a start is
             ' known, which other checks here rely on. Values set through the property are
@@ -155,8 +154,8 @@ Public Class F1SignalrMessageParser
     ''' The returned list always begins with the raw message so it can be recorded and replayed
     ''' through ParseFile.
     ''' </summary>
-    Public Function ProcessWebSocketData(topic As String, data As Object) As Definitions.Communication.Messages.BaseTimingMessage() Implements ISignalrMessageParser.ProcessWebSocketData
-        Dim subMessages As New List(Of Definitions.Communication.Messages.BaseTimingMessage)
+    Public Function ProcessWebSocketData(topic As String, data As Object) As BaseTimingMessage() Implements ISignalrMessageParser.ProcessWebSocketData
+        Dim subMessages As New List(Of BaseTimingMessage)
         Dim messageTime As DateTime = DateTime.UtcNow
         Dim serializedMessage As JObject
         ' The raw message layout [topic, data, time] is the one ParseFile and SplitBaseMessage
@@ -190,7 +189,7 @@ Public Class F1SignalrMessageParser
         Return subMessages.ToArray
     End Function
 
-    Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements IMessageParser.ParseFile
+    Function ParseFile(aFilePath As String) As BaseTimingMessage() Implements ITextReplayTSMessageParser.ParseFile
         Dim subMessages As New List(Of BaseTimingMessage)
 
         Dim rawMessages As String() = File.ReadAllLines(aFilePath, MsgStringEncoding)
@@ -297,6 +296,14 @@ Public Class F1SignalrMessageParser
         Return str
     End Function
 
+
+    ''' <summary>
+    ''' The live timing hub and the topics ReadMessage handles.
+    ''' </summary>
+    Public Function GetExpectedMethodsPerHub() As Dictionary(Of String, String()) Implements ISignalrMessageParser.GetExpectedMethodsPerHub
+        Return New Dictionary(Of String, String()) From {
+            {"Streaming", {"DriverList", "SessionInfo", "SessionData", "SessionStatus", "TimingData", "TimingAppData", "CarData.z", "Position.z", "TrackStatus", "RaceControlMessages", "Heartbeat"}}}
+    End Function
 
     Public Function GetInitializationMessages() As BaseTimingMessage() Implements ISignalrMessageParser.GetInitializationMessages
         Return Nothing
@@ -1163,7 +1170,7 @@ Public Class F1SignalrMessageParser
         Return {topic, messageData, serverTime}
     End Function
 
-    Public Function SerializeDate(messageTime As DateTime) As String Implements ISignalrMessageParser.SerializeDate
+    Public Function SerializeDate(messageTime As DateTime) As String
         ' T and Z are written as literal text, so callers must pass a UTC time. Example
         ' output: "2023-07-09T14:00:00.123Z".
         Return messageTime.ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
@@ -1176,7 +1183,7 @@ Public Class F1SignalrMessageParser
         Return CacheDir + "\" + sessionStr.Replace("/", "-").Substring(1).Split({"."c}).First() + ".txt"
     End Function
 
-    Public Function LoadReplay() As String Implements ICustomReplayLoader.LoadReplay
+    Public Function LoadReplay() As String
         Return Nothing
     End Function
 
