@@ -14,4 +14,12 @@ public static class PropertyHelper
     {
         return value?.ToString(null, CultureInfo.InvariantCulture) ?? "";
     }
+
+    /// <summary>
+    /// Text is the same in every culture; an empty string for null.
+    /// </summary>
+    public static string ToStringInvariant(string value)
+    {
+        return value ?? "";
+    }
 }
