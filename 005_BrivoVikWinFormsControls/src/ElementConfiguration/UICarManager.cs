@@ -40,10 +40,10 @@ public class UICarManager<T> where T : BaseUICar
         _carAdder = aCarAdder;
     }
 
-    public UICarManager(Color aDefaultColour, IList<T> aListOfCars, Func<CarUIUpdateMessage, T> aCarCreator, Action<T> aCarAdder, Action<T> carDisposer)
+    public UICarManager(Color aDefaultColour, IList<T> aListOfCars, Func<CarUIUpdateMessage, T> aCarCreator, Action<T> aCarAdder = null, Action<T> disposeCar = null)
         : this(aDefaultColour, aListOfCars, aCarCreator, aCarAdder)
     {
-        _carDisposer = carDisposer;
+        _carDisposer = disposeCar;
     }
 
     public void AddCar(T aCar)

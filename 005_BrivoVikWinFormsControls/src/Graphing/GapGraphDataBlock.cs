@@ -4,7 +4,6 @@ using BeldeVel.ProjectFramework.Definitions;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.DAL;
-using BrivoVik.WinFormsControls.Controls;
 using BeldeVel.Core.WinForms.Controls;
 using BrivoVik.Desktop.Definitions;
 using MoreLinq;

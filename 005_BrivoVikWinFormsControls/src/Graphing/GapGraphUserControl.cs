@@ -6,7 +6,6 @@ using BeldeVel.Core.NETStandard.Graphing;
 using BeldeVel.Core.NETStandard.Helpers;
 
 using BeldeVel.Core.NETStandard.Logging;
-using BeldeVel.Core.WinForms.BaseClasses.DotNetBar;
 using BeldeVel.Core.WinForms.Helpers;
 
 using BrivoVik.Core;
@@ -19,7 +18,6 @@ using BrivoVik.Core.Definitions.UIUpdate.Implementations;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BeldeVel.ProjectFramework.Definitions;
 using BrivoVik.WinFormsControls.Filtering;
-using BrivoVik.WinFormsControls.Graphing.GapGraph;
 using BrivoVik.WinFormsControls.SessionOverview.BaseItems;
 using BrivoVik.WinFormsControls.TrackMaps;
 using BrivoVik.WinFormsControls.Workbook;

@@ -1236,6 +1236,45 @@ namespace BrivoVik.WinFormsControls.Graphing
 
         #endregion Axes Formats X
 
+        /// <summary>
+        /// The visible line and scatter series as one line chart of the HTML report, with the
+        /// chart's titles and the axes' current limits.
+        /// </summary>
+        public BrivoVik.Core.JSONBaseD3Item[] GetJSONChartItem()
+        {
+            var jsonSeries = new List<BrivoVik.Core.IJSONChartSeries<BrivoVik.Core.AbstractJSONChartDataPoint>>();
+            foreach (var series in _plotModel.Series.Where(x => x.IsVisible))
+            {
+                IEnumerable<DataPoint> points;
+                OxyColor colour;
+                BeldeVel.ReportGeneration.Globals.eChartType chartType;
+                if (series is LineSeries lineSeries)
+                {
+                    points = lineSeries.Points;
+                    colour = lineSeries.ActualColor;
+                    chartType = BeldeVel.ReportGeneration.Globals.eChartType.Line;
+                }
+                else if (series is ScatterSeries scatterSeries)
+                {
+                    points = scatterSeries.Points.Select(p => new DataPoint(p.X, p.Y));
+                    colour = scatterSeries.ActualMarkerFillColor;
+                    chartType = BeldeVel.ReportGeneration.Globals.eChartType.Scatter;
+                }
+                else
+                {
+                    continue;
+                }
+
+                var jsonPoints = points.Select(p => (BrivoVik.Core.AbstractJSONChartDataPoint)new BrivoVik.Core.JSONChartDataPoint_Numeric(p.X, p.Y)).ToList();
+                jsonSeries.Add(new BrivoVik.Core.JSONLineChartSeries(series.Title ?? string.Empty, Color.FromArgb(colour.A, colour.R, colour.G, colour.B),
+                    BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid, jsonPoints, chartType));
+            }
+
+            var chart = new BrivoVik.Core.JSONLineChartItem(jsonSeries, ChartTitle, XAxisTitle, YAxisTitle, 200, 0.6,
+                new[] { _xAxis.ActualMinimum, _xAxis.ActualMaximum }, new[] { _yAxis.ActualMinimum, _yAxis.ActualMaximum });
+            return new BrivoVik.Core.JSONBaseD3Item[] { chart };
+        }
+
         public void CopyAsImageToClipboard()
         {
             // The image has the plot's client size at the moment of the call.

@@ -59,12 +59,12 @@ public class TrackStatusSegment
         
         switch (trackStatusMode)
         {            
-            case ScatterPlot.eTrackStatusMode.Lap:
+            case ScatterPlot.eTrackStatusMode.ByLapNumber:
                 Annotation.MinimumX = StartLap;
                 Annotation.MaximumX = EndLap;
                 break;
 
-            case ScatterPlot.eTrackStatusMode.Time:
+            case ScatterPlot.eTrackStatusMode.ByElapsedTime:
                 Annotation.MinimumX = StartTime;
                 Annotation.MaximumX = EndTime;
                 break;

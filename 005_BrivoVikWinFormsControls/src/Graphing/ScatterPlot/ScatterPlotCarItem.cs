@@ -706,6 +706,68 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		return UpdateSeriesInternal(xAxisProvider,yAxisProvider,runExtraCalculations,addNullValue,insertNullValue,allowRefresh);
 	}
 	/// <summary>
+	/// Stores the point of one lap or stint in the car's series and in its driver's series. X and Y
+	/// come from their own providers; the lap, where there is one, gives the reference number. A
+	/// value that the filter drops leaves an undefined point (a break in the line when
+	/// BreakLineBetweenNullPoints is set). addNullValue breaks the line before the point;
+	/// insertNullValue does so when BreakLineBetweenNullPoints is set. Returns true when a single
+	/// point appended to the plotted series would not show the change (a break was added, a point
+	/// was replaced or moved to another driver), so the caller redraws every point.
+	/// </summary>
+	private bool UpdateSeriesInternal(IScatterPlotProvider xAxisProvider,IScatterPlotProvider yAxisProvider,bool runExtraCalculations,bool addNullValue,bool insertNullValue,bool allowRefresh) {
+		if(xAxisProvider==null||yAxisProvider==null) {
+			return false;
+		}
+		IScatterPlotProvider referenceProvider = yAxisProvider is ScatterPlotLapItem ? yAxisProvider : xAxisProvider;
+		int referenceNumber = referenceProvider.ReferenceValue;
+		string driverName = referenceProvider.DriverName;
+		bool breakLineBetweenNullPoints = _seriesSettingsContainer is not ScatterPlotSeriesSettingsContainer ss||ss.BreakLineBetweenNullPoints;
+		double? xValue = GetPointValue(xAxisProvider,_xAxisMode,false);
+		double? yValue = GetPointValue(yAxisProvider,_yAxisMode,true);
+		DriverPlotItem driverItem = null;
+		if(!string.IsNullOrEmpty(driverName)) {
+			DriverLookup.TryGetValue(driverName,out driverItem);
+		}
+		bool isFullUpdate = false;
+		if(addNullValue||(insertNullValue&&breakLineBetweenNullPoints)) {
+			// The break carries no lap's reference number, so it never hides the lap's own point.
+			CarSeries.AddUndefinedPoint(int.MinValue);
+			driverItem?.Series?.AddUndefinedPoint(int.MinValue);
+			isFullUpdate=true;
+		}
+		if(CarSeries.DataPoints.Any(x => x.ReferenceNumber==referenceNumber)) {
+			isFullUpdate=true;
+		}
+		if(xValue.HasValue&&yValue.HasValue) {
+			ReplaceOrAddDataPoint(CarSeries,xValue.Value,yValue.Value,referenceNumber,xAxisProvider,yAxisProvider);
+			if(driverItem?.Series!=null) {
+				ReplaceOrAddDataPoint(driverItem.Series,xValue.Value,yValue.Value,referenceNumber,xAxisProvider,yAxisProvider);
+			}
+		} else {
+			CarSeries.RemoveDataPoint(referenceNumber);
+			driverItem?.Series?.RemoveDataPoint(referenceNumber);
+			if(breakLineBetweenNullPoints) {
+				CarSeries.AddUndefinedPoint(referenceNumber);
+				driverItem?.Series?.AddUndefinedPoint(referenceNumber);
+			}
+		}
+		if(ReassignDataPointToDriver(driverName,referenceNumber)) {
+			isFullUpdate=true;
+		}
+		if(runExtraCalculations&&allowRefresh) {
+			if(IsRegressionVisible()) {
+				CalculateAllRegressions();
+			}
+			if(IsRaisingAverageEnabled()) {
+				CalculateAllRaisingAverages(driverName);
+			}
+			if(IsMovingAverageEnabled()) {
+				CalculateAllMovingAverages(driverName);
+			}
+		}
+		return isFullUpdate;
+	}
+	/// <summary>
 	/// A data point belongs to one driver. The point with this reference is removed from every
 	/// other driver's series. Returns true if any was removed, and false for an empty name.
 	/// </summary>
@@ -746,7 +808,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		if(_seriesSettingsContainer is ScatterPlotSeriesSettingsContainer ss) {
 			raVisible=ss.RASeriesVisible;
 		}
-		return _xAxisMode?.TrackStatusMode==eTrackStatusMode.Lap&&(_yAxisMode?.AllowedOnYAxisForRaisingAverage ?? false)&&raVisible;
+		return _xAxisMode?.TrackStatusMode==eTrackStatusMode.ByLapNumber&&(_yAxisMode?.AllowedOnYAxisForRaisingAverage ?? false)&&raVisible;
 	}
 	private void CalculateAllRaisingAverages() {
 		CalculateAllRaisingAverages(null);
@@ -858,7 +920,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		if(_seriesSettingsContainer is ScatterPlotSeriesSettingsContainer ss) {
 			maVisible=ss.MovingAverageVisible;
 		}
-		return _xAxisMode?.TrackStatusMode==eTrackStatusMode.Lap&&(_yAxisMode?.AllowedOnYAxisForRaisingAverage ?? false)&&maVisible;
+		return _xAxisMode?.TrackStatusMode==eTrackStatusMode.ByLapNumber&&(_yAxisMode?.AllowedOnYAxisForRaisingAverage ?? false)&&maVisible;
 	}
 	private void CalculateAllMovingAverages() {
 		CalculateAllMovingAverages(null);

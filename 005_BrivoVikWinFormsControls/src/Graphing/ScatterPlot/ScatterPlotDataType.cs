@@ -5,13 +5,13 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
     /// </summary>
     public class ScatterPlotDataType
     {
-        public ScatterPlotDataType(string id, string name, eScatterPlotDataSource scatterPlotDataSource, bool allowedOnYAxisForRaisingAverage, bool isDescendingRA, bool isFormattedAsTime, eTrackStatusMode trackStatusMode)
+        public ScatterPlotDataType(string id, string name, eScatterPlotDataSource scatterPlotDataSource, bool allowedOnYAxisForRaisingAverage = false, bool descendingRA = false, bool isFormattedAsTime = false, eTrackStatusMode trackStatusMode = eTrackStatusMode.None)
         {
             Id = id;
             Name = name;
             ScatterPlotDataSource = scatterPlotDataSource;
             AllowedOnYAxisForRaisingAverage = allowedOnYAxisForRaisingAverage;
-            IsDescendingRA = isDescendingRA;
+            IsDescendingRA = descendingRA;
             IsFormattedAsTime = isFormattedAsTime;
             TrackStatusMode = trackStatusMode;
         }

@@ -16,8 +16,8 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
         /// Lap Number and Elapsed Time are the only entries with a track status mode other than
         /// None.
         /// </summary>
-        public static readonly ScatterPlotDataType LapNumber = new("Lap Number", "Lap Number", eScatterPlotDataSource.Lap, false, false, false, eTrackStatusMode.Lap);
-        public static readonly ScatterPlotDataType ElapsedTime = new("Elapsed Time", "Elapsed Time", eScatterPlotDataSource.Lap, false, false, true, eTrackStatusMode.Time);
+        public static readonly ScatterPlotDataType LapNumber = new("Lap Number", "Lap Number", eScatterPlotDataSource.Lap, false, false, false, eTrackStatusMode.ByLapNumber);
+        public static readonly ScatterPlotDataType ElapsedTime = new("Elapsed Time", "Elapsed Time", eScatterPlotDataSource.Lap, false, false, true, eTrackStatusMode.ByElapsedTime);
         public static readonly ScatterPlotDataType NumberOfCarsPassed = new("Number Of Cars Passed", "Number Of Cars Passed", eScatterPlotDataSource.Lap, false, false, false, eTrackStatusMode.None);
         public static readonly ScatterPlotDataType NumberOfCarsPassedBy = new("Number Of Cars Passed By", "Number Of Cars Passed By", eScatterPlotDataSource.Lap, false, false, false, eTrackStatusMode.None);
         public static readonly ScatterPlotDataType GappToClassLeader = new("Gap To Class Leader", "Gap To Class Leader", eScatterPlotDataSource.Lap, false, false, true, eTrackStatusMode.None);

@@ -1029,7 +1029,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
 
         protected virtual void InitializeParameterLists()
         {
-            if (_graphType == Globals.GraphType.Lap)
+            if (_graphType == Globals.GraphType.Basic)
             {
                 _graphModes = [
                     ScatterPlotDataTypes.LapTime,
@@ -1555,7 +1555,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
         {
             switch (_graphType)
             {
-                case Globals.GraphType.Lap:
+                case Globals.GraphType.Basic:
                     return new ScatterPlotSeriesSettingsContainer(carId) { ShowPointsOnBasicGraphSeries = true, ShowPointsOnMovingAverageSeries = true, ShowPointsOnRASeries = true };
 
                 // Raising-average graphs hide the basic series and show the raising-average series
@@ -2312,7 +2312,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
 
             switch (_graphType)
             {
-                case Globals.GraphType.Lap:
+                case Globals.GraphType.Basic:
                     chb_ShowXAsPercentage.Visible = false;
                     chb_ShowTrackStatus.Visible = true;
                     // During a load the saved worksheet name is kept instead of the default name.

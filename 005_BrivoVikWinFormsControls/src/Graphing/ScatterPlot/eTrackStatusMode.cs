@@ -6,6 +6,6 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot;
 public enum eTrackStatusMode
 {
     None,
-    Lap,
-    Time
+    ByLapNumber,
+    ByElapsedTime
 }
