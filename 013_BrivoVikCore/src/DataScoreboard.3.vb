@@ -196,7 +196,7 @@ Partial Public Class DataScoreboard
 
                     For Each lGapGraphItem As ScoreboardGapDataItem In myListOfScoreboardGapDataItems
                         Select Case lGapGraphItem.GapGraphType
-                            Case eGapGraphType.ReferenceCar
+                            Case eGapGraphType.CarAsReference
                                 If (lGapGraphItem.ReferenceCarID = lCarDataItem.CarID) Then
                                     Dim lNumberOfLapsCompleted As Integer = lCarDataItem.NumberOfLapsCompleted
                                     Dim lLeaderStartFinishTime As Double = lCarDataItem.StartFinishElapsedTime

@@ -175,7 +175,7 @@ Public Class ScoreboardGapDataItem
 
         myGraphID = aGraphID
         myReferenceCarID = aReferenceCarID
-        myGapGraphType = eGapGraphType.ReferenceCar
+        myGapGraphType = eGapGraphType.CarAsReference
 
     End Sub
 
@@ -185,8 +185,8 @@ Public Class ScoreboardGapDataItem
     ''' </summary>
     Public Function SetNewReferenceCarID(aReferenceCarID As String) As Boolean
 
-        Dim myGraphNeedsReset As Boolean = myGapGraphType <> eGapGraphType.ReferenceCar
-        myGapGraphType = eGapGraphType.ReferenceCar
+        Dim myGraphNeedsReset As Boolean = myGapGraphType <> eGapGraphType.CarAsReference
+        myGapGraphType = eGapGraphType.CarAsReference
 
         If Not aReferenceCarID = myReferenceCarID Then
             myReferenceCarID = aReferenceCarID

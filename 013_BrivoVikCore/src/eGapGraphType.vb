@@ -6,7 +6,7 @@ Imports System.ComponentModel.DataAnnotations
 ''' </summary>
 Public Enum eGapGraphType
     <Display(Name:="Reference Car")>
-    ReferenceCar
+    CarAsReference
     <Display(Name:="Reference Time")>
     ReferenceLapTime
     <Display(Name:="Automatic Virtual Leader")>

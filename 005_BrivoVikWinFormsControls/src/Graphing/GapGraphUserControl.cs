@@ -1780,7 +1780,7 @@ namespace BrivoVik.WinFormsControls.Graphing
 
             switch (posMessage.PosType)
             {
-                case PositionUIUpdateMessage.PositionType.OverAll:
+                case PositionUIUpdateMessage.PositionType.Overall:
                     if (car.OverallPosition != posMessage.Position)
                     {
                         car.OverallPosition = posMessage.Position;
@@ -2735,6 +2735,72 @@ namespace BrivoVik.WinFormsControls.Graphing
 
             // create datapoint
             return this.AddPointToSeries(series, categoryItem, carLap, refCarLap, carSector.SectorElapsedTime, refElapsedTime, carSector.LapNumber + percentage, addPoint);
+        }
+
+        /// <summary>
+        /// The lap's point: the car's elapsed time at the end of the lap against the reference
+        /// (the reference lap time times the lap number, or the reference car's elapsed time at
+        /// the end of the same lap). Null when either elapsed time is not valid.
+        /// </summary>
+        private DataPoint? AddLapPoint(HHOxyLineSeries series, IGapGraphCategoryItem categoryItem, GapGraphLapItem carLap, GapGraphLapItem refCarLap, bool addPoint)
+        {
+            if (carLap.LapElapsedTime.IsValid() == false || (_graphType == eGapGraphType.CarAsReference && (refCarLap == null || refCarLap.LapElapsedTime.IsValid() == false)))
+            {
+                return null;
+            }
+
+            double refElapsedTime = _referenceLapTime * carLap.LapNumber;
+            if (_graphType == eGapGraphType.CarAsReference)
+            {
+                refElapsedTime = refCarLap.LapElapsedTime;
+            }
+
+            return this.AddPointToSeries(series, categoryItem, carLap, refCarLap, carLap.LapElapsedTime, refElapsedTime, carLap.LapNumber, addPoint);
+        }
+
+        /// <summary>
+        /// Where the car would be had it stopped for fuel at this point: the fuel time added to its
+        /// gap, plotted one lap on.
+        /// </summary>
+        private void AddFuelGhostPointToCar(GapGraphCarItem car, double xValue, double yValue, int stintLapNumber, int lapNumber)
+        {
+            car.FuelGhostSeries.Points.Add(new DataPoint(this.GetGhostElapsedTime(car, xValue), yValue + this.GetFuelTimeForCustomGhost(car, stintLapNumber, lapNumber)));
+        }
+
+        /// <summary>
+        /// As the fuel ghost, with the time lost for fuel and tyres.
+        /// </summary>
+        private void AddTyreGhostPointToCar(GapGraphCarItem car, double xValue, double yValue, int stintLapNumber, int lapNumber)
+        {
+            car.TyreFuelGhostSeries.Points.Add(new DataPoint(this.GetGhostElapsedTime(car, xValue), yValue + _timeForFuelAndTyre));
+        }
+
+        /// <summary>
+        /// One point per enabled custom ghost: its offset, the fuel time times its multiplier when
+        /// it refuels, the drive-through loss and the car's energy refill time when it includes
+        /// them.
+        /// </summary>
+        private void AddCustomGhostPointsToCar(GapGraphCarItem car, double xValue, double yValue, int stintLapNumber, int lapNumber)
+        {
+            double ghostX = this.GetGhostElapsedTime(car, xValue);
+            foreach (var ghost in this.EnabledCustomGhosts())
+            {
+                double timeLost = ghost.Offset;
+                if (ghost.IsRefuel)
+                {
+                    timeLost += this.GetFuelTimeForCustomGhost(car, stintLapNumber, lapNumber) * ghost.Multiplier;
+                }
+                if (ghost.IncludePitLaneLoss)
+                {
+                    timeLost += _pitLaneDriveThroughTimeLoss;
+                }
+                if (ghost.IncludeGTPGTDRefillTime && car.EnergyRefillTime != double.MaxValue)
+                {
+                    timeLost += car.EnergyRefillTime;
+                }
+
+                this.GetCustomGhostSeries(car, ghost).Points.Add(new DataPoint(ghostX, yValue + timeLost));
+            }
         }
 
         /// <summary>

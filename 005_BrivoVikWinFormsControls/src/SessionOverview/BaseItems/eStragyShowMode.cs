@@ -6,5 +6,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems;
 public enum eStragyShowMode
 {
     EstimatedStints,
-    FixedLengthStints
+    FixedLengthStints,
+    Strategy,
+    NoLimits
 }
