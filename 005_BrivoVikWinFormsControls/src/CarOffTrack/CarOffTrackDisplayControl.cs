@@ -546,6 +546,35 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
             }
         }
 
+        /// <summary>
+        /// Lists the cars that are overdue at their next loop by more than the tolerance (or, with
+        /// UseGPS, whose GPS fixes raised the alarm), leaving out black-listed cars, cars in the
+        /// pit and, with DisableOnOutLap, cars on an out lap. While any car is listed the status
+        /// flashes red.
+        /// </summary>
+        public void PaintControl(SessionStatusUIUpdateMessage aSessionUIUpdateMessage, bool aFlashFlag)
+        {
+            sessionTime = aSessionUIUpdateMessage.SessionTime;
+            _currentTrackStatus = aSessionUIUpdateMessage.TrackStatus;
+
+            List<string> stuckCars = _cars.Where(car => !_blackList.Contains(car.CarId)
+                    && car.CarStatus != eCarStatus.Pit
+                    && !(_disableOnOutLap && car.CarStatus == eCarStatus.OutLap)
+                    && ((car.EstimatedExitTime != double.MaxValue && sessionTime > car.EstimatedExitTime + _tolerance) || (_useGPS && car.GPSAlarm)))
+                .Select(car => car.CarId)
+                .ToList();
+            _carStuck = stuckCars.Count > 0;
+
+            if (!CompareCarList(stuckCars))
+            {
+                _lastStuckCarsSent = stuckCars;
+                lbl_Status.Text = string.Join(", ", stuckCars);
+            }
+
+            color = _carStuck && aFlashFlag ? Color.Red : _fullBackgroundColor;
+            SetBackgroundColor(color);
+        }
+
         public bool RequiresPaint => true;
 
         public bool RunsInUIThread => true;
@@ -562,7 +591,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
         /// <summary>
         /// This is separate from GetRibbonBar, which returns the option ribbon.
         /// </summary>
-        public PlugInFramework.MibeRio[] GetRibbonBars()
+        public Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
         {
             return null;
         }
