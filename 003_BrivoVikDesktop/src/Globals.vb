@@ -24,4 +24,11 @@ Public Module Globals
     End Enum
 
 
+    ''' <summary>
+    ''' True for a time that is no real value: NaN, infinite, negative, zero or Double.MaxValue (not known).
+    ''' </summary>
+    Public Function IsInvalidTime(ByVal aTime As Double) As Boolean
+        Return Not BeldeVel.Core.NETStandard.Extensions.DoubleExtensions.IsValid(aTime) OrElse aTime = 0
+    End Function
+
 End Module

@@ -267,11 +267,11 @@ Public Class LiveExcelExportWriter
                     Finally
                         'Clean Up
                         If xWsCells IsNot Nothing Then
-                            Marshal.ReleaseComObject(xWsCells)
+                            ReleaseComObject(xWsCells)
                         End If
 
                         If xWs IsNot Nothing Then
-                            Marshal.ReleaseComObject(xWs)
+                            ReleaseComObject(xWs)
                         End If
 
                     End Try
@@ -287,7 +287,7 @@ Public Class LiveExcelExportWriter
 
             'Clean UP
             If xWb IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xWb)
+                ReleaseComObject(xWb)
             End If
 
 
@@ -355,11 +355,11 @@ Public Class LiveExcelExportWriter
                     Finally
                         'Clean Up
                         If xAddressRange IsNot Nothing Then
-                            Marshal.ReleaseComObject(xAddressRange)
+                            ReleaseComObject(xAddressRange)
                         End If
 
                         If xWs IsNot Nothing Then
-                            Marshal.ReleaseComObject(xWs)
+                            ReleaseComObject(xWs)
                         End If
 
                     End Try
@@ -375,7 +375,7 @@ Public Class LiveExcelExportWriter
 
             'Clean UP
             If xWb IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xWb)
+                ReleaseComObject(xWb)
             End If
 
 
@@ -437,12 +437,19 @@ Public Class LiveExcelExportWriter
             Return FunctionReturn.InternalError1
         Finally
             If xWss IsNot Nothing Then
-                Marshal.ReleaseComObject(xWss)
+                ReleaseComObject(xWss)
             End If
 
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Releases a COM reference; objects that are no COM objects (Excel's stand-in) hold none.
+    ''' </summary>
+    Private Shared Sub ReleaseComObject(anObject As Object)
+        If Marshal.IsComObject(anObject) Then Marshal.ReleaseComObject(anObject)
+    End Sub
 
     Private Function GetWorkbook(aPath As String) As Microsoft.Office.Interop.Excel.Workbook
         Dim xWb As Excel.Workbook
@@ -489,7 +496,7 @@ Public Class LiveExcelExportWriter
             ' Binding the file path as a moniker returns the workbook from the running Excel
             ' instance that has it open. Any bind failure returns Nothing without notifying
             ' clients.
-            xWb = Marshal.BindToMoniker(aPath)
+            xWb = Excel.Workbooks.FindOpen(aPath)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -560,12 +567,12 @@ Public Class LiveExcelExportWriter
 
                         Finally
                             If xWss IsNot Nothing Then
-                                Marshal.ReleaseComObject(xWss)
+                                ReleaseComObject(xWss)
                             End If
 
 
                             If xWs IsNot Nothing Then
-                                Marshal.ReleaseComObject(xWs)
+                                ReleaseComObject(xWs)
                             End If
 
                         End Try
@@ -577,7 +584,7 @@ Public Class LiveExcelExportWriter
                 'In case of error, don't do anything
             Finally
                 If Not xWb Is Nothing Then
-                    Marshal.ReleaseComObject(xWb)
+                    ReleaseComObject(xWb)
                 End If
             End Try
 
@@ -649,16 +656,16 @@ Public Class LiveExcelExportWriter
                                     myQueueOfElementsToWrite.Enqueue(anElem)
                                 Finally
                                     If xWss IsNot Nothing Then
-                                        Marshal.ReleaseComObject(xWss)
+                                        ReleaseComObject(xWss)
                                     End If
                                     If xNewWs IsNot Nothing Then
-                                        Marshal.ReleaseComObject(xNewWs)
+                                        ReleaseComObject(xNewWs)
                                     End If
                                     If xCopyFromWs IsNot Nothing Then
-                                        Marshal.ReleaseComObject(xCopyFromWs)
+                                        ReleaseComObject(xCopyFromWs)
                                     End If
                                     If xTempWs IsNot Nothing Then
-                                        Marshal.ReleaseComObject(xTempWs)
+                                        ReleaseComObject(xTempWs)
                                     End If
 
 
@@ -677,7 +684,7 @@ Public Class LiveExcelExportWriter
                 'Dont do anything
             Finally
                 If Not xWb Is Nothing Then
-                    Marshal.ReleaseComObject(xWb)
+                    ReleaseComObject(xWb)
                 End If
 
 
@@ -733,7 +740,7 @@ Public Class LiveExcelExportWriter
             Dim xWb As Excel.Workbook
 
             Try
-                xExcelApp = Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("00024500-0000-0000-C000-000000000046")))
+                xExcelApp = CreateObject("Excel.Application")
                 xExcelApp.Visible = True
                 xWbs = xExcelApp.Workbooks
                 xWb = xWbs.Open(aWorkbookPath)
@@ -761,13 +768,13 @@ Public Class LiveExcelExportWriter
                 Return False
             Finally
                 If xWb IsNot Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xWb)
+                    ReleaseComObject(xWb)
                 End If
                 If xWbs IsNot Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xWbs)
+                    ReleaseComObject(xWbs)
                 End If
                 If xExcelApp IsNot Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(xExcelApp)
+                    ReleaseComObject(xExcelApp)
                 End If
             End Try
 

@@ -1,6 +1,7 @@
 // Stand-in for Microsoft.Office.Interop.Excel.Workbooks (Excel's interop assembly): the open workbooks of
 // an Application.
 using System.Collections;
+using System.IO;
 
 namespace Microsoft.Office.Interop.Excel
 {
@@ -8,6 +9,18 @@ namespace Microsoft.Office.Interop.Excel
     {
         private readonly Application myApplication;
         private readonly List<Workbook> myWorkbooks = new List<Workbook>();
+        private static readonly List<Workbook> ourOpenWorkbooks = new List<Workbook>();
+
+        /// <summary>The workbook that some Application of this process has open under that path, or null
+        /// (what binding the file's moniker gives in Excel).</summary>
+        public static Workbook FindOpen(string path)
+        {
+            string fullName = Path.GetFullPath(path);
+            lock (ourOpenWorkbooks)
+            {
+                return ourOpenWorkbooks.FirstOrDefault(w => string.Equals(w.FullName, fullName, StringComparison.OrdinalIgnoreCase));
+            }
+        }
 
         internal Workbooks(Application application)
         {
@@ -20,10 +33,15 @@ namespace Microsoft.Office.Interop.Excel
         {
             var workbook = new Workbook(myApplication, filename);
             myWorkbooks.Add(workbook);
+            lock (ourOpenWorkbooks) ourOpenWorkbooks.Add(workbook);
             return workbook;
         }
 
-        internal void Remove(Workbook workbook) => myWorkbooks.Remove(workbook);
+        internal void Remove(Workbook workbook)
+        {
+            myWorkbooks.Remove(workbook);
+            lock (ourOpenWorkbooks) ourOpenWorkbooks.Remove(workbook);
+        }
 
         public IEnumerator<Workbook> GetEnumerator() => myWorkbooks.GetEnumerator();
 
