@@ -2,6 +2,9 @@ Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions
 Imports Xunit
 
+' The classes share the process-wide database writer of 013, so they run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Report formulas evaluated over a recorded session: parsed by ReportFunctionContainer, turned
 ''' into evaluators by ReportFunctionEvaluatorVisitor and answered from the session database.
