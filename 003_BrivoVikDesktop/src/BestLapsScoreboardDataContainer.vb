@@ -23,7 +23,7 @@ Public Class BestLapsScoreboardDataContainer
     ''' Public so callers can report changes to BestLapTime, TheoreticalBestLap or SectorList,
     ''' which raise no event from this class.
     ''' </summary>
-    Public Sub RaiseNotifyColumnChangedEvent(aName As String)
+    Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
     Public Property BestLapTime As New TimeDataType
@@ -86,25 +86,25 @@ Public Class BestLapsScoreboardDataContainer
     End Function
 #End Region
 
-    Public ReadOnly Property CarID As String Implements IIdentifiableDataContainer.CarID
+    Public ReadOnly Property CarID As String Implements IDegradeBest.CarID
         Get
             ' Every instance returns the same constant, so car and category do not tell rows
             ' apart.
             Return "%^&*&^%"
         End Get
     End Property
-    Public ReadOnly Property CategoryID As String Implements IIdentifiableDataContainer.CategoryID
+    Public ReadOnly Property CategoryID As String Implements IDegradeBest.CategoryID
         Get
             Return "%^&*&^%"
         End Get
     End Property
 
-    Public ReadOnly Property DriverID As String Implements IIdentifiableDataContainer.DriverID
+    Public ReadOnly Property DriverID As String Implements IDegradeBest.DriverID
         Get
             Return FullDriverName
         End Get
     End Property
-    Public ReadOnly Property StintID As Guid Implements IIdentifiableDataContainer.StintID
+    Public ReadOnly Property StintID As Guid Implements IDegradeBest.StintID
         Get
             ' Not tied to any stint.
             Return Guid.Empty

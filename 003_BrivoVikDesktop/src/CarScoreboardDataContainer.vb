@@ -20,7 +20,7 @@ Public Class CarScoreboardDataContainer
 
 
        Public Event NotifyColumnChangedEvent(aName As String) Implements Scoreboards.INotifyColumnChanged.NotifyColumnChangedEvent
-       Public Sub RaiseNotifyColumnChangedEvent(aName As String)
+       Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements Scoreboards.INotifyColumnChanged.RaiseNotifyColumnChangedEvent
            RaiseEvent NotifyColumnChangedEvent(aName)
        End Sub
 
@@ -194,7 +194,7 @@ Public Class CarScoreboardDataContainer
            myStintTyreSet = aStintTyreSet.FLTyre.TyreType & "/" & aStintTyreSet.FRTyre.TyreType & "/" & aStintTyreSet.RLTyre.TyreType & "/" & aStintTyreSet.RRTyre.TyreType
        End Sub
 
-       Public Sub ClearSectorList(aCategoryToRemove As Enums.eSectorTypes) Implements Scoreboards.ISectorListDataContainer.ClearSectorList
+       Public Sub ClearSectorList(aCategoryToRemove As Enums.eSectorTypes)
            SectorList.ClearList(aCategoryToRemove)
        End Sub
 
@@ -274,7 +274,7 @@ Public Class CarScoreboardDataContainer
        Implements IIdentifiableDataContainer
        Implements INotifyColumnChanged
        Public Event NotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.NotifyColumnChangedEvent
-       Public Sub RaiseNotifyColumnChangedEvent(aName As String)
+       Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements Scoreboards.INotifyColumnChanged.RaiseNotifyColumnChangedEvent
            RaiseEvent NotifyColumnChangedEvent(aName)
        End Sub
 

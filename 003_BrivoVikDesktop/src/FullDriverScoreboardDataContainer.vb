@@ -28,7 +28,7 @@ Public Class FullDriverScoreboardDataContainer
   ''' <summary>
   ''' CarNumber and CarID both read myCarID, so they always hold the same value.
   ''' </summary>
-  Public Shadows ReadOnly Property CarNumber As String Implements IFilterableItemDriverCategorisation.CarNumber
+  Public Shadows ReadOnly Property CarNumber As String
     Get
       Return MyBase.myCarID
     End Get
@@ -50,7 +50,7 @@ Public Class FullDriverScoreboardDataContainer
   End Property
 
   Private _driverCategorisation As String = ""
-  Public Property DriverCategorisation As String Implements IFilterableItemDriverCategorisation.DriverCategorisation
+  Public Property DriverCategorisation As String
     Get
       Return _driverCategorisation
     End Get
@@ -76,7 +76,7 @@ Public Class FullDriverScoreboardDataContainer
   ''' Category and CategoryID share myCategoryID. A change made here moves both, but the event names
   ''' only "Category".
   ''' </summary>
-  Public Shadows Property Category As String Implements ISectorListDataContainer.Category
+  Public Shadows Property Category As String
     Get
       Return MyBase.myCategoryID
     End Get
@@ -128,7 +128,7 @@ Public Class FullDriverScoreboardDataContainer
   End Property
 
   Public Property SectorList As New SectorList2("SectorList")
-  Public Function GetSectorList() As SectorList2
+  Public Function GetSectorList() As SectorList2 Implements ISectorListDataContainer.GetSectorList
     Return Me.SectorList
   End Function
 
@@ -136,7 +136,7 @@ Public Class FullDriverScoreboardDataContainer
   ''' Shadows hides the base member. A reference typed as BaseUICar gets the base ItemID, not this
   ''' car-plus-driver key.
   ''' </summary>
-  Public Shadows ReadOnly Property ItemID As String Implements ISectorListDataContainer.ItemID, IIdentifiableDataContainer.ItemID, IDegradeBest.ItemID
+  Public Shadows ReadOnly Property ItemID As String Implements IIdentifiableDataContainer.ItemID, IDegradeBest.ItemID
     Get
       ' The car ID is joined with the driver name so that drivers of the same car get distinct
       ' IDs. A Nothing name adds nothing, which leaves just the car ID. Setting DriverName changes
@@ -145,25 +145,25 @@ Public Class FullDriverScoreboardDataContainer
     End Get
   End Property
 
-  Public Shadows ReadOnly Property SecondarySortID As String Implements ISectorListDataContainer.SecondarySortID, IIdentifiableDataContainer.SecondarySortID
+  Public Shadows ReadOnly Property SecondarySortID As String Implements IIdentifiableDataContainer.SecondarySortID
     Get
       Return DriverName
     End Get
   End Property
 
-  Public Shadows ReadOnly Property CategoryID As String Implements ISectorListDataContainer.CategoryID
+  Public Shadows ReadOnly Property CategoryID As String Implements IDegradeBest.CategoryID, IFilterableItem.CategoryID
     Get
       Return MyBase.myCategoryID
     End Get
   End Property
 
-  Public Shadows ReadOnly Property CarID As String Implements ISectorListDataContainer.CarID
+  Public Shadows ReadOnly Property CarID As String Implements IDegradeBest.CarID, IFilterableItem.CarID
     Get
       Return MyBase.myCarID
     End Get
   End Property
 
-  Public Shadows ReadOnly Property IsInCar As Boolean
+  Public Shadows ReadOnly Property IsInCar As Boolean Implements IFilterableItemDriverCategorisation.IsInCar
     Get
       ' The null check must come first because ToLower throws on Nothing. Only "yes" in any letter
       ' case counts as in the car.
@@ -242,7 +242,7 @@ Public Class FullDriverScoreboardDataContainer
   End Sub
 
   Private _driverID As String
-  Public Property DriverID As String Implements IIdentifiableDataContainer.DriverID
+  Public Property DriverID As String Implements IDegradeBest.DriverID
     Get
       Return Me._driverID
     End Get
@@ -272,13 +272,13 @@ Public Class FullDriverScoreboardDataContainer
     End Set
   End Property
 
-  Public Shadows ReadOnly Property IsClassLeader As Boolean Implements IHighlightRow.IsClassLeader
+  Public Shadows ReadOnly Property IsClassLeader As Boolean Implements IFilterableItem.IsClassLeader
     Get
       Return MyBase.IsClassLeader
     End Get
   End Property
 
-  Public ReadOnly Property StintID As Guid Implements IIdentifiableDataContainer.StintID
+  Public ReadOnly Property StintID As Guid Implements IDegradeBest.StintID
     Get
       ' Always Guid.Empty, so every row reports the same stint identifier.
       Return Guid.Empty

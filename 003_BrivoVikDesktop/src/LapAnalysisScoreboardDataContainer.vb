@@ -132,7 +132,7 @@ Public Class LapAnalysisScoreboardDataContainer
         Return SectorList
     End Function
 #Region "IColorDataContainerImplementation"
-    Public Property IsClassLeader As Boolean Implements WinFormsControls.Scoreboards.IHighlightRow.IsClassLeader
+    Public Property IsClassLeader As Boolean Implements WinFormsControls.Filtering.IFilterableItem.IsClassLeader
         Get
             ' Unlike the stint rows, leadership here is stored in the base class rather than
             ' derived from a position.
@@ -160,7 +160,7 @@ Public Class LapAnalysisScoreboardDataContainer
     ''' <summary>
     ''' The driver ID is the display name set through DriverName.
     ''' </summary>
-    Public ReadOnly Property DriverID As String Implements Scoreboards.ILapInfoEntry.DriverID
+    Public ReadOnly Property DriverID As String Implements Scoreboards.IDegradeBest.DriverID
         Get
             Return myDriverName
         End Get
@@ -200,7 +200,7 @@ Public Class LapAnalysisScoreboardDataContainer
     End Sub
 #End Region
     Public Event NotifyColumnChangedEvent(ByVal aName As String) Implements BrivoVik.WinFormsControls.Scoreboards.INotifyColumnChanged.NotifyColumnChangedEvent
-    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String)
+    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String) Implements BrivoVik.WinFormsControls.Scoreboards.INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
 

@@ -637,13 +637,13 @@ Public Class LapsScoreboardControl
     Public Sub HandleLapNumericTagUIUpdateMessage(anUpdateMessage As LapNumericTagUIUpdateMessage)
         ' Only the two energy tags are handled. Rows are matched by LapID, so a row whose
         ' LapID isn't set yet is skipped.
-        If anUpdateMessage.TagTypeID = Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.ID OrElse anUpdateMessage.TagTypeID = Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.ID Then
+        If anUpdateMessage.TagTypeID = BrivoVik.Core.Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.ID OrElse anUpdateMessage.TagTypeID = BrivoVik.Core.Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.ID Then
             Dim lapID = anUpdateMessage.LapID
             Dim aRow As CarScoreboardDataContainer = Me.myList.OriginalList.FirstOrDefault(Function(x) x.LapID = lapID)
             If aRow IsNot Nothing Then
-                If anUpdateMessage.TagTypeID = Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.ID Then
+                If anUpdateMessage.TagTypeID = BrivoVik.Core.Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.ID Then
                     MyBase.UpdateTimeDataTypeValue(aRow.EnergyRemaining, aRow, "EnergyRemaining", anUpdateMessage.TagValue)
-                ElseIf anUpdateMessage.TagTypeID = Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.ID Then
+                ElseIf anUpdateMessage.TagTypeID = BrivoVik.Core.Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.ID Then
                     MyBase.UpdateTimeDataTypeValue(aRow.EnergyConsumed, aRow, "EnergyConsumed", anUpdateMessage.TagValue)
                 End If
             End If

@@ -28,7 +28,7 @@ Public Class UIScoreboardDataContainer
     ''' Public so code outside the setters can announce a column as well. RaiseEvent with no
     ''' handlers attached does nothing, so no null check is needed.
     ''' </summary>
-    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String)
+    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String) Implements INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
 
@@ -1186,7 +1186,7 @@ Public Class UIScoreboardDataContainer
     ''' Uses the driver name as the ID, so it changes whenever DriverName changes, and two
     ''' drivers with the same name share it.
     ''' </summary>
-    Public ReadOnly Property DriverID As String
+    Public ReadOnly Property DriverID As String Implements IDegradeBest.DriverID
         Get
             Return DriverName
         End Get
@@ -1210,7 +1210,7 @@ Public Class UIScoreboardDataContainer
     ''' Reads the computed PositionInClass, not PositionInClassFromFeed. A new row starts at 0,
     ''' so it is not class leader until a 1 is set.
     ''' </summary>
-    Public ReadOnly Property IsClassLeader As Boolean Implements ISectorListDataContainer.IsClassLeader
+    Public ReadOnly Property IsClassLeader As Boolean Implements IFilterableItem.IsClassLeader
         Get
             Return PositionInClass = 1
         End Get
@@ -1218,7 +1218,7 @@ Public Class UIScoreboardDataContainer
     ''' <summary>
     ''' Always Guid.Empty, because this row carries no stint identity.
     ''' </summary>
-    Public ReadOnly Property StintID As Guid Implements ISectorListDataContainer.StintID
+    Public ReadOnly Property StintID As Guid Implements IDegradeBest.StintID
         Get
             Return Guid.Empty
         End Get
