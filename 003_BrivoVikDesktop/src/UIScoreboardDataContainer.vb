@@ -315,10 +315,10 @@ Public Class UIScoreboardDataContainer
                                                                                                     .RefDisplayMode = RefDisplayMode.None, _
                                                                                                     .IsCustomZeroValue = True, _
                                                                                                     .IsAllowedSpeed = False})
-    Public Property NumberOfLapsBehind As New TimeDataType("NumberOfLapsBehind", True, , True, , "0", RefDisplayMode.DeltaTime, True)
+    Public Property NumberOfLapsBehind As New TimeDataType("NumberOfLapsBehind", True, False, True, False, "0", RefDisplayMode.DeltaTime, True)
 
-    Public Property Interval As New TimeDataType("Interval", False, True, True, , "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
-    Public Property IntervalToCarBehind As New TimeDataType("IntervalToCarBehind", False, True, True, , "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
+    Public Property Interval As New TimeDataType("Interval", False, True, True, False, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
+    Public Property IntervalToCarBehind As New TimeDataType("IntervalToCarBehind", False, True, True, False, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
     Public Property GapToClassLeader As New TimeDataType("GapToClassLeader", _
                                                                  New TimeDataTypeInitializationContainer With {.IsInteger = False, _
                                                                                                     .IsAllowedMinutes = True, _
@@ -332,10 +332,10 @@ Public Class UIScoreboardDataContainer
     Public Property TrackGapAhead As New TimeDataType("TrackGapAhead", False, True, True, True, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
     Public Property MaxStopTime As New TimeDataType("MaxStopTime", False, True, True, True, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
     Public Property TrackGapBehind As New TimeDataType("TrackGapBehind", False, True, True, True, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
-    Public Property NumberOfLapsBehindClass As New TimeDataType("NumberOfLapsBehindClass", True, , True, , "0", RefDisplayMode.DeltaTime, True)
+    Public Property NumberOfLapsBehindClass As New TimeDataType("NumberOfLapsBehindClass", True, False, True, False, "0", RefDisplayMode.DeltaTime, True)
 
-    Public Property IntervalClass As New TimeDataType("IntervalClass", False, True, True, , "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
-    Public Property IntervalToCarBehindClass As New TimeDataType("IntervalToCarBehindClass", False, True, True, , "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
+    Public Property IntervalClass As New TimeDataType("IntervalClass", False, True, True, False, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
+    Public Property IntervalToCarBehindClass As New TimeDataType("IntervalToCarBehindClass", False, True, True, False, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, True)
     Private _bestLapIn As Integer = 0
     Public Property BestLapIn As Integer
         Get
@@ -491,7 +491,7 @@ Public Class UIScoreboardDataContainer
                                                                                                     .IsCustomZeroValue = False, _
                                                                                                     .IsBestable = False, _
                                                                                                     .IsAllowedSpeed = True})
-    Public Property ProjectedLapTimeGap As New TimeDataType("ProjectedLapTimeGap", False, True, True, , "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, False)
+    Public Property ProjectedLapTimeGap As New TimeDataType("ProjectedLapTimeGap", False, True, True, False, "+0.000;-0.000;0.000", RefDisplayMode.DeltaTime, False)
     Public Property ProjectedLapFinishTime As New TimeDataType("ProjectedLapFinishTime", False, True, True, True, "0.000", RefDisplayMode.None, False, False)
     Public isHoldProjectedLaptimeGap As Boolean = True
     Public isHoldProjectedLaptime As Boolean = True
@@ -582,8 +582,8 @@ Public Class UIScoreboardDataContainer
                                                                                                                    .IsAllowedSpeed = False})
     Public Property HHLastLapMinGap As New TimeDataType("HHLastLapMinGap", New TimeDataTypeInitializationContainer With {.IsDeltaAble = True, _
                                                                                                                            .IsAllowedSpeed = False})
-    Public Property SFLineCrossingOrder As New TimeDataType("SFLineCrossingOrder", True, , , True, "0", RefDisplayMode.DeltaTime, , , True, 10)
-    Public Property SafetyCarCrossingOrder As New TimeDataType("SafetyCarCrossingOrder", True, , , True, "0", RefDisplayMode.DeltaTime, , , , 10)
+    Public Property SFLineCrossingOrder As New TimeDataType("SFLineCrossingOrder", True, False, False, True, "0", RefDisplayMode.DeltaTime, False, False, True, 10)
+    Public Property SafetyCarCrossingOrder As New TimeDataType("SafetyCarCrossingOrder", True, False, False, True, "0", RefDisplayMode.DeltaTime, False, False, False, 10)
 
     Private _safetyCarWaveByAllowed As String = ""
     Public Property SafetyCarWaveByAllowed As String
@@ -709,7 +709,7 @@ Public Class UIScoreboardDataContainer
                                                                                                                    .IsHighlightChange = False, _
                                                                                                                    .IsCustomBackgroundColour = True, _
                                                                                                                    .IsAllowedSpeed = True})
-    Public Property NumberOfPitstops As New TimeDataType("NumberOfPitstops", True, , , True)
+    Public Property NumberOfPitstops As New TimeDataType("NumberOfPitstops", True, False, False, True)
     Private _lastPitLap As Integer = 0
     Public Property LastPitLap As Integer
         Get
@@ -924,7 +924,7 @@ Public Class UIScoreboardDataContainer
     End Property
 
     <DisplayName("Est # Laps Rem")>
-    Public Property EstimatedNumberOfLapsRemaining As New TimeDataType("EstimatedNumberOfLapsRemaining", True, , , True)
+    Public Property EstimatedNumberOfLapsRemaining As New TimeDataType("EstimatedNumberOfLapsRemaining", True, False, False, True)
 
     Private _numberOfAttackModesUsed As Integer = 0
     <DisplayName("AM # Used")>
@@ -974,7 +974,7 @@ Public Class UIScoreboardDataContainer
     ''' The option holds minutes and the start value is in seconds, so 20 minutes gives 1200.
     ''' Like the attack-mode count, it is read once per row at construction.
     ''' </summary>
-    Public Property StintTimeRemainingGTC As New TimeDataType("StintTimeRemainingGTC", True, True, , , UserOptions.GetInstance.FixedStintLengthMinutes * 60)
+    Public Property StintTimeRemainingGTC As New TimeDataType("StintTimeRemainingGTC", True, True, False, False, UserOptions.GetInstance.FixedStintLengthMinutes * 60)
     Private _eLMSGTCNumberOfPitStopsLeft As Integer = 0
     Public Property ELMSGTCNumberOfPitStopsLeft As Integer ''GTC
         Get
