@@ -39,9 +39,9 @@ Public Class AutoReplayExportForm
         btn_StopExport.Enabled = False
     End Sub
 
-    Public Event RequestCloseWorksheet As Worksheet.RequestCloseWorksheetEventHandler Implements IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged As Worksheet.WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
-    Public Event AddNewWorksheet As Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements IWorksheetControlInternal.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
     Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
         Get
             ' Nothing is persisted in the layout, which matches the empty LoadFromXML and
@@ -82,23 +82,23 @@ Public Class AutoReplayExportForm
         ' Nothing to save
     End Sub
 
-    Private Function CloseWorksheet() As Boolean Implements Worksheet.IWorksheetControl.CloseWorksheet
+    Private Function CloseWorksheet() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CloseWorksheet
         ' Closing stops export first and never cancels the close.
         If _isEnabled Then StopExport()
         Return True
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements Worksheet.IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetIcon
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl As Control Implements Worksheet.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get

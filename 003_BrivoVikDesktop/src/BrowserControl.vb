@@ -13,7 +13,7 @@ Imports System.Text.RegularExpressions
 Imports BrivoVik.Desktop.Definitions.Worksheet
 Imports BrivoVik.Core.Definitions.Communication
 
-Public Class BrowserControl : Implements IWorksheetControlInternal, Definitions.Worksheet.IWorksheetControl
+Public Class BrowserControl : Implements IWorksheetControlInternal, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
 
     Public Class FavouriteItem : Implements INotifyPropertyChanged
         Private myName As String

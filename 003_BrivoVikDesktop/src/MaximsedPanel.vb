@@ -19,12 +19,12 @@ Public Class MaximsedPanel
     End Property
 
 
-    Private _ContainedControl As Definitions.Worksheet.IWorksheetControl
-    Public Property ContainedControl() As Definitions.Worksheet.IWorksheetControl
+    Private _ContainedControl As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
+    Public Property ContainedControl() As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
         Get
             Return _ContainedControl
         End Get
-        Set(ByVal value As Definitions.Worksheet.IWorksheetControl)
+        Set(ByVal value As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl)
             _ContainedControl = value
         End Set
     End Property
@@ -33,7 +33,7 @@ Public Class MaximsedPanel
 
 #Region "Methods"
 
-    Public Overloads Sub AddControl(aControl As Definitions.Worksheet.IWorksheetControl, aName As String, anOldContainer As Control)
+    Public Overloads Sub AddControl(aControl As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl, aName As String, anOldContainer As Control)
         ' Adding the view to Panel2 takes it out of its current parent, so the caller passes that
         ' parent in to put it back later.
         SplitContainer1.Panel2.Controls.Add(aControl.WorksheetControl)

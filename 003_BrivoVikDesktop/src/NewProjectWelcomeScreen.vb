@@ -32,9 +32,9 @@ Public Class NewProjectWelcomeScreen
     ''' </summary>
     Private myCurrentState As eWizardState = eWizardState.Championship
 
-    Public Event RequestCloseWorksheet As Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged As Definitions.Worksheet.WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
-    Public Event AddNewWorksheet As Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements IWorksheetControlInternal.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
 
     Public Sub New()
         MyBase.New()

@@ -13,14 +13,14 @@ Imports DevComponents.DotNetBar
 ''' through to mySessionProjectItem, so the panel keeps no copy of its own.
 ''' </summary>
 Public Class SessionProjectItemUI
-    Implements IObjectPlotAppearance, INotifyPropertyChanged, Workbook.IWorksheetControlInternal
+    Implements IObjectPlotAppearance, INotifyPropertyChanged, Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal
 
 
     ''' <summary>
     ''' Hides the value from editing in a property grid; the setter still works from code.
     ''' </summary>
     <[ReadOnly](True)>
-    Public Property WorksheetName As String Implements Workbook.IWorksheetControlInternal.WorksheetName
+    Public Property WorksheetName As String Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetName
         Get
             Return mySessionProjectItem.Name
         End Get
@@ -162,61 +162,61 @@ Public Class SessionProjectItemUI
 
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-    Public Event RequestCloseWorksheet As Worksheet.RequestCloseWorksheetEventHandler Implements Workbook.IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged As Worksheet.WorksheetNameChangedEventHandler Implements Workbook.IWorksheetControlInternal.WorksheetNameChanged
-    Public Event AddNewWorksheet As Worksheet.AddNewWorksheetEventHandler Implements Workbook.IWorksheetControlInternal.AddNewWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.AddNewWorksheet
 
-    Public ReadOnly Property WorksheetIcon() As System.Drawing.Icon Implements Workbook.IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon() As System.Drawing.Icon Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetIcon
         Get
             Return My.Resources.Flag
         End Get
     End Property
 
-    Public ReadOnly Property CanBeSavedInLayout() As Boolean Implements Workbook.IWorksheetControlInternal.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout() As Boolean Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.CanBeSavedInLayout
         Get
             Return False
         End Get
     End Property
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Workbook.IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBar
 
     End Function
 
 
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Workbook.IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.GetWorksheetProjectControl
         ' Hands back the same item the panel edits, so changes made through either are seen by
         ' both.
         Return mySessionProjectItem
     End Function
 
-    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements Workbook.IWorksheetControlInternal.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.SaveToXML
     End Sub
 
-    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements Workbook.IWorksheetControlInternal.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.LoadFromXML
     End Sub
 
-    Public Function CloseWorksheet() As Boolean Implements Workbook.IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.CloseWorksheet
         ' Closing is never refused; edits are already on the item through the bindings and
         ' setters.
         Return True
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Workbook.IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBars
 
     End Function
 
     ''' <summary>
     ''' Starts as True, since the panel is built around an item that already exists.
     ''' </summary>
-    Public Property IsAddedToProject() As Boolean = True Implements Workbook.IWorksheetControlInternal.IsAddedToProject
+    Public Property IsAddedToProject() As Boolean = True Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.IsAddedToProject
 
-    Public ReadOnly Property RenameAllowed() As Boolean Implements Workbook.IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed() As Boolean Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.RenameAllowed
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl() As Control Implements Workbook.IWorksheetControlInternal.WorksheetControl
+    Public ReadOnly Property WorksheetControl() As Control Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetControl
         Get
             Return Me
         End Get
@@ -228,7 +228,7 @@ Public Class SessionProjectItemUI
     ''' </summary>
     Private myControlID As Guid = Guid.NewGuid()
 
-    Public ReadOnly Property ControlID() As Guid Implements Workbook.IWorksheetControlInternal.ControlID
+    Public ReadOnly Property ControlID() As Guid Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.ControlID
         Get
 
             Return myControlID
