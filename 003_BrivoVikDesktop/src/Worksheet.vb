@@ -8,13 +8,13 @@ Partial Public Class Worksheet
 
     Private myWorksheetName$ = "Worksheet"
 
-    Private myControl As Definitions.Worksheet.IWorksheetControl
+    Private myControl As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
 
     Private myUserControl As Control
 
 #Region "Properties and Constructor"
 
-    Public ReadOnly Property WorksheetControl As Definitions.Worksheet.IWorksheetControl
+    Public ReadOnly Property WorksheetControl As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl
         Get
             Return myControl
         End Get
@@ -51,7 +51,7 @@ Partial Public Class Worksheet
     ''' aControl and its WorksheetControl must not be Nothing. The Disposed handler clears both
     ''' references so the worksheet does not keep a disposed control.
     ''' </summary>
-    Public Sub AddControl(aControl As Definitions.Worksheet.IWorksheetControl)
+    Public Sub AddControl(aControl As Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl)
         myControl = aControl
         myUserControl = aControl.WorksheetControl
         myUserControl.Parent = Me
