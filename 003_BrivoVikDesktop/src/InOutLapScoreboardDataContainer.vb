@@ -16,7 +16,7 @@ Public Class InOutLapScoreboardDataContainer
     ''' The text passed is the property name, so handlers can match it to a column. Renaming a
     ''' property without changing its string leaves that column unrefreshed.
     ''' </summary>
-    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String)
+    Public Sub RaiseNotifyColumnChangedEvent(ByVal aName As String) Implements BrivoVik.WinFormsControls.Scoreboards.INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
 
@@ -293,7 +293,7 @@ Public Class InOutLapScoreboardDataContainer
         End Get
     End Property
 
-    Public ReadOnly Property IsClassLeader As Boolean Implements Scoreboards.IHighlightRow.IsClassLeader
+    Public ReadOnly Property IsClassLeader As Boolean Implements BrivoVik.WinFormsControls.Filtering.IFilterableItem.IsClassLeader
         Get
             Return PositionInClass = 1
         End Get

@@ -13,7 +13,7 @@ Public Class PitStopScoreboardDataContainer
     Public Sub RaisePropertyChangedEvent(ByVal name As String)
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(name))
     End Sub
-    Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements IIdentifiableDataContainer.RaiseNotifyColumnChangedEvent
+    Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
 
@@ -257,6 +257,6 @@ Public Class PitStopScoreboardDataContainer
         End Get
     End Property
 
-    Public Event NotifyColumnChangedEvent(aName As String) Implements IIdentifiableDataContainer.NotifyColumnChangedEvent, INotifyColumnChanged.NotifyColumnChangedEvent
+    Public Event NotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.NotifyColumnChangedEvent
     Public Event PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 End Class

@@ -111,7 +111,7 @@ Public Class Push2PassScoreboardControl
                         ' kept and only the colour changes.
                         If aMessage.CategoryString <> "%^&*&^%" Then
 
-                            aContainer.CategoryID = aMessage.CategoryString
+                            aContainer.Category = aMessage.CategoryString
                         End If
                         Exit For
                     End If

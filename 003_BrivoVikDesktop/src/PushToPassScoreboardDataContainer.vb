@@ -119,7 +119,7 @@ Public Class PushToPassScoreboardDataContainer
 
 
     Private _SectorList As New WinFormsControls.Scoreboards.SectorList2("SectorList")
-    Public Property SectorList As SectorList2 Implements ISectorListDataContainer.SectorList
+    Public Property SectorList As SectorList2
         Get
             Return Me._SectorList
         End Get
@@ -162,8 +162,8 @@ Public Class PushToPassScoreboardDataContainer
         End Set
     End Property
 
-    Public Event NotifyColumnChangedEvent(aName As String) Implements IIdentifiableDataContainer.NotifyColumnChangedEvent, INotifyColumnChanged.NotifyColumnChangedEvent
-    Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements IIdentifiableDataContainer.RaiseNotifyColumnChangedEvent
+    Public Event NotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.NotifyColumnChangedEvent
+    Public Sub RaiseNotifyColumnChangedEvent(aName As String) Implements INotifyColumnChanged.RaiseNotifyColumnChangedEvent
         RaiseEvent NotifyColumnChangedEvent(aName)
     End Sub
 

@@ -210,7 +210,7 @@ Public Class WECQualiScoreboardControl
                         element.CarColor = aMessage.CarColor
                         ' A message carrying this literal leaves the current category as it is.
                         If aMessage.CategoryString <> "%^&*&^%" Then
-                            element.CategoryID = aMessage.CategoryString
+                            element.Category = aMessage.CategoryString
                         End If
                         Exit Sub
                     End If

@@ -24,7 +24,7 @@ Public Class WECQualiScoreboardDataContainer
 
     Private myDictionaryOfDriverShortNames As Dictionary(Of String, String)
 
-    Public ReadOnly Property CarID As String Implements ISectorListDataContainer.CarID
+    Public ReadOnly Property CarID As String Implements IFilterableItem.CarID
         Get
             Return Me.myCarID
         End Get
@@ -43,7 +43,7 @@ Public Class WECQualiScoreboardDataContainer
         End Get
     End Property
 
-    Public ReadOnly Property CategoryID As String
+    Public ReadOnly Property CategoryID As String Implements IFilterableItem.CategoryID
         Get
             Return Me.myCategoryID
         End Get
@@ -62,7 +62,7 @@ Public Class WECQualiScoreboardDataContainer
         End Set
     End Property
 
-    Public ReadOnly Property IsClassLeader As Boolean
+    Public ReadOnly Property IsClassLeader As Boolean Implements IFilterableItem.IsClassLeader
         Get
             ' PositionInClass starts at 0, so no row counts as class leader until a position
             ' is assigned.
@@ -75,11 +75,11 @@ Public Class WECQualiScoreboardDataContainer
         Return Nothing
     End Function
 
-    Public Property Position As New TimeDataType("Position", True, False, False, False, "", RefDisplayMode.None, False, False, False, 1, True) Implements ISectorListDataContainer.Position
+    Public Property Position As New TimeDataType("Position", True, False, False, False, "", RefDisplayMode.None, False, False, False, 1, True)
 
     Private _positionInClass As Integer = Nothing
 
-    Public Property PositionInClass As Integer Implements ISectorListDataContainer.PositionInClass
+    Public Property PositionInClass As Integer
         Get
             Return _positionInClass
         End Get
@@ -95,7 +95,7 @@ Public Class WECQualiScoreboardDataContainer
     ''' CarNumber writes the same field that CarID and ItemID read, so renumbering also changes
     ''' the row's identity.
     ''' </summary>
-    Public Property CarNumber As String Implements ISectorListDataContainer.CarNumber
+    Public Property CarNumber As String
         Get
             Return Me.myCarID
         End Get
@@ -110,7 +110,7 @@ Public Class WECQualiScoreboardDataContainer
     ''' <summary>
     ''' Category writes the same field that CategoryID reads.
     ''' </summary>
-    Public Property Category As String Implements ISectorListDataContainer.Category
+    Public Property Category As String
         Get
             Return Me.myCategoryID
         End Get
