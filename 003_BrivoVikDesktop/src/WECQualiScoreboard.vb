@@ -44,7 +44,7 @@ Public Class WECQualiScoreboard
         Me.Name = "2 Driver Average Qualifying Scoreboard"
 
         myScoreboardControl = New WECQualiScoreboardControl
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Me.Name)
+        myCsvExportController = New CsvExportController(AddressOf DirectCast(myScoreboardControl.ScoreboardDGV, WECQualiScoreboardDGV).ExportScoreboardToCsv, AddressOf DirectCast(myScoreboardControl.ScoreboardDGV, WECQualiScoreboardDGV).ExportScoreboardToExcel, Function() Me.Name)
         Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
         ' The binding is two-way and pushes FocusCar on every keystroke rather than on validation,
         ' so the board re-ranks against each partial entry as it is typed. Formatting is off, so
@@ -52,7 +52,7 @@ Public Class WECQualiScoreboard
         tb_ReferenceCar.DataBindings.Add(New Binding("Text", myScoreboardControl, "FocusCar", False, DataSourceUpdateMode.OnPropertyChanged))
     End Sub
 
-    Public ReadOnly Property ControlID As System.Guid Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As System.Guid Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID, IWorksheetControlInternal.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -152,7 +152,7 @@ Public Class WECQualiScoreboard
         Me.myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 
-    Public Shadows Property Name As String Implements IWorksheetControlInternal.Name
+    Public Shadows Property Name As String Implements IFilterableControl.Name, IWorksheetControlInternal.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -188,7 +188,7 @@ Public Class WECQualiScoreboard
     ''' <summary>
     ''' Closing always succeeds, after the scoreboard control is disconnected.
     ''' </summary>
-    Function CloseWorksheet() As Boolean Implements Definitions.Worksheet.IWorksheetControl.CloseWorksheet
+    Function CloseWorksheet() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CloseWorksheet
         ''When closing the control, disconnect from all managers to avoid new events
         ''being sent to the control when already disposed
         Me.myScoreboardControl.CloseControl()
@@ -200,27 +200,27 @@ Public Class WECQualiScoreboard
     ''' With no Return statement this always yields Nothing; the toolbar is supplied by GetRibbonBar
     ''' instead.
     ''' </summary>
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
 
     End Function
 
 #End Region
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements Definitions.Worksheet.IWorksheetControl.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.UseBulkInitialization
         Get
             Return False
         End Get
     End Property
 
-    Public Property ReinitializationFlag As Boolean = False Implements Definitions.Worksheet.IWorksheetControl.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ReinitializationFlag
 
-    Public Event RequestCloseWorksheet As Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
 
-    Public Event WorksheetNameChanged As Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
 
-    Public Event AddNewWorksheet As Definitions.Worksheet.AddNewWorksheetEventHandler Implements Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
 
-    Public ReadOnly Property WorksheetControl As Control Implements Definitions.Worksheet.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get
