@@ -29,27 +29,27 @@ Public Class BlankWorksheetControl
         PictureBox1.Refresh()
     End Sub
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements Definitions.Worksheet.IWorksheetControl.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CanBeSavedInLayout
         Get
             Return False
         End Get
     End Property
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Definitions.Worksheet.IWorksheetControl.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBar
         Return Nothing
     End Function
 
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl
         Return Nothing
     End Function
 
-    Public Property IsAddedToProject As Boolean = False Implements Definitions.Worksheet.IWorksheetControl.IsAddedToProject
+    Public Property IsAddedToProject As Boolean = False Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.IsAddedToProject
 
-    Public Sub LoadFromXML(ByVal parentXMLElement As System.Xml.XmlElement) Implements Definitions.Worksheet.IWorksheetControl.LoadFromXML
+    Public Sub LoadFromXML(ByVal parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.LoadFromXML
 
     End Sub
 
-    Public Property WorksheetName As String Implements Definitions.Worksheet.IWorksheetControl.WorksheetName
+    Public Property WorksheetName As String Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetName
         Get
             ' The worksheet name is the control's own Name, so setting one changes the other.
             Return Me.Name
@@ -61,7 +61,7 @@ Public Class BlankWorksheetControl
 
 
 
-    Public Sub SaveToXML(ByVal parentXMLElement As System.Xml.XmlElement) Implements Definitions.Worksheet.IWorksheetControl.SaveToXML
+    Public Sub SaveToXML(ByVal parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.SaveToXML
 
     End Sub
 
@@ -70,33 +70,33 @@ Public Class BlankWorksheetControl
     End Sub
 
 
-    Public Function CloseWorksheet() As Boolean Implements Definitions.Worksheet.IWorksheetControl.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CloseWorksheet
         Return True
     End Function
 
-    Public Event RequestCloseWorksheet(ByVal ResultSaved As Boolean) Implements Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
 
-    Public Event WorksheetNameChanged(ByVal From As String, ByVal [To] As String) Implements Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
 
-    Public Event AddNewWorksheet(ByVal sender As Object, ByVal e As System.EventArgs) Implements Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Global.BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements Definitions.Worksheet.IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RenameAllowed
         Get
             Return False
         End Get
     End Property
 
-    Public Overridable ReadOnly Property WorksheetIcon As Icon Implements Definitions.Worksheet.IWorksheetControl.WorksheetIcon
+    Public Overridable ReadOnly Property WorksheetIcon As Icon Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetIcon
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl As Control Implements Definitions.Worksheet.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get

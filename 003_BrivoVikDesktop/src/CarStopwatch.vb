@@ -209,8 +209,8 @@ Public Class CarStopwatch
         Return Nothing
     End Function
 
-    Public Event RequestCloseWorksheet(sender As Object, obj As IWorksheetControl) Implements IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(sender As Object, newName As String) Implements IWorksheetControl.WorksheetNameChanged
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
 
     Public Property WorksheetName As String Implements IWorksheetControl.WorksheetName
         Get
@@ -225,7 +225,7 @@ Public Class CarStopwatch
         End Set
     End Property
 
-    Public Event AddNewWorksheet(sender As Object, obj As IWorksheetControl) Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
         Return Nothing
@@ -303,7 +303,7 @@ Public Class CarStopwatch
 #End Region
 
 #Region "IUIUpdateControl"
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myID
         End Get
@@ -508,10 +508,10 @@ Public Class CarStopwatch
     End Property
 
 #Region "Method Placeholders"
-    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IWorksheetControl.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControl.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 

@@ -258,7 +258,7 @@ Public Class TimeOfDayClock
 
 
 #Region "IWorksheetControl"
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar()
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControl.GetRibbonBar
         Return {RibbonBar2}
     End Function
     Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
@@ -295,7 +295,7 @@ Public Class TimeOfDayClock
     ''' </summary>
     Private myID As Guid = Guid.NewGuid
 
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myID
         End Get
@@ -321,13 +321,25 @@ Public Class TimeOfDayClock
         End Get
     End Property
 
+    ''' <summary>
+    ''' The update framework's paint pulse: the time of day (UTC now plus the offset, taken from the
+    ''' feed while ClockOffsetFromFeed is set) goes to the label, the track status to the colours.
+    ''' </summary>
+    Public Sub PaintControl(aSessionUIUpdateMessage As Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements IUIUpdateControl.PaintControl
+        If ClockOffsetFromFeed AndAlso aSessionUIUpdateMessage.UTCOffset <> Double.MaxValue Then
+            TimeOfDayOffsetHours = aSessionUIUpdateMessage.UTCOffset
+        End If
+        UpdateSessionLabel(DateTime.UtcNow.AddHours(TimeOfDayOffsetHours).TimeOfDay.TotalSeconds)
+        UpdateSessionStatus(aSessionUIUpdateMessage.TrackStatus, aFlashFlag, aSessionUIUpdateMessage.SecondsSinceLastStatusChange < 10)
+    End Sub
+
     Public Function GetInitializationMessages(aTargetControlID As Guid) As List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.GetInitializationMessages
 
     End Function
     Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
         Return True
     End Function
-    Public Function GetRibbonBars() As MibeRio() Implements IUIUpdateControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
 
     End Function
     Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
@@ -335,14 +347,14 @@ Public Class TimeOfDayClock
             Return True
         End Get
     End Property
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControlInternal.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return False
         End Get
     End Property
 
     Private myReinitializationFlag As Boolean = False
-    Public Property ReinitializationFlag As Boolean Implements IUIUpdateControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean Implements IUIUpdateControl.ReinitializationFlag
         Get
             Return myReinitializationFlag
         End Get
@@ -401,7 +413,7 @@ Public Class TimeOfDayClock
             Return Me
         End Get
     End Property
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
         Return Nothing
     End Function
     Public Function GetDatabaseMessages() As List(Of Core.Definitions.UIUpdate.Database.IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages

@@ -60,7 +60,7 @@ Public Class WeatherDisplay
   ''' <value>The ID of the runtime controller for the session display</value>
   ''' <returns>The ID</returns>
   ''' <remarks></remarks>
-  Public ReadOnly Property ControlID() As System.Guid Implements Interfaces.IUIUpdateControl.ControlID
+  Public ReadOnly Property ControlID() As System.Guid Implements Interfaces.IUIUpdateControl.ControlID, IWorksheetControl.ControlID
     Get
       Return Me.myID
 
@@ -268,19 +268,19 @@ Public Class WeatherDisplay
   ''' Notifies the handler that the worksheet wants to close
   ''' </summary>
   ''' <param name="aWorksheetName"></param>
-  Public Event RequestCloseWorksheet(ByVal aWorksheetName As String) Implements IWorksheetControl.RequestCloseWorksheet
+  Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
   ''' <summary>
   ''' Notifies the handle that the worksheet name has changed
   ''' </summary>
   ''' <param name="worksheetName"></param>
   ''' <remarks></remarks>
-  Public Event WorksheetNameChanged(ByVal sender As Object, worksheetName As String) Implements IWorksheetControl.WorksheetNameChanged
+  Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
   ''' <summary>
   ''' Notifies the handler that a new worksheet should be added
   ''' </summary>
   ''' <param name="layoutType"></param>
   ''' <remarks></remarks>
-  Public Event AddNewWorksheet(ByVal sender As Object, layoutType As eAddWorksheetDirection, worksheetObjectType As Type) Implements IWorksheetControl.AddNewWorksheet
+  Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
   ''' <summary>
   ''' Get the ribbon bar for the control.
