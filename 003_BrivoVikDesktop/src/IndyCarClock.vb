@@ -425,17 +425,17 @@ Public Class IndyCarClock
         g.FillRectangle(lg, Me.ClientRectangle)
     End Sub
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar
         Return {RibbonBar2}
     End Function
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IUIUpdateControl.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IUIUpdateControl.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.SaveToXML
         Dim xmlDoc As Xml.XmlDocument = parentXMLElement.OwnerDocument
         Dim childElement = xmlDoc.CreateElement("ClockMode")
         ' The enum is written as its number. LoadFromXML reads it back with CInt.
@@ -449,7 +449,7 @@ Public Class IndyCarClock
         parentXMLElement.AppendChild(childElement)
     End Sub
 
-    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IUIUpdateControl.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.LoadFromXML
         ' Unknown elements are ignored, and missing ones leave the current values.
         For i = 0 To parentXMLElement.ChildNodes.Count - 1
             Select Case parentXMLElement.ChildNodes(i).Name
@@ -465,7 +465,7 @@ Public Class IndyCarClock
 
     Private myID As Guid = Guid.NewGuid
 #Region "Implement IUIUpdateControl"
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myID
         End Get
@@ -548,15 +548,15 @@ Public Class IndyCarClock
 
     End Function
 
-    Function CloseWorksheet() As Boolean Implements Worksheet.IWorksheetControl.CloseWorksheet
+    Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
         Return True
     End Function
 
 
-    Public Function GetRibbonBars() As MibeRio() Implements Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
     End Function
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements Worksheet.IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
         Get
             Return True
         End Get
@@ -570,16 +570,16 @@ Public Class IndyCarClock
 
     Public Property ReinitializationFlag As Boolean = False Implements UIUpdate.Interfaces.IUIUpdateControl.ReinitializationFlag
 
-    Event RequestCloseWorksheet(obj As IWorksheetControl) Implements Worksheet.IWorksheetControl.RequestCloseWorksheet
-    Event WorksheetNameChanged(obj As IWorksheetControl, NewName As String) Implements Worksheet.IWorksheetControl.WorksheetNameChanged
-    Event AddNewWorksheet(WorksheetName As String) Implements Worksheet.IWorksheetControl.AddNewWorksheet
-    Public ReadOnly Property WorksheetIcon As Icon Implements Worksheet.IWorksheetControl.WorksheetIcon
+    Event RequestCloseWorksheet(obj As IWorksheetControl) Implements IWorksheetControl.RequestCloseWorksheet
+    Event WorksheetNameChanged(obj As IWorksheetControl, NewName As String) Implements IWorksheetControl.WorksheetNameChanged
+    Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
+    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon
         Get
             Return My.Resources.CountdownClock
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl As Control Implements Worksheet.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get
