@@ -14,7 +14,7 @@ Public Class ConnectionStatusWorksheet
     Implements IWorksheetControlInternal
     Implements IUIUpdateControl
 
-    Private Shared ReadOnly logger As ExtendedLogger = CType(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
+    Private Shared ReadOnly logger As BeldeVel.Core.NETStandard.Logging.ExtendedLogger = CType(NLog.LogManager.GetCurrentClassLogger(GetType(BeldeVel.Core.NETStandard.Logging.ExtendedLogger)), BeldeVel.Core.NETStandard.Logging.ExtendedLogger)
     Private _id As Guid = Guid.NewGuid()
     ''' <summary>
     ''' Reference captured from the last raw skew when Set TOD Datum is clicked; it stays 0.0 until
@@ -162,7 +162,7 @@ Public Class ConnectionStatusWorksheet
         _adjustedSkewLogCount = 0
     End Sub
 
-    ReadOnly Property ControlID As Guid Implements IWorksheetControlInternal.ControlID
+    ReadOnly Property ControlID As Guid Implements IWorksheetControl.ControlID, IUIUpdateControl.ControlID
         Get
             Return _id
         End Get
@@ -180,7 +180,7 @@ Public Class ConnectionStatusWorksheet
         End Set
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements Definitions.Worksheet.IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControl.WorksheetIcon
         Get
             Return Nothing
         End Get
@@ -216,19 +216,19 @@ Public Class ConnectionStatusWorksheet
 
     Property ReinitializationFlag() As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
 
-    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IPersistent.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControl.LoadFromXML
 
     End Sub
 
-    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IPersistent.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControl.SaveToXML
 
     End Sub
 
-    Public Event RequestCloseWorksheet(sender As Object, e As EventArgs) Implements IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(sender As Object, newName As String) Implements IWorksheetControlInternal.WorksheetNameChanged
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
 
 
-    Public Event AddNewWorksheet(sender As Object, plugInName As String, worksheetName As String, worksheetGUID As Guid, initializationString As String) Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
     Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
         Return Nothing
     End Function
@@ -267,6 +267,18 @@ Public Class ConnectionStatusWorksheet
             Dim aSoftwareUpdateMessage As SoftwareStatusUIUpdateMessage = DirectCast(anUpdateMessage, SoftwareStatusUIUpdateMessage)
             ConnectionStatus1.UpdateSoftwareState(aSoftwareUpdateMessage.SoftwareState, aSoftwareUpdateMessage.SoftwareStatus)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The update framework's paint pulse: the seconds since the last car-on-track message and the
+    ''' feed's time-of-day skew less the datum go to the labels; the adjusted skew is logged.
+    ''' </summary>
+    Public Sub PaintControl(aSessionUIUpdateMessage As SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements IUIUpdateControl.PaintControl
+        lbl_LastCarOnTrackMessage.Text = "Last data: " & aSessionUIUpdateMessage.SecondsSinceLastCarOnTrackMessage.ToString("0.0") & " s"
+        _lastRawTodSkew = aSessionUIUpdateMessage.TimeOfDaySkewSeconds
+        Dim lAdjustedSkew As Double = _lastRawTodSkew - _todSkewDatum
+        lbl_TodSkew.Text = "TOD skew: " & lAdjustedSkew.ToString("0.000") & " s"
+        LogAdjustedSkew(lAdjustedSkew)
     End Sub
 
     Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
