@@ -964,6 +964,8 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             get { return filterValue; }
             set
             {
+                // A BindingSource hands null for "no filter" (Mono does so on binding): read as "".
+                value ??= "";
                 if ((filterValue == value))
                 {
                 }
