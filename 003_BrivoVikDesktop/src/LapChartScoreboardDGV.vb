@@ -234,7 +234,7 @@ Public Class LapChartScoreboardDGV
                 ' ================================================
                 ' DRAW CURRENT PIT EVENT TYPE
                 ' ================================================
-                If lci IsNot Nothing AndAlso lci.Pit <> PitEventType.Empty Then
+                If lci IsNot Nothing AndAlso lci.Pit <> PitEventType.None Then
                     Dim cellBounds = e.CellBounds
                     Dim g = e.Graphics
                     Dim oldSmoothingMode = g.SmoothingMode
