@@ -540,6 +540,24 @@ Partial Public Class MainPitStopScoreboardControl
         End If
     End Sub
 
+    ''' <summary>
+    ''' Recomputes the total in-lap and out-lap times from the filled slots, as UpdateTotalPitTime
+    ''' does for the stops.
+    ''' </summary>
+    Private Sub UpdateTotalInOutTime(ByRef item As MainPitStopScoreboardDataContainer)
+        Dim aTotalInTime As Double = 0
+        For Each aLapValue In item.InLapTimes
+            If aLapValue.Value <> Double.MaxValue Then aTotalInTime += aLapValue.Value
+        Next
+        Dim aTotalOutTime As Double = 0
+        For Each aLapValue In item.OutLapTimes
+            If aLapValue.Value <> Double.MaxValue Then aTotalOutTime += aLapValue.Value
+        Next
+
+        UpdateTimeDataTypeValue(item.TotalInLapTime, item, "TotalInLapTime", aTotalInTime)
+        UpdateTimeDataTypeValue(item.TotalOutLapTime, item, "TotalOutLapTime", aTotalOutTime)
+    End Sub
+
     Public Sub HandlePositionUIUpdateMessage(aMessage As Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage)
         For Each ctrl In myList.OriginalList
             If ctrl.CarID = aMessage.ItemID Then

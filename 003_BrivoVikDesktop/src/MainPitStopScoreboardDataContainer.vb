@@ -138,7 +138,7 @@ Public Class MainPitStopScoreboardDataContainer
     End Property
 
     Public Sub New(ByVal aCarID As String, ByVal aColor As Drawing.Color, ByVal aCategory As String)
-        MyBase.New(aCarID, aCarID, aColor, aCategory)
+        MyBase.New(aCarID, aCarID, aColor, aCategory, "")
     End Sub
 
     Public ReadOnly Property CarID As String Implements WinFormsControls.Filtering.IFilterableItem.CarID
