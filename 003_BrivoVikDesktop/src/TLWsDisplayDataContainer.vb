@@ -36,7 +36,7 @@ Public Class TLWsDisplayDataContainer
 
 
     <Browsable(False)>
-    Public Property IsReferenceCar As Boolean Implements IFilterableItem.IsReferenceCar
+    Public Property IsReferenceCar As Boolean
 
     Private myTLWTime As TimeDataType
 
@@ -212,13 +212,13 @@ Public Class TLWsDisplayDataContainer
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CarID As String Implements IFilterableItem.CarID, ILeaderboardCar.CarID
+    Public Shadows ReadOnly Property CarID As String Implements IFilterableItem.CarID
         Get
             Return myCarID
         End Get
     End Property
 
-    Public Shadows ReadOnly Property CategoryID As String Implements ILeaderboardCar.CategoryID
+    Public Shadows ReadOnly Property CategoryID As String Implements IFilterableItem.CategoryID
         Get
             Return myCategoryID
         End Get
@@ -227,7 +227,7 @@ Public Class TLWsDisplayDataContainer
     ''' <summary>
     ''' PositionInClass defaults to 0, so this stays False until the position is set to 1.
     ''' </summary>
-    Public ReadOnly Property IsClassLeader As Boolean Implements ILeaderboardCar.IsClassLeader
+    Public ReadOnly Property IsClassLeader As Boolean Implements IFilterableItem.IsClassLeader
         Get
             Return PositionInClass = 1
         End Get
