@@ -40,7 +40,7 @@ Public Class PushToPassScoreboard : Implements BrivoVik.WinFormsControls.Workboo
     '####################################################################################################
     ' PROPERTIES
     '####################################################################################################
-    Private Property Name As String Implements Definitions.Worksheet.IWorksheetControl.Name
+    Private Property Name As String Implements IFilterableControl.Name, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetName
         Set(value As String)
             If MyBase.Name <> value Then MyBase.Name = value
         End Set
@@ -87,7 +87,7 @@ Public Class PushToPassScoreboard : Implements BrivoVik.WinFormsControls.Workboo
     '################################################################################
     ' IUIUpdateControl Implementation
     '################################################################################
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myControlID
         End Get
@@ -117,7 +117,7 @@ Public Class PushToPassScoreboard : Implements BrivoVik.WinFormsControls.Workboo
     End Property
     Public Event RequestCloseWorksheet(aWorksheetControl As IWorksheetControl) Implements IWorksheetControl.RequestCloseWorksheet
     Public Event WorksheetNameChanged(aWorksheetControl As IWorksheetControl, aNewName As String) Implements IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet(aNewWorksheet As IWorksheetControl) Implements IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public Sub PaintControl(aSessionUIUpdateMessage As SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements IUIUpdateControl.PaintControl
     End Sub
@@ -157,10 +157,10 @@ Public Class PushToPassScoreboard : Implements BrivoVik.WinFormsControls.Workboo
     End Sub
     Private Function IWorksheetControl_CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
     End Function
-    Public Function GetRibbonBars() As MibeRio() Implements Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl
         Return Nothing
     End Function
 
