@@ -2,7 +2,8 @@ Imports System.ComponentModel.DataAnnotations
 Imports BeldeVel.Core.NETStandard.Extensions
 
 Public Class PitLightStatusWorksheet
-    Implements WinFormsControls.Workbook.IWorksheetControlInternal
+    Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal
+    Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl
 
 #Region "Fields"
 
@@ -83,7 +84,7 @@ Public Class PitLightStatusWorksheet
 
 #Region "IWorksheetControl Implementation"
 
-    Public Property WorksheetName As String Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetName
+    Public Property WorksheetName As String Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetName
         Get
             Return Me.Name
         End Get
@@ -94,19 +95,19 @@ Public Class PitLightStatusWorksheet
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Property IsAddedToProject As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.IsAddedToProject
         Get
             ' Always False; the setter ignores any value.
             Return False
@@ -116,79 +117,79 @@ Public Class PitLightStatusWorksheet
         End Set
     End Property
 
-    Public ReadOnly Property ControlID As Guid Implements WinFormsControls.Workbook.IWorksheetControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.ControlID, Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID
         Get
             Return _id
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetIcon
         Get
             Return Nothing
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl As System.Windows.Forms.Control Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As System.Windows.Forms.Control Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get
     End Property
 
-    Public ReadOnly Property RunsInUIThread As Boolean Implements WinFormsControls.Workbook.IWorksheetControlInternal.RunsInUIThread
+    Public ReadOnly Property RunsInUIThread As Boolean Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.RunsInUIThread
         Get
             Return True
         End Get
     End Property
 
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements WinFormsControls.Workbook.IWorksheetControlInternal.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.UseBulkInitialization
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property RequiresPaint As Boolean Implements WinFormsControls.Workbook.IWorksheetControlInternal.RequiresPaint
+    Public ReadOnly Property RequiresPaint As Boolean Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.RequiresPaint
         Get
             Return False
         End Get
     End Property
 
 
-    Public Property ReinitializationFlag As Boolean = False Implements WinFormsControls.Workbook.IWorksheetControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ReinitializationFlag
 
 #Region "Events"
 
-    Public Event RequestCloseWorksheet(ByVal sender As Object) Implements WinFormsControls.Workbook.IWorksheetControl.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(ByVal sender As Object, ByVal newName As String) Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet(ByVal WorksheetToAdd As WinFormsControls.Workbook.IWorksheetControl) Implements WinFormsControls.Workbook.IWorksheetControl.AddNewWorksheet
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
 
 #End Region
 
-    Public Function BroadcastUIUpdateMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements WinFormsControls.Workbook.IWorksheetControl.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.BroadcastUIUpdateMessages
         'Do nothing
         Return Nothing
     End Function
 
-    Public Function CloseWorksheet() As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CloseWorksheet
         'Do no validation. This worsheet can be closed at any point in time.
         Return True
     End Function
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements WinFormsControls.Workbook.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 
-    Public Function GetDatabaseMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Database.IUIDbMessage) Implements WinFormsControls.Workbook.IWorksheetControl.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Database.IUIDbMessage) Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.GetDatabaseMessages
         'This control does not send messages to the Database Manager.
         Return Nothing
     End Function
 
-    Public Function GetDatabaseRequests() As Core.Definitions.UIUpdate.Implementations.DatabaseRequest() Implements WinFormsControls.Workbook.IWorksheetControl.GetDatabaseRequests
+    Public Function GetDatabaseRequests() As Core.Definitions.UIUpdate.Implementations.DatabaseRequest() Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.GetDatabaseRequests
         'This control does not request messages.
         Return Nothing
     End Function
 
-    Public Function GetInitializationMessages(aTargetControlID As Guid) As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements WinFormsControls.Workbook.IWorksheetControl.GetInitializationMessages
+    Public Function GetInitializationMessages(aTargetControlID As Guid) As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.GetInitializationMessages
         'No initialization here. This control presents live data only.
         Return Nothing
     End Function
@@ -197,15 +198,15 @@ Public Class PitLightStatusWorksheet
     ''' RibbonBar2 is never added to Controls, so this is the only way the mode combo reaches the
     ''' user.
     ''' </summary>
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements WinFormsControls.Workbook.IWorksheetControl.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBar
         Return {Me.RibbonBar2}
     End Function
 
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements WinFormsControls.Workbook.IWorksheetControl.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl
         Return Nothing
     End Function
 
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements WinFormsControls.Workbook.IWorksheetControl.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.LoadFromXML
         ' A missing PitLightMode element leaves the mode at its current value, PitEntry for a new
         ' worksheet.
         For i As Integer = 0 To parentXMLElement.ChildNodes.Count - 1
@@ -221,12 +222,12 @@ Public Class PitLightStatusWorksheet
         Next
 
     End Sub
-    Public Sub PaintControl(aSessionUIUpdateMessage As Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements WinFormsControls.Workbook.IWorksheetControlInternal.PaintControl
+    Public Sub PaintControl(aSessionUIUpdateMessage As Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.PaintControl
         ' Uses the same two light states as ReceiveUIUpdateMessage, so both paths show the same
         ' result.
         Me.PitLightStatus1.UpdatePitLightState(aSessionUIUpdateMessage.PitEntryLightStatus, aSessionUIUpdateMessage.PitExitLightStatus)
     End Sub
-    Public Sub ReceiveUIUpdateMessage(anUpdateMessage As Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements WinFormsControls.Workbook.IWorksheetControl.ReceiveUIUpdateMessage
+    Public Sub ReceiveUIUpdateMessage(anUpdateMessage As Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements Global.BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ReceiveUIUpdateMessage
         'Update the status!
         If TypeOf anUpdateMessage Is Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage Then
             Dim myMessage = CType(anUpdateMessage, Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage)
@@ -239,7 +240,7 @@ Public Class PitLightStatusWorksheet
         End If
     End Sub
 
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements WinFormsControls.Workbook.IWorksheetControl.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.SaveToXML
 
         Dim PitLightNode = parentXMLElement.OwnerDocument.CreateElement("PitLightMode")
         ' The member name is saved, not its number, so renaming an enum member breaks layouts
