@@ -71,7 +71,7 @@ Public Class CarStopwatch
             ' Each ";"-separated entry is the pit-stall time for the sector with the same index.
             ' An empty string still yields one entry. The getter joins the list with ";" again, so
             ' the value round-trips through the layout XML.
-            Dim MyStr = value.Split(";", StringSplitOptions.None)
+            Dim MyStr = value.Split({";"}, StringSplitOptions.None)
             myTimeToPitStallSector.AddRange(MyStr.Select(Function(x) LapTimeStrings.ConvertTimeStringToDouble(x)))
         End Set
     End Property
@@ -461,6 +461,18 @@ Public Class CarStopwatch
             RefreshCarStatusLabel()
             SetBackgroundColor(myCarColor)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The status label shows the car's status in capitals ("RUN" as the designer starts it), and
+    ''' the last stop time while the car is pitted and a stop has been timed.
+    ''' </summary>
+    Private Sub RefreshCarStatusLabel()
+        Dim lText As String = myCarStatus.ToString().ToUpperInvariant()
+        If myCarStatus = eCarStatus.Pitted AndAlso myLastStopTime <> Double.MaxValue Then
+            lText &= " " & LapTimeStrings.GetTimeStringTruncated(myLastStopTime)
+        End If
+        lbl_Status.Text = lText
     End Sub
 
     Public ReadOnly Property RequiresPaint As Boolean Implements IUIUpdateControl.RequiresPaint

@@ -79,4 +79,18 @@ public static class LapTimeStrings
             text += time.Minutes.ToString("00") + ":";
         return sign + text + time.Seconds.ToString("00") + separator + time.Milliseconds.ToString("000");
     }
+
+    /// <summary>
+    /// As GetTimeString without the fraction, which is cut off (truncated, not rounded): m:ss below
+    /// one hour, h:mm:ss from one hour on; a negative time gets a leading minus. For example 83.9
+    /// gives "1:23" and 3725.5 gives "1:02:05".
+    /// </summary>
+    public static string GetTimeStringTruncated(double seconds)
+    {
+        var sign = seconds < 0 ? "-" : "";
+        var time = TimeSpan.FromSeconds(Math.Floor(Math.Abs(seconds)));
+        if (time.TotalHours >= 1.0)
+            return sign + ((int)time.TotalHours).ToString() + ":" + time.ToString(@"mm\:ss");
+        return sign + time.Minutes.ToString() + ":" + time.ToString(@"ss");
+    }
 }
