@@ -4,6 +4,10 @@ Imports ClosedXML.Excel
 Imports Xunit
 Imports Excel = Microsoft.Office.Interop.Excel
 
+' The classes build WinForms controls, whose drawing under Mono (libgdiplus) does not stand several
+' threads at once: they run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The live Excel export: a profile's parameters place a session's live values in the cells they map,
 ''' the shared writer puts them into the open workbook (Excel's stand-in), and the file that the user

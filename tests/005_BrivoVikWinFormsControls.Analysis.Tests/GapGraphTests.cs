@@ -10,6 +10,10 @@ using OxyPlot;
 using OxyPlot.Series;
 using Xunit;
 
+// The classes build WinForms controls, whose drawing under Mono (libgdiplus) does not stand
+// several threads at once: they run one after another.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace BrivoVikWinFormsControls.Analysis.Tests;
 
 // The gap graph control as a worksheet joins it: car and lap messages in, one gap series per
