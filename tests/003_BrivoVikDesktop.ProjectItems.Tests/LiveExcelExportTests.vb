@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports BrivoVik.Desktop
 Imports ClosedXML.Excel
 Imports Xunit
@@ -101,6 +102,50 @@ Public Class LiveExcelExportTests
                 Assert.True(myBook.Worksheet("Live").Cell(2, 2).IsEmpty())
             End Using
         Finally
+            File.Delete(myPath)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProfileWritesARunningSessionsLapValuesIntoTheCellsItMaps()
+        ' The program's start sets up the user options that the profile's editor reads.
+        UserOptions.Initialize(UserOptions.UserOptionsMode.Local)
+        Dim myPath As String = NewWorkbookFile("Live")
+        Dim myProfile As New LiveExcelExportProfile(Nothing)
+        Try
+            myProfile.WorkbookPath = myPath
+            ' Car 7's lap time in column B and its driver in column C, one row per lap from row 2.
+            For Each myMap In {("LapTime", 2), ("Driver", 3)}
+                Dim myParameter As New ExcelExportProfileParameter With {.ItemID = "7", .ParameterName = myMap.Item1, .WorksheetName = "Live", .InitialOffsetRow = 2, .InitialOffsetColumn = myMap.Item2}
+                myParameter.ListOfRules.Add(New ParameterExportRule)
+                myProfile.ListOfExportParameters.Add(myParameter)
+            Next
+
+            ' The user starts the export from the profile's ribbon.
+            Dim myStart As DevComponents.DotNetBar.ButtonItem = myProfile.GetRibbonBar().SelectMany(Function(aBar) aBar.Items.Cast(Of DevComponents.DotNetBar.BaseItem)()).OfType(Of DevComponents.DotNetBar.ButtonItem)().First(Function(anItem) anItem.Name = "btn_StartExport")
+            myStart.PerformClick()
+
+            ' Two laps of car 7 and one of car 8 come in from the running session.
+            myProfile.ReceiveUIUpdateMessage(New LapUIUpdateMessage("7", Guid.Empty, Guid.NewGuid(), Guid.NewGuid(), 1, 83.4567, "Ann", BrivoVik.Core.Definitions.Enums.eTrackStatus.None, 83.4567, False, True, 1, 1, True, 0, False, False, 0, 1, 1))
+            myProfile.ReceiveUIUpdateMessage(New LapUIUpdateMessage("8", Guid.Empty, Guid.NewGuid(), Guid.NewGuid(), 1, 85.0, "Cy", BrivoVik.Core.Definitions.Enums.eTrackStatus.None, 85.0, False, True, 1, 1, True, 0, False, False, 0, 2, 2))
+            myProfile.ReceiveUIUpdateMessage(New LapUIUpdateMessage("7", Guid.Empty, Guid.NewGuid(), Guid.NewGuid(), 2, 84.0121, "Bo", BrivoVik.Core.Definitions.Enums.eTrackStatus.None, 167.4688, False, False, 1, 2, True, 0, False, False, 0, 1, 1))
+
+            Assert.True(WaitFor(Function() CellText(myPath, "Live", 3, 3) = "Bo"))
+            Excel.Workbooks.FindOpen(myPath).Close(True)
+            myProfile.StopLiveExport()
+
+            Using myBook As New XLWorkbook(myPath)
+                Dim mySheet As IXLWorksheet = myBook.Worksheet("Live")
+                Assert.Equal("83.457", mySheet.Cell(2, 2).GetFormattedString())
+                Assert.Equal("Ann", mySheet.Cell(2, 3).GetFormattedString())
+                Assert.Equal("84.012", mySheet.Cell(3, 2).GetFormattedString())
+                Assert.Equal("Bo", mySheet.Cell(3, 3).GetFormattedString())
+                Assert.Equal(4, mySheet.CellsUsed().Count())
+            End Using
+        Finally
+            Dim myOpen As Excel.Workbook = Excel.Workbooks.FindOpen(myPath)
+            If myOpen IsNot Nothing Then myOpen.Close(False)
+            myProfile.Dispose()
             File.Delete(myPath)
         End Try
     End Sub
