@@ -61,7 +61,7 @@ namespace BeldeVel.Core.WinForms.Helpers
             return Color.Transparent;
         }
 
-        public static Color GetTextColor(Color aBackColor)
+        public static Color GetTextColor(this Color aBackColor)
         {
             int thresholdValue = 180;
             // Weighted luma from 0 to 255, rounded. Black text is used when the luma is above 75.

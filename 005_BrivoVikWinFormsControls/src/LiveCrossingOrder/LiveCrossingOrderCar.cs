@@ -205,7 +205,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder {
 				// Border
 				if ( !anIsBlackBackground ) {
 					using ( Pen pen = new Pen( Color.Black, boxsize * 0.05f ) ) {
-						g.DrawRectangle( pen, rect );
+						g.DrawRectangle( pen, rect.X, rect.Y, rect.Width, rect.Height );
 					}
 				}
 
@@ -551,6 +551,16 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder {
 		public void UpdateTimeLossForPitStop( double aTimeLostForFuelOnly, double aTimeLostForFuelAndTyres ) {
 			TimeLossForPitStopFuel = aTimeLostForFuelOnly;
 			TimeLossForPitStopFuelAndTyres = aTimeLostForFuelAndTyres;
+		}
+
+		/// <summary>
+		/// Refuel-compensated form: the fuel-only loss is the drive-through loss plus the refuel
+		/// time; with tyres the tyre and driver change is added, or, where both can be done at
+		/// once, only the longer of refuel and change counts.
+		/// </summary>
+		public void UpdateTimeLossForPitStop( double aTimeLostForDriveThrough, double aRefuelTime, double aTimeForTyreAndDriverChange, bool aCanRefuelAndChangeTyresInParallel ) {
+			double stationaryTime = aCanRefuelAndChangeTyresInParallel ? Math.Max( aRefuelTime, aTimeForTyreAndDriverChange ) : aRefuelTime + aTimeForTyreAndDriverChange;
+			UpdateTimeLossForPitStop( aTimeLostForDriveThrough + aRefuelTime, aTimeLostForDriveThrough + stationaryTime );
 		}
 
 		#endregion

@@ -692,6 +692,27 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
             UpdateCarGapStringCache(ghost, 0, refCar.CarID);
         }
 
+        /// <summary>
+        /// Writes aCar's gap to the reference car aRefCarID into its delta cache anIndex: positive
+        /// for a car behind the reference car, negative for one ahead (e.g. "+3.200"), empty for the
+        /// reference car itself and where no gap is known (none stored, or cleared by a pit entry).
+        /// </summary>
+        private void UpdateCarGapStringCache(LiveCrossingOrderCar aCar, int anIndex, string aRefCarID)
+        {
+            if (anIndex >= aCar.CarDeltasStringDrawerCaches.Count)
+                return;
+
+            var gap = double.MaxValue;
+            if (aCar.GapsToCarsAhead.TryGetValue(aRefCarID, out var gapAhead))
+                gap = gapAhead;
+            else if (aCar.GapsToCarsBehind.TryGetValue(aRefCarID, out var gapBehind))
+                gap = gapBehind;
+
+            var cache = aCar.CarDeltasStringDrawerCaches[anIndex];
+            cache.StringValue = aCar.CarID == aRefCarID || Math.Abs(gap) == double.MaxValue ? "" : gap.ToString("+0.000;-0.000");
+            cache.RecalculationRequired = true;
+        }
+
         private double CalculateCustomGhostTimeDelta(LiveCrossingOrderCar refCar, CustomGhost ghost)
         {
             return TrackGhostsHelpers.GetGhostTime(ghost, refCar.StintLapNumber, _timeLostForDriveThrough, GetFuelTimeForCustomGhost(refCar), refCar.EnergyRefillTime);

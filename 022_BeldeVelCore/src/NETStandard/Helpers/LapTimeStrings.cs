@@ -19,6 +19,21 @@ public static class LapTimeStrings
     }
 
     /// <summary>
+    /// As GetTimeString; without aShowFraction the time is rounded to whole seconds and written
+    /// m:ss below one hour, h:mm:ss from one hour on (e.g. 140.4 gives "2:20").
+    /// </summary>
+    public static string GetTimeString(double seconds, bool aShowFraction)
+    {
+        if (aShowFraction)
+            return GetTimeString(seconds);
+        var sign = seconds < 0 ? "-" : "";
+        var time = TimeSpan.FromSeconds(Math.Round(Math.Abs(seconds)));
+        if (time.TotalHours >= 1.0)
+            return sign + ((int)time.TotalHours).ToString() + ":" + time.ToString(@"mm\:ss");
+        return sign + time.Minutes.ToString() + ":" + time.ToString(@"ss");
+    }
+
+    /// <summary>
     /// Reads a time written as ss.fff, m:ss.fff or h:mm:ss.fff (the form GetTimeString writes) as
     /// seconds; a leading minus makes it negative. Text that does not read as a time gives -1.
     /// For example "1:23.456" gives 83.456 and "00:45:00" gives 2700.

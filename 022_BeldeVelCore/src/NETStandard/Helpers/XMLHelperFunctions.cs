@@ -90,7 +90,7 @@ public static class XMLHelperFunctions
     /// <summary>
     /// Appends a child element named <paramref name="name"/>, made by <paramref name="doc"/>, holding <paramref name="value"/> as its text.
     /// </summary>
-    public static XmlElement WriteToXML(XmlDocument doc, string name, string value, XmlElement element)
+    public static XmlElement WriteToXML(this XmlDocument doc, string name, string value, XmlElement element)
     {
         var child = doc.CreateElement(name);
         child.InnerText = value ?? "";

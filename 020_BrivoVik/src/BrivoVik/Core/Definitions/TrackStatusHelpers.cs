@@ -11,7 +11,7 @@ namespace BrivoVik.Core.Definitions
             return aTrackStatus == eTrackStatus.Green || aTrackStatus == eTrackStatus.LocalYellow;
         }
 
-        public static Boolean IsTrackStatusYellow(eTrackStatus aTrackStatus)
+        public static Boolean IsTrackStatusYellow(this eTrackStatus aTrackStatus)
         {
             // Covers every yellow-type status, including virtual safety car and slow zones.
             // Statuses not listed here or in the other two checks return false from all three.
