@@ -80,10 +80,7 @@ namespace DevComponents.AdvTree
 
         public ElementStyle BackgroundStyle { get; }
         public ElementStyle NodeStyle { get; set; }
-        public ElementStyle NodeStyleSelected { get; set; }
-        public ElementStyle CellStyleSelected { get; set; }
         public NodeConnector NodesConnector { get; set; }
-        public NodeConnector SelectionBoxStyle { get; set; }
         public string LicenseKey { get; set; }
         public string PathSeparator { get; set; } = "\\";
         public eView View { get; set; } = eView.Tree;
@@ -92,18 +89,14 @@ namespace DevComponents.AdvTree
         public int ExpandWidth { get; set; } = 12;
         public bool ColumnsVisible { get; set; } = true;
         public bool GridColumnLines { get; set; } = true;
-        public bool GridRowLines { get; set; }
         public bool DragDropEnabled { get; set; } = true;
         public bool DragDropNodeCopyEnabled { get; set; } = true;
         public bool MultiSelect { get; set; }
         public bool CellEdit { get; set; }
         public bool HotTracking { get; set; }
-        public bool HideSelection { get; set; }
-        public bool SelectionBox { get; set; } = true;
         public bool ExpandButtonVisible { get; set; } = true;
         public bool AutoExpandOnClick { get; set; }
         public eScrollBarAppearance ScrollBarAppearance { get; set; }
-        public object ImageList { get; set; }
 
         /// <summary>The selected node; setting it raises BeforeNodeSelect, AfterNodeSelect and SelectionChanged.</summary>
         [Browsable(false), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
@@ -238,8 +231,6 @@ namespace DevComponents.AdvTree
 
         public void RecalcLayout() => InvalidateLayout();
 
-        public void RefreshItems() => InvalidateLayout();
-
         public void ExpandAll()
         {
             foreach (Node n in _nodes) n.ExpandAll();
@@ -248,23 +239,6 @@ namespace DevComponents.AdvTree
         public void CollapseAll()
         {
             foreach (Node n in _nodes) n.CollapseAll();
-        }
-
-        public Node FindNodeByText(string text) => Find(_nodes, n => n.Text == text);
-
-        public Node FindNodeByName(string name) => Find(_nodes, n => n.Name == name);
-
-        public Node FindNodeByDataKey(object key) => Find(_nodes, n => Equals(n.DataKey, key));
-
-        private static Node Find(NodeCollection nodes, Func<Node, bool> match)
-        {
-            foreach (Node n in nodes)
-            {
-                if (match(n)) return n;
-                Node found = Find(n.Nodes, match);
-                if (found != null) return found;
-            }
-            return null;
         }
 
         /// <summary>The node whose row is at the given client point, or Nothing.</summary>

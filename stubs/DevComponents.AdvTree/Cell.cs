@@ -46,8 +46,6 @@ namespace DevComponents.AdvTree
         public bool Editable { get; set; } = true;
         public bool Enabled { get; set; } = true;
         public bool CheckBoxVisible { get; set; }
-        public eCheckBoxStyle CheckBoxStyle { get; set; }
-        public bool CheckBoxThreeState { get; set; }
         public string Tooltip { get; set; }
 
         public ElementStyle StyleNormal { get; set; }
@@ -96,8 +94,6 @@ namespace DevComponents.AdvTree
             c.Editable = Editable;
             c.Enabled = Enabled;
             c.CheckBoxVisible = CheckBoxVisible;
-            c.CheckBoxStyle = CheckBoxStyle;
-            c.CheckBoxThreeState = CheckBoxThreeState;
             c.Tooltip = Tooltip;
             c.StyleNormal = StyleNormal;
             c.StyleSelected = StyleSelected;

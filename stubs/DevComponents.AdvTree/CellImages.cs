@@ -16,10 +16,7 @@ namespace DevComponents.AdvTree
 
         public Image Image { get; set; }
         public Image ImageExpanded { get; set; }
-        public Image ImageMouseOver { get; set; }
-        public Image ImageDisabled { get; set; }
         public int ImageIndex { get; set; } = -1;
-        public string ImageKey { get; set; }
 
         /// <summary>The image to draw for the cell in its node's current state.</summary>
         internal Image Current(bool expanded)

@@ -9,6 +9,5 @@ namespace DevComponents.AdvTree
         public int Absolute { get; set; } = 100;
         public int Relative { get; set; }
         public bool AutoSize { get; set; }
-        public bool AutoSizeMinHeader { get; set; }
     }
 }

@@ -98,14 +98,6 @@ namespace DevComponents.AdvTree
             set { MainCell.CheckBoxVisible = value; Invalidate(); }
         }
 
-        public eCheckBoxStyle CheckBoxStyle
-        {
-            get => MainCell.CheckBoxStyle;
-            set => MainCell.CheckBoxStyle = value;
-        }
-
-        public bool CheckBoxThreeState { get; set; }
-
         public bool Checked
         {
             get => MainCell.Checked;
@@ -122,7 +114,6 @@ namespace DevComponents.AdvTree
         public bool Editable { get; set; } = true;
         public bool Selectable { get; set; } = true;
         public bool DragDropEnabled { get; set; } = true;
-        public bool FullRowBackground { get; set; }
 
         public eNodeExpandVisibility ExpandVisibility { get; set; } = eNodeExpandVisibility.Auto;
 
@@ -166,10 +157,6 @@ namespace DevComponents.AdvTree
         public bool HasChildNodes => _nodes.Count > 0;
 
         public bool IsSelected => TreeControl != null && TreeControl.SelectedNode == this;
-
-        public Node NextNode => OwnerCollection != null && Index + 1 < OwnerCollection.Count ? OwnerCollection[Index + 1] : null;
-
-        public Node PrevNode => OwnerCollection != null && Index > 0 ? OwnerCollection[Index - 1] : null;
 
         /// <summary>The node's path of texts from the root, joined by the tree's PathSeparator.</summary>
         public string FullPath
@@ -279,7 +266,6 @@ namespace DevComponents.AdvTree
             copy.Selectable = Selectable;
             copy.DragDropEnabled = DragDropEnabled;
             copy.ExpandVisibility = ExpandVisibility;
-            copy.CheckBoxThreeState = CheckBoxThreeState;
             copy._visible = _visible;
             copy._expanded = _expanded;
             return copy;

@@ -9,7 +9,6 @@ namespace DevComponents.DotNetBar.SuperGrid
     public class FilterExprColors
     {
         public Color SysFunction { get; set; } = Color.Empty;
-        public Color UserFunction { get; set; } = Color.Empty;
         public Color Operator { get; set; } = Color.Empty;
     }
 }

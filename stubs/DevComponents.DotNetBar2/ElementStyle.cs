@@ -52,7 +52,6 @@ namespace DevComponents.DotNetBar
         public eColorSchemePart BorderColorSchemePart { get; set; }
         public eColorSchemePart BorderColor2SchemePart { get; set; }
         public eColorSchemePart BorderTopColorSchemePart { get; set; }
-        public eColorSchemePart BorderBottomColorSchemePart { get; set; }
         public eColorSchemePart BorderLeftColorSchemePart { get; set; }
         public eColorSchemePart BorderRightColorSchemePart { get; set; }
 
@@ -63,12 +62,6 @@ namespace DevComponents.DotNetBar
 
         public int PaddingLeft { get; set; }
         public int PaddingRight { get; set; }
-        public int PaddingTop { get; set; }
-        public int PaddingBottom { get; set; }
-
-        /// <summary>The back colour to paint with: the set colour, else the one of its scheme part.</summary>
-        public Color GetBackColor() =>
-            !_backColor.IsEmpty ? _backColor : ColorScheme.Default.GetColor(BackColorSchemePart);
 
         /// <summary>The text colour to paint with: the set colour, else the one of its scheme part.</summary>
         public Color GetTextColor() =>

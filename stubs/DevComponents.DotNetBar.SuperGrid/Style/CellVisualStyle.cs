@@ -10,6 +10,5 @@ namespace DevComponents.DotNetBar.SuperGrid.Style
         public Color TextColor { get; set; } = Color.Empty;
         public Font Font { get; set; }
         public Alignment Alignment { get; set; } = Alignment.NotSet;
-        public bool AllowWrap { get; set; }
     }
 }
