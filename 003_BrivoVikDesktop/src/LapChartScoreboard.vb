@@ -26,17 +26,19 @@ Public Class LapChartScoreboard
     ''' Generated once per instance, so each open worksheet has its own ID for UI update requests.
     ''' </summary>
     Private myControlID As Guid = Guid.NewGuid()
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
     End Property
 
-    Public Event RequestCloseWorksheet(sender As Object, ByVal aWorksheet As IWorksheet) Implements Definitions.Worksheet.IWorksheet.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(sender As Object, ByVal newName As String) Implements Definitions.Worksheet.IWorksheet.WorksheetNameChanged
-    Public Event AddNewWorksheet(sender As Object, ByVal aWorksheet As Definitions.Worksheet.IWorksheet) Implements Definitions.Worksheet.IWorksheet.AddNewWorksheet
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
     Public Function GetDatabaseRequests() As Core.Definitions.UIUpdate.Implementations.DatabaseRequest() Implements IUIUpdateControl.GetDatabaseRequests
         ' A single Name request with no arguments, tagged with this control's ID.
@@ -93,7 +95,7 @@ Public Class LapChartScoreboard
 
     End Function
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
@@ -203,17 +205,17 @@ Public Class LapChartScoreboard
         End If
     End Sub
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         ' The ribbons come back in this order: save/save-as, CSV export, then the scoreboard
         ' settings.
         Return (New List(Of DevComponents.DotNetBar.RibbonBar) From {mySaveSaveAsController.rbn_1, myCsvExportController.rbn_1, RibbonBar1}).ToArray()
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -221,7 +223,7 @@ Public Class LapChartScoreboard
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.LoadFromXML, IWorksheetControl.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 
@@ -229,7 +231,7 @@ Public Class LapChartScoreboard
     ''' Shadows the control's Name so renames raise WorksheetNameChanged. Assigning the current name
     ''' raises nothing.
     ''' </summary>
-    Public Shadows Property Name As String Implements IProjectObject.Name
+    Public Shadows Property Name As String Implements IProjectObject.Name, IProjectObject.WorksheetName, IWorksheetControl.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -241,17 +243,17 @@ Public Class LapChartScoreboard
         End Set
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IProjectObject.SaveToXML, IWorksheetControl.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControl.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.Resources.ScoreboardIcon
         End Get
@@ -265,13 +267,13 @@ Public Class LapChartScoreboard
     ''' The in memory object's ID.
     ''' Used when a in-memory object is being requested to be opened (only one Open call will ever be made per unique ID)
     ''' </summary>
-    Public Property InMemoryID As Guid Implements IProject.InMemoryID
+    Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
 
     ''' <summary>
     ''' Loads the file content.
     ''' </summary>
     ''' <param name="filePath">The full file path.</param>
-    Public Function Load(filePath As String) As Boolean Implements IProjectFile.Load
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         ' The path is recorded before parsing, so it is kept even when loading the file throws.
         mySaveSaveAsController.SetValues(filePath)
         Dim lXMLDoc As New Xml.XmlDocument
@@ -286,7 +288,7 @@ Public Class LapChartScoreboard
     ''' Saves the file content.
     ''' </summary>
     ''' <param name="filePath">The full file path.</param>
-    Public Sub Save(filePath As String) Implements IProjectFile.Save
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
         mySaveSaveAsController.SetValues(filePath)
         Dim lWriterSettings As New XmlWriterSettings
         lWriterSettings.Indent = True
@@ -304,18 +306,22 @@ Public Class LapChartScoreboard
         End Using
     End Sub
 
-    Public Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet, IWorksheetControl.CloseWorksheet
         ' Tears down the scoreboard control. Closing is never refused, since True is always
         ' returned.
         myScoreboardControl.CloseControl()
         Return True
     End Function
 
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
     Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
 
     End Function
 
-    Public Property UpdatedSinceOpen As Boolean Implements IProject.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             Return True
         End Get
@@ -323,26 +329,26 @@ Public Class LapChartScoreboard
         End Set
     End Property
 
-    Public ReadOnly Property KeepOpen As Boolean Implements Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IWorksheetControlInternal.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return True
         End Get
     End Property
 
-    Public Property ReinitializationFlag As Boolean = False Implements IWorksheetControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
 
     Public ReadOnly Property WorksheetControl As System.Windows.Forms.Control Implements IWorksheetControlInternal.WorksheetControl
         Get
             Return Me
         End Get
     End Property
-    Public Function BroadcastUIUpdateMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements IWorksheetControlInternal.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As System.Collections.Generic.List(Of Core.Definitions.UIUpdate.Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
 
@@ -352,7 +358,7 @@ Public Class LapChartScoreboard
         End Get
     End Property
 
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControlInternal.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 End Class

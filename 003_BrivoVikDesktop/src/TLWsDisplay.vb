@@ -30,8 +30,10 @@ Public Class TLWsDisplay
     Private myCsvExportController As CsvExportController
     Private myControlID As Guid = Guid.NewGuid
     Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
-    Public Property ReinitializationFlag As Boolean = False Implements IWorksheetControl.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
 
     Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
 
@@ -51,7 +53,7 @@ Public Class TLWsDisplay
 
         ' The name is read through a lambda at export time, so a rename after construction is
         ' still used.
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Me.Name)
+        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.DGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.DGV.ExportScoreboardToExcel, Function() Me.Name)
 
         Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
 
@@ -84,7 +86,7 @@ Public Class TLWsDisplay
         Me.myScoreboardControl.ScoreboardAppearanceViewModel.HighlightAllRowsVisible = False
     End Sub
 
-    Public ReadOnly Property ControlID As Guid Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -100,7 +102,7 @@ Public Class TLWsDisplay
         Return myRequests.ToArray
     End Function
 
-    Public Sub PaintControl(ByVal aSessionUIUpdateMessage As BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage, ByVal aFlashFlag As Boolean) Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.PaintControl, IWorksheetControlInternal.Flash
+    Public Sub PaintControl(ByVal aSessionUIUpdateMessage As BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.SessionStatusUIUpdateMessage, ByVal aFlashFlag As Boolean) Implements BrivoVik.Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.PaintControl
         ' UTCOffset equal to Double.MaxValue means the message carries no offset, so the last
         ' offset from the feed is kept.
         If aSessionUIUpdateMessage.UTCOffset <> Double.MaxValue Then
@@ -173,30 +175,30 @@ Public Class TLWsDisplay
         Return Nothing
     End Function
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         ' The bars are save, CSV export, live Excel export and then the settings bar from the
         ' designer.
         Return New List(Of RibbonBar) From {mySaveSaveAsController.rbn_1,
             Me.myCsvExportController.rbn_1,
-            Me.myScoreboardControl.ScoreboardDGV.LiveExcelExportConfiguration.ControllerRibbonBar,
+            Me.myScoreboardControl.DGV.LiveExcelExportConfiguration.ControllerRibbonBar,
             Me.RibbonBar1
             }.ToArray
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
     ''' <summary>
     ''' The setter ignores its value, because the save controller owns the added-to-project state.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IWorksheetControlInternal.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IWorksheetControlInternal.IsAddedToProject, IProjectObject.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -205,11 +207,11 @@ Public Class TLWsDisplay
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.LoadFromXML, IProjectObject.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 
-    Public Shadows Property Name As String Implements IWorksheetControlInternal.Name
+    Public Shadows Property Name As String Implements IFilterableControl.Name, IProjectObject.Name, IProjectObject.WorksheetName, IWorksheetControl.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -222,7 +224,7 @@ Public Class TLWsDisplay
         End Set
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.SaveToXML, IProjectObject.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
@@ -248,7 +250,7 @@ Public Class TLWsDisplay
     End Sub
 
 
-    Public Function Load(filePath As String) As Boolean
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         ' The path is recorded before the file is read, so the controller already holds it even if
         ' loading throws.
         mySaveSaveAsController.SetValues(filePath)
@@ -262,7 +264,7 @@ Public Class TLWsDisplay
         Return True
     End Function
 
-    Public Sub Save(filePath As String)
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
 
         mySaveSaveAsController.SetValues(filePath)
 
@@ -282,7 +284,7 @@ Public Class TLWsDisplay
     End Sub
 
 
-    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
+    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
 
         ' Declining the prompt returns False and leaves the worksheet open. Accepting it stops the
         ' live export before the scoreboard control is closed.
@@ -299,6 +301,10 @@ Public Class TLWsDisplay
         Return True
     End Function
 
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
     Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
@@ -306,7 +312,7 @@ Public Class TLWsDisplay
     ''' <summary>
     ''' This always reports True and ignores any value assigned to it.
     ''' </summary>
-    Public Property UpdatedSinceOpen As Boolean Implements IWorksheetControl.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             Return True
         End Get
@@ -314,7 +320,7 @@ Public Class TLWsDisplay
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
@@ -326,13 +332,13 @@ Public Class TLWsDisplay
         End Get
     End Property
 
-    Public ReadOnly Property KeepOpen As Boolean Implements Definitions.Worksheet.IWorksheetControl.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As Drawing.Icon Implements IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As Drawing.Icon Implements IWorksheetControl.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.ScoreboardIcon
         End Get

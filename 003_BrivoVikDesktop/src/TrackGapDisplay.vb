@@ -27,7 +27,7 @@ Imports BrivoVik.WinFormsControls.Workbook
 ''' </summary>
 Public Class TrackGapDisplay
     Implements IWorksheetControlInternal
-
+    Implements IUIUpdateControl
     Implements INotifyPropertyChanged
     Private Shared logger As ExtendedLogger = DirectCast(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
 
@@ -152,7 +152,7 @@ Public Class TrackGapDisplay
 
     Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
     Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet As Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
     Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
         Return Nothing
@@ -229,14 +229,14 @@ Public Class TrackGapDisplay
         Next
     End Sub
 
-    Public ReadOnly Property ControlID As Guid Implements IProjectObjectControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myID
         End Get
     End Property
 
 
-    Public Function GetDatabaseRequests() As DatabaseRequest() Implements IProjectObjectControl.GetDatabaseRequests
+    Public Function GetDatabaseRequests() As DatabaseRequest() Implements IUIUpdateControl.GetDatabaseRequests
         Return Nothing
     End Function
 
@@ -489,9 +489,9 @@ Public Class TrackGapDisplay
         Dim leaderList = myListOfCars.OriginalList.Where(Function(x) Not x.IsInPits AndAlso Not x.IsStoppedOnTrack AndAlso referenceCar.GapsToCarsAhead.ContainsKey(x.CarID))
         ' The car ahead is the nearest lower CrossingOrder. If there is none, the order wraps to
         ' the highest. With orders 0 to 4 and the reference at 0, the car at 4 is ahead.
-        Dim carAhead = leaderList.Where(Function(x) x.CrossingOrder < referenceCar.CrossingOrder).MaxBy(Function(x) x.CrossingOrder)
+        Dim carAhead = leaderList.Where(Function(x) x.CrossingOrder < referenceCar.CrossingOrder).OrderByDescending(Function(x) x.CrossingOrder).FirstOrDefault()
         If carAhead Is Nothing Then
-            carAhead = leaderList.MaxBy(Function(x) x.CrossingOrder)
+            carAhead = leaderList.OrderByDescending(Function(x) x.CrossingOrder).FirstOrDefault()
         End If
 
 
@@ -499,9 +499,9 @@ Public Class TrackGapDisplay
         ' single candidate, the same car can be both ahead and behind. With none, MaxBy and MinBy
         ' return Nothing and the labels show "-".
         Dim closerList = myListOfCars.OriginalList.Where(Function(x) Not x.IsInPits AndAlso Not x.IsStoppedOnTrack AndAlso referenceCar.GapsToCarsBehind.ContainsKey(x.CarID))
-        Dim carBehind = closerList.Where(Function(x) x.CrossingOrder > referenceCar.CrossingOrder).MinBy(Function(x) x.CrossingOrder)
+        Dim carBehind = closerList.Where(Function(x) x.CrossingOrder > referenceCar.CrossingOrder).OrderBy(Function(x) x.CrossingOrder).FirstOrDefault()
         If carBehind Is Nothing Then
-            carBehind = closerList.MinBy(Function(x) x.CrossingOrder)
+            carBehind = closerList.OrderBy(Function(x) x.CrossingOrder).FirstOrDefault()
         End If
 
         Return (carAhead, carBehind)
@@ -514,7 +514,7 @@ Public Class TrackGapDisplay
         ' pits whose last sector crossing is earlier than that car's SFCrossing2 counts as stopped
         ' on track. Cars in the pits are never marked stopped. An empty list clears the flag for
         ' everyone.
-        Dim maxStartXheck = myListOfCars.MaxBy(Function(x) x.SFCrossing1 + x.SFCrossing2)
+        Dim maxStartXheck = myListOfCars.OrderByDescending(Function(x) x.SFCrossing1 + x.SFCrossing2).FirstOrDefault()
         If maxStartXheck IsNot Nothing Then
             For Each version In myListOfCars
                 If version.IsInPits Then
@@ -536,7 +536,7 @@ Public Class TrackGapDisplay
         ' must filter them out.
         myCombinedList = myListOfCars.OriginalList.Where(Function(x) Not x.IsInPits AndAlso Not x.IsStoppedOnTrack).ToList()
 
-        myCombinedList.Sort(AddressOf myOnTrackOrderManager.CompareCarsForOnTrackOrder)
+        myCombinedList.Sort(myOnTrackOrderManager.CompareCarsForOnTrackOrder)
 
         For i = 0 To myCombinedList.Count - 1
             myCombinedList(i).CrossingOrder = i
@@ -595,7 +595,7 @@ Public Class TrackGapDisplay
     End Property
 
 
-    Public Function GetInitializationMessages(aTargetControlID As Guid) As List(Of IUIUpdateMessage) Implements IWorksheetControl.GetInitializationMessages
+    Public Function GetInitializationMessages(aTargetControlID As Guid) As List(Of IUIUpdateMessage) Implements IUIUpdateControl.GetInitializationMessages
         Return Nothing
     End Function
 
@@ -636,7 +636,7 @@ Public Class TrackGapDisplay
     End Property
 
     Private myReinitializationFlag As Boolean = False
-    Public Property ReinitializationFlag As Boolean
+    Public Property ReinitializationFlag As Boolean Implements IUIUpdateControl.ReinitializationFlag
         Get
             Return myReinitializationFlag
         End Get
@@ -661,12 +661,12 @@ Public Class TrackGapDisplay
         End Get
     End Property
 
-    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IWorksheetControlInternal.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
 
 
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControlInternal.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 End Class

@@ -36,7 +36,7 @@ Public Class YellowflagScoreboardUI
         ' The export controller holds delegates to the grid's own export methods, so the
         ' scoreboard control must be created first. The name function reads MyBase.Name on each
         ' call, so a rename carries into later export names.
-        Me.myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() MyBase.Name)
+        Me.myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.DGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.DGV.ExportScoreboardToExcel, Function() MyBase.Name)
 
         Call Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
 
@@ -52,7 +52,7 @@ Public Class YellowflagScoreboardUI
     ''' </summary>
     Private myControlID As Guid = Guid.NewGuid
 
-    Public ReadOnly Property ControlID As Guid Implements Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements Interfaces.IUIUpdateControl.ControlID, IWorksheetControlInternal.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -128,7 +128,7 @@ Public Class YellowflagScoreboardUI
     Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
         ' The bars are returned in this order: CSV export, live Excel export, then the offset
         ' settings bar.
-        Return New List(Of DevComponents.DotNetBar.RibbonBar) From {myCsvExportController.rbn_1, myScoreboardControl.ScoreboardDGV.LiveExcelExportConfiguration.ControllerRibbonBar, RibbonBar1}.ToArray
+        Return New List(Of DevComponents.DotNetBar.RibbonBar) From {myCsvExportController.rbn_1, myScoreboardControl.DGV.LiveExcelExportConfiguration.ControllerRibbonBar, RibbonBar1}.ToArray
     End Function
 
     Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
