@@ -362,7 +362,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 			{
 				string protocolId;
 
-				using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext())
+				using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
 				{
 					// SingleOrDefault throws on duplicate IDs; the outer catch turns that into
 					// "Telemetry export failed".
@@ -411,12 +411,12 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 				return;
 			}
 
-			using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext())
+			using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
 			{
 				// Ordering by ID keeps the car processing order the same from run to run.
 				var competitorTables = context.CompetitorTables.Where(x => x.SessionID == _activeSessionId.ToString()).OrderBy(x => x.ID);
 
-				var stintCache = new Dictionary<string, Stint>();
+				var stintCache = new Dictionary<string, BrivoVik.DAL.Entities.Stint>();
 
 				foreach (var car in competitorTables)
 				{
@@ -575,7 +575,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 				return;
 			}
 
-			using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext())
+			using (IBrivoVikContext context = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
 			{
 				// This query is deferred and is not materialised here; it is handed to the parser
 				// once for each writer.
@@ -708,7 +708,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 
 		private void button1_Click(object sender, EventArgs e)
 		{
-			using (FolderBrowserDialog folderBrowserDialog = new FolderBrowserDialog { InitialDirectory = BaseExportDirectory })
+			using (FolderBrowserDialog folderBrowserDialog = new FolderBrowserDialog { SelectedPath = BaseExportDirectory })
 			{
 				if (folderBrowserDialog.ShowDialog() == DialogResult.OK)
 				{

@@ -327,5 +327,13 @@ namespace BrivoVik.WinFormsControls.Properties
             get => (double)this["IndycarTelemetryTimezoneOffset"];
             set => this["IndycarTelemetryTimezoneOffset"] = value;
         }
+
+        [UserScopedSetting]
+        [DefaultSettingValue("Auto")]
+        public BrivoVik.WinFormsControls.IndycarTelemetryReader.DataParsing.eTelemetrySource IndycarTelemetrySource
+        {
+            get => (BrivoVik.WinFormsControls.IndycarTelemetryReader.DataParsing.eTelemetrySource)this["IndycarTelemetrySource"];
+            set => this["IndycarTelemetrySource"] = value;
+        }
     }
 }

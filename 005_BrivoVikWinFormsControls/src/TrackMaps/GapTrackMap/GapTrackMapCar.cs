@@ -226,6 +226,94 @@ public class GapTrackMapCar : BaseTrackMapCar
         }
     }
 
+    /// <summary>
+    /// Records the crossing under the sector the car is in. While both the crossing and that
+    /// sector are green, the time from the sector line to the loop goes into the loop's average;
+    /// before the first sector line the value is negative and is ignored.
+    /// </summary>
+    public void HandleLoopUIUpdateMessage(LoopCrossingUIUpdateMessage aMessage)
+    {
+        if (!_sectorLoopsContainer.ContainsKey(myCurrentSector))
+        {
+            _sectorLoopsContainer[myCurrentSector] = new SectorLoopsContainer();
+        }
+
+        var sectorLoops = _sectorLoopsContainer[myCurrentSector];
+        var crossing = sectorLoops.GetCrossingLoop(aMessage.LoopNumber);
+        crossing.LastCrossingTime = aMessage.LoopCrossingTime;
+
+        if (TrackStatusHelpers.IsTrackStatusGreen(aMessage.TrackStatus) &&
+            (sectorLoops.SectorTrackStatus == BrivoVik.Core.Definitions.Enums.eTrackStatus.None || TrackStatusHelpers.IsTrackStatusGreen(sectorLoops.SectorTrackStatus)))
+        {
+            crossing.AddItem(myListOfSectorLineCrossingTimes.Count > 0 ? aMessage.LoopCrossingTime - myTimeOfLastSectorCrossing : -1);
+        }
+    }
+
+    /// <summary>
+    /// Name of the last line this car passes before it has driven aTimeToBeCatched seconds more,
+    /// counted from its last line crossing plus aDeltaTimeOfUpdate, the time since the gap was
+    /// measured. Over one lap from the sector 0 line, sector lines lie at the summed sector
+    /// times, loops at their sector start plus their average, and zones at their reference line
+    /// plus their delta time. Example: sectors of 30 s and 40 s, a loop 10 s into sector 1 and
+    /// the car at the sector 1 line give 40 + 5 + 20 = 65 s for a catch in 20 s measured 5 s ago,
+    /// which lies past the loop (40 s). Empty when no catch is expected.
+    /// </summary>
+    public string LineWhereACarWillBeCatched(double aTimeToBeCatched, List<BrivoVik.Core.ProcessedTrackMapSector> aSectors, BrivoVik.Core.Definitions.Enums.eTrackStatus aTrackStatus, double aDeltaTimeOfUpdate)
+    {
+        if (aTimeToBeCatched == double.MaxValue || aTimeToBeCatched <= 0 || aSectors == null || aSectors.Count == 0)
+        {
+            return string.Empty;
+        }
+
+        var lines = new List<Tuple<double, string>>();
+        double sectorStart = 0;
+        double carPosition = 0;
+        for (int sector = 0; sector < aSectors.Count; sector++)
+        {
+            lines.Add(Tuple.Create(sectorStart, aSectors[sector].GetStartTimeLines()?.FirstOrDefault() ?? aSectors[sector].Name));
+
+            if (sector == myCurrentSector)
+            {
+                carPosition = sectorStart;
+            }
+
+            if (_sectorLoopsContainer.TryGetValue(sector, out var sectorLoops))
+            {
+                double lastCrossingTime = double.MinValue;
+                foreach (var loop in sectorLoops.LoopCrossingsLookUp.Where(x => x.Value.Average != double.MaxValue))
+                {
+                    lines.Add(Tuple.Create(sectorStart + loop.Value.Average, loop.Key));
+
+                    // The car's last crossing in its current sector is where it stands.
+                    if (sector == myCurrentSector && loop.Value.LastCrossingTime != double.MaxValue && loop.Value.LastCrossingTime >= myTimeOfLastSectorCrossing && loop.Value.LastCrossingTime > lastCrossingTime)
+                    {
+                        lastCrossingTime = loop.Value.LastCrossingTime;
+                        carPosition = sectorStart + loop.Value.Average;
+                    }
+                }
+            }
+
+            sectorStart += GetSectorAverageTime(sector, aTrackStatus, aSectors);
+        }
+
+        double lapTime = sectorStart;
+        foreach (var zone in _trackZones)
+        {
+            var referenceLine = lines.FirstOrDefault(x => x.Item2 == zone.ReferenceLine);
+            if (referenceLine != null)
+            {
+                lines.Add(Tuple.Create(referenceLine.Item1 + zone.TimeFromReferenceLine, zone.ZoneName));
+            }
+        }
+
+        // Whole laps drop out, so a catch several laps away still names a line on the lap.
+        double catchPosition = (carPosition + aDeltaTimeOfUpdate + aTimeToBeCatched) % lapTime;
+        return lines.Select(x => Tuple.Create(((x.Item1 % lapTime) + lapTime) % lapTime, x.Item2))
+                    .Where(x => x.Item1 <= catchPosition)
+                    .OrderBy(x => x.Item1)
+                    .LastOrDefault()?.Item2 ?? string.Empty;
+    }
+
     public override void Draw(Graphics aGraphics, Color aColour, Color borderColour, Color categoryColour, bool aIsBlackBackground, bool anIsHighlighted, bool isGhost, double aTrackMapScaleValue, bool highlightLeaders)
     {
     }

@@ -1303,6 +1303,91 @@ namespace BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
             }
         }
 
+        /// <summary>
+        /// Places the pit-stop and custom ghosts behind the reference car, then every car and
+        /// safety car from the latest measured gaps.
+        /// </summary>
+        private void CalculateGapsRefCarOnTrack(GapTrackMapCar refCar, SessionStatusUIUpdateMessage aSessionUIUpdateMessage, float aPixelsPerSecond, float aTrackBegin)
+        {
+            double fuelOnlyTime = myTimeLostForFuelOnly;
+            double fuelAndTyresTime = myTimeLostForFuelAndTyres;
+            if (_refuelCompensatedPitTimesEnabled && _refuelRates != null)
+            {
+                // With refuel rates the stop is the drive-through loss plus the refuel time; tyres
+                // and driver change add to it, or overlap it when both may run in parallel.
+                double refuelTime = GetRefuelRateForCar(refCar.CarID);
+                if (refuelTime != double.MaxValue)
+                {
+                    fuelOnlyTime = _pitLaneDriveThroughTimeLoss + refuelTime;
+                    fuelAndTyresTime = _canRefuelAndChangeTyresInParallel
+                        ? _pitLaneDriveThroughTimeLoss + Math.Max(_timeForTyreAndDriverChange, refuelTime)
+                        : _pitLaneDriveThroughTimeLoss + _timeForTyreAndDriverChange + refuelTime;
+                }
+            }
+
+            myFuelOnlyGhostCar = PlaceGhostBehindReference(myFuelOnlyGhostCar, FUEL_ONLY_STRING, refCar, myTimeLostEnabled ? fuelOnlyTime : -1, aPixelsPerSecond, aTrackBegin);
+            myFuelAndTyresGhostCar = PlaceGhostBehindReference(myFuelAndTyresGhostCar, FUEL_AND_TYRES_STRING, refCar, myTimeLostEnabled ? fuelAndTyresTime : -1, aPixelsPerSecond, aTrackBegin);
+
+            foreach (var ghostModel in _customGhosts.Where(x => x.IsEnabled))
+            {
+                var ghost = _customGapGhosts.FirstOrDefault(x => x.CarID == ghostModel.DisplayName);
+                if (ghost != null)
+                {
+                    double ghostTime = TrackGhostsHelpers.GetGhostTime(ghostModel, GetCarStintLapNumber(refCar.CarID), _pitLaneDriveThroughTimeLoss, GetFuelTimeForCustomGhost(refCar), refCar.EnergyRefillTime);
+                    PlaceGhostBehindReference(ghost, ghost.CarID, refCar, ghostTime, aPixelsPerSecond, aTrackBegin);
+                }
+            }
+
+            CalculateGapsToAllOnTrackCars(refCar, aSessionUIUpdateMessage, aPixelsPerSecond, aTrackBegin, myListOfCars);
+            CalculateGapsToAllOnTrackCars(refCar, aSessionUIUpdateMessage, aPixelsPerSecond, aTrackBegin, _safetyCars);
+        }
+
+        /// <summary>
+        /// A ghost stands aTimeLost seconds behind the reference, moved by Offset like the cars
+        /// behind; GapBehindReference holds that signed position, which DrawGhostCar tests against
+        /// the range. A time of zero or less, or an unset one, gives no ghost.
+        /// </summary>
+        private GapTrackMapCar? PlaceGhostBehindReference(GapTrackMapCar? ghost, string aGhostID, GapTrackMapCar refCar, double aTimeLost, float aPixelsPerSecond, float aTrackBegin)
+        {
+            if (aTimeLost <= 0 || aTimeLost == double.MaxValue)
+            {
+                return null;
+            }
+
+            ghost ??= new GapTrackMapCar(aGhostID, refCar.CarColor, refCar.CategoryID, string.Empty, 0);
+            ghost.GapBehindReference = _offset - aTimeLost;
+            ghost.xBehind[0] = aTrackBegin + (ghost.GapBehindReference - myMinGap) * aPixelsPerSecond;
+            return ghost;
+        }
+
+        /// <summary>
+        /// One tick every TickInterval seconds, at its multiples from MinGap to MaxGap: a
+        /// 20-pixel line across the track with its seconds above it, or left of it when vertical.
+        /// Example: MinGap -20, MaxGap 20 and interval 5 give nine ticks, -20 to 20.
+        /// </summary>
+        private List<TickPointElement> GetTickPoints(Graphics aGraphics, Font aFont, float aTrackConstantCoordinate, float aPixelsPerSecond, int aSecondsToShow, float aTrackBegin)
+        {
+            var toReturn = new List<TickPointElement>();
+            int firstTick = (int)Math.Ceiling((double)myMinGap / myTickInterval) * myTickInterval;
+            for (int seconds = firstTick; seconds <= myMinGap + aSecondsToShow; seconds += myTickInterval)
+            {
+                float position = aTrackBegin + (seconds - myMinGap) * aPixelsPerSecond;
+                string tickString = seconds.ToString();
+                if (IsHorizontal)
+                {
+                    toReturn.Add(new TickPointElement(new PointF(position, aTrackConstantCoordinate - 10), new PointF(position, aTrackConstantCoordinate + 10),
+                        DrawingFunctions.GetRectangleForStringFromBottomCenter(new PointF(position, aTrackConstantCoordinate - 12), aGraphics, tickString, aFont), tickString));
+                }
+                else
+                {
+                    toReturn.Add(new TickPointElement(new PointF(aTrackConstantCoordinate - 10, position), new PointF(aTrackConstantCoordinate + 10, position),
+                        DrawingFunctions.GetRectangleForStringFromRightCenter(new PointF(aTrackConstantCoordinate - 12, position), aGraphics, tickString, aFont), tickString));
+                }
+            }
+
+            return toReturn;
+        }
+
         private void HandleCarUIUpdateMessage(CarUIUpdateMessage aMessage)
         {
             if (aMessage.ItemID == ReferenceCarID)
