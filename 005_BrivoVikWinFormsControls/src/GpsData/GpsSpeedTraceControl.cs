@@ -327,7 +327,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 	    /// </summary>
 	    private void UpdateTheme()
 	    {
-		    _plot.UpdateTheme(_blackBackground ? eRennoFenTheme.DarkBackground : eRennoFenTheme.LightBackground);
+		    _plot.UpdateTheme(_blackBackground ? eRennoFenTheme.Black : eRennoFenTheme.White);
 
 		    _seriesInfoGrid.DefaultVisualStyles.GridPanelStyle.Background = new Background(_blackBackground ? Color.Black : Color.White);
 
@@ -750,6 +750,38 @@ namespace BrivoVik.WinFormsControls.GpsData
 			continuousProgressForm.ShowDialog();
 		}
         
+        /// <summary>
+        /// Reads the stored laps that have GPS points, with their session and car, and groups them
+        /// by session for the lap selection. A failure leaves Results null, which the completed
+        /// handler reports.
+        /// </summary>
+        private void Bg_DoWork(object sender, DoWorkEventArgs e)
+        {
+            var workerObject = (AddLapsFormBgWorkerObject)e.Argument;
+            try
+            {
+                using (var dbContext = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
+                {
+                    var lapIdsWithGps = dbContext.CarTrackGpsPoints.Select(x => x.LapID).Distinct();
+                    var rows = (from lap in dbContext.LapTables
+                                join session in dbContext.SessionTables on lap.SessionID equals session.ID
+                                join car in dbContext.CompetitorTables on lap.CarID equals car.ID
+                                where lapIdsWithGps.Contains(lap.LapID)
+                                select new { session.SessionName, session.UserAppliedSessionName, SessionId = session.ID, session.SessionStartTime, lap.CarID, car.CompetitorNumber, lap.LapID, lap.LapNumber, lap.Laptime })
+                        .ToList()
+                        .Select(x => (SessionName: string.IsNullOrEmpty(x.UserAppliedSessionName) ? x.SessionName : x.UserAppliedSessionName, SessionId: x.SessionId, SessionStartTime: x.SessionStartTime, CarId: x.CarID, CarNumber: x.CompetitorNumber, LapId: x.LapID, LapNumber: x.LapNumber, LapTime: x.Laptime));
+                    workerObject.Results = rows.GroupBy(x => x.SessionId).Select(GroupBySession).ToList();
+                }
+            }
+            catch (Exception ex)
+            {
+                logger.Error(ex, "{6C1D5E0B-2F4A-4C49-9E57-3B8B2D0C7A14}", "Failed to load the sessions and laps for the GPS analysis");
+                workerObject.Results = null;
+            }
+
+            e.Result = workerObject;
+        }
+
         private class AddLapsFormBgWorkerObject
 		{
             public AddLapsFormBgWorkerObject(ContinuousProgressForm aForm, List<GpsQuerySessionsCarsLaps> aResults)
@@ -791,7 +823,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 			var validity = (int)eGpsPointValidity.Corrected;
 			var lapIds = selectedLaps.Select(x => x.LapID).ToList();
 
-			using (var dbContext = BaseDatabaseInterface.GetDBContext())
+			using (var dbContext = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
 			{
 				// Ordering happens before materialising and grouping, so each lap's points stay in
 				// receive order.
@@ -1383,7 +1415,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 			}
 
 			// A lap reached through several selections, such as Live and Best, is plotted once.
-			lapsToPlot = lapsToPlot.DistinctBy(x => x.Lap.LapID.ToString() + x.Car.Id).ToList();
+			lapsToPlot = CoreLibraryExtensions.DistinctBy(lapsToPlot, x => x.Lap.LapID.ToString() + x.Car.Id).ToList();
 
 			foreach (var item in lapsToPlot)
 			{
@@ -1432,7 +1464,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 
 
                 var validity = (int)eGpsPointValidity.Corrected;
-                using (var dbContext = BaseDatabaseInterface.GetDBContext())
+                using (var dbContext = BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local))
                 {
                     // Uses the same filter as ShowAddLapsForm: Corrected flag set or validity -1,
                     // ordered by receive time.
@@ -2638,7 +2670,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 		{
 			var graphSelections = parentXMLElement.OwnerDocument.CreateElement("GraphSelections");
 			parentXMLElement.AppendChild(graphSelections);
-			XMLHelperFunctions.SaveISaveableList<GpsSpeedGraphDataSelection>(_graphDataSelections, graphSelections, "GraphSelection");
+			XMLHelperFunctions.SaveISaveableList(_graphDataSelections, graphSelections, "GraphSelection");
 
 			XMLHelperFunctions.WriteToXML("ShowBestLap", ShowBestLap.ToString(), parentXMLElement);
 			XMLHelperFunctions.WriteToXML("MinimumCoastForLapToBeSave", MinimumCoastForLapToBeSave.ToStringInvariant(), parentXMLElement);

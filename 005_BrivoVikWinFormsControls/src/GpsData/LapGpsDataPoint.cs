@@ -20,7 +20,11 @@ public class LapGpsDataPoint
     public double Distance { get; set; }
     public bool DistanceValid { get; set; }
     public double Time { get; set; }
-    public double Acceleration { get; set; }
+    public double? Acceleration { get; set; }
+    /// <summary>
+    /// The time step the acceleration filter fitted to a repaired point.
+    /// </summary>
+    public double Period { get; set; }
     public bool AccelFilterPassed { get; set; }
     public ePedalPosition? PedalPosition { get; set; }
     public Dictionary<string, double?> OtherData { get; set; }

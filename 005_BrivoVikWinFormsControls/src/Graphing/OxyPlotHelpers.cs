@@ -7,7 +7,7 @@ namespace BrivoVik.WinFormsControls.Graphing
 {
     public static class OxyPlotHelpers
     {
-        public static OxyColor GetOxyColor(Color aColour)
+        public static OxyColor GetOxyColor(this Color aColour)
         {
             // Alpha is copied too, so transparency survives: (128, 255, 0, 0) stays
             // half-transparent red.

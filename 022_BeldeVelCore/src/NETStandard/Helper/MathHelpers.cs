@@ -66,4 +66,26 @@ public static class MathHelpers
         }
         return result;
     }
+
+    /// <summary>
+    /// Centred moving average over <paramref name="windowSize"/> / 2 items either side: each item
+    /// is handed the mean of the values around it, or null where the window runs past either end.
+    /// All means are taken before any is handed out, so none feeds into another. Window 4 over
+    /// 10, 20, 30, 40, 50 gives null, null, 30, null, null.
+    /// </summary>
+    public static void Convolution<T>(List<T> items, int windowSize, Func<T, double> getValue, Action<T, double?> setValue)
+    {
+        var halfWindow = windowSize / 2;
+        var values = items.Select(getValue).ToList();
+        var results = new double?[items.Count];
+        for (var i = halfWindow; i < items.Count - halfWindow; i++)
+        {
+            results[i] = values.Skip(i - halfWindow).Take(2 * halfWindow + 1).Average();
+        }
+
+        for (var i = 0; i < items.Count; i++)
+        {
+            setValue(items[i], results[i]);
+        }
+    }
 }
