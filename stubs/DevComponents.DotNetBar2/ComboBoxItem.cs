@@ -13,6 +13,7 @@ namespace DevComponents.DotNetBar
         public ComboBoxItem()
         {
             _combo.SelectedIndexChanged += (s, e) => SelectedIndexChanged?.Invoke(this, e);
+            _combo.SelectedValueChanged += (s, e) => SelectedValueChanged?.Invoke(this, e);
         }
 
         public ComboBoxItem(string name) : this() { Name = name; }
@@ -21,12 +22,16 @@ namespace DevComponents.DotNetBar
 
         public event EventHandler SelectedIndexChanged;
 
+        /// <summary>Raised with the list's own, so a binding to SelectedValue follows the choice.</summary>
+        public event EventHandler SelectedValueChanged;
+
         /// <summary>The drop-down list the item shows.</summary>
         public Controls.ComboBoxEx ComboBoxEx => _combo;
 
         public ComboBox.ObjectCollection Items => _combo.Items;
         public int SelectedIndex { get => _combo.SelectedIndex; set => _combo.SelectedIndex = value; }
         public object SelectedItem { get => _combo.SelectedItem; set => _combo.SelectedItem = value; }
+        public object SelectedValue { get => _combo.SelectedValue; set => _combo.SelectedValue = value; }
         public int ComboWidth { get => _combo.Width; set => _combo.Width = value; }
         public int DropDownHeight { get => _combo.DropDownHeight; set { if (value > 0) _combo.DropDownHeight = value; } }
         public int DropDownWidth { get => _combo.DropDownWidth; set { if (value > 0) _combo.DropDownWidth = value; } }
