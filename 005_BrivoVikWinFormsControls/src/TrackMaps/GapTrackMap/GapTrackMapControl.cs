@@ -1334,7 +1334,11 @@ namespace BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
                 if (ghost != null)
                 {
                     double ghostTime = TrackGhostsHelpers.GetGhostTime(ghostModel, GetCarStintLapNumber(refCar.CarID), _pitLaneDriveThroughTimeLoss, GetFuelTimeForCustomGhost(refCar), refCar.EnergyRefillTime);
-                    PlaceGhostBehindReference(ghost, ghost.CarID, refCar, ghostTime, aPixelsPerSecond, aTrackBegin);
+                    if (PlaceGhostBehindReference(ghost, ghost.CarID, refCar, ghostTime, aPixelsPerSecond, aTrackBegin) == null)
+                    {
+                        // Off the range, so DrawGhostCar leaves it out.
+                        ghost.GapBehindReference = double.MaxValue;
+                    }
                 }
             }
 
