@@ -134,7 +134,7 @@ Public Class LapOverviewWorksheetControl
         End If
     End Sub
 
-    Public Property Name() As String Implements WinFormsControls.Workbook.IWorksheetControlInternal.Name
+    Public Property Name() As String Implements WinFormsControls.Filtering.IFilterableControl.Name, WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -207,7 +207,7 @@ Public Class LapOverviewWorksheetControl
     Public Event WorksheetNameChanged As Definitions.Worksheet.WorksheetNameChangedEventHandler Implements WinFormsControls.Workbook.IWorksheetControlInternal.WorksheetNameChanged
     Public Event AddNewWorksheet As Definitions.Worksheet.AddNewWorksheetEventHandler Implements WinFormsControls.Workbook.IWorksheetControlInternal.AddNewWorksheet
 
-    Public ReadOnly Property ControlID() As System.Guid Implements Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID() As System.Guid Implements Interfaces.IUIUpdateControl.ControlID, WinFormsControls.Workbook.IWorksheetControlInternal.ControlID
         Get
             Return Me.LapOverview1.ControlID
         End Get
@@ -217,15 +217,15 @@ Public Class LapOverviewWorksheetControl
         ' The four identifier strings are passed to the LapAgg request exactly as written, and
         ' their meaning lies with the request handler. Changing or reordering this list changes
         ' which session, car and lap data this worksheet receives.
-        Return New Implementations.DatabaseRequest() {New Implementations.DatabaseRequest(eDatabaseRequestType.SessionByLiveSessionID), _
-                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.SessionUpdates), _
-                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.CarUIUpdates), _
+        Return New Implementations.DatabaseRequest() {New Implementations.DatabaseRequest(eDatabaseRequestType.SessionByLiveSessionID, New String() {}, Me.ControlID), _
+                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.SessionUpdates, New String() {}, Me.ControlID), _
+                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.CarUIUpdates, New String() {}, Me.ControlID), _
                                                       New Implementations.DatabaseRequest(eDatabaseRequestType.LapAgg, _
                                                       New String() {"111B540D-9127-40F3-A7F0-BFADAE10C713", _
                                                                     "E488DEBC-8C88-4340-B0F9-2B3BDCC8DAD5", _
                                                                     "58BFB433-2305-463C-BDBF-3C0D54AFCBFD", _
-                                                                    "E1465524-30B3-41B0-9752-E5FC2A1767D6"}), _
-                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.CarLifeTimeKeyCodes)}
+                                                                    "E1465524-30B3-41B0-9752-E5FC2A1767D6"}, Me.ControlID), _
+                                                      New Implementations.DatabaseRequest(eDatabaseRequestType.CarLifeTimeKeyCodes, New String() {}, Me.ControlID)}
     End Function
 
     Public Sub PaintControl(ByVal aSessionUIUpdateMessage As Implementations.Messages.SessionStatusUIUpdateMessage, ByVal aFlashFlag As Boolean) Implements Interfaces.IUIUpdateControl.PaintControl
