@@ -86,7 +86,7 @@ Partial Public Class DataScoreboard
                 ' The car is added to a category only after its category, team and make are
                 ' settled, so it joins the category it ends up with.
                 AddCarToCategory(inactiveCar)
-                myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, inactiveCar.CurrentCategoryID, inactiveCar.CarColor, CarUIUpdateMessage.MessageType.NewCar, inactiveCar.OriginalTeamName, inactiveCar.OriginalCarMake, "%^&*&^%", inactiveCar.IsCustomCategory, myUIControlID, message.ReportName, inactiveCar.LineStyle, inactiveCar.LineWidth, inactiveCar.MarkerStyle, inactiveCar.MarkerSize, inactiveCar.MarkerColour))
+                myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, inactiveCar.CurrentCategoryID, inactiveCar.CarColor, CarUIUpdateMessage.MessageType.Add, inactiveCar.OriginalTeamName, inactiveCar.OriginalCarMake, "%^&*&^%", inactiveCar.IsCustomCategory, myUIControlID, message.ReportName, inactiveCar.LineStyle, inactiveCar.LineWidth, inactiveCar.MarkerStyle, inactiveCar.MarkerSize, inactiveCar.MarkerColour))
                 returnItem.FunctionReturn = Globals.FunctionReturn.ItemActivated
                 Return returnItem
             End If
@@ -133,7 +133,7 @@ Partial Public Class DataScoreboard
             aDBSharedMem.AddInsertMessageToQueue(New DB_LapMessage(newCar.CurrentLapID, mySessionInfo.CurrentSessionIdString, newCar.CarID, "", -1.0, CInt(mySessionInfo.GetTrackStatus()), False, -1, -1, -1.0, newCar.NumberOfLapsCompleted + 1, 0, 0, False, False, newCar.GetCurrentStintID(), False, newCarPowerMode, newCarIsJokerLap, False, -1.0))
         End If
         AddCarToCategory(newCar)
-        myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, message.CategoryID, newCar.CarColor, CarUIUpdateMessage.MessageType.NewCar, newCar.OriginalTeamName, newCar.OriginalCarMake, "%^&*&^%", newCar.IsCustomCategory, myUIControlID, message.ReportName, newCar.LineStyle, newCar.LineWidth, newCar.MarkerStyle, newCar.MarkerSize, newCar.MarkerColour))
+        myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, message.CategoryID, newCar.CarColor, CarUIUpdateMessage.MessageType.Add, newCar.OriginalTeamName, newCar.OriginalCarMake, "%^&*&^%", newCar.IsCustomCategory, myUIControlID, message.ReportName, newCar.LineStyle, newCar.LineWidth, newCar.MarkerStyle, newCar.MarkerSize, newCar.MarkerColour))
         returnItem.FunctionReturn = Globals.FunctionReturn.ItemAdded
         Return returnItem
     End Function

@@ -17,7 +17,7 @@ namespace BrivoVik.Core.Definitions.Enums
         BestLapForStint = 0,
         DriverStint = 0,
         BestRollingLap = 0,
-        lap = 0,
+        lap = -1, // the lap overview's level below a stint best (it degrades stint bests to it)
         Sector = 0,
 
         Driver = 1,
