@@ -39,7 +39,7 @@ Partial Public Class DataScoreboard
                         myListOfCars.Item(iCarIndex).CarID,
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ePositionUpdate_Overall,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eOSD,
                         myListOfCars.Item(iCarIndex).NumberOfPositionsGainedLastLapOverall))
 
@@ -206,7 +206,7 @@ Partial Public Class DataScoreboard
                         myListOfCars.Item(iCarIndex).CarID,
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ePositionUpdate_Overall,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eOSD,
                         myListOfCars.Item(iCarIndex).NumberOfPositionsGainedLastLapOverall))
 
@@ -327,7 +327,7 @@ Partial Public Class DataScoreboard
                         myListOfCars.Item(iCarIndex).CarID,
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ePositionUpdate_Overall,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eTimingPage,
                         Integer.MaxValue))
 

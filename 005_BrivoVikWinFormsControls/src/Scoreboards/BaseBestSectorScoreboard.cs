@@ -29,7 +29,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
     /// </summary>
     public class BaseBestSectorScoreboard : UserControl, IFilterableControl,
                                                  IConfigurableScoreboardAppearance,
-                                                 IWorksheetControlInternal
+                                                 IWorksheetControlInternal, IUIUpdateControl
     {
 
         #region Fields

@@ -17,7 +17,7 @@ using BrivoVik.WinFormsControls.Workbook;
 
 namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces;
 
-public class AttackModeScoreboardUserInterface : UserControl, IWorksheetControlInternal, IConfigurableScoreboardAppearance, IFilterableControl, INotifyPropertyChanged
+public class AttackModeScoreboardUserInterface : UserControl, IWorksheetControlInternal, IUIUpdateControl, IConfigurableScoreboardAppearance, IFilterableControl, INotifyPropertyChanged
 {
     #region Variables
     private ScoreboardControls.AttackModeScoreboardControl myScoreboardControl;
