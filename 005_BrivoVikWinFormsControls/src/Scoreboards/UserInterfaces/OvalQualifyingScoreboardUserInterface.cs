@@ -22,7 +22,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces
     /// <summary>
     /// The UserInterface of the Oval Qualifying Scoreboard
     /// </summary>
-    public partial class OvalQualifyingScoreboardUserInterface : UserControl, IWorksheetControlInternal, INotifyPropertyChanged, IConfigurableScoreboardAppearance, Filtering.IFilterableControl
+    public partial class OvalQualifyingScoreboardUserInterface : UserControl, IWorksheetControlInternal, IUIUpdateControl, INotifyPropertyChanged, IConfigurableScoreboardAppearance, Filtering.IFilterableControl
     {
         /// <summary>
         /// Every worksheet, update and layout call below is handed on to this scoreboard control.

@@ -19,7 +19,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces
     /// <summary>
     /// The UserInterface of the session meta data Scoreboard
     /// </summary>
-    public partial class SessionNotesUserInterface : UserControl, IWorksheetControlInternal, INotifyPropertyChanged
+    public partial class SessionNotesUserInterface : UserControl, IWorksheetControlInternal, IUIUpdateControl, INotifyPropertyChanged
     {
         /// <summary>
         /// Owns the notes grid and works on the same message queues as this sheet.
