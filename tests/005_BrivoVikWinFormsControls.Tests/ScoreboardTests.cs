@@ -1,7 +1,9 @@
+using System.Drawing;
 using System.Threading;
 using System.Windows.Forms;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.Enums;
+using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
 using BrivoVik.WinFormsControls.Filtering;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
@@ -103,5 +105,47 @@ public class ScoreboardTests : IDisposable
         TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "3", "12", "7" }));
 
         Assert.Equal(new[] { "3", "12", "7" }, ShownCars(grid));
+    }
+
+    [Fact]
+    public void AScoreboardOpenedMidRaceIsBroughtUpToTheRaceOrderWhenRegistered()
+    {
+        FeedThreeLaps();
+        TickUntil(() => myDataDistribution.ListOfCars.Count == 3 && myDataDistribution.ListOfCars.All(x => x.NumberOfLapsCompleted == 3));
+
+        var scoreboard = new AttackModeScoreboardUserInterface();
+        Show(scoreboard);
+        DataGridView grid = scoreboard.Controls.OfType<DataGridView>().Single();
+        TickUntil(() => ShownCars(grid).Length == 3);
+
+        Assert.Equal(new[] { "3", "12", "7" }, ShownCars(grid));
+    }
+
+    [Fact]
+    public void OnlyOverallPositionsOrderTheScoreboard()
+    {
+        // The hub's messages handed straight to the board and its filter object.
+        var scoreboard = new AttackModeScoreboardUserInterface();
+        myForm.Controls.Add(scoreboard);
+        myForm.Show();
+        DataGridView grid = scoreboard.Controls.OfType<DataGridView>().Single();
+        void Send(IUIUpdateMessage aMessage)
+        {
+            scoreboard.FilterObject.ReceiveUIUpdateMessage(aMessage);
+            scoreboard.ReceiveUIUpdateMessage(aMessage);
+        }
+        foreach (string car in new[] { "7", "12" })
+        {
+            Send(new CarUIUpdateMessage(car, Guid.Empty, "GT3", Color.Red, CarUIUpdateMessage.MessageType.Add, "", "", "", false, Guid.Empty, car, default, 1));
+        }
+
+        Send(new PositionUIUpdateMessage("12", Guid.Empty, 1, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        Send(new PositionUIUpdateMessage("7", Guid.Empty, 2, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        // A class position does not move a car on the overall board.
+        Send(new PositionUIUpdateMessage("7", Guid.Empty, 1, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "12", "7" }));
+
+        Assert.Equal(new[] { "12", "7" }, ShownCars(grid));
+        Assert.Equal(new[] { 1.0, 2.0 }, grid.Rows.Cast<DataGridViewRow>().Select(r => ((AttackModeScoreboardDataContainer)r.DataBoundItem).Position.Value));
     }
 }
