@@ -46,7 +46,7 @@ Partial Public Class DataScoreboard
                     returnItem.FunctionReturn = Globals.FunctionReturn.ItemUpdatedDatabaseUpdateRequired
                 End If
                 ' Only updates to an active car respect this flag. Reactivated and new cars always
-                ' enqueue a NewCar message.
+                ' enqueue an Add car message.
                 If anAllowUIUpdateMessages Then
                     myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, car.CurrentCategoryID, car.CarColor, CarUIUpdateMessage.MessageType.UpdateCar, car.OriginalTeamName, car.OriginalCarMake, "%^&*&^%", car.IsCustomCategory, myUIControlID, message.ReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour))
                 End If
