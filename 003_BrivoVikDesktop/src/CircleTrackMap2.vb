@@ -53,14 +53,14 @@ Public Class CircleTrackMap2
 
 
     '----- Gap properties -----
-    Private myGapCars As New List(Of LiveCrossingOrder.LiveCrossingOrderCar)
+    Private myGapCars As New List(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
     ''' <summary>
     ''' Gap cars that are on track, sorted by on-track order. Rebuilt by SortGapCars and cleared on
     ''' Reset.
     ''' </summary>
-    Private myGapCombinedList As New List(Of LiveCrossingOrder.LiveCrossingOrderCar)
-    Private myGapOnTrackOrderManager As LiveCrossingOrder.OnTrackOrderManager(Of LiveCrossingOrder.LiveCrossingOrderCar)
-    Private myGapUICarManager As ElementConfiguration.UICarManager(Of LiveCrossingOrder.LiveCrossingOrderCar)
+    Private myGapCombinedList As New List(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
+    Private myGapOnTrackOrderManager As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.OnTrackOrderManager(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
+    Private myGapUICarManager As ElementConfiguration.UICarManager(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
     Private myGapReferenceCar As String = WinFormsControlsUserOptions.DefaultReferenceCar
 
     Public Property GapReferenceCar As String
@@ -162,12 +162,12 @@ Public Class CircleTrackMap2
         myLabelResolver = New AlternatingRadiusLabelResolver(myLabelResolverSettings)
 
         'Init code that will handle the gap car list
-        myGapUICarManager = New ElementConfiguration.UICarManager(Of LiveCrossingOrder.LiveCrossingOrderCar)(
+        myGapUICarManager = New ElementConfiguration.UICarManager(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)(
             Color.White,
             myGapCars,
-            Function(x) New LiveCrossingOrder.LiveCrossingOrderCar(x.ItemID, x.CarColor, x.CategoryString, x.TyreManufacturer)
+            Function(x) New Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar(x.ItemID, x.CarColor, x.CategoryString, x.TyreManufacturer)
         )
-        myGapOnTrackOrderManager = New LiveCrossingOrder.OnTrackOrderManager(Of LiveCrossingOrder.LiveCrossingOrderCar)(myGapCars)
+        myGapOnTrackOrderManager = New Global.BrivoVik.WinFormsControls.LiveCrossingOrder.OnTrackOrderManager(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)(myGapCars)
 
         tb_GapReferenceCar.DataBindings.Add(New Binding("Text", Me, "GapReferenceCar", True, DataSourceUpdateMode.OnPropertyChanged))
         chb_ShowGapOverlay.DataBindings.Add("CheckedBindable", Me, "ShowGapOverlay", False, DataSourceUpdateMode.OnPropertyChanged)
@@ -987,8 +987,8 @@ Public Class CircleTrackMap2
         Next
     End Sub
 
-    Private Function GetGapCarAheadAndBehind(referenceCar As LiveCrossingOrder.LiveCrossingOrderCar) As (CarAhead As LiveCrossingOrder.LiveCrossingOrderCar,
-                                                                                                         CarBehind As LiveCrossingOrder.LiveCrossingOrderCar
+    Private Function GetGapCarAheadAndBehind(referenceCar As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar) As (CarAhead As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar,
+                                                                                                         CarBehind As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar
     )
         ' Track gaps: candidates are cars that are on track, not stopped, and present in the
         ' reference car's gap dictionary. The car ahead has the nearest lower CrossingOrder. If no
@@ -1022,11 +1022,11 @@ Public Class CircleTrackMap2
 
         Return (carAhead, carBehind)
     End Function
-    Private Function GetGapOrderedCars() As List(Of LiveCrossingOrder.LiveCrossingOrderCar)
+    Private Function GetGapOrderedCars() As List(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
 
         ' The order does not have to be the same every times a message is received, so we sort it when painting
         Dim carsToOrder = myGapCars.ToList
-        Dim orderedCars As List(Of LiveCrossingOrder.LiveCrossingOrderCar)
+        Dim orderedCars As List(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
         ' Overall sorts all gap cars by OverallPosition. Category keeps only cars sharing the
         ' reference car's CategoryID, sorted by ClassPosition, and returns an empty list if the
         ' reference car is unknown. Any other type returns the cars unsorted.
@@ -1036,7 +1036,7 @@ Public Class CircleTrackMap2
             Case eGapType.Category
                 Dim referenceCarFromList = carsToOrder.FirstOrDefault(Function(c) c.CarID = GapReferenceCar)
                 If referenceCarFromList Is Nothing Then
-                    orderedCars = New List(Of LiveCrossingOrder.LiveCrossingOrderCar)
+                    orderedCars = New List(Of Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar)
                 Else
                     orderedCars = carsToOrder.Where(Function(c) c.CategoryID = referenceCarFromList.CategoryID) _
                         .OrderBy(Function(c) c.ClassPosition) _
@@ -1144,8 +1144,8 @@ Public Class CircleTrackMap2
                 myOverlayLblGapBehind.Text = "-"
             Else
                 ' Declare variables for gap car ahead and behind
-                Dim carAhead As LiveCrossingOrder.LiveCrossingOrderCar = Nothing
-                Dim carBehind As LiveCrossingOrder.LiveCrossingOrderCar = Nothing
+                Dim carAhead As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar = Nothing
+                Dim carBehind As Global.BrivoVik.WinFormsControls.LiveCrossingOrder.LiveCrossingOrderCar = Nothing
                 ' Initialize gap strings (default to "-")
                 Dim gapAheadString As String = "-"
                 Dim gapBehindString As String = "-"

@@ -441,7 +441,7 @@ Partial Public Class FullTrackMap2
                     If myShowHeatMapValuesOnTrack Then
                         For Each sectorAbbr In heatMapColours.Keys
                             ' Get the coords for the sector represented by sectorAbbr
-                            Dim index As Integer = myTrackMapDefinitionContainer.MainTrackContourContainer.ContourDefinition.Sectors.FindIndex(Function(s) s.Abbreviation = sectorAbbr)
+                            Dim index As Integer = myTrackMapDefinitionContainer.MainTrackContourContainer.ContourDefinition.Sectors.FindIndex(Function(s) s.Name = sectorAbbr)
                             Dim location As PointF = myMainContourCalculatedContourParameters.ListOfMidSectorPoints(index)
                             SetHeatMapSectorTimeString(heatMapColours(sectorAbbr))
 

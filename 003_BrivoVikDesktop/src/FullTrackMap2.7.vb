@@ -64,13 +64,13 @@ Partial Public Class FullTrackMap2
             Return Nothing
         End If
 
-        Dim mySectorToReturn = myTrackMapDefinitionContainer.MainTrackContourContainer.SectorsPP.FirstOrDefault(Function(s) s.LoopSensing?.LoopName = loopName)
+        Dim mySectorToReturn = myTrackMapDefinitionContainer.MainTrackContourContainer.SectorsPP.FirstOrDefault(Function(s) s.SectorHasStartTimeline(loopName))
         If mySectorToReturn IsNot Nothing Then
             Return New Tuple(Of Integer, ProcessedTrackMapSector)(-1, mySectorToReturn)
         End If
 
         For aLoop = 0 To myTrackMapDefinitionContainer.AdditionalTrackContourContainers.Count - 1
-            mySectorToReturn = myTrackMapDefinitionContainer.AdditionalTrackContourContainers(aLoop).SectorsPP.FirstOrDefault(Function(s) s.LoopSensing?.LoopName = loopName)
+            mySectorToReturn = myTrackMapDefinitionContainer.AdditionalTrackContourContainers(aLoop).SectorsPP.FirstOrDefault(Function(s) s.SectorHasStartTimeline(loopName))
             If mySectorToReturn IsNot Nothing Then
                 Return New Tuple(Of Integer, ProcessedTrackMapSector)(aLoop, mySectorToReturn)
             End If
@@ -380,18 +380,18 @@ Partial Public Class FullTrackMap2
             Exit Sub
         End If
 
-        Dim aCar As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = message.CarID)
+        Dim aCar As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = message.ItemID)
 
         If aCar IsNot Nothing Then
             Dim aMaxTrackDistance As Double = myTrackMapDefinitionContainer.MainTrackContourContainer.ContourDefinition.Points.Max(Function(x) x.Distance)
             aCar.TrackDistance = (message.TrackDistance + 0) * aMaxTrackDistance
         End If
 
-        Dim aSafetyCar As FullTrackMapSafetyCar = myListOfSafetyCars.FirstOrDefault(Function(c) c.CarID = message.CarID)
+        Dim aSafetyCar As FullTrackMapSafetyCar = myListOfSafetyCars.FirstOrDefault(Function(c) c.CarID = message.ItemID)
     End Sub
 
     Private Sub HandleLapUIUpdateMessage(lapMsg As LapUIUpdateMessage)
-        Dim aCar As FullTrackMapCar2 = DirectCast(myListOfCars.FirstOrDefault(Function(c) c.CarID = lapMsg.CarID), FullTrackMapCar2)
+        Dim aCar As FullTrackMapCar2 = DirectCast(myListOfCars.FirstOrDefault(Function(c) c.CarID = lapMsg.ItemID), FullTrackMapCar2)
         If aCar Is Nothing Then
             Exit Sub
         End If
@@ -449,13 +449,13 @@ Partial Public Class FullTrackMap2
     End Sub
 
     Private Sub HandleBestRollingLapUIUpdateMessage(anUpdateMessage As BestRollingLapUIUpdateMessage)
-        Dim aCar As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = anUpdateMessage.CarID)
+        Dim aCar As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = anUpdateMessage.ItemID)
 
         If aCar IsNot Nothing Then
             aCar.HandleBestRollingLapUIUpdateMessage(anUpdateMessage)
 
             ' Only personal-best level or higher updates the class rolling sectors.
-            If anUpdateMessage.BestLevel >= BestTimeLevel.PersonalBest Then
+            If anUpdateMessage.BestLevel >= eBestType.PersonalBest Then
                 If myBestRollingSectorsByClass.ContainsKey(aCar.CategoryID) = False Then
                     myBestRollingSectorsByClass.Add(aCar.CategoryID, New Dictionary(Of String, Double))
                 End If

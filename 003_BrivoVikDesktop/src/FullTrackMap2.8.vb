@@ -23,7 +23,7 @@ Partial Public Class FullTrackMap2
         If bestSectorMsg.SectorType <> Enums.eSectorTypes.FinishLine Then
             Return
         End If
-        Dim carObj As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.ContestantNumber = bestSectorMsg.RacerNumber)
+        Dim carObj As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = bestSectorMsg.CarID)
         If carObj Is Nothing Then
             Return
         End If
@@ -34,7 +34,7 @@ Partial Public Class FullTrackMap2
 
         ' This relies on the enum order, where values at or above PersonalBest count as bests
         ' worth recording.
-        If bestSectorMsg.BestType >= Enums.eUIType.PersonalBest Then
+        If bestSectorMsg.BestType >= Enums.eBestType.PersonalBest Then
             If Not myBestSectorsByClass.ContainsKey(carObj.CategoryID) Then
                 myBestSectorsByClass.Add(carObj.CategoryID, New Dictionary(Of String, Double))
             End If
@@ -50,7 +50,7 @@ Partial Public Class FullTrackMap2
     End Sub
 
     Private Sub HandleBestLapUIUpdateMessage(bestLapMsg As BestLapUIUpdateMessage)
-        Dim carObj As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.ContestantNumber = bestLapMsg.RacerNumber)
+        Dim carObj As FullTrackMapCar2 = myListOfCars.FirstOrDefault(Function(c) c.CarID = bestLapMsg.CarID)
         If carObj Is Nothing Then
             Return
         End If
@@ -58,7 +58,7 @@ Partial Public Class FullTrackMap2
         carObj.HandleBestLapUIUpdateMessage(bestLapMsg)
 
         ' If the best-lap message has no sector information, only the car is updated.
-        If bestLapMsg.BestType >= Enums.eUIType.PersonalBest AndAlso bestLapMsg.BestLapBestSectorsInformation IsNot Nothing Then
+        If bestLapMsg.BestType >= Enums.eBestType.PersonalBest AndAlso bestLapMsg.BestLapBestSectorsInformation IsNot Nothing Then
             For Each sectorTime In bestLapMsg.BestLapBestSectorsInformation.SectorTimesFromBestLap
                 ' An empty SectorTimesFromBestLap creates no class entry. Sectors missing from a
                 ' new best lap keep their earlier times.

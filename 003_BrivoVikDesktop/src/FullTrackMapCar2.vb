@@ -252,6 +252,42 @@ Public Class FullTrackMapCar2
                                 aRadarLine,
                                 TrackDistance)
     End Sub
+    ''' <summary>
+    ''' Places the car at its last GPS position: GpsX and GpsY (UTM easting and northing in metres,
+    ''' the frame of the track contour's X and Y) go through the map's transform. There is no track
+    ''' point to take a direction from, so only the radar line gets an arrow; otherwise the arrow
+    ''' ends stay off the map.
+    ''' </summary>
+    Public Sub CalculatePointGps(ByVal aTransform As AutoScaleTranslationTransform, _
+                                 ByVal aTrackMapScaleValue As Double, _
+                                 ByVal aArrowSize As Integer, _
+                                 ByVal aRadarLine As Boolean)
+        drawMe = True
+
+        Dim theXCoord As Double = GpsX
+        Dim theYCoord As Double = GpsY
+        myStartArrowX = -100
+        myStartArrowY = -100
+        myEndArrowX = -100
+        myEndArrowY = -100
+
+        aTransform.TransformPoint(theXCoord, theYCoord)
+
+        If aRadarLine Then
+            Dim theAngle As Double = Math.Atan2(theYCoord - aTransform.myCenterY, theXCoord - aTransform.myCenterX)
+            myStartArrowX = theXCoord - CAR_CIRCLE_RADIUS * aTrackMapScaleValue * Math.Cos(theAngle)
+            myStartArrowY = theYCoord - CAR_CIRCLE_RADIUS * aTrackMapScaleValue * Math.Sin(theAngle)
+            myEndArrowX = aTransform.myCenterX
+            myEndArrowY = aTransform.myCenterY
+        End If
+
+        myX = theXCoord - CAR_CIRCLE_RADIUS * aTrackMapScaleValue
+        myY = theYCoord - CAR_CIRCLE_RADIUS * aTrackMapScaleValue
+        myCenterTextSqaureX = theXCoord
+        myCenterTextSqaureY = theYCoord
+        myArrowSize = aArrowSize
+    End Sub
+
     Private Sub CalculateFullTrackXandY(ByVal aTransform As AutoScaleTranslationTransform, _
                                         ByVal aTrackDataList As List(Of TrackMapPoint), _
                                         ByVal aCurrentSectorStartIndex As Integer, _
@@ -778,7 +814,7 @@ Public Class FullTrackMapCar2
 
     Public Sub HandleBestSectorUIUpdateMessage(aMessage As UIUpdate.Implementations.Messages.BestSectorUIUpdateMessage)
         'You may only be the BestSector if you are the best of that category  -> overall best!
-        If aMessage.BestType > UIUpdate.Implementations.Messages.eBestLevelType.CategoryBest Then
+        If aMessage.BestType > Enums.eBestType.CategoryBest Then
 
             ' Depends on eBestLevelType ordering, and repeated messages for a sector overwrite its
             ' stored time.
@@ -793,7 +829,7 @@ Public Class FullTrackMapCar2
 
     Public Sub HandleBestLapUIUpdateMessage(aMessage As UIUpdate.Implementations.Messages.BestLapUIUpdateMessage)
         'You may only be the Best Lap if you are the best of that category  -> overall best!
-        If aMessage.BestType > UIUpdate.Implementations.Messages.eBestLevelType.CategoryBest Then
+        If aMessage.BestType > Enums.eBestType.CategoryBest Then
 
 
             If Not aMessage.BestLapBestSectorsInformation Is Nothing Then
@@ -811,7 +847,7 @@ Public Class FullTrackMapCar2
     End Sub
 
     Public Sub HandleBestRollingLapUIUpdateMessage(ByVal anUpdateMessage As UIUpdate.Implementations.Messages.BestRollingLapUIUpdateMessage)
-        If anUpdateMessage.BestLevel > UIUpdate.Implementations.Messages.eBestLevelType.CategoryBest Then
+        If anUpdateMessage.BestLevel > Enums.eBestType.CategoryBest Then
             ' Replaces the whole dictionary, whereas best sectors and best-lap sectors are merged
             ' per sector name.
             BestRollingSectors = anUpdateMessage.ListOfSectorTimes

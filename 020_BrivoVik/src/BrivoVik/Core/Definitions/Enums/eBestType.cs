@@ -28,6 +28,7 @@ namespace BrivoVik.Core.Definitions.Enums
         PersonalFastest = 1,
         PersonalBestLap = 1,
         ePersonaleBest = 1,
+        PersonalBest = 1,
 
         CarPositionOverall = 2,
         Car = 2,
@@ -51,6 +52,7 @@ namespace BrivoVik.Core.Definitions.Enums
         bestInClass = 4,
         ClassSession = 4,
         BestClassOverall = 4,
+        CategoryBest = 4,
 
         Overall = 5,
         OverallBestTime = 5,
