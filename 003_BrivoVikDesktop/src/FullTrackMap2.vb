@@ -72,13 +72,13 @@ Partial Public Class FullTrackMap2
     Private myCarPositionMode As eFullTrackMapCarPositionMode
     Private myTrackMapDefinitionContainer As Core.TrackMapDefinitionContainer
     Private myReportTrackMapDefinitionContainer As Core.TrackMapDefinitionContainer
-    Private myMainContourCalculatedContourParameters As FullTrackMapCalculatedContourParameters
-    Private myAdditionalContourCalculatedParameters As List(Of FullTrackMapCalculatedContourParameters)
+    Private myMainContourCalculatedContourParameters As New FullTrackMapCalculatedContourParameters
+    Private myAdditionalContourCalculatedParameters As New List(Of FullTrackMapCalculatedContourParameters)
     ''' <summary>
     ''' This field is Protected rather than Private so that derived map controls can use the same
     ''' transform.
     ''' </summary>
-    Protected myAutoScaleTranslationTransform As AutoScaleTranslationTransform
+    Protected myAutoScaleTranslationTransform As New AutoScaleTranslationTransform
     Private myShowSectorLabels As Boolean
     Private myShowCornerLabels As Boolean
     Private myShowMarshallSectors As Boolean
@@ -89,13 +89,13 @@ Partial Public Class FullTrackMap2
     ''' Keys are plain strings under the default comparer, so the comparison is ordinal and
     ''' case-sensitive. Names that differ only in case are stored as separate sectors.
     ''' </summary>
-    Private myDictionaryOfMarshallSectorStatuses As Dictionary(Of String, Core.Definitions.Enums.eTrackStatus)
+    Private myDictionaryOfMarshallSectorStatuses As New Dictionary(Of String, Core.Definitions.Enums.eTrackStatus)
     ''' <summary>
     ''' These keys follow the same case-sensitive rules as the marshal sector dictionary. Reading a
     ''' sector name that is not present through the indexer throws, so lookups should use
     ''' TryGetValue.
     ''' </summary>
-    Private myDictionaryOfSlowZoneSectorStatuses As Dictionary(Of String, Core.Definitions.Enums.eTrackStatus)
+    Private myDictionaryOfSlowZoneSectorStatuses As New Dictionary(Of String, Core.Definitions.Enums.eTrackStatus)
     Private myCurrentTrackStatus As Core.Definitions.Enums.eTrackStatus
     ''' <summary>
     ''' This array is Nothing until it is assigned, so any code that loops over it needs a null

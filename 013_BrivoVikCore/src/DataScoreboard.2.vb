@@ -46,7 +46,7 @@ Partial Public Class DataScoreboard
                     returnItem.FunctionReturn = Globals.FunctionReturn.ItemUpdatedDatabaseUpdateRequired
                 End If
                 ' Only updates to an active car respect this flag. Reactivated and new cars always
-                ' enqueue a NewCar message.
+                ' enqueue an Add car message.
                 If anAllowUIUpdateMessages Then
                     myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, car.CurrentCategoryID, car.CarColor, CarUIUpdateMessage.MessageType.UpdateCar, car.OriginalTeamName, car.OriginalCarMake, "%^&*&^%", car.IsCustomCategory, myUIControlID, message.ReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour))
                 End If
@@ -86,7 +86,7 @@ Partial Public Class DataScoreboard
                 ' The car is added to a category only after its category, team and make are
                 ' settled, so it joins the category it ends up with.
                 AddCarToCategory(inactiveCar)
-                myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, inactiveCar.CurrentCategoryID, inactiveCar.CarColor, CarUIUpdateMessage.MessageType.NewCar, inactiveCar.OriginalTeamName, inactiveCar.OriginalCarMake, "%^&*&^%", inactiveCar.IsCustomCategory, myUIControlID, message.ReportName, inactiveCar.LineStyle, inactiveCar.LineWidth, inactiveCar.MarkerStyle, inactiveCar.MarkerSize, inactiveCar.MarkerColour))
+                myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, inactiveCar.CurrentCategoryID, inactiveCar.CarColor, CarUIUpdateMessage.MessageType.Add, inactiveCar.OriginalTeamName, inactiveCar.OriginalCarMake, "%^&*&^%", inactiveCar.IsCustomCategory, myUIControlID, message.ReportName, inactiveCar.LineStyle, inactiveCar.LineWidth, inactiveCar.MarkerStyle, inactiveCar.MarkerSize, inactiveCar.MarkerColour))
                 returnItem.FunctionReturn = Globals.FunctionReturn.ItemActivated
                 Return returnItem
             End If
@@ -133,7 +133,7 @@ Partial Public Class DataScoreboard
             aDBSharedMem.AddInsertMessageToQueue(New DB_LapMessage(newCar.CurrentLapID, mySessionInfo.CurrentSessionIdString, newCar.CarID, "", -1.0, CInt(mySessionInfo.GetTrackStatus()), False, -1, -1, -1.0, newCar.NumberOfLapsCompleted + 1, 0, 0, False, False, newCar.GetCurrentStintID(), False, newCarPowerMode, newCarIsJokerLap, False, -1.0))
         End If
         AddCarToCategory(newCar)
-        myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, message.CategoryID, newCar.CarColor, CarUIUpdateMessage.MessageType.NewCar, newCar.OriginalTeamName, newCar.OriginalCarMake, "%^&*&^%", newCar.IsCustomCategory, myUIControlID, message.ReportName, newCar.LineStyle, newCar.LineWidth, newCar.MarkerStyle, newCar.MarkerSize, newCar.MarkerColour))
+        myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, message.CategoryID, newCar.CarColor, CarUIUpdateMessage.MessageType.Add, newCar.OriginalTeamName, newCar.OriginalCarMake, "%^&*&^%", newCar.IsCustomCategory, myUIControlID, message.ReportName, newCar.LineStyle, newCar.LineWidth, newCar.MarkerStyle, newCar.MarkerSize, newCar.MarkerColour))
         returnItem.FunctionReturn = Globals.FunctionReturn.ItemAdded
         Return returnItem
     End Function

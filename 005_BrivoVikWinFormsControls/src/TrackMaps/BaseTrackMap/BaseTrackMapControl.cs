@@ -254,7 +254,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
 
         switch (aMessage.CarMessageType)
         {
-            case CarUIUpdateMessage.MessageType.Create:
+            case CarUIUpdateMessage.MessageType.Add:
                 // Create car if it does not exist.
                 if (GetCar(aMessage.ItemID) == null)
                 {

@@ -1,0 +1,106 @@
+Imports System.Threading
+Imports BeldeVel.Core.NETStandard.GeographicLib
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Communication.Implementation.Messages
+Imports BrivoVik.Core.Definitions.Communication.Messages
+Imports BrivoVik.Core.Definitions.DataContainers
+Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+Imports BrivoVik.Desktop
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports Xunit
+
+''' <summary>
+''' The full track map as the program joins it to DataDistribution: the track's contour comes as
+''' the track item sends it, cars and their GPS points come through the feed queue, and the UI
+''' update tick places and paints the cars.
+''' </summary>
+Public Class TrackMapTests
+    Implements IDisposable
+
+    Private ReadOnly myDataDistribution As DataDistribution
+    Private ReadOnly myForm As New Form With {.ClientSize = New Drawing.Size(300, 300)}
+
+    Public Sub New()
+        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
+        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), False, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        myDataDistribution.StopUIUpdateTimer()
+        myDataDistribution.StopScoreboardMessageProcessingThread()
+        myForm.Dispose()
+    End Sub
+
+    Private Sub TickUntil(aCondition As Func(Of Boolean))
+        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until aCondition() OrElse DateTime.Now > lDeadline
+            myDataDistribution.UpdateUIControls()
+            Application.DoEvents()
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' A small rectangular track (about 110 m by 80 m) walked anticlockwise from its south-west
+    ''' corner, ten points a side; each point holds its latitude and longitude and, as X and Y, its
+    ''' UTM easting and northing.
+    ''' </summary>
+    Private Shared Function RectangleTrack() As TrackMapDefinition
+        Dim lCorners = {(45.0, 9.0), (45.0, 9.001), (45.001, 9.001), (45.001, 9.0), (45.0, 9.0)}
+        Dim lDefinition As New TrackMapDefinition()
+        Dim lDistance As Double = 0
+        For lSide As Integer = 0 To 3
+            For lStep As Integer = 0 To 9
+                Dim lLatitude As Double = lCorners(lSide).Item1 + (lCorners(lSide + 1).Item1 - lCorners(lSide).Item1) * lStep / 10
+                Dim lLongitude As Double = lCorners(lSide).Item2 + (lCorners(lSide + 1).Item2 - lCorners(lSide).Item2) * lStep / 10
+                Dim lUtm As New GeoCoords(lLatitude, lLongitude, -1)
+                If lDefinition.Points.Count > 0 Then
+                    Dim lLast As TrackMapPoint = lDefinition.Points.Last()
+                    lDistance += Math.Sqrt((lUtm.Easting - lLast.X) ^ 2 + (lUtm.Northing - lLast.Y) ^ 2)
+                End If
+                lDefinition.Points.Add(New TrackMapPoint With {.Latitude = lLatitude, .Longitude = lLongitude, .X = lUtm.Easting, .Y = lUtm.Northing, .Distance = lDistance})
+            Next
+        Next
+        lDefinition.Sectors.Add(New TrackMapSector With {.Name = "S1", .Index = 0, .StartDistance = 0, .Length = lDistance})
+        Return lDefinition
+    End Function
+
+    <Fact>
+    Public Sub TheFullTrackMapPlacesACarFromItsGpsPositionOnTheTrackContour()
+        Dim lMap As New FullTrackMap2 With {.CarPositionMode = eFullTrackMapCarPositionMode.GPS, .CarScalingValue = 100}
+        myForm.Controls.Add(lMap)
+        myForm.Show()
+        myDataDistribution.RegisterIUIUpdateControl(lMap)
+
+        Dim lTrack As TrackMapDefinition = RectangleTrack()
+        ' The track item sends the active track's contour to every display.
+        myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(lTrack))
+        ' Car 7 is on the track's east side, three steps north of the south-east corner.
+        Dim lOnTrack As TrackMapPoint = lTrack.Points(13)
+        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+            New CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
+            New CarGpsPointMessage(DateTime.Now, "7", lOnTrack.Latitude, lOnTrack.Longitude, 50, False, False, True, eGpsPointValidity.GPS Or eGpsPointValidity.All, Nothing)})
+
+        Dim lCar As FullTrackMapCar2 = Nothing
+        TickUntil(Function()
+                      lCar = lMap.ListOfCars.OfType(Of FullTrackMapCar2).FirstOrDefault(Function(c) c.CarID = "7")
+                      Return lCar IsNot Nothing AndAlso lCar.GpsX <> 0 AndAlso lCar.X > 0
+                  End Function)
+
+        ' The contour is fitted, centred, into the map with a 35 pixel margin (the margin of a map
+        ' this small), keeping its shape; north is up. The car's marker (radius 14 at half size)
+        ' must be centred on the drawn contour point.
+        Dim lMinX As Double = lTrack.Points.Min(Function(p) p.X), lMaxX As Double = lTrack.Points.Max(Function(p) p.X)
+        Dim lMinY As Double = lTrack.Points.Min(Function(p) p.Y), lMaxY As Double = lTrack.Points.Max(Function(p) p.Y)
+        Dim lFactor As Double = Math.Min((lMap.Width - 70) / (lMaxX - lMinX), (lMap.Height - 70) / (lMaxY - lMinY))
+        Dim lExpectedX As Double = lMap.Width / 2 + (lOnTrack.X - (lMinX + lMaxX) / 2) * lFactor
+        Dim lExpectedY As Double = lMap.Height / 2 - (lOnTrack.Y - (lMinY + lMaxY) / 2) * lFactor
+
+        Assert.NotNull(lCar)
+        Assert.Equal(lExpectedX, lCar.X + 7, 3)
+        Assert.Equal(lExpectedY, lCar.Y + 7, 3)
+    End Sub
+
+End Class
