@@ -62,7 +62,10 @@ Public Class TrackMapTests
                 lDefinition.Points.Add(New TrackMapPoint With {.Latitude = lLatitude, .Longitude = lLongitude, .X = lUtm.Easting, .Y = lUtm.Northing, .Distance = lDistance})
             Next
         Next
-        lDefinition.Sectors.Add(New TrackMapSector With {.Name = "S1", .Index = 0, .StartDistance = 0, .Length = lDistance})
+        ' Two sectors: the south and east sides, then the north and west sides.
+        Dim lHalf As Double = lDefinition.Points(20).Distance
+        lDefinition.Sectors.Add(New TrackMapSector With {.Name = "S1", .Index = 0, .StartDistance = 0, .Length = lHalf})
+        lDefinition.Sectors.Add(New TrackMapSector With {.Name = "S2", .Index = 1, .StartDistance = lHalf, .Length = lDistance - lHalf})
         Return lDefinition
     End Function
 
@@ -101,6 +104,77 @@ Public Class TrackMapTests
         Assert.NotNull(lCar)
         Assert.Equal(lExpectedX, lCar.X + 7, 3)
         Assert.Equal(lExpectedY, lCar.Y + 7, 3)
+    End Sub
+
+    <Fact>
+    Public Sub APointThatIsNoGpsFixMovesNoCar()
+        Dim lMap As New FullTrackMap2 With {.CarPositionMode = eFullTrackMapCarPositionMode.GPS}
+        myForm.Controls.Add(lMap)
+        myForm.Show()
+        myDataDistribution.RegisterIUIUpdateControl(lMap)
+        Dim lTrack As TrackMapDefinition = RectangleTrack()
+        myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(lTrack))
+
+        ' Car 8's point is only a track position, car 7's a GPS fix.
+        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+            New CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
+            New CompetitorMessage("8", "8", 0, 0, "GT3", "Team B", "Audi"),
+            New CarGpsPointMessage(DateTime.Now, "8", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.TrackPosition, Nothing),
+            New CarGpsPointMessage(DateTime.Now, "7", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.GPS, Nothing)})
+
+        TickUntil(Function() lMap.ListOfCars.Count = 2 AndAlso lMap.ListOfCars.OfType(Of FullTrackMapCar2).Any(Function(c) c.CarID = "7" AndAlso c.GpsX <> 0))
+
+        Dim lCars = lMap.ListOfCars.OfType(Of FullTrackMapCar2).ToDictionary(Function(c) c.CarID)
+        Assert.NotEqual(0.0, lCars("7").GpsX)
+        Assert.Equal(0.0, lCars("8").GpsX)
+        Assert.Equal(0.0, lCars("8").GpsY)
+    End Sub
+
+    ''' <summary>
+    ''' A car's best sector time as the program announces it: an overall best, at the line.
+    ''' </summary>
+    Private Shared Function BestSector(aCarID As String, aSector As String, anIndex As Integer, aTime As Double) As BestSectorUIUpdateMessage
+        Return New BestSectorUIUpdateMessage(Guid.Empty, aCarID, "GT3", aSector, anIndex, aTime, eBestType.Overall, "", 1, eSectorTypes.FinishLine, {0.0, 0.0, 0.0, 70.0}, Guid.Empty)
+    End Function
+
+    <Fact>
+    Public Sub TheReportsHeatMapColoursEachSectorByTheDeltaCarsTimeAgainstTheReferenceCar()
+        Dim lMap As New FullTrackMap2 With {
+            .FullTrackMapSectorColourMode = eFullTrackMapSectorColourMode.HeatMap,
+            .HeatMapModeDelta = eFullTrackMapHeatMapType.Theo,
+            .HeatMapModeReference = eFullTrackMapHeatMapType.Theo,
+            .HeatMapDeltaCar = "7",
+            .HeatMapReferenceCar = "8"}
+        lMap.ReceiveUIUpdateMessage(New TrackContourUIUpdateMessage2(RectangleTrack()))
+        For Each lCarID In {"7", "8"}
+            lMap.ReceiveUIUpdateMessage(New CarUIUpdateMessage(lCarID, Guid.Empty, "GT3", Drawing.Color.Blue, CarUIUpdateMessage.MessageType.Add, "", "", "", False, Guid.Empty, lCarID, BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid, 1))
+        Next
+        ' Car 7 is faster than car 8 in S1 and slower in S2.
+        lMap.ReceiveUIUpdateMessage(BestSector("7", "S1", 0, 30.0))
+        lMap.ReceiveUIUpdateMessage(BestSector("7", "S2", 1, 40.0))
+        lMap.ReceiveUIUpdateMessage(BestSector("8", "S1", 0, 31.0))
+        lMap.ReceiveUIUpdateMessage(BestSector("8", "S2", 1, 39.0))
+
+        Dim lReport = DirectCast(lMap.GetJSONChartItem().Single(), JSONTrackMap)
+
+        Assert.Equal({"S1", "S2"}, lReport.segments.Select(Function(x) x.name))
+        Assert.Equal({"#00FF00", "#FF0000"}, lReport.segments.Select(Function(x) x.colour))
+    End Sub
+
+    <Fact>
+    Public Sub APointTurnedBackFromTheScreenLandsWhereItCameFrom()
+        ' A track turned by half a radian and stretched, as the zoom centre is kept in track
+        ' coordinates and mapped through whatever transform is current.
+        Dim lTransform As New AutoScaleTranslationTransform(-200, 800, -100, 400)
+        lTransform.UpdateTransformation(600, 400, Math.Sin(0.5), Math.Cos(0.5), 1.5, 0.8)
+        Dim lX As Double = 123.4, lY As Double = -56.7
+
+        lTransform.TransformPoint(lX, lY)
+        lTransform.InverseTransformPoint(lX, lY)
+
+        Assert.Equal(123.4, lX, 6)
+        Assert.Equal(-56.7, lY, 6)
     End Sub
 
 End Class
