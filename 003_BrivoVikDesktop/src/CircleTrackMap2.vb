@@ -951,7 +951,7 @@ Public Class CircleTrackMap2
 
     Private Sub SortGapCars()
         'Create the combined list used for the gap screen(note not all cars might be there)
-        Dim lastCarCrossing = myGapCars.MaxBy(Function(x) x.SFCrossing1 + x.SFCrossing2)
+        Dim lastCarCrossing = myGapCars.OrderByDescending(Function(x) x.SFCrossing1 + x.SFCrossing2).FirstOrDefault()
         If lastCarCrossing IsNot Nothing Then
 
             ' Check is any cars have stopped on track
@@ -1000,9 +1000,9 @@ Public Class CircleTrackMap2
 
         Dim carAhead = possibleCars _
                         .Where(Function(x) x.CrossingOrder < referenceCar.CrossingOrder) _
-                        .MaxBy(Function(x) x.CrossingOrder)
+                        .OrderByDescending(Function(x) x.CrossingOrder).FirstOrDefault()
         If carAhead Is Nothing Then
-            carAhead = possibleCars.MaxBy(Function(x) x.CrossingOrder)
+            carAhead = possibleCars.OrderByDescending(Function(x) x.CrossingOrder).FirstOrDefault()
         End If
 
         possibleCars = myGapCars.Where(
@@ -1014,10 +1014,10 @@ Public Class CircleTrackMap2
         ' gives 0.
         Dim carBehind = possibleCars _
                         .Where(Function(x) x.CrossingOrder > referenceCar.CrossingOrder) _
-                        .MinBy(Function(x) x.CrossingOrder)
+                        .OrderBy(Function(x) x.CrossingOrder).FirstOrDefault()
 
         If carBehind Is Nothing Then
-            carBehind = possibleCars.MinBy(Function(x) x.CrossingOrder)
+            carBehind = possibleCars.OrderBy(Function(x) x.CrossingOrder).FirstOrDefault()
         End If
 
         Return (carAhead, carBehind)
