@@ -415,6 +415,99 @@ Public Class CarScoreboard3
         End If
     End Sub
 
+    ''' <summary>
+    ''' Messages about this car fill its grids; a best of another car only degrades this car's
+    ''' bests (same class when the categories match). anAllowRefresh is False inside a bulk batch,
+    ''' where the laps grid is refreshed once afterwards.
+    ''' </summary>
+    Private Sub ReceiveUIUpdateMessage(ByVal anUpdateMessage As IUIUpdateMessage, ByVal anAllowRefresh As Boolean)
+        Dim lIsThisCar As Boolean = anUpdateMessage.ItemID = myCarID
+        If TypeOf anUpdateMessage Is CarUIUpdateMessage Then
+            Dim lCarMessage = CType(anUpdateMessage, CarUIUpdateMessage)
+            If lIsThisCar Then
+                If lCarMessage.CategoryString <> "%^&*&^%" Then myCategoryID = lCarMessage.CategoryString
+                If lCarMessage.CarColor <> myCarColour Then
+                    myCarColour = lCarMessage.CarColor
+                    InitializeTabColours()
+                End If
+            End If
+        ElseIf TypeOf anUpdateMessage Is LapUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleLapUIUpdateMessage(anUpdateMessage, anAllowRefresh)
+        ElseIf TypeOf anUpdateMessage Is SectorUIUpdateMessage Then
+            If lIsThisCar Then
+                myLapScoreboard.HandleSectorUIUpdateMessage(anUpdateMessage)
+                myBestsScoreboard.HandleSectorUIUpdateMessage(anUpdateMessage)
+            End If
+        ElseIf TypeOf anUpdateMessage Is BestLapUIUpdateMessage Then
+            Dim lBestLap = CType(anUpdateMessage, BestLapUIUpdateMessage)
+            If lIsThisCar Then
+                myLapScoreboard.HandleNewBestLapForThisCar(lBestLap, True)
+                myBestsScoreboard.HandleBestLapUIUpdateMessage(lBestLap)
+            Else
+                myLapScoreboard.HandleNewBestLapForOtherCar(lBestLap, lBestLap.CategoryID = myCategoryID)
+            End If
+        ElseIf TypeOf anUpdateMessage Is BestSectorUIUpdateMessage Then
+            Dim lBestSector = CType(anUpdateMessage, BestSectorUIUpdateMessage)
+            If lIsThisCar Then
+                myLapScoreboard.HandleNewBestSectorForThisCar(lBestSector, anAllowRefresh)
+                myBestsScoreboard.HandleBestSectorUIUpdateMessage(lBestSector)
+            Else
+                myLapScoreboard.HandleNewBestSectorForOtherCar(lBestSector, lBestSector.CategoryID = myCategoryID)
+            End If
+        ElseIf TypeOf anUpdateMessage Is BestSpeedTrapUIUpdateMessage Then
+            Dim lBestTrap = CType(anUpdateMessage, BestSpeedTrapUIUpdateMessage)
+            If lIsThisCar Then
+                myLapScoreboard.HandleNewBestSpeedTrapForThisCar(lBestTrap)
+                myBestsScoreboard.HandleSpeedTrapMessage(lBestTrap)
+            Else
+                myLapScoreboard.HandleNewBestSpeedTrapForOtherCar(lBestTrap, lBestTrap.CategoryID = myCategoryID)
+            End If
+        ElseIf TypeOf anUpdateMessage Is SpeedTrapUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleSpeedTrapMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is PitstopUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandlePitMessage(anUpdateMessage)
+            HandlePitStopUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is InOutLapUIUpdateMessage Then
+            HandleInOutLapMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is StintUIUpdateMessage Then
+            HandleStintUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is StintTyresUIUpdateMessage Then
+            HandleStintTyresUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is DriverUIUpdateMessage Then
+            HandleDriverUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is DriverOptionsUIUpdateMessage Then
+            HandleDriverOptionsUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is TrackUIUpdateMessage Then
+            HandleTrackUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is XBestAverageUIUpdateMessage Then
+            HandleBestXUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is GhostSectorUIUpdateMessage Then
+            HandleGhostSectorMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is GhostSectorResetUIUpdateMessage Then
+            myLapScoreboard.HandleResetGhostSectors()
+            myBestsScoreboard.HandleResetGhostSectors()
+        ElseIf TypeOf anUpdateMessage Is LapCommentsUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleLapCommentsUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is EstimatedTimeRemainingUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleEstimatedTimeRemainingUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is TowLapGapUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleTowGapUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is LapValidationUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleLapValidationUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is LapNumericTagUIUpdateMessage Then
+            If lIsThisCar Then myLapScoreboard.HandleLapNumericTagUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is UserOptionsUIUpdateMessage Then
+            myLapScoreboard.HandleUserOptionsUIUpdateMessage(anUpdateMessage)
+            myBestsScoreboard.HandleUserOptionsUIUpdateMessage(anUpdateMessage)
+        ElseIf TypeOf anUpdateMessage Is ResetUIUpdateMessage Then
+            myLapScoreboard.HandleResetUIUpdateMessage()
+            myBestsScoreboard.HandleResetUIUpdateMessage()
+            myListOfPitstops.Clear()
+            myListOfDrivers.Clear()
+            myListOfStints.Clear()
+        End If
+    End Sub
+
     Private Sub HandleDriverOptionsUIUpdateMessage(ByVal aMessage As DriverOptionsUIUpdateMessage)
         ' Messages whose ReportName equals this marker string are ignored.
         If aMessage.ItemID = myCarID AndAlso aMessage.ReportName <> "%^&*&^%" Then
@@ -1027,7 +1120,7 @@ ResetPitStopBindingSource:
 
 #Region "IUIUpdateControl"
 
-    ReadOnly Property ControlID() As System.Guid Implements IUIUpdateControl.ControlID
+    ReadOnly Property ControlID() As System.Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myID
         End Get
@@ -1067,7 +1160,7 @@ ResetPitStopBindingSource:
         End If
         Dim request1 As New DatabaseRequest(eDatabaseRequestType.Get_Car_Laps, New String() {myCarID}, ControlID)
         Dim request2 As New DatabaseRequest(eDatabaseRequestType.Get_Session_Status, New String() {}, ControlID)
-        Dim request3 As New DatabaseRequest(eDatabaseRequestType.Get_Historic_Numeric_Tags_By_Competitor_And_Category, New String() {Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.IDString, Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.IDString}, ControlID)
+        Dim request3 As New DatabaseRequest(eDatabaseRequestType.Get_Historic_Numeric_Tags_By_Competitor_And_Category, New String() {BrivoVik.Core.Globals.ENERGY_REMAINING_LAP_NUMERIC_TAG_INFO.IDString, BrivoVik.Core.Globals.ENERGY_CONSUMED_LAP_NUMERIC_TAG_INFO.IDString}, ControlID)
 
         Return {request1, request2, request3}
     End Function
@@ -1136,7 +1229,7 @@ ResetPitStopBindingSource:
 
 #Region "IObject with RibbonBars"
 
-    Public Function GetRibbonBars() As MibeRio() Implements IObjectWithRibbonBars.GetRibbonBars
+    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
 
     End Function
 
@@ -1150,7 +1243,7 @@ ResetPitStopBindingSource:
         End Get
     End Property
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IWorksheetControlInternal.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return True
         End Get
@@ -1159,20 +1252,20 @@ ResetPitStopBindingSource:
     ''' <summary>
     ''' Set when the car ID changes, through the property or LoadFromXML.
     ''' </summary>
-    Public Property ReinitializationFlag As Boolean Implements IWorksheetControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean Implements IUIUpdateControl.ReinitializationFlag
 #End Region
 
 #Region "IConfigurableScoreboardAppearance"
 
     Public Overridable ReadOnly Property WorksheetIcon As Icon _
-        Implements IConfigurableScoreboardAppearance.WorksheetIcon
+        Implements IWorksheetControl.WorksheetIcon
         Get
             Return My.Resources.CarIcon
         End Get
     End Property
 
     Public ReadOnly Property WorksheetControl As Control _
-        Implements IConfigurableScoreboardAppearance.WorksheetControl
+        Implements IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get
@@ -1190,7 +1283,7 @@ ResetPitStopBindingSource:
     ''' <summary>
     ''' Returns Nothing rather than an empty list when there is nothing to send.
     ''' </summary>
-    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IWorksheetControlInternal.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         'We must use a separate list here or we end up with memory leak as the WriteProcessorLoop outside this class does not remove references to the objects in the
         'list that we give it. It assumes that the objects are recreated each time BroadcastUIUpdateMessage is called. If we pass it the same objects over and over again,
         'the WriteProcessorLoop doesn't drop its references to the messages created the first time, so those items cannot be garbage collected.
@@ -1204,7 +1297,7 @@ ResetPitStopBindingSource:
         End If
     End Function
 
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControlInternal.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         'We must use a separate list here or we end up with memory leak as the WriteProcessorLoop outside this class does not remove references to the objects in the
         'list that we give it. It assumes that the objects are recreated each time BroadcastUIUpdateMessage is called. If we pass it the same objects over and over again,
         'the WriteProcessorLoop doesn't drop its references to the messages created the first time, so those items cannot be garbage collected.

@@ -12,7 +12,7 @@ Public Class StintScoreboardDGV
         If Columns(e.ColumnIndex).Name.Equals("StintTyres") Then
             ' The row index goes straight into myList, so grid rows must line up with the list
             ' order.
-            Return GetTyreCellColours(myList(e.RowIndex).StintTyres, e.RowIndex, MyBase.BlackBackground)
+            Return BasicScoreboardDGV.GetTyreCellColours(myList(e.RowIndex).StintTyres, e.RowIndex, MyBase.BlackBackground)
         Else
             Return MyBase.GetCellFormatColours(sender, e)
         End If

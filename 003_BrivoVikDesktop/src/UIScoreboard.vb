@@ -146,7 +146,7 @@ Public Class UIScoreboard
 
    End Sub
 
-   Private Sub UIScoreboard_Load(sender As Object, e As EventArgs) Handles Me.Load
+   Private Sub UIScoreboard_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
    End Sub
 
@@ -216,7 +216,7 @@ Public Class UIScoreboard
       w.Close()
    End Sub
 
-   Public Sub RefreshFilter()
+   Public Sub RefreshFilter() Implements IFilterableControl.RefreshFilter
       myScoreboardControl.UpdateFilter()
    End Sub
 
@@ -229,6 +229,26 @@ Public Class UIScoreboard
 
 #Region "IProjectObject"
    Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
+   Public Shadows Property Name As String Implements IProjectObject.Name, IFilterableControl.Name
+      Get
+         Return MyBase.Name
+      End Get
+      Set(value As String)
+         MyBase.Name = value
+      End Set
+   End Property
+
+   Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+   Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+   Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+      Return DirectCast(MemberwiseClone(), IProjectObject)
+   End Function
+
+   Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+      RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+   End Sub
+
    Public Sub Save(filePath As String) Implements IProjectObject.Save
       SaveColumnConfig(filePath, True)
       ' The worksheet counts as part of the project only after the file has been written. An
@@ -244,7 +264,7 @@ Public Class UIScoreboard
       Return True
    End Function
 
-   Public Property ScoreboardName As String Implements IWorksheetControl.WorksheetName
+   Public Property ScoreboardName As String Implements IWorksheetControl.WorksheetName, IProjectObject.WorksheetName
       Get
          Return Name
       End Get
@@ -257,7 +277,7 @@ Public Class UIScoreboard
       End Set
    End Property
 
-   Public Property UpdatedSinceOpen As Boolean
+   Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
       Get
          ' Always reports that the worksheet has changed; assigned values are ignored.
          Return True
@@ -275,7 +295,7 @@ Public Class UIScoreboard
 
    Private myIsAddedToProject As Boolean
 
-   Property IsAddedToProject() As Boolean Implements IProjectObject.IsAddedToProject
+   Property IsAddedToProject() As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
       Get
          Return myIsAddedToProject
       End Get
@@ -286,28 +306,28 @@ Public Class UIScoreboard
 #End Region
 
    Public Event CloseScoreboard(aScoreboard As UIScoreboard)
-   Public Event RequestCloseWorksheet(sender As Object) Implements IWorksheetControl.RequestCloseWorksheet
-   Public Event WorksheetNameChanged(sender As Object, newName As String) Implements IWorksheetControl.WorksheetNameChanged
-   Public Event AddNewWorksheet(sender As Object, newWorksheet As IWorksheetControl) Implements IWorksheetControl.AddNewWorksheet
+   Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+   Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
+   Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
-   Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
+   Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
       Return Me
    End Function
 
-   Public Overloads Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar
+   Public Overloads Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar, IProjectObject.GetRibbonBar
       ' The order of ribbon bars is live Excel export, CSV export, project save, then the
       ' reference car bar.
       Return {dgv_MainGridView.LiveExcelExportConfiguration.ControllerRibbonBar, myCsvExportController.rbn_1, rbn_1, RibbonBar1}
    End Function
 
-   Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
+   Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
       Get
          Return True
       End Get
    End Property
 
    Protected myScoreboardControl As FullScoreboardControl
-   Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControl.SaveToXML
+   Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
       myScoreboardControl.SaveToXML(parentXMLElement)
 
       ' ReferenceCarId is written after the scoreboard control's own content. LoadFromXML reads it
@@ -332,7 +352,7 @@ Public Class UIScoreboard
       Next
    End Sub
 
-   Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControl.LoadFromXML
+   Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
       LoadFromXML(parentXMLElement, True)
    End Sub
 
@@ -346,7 +366,7 @@ Public Class UIScoreboard
    ''' Each instance gets its own id, which identifies this control to the update system.
    ''' </summary>
    Dim myControlID As Guid = Guid.NewGuid()
-   Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+   Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
       Get
          Return myControlID
       End Get
@@ -494,6 +514,123 @@ Public Class UIScoreboard
       End If
    End Sub
 
+   Public Sub ReceiveUIUpdateMessage(anUpdateMessage As IUIUpdateMessage) Implements IUIUpdateControl.ReceiveUIUpdateMessage
+      If TypeOf anUpdateMessage Is BulkRefreshDataUIUpdateMessage Then
+         ' The rows are added without a grid refresh each; filter and grid are refreshed once after
+         ' the batch.
+         myScoreboardControl.ScoreboardDGV.MyIsBulkImport = True
+         For Each lMessage As IUIUpdateMessage In CType(anUpdateMessage, BulkRefreshDataUIUpdateMessage).ListOfUIUpdateMessages
+            If TypeOf lMessage Is CarUIUpdateMessage Then
+               HandleCarUIUpdateMessage(lMessage, False)
+            Else
+               ReceiveUIUpdateMessage(lMessage)
+            End If
+         Next
+         myScoreboardControl.ScoreboardDGV.MyIsBulkImport = False
+         RefreshFilter()
+         myScoreboardControl.ScoreboardDGV.RefreshDGV()
+      ElseIf TypeOf anUpdateMessage Is CarUIUpdateMessage Then
+         HandleCarUIUpdateMessage(anUpdateMessage, True)
+      ElseIf TypeOf anUpdateMessage Is LapUIUpdateMessage Then
+         myScoreboardControl.HandleLapMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is PositionUIUpdateMessage Then
+         HandlePositionUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is GapUIUpdateMessage Then
+         HandleGapUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is IntervalUIUpdateMessage Then
+         HandleIntervalUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is GpsUIUpdateMessage Then
+         HandleGpsUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is KilowattUIUpdateMessage Then
+         myScoreboardControl.HandleKilowattMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is StintTyresUIUpdateMessage Then
+         myScoreboardControl.HandleStintTyresMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is PushToPassUIUpdateMessage Then
+         myScoreboardControl.HandlePushToPassMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is ManualStrategyParameterUIUpdateMessage Then
+         myScoreboardControl.HandleManualStrategyParameterUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is BasicTowInformationUIUpdateMessage Then
+         myScoreboardControl.HandleBasicTowInformationUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is GhostSectorUIUpdateMessage Then
+         HandleGhostSectorMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is GhostSectorResetUIUpdateMessage Then
+         HandleGhostSectorReset()
+      ElseIf TypeOf anUpdateMessage Is TrackUIUpdateMessage Then
+         myScoreboardControl.HandleTrackUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is TrackOptionsUIUpdateMessage Then
+         myLatestTrackOptionsMessage = anUpdateMessage
+      ElseIf TypeOf anUpdateMessage Is UserOptionsUIUpdateMessage Then
+         myScoreboardControl.HandleUserOptionsUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is ResetSessionUIUpdateMessage Then
+         myScoreboardControl.HandleSessionResetMessage()
+      ElseIf TypeOf anUpdateMessage Is ResetUIUpdateMessage Then
+         myScoreboardControl.HandleResetUIUpdateMessage()
+      End If
+   End Sub
+
+   Public Sub PaintControl(aSessionUIUpdateMessage As SessionStatusUIUpdateMessage, aFlashFlag As Boolean) Implements IUIUpdateControl.PaintControl
+   End Sub
+
+   ''' <summary>
+   ''' Overall positions go to Position, which the list sorts on; class positions to
+   ''' PositionInClass.
+   ''' </summary>
+   Private Sub HandlePositionUIUpdateMessage(aMessage As PositionUIUpdateMessage)
+      For Each Row In myList.OriginalList
+         If Row.CarID = aMessage.ItemID Then
+            Select Case aMessage.PosType
+               Case PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionType.ePositionUpdate_Overall
+                  myScoreboardControl.UpdateTimeDataTypeValue(Row.Position, Row, "Position", aMessage.Position)
+               Case PositionUIUpdateMessage.PositionType.InClass, PositionUIUpdateMessage.PositionType.ePositionUpdate_Class, PositionUIUpdateMessage.PositionType.PositionInCategory
+                  Row.PositionInClass = aMessage.Position
+            End Select
+         End If
+      Next
+   End Sub
+
+   ''' <summary>
+   ''' Gap to the leader and interval to the car in front, overall or in class.
+   ''' </summary>
+   Private Sub HandleGapUIUpdateMessage(aMessage As GapUIUpdateMessage)
+      For Each Row In myList.OriginalList
+         If Row.CarID = aMessage.ItemID Then
+            If aMessage.GapType = GapUIUpdateMessage.PositionType.OverallPosition Then
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.GapToLeader, Row, "GapToLeader", aMessage.Gap)
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.Interval, Row, "Interval", aMessage.Interval)
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.NumberOfLapsBehind, Row, "NumberOfLapsBehind", aMessage.LapsBack)
+            ElseIf aMessage.GapType = GapUIUpdateMessage.PositionType.ClassPosition Then
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.GapToClassLeader, Row, "GapToClassLeader", aMessage.Gap)
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalClass, Row, "IntervalClass", aMessage.Interval)
+               myScoreboardControl.UpdateTimeDataTypeValue(Row.NumberOfLapsBehindClass, Row, "NumberOfLapsBehindClass", aMessage.LapsBack)
+            End If
+         End If
+      Next
+   End Sub
+
+   ''' <summary>
+   ''' Interval to the car behind or in front, overall or in class.
+   ''' </summary>
+   Private Sub HandleIntervalUIUpdateMessage(aMessage As IntervalUIUpdateMessage)
+      Dim lIsClass As Boolean = aMessage.GapType = GapUIUpdateMessage.PositionType.ClassPosition
+      For Each Row In myList.OriginalList
+         If Row.CarID = aMessage.ItemID Then
+            If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.behind Then
+               If lIsClass Then
+                  myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalToCarBehindClass, Row, "IntervalToCarBehindClass", aMessage.Interval)
+               Else
+                  myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalToCarBehind, Row, "IntervalToCarBehind", aMessage.Interval)
+               End If
+            ElseIf aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.infront Then
+               If lIsClass Then
+                  myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalClass, Row, "IntervalClass", aMessage.Interval)
+               Else
+                  myScoreboardControl.UpdateTimeDataTypeValue(Row.Interval, Row, "Interval", aMessage.Interval)
+               End If
+            End If
+         End If
+      Next
+   End Sub
+
    Protected Overridable Function GetNewDataContainer(carId As String, carColour As System.Drawing.Color, categoryID As String) As UIScoreboardDataContainer
       Return New UIScoreboardDataContainer(carId, carColour, categoryID)
    End Function
@@ -532,7 +669,7 @@ Public Class UIScoreboard
       myScoreboardControl.NotifyColumnChanged(aName)
    End Sub
 
-   Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
+   Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
 
       ' Declining the prompt returns False, which keeps the worksheet open with nothing disposed
       ' or unhooked.
@@ -558,7 +695,7 @@ Public Class UIScoreboard
    End Function
 
 
-   Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
+   Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed, IProjectObject.RenameAllowed
       Get
          Return True
       End Get
@@ -571,13 +708,13 @@ Public Class UIScoreboard
    End Property
 
    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
-   Public ReadOnly Property KeepOpen As Boolean Implements IWorksheetControl.KeepOpen
+   Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
       Get
          Return False
       End Get
    End Property
 
-   Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon
+   Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
       Get
          Return My.Resources.ScoreboardIcon
       End Get
