@@ -41,11 +41,11 @@ Public Class FilterWorksheetControl
 	''' <summary>
 	''' The project object is the FilterObject held by the editor.
 	''' </summary>
-	Public Function GetWorksheetProjectControl() As IProjectObject Implements Worksheet.IWorksheetInternals.GetWorksheetProjectControl
+	Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl
 		Return myFilterEditorControl.FilterObject
 	End Function
 
-	Public Property IsAddedToProject As Boolean Implements Worksheet.IWorksheetInternals.IsAddedToProject
+	Public Property IsAddedToProject As Boolean Implements IWorksheetControl.IsAddedToProject
 		Get
 			Return True
 		End Get
@@ -54,7 +54,7 @@ Public Class FilterWorksheetControl
 		End Set
 	End Property
 
-	Public Property WorksheetName As String Implements Worksheet.IWorksheetInternals.WorksheetName
+	Public Property WorksheetName As String Implements IWorksheetControl.WorksheetName
 		Get
 			Return myFilterEditorControl.FilterObjectName
 		End Get
@@ -66,29 +66,29 @@ Public Class FilterWorksheetControl
 		End Set
 	End Property
 
-	Public Event RequestCloseWorksheet(obj As IWorksheetInternals) Implements Worksheet.IWorksheetInternals.RequestCloseWorksheet
-	Public Event WorksheetNameChanged(obj As IWorksheetInternals, ByVal value As String) Implements Worksheet.IWorksheetInternals.WorksheetNameChanged
+	Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+	Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
 
-	Public Event AddNewWorksheet(obj As IWorksheetInternals) Implements Worksheet.IWorksheetInternals.AddNewWorksheet
+	Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
-	Public Function GetRibbonBar() As RibbonBar() Implements PlugInFramework.ICanCreateAndBuildUnderRibbonTabs.GetRibbonBar
+	Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar
 		Dim lRibbonBar(0) As RibbonBar
 		lRibbonBar(0) = RibbonBar2
 		Return lRibbonBar
 	End Function
 
-	Public ReadOnly Property CanBeSavedInLayout As Boolean Implements Definitions.Worksheet.ISavedInLayout.CanBeSavedInLayout
+	Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
 		Get
 			' Not kept in the layout, so the XML methods below write and read nothing.
 			Return False
 		End Get
 	End Property
 
-	Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements Definitions.Worksheet.ISavedInLayout.SaveToXML
+	Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.SaveToXML
 
 	End Sub
 
-	Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements Definitions.Worksheet.ISavedInLayout.LoadFromXML
+	Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.LoadFromXML
 
 	End Sub
 
@@ -99,36 +99,36 @@ Public Class FilterWorksheetControl
 		aFilterManagaerForm.ShowDialog()
 	End Sub
 
-	Public Function CloseWorksheet() As Boolean Implements Worksheet.IWorksheetInternals.CloseWorksheet
+	Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
 		' Owners are told before True is returned, so a close is never refused.
 		RaiseEvent FilterWorksheetControlClosed(myFilterEditorControl)
 		Return True
 	End Function
 
-	Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements PlugInFramework.ICanCreateAndBuildUnderRibbonTabs.GetRibbonBars
+	Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements IWorksheetControl.GetRibbonBars
 		Dim lRibbonBar() As MibeRio
 		Return lRibbonBar
 	End Function
 
-	Public ReadOnly Property RenameAllowed As Boolean Implements Definitions.Worksheet.IWorksheetInternals.RenameAllowed
+	Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
 		Get
 			Return True
 		End Get
 	End Property
 
-	Public ReadOnly Property WorksheetIcon As Icon Implements Worksheet.IWorksheetInternals.WorksheetIcon
+	Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon
 		Get
 			Return My.Resources.CarFilterIcon
 		End Get
 	End Property
 
-	Public ReadOnly Property WorksheetControl As Control Implements Worksheet.IWorksheetInternals.WorksheetControl
+	Public ReadOnly Property WorksheetControl As Control Implements IWorksheetControl.WorksheetControl
 		Get
 			Return Me
 		End Get
 	End Property
 
-	Public ReadOnly Property ControlID As Guid Implements Worksheet.IWorksheetInternals.ControlID
+	Public ReadOnly Property ControlID As Guid Implements IWorksheetControl.ControlID
 		Get
 			Return myControlID
 		End Get
