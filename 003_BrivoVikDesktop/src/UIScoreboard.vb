@@ -498,7 +498,7 @@ Public Class UIScoreboard
 
       ' A message for an unknown car creates a row only when it is an Add. Other message types for
       ' unknown cars are dropped.
-      If anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.Add Then
+      If anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.Add OrElse anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.NewCar OrElse anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.All Then
          'Car doesn't already exists - add it
          Dim toAdd As CarUIUpdateMessage = anUpdateMessage
          Dim newRow = GetNewDataContainer(toAdd.ItemID, toAdd.CarColor, toAdd.CategoryString)

@@ -1,0 +1,78 @@
+Imports System.Threading
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Desktop
+Imports GalveZa.Core.Definitions.Communication.Messages
+Imports Xunit
+
+''' <summary>
+''' The main scoreboard as the program joins it: DataDistribution made as the main window makes
+''' it (live UI updates), the display and its filter registered with it as the main window's
+''' InitializeControl does, timing messages fed through the feed queue.
+''' </summary>
+Public Class MainScoreboardTests
+    Implements IDisposable
+
+    Private ReadOnly myForm As New Form()
+    Private ReadOnly myDataDistribution As DataDistribution
+
+    Public Sub New()
+        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
+        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), True, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        myDataDistribution.StopScoreboardMessageProcessingThread()
+        myDataDistribution.StopUIUpdateTimer()
+        myForm.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' The grid's rows from top to bottom.
+    ''' </summary>
+    Private Shared Function Rows(aScoreboard As UIScoreboard) As List(Of UIScoreboardDataContainer)
+        Return aScoreboard.dgv_MainGridView.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, UIScoreboardDataContainer)).ToList()
+    End Function
+
+    <Fact>
+    Public Sub TheMainScoreboardShowsTheCarsInRaceOrderWithTheirGaps()
+        Dim lScoreboard As New UIScoreboard()
+        lScoreboard.Dock = DockStyle.Fill
+        myForm.Controls.Add(lScoreboard)
+        myDataDistribution.RegisterIUIUpdateControl(lScoreboard.FilterObject)
+        myDataDistribution.RegisterIUIUpdateControl(lScoreboard)
+
+        ' Car 3 leads from the start, car 2 passes car 1 on lap 2.
+        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+            New ClassInformationMessage("GT3", "GT3"),
+            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
+            New CompetitorMessage("2", "2", 0, 0, "GT3", "Team B", "Audi"),
+            New CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+            New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
+            New BasicTimeCrossingMessage("3", 100.0, 1, 100.0, False, True),
+            New BasicTimeCrossingMessage("1", 101.0, 1, 101.0, False, True),
+            New BasicTimeCrossingMessage("2", 102.0, 1, 102.0, False, True),
+            New BasicTimeCrossingMessage("3", 95.0, 2, 195.0, False, True),
+            New BasicTimeCrossingMessage("2", 94.0, 2, 196.0, False, True),
+            New BasicTimeCrossingMessage("1", 99.0, 2, 200.0, False, True)})
+
+        ' The UI update tick, as the main window's timer runs it. No message loop runs here: under
+        ' Mono the grid's column rebuild on its first row fails (see the report), and its filter
+        ' and sort timers would then throw.
+        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until (Rows(lScoreboard).Count = 3 AndAlso Rows(lScoreboard).All(Function(x) x.NumberOfLaps = 2) AndAlso Rows(lScoreboard).Any(Function(x) x.CarID = "1" AndAlso x.GapToLeader.Value = 5.0)) OrElse DateTime.Now > lDeadline
+            myDataDistribution.UpdateUIControls()
+            Thread.Sleep(50)
+        Loop
+
+        ' Race order is the Position column the grid sorts on: car 3, car 2, car 1.
+        Dim lRows = Rows(lScoreboard).ToDictionary(Function(x) x.CarID)
+        Assert.Equal({1.0, 2.0, 3.0}, {lRows("3").Position.Value, lRows("2").Position.Value, lRows("1").Position.Value})
+        ' Gaps to the leader at the line on lap 2: 196 - 195 and 200 - 195; interval 200 - 196.
+        Assert.Equal(1.0, lRows("2").GapToLeader.Value, 3)
+        Assert.Equal(5.0, lRows("1").GapToLeader.Value, 3)
+        Assert.Equal(4.0, lRows("1").Interval.Value, 3)
+    End Sub
+
+End Class
