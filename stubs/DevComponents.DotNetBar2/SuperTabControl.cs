@@ -1,12 +1,13 @@
 // Stand-in for DevComponents.DotNetBar.SuperTabControl (DevComponents DotNetBar): a TabStrip above the panel of the selected
 // SuperTabItem; selecting a tab raises SelectedTabChanged.
 using System;
+using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
 
 namespace DevComponents.DotNetBar
 {
-    public class SuperTabControl : ContainerControl
+    public class SuperTabControl : ContainerControl, ISupportInitialize
     {
         private readonly TabStrip _strip = new TabStrip { Dock = DockStyle.Top };
         private readonly BaseItem _owner = new BaseItem();
@@ -20,6 +21,10 @@ namespace DevComponents.DotNetBar
         }
 
         public event EventHandler<SuperTabStripSelectedTabChangedEventArgs> SelectedTabChanged;
+
+        public void BeginInit() { }
+
+        public void EndInit() => ShowSelected();
 
         public SubItemsCollection Tabs { get; }
         public SuperTabControlBox ControlBox { get; } = new SuperTabControlBox();

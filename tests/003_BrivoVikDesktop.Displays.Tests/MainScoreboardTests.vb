@@ -34,15 +34,11 @@ Public Class MainScoreboardTests
         Return aScoreboard.dgv_MainGridView.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, UIScoreboardDataContainer)).ToList()
     End Function
 
-    <Fact>
-    Public Sub TheMainScoreboardShowsTheCarsInRaceOrderWithTheirGaps()
-        Dim lScoreboard As New UIScoreboard()
-        lScoreboard.Dock = DockStyle.Fill
-        myForm.Controls.Add(lScoreboard)
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard.FilterObject)
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard)
-
-        ' Car 3 leads from the start, car 2 passes car 1 on lap 2.
+    ''' <summary>
+    ''' Two laps of a three-car race through the feed queue: car 3 leads from the start, car 2
+    ''' passes car 1 on lap 2.
+    ''' </summary>
+    Private Sub FeedTwoLaps()
         myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
             New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
             New ClassInformationMessage("GT3", "GT3"),
@@ -56,15 +52,33 @@ Public Class MainScoreboardTests
             New BasicTimeCrossingMessage("3", 95.0, 2, 195.0, False, True),
             New BasicTimeCrossingMessage("2", 94.0, 2, 196.0, False, True),
             New BasicTimeCrossingMessage("1", 99.0, 2, 200.0, False, True)})
+    End Sub
 
-        ' The UI update tick, as the main window's timer runs it. No message loop runs here: under
-        ' Mono the grid's column rebuild on its first row fails (see the report), and its filter
-        ' and sort timers would then throw.
+    ''' <summary>
+    ''' Runs the UI update tick, as the main window's timer does, until the condition holds. No
+    ''' message loop runs here: under Mono a scoreboard grid's column rebuild on its first row fails
+    ''' (its current cell outlives the removed columns), and its filter and sort timers would then
+    ''' throw.
+    ''' </summary>
+    Private Sub TickUntil(aCondition As Func(Of Boolean))
         Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until (Rows(lScoreboard).Count = 3 AndAlso Rows(lScoreboard).All(Function(x) x.NumberOfLaps = 2) AndAlso Rows(lScoreboard).Any(Function(x) x.CarID = "1" AndAlso x.GapToLeader.Value = 5.0)) OrElse DateTime.Now > lDeadline
+        Do Until aCondition() OrElse DateTime.Now > lDeadline
             myDataDistribution.UpdateUIControls()
             Thread.Sleep(50)
         Loop
+    End Sub
+
+    <Fact>
+    Public Sub TheMainScoreboardShowsTheCarsInRaceOrderWithTheirGaps()
+        Dim lScoreboard As New UIScoreboard()
+        lScoreboard.Dock = DockStyle.Fill
+        myForm.Controls.Add(lScoreboard)
+        myDataDistribution.RegisterIUIUpdateControl(lScoreboard.FilterObject)
+        myDataDistribution.RegisterIUIUpdateControl(lScoreboard)
+
+        FeedTwoLaps()
+
+        TickUntil(Function() Rows(lScoreboard).Count = 3 AndAlso Rows(lScoreboard).All(Function(x) x.NumberOfLaps = 2) AndAlso Rows(lScoreboard).Any(Function(x) x.CarID = "1" AndAlso x.GapToLeader.Value = 5.0))
 
         ' Race order is the Position column the grid sorts on: car 3, car 2, car 1.
         Dim lRows = Rows(lScoreboard).ToDictionary(Function(x) x.CarID)
@@ -73,6 +87,21 @@ Public Class MainScoreboardTests
         Assert.Equal(1.0, lRows("2").GapToLeader.Value, 3)
         Assert.Equal(5.0, lRows("1").GapToLeader.Value, 3)
         Assert.Equal(4.0, lRows("1").Interval.Value, 3)
+    End Sub
+
+    <Fact>
+    Public Sub ACarScoreboardShowsTheLapsOfItsOwnCarOnly()
+        Dim lCarScoreboard As New CarScoreboard3("2")
+        myForm.Controls.Add(lCarScoreboard)
+        myDataDistribution.RegisterIUIUpdateControl(lCarScoreboard)
+        Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
+        Dim lLaps = Function() lLapGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, CarScoreboardDataContainer)).Where(Function(x) x.Laptime.Value < Double.MaxValue).ToList()
+
+        FeedTwoLaps()
+        TickUntil(Function() lLaps().Count = 2)
+
+        Assert.Equal({1, 2}, lLaps().Select(Function(x) x.LapNumber).ToArray())
+        Assert.Equal({102.0, 94.0}, lLaps().Select(Function(x) x.Laptime.Value).ToArray())
     End Sub
 
 End Class
