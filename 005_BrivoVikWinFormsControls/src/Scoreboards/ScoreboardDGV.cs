@@ -1181,6 +1181,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             // Removed from the end so the indices of the remaining columns stay valid. Each
             // removed column is disposed.
+            this.CurrentCell = null;
             for (int i = this.Columns.Count - 1; i >= 0; i--)
             {
                 var v = Columns[i];
