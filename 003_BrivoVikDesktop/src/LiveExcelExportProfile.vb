@@ -910,7 +910,7 @@ Public Class LiveExcelExportProfile
 
         ' Only class-type intervals are exported. Intervals of any other type, and Double.MaxValue
         ' gaps, are ignored.
-        If aMessage.Interval <> Double.MaxValue AndAlso myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.PositionClass Then
+        If aMessage.Interval <> Double.MaxValue AndAlso myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.Category Then
 
             If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.GapAhead Then
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Interval, "Gap To Car Ahead")
@@ -1080,14 +1080,14 @@ Public Class LiveExcelExportProfile
 
         ' Double.MaxValue marks a gap that is not available.
         If aMessage.Gap <> Double.MaxValue Then
-            If myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.PositionClass Then
+            If myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.Category Then
 
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Gap, "Gap To Class Leader")
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(aMessage.Gap, True), "Gap To Class Leader [mm:ss.ddd]")
             End If
 
 
-            If myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.PositionOverall Then
+            If myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.Overall Then
 
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Gap, "Gap To Overall Leader")
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(aMessage.Gap, True), "Gap To Overall Leader [mm:ss.ddd]")
@@ -1170,14 +1170,14 @@ Public Class LiveExcelExportProfile
 
     Private Sub HandlePositionUIUPdateMessage(ByVal aMessage As PositionUIUpdateMessage)
         ' If we receive a message of overall leader, then update the id reference.
-        If aMessage.Position = 1 AndAlso aMessage.PosType = PositionUIUpdateMessage.PositionType.PositionOverall Then
+        If aMessage.Position = 1 AndAlso aMessage.PosType = PositionUIUpdateMessage.PositionType.Overall Then
             ' The leader ids change only when a Position 1 message arrives. A car losing the lead
             ' is not cleared until another car is reported first.
             myOverallLeader = aMessage.ItemID
         End If
 
         ' If the car is the class leader, update the id reference.
-        If aMessage.Position = 1 AndAlso aMessage.PosType = PositionUIUpdateMessage.PositionType.PositionClass Then
+        If aMessage.Position = 1 AndAlso aMessage.PosType = PositionUIUpdateMessage.PositionType.Category Then
             ' The class leader is recorded only if the car's category is already known, so a car
             ' message must arrive first.
             If myEntryList.ContainsKey(aMessage.ItemID) Then myDictOfCategoryLeader(myEntryList(aMessage.ItemID)) = aMessage.ItemID

@@ -282,7 +282,7 @@ Partial Public Class MainPitStopScoreboardControl
 
     Public Sub HandleCarUIUpdateMessage(aMessage As Core.Definitions.UIUpdate.Implementations.Messages.CarUIUpdateMessage, anAllowUpdate As Boolean)
         Select Case aMessage.CarMessageType
-            Case Core.Definitions.UIUpdate.Implementations.Messages.CarUIUpdateMessage.MessageType.AddNew
+            Case Core.Definitions.UIUpdate.Implementations.Messages.CarUIUpdateMessage.MessageType.Add
                 ' A car ID that is already on the board is ignored, so a repeated AddNew
                 ' creates no duplicate row.
                 For Each aBaseCar In myList.OriginalList
@@ -303,7 +303,7 @@ Partial Public Class MainPitStopScoreboardControl
 
                 AddNewItem(aNewDC, anAllowUpdate)
 
-            Case Core.Definitions.UIUpdate.Implementations.Messages.CarUIUpdateMessage.MessageType.Update
+            Case Core.Definitions.UIUpdate.Implementations.Messages.CarUIUpdateMessage.MessageType.OnlyUpdate
                 For Each aBaseCar In myList.OriginalList
                     If aBaseCar.CarID = aMessage.ItemID Then
                         aBaseCar.CarColor = aMessage.CarColor
@@ -562,12 +562,12 @@ Partial Public Class MainPitStopScoreboardControl
         For Each ctrl In myList.OriginalList
             If ctrl.CarID = aMessage.ItemID Then
                 Select Case aMessage.PosType
-                    Case Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Normal
+                    Case Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall
                         ' Overall position goes through UpdateTimeDataTypeValue, while
                         ' position in class is set directly.
                         UpdateTimeDataTypeValue(ctrl.Position, ctrl, "Position", aMessage.Position)
 
-                    Case Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Class
+                    Case Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Category
                         ctrl.PositionInClass = aMessage.Position
                 End Select
             End If

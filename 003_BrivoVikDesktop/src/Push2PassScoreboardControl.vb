@@ -91,7 +91,7 @@ Public Class Push2PassScoreboardControl
 
     Public Sub HandleCarUIUpdateMessage(aMessage As CarUIUpdateMessage)
         Select Case aMessage.CarMessageType
-            Case CarUIUpdateMessage.MessageType.CarCreated
+            Case CarUIUpdateMessage.MessageType.Add
                 'only add the car if it is not already in the list...
                 For Each aContainer In myList.OriginalList
                     If aContainer.CarID = aMessage.ItemID Then
@@ -103,7 +103,7 @@ Public Class Push2PassScoreboardControl
                 aNewCar.CarNumber = aMessage.ItemID
                 Me.myUICarManager.AddCar(aNewCar)
                 MyBase.AddNewItem(aNewCar)
-            Case CarUIUpdateMessage.MessageType.CarDeleted, CarUIUpdateMessage.MessageType.CarOptionsUpdated
+            Case CarUIUpdateMessage.MessageType.CarDeleted, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions
                 For Each aContainer In myList.OriginalList
                     If aContainer.CarID = aMessage.ItemID Then
                         aContainer.CarColor = aMessage.CarColor

@@ -220,7 +220,7 @@ Public Class TLWsDisplayControl
 
 	Public Sub HandleCarUIUpdateMessage(aMessage As CarUIUpdateMessage)
 		Select Case aMessage.CarMessageType
-			Case CarUIUpdateMessage.MessageType.CarUpdate
+			Case CarUIUpdateMessage.MessageType.OnlyUpdate
 				' Only the first CarUpdate for a car registers it. Later ones do not change
 				' name or colour.
 				For Each item In myListOfCars

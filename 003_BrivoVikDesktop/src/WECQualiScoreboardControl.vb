@@ -235,7 +235,7 @@ Public Class WECQualiScoreboardControl
                         ' The overall position goes through UpdateTimeDataTypeValue, which the
                         ' list's sort column relies on. The in-class position is only stored.
                         UpdateTimeDataTypeValue(val.Position, val, NameOf(WECQualiScoreboardDataContainer.Position), message.Position)
-                    Case PositionUIUpdateMessage.PositionType.InClass
+                    Case PositionUIUpdateMessage.PositionType.Category
                         val.PositionInClass = message.Position
                 End Select
             End If

@@ -471,7 +471,7 @@ Partial Public Class CarDataItem
         myCurrentCategoryID = anID
         myCategoryDesc = aDescription
         If aDispatchMessage Then
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, CarColor, CarUIUpdateMessage.MessageType.NORMAL, OriginalTeamName, OriginalCarMake, myTyreManufacturerName, IsCustomCategory, myUIControlID, CarReportName, LineStyle, LineWidth, myMarkerStyle, myMarkerSize, myMarkerColour))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, CarColor, CarUIUpdateMessage.MessageType.OnlyUpdate, OriginalTeamName, OriginalCarMake, myTyreManufacturerName, IsCustomCategory, myUIControlID, CarReportName, LineStyle, LineWidth, myMarkerStyle, myMarkerSize, myMarkerColour))
         End If
     End Sub
 

@@ -372,13 +372,13 @@ Partial Public Class CarDataItem
 
         ' The lap counts are for the lap in progress: after 10 completed laps, this is sent as lap
         ' 11. myCurrentStint must be set, or this throws.
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.OverallPosition, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.Overall, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
     End Sub
 
     Public Sub UpdateIntervalToCarBehindClass(anInterval As Double, isStartFinish As Boolean)
         myIntervalToCarBehindClass = anInterval
 
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.ClassPosition, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
     End Sub
 
 
@@ -409,7 +409,7 @@ Partial Public Class CarDataItem
             lNumberOfLapsCompleted += 1
             lNumberOfLapsInCurrentStint += 1
         End If
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New GapUIUpdateMessage(myCarID, Guid.Empty, gap, anInterval, GapUIUpdateMessage.PositionType.OverallPosition, numberOfLapsBehind, myCurrentStint.StintIndex, lNumberOfLapsCompleted, lNumberOfLapsInCurrentStint, CurrentLapID, myCurrentStint.StintID, gapUpdateType))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New GapUIUpdateMessage(myCarID, Guid.Empty, gap, anInterval, GapUIUpdateMessage.PositionType.Overall, numberOfLapsBehind, myCurrentStint.StintIndex, lNumberOfLapsCompleted, lNumberOfLapsInCurrentStint, CurrentLapID, myCurrentStint.StintID, gapUpdateType))
     End Sub
 
     ''' <summary>
@@ -433,12 +433,12 @@ Partial Public Class CarDataItem
             lNumberOfLapsCompleted += 1
             lNumberOfLapsInCurrentStint += 1
         End If
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New GapUIUpdateMessage(myCarID, Guid.Empty, gap, interval, GapUIUpdateMessage.PositionType.ClassPosition, numberOfLapsBehind, myCurrentStint.StintIndex, lNumberOfLapsCompleted, lNumberOfLapsInCurrentStint, CurrentLapID, myCurrentStint.StintID, gapUpdateType))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New GapUIUpdateMessage(myCarID, Guid.Empty, gap, interval, GapUIUpdateMessage.PositionType.Category, numberOfLapsBehind, myCurrentStint.StintIndex, lNumberOfLapsCompleted, lNumberOfLapsInCurrentStint, CurrentLapID, myCurrentStint.StintID, gapUpdateType))
 
         ' Unlike the gap message, this interval message always uses the ongoing lap (+1). Its last
         ' argument is True only for lap-time updates. The overall method queues no interval
         ' message of its own.
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.infront, GapUIUpdateMessage.PositionType.ClassPosition, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.infront, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
 
         ' As in the overall version, the gap is stored under IntervalClass.
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.GapToClassLeader) = gap
@@ -454,8 +454,8 @@ Partial Public Class CarDataItem
 
         ' These are rebuilt from the stored state for a single control, with lap counts that are
         ' not incremented and the LapTime update type. This lets a view be refilled on entry.
-        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToOverallLeader, myIntervalOverall, GapUIUpdateMessage.PositionType.OverallPosition, myNumberOfLapsBehind, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
-        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToClassLeader, myIntervalClass, GapUIUpdateMessage.PositionType.ClassPosition, myNumberOfLapsBehindClass, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
+        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToOverallLeader, myIntervalOverall, GapUIUpdateMessage.PositionType.Overall, myNumberOfLapsBehind, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
+        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToClassLeader, myIntervalClass, GapUIUpdateMessage.PositionType.Category, myNumberOfLapsBehindClass, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
 
         Return lReturnList
     End Function

@@ -58,7 +58,7 @@ Partial Public Class DataScoreboard
                 ' This check and the leader check above must run before UpdateClassPosition, which
                 ' overwrites the stored position they compare against.
                 If lCategoryCorrelation.ListOfCompetitors(index).PositionInClass <> index + 1 Then
-                    myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(lCategoryCorrelation.ListOfCompetitors(index).CarID, Guid.Empty, index + 1, PositionUIUpdateMessage.PositionType.PositionInCategory, PositionUIUpdateMessage.PositionUpdateLocationEnum.Finished))
+                    myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(lCategoryCorrelation.ListOfCompetitors(index).CarID, Guid.Empty, index + 1, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap))
                 End If
 
                 'for each competitor list position and interval to leader and interval to person in front
@@ -195,7 +195,7 @@ Partial Public Class DataScoreboard
                 End If
 
                 If lCategoryCorrelation.ListOfCompetitors(index).PositionInClass <> index + 1 Then
-                    myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(lCategoryCorrelation.ListOfCompetitors(index).CarID, Guid.Empty, index + 1, PositionUIUpdateMessage.PositionType.PositionInCategory, PositionUIUpdateMessage.PositionUpdateLocationEnum.AtSector))
+                    myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(lCategoryCorrelation.ListOfCompetitors(index).CarID, Guid.Empty, index + 1, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Sector))
                 End If
 
                 'for each competitor list position and interval to leader and interval to person in front

@@ -48,7 +48,7 @@ Partial Public Class DataScoreboard
                 ' Only updates to an active car respect this flag. Reactivated and new cars always
                 ' enqueue an Add car message.
                 If anAllowUIUpdateMessages Then
-                    myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, car.CurrentCategoryID, car.CarColor, CarUIUpdateMessage.MessageType.UpdateCar, car.OriginalTeamName, car.OriginalCarMake, "%^&*&^%", car.IsCustomCategory, myUIControlID, message.ReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour))
+                    myUIUpdateManager.EnqueueMessageToBothQueues(New CarUIUpdateMessage(message.CompetitorID, Guid.Empty, car.CurrentCategoryID, car.CarColor, CarUIUpdateMessage.MessageType.OnlyUpdate, car.OriginalTeamName, car.OriginalCarMake, "%^&*&^%", car.IsCustomCategory, myUIControlID, message.ReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour))
                 End If
                 Return returnItem
             End If

@@ -535,7 +535,7 @@ Partial Public Class DataScoreboard
             ' announced independently.
             If aMessage.ClassPosition <> -1 Then
                 aCar.UpdateClassPosition(aMessage.ClassPosition, mySessionInfo.CurrentSessionIdString)
-                myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(aMessage.CarID, Guid.Empty, aCar.PositionInClass, PositionUIUpdateMessage.PositionType.InClass, PositionUIUpdateMessage.PositionUpdateLocationEnum.Leaderboard, Integer.MaxValue))
+                myUIUpdateManager.EnqueueMessageToBothQueues(New PositionUIUpdateMessage(aMessage.CarID, Guid.Empty, aCar.PositionInClass, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Leaderboard, Integer.MaxValue))
             End If
             If aMessage.OverallPosition <> -1 Then
                 aCar.UpdateOverallPosition(aMessage.OverallPosition, False, False, mySessionInfo.CurrentSessionIdString, aMessage.FixedPosition)

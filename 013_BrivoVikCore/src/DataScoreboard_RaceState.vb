@@ -40,7 +40,7 @@ Partial Public Class DataScoreboard
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eOSD,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap,
                         myListOfCars.Item(iCarIndex).NumberOfPositionsGainedLastLapOverall))
 
             End If
@@ -207,7 +207,7 @@ Partial Public Class DataScoreboard
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eOSD,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap,
                         myListOfCars.Item(iCarIndex).NumberOfPositionsGainedLastLapOverall))
 
             End If
@@ -328,7 +328,7 @@ Partial Public Class DataScoreboard
                         Guid.Empty,
                         myListOfCars.Item(iCarIndex).Position,
                         BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Overall,
-                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eTimingPage,
+                        BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.Sector,
                         Integer.MaxValue))
 
             End If
@@ -417,8 +417,8 @@ Partial Public Class DataScoreboard
                             myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).CarID,
                             Guid.Empty,
                             iCarIndex + 1,
-                            BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ePositionUpdate_Class,
-                            BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.eOSD,
+                            BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Category,
+                            BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap,
                             Integer.MaxValue))
                     End If
 

@@ -270,7 +270,7 @@ Public Class UIUpdateMessageManager
 				'adding subscribed messages to be read by recipient during initialization
 				tempToReturn.Add(New CarUIUpdateMessage(tempCarDataItem.CarID, Guid.Empty, tempCarDataItem.CurrentCategoryID, tempCarDataItem.CarColor, CarUIUpdateMessage.MessageType.Add, tempCarDataItem.OriginalTeamName, tempCarDataItem.OriginalCarMake, "", tempCarDataItem.IsCustomCategory, DataDistribution.DATA_DISTRIBUTION_UI_ID, tempCarDataItem.CarReportName, tempCarDataItem.LineStyle, tempCarDataItem.LineWidth, tempCarDataItem.MarkerStyle, tempCarDataItem.MarkerSize, tempCarDataItem.MarkerColour))
 				tempToReturn.Add(New PositionUIUpdateMessage(tempCarDataItem.CarID, Guid.Empty, tempCarDataItem.Position, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.AllLocations, tempCarDataItem.NumberOfPositionsGainedLastLapOverall))
-				tempToReturn.Add(New PositionUIUpdateMessage(tempCarDataItem.CarID, Guid.Empty, tempCarDataItem.PositionInClass, PositionUIUpdateMessage.PositionType.InClass, PositionUIUpdateMessage.PositionUpdateLocationEnum.ClassOnly, Integer.MaxValue))
+				tempToReturn.Add(New PositionUIUpdateMessage(tempCarDataItem.CarID, Guid.Empty, tempCarDataItem.PositionInClass, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.ClassOnly, Integer.MaxValue))
 				tempToReturn.AddRange(tempCarDataItem.GetDriverUIUpdateMessages(Me, Guid.Empty))
 				tempToReturn.AddRange(tempCarDataItem.GetAllStintUIUpdateMessages2(Guid.Empty))
 				tempToReturn.AddRange(tempCarDataItem.GetDriverBestUIUpdateMessages(Guid.Empty))

@@ -12,7 +12,7 @@ namespace BrivoVikWinFormsControls.Analysis.Tests;
 public class GapTrackMapTests
 {
     private static CarUIUpdateMessage Car(string car) =>
-        new CarUIUpdateMessage(car, Guid.Empty, "GT", Color.Red, CarUIUpdateMessage.MessageType.Create, "Team " + car, "", "", false, Guid.Empty, "#" + car, eDashStyle.Solid, 1);
+        new CarUIUpdateMessage(car, Guid.Empty, "GT", Color.Red, CarUIUpdateMessage.MessageType.Add, "Team " + car, "", "", false, Guid.Empty, "#" + car, eDashStyle.Solid, 1);
 
     // The map as a worksheet joins it: the reference car's loop-crossing gaps come in, and each
     // paint puts the car ahead at its gap along the track line.

@@ -7,7 +7,7 @@ namespace BrivoVikWinFormsControls.Analysis.Tests;
 public class StrategyOverviewTests
 {
     private static CarUIUpdateMessage CarAdd(string car) =>
-        new CarUIUpdateMessage(car, Guid.Empty, "GT3", System.Drawing.Color.Red, CarUIUpdateMessage.MessageType.CarAdd, "Team", "Make", "Tyres", false, Guid.Empty, car, default, 1);
+        new CarUIUpdateMessage(car, Guid.Empty, "GT3", System.Drawing.Color.Red, CarUIUpdateMessage.MessageType.Add, "Team", "Make", "Tyres", false, Guid.Empty, car, default, 1);
 
     private static StintUIUpdateMessage Stint(string car, Guid id, int number, int firstLap, int lastLap, double start, double end, StintUIUpdateMessage.StintMessageTypeEnum type) =>
         new StintUIUpdateMessage(car, Guid.Empty, id, number, firstLap, lastLap - firstLap + 1, lastLap - firstLap + 1, 90, 90, 0, "D1", type, start, lastLap, end, end - start, end - start, 89, 89);

@@ -21,7 +21,7 @@ using System.Xml;
 
 namespace BrivoVik.WinFormsControls.AdvancedCarStopwatch;
 
-public partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksheetControlInternal
+public partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksheetControlInternal, IUIUpdateControl
 {
     private BrivoVik.Core.Definitions.Enums.eTrackStatus _currentTrackStatus;
     private BrivoVik.Core.Definitions.Enums.ePitLightStatus _currentPitEntryStatus;

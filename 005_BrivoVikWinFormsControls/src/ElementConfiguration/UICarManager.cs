@@ -202,7 +202,7 @@ public class UICarManager<T> where T : BaseUICar
     public void HandlePositionUIUpdateMessage(PositionUIUpdateMessage positionMessage)
     {
         // Only ClassOverall positions change leader state. IsOverallLeader is never set here.
-        if (positionMessage.PosType != PositionUIUpdateMessage.PositionType.ClassOverall)
+        if (positionMessage.PosType != PositionUIUpdateMessage.PositionType.Category)
         {
             return;
         }

@@ -28,7 +28,7 @@ namespace BrivoVik.WinFormsControls.Export
     /// <summary>
     /// Worksheet control to make a JSON style of all data sessions to be readily shared.
     /// </summary>
-    public partial class SessionDataExportUserControl: UserControl, IWorksheetControlInternal
+    public partial class SessionDataExportUserControl: UserControl, IWorksheetControlInternal, IUIUpdateControl
     {
         #region Private Members
 

@@ -48,7 +48,7 @@ using Tuple = System.Tuple;
 
 namespace BrivoVik.WinFormsControls.GpsData
 {
-    public partial class GpsSpeedTraceControl : UserControl, IWorksheetControlInternal, INotifyPropertyChanged
+    public partial class GpsSpeedTraceControl : UserControl, IWorksheetControlInternal, IUIUpdateControl, INotifyPropertyChanged
     {
         private static readonly ExtendedLogger logger = NLog.LogManager.LogFactory.GetCurrentClassLogger<ExtendedLogger>();
 

@@ -1794,7 +1794,7 @@ namespace BrivoVik.WinFormsControls.Graphing
                     }
                     break;
 
-                case PositionUIUpdateMessage.PositionType.Class:
+                case PositionUIUpdateMessage.PositionType.Category:
                     car.ClassPosition = posMessage.Position;
                     break;
             }

@@ -36,7 +36,7 @@ using System.Xml;
 
 namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 {
-	public partial class IndycarTelemetryExporterControl : UserControl, IWorksheetControlInternal, INotifyPropertyChanged
+	public partial class IndycarTelemetryExporterControl : UserControl, IWorksheetControlInternal, IUIUpdateControl, INotifyPropertyChanged
 	{	
 		private static readonly ExtendedLogger _logger = LogManager.LogFactory.GetCurrentClassLogger<ExtendedLogger>();
 		public bool ExportPDS { get;  set; }

@@ -410,7 +410,7 @@ namespace BrivoVik.WinFormsControls.Push2Pass
         {
             // Only overall position matters for sorting, and only an actual change marks the
             // Position sort dirty.
-            if (message.PosType != PositionUIUpdateMessage.PositionType.OAP)
+            if (message.PosType != PositionUIUpdateMessage.PositionType.Overall)
                 return;
             
             Push2PassCarModel car = _carManager.GetCarByID(message.ItemID);

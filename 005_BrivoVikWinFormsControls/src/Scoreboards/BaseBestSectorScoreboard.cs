@@ -380,7 +380,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                                                                        Guid.Empty,
                                                                        theContainer.CategoryID,
                                                                        theContainer.RowColour,
-                                                                       CarUIUpdateMessage.MessageType.AddCar,
+                                                                       CarUIUpdateMessage.MessageType.Add,
                                                                        "",
                                                                        "",
                                                                        "",

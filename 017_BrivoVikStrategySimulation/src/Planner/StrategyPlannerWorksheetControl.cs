@@ -21,7 +21,7 @@ using System.Xml;
 
 namespace BrivoVik.StrategySimulation.Planner
 {
-    public partial class StrategyPlannerWorksheetControl : UserControl, IWorksheetControlInternal
+    public partial class StrategyPlannerWorksheetControl : UserControl, IWorksheetControlInternal, IUIUpdateControl
     {
         protected static readonly ExtendedLogger _logger = NLog.LogManager.LogFactory.GetCurrentClassLogger<ExtendedLogger>();
 

@@ -415,7 +415,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		// refers to.
 		ScatterPlotLapItem lap = Laps.Last();
 		string paramName = "Position";
-		if(positionMessage.PosType!=PositionUIUpdateMessage.PositionType.OverallPosition) {
+		if(positionMessage.PosType!=PositionUIUpdateMessage.PositionType.Overall) {
 			paramName="Class Position";
 		}
 		if(allowRefresh) {
@@ -437,7 +437,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		}
 		ScatterPlotLapItem lap = GetLap(gapUIUpdateMessage.LapID,gapUIUpdateMessage.LapNumber,gapUIUpdateMessage.StintID);
 		string paramName = "Gap To Leader";
-		if(gapUIUpdateMessage.GapType!=GapUIUpdateMessage.PositionType.OverallPosition) {
+		if(gapUIUpdateMessage.GapType!=GapUIUpdateMessage.PositionType.Overall) {
 			paramName="Gap To Class Leader";
 		}
 		if(allowRefresh) {

@@ -383,7 +383,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
 
         private void HandlePositionUIUpdateMessage(PositionUIUpdateMessage aMessage)
         {
-            if (aMessage.PosType == PositionUIUpdateMessage.PositionType.PositionInClass)
+            if (aMessage.PosType == PositionUIUpdateMessage.PositionType.Category)
             {
                 ChampionshipPointsScoreboardDataContainer? uiCar = _cars.FirstOrDefault(x => x.CarID == aMessage.ItemID);
                 if (uiCar != null)

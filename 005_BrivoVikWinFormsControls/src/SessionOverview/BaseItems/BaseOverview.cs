@@ -667,7 +667,7 @@ public class BaseOverview<idType, optionsType, S, T> : BaseRaceVisualiser<option
             if (elementOwner.ItemID == aMessage.ItemID)
             {
                 // Class-position messages only set the class-leader flag and never touch Position.
-                if (aMessage.PosType == PositionUIUpdateMessage.PositionType.SpecialClassPosition)
+                if (aMessage.PosType == PositionUIUpdateMessage.PositionType.Category)
                 {
                     elementOwner.IsClassLeader = aMessage.Position == 1;
                     break;

@@ -358,7 +358,7 @@ public class StrategyOverview : StrategyOverviewDesignable
 				return;
 			}
 		}
-		if (aMessage.CarMessageType == CarUIUpdateMessage.MessageType.CarAdd)
+		if (aMessage.CarMessageType == CarUIUpdateMessage.MessageType.Add)
 		{
 			StrategyOverviewCar strategyOverviewCar = GetNewCar(aMessage.ItemID, aMessage.CategoryString, aMessage.CarColor, myShowAlternateStrategy);
 			// Category colours can arrive before the car, so they are kept in myCategoryColours

@@ -254,7 +254,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
 
         switch (aMessage.CarMessageType)
         {
-            case CarUIUpdateMessage.MessageType.Create:
+            case CarUIUpdateMessage.MessageType.Add:
                 // Create car if it does not exist.
                 if (GetCar(aMessage.ItemID) == null)
                 {
@@ -278,7 +278,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                 break;
             // All three types update the existing car in place; only Rename also replaces
             // ReportName.
-            case CarUIUpdateMessage.MessageType.Edit:
+            case CarUIUpdateMessage.MessageType.OnlyUpdate:
             case CarUIUpdateMessage.MessageType.Delete:
             case CarUIUpdateMessage.MessageType.Rename:
                 // Car exists. We will amend its information.
@@ -660,7 +660,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
 
         // Position 1 in class or overall sets the matching leader flag; any other position clears
         // it.
-        if (anUpdateMessage is PositionUIUpdateMessage && ((PositionUIUpdateMessage)anUpdateMessage).PosType == PositionUIUpdateMessage.PositionType.ClassPosition)
+        if (anUpdateMessage is PositionUIUpdateMessage && ((PositionUIUpdateMessage)anUpdateMessage).PosType == PositionUIUpdateMessage.PositionType.Category)
         {
             PositionUIUpdateMessage aPosMessage = (PositionUIUpdateMessage)anUpdateMessage;
             foreach (BaseUICar car in myListOfCars)
@@ -671,7 +671,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                 }
             }
         }
-        else if (anUpdateMessage is PositionUIUpdateMessage && ((PositionUIUpdateMessage)anUpdateMessage).PosType == PositionUIUpdateMessage.PositionType.OverallPosition)
+        else if (anUpdateMessage is PositionUIUpdateMessage && ((PositionUIUpdateMessage)anUpdateMessage).PosType == PositionUIUpdateMessage.PositionType.Overall)
         {
             PositionUIUpdateMessage aPosMessage = (PositionUIUpdateMessage)anUpdateMessage;
             foreach (BaseUICar car in myListOfCars)
