@@ -437,10 +437,10 @@ Public Class CarStopwatch
         ElseIf TypeOf (anUpdateMessage) Is PitstopUIUpdateMessage Then
             Dim PitstopMessage = DirectCast(anUpdateMessage, PitstopUIUpdateMessage)
             If PitstopMessage.ItemID = myCarNumber Then
-                If PitstopMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.InPit Then
+                If PitstopMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.PitIn Then
                     myLastTimeOfPitIn = PitstopMessage.PitInSessionTime
                 End If
-                If PitstopMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.Stopped Then
+                If PitstopMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
                     myLastStopTime = PitstopMessage.StopTime
                 End If
                 RefreshCarStatusLabel()

@@ -244,7 +244,7 @@ Public Class LapOverviewCar
 
   Public Sub HandlePitStopMessage(ByVal aMessage As PitstopUIUpdateMessage, ByVal anOptions As BaseOverviewOptions, aYCoordinate As Double)
     ' Only overview pit stop messages are handled. A known PitStopIndex is updated in place.
-    If aMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.PitOut Then
+    If aMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
       For Each aPitStop In myListOfPitStops
         If aPitStop.ID = aMessage.PitStopIndex Then
           aPitStop.InLapNumber = aMessage.LapNumber

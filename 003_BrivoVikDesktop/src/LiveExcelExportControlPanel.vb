@@ -407,7 +407,7 @@ Public Class LiveExcelExportControlPanel
     Public Sub HandlePitStopUIMessage(aMessage As Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage)
 
         Select Case aMessage.MessageType
-            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.InfoUpdate
+            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.NewStop
                 If myIsExporting Then
                     ' Pit stop values use PitStopIndex as both the lap and the stint number, so
                     ' each stop lands on its own row or column, not on a lap's.
@@ -449,7 +449,7 @@ Public Class LiveExcelExportControlPanel
                                              aMessage.StintLapNumberOfPitIn, "Fuel & Tyres", "Fuel Only")
                     End If
                 End If
-            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.PitOutUpdate
+            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.UpdateFuelOnly
                 If myIsExporting Then
                     ' A PitOutUpdate writes the fuel-only text again for the same pit stop index,
                     ' so the cell takes the value as it stands after pit out.
@@ -461,7 +461,7 @@ Public Class LiveExcelExportControlPanel
                                              aMessage.StintLapNumberOfPitIn, "Fuel & Tyres", "Fuel Only")
                     End If
                 End If
-            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.OutDriverUpdate
+            Case Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver
                 If myIsExporting Then
                     WriteValueToWorkbook(aMessage.PitStopIndex, aMessage.PitStopIndex, aMessage.StintLapNumberOfPitIn,
                                          aMessage.OutDriverName, "Out Driver")

@@ -912,10 +912,10 @@ Public Class LiveExcelExportProfile
         ' gaps, are ignored.
         If aMessage.Interval <> Double.MaxValue AndAlso myIsExporting AndAlso aMessage.GapType = GapUIUpdateMessage.PositionType.Category Then
 
-            If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.GapAhead Then
+            If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.ToCarAhead Then
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Interval, "Gap To Car Ahead")
 
-            ElseIf aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.GapBehind Then
+            ElseIf aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.ToCarBehind Then
 
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Interval, "Gap To Car Behind")
 
@@ -966,7 +966,7 @@ Public Class LiveExcelExportProfile
     End Sub
 
     Private Sub HandleStintUIMessage(ByVal aMessage As StintUIUpdateMessage)
-        If myIsExporting AndAlso aMessage.StintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.Finish Then
+        If myIsExporting AndAlso aMessage.StintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint Then
             ' Stint length passes the stint number for lap, stint and stint lap alike, so its
             ' cells advance per stint.
             WriteValueToWorkbook(aMessage.ItemID, aMessage.StintNumber, aMessage.StintNumber, aMessage.StintNumber, aMessage.TotalNumberOfLaps, "Stint Length")
@@ -994,7 +994,7 @@ Public Class LiveExcelExportProfile
 
 
         Select Case aMessage.MessageType
-            Case PitstopUIUpdateMessage.PitStopMessageType.PitOut
+            Case PitstopUIUpdateMessage.PitStopMessageType.NewStop
                 If myIsExporting Then
 
                     ' Plain pit-stop parameters use the pit stop index in place of the lap number,
@@ -1047,7 +1047,7 @@ Public Class LiveExcelExportProfile
                     End If
                 End If
 
-            Case PitstopUIUpdateMessage.PitStopMessageType.DriverChange
+            Case PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver
                 If myIsExporting Then
                     WriteValueToWorkbook(aMessage.ItemID, aMessage.PitStopIndex, aMessage.PitStopIndex, aMessage.StintLapNumberOfPitIn, aMessage.OutDriverName, "Out Driver")
                 End If

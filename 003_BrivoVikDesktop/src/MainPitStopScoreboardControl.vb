@@ -423,7 +423,7 @@ Partial Public Class MainPitStopScoreboardControl
                         aDGVItemUpdated = ctrl.UpdateValues(DATA_TO_SHOW, myUseReverseOrder, myPitstopUnderYellowBetweenBrackets) Or aDGVItemUpdated
                     End If
                 Next
-            ElseIf aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.PitOut Then
+            ElseIf aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
                 ' Find the pitstop & update the DriverOut list
                 Dim aRecord = myList.OriginalList.FirstOrDefault(Function(x) x.CarID = aMessage.ItemID)
                 If aRecord IsNot Nothing Then

@@ -356,7 +356,7 @@ Public Class TrackGapDisplay
         ElseIf TypeOf anUpdateMessage Is PitstopUIUpdateMessage Then
             Dim pitMessage As PitstopUIUpdateMessage = anUpdateMessage
             If pitMessage.ItemID = myCarNumber Then
-                If pitMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.Enter Then
+                If pitMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.PitIn Then
                     myLastTimeOfPitIn = pitMessage.PitInSessionTime
                 End If
                 RefreshCarStatusLabel()

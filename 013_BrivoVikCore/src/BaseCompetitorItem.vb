@@ -144,8 +144,8 @@ Public Class BaseCompetitorItem
                     ' Unlike the other senders, this one enqueues even when the average is
                     ' Double.MaxValue. In that case the ready flag is False. The worst value comes
                     ' from the event, not from the manager.
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, aNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1,
-                                "", Not myXBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage, myCompetitorLevel, nc, aWorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, aNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1,
+                                "", Not myXBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, myCompetitorLevel, nc, aWorstValue))
             End Select
         End If
     End Sub
@@ -157,8 +157,8 @@ Public Class BaseCompetitorItem
                 ' sent either. Only averages strictly between the two reach the screens.
                 If aNewAverage < Double.MaxValue And aNewAverage > 0 Then
                     If Not myUIUpdateMessageManager Is Nothing Then
-                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, aNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1,
-                                                "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentLapAverage, myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
+                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, aNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1,
+                                                "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
                     End If
                 End If
         End Select
@@ -174,8 +174,8 @@ Public Class BaseCompetitorItem
         myXBestLapsAverageManager.UpdateNumberOfBestLapsToKeep(newNumber)
         If Not myUIUpdateMessageManager Is Nothing Then
             If myXBestLapsAverageManager.WaitingForDatabase = True Then
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, myXBestLapsAverageManager.Average, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap,
-                                -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage, myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, myXBestLapsAverageManager.Average, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
+                                -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
             End If
         End If
     End Sub
@@ -191,9 +191,9 @@ Public Class BaseCompetitorItem
             ' Same rule as for the X best laps: only a pending, not-ready message is sent from
             ' here.
             If myXPercentBestLapsAverageManager.WaitingForDatabase = True Then
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap,
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                 -1, "", False,
-                                XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentLapAverage,
+                                XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent,
                                 myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
             End If
         End If
@@ -207,8 +207,8 @@ Public Class BaseCompetitorItem
             Dim lNewAverage As Double = myXBestLapsAverageManager.UpdateXBestAverage(myNumberOfLapsCompleted, aLapTime)
             If Not myUIUpdateMessageManager Is Nothing Then
                 If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, lNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1,
-                    "", Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage, myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, lNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1,
+                    "", Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
 
 
                 End If
@@ -224,8 +224,8 @@ Public Class BaseCompetitorItem
             Dim lNewAverage As Double = myXPercentBestLapsAverageManager.UpdateXPercentBestLapsAverage(myNumberOfLapsCompleted, aLapTime, myNumberOfLapsCompleted)
             If Not myUIUpdateMessageManager Is Nothing Then
                 If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, lNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1,
-                    "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentLapAverage, myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, Guid.Empty, lNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1,
+                    "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
                 End If
 
             End If
@@ -237,8 +237,8 @@ Public Class BaseCompetitorItem
         If Not myUIUpdateMessageManager Is Nothing Then
             If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, aControlID, lNewAverage,
-                                myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average, XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap,
-                                -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage,
+                                myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
+                                -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest,
                                 myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
             End If
         End If
@@ -464,18 +464,18 @@ Public Class BaseCompetitorItem
         If Not myUIUpdateMessageManager Is Nothing Then
             If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, aControlID, lNewAverage,
-                                myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average,
-                                XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1, "",
-                                Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage,
+                                myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                                XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "",
+                                Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest,
                                 myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
             End If
             lNewAverage = myXPercentBestLapsAverageManager.Average
             If Not myUIUpdateMessageManager Is Nothing Then
                 If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
                     myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(nb, aControlID, lNewAverage,
-                                    myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average,
-                                    XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1, "",
-                                    Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentLapAverage,
+                                    myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                                    XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "",
+                                    Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent,
                                     myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
                 End If
             End If
@@ -493,17 +493,17 @@ Public Class BaseCompetitorItem
         Dim lNewAverage As Double = myXBestLapsAverageManager.Average
         If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
             lList.Add(New XBestAverageUIUpdateMessage(nb, aControlID, lNewAverage,
-                            myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average,
-                            XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1, "",
-                            Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestLapAverage,
+                            myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                            XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "",
+                            Not myXBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest,
                             myCompetitorLevel, nc, myXBestLapsAverageManager.WorstValue))
         End If
         lNewAverage = myXPercentBestLapsAverageManager.Average
         If lNewAverage < Double.MaxValue And lNewAverage > 0 Then
             lList.Add(New XBestAverageUIUpdateMessage(nb, aControlID, lNewAverage,
-                            myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Average,
-                            XBestAverageUIUpdateMessage.ValueTypeEnum.AverageOfLap, -1, "",
-                            Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentLapAverage,
+                            myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                            XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "",
+                            Not myXPercentBestLapsAverageManager.WaitingForDatabase And lNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent,
                             myCompetitorLevel, nc, myXPercentBestLapsAverageManager.WorstValue))
         End If
         Return lList

@@ -217,15 +217,15 @@ Partial Public Class CarDataItem
                 Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty,
                                                                  bestAverage,
                                                                  myXBestLapsAverageManager.NumberOfItemsInCalculation,
-                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.XBestLapsAverage,
-                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Driver,
+                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myXBestLapsAverageManager.WaitingForDatabase And Not bestAverage = Double.MaxValue,
-                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestLapsAverage, Enums.eCompetitorLevel.None, "",
+                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.None, "",
                                                                  myXBestLapsAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myXBestLapsAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Driver, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestLapsAverage, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.None, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         End If
@@ -238,15 +238,15 @@ Partial Public Class CarDataItem
                 Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty,
                                                                  bestPercentAverage,
                                                                   myXPercentBestLapsAverageManager.NumberOfItemsInCalculation,
-                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.XBestLapsAverage,
-                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Driver,
+                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myXPercentBestLapsAverageManager.WaitingForDatabase And Not bestPercentAverage = Double.MaxValue,
-                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XPercentBestLapsAverage, Enums.eCompetitorLevel.None, "",
+                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.None, "",
                                                                  myXPercentBestLapsAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myXPercentBestLapsAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Driver, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XPercentBestLapsAverage, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.None, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         Else
@@ -266,15 +266,15 @@ Partial Public Class CarDataItem
                 Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty,
                                                                  bestMovingAverage,
                                                                  1,
-                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.XBestLapsAverage,
-                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Driver,
+                                                                 XBestAverageUIUpdateMessage.MessageTypeEnum.Update,
+                                                                 XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myMovingLaptimeAverageManager.WaitingForDatabase And Not bestMovingAverage = Double.MaxValue,
                                                                  XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.None, "",
                                                                  myMovingLaptimeAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myMovingLaptimeAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Driver, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.None, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         End If
@@ -366,10 +366,10 @@ Partial Public Class CarDataItem
 
         Dim theStintMessageType As StintUIUpdateMessage.StintMessageTypeEnum
         If myIsInPits Then
-            theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.Pits
+            theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint
             myDriverOverridden = False
         Else
-            theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.OnTrack
+            theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.CurrentStint
         End If
 
         Dim driverDisplayID As Integer = -1
@@ -396,7 +396,7 @@ Partial Public Class CarDataItem
         Dim theEnergyConsumed As Double? = GetCurrentStintEnergyConsumed()
 
         ' For a pit message, the energy stored on the stint is used when it has a value.
-        If theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.Pits Then
+        If theStintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint Then
             If myCurrentStint.EnergyConsumedInStint.HasValue Then
                 theEnergyConsumed = myCurrentStint.EnergyConsumedInStint
             End If

@@ -20,7 +20,7 @@ Partial Public Class CarDataItem
         If myXPercentBestLapsAverageManager.WaitingForDatabase Then
             ' The average is pushed here only while the manager still waits for the database, with
             ' the boolean argument False.
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.CarData, XBestAverageUIUpdateMessage.ValueTypeEnum.Time, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XPercentBest, eCompetitorLevel.CarData, "", myXPercentBestLapsAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.CarData, "", myXPercentBestLapsAverageManager.WorstValue))
         End If
 
         For Each lDriverData As DriverDataItem In myListOfDrivers
@@ -54,7 +54,7 @@ Partial Public Class CarDataItem
                 ' Double.MaxValue marks "no average yet". It and non-positive values are not sent.
                 ' Component names other than "Lap" are ignored.
                 If aNewAverage < Double.MaxValue And aNewAverage > 0 Then
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.CarData, XBestAverageUIUpdateMessage.ValueTypeEnum.Time, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
                 End If
         End Select
     End Sub
@@ -70,7 +70,7 @@ Partial Public Class CarDataItem
         If myMovingLaptimeAverageManager.WaitingForDatabase Then
             ' Unlike the percentage update, this does not pass the new quantities on to the
             ' drivers.
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.CarData, XBestAverageUIUpdateMessage.ValueTypeEnum.Time, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
         End If
 
         For Each lSectorInfo As SectorTimeInfo In mySectorInfoList
@@ -372,13 +372,13 @@ Partial Public Class CarDataItem
 
         ' The lap counts are for the lap in progress: after 10 completed laps, this is sent as lap
         ' 11. myCurrentStint must be set, or this throws.
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.Overall, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.ToCarBehind, GapUIUpdateMessage.PositionType.Overall, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
     End Sub
 
     Public Sub UpdateIntervalToCarBehindClass(anInterval As Double, isStartFinish As Boolean)
         myIntervalToCarBehindClass = anInterval
 
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.behind, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, anInterval, IntervalUIUpdateMessage.eIntervalType.ToCarBehind, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, isStartFinish))
     End Sub
 
 
@@ -438,7 +438,7 @@ Partial Public Class CarDataItem
         ' Unlike the gap message, this interval message always uses the ongoing lap (+1). Its last
         ' argument is True only for lap-time updates. The overall method queues no interval
         ' message of its own.
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.infront, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.ToCarAhead, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
 
         ' As in the overall version, the gap is stored under IntervalClass.
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.GapToClassLeader) = gap

@@ -127,7 +127,7 @@ Partial Public Class CarDataItem
             myCurrentStint.EnergyConsumedInStint = myCurrentStint.EnergyAtStintStart.Value - TelemetryRegister("EnergyRemaining")
         End If
 
-        Dim stintMessage = New UIUpdateMessages.StintUIUpdateMessage(myCarID, Guid.Empty, myCurrentStint.StintID, myCurrentStint.StintIndex, myCurrentStint.StartingLap, GetNumberOfLapsInCurrentStint, GetNumberOfGreenLapsInCurrentStint, myBasicGraphCurrentData(13), myBasicGraphCurrentData(12), myBasicGraphCurrentData(11), GetCurrentDriverID(), UIUpdateMessages.StintUIUpdateMessage.StintMessageTypeEnum.StintEnded, myCurrentStint.StartTime, myNumberOfLapsCompleted, myLastPitInSessionTime, stintDrivingTime1, stintDrivingTime2, myCurrentStint.TheoreticalBestLap, myCurrentStint.BestLap, myCurrentStint.EnergyConsumedInStint, myCurrentStint.EnergyAtStintStart, myCurrentStint.EnergyAveragePerLap, myCurrentStint.EnergyAveragePerGreenLap, myCurrentStint.EnergyAveragePerYellowLap)
+        Dim stintMessage = New UIUpdateMessages.StintUIUpdateMessage(myCarID, Guid.Empty, myCurrentStint.StintID, myCurrentStint.StintIndex, myCurrentStint.StartingLap, GetNumberOfLapsInCurrentStint, GetNumberOfGreenLapsInCurrentStint, myBasicGraphCurrentData(13), myBasicGraphCurrentData(12), myBasicGraphCurrentData(11), GetCurrentDriverID(), UIUpdateMessages.StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint, myCurrentStint.StartTime, myNumberOfLapsCompleted, myLastPitInSessionTime, stintDrivingTime1, stintDrivingTime2, myCurrentStint.TheoreticalBestLap, myCurrentStint.BestLap, myCurrentStint.EnergyConsumedInStint, myCurrentStint.EnergyAtStintStart, myCurrentStint.EnergyAveragePerLap, myCurrentStint.EnergyAveragePerGreenLap, myCurrentStint.EnergyAveragePerYellowLap)
 
         myUIUpdateMessageManager.EnqueueMessageToBothQueues(stintMessage)
         myUIUpdateMessageManager.EnqueueMessageToBothQueues(New UIUpdateMessages.CarStatusUIUpdateMessage(myCarID, Guid.Empty, myCurrentStatus, aSessionTimeIn, aTimeOfDayIn))
@@ -297,7 +297,7 @@ Partial Public Class CarDataItem
         If myCurrentStatus = Enums.eCarStatus.InPits Then
             Return New UIUpdateMessages.PitstopUIUpdateMessage(myCarID, aControlID, myNumberOfPitstops, myNumberOfLapsCompleted + 1, myLastPitInSessionTime, myLastPitInTimeOfDay, UIUpdateMessages.PitstopUIUpdateMessage.PitStopMessageType.PitIn, GetNumberOfLapsInCurrentStint() + 1, myInDriverName, aTrackStatus)
         Else
-            Return New UIUpdateMessages.PitstopUIUpdateMessage(myCarID, aControlID, myNumberOfPitstops, myLastPitLap, myLastPitStopTime, myLastPitInSessionTime, myLastPitInTimeOfDay, myLastPitOutSessionTime, myLastPitOutTimeOfDay, myPitInDriverName, myPitOutDriverName, aTrackStatus, UIUpdateMessages.PitstopUIUpdateMessage.PitStopMessageType.PitOut, myLastStopIsFuelOnly, myTotalPitStopTime, myLastPitOutLap, -1)
+            Return New UIUpdateMessages.PitstopUIUpdateMessage(myCarID, aControlID, myNumberOfPitstops, myLastPitLap, myLastPitStopTime, myLastPitInSessionTime, myLastPitInTimeOfDay, myLastPitOutSessionTime, myLastPitOutTimeOfDay, myPitInDriverName, myPitOutDriverName, aTrackStatus, UIUpdateMessages.PitstopUIUpdateMessage.PitStopMessageType.NewStop, myLastStopIsFuelOnly, myTotalPitStopTime, myLastPitOutLap, -1)
 
         End If
     End Function
@@ -486,7 +486,7 @@ Partial Public Class CarDataItem
                         ' Only the pit stop index and the FuelOnly flag carry data in a
                         ' FuelOnlyUpdate; every other field is set to MaxValue, -1 or an empty
                         ' string.
-                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New UIUpdateMessages.PitstopUIUpdateMessage(myCarID, Guid.Empty, CInt(message.DataStruct(0)(i)), -1, Double.MaxValue, Double.MaxValue, Double.MaxValue, Double.MaxValue, Double.MaxValue, "", "", Enums.eTrackStatus.Unknown, UIUpdateMessages.PitstopUIUpdateMessage.PitStopMessageType.FuelOnlyUpdate, CBool(message.DataStruct(1)(i)), Double.MaxValue, -1, -1))
+                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New UIUpdateMessages.PitstopUIUpdateMessage(myCarID, Guid.Empty, CInt(message.DataStruct(0)(i)), -1, Double.MaxValue, Double.MaxValue, Double.MaxValue, Double.MaxValue, Double.MaxValue, "", "", Enums.eTrackStatus.Unknown, UIUpdateMessages.PitstopUIUpdateMessage.PitStopMessageType.UpdateFuelOnly, CBool(message.DataStruct(1)(i)), Double.MaxValue, -1, -1))
                     Next
             End Select
         End If

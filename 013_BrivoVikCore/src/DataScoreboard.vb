@@ -275,7 +275,7 @@ Partial Public Class DataScoreboard
                     ' fires if either call asked for a database update. Cars in the pits get no
                     ' pit-stop update and no database message from this path.
                     If (lFuntionResults And FunctionReturn.ItemUpdatedDatabaseUpdateRequired) <> 0 AndAlso carItem.IsInPits = False Then
-                        myUIUpdateManager.EnqueueMessageToBothQueues(New PitstopUIUpdateMessage(carItem.CarID, Guid.Empty, carItem.NumberOfPitStops, -1, -1, -1, -1, -1, -1, "", carItem.GetCurrentDriverLastName(), mySessionInfo.GetTrackStatus, PitstopUIUpdateMessage.PitStopMessageType.Update, False, Double.MaxValue, -1, -1))
+                        myUIUpdateManager.EnqueueMessageToBothQueues(New PitstopUIUpdateMessage(carItem.CarID, Guid.Empty, carItem.NumberOfPitStops, -1, -1, -1, -1, -1, -1, "", carItem.GetCurrentDriverLastName(), mySessionInfo.GetTrackStatus, PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver, False, Double.MaxValue, -1, -1))
                         ' Points the current stint's laps at the new current driver. The ByRef
                         ' message is set only here, so the caller's value stays untouched when no
                         ' update is needed. The loop does not stop at the first match, so a

@@ -966,7 +966,7 @@ Public Class UIUpdateMessageManager
 						Dim tempStatus = CType(message.DataStruct(7), Generic.List(Of Integer))(tempIdx)
 						Dim tempIsFuelOnly = CType(message.DataStruct(8), Generic.List(Of Boolean))(tempIdx)
 						' The lap after the in lap is passed as tempInLapnumber + 1.
-						tempListOfUIUpdateMessage.Add(New PitstopUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, tempPitStopIndex, tempInLapnumber, tempStopTime, tempStop, tempDeltaWithEmptyRaceRace, tempStopTime + tempStop, tempGap, tempInDriver, tempOutDriver, CType(tempStatus, eTrackStatus), PitstopUIUpdateMessage.PitStopMessageType.Added, tempIsFuelOnly, Double.MaxValue, tempInLapnumber + 1, -1))
+						tempListOfUIUpdateMessage.Add(New PitstopUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, tempPitStopIndex, tempInLapnumber, tempStopTime, tempStop, tempDeltaWithEmptyRaceRace, tempStopTime + tempStop, tempGap, tempInDriver, tempOutDriver, CType(tempStatus, eTrackStatus), PitstopUIUpdateMessage.PitStopMessageType.NewStop, tempIsFuelOnly, Double.MaxValue, tempInLapnumber + 1, -1))
 
 
 						Dim tempAfterStop As Double = tempStop

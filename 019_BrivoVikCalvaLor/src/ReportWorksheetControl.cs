@@ -2388,7 +2388,7 @@ namespace BrivoVik.CalvaLor
 				{
 					string carId = pit.ItemID;
 					if (string.IsNullOrEmpty(carId)) return;
-					if (pit.MessageType == PitstopUIUpdateMessage.PitStopMessageType.FinalPitDetails) {
+					if (pit.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitIn) {
 						// CALVALOR: record the pit-in elapsed for the lap being left, mark the
 						// car IN and fetch that lap's energy right away.
 						if (pit.LapNumber > 0)
@@ -2403,7 +2403,7 @@ namespace BrivoVik.CalvaLor
 						HandlePitInOutState(carId, "IN");
 						HandlePitInEnergyUpdate(carId, pit.LapNumber);
 					}
-					else if (pit.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitOut) {
+					else if (pit.MessageType == PitstopUIUpdateMessage.PitStopMessageType.NewStop) {
 						// CALVALOR: pit exit is where the pit is recorded into the grid / Excel /
 						// history, and the car is marked OUT.
 						if (pit.PitStopIndex > 0) {

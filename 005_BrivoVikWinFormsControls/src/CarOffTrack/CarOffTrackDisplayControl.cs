@@ -423,7 +423,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
             {
                 // Only entering the pit changes state. Other pit stop message types leave the
                 // car's status as it is.
-                if (pitMessage.MessageType != PitstopUIUpdateMessage.PitStopMessageType.EnteredPit)
+                if (pitMessage.MessageType != PitstopUIUpdateMessage.PitStopMessageType.PitIn)
                 {
                     return;
                 }

@@ -1806,7 +1806,7 @@ namespace BrivoVik.WinFormsControls.Graphing
         /// </summary>
         private void HandlePitstopUIUpdateMessage(PitstopUIUpdateMessage pitStopMessage)
         {
-            if (pitStopMessage.MessageType != PitstopUIUpdateMessage.PitStopMessageType.Started)
+            if (pitStopMessage.MessageType != PitstopUIUpdateMessage.PitStopMessageType.NewStop)
                 return;
 
             GapGraphCarItem car = _carManager.GetCarByID(pitStopMessage.ItemID);

@@ -1623,18 +1623,18 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
             {
                 var oMessage = (PitstopUIUpdateMessage)anUpdateMessage;
 
-                if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitLaneActivated  || oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitOutOfTheRace)
+                if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitIn  || oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.NewStop)
                 {
                     foreach (var car in myListOfCars.OriginalList)
                     {
                         if (car.CarID == oMessage.ItemID)
                         {
-                            if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitLaneActivated)
+                            if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitIn)
                             {
                                 car.IsInPits = true;
                                 car.SessionTimeOfPitIn = oMessage.PitInSessionTime;
                             }
-                            else if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitOutOfTheRace)
+                            else if (oMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.NewStop)
                             {
                                 car.IsInPits = false;
                             }

@@ -755,20 +755,20 @@ namespace BrivoVik.WinFormsControls.Export.Services
         {
             // Only valid calculation values are stored. Any other message type, or an invalid
             // calculation, is ignored.
-            if (!message.IsCalculationValid || message.MessageType != XBestAverageUIUpdateMessage.MessageTypeEnum.CalculationValue)
+            if (!message.IsCalculationValid || message.MessageType != XBestAverageUIUpdateMessage.MessageTypeEnum.Update)
             {
                 return; // Only process calculation value messages
             }
             
-            if (message.CalculationType != XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXAverage && 
-                message.CalculationType != XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentAverage)
+            if (message.CalculationType != XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest && 
+                message.CalculationType != XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent)
             {
                 return; // Only process XBest or XBestPercent
             }
             
             // Update based on competitor level
             if (message.ValueType != XBestAverageUIUpdateMessage.ValueTypeEnum.Sector && 
-                message.ValueType != XBestAverageUIUpdateMessage.ValueTypeEnum.Laps &&
+                message.ValueType != XBestAverageUIUpdateMessage.ValueTypeEnum.Lap &&
                 message.ValueType != XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap)
             {
                 return; // Only process lap, sector, or speed trap values
@@ -778,17 +778,17 @@ namespace BrivoVik.WinFormsControls.Export.Services
             switch (message.CompetitorLevel)
             {
                 case BrivoVik.Core.Definitions.Enums.eCompetitorLevel.Car:
-                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Laps || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
+                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Lap || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
                         UpdateCarXBestAverage(message);
                     break;
                     
                 case BrivoVik.Core.Definitions.Enums.eCompetitorLevel.Driver:
-                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Laps || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
+                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Lap || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
                         UpdateDriverXBestAverage(message);
                     break;
                     
                 case BrivoVik.Core.Definitions.Enums.eCompetitorLevel.DriverInCarInStint:
-                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Laps || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
+                    if ( message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Lap || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector || message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap )
                         UpdateStintXBestAverage(message);
                     break;
             }
@@ -843,37 +843,37 @@ namespace BrivoVik.WinFormsControls.Export.Services
         {
             // Sector averages are written through the interface, while lap and speed-trap averages
             // go through the type-specific setters below.
-            if (message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Laps)
+            if (message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Lap)
             {
-                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXAverage)
+                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest)
                 {
                     SetBestXLapsAverage(target, message.AverageValue);
                 }
-                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentAverage)
+                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent)
                 {
                     SetBestXPercentLapsAverage(target, message.AverageValue);
                 }
             }
             else if (message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.Sector)
             {
-                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXAverage)
+                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest)
                 {
                     target.BestXSectorTimes[message.SectorName] = message.AverageValue;
                 }
-                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentAverage)
+                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent)
                 {
                     target.BestXPercentSectorTimes[message.SectorName] = message.AverageValue;
                 }
             }
             else if (message.ValueType == XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap)
             {
-                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXAverage)
+                if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest)
                 {
                     // The speed-trap average is keyed by SectorName, which holds the trap name for
                     // this value type.
                     SetBestXSpeedTrapSpeed(target, message.SectorName, message.AverageValue);
                 }
-                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.BestXPercentAverage)
+                else if (message.CalculationType == XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent)
                 {
                     SetBestXPercentSpeedTrapSpeed(target, message.SectorName, message.AverageValue);
                 }

@@ -237,11 +237,11 @@ public class StrategyOverviewCar : BaseOverviewElementOwner<Guid, StrategyOvervi
     {
         // A pit entry and a full pit stop both record the pit-in time. Only a full stop also
         // records the pit-out time and the stop duration.
-        if (aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitStop || aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitEntry)
+        if (aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.NewStop || aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitIn)
         {
             myTimeOfLastPitIn = aMessage.PitInSessionTime;
         }
-        if (aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitStop)
+        if (aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.NewStop)
         {
             myTimeOfLastPitOut = aMessage.PitOutSessionTime;
             //Please update the stint
@@ -257,7 +257,7 @@ public class StrategyOverviewCar : BaseOverviewElementOwner<Guid, StrategyOvervi
             }
         }
         // The car counts as in the pit only after a PitEntry; a completed PitStop clears the flag.
-        this.SetCarPitStatus(aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitEntry);
+        this.SetCarPitStatus(aMessage.MessageType == PitstopUIUpdateMessage.PitStopMessageType.PitIn);
     }
 
     double myCurrentStintLength = 0;

@@ -342,7 +342,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview
 
             // End time and stint time are only filled in from an in-pitlane message, so a stint
             // still running keeps its earlier values for these two fields.
-            if (aMessage.StintMessageType == StintUIUpdateMessage.StintMessageTypeEnum.InPitlane)
+            if (aMessage.StintMessageType == StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint)
             {
                 if (aMessage.EndTime.IsValid())
                 {
