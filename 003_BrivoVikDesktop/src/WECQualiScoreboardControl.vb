@@ -203,7 +203,7 @@ Public Class WECQualiScoreboardControl
                     myDGV.SetRowHighlighted(myFocusCar, True)
                 End If
 
-            Case CarUIUpdateMessage.MessageType.Edit, CarUIUpdateMessage.MessageType.Update
+            Case CarUIUpdateMessage.MessageType.Edit, CarUIUpdateMessage.MessageType.OnlyUpdate
 
                 For Each element In myList.OriginalList
                     If element.CarID = aMessage.ItemID Then
