@@ -28,11 +28,11 @@ Public Class BestSectorScoreboard
     ''' Setting the mode pushes it to every board at once. The combo box binding calls this setter
     ''' whenever the user changes the selection.
     ''' </summary>
-    Public Property TimeMode As eBestSectorScoreboardTimeMode
+    Public Property TimeMode As WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode
         Get
             Return Me.myTimeMode
         End Get
-        Set(value As eBestSectorScoreboardTimeMode)
+        Set(value As WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode)
             Me.myTimeMode = value
             For Each lCurControl In Me.myListOfControls
                 lCurControl.RefreshBestSectorTime(Me.myTimeMode)
@@ -40,7 +40,7 @@ Public Class BestSectorScoreboard
         End Set
     End Property
 
-    Private myTimeMode As eBestSectorScoreboardTimeMode
+    Private myTimeMode As WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode
 
     Public Sub New()
         InitializeComponent()
@@ -53,7 +53,7 @@ Public Class BestSectorScoreboard
 
         cb_TimeMode.DisplayMember = "Name"
         cb_TimeMode.ComboBoxEx.ValueMember = "Value"
-        Dim lList = [Enum].GetValues(GetType(eBestSectorScoreboardTimeMode))
+        Dim lList = [Enum].GetValues(GetType(WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode))
 
         ' Display text comes from each enum value's DisplayAttribute, and the enum value itself is
         ' the bound SelectedValue.
@@ -73,7 +73,7 @@ Public Class BestSectorScoreboard
     End Sub
 
 #Region "Handle Messages"
-    Protected Overrides Sub ProcessUIUpdateMessage(m As IUIUpdateMessage, isBulk As Boolean)
+    Protected Overrides Sub ProcessUIUpdateMessage(m As IUIUpdateMessage, Optional isBulk As Boolean = False)
         MyBase.ProcessUIUpdateMessage(m, isBulk)
         ' Every dispatched message is handled with block refresh set to True, whatever isBulk
         ' says.
@@ -115,18 +115,18 @@ Public Class BestSectorScoreboard
                 If aMessage.NewTheoreticalBestLap(3) <> Double.MaxValue AndAlso aMessage.NewTheoreticalBestLap(3) > 0 AndAlso Me.myListOfControls.Count > 1 Then
                     ' The same theoretical value goes into five time modes, so board 1 shows it
                     ' whichever mode the user picks.
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
                 End If
             End If
             For Each lCurControl In Me.myListOfControls
                 ' Sector boards are matched on type and index, not on name as the speed trap and
                 ' rolling lap paths do.
                 If lCurControl.SectorType = aMessage.SectorType AndAlso lCurControl.SectorIndex = aMessage.SectorIndex Then
-                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.SectorTime, aBlockRefresh, eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
                 End If
             Next
         End If
@@ -142,7 +142,7 @@ Public Class BestSectorScoreboard
         If aMessage.BestSectorType > 2 Then
             For Each lCurControl In Me.myListOfControls
                 If lCurControl.SectorType = eSectorTypes.SpeedTrap AndAlso lCurControl.SectorName = aMessage.TrapName Then
-                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.TrapSpeed, aBlockRefresh, eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.TrapSpeed, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
                 End If
             Next
         End If
@@ -159,25 +159,25 @@ Public Class BestSectorScoreboard
             If Me.myListOfControls.Count > 0 Then
                 ' Board 0 takes lap times in three modes. Its AveTopX and GeoTopX values come only
                 ' from XBestAverage messages.
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
                 If aMessage.BestLapBestSectorsInformation IsNot Nothing Then
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SectorTimesFromBestLap
                         ' The lookup returns Nothing when no board has this name and type, so
                         ' every sector named in the best-lap information must already have a
                         ' board.
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Track).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Track).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.NonTrackSectorsFromBestLap
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Pit).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Pit).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SpeedSectorsFromBestLap
                         ' Speed sectors and speed traps are both looked up as SpeedTrap boards.
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SpeedTrapsFromBestLap
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
                     Next
                 End If
             End If
@@ -205,13 +205,13 @@ Public Class BestSectorScoreboard
     Private Sub HandleBestRollingLapUIUpdateMessage(aMessage As BestRollingLapUIUpdateMessage, aBlockRefresh As Boolean)
         ' Only rolling laps above session level are shown. Board 2 takes the rolling lap time in
         ' all five modes.
-        If aMessage.BestLevel > eBestLevels.Session Then
+        If aMessage.BestLevel > eBestType.CarSession Then
             If Me.myListOfControls.Count > 2 Then
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
             End If
 
             If aMessage.ListOfSectorTimes IsNot Nothing Then
@@ -219,7 +219,7 @@ Public Class BestSectorScoreboard
                     For Each lCurSector In aMessage.ListOfSectorTimes
                         ' Names are compared without case and the sector type is ignored, so every
                         ' board with a matching name receives the LegalTheo value.
-                        If lCurSector.Key.ToLower = lCurControl.SectorName.ToLower Then lCurControl.HandleNewBestSector(aMessage.ItemID, lCurSector.Value, aBlockRefresh, eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                        If lCurSector.Key.ToLower = lCurControl.SectorName.ToLower Then lCurControl.HandleNewBestSector(aMessage.ItemID, lCurSector.Value, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
                     Next
                 Next
             End If
@@ -258,9 +258,9 @@ Public Class BestSectorScoreboard
                     End If
                     If lCurControl.SectorName.ToLower = lSectorName.ToLower Then
                         If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.ArithmeticMean Then
-                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
+                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
                         ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.GeometricMean Then
-                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
+                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
                         End If
                     End If
                 Next
@@ -270,11 +270,11 @@ Public Class BestSectorScoreboard
 
 #End Region
 
-    Public Overrides Function GetRibbonBar() As RibbonBar()
+    Public Overrides Function GetRibbonBar() As RibbonBar() Implements IProjectObject.GetRibbonBar
         Return New RibbonBar() {rbn_Options, myCsvExportController.rbn_1}
     End Function
 
-    Public Overrides Sub LoadFromXML(parentXMLElement As Xml.XmlElement)
+    Public Overrides Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.LoadFromXML
         MyBase.LoadFromXML(parentXMLElement)
         For Each lCurNode As Xml.XmlElement In parentXMLElement.ChildNodes
             Select Case lCurNode.Name
@@ -290,11 +290,11 @@ Public Class BestSectorScoreboard
                 Case "TimeMode"
                     ' Missing or unreadable values fall back to BestTheo. Enum.TryParse also
                     ' accepts a number string, even one outside the defined values.
-                    Dim lFinalData As eBestSectorScoreboardTimeMode = eBestSectorScoreboardTimeMode.BestTheo
+                    Dim lFinalData As WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode = WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo
                     If [Enum].TryParse(lCurNode.InnerText, lFinalData) Then
                         TimeMode = lFinalData
                     Else
-                        TimeMode = eBestSectorScoreboardTimeMode.BestTheo
+                        TimeMode = WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo
                     End If
             End Select
         Next
@@ -309,7 +309,7 @@ Public Class BestSectorScoreboard
         End Set
     End Property
 
-    Public Overrides Sub SaveToXML(parentXMLElement As Xml.XmlElement)
+    Public Overrides Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.SaveToXML
         MyBase.SaveToXML(parentXMLElement)
         ' The mode is saved by its enum name, which matches what LoadFromXML parses back.
         XMLHelperFunctions.WriteToXML("TimeMode", Me.myTimeMode.ToString, parentXMLElement)
@@ -356,7 +356,7 @@ Public Class BestSectorScoreboard
         If Me.myListOfControls.Count < 1 Then Return Nothing
         ' One random ID is shared by every table in this report, which ties them to the same time
         ' mode entry.
-        Dim lTimeModeID As String = Globals.GetRandomID
+        Dim lTimeModeID As String = Core.Globals.GetRandomID
         ' Car colours and highlighted cars are taken from board 0 only.
         Dim lCarColourDictionary As Dictionary(Of String, String) = myListOfControls(0).GetCarColourDictionaryForReport
         Dim lHighlightedCars As List(Of String) = myListOfControls(0).GetHighlightedCars()
@@ -435,7 +435,7 @@ Public Class BestSectorScoreboard
         End With
     End Sub
 
-    Public Overrides Function CloseWorksheet() As Boolean
+    Public Overrides Function CloseWorksheet() As Boolean Implements IProjectObject.CloseWorksheet
         MyBase.CloseWorksheet()
         Me.rbn_Options.Dispose()
         Return True
@@ -447,10 +447,64 @@ Public Class BestSectorScoreboard
         End Get
     End Property
 
-    Private ReadOnly Property ProjectObjectName As String Implements IProjectObject.Name
+    Private Property ProjectObjectName As String Implements IProjectObject.Name
         Get
             Return Name
         End Get
+        Set(value As String)
+            Name = value
+        End Set
     End Property
+
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+    Private Function ProjectObjectClone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Private Function ProjectObjectGetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+        Return MyBase.GetWorksheetProjectControl()
+    End Function
+
+    Private Property ProjectObjectIsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+        Get
+            Return MyBase.IsAddedToProject
+        End Get
+        Set(value As Boolean)
+            MyBase.IsAddedToProject = value
+        End Set
+    End Property
+
+    Private Property ProjectObjectWorksheetName As String Implements IProjectObject.WorksheetName
+        Get
+            Return MyBase.WorksheetName
+        End Get
+        Set(value As String)
+            MyBase.WorksheetName = value
+        End Set
+    End Property
+
+    Private ReadOnly Property ProjectObjectCanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+        Get
+            Return MyBase.CanBeSavedInLayout
+        End Get
+    End Property
+
+    Private ReadOnly Property ProjectObjectRenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+        Get
+            Return MyBase.RenameAllowed
+        End Get
+    End Property
+
+    Private ReadOnly Property ProjectObjectWorksheetIcon As Icon Implements IProjectObject.WorksheetIcon
+        Get
+            Return MyBase.WorksheetIcon
+        End Get
+    End Property
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Me.Name))
+    End Sub
 
 End Class

@@ -9,6 +9,7 @@ Public Class CrossingOrderScoreboard
     Implements IUIUpdateControl
     Implements WinFormsControls.Workbook.IWorksheetControlInternal
     Implements WinFormsControls.Scoreboards.IConfigurableScoreboardAppearance
+    Implements IProjectObject
 
     Public Sub New()
         InitializeComponent()
@@ -41,12 +42,12 @@ Public Class CrossingOrderScoreboard
     ''' Field initializers run before the constructor body, so this controller exists before
     ''' InitializeComponent.
     ''' </summary>
-    Private mySaveSaveAsController As New WinFormsControls.Workbook.SaveSaveAsController(AddressOf Save, AddressOf RaiseAddObjectToProjectEvent)
+    Private mySaveSaveAsController As New SaveSaveAsController(AddressOf Save, AddressOf RaiseAddObjectToProjectEvent)
     Private myCsvExportController As CsvExportController
 
 #Region "IUIUpdateControl interface"
     Private myControlID As Guid = Guid.NewGuid()
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.ControlID, WinFormsControls.Scoreboards.IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -94,7 +95,7 @@ Public Class CrossingOrderScoreboard
     End Property
     Public Function GetInitializationMessages(aTargetControlID As Guid) As List(Of UIUpdate.Interfaces.IUIUpdateMessage) Implements UIUpdate.Interfaces.IUIUpdateControl.GetInitializationMessages
     End Function
-    Public ReadOnly Property CanBeSavedInLayout() As Boolean Implements IUIUpdateControl.CanBeLayoutControl
+    Public ReadOnly Property CanBeSavedInLayout() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
@@ -102,7 +103,7 @@ Public Class CrossingOrderScoreboard
     ''' <summary>
     ''' The ribbon bars are shown in this order: save, export, then the scoreboard settings.
     ''' </summary>
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IUIUpdateControl.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBar, IProjectObject.GetRibbonBar
         Return (New List(Of DevComponents.DotNetBar.RibbonBar)(
                {mySaveSaveAsController.rbn_1,
                 myCsvExportController.rbn_1,
@@ -111,14 +112,14 @@ Public Class CrossingOrderScoreboard
 #End Region
 
 
-    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements WinFormsControls.Workbook.IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
 
         Return Me
     End Function
     ''' <summary>
     ''' The save controller owns this state, so assigned values are not stored.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -126,11 +127,11 @@ Public Class CrossingOrderScoreboard
 
         End Set
     End Property
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements WinFormsControls.Workbook.IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 #Region "IProjectObject"
-    Public Property Name As String Implements IProjectObject.Name
+    Public Property Name As String Implements IProjectObject.Name, IProjectObject.WorksheetName, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -142,17 +143,19 @@ Public Class CrossingOrderScoreboard
             End If
         End Set
     End Property
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements WinFormsControls.Workbook.IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
-    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IProjectObject.RenameAllowed, Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RenameAllowed
         Get
             Return True
         End Get
     End Property
-    Public Event RequestCloseWorksheet As Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements WinFormsControls.Workbook.IWorksheetControl.RequestCloseWorksheet
-    Public Event WorksheetNameChanged As Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet As Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler
+    Public Event RequestCloseWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.RequestCloseWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As Global.BrivoVik.Desktop.Definitions.Worksheet.WorksheetNameChangedEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetNameChanged
+    Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
     Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
         RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
     End Sub
@@ -191,15 +194,18 @@ Public Class CrossingOrderScoreboard
     ''' <summary>
     ''' This always returns True, so closing the worksheet is never refused.
     ''' </summary>
-    Public Function CloseWorksheet() As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
         myScoreboardControl.CloseControl()
         Return True
     End Function
-    Public Function GetRibbonBars() As Desktop.Definitions.PlugInFramework.MibeRio() Implements WinFormsControls.Workbook.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Desktop.Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
     End Function
     ''' <summary>
     ''' Reads always return True and writes are not stored, so the sheet always counts as changed.
     ''' </summary>
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
     Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             Return True
@@ -214,22 +220,22 @@ Public Class CrossingOrderScoreboard
         End Get
     End Property
     Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
-    Public ReadOnly Property KeepOpen As Boolean Implements WinFormsControls.Workbook.IWorksheetControl.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
-    Public ReadOnly Property WorksheetIcon As Drawing.Icon Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As Drawing.Icon Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.ScoreboardIcon
         End Get
     End Property
-    Public ReadOnly Property WorksheetControl As Windows.Forms.Control Implements WinFormsControls.Workbook.IWorksheetControl.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Windows.Forms.Control Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.WorksheetControl
         Get
             Return Me
         End Get
     End Property
-    Public Function BroadcastUIUpdateMessages() As List(Of UIUpdate.Interfaces.IUIUpdateMessage) Implements WinFormsControls.Workbook.IWorksheetControl.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of UIUpdate.Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
 
     End Function
     Public ReadOnly Property ScoreboardAppearanceViewModel As WinFormsControls.Scoreboards.ScoreboardAppearanceViewModel Implements WinFormsControls.Scoreboards.IConfigurableScoreboardAppearance.ScoreboardAppearanceViewModel
@@ -237,7 +243,7 @@ Public Class CrossingOrderScoreboard
             Return myScoreboardControl.ScoreboardAppearanceViewModel
         End Get
     End Property
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements WinFormsControls.Workbook.IWorksheet.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
 
     End Function
 End Class

@@ -50,7 +50,7 @@ Public Class DriverScoreboard
         ' This must follow the creation of myScoreboardControl, because the export delegates
         ' bind to its grid. The name lambda reads Name at export time, so later renames are
         ' used.
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Name)
+        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.DGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.DGV.ExportScoreboardToExcel, Function() Name)
         Controls.Add(myScoreboardControl.ScoreboardDGV)
         ' This goes through the shadowed setter and raises WorksheetNameChanged. No handler
         ' can be attached yet during construction.
@@ -58,7 +58,7 @@ Public Class DriverScoreboard
 
     End Sub
 
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControlBase.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -173,28 +173,28 @@ Public Class DriverScoreboard
     Public Function GetInitializationMessages(ByVal aTargetControlID As Guid) As List(Of Interfaces.IUIUpdateMessage) Implements IUIUpdateControl.GetInitializationMessages
     End Function
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         Dim Result As New List(Of RibbonBar)
         Result.Add(mySaveSaveAsController.rbn_1)
         Result.Add(myCsvExportController.rbn_1)
-        Result.Add(myScoreboardControl.ScoreboardDGV.LiveExcelExportConfiguration.ControllerRibbonBar)
+        Result.Add(myScoreboardControl.DGV.LiveExcelExportConfiguration.ControllerRibbonBar)
         Return Result.ToArray
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
     ''' <summary>
     ''' Assignments are ignored. The value always comes from mySaveSaveAsController.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -207,7 +207,7 @@ Public Class DriverScoreboard
     ''' set. Child order does not matter, unknown names are skipped, and for a repeated name the
     ''' last one wins.
     ''' </summary>
-    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements ILoadSaveInterfaceXML.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
 
         For i As Integer = 0 To parentXMLElement.ChildNodes.Count - 1
@@ -226,7 +226,7 @@ Public Class DriverScoreboard
         Next
     End Sub
 
-    Public Shadows Property Name As String Implements ILoadSaveInterfaceXML.Name, IWorksheetControl.Name
+    Public Shadows Property Name As String Implements IProjectObject.Name, IFilterableControl.Name, IWorksheetControl.WorksheetName, IProjectObject.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -240,7 +240,7 @@ Public Class DriverScoreboard
         End Set
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements ILoadSaveInterfaceXML.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
@@ -261,7 +261,7 @@ Public Class DriverScoreboard
         Return temp.ToArray
     End Function
 
-    Public Sub RaiseAddObjectToProjectEvent() Implements ILoadSaveInterface.RaiseAddObjectToProjectEvent
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
         RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
     End Sub
 
@@ -269,7 +269,7 @@ Public Class DriverScoreboard
 
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
 
-    Public Function Load(filePath As String) As Boolean Implements ILoadSaveInterface.Load
+    Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         ' The path is recorded before reading, so it is kept even if the load throws. Load
         ' returns True whenever it does not throw.
         mySaveSaveAsController.SetValues(filePath)
@@ -280,7 +280,7 @@ Public Class DriverScoreboard
         Return True
     End Function
 
-    Public Sub Save(filePath As String) Implements ILoadSaveInterface.Save
+    Public Sub Save(filePath As String) Implements IProjectObject.Save
         ' The path is recorded before writing, so it is kept even if the save throws.
         mySaveSaveAsController.SetValues(filePath)
         Dim XMLSettings = New XmlWriterSettings
@@ -298,7 +298,7 @@ Public Class DriverScoreboard
         End Using
     End Sub
 
-    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
+    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
         ' Returning False keeps the worksheet open. A running live export is stopped before
         ' the control is closed.
         If myScoreboardControl.DGV.LiveExcelExportConfiguration.IsExporting Then
@@ -320,7 +320,7 @@ Public Class DriverScoreboard
     ''' <summary>
     ''' This always reports True, and assignments are ignored.
     ''' </summary>
-    Public Property UpdatedSinceOpen As Boolean Implements ILoadSaveInterface.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             Return True
         End Get
@@ -329,19 +329,19 @@ Public Class DriverScoreboard
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControlBase.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return True
         End Get
     End Property
 
-    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControlBase.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
 
     Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
 
@@ -349,13 +349,21 @@ Public Class DriverScoreboard
 
     Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
-    Public ReadOnly Property KeepOpen As Boolean Implements IWorksheetControlInternal.KeepOpen
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return Global.BrivoVik.Desktop.My.Resources.Resources.DriverScoreboard
         End Get

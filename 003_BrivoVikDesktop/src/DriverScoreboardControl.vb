@@ -24,6 +24,8 @@ Public Class DriverScoreboardControl
     Private myDriverReportNameDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
     Private myDriverCategorisationDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
+    Private Const myMagicBroadcastValueString As String = "%^&*&^%"
+
     Public ReadOnly Property DGV As ScoreboardDGVInternal(Of FullDriverScoreboardDataContainer)
         Get
             Return myDGV
@@ -97,6 +99,51 @@ Public Class DriverScoreboardControl
 
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Finds the row of the driver and car pair, adding it first if it is new, and writes the
+    ''' driving times of the message. A limit the message leaves empty is shown as no value.
+    ''' Without refresh (bulk import) the filter and the grid are left for the caller.
+    ''' </summary>
+    Public Sub HandleDriverUIUpdateMessage(aMessage As DriverUIUpdateMessage, anAllowRefresh As Boolean)
+        Dim lDriver As FullDriverScoreboardDataContainer = Nothing
+        For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
+            If Driver.DriverID = aMessage.DriverName AndAlso Driver.CarID = aMessage.ItemID Then
+                lDriver = Driver
+                Exit For
+            End If
+        Next
+
+        If lDriver Is Nothing Then
+            Dim lCarColour As Color = Color.White
+            Dim lCategoryID As String = ""
+            For Each Car As BaseUICar In myListOfCars
+                If Car.CarID = aMessage.ItemID Then
+                    lCarColour = Car.CarColor
+                    lCategoryID = Car.CategoryID
+                    Exit For
+                End If
+            Next
+            lDriver = New FullDriverScoreboardDataContainer(aMessage.ItemID, lCarColour, lCategoryID)
+            lDriver.DriverID = aMessage.DriverName
+            lDriver.DriverName = GetDriverReportNameFromID(aMessage.DriverName)
+            lDriver.DriverCategorisation = GetDriverCategorisationFromID(aMessage.DriverName)
+            AddNewItem(lDriver, anAllowRefresh)
+        End If
+
+        If aMessage.DriverCategorisation <> "" Then lDriver.DriverCategorisation = aMessage.DriverCategorisation
+        UpdateTimeDataTypeValue(lDriver.NumberOfLaps, lDriver, NameOf(lDriver.NumberOfLaps), aMessage.NumberOfLaps)
+        UpdateTimeDataTypeValue(lDriver.TimeInCarCorrected, lDriver, NameOf(lDriver.TimeInCarCorrected), aMessage.CorrectedDrivingTime)
+        UpdateTimeDataTypeValue(lDriver.TimeInCarLast6Hours, lDriver, NameOf(lDriver.TimeInCarLast6Hours), aMessage.DrivingTimeInLast6Hours)
+        UpdateTimeDataTypeValue(lDriver.DriverRestTime, lDriver, NameOf(lDriver.DriverRestTime), aMessage.RestTime)
+        UpdateTimeDataTypeValue(lDriver.TimeUntilMaxDrivingTime, lDriver, NameOf(lDriver.TimeUntilMaxDrivingTime), If(aMessage.TimeUntilMaxDrivingTimeReached, Double.MaxValue))
+        UpdateTimeDataTypeValue(lDriver.TimeToReachMinDrivingTime, lDriver, NameOf(lDriver.TimeToReachMinDrivingTime), If(aMessage.TimeUntilMinDrivingTimeReached, Double.MaxValue))
+        UpdateTimeDataTypeValue(lDriver.SessionTimewillViolate4in6, lDriver, NameOf(lDriver.SessionTimewillViolate4in6), If(aMessage.TimeUntilViolate4in6, Double.MaxValue))
+        UpdateTimeDataTypeValue(lDriver.TimeToGetBackInCarForFourHourStint, lDriver, NameOf(lDriver.TimeToGetBackInCarForFourHourStint), If(aMessage.TimeToGetBackInCarForFourHourStint, Double.MaxValue))
+        UpdateTimeDataTypeValue(lDriver.ElapsedTimeCanFinishRaceWithNoDriverChange, lDriver, NameOf(lDriver.ElapsedTimeCanFinishRaceWithNoDriverChange), If(aMessage.ElapsedTimeCanFinishRaceWithNoDriverChange, Double.MaxValue))
+
+        If anAllowRefresh Then myDGV.Invalidate()
     End Sub
 
     ''' <summary>
@@ -216,7 +263,7 @@ Public Class DriverScoreboardControl
 
         ' Personal and every best type after it in the enum order are applied. Earlier types are
         ' ignored.
-        If aMessage.BestType >= UIUpdate.Implementations.Messages.SBUIBaseUpdateMessage.MessageType.Personal Then
+        If aMessage.BestType >= Enums.eBestType.PersonalBestLap Then
             For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
                 If Driver.DriverID = aMessage.BestDriver AndAlso Driver.CarID = aMessage.CarID Then
 
@@ -245,14 +292,14 @@ Public Class DriverScoreboardControl
     Public Sub HandleBestSectorUIUpdateMessage(aMessage As BestSectorUIUpdateMessage)
 
         ' Only best types after Overall in the enum order are applied. Overall itself is not.
-        If aMessage.BestType > UIUpdate.Implementations.Messages.SBUIBaseUpdateMessage.MessageType.Overall Then
+        If aMessage.BestType > Enums.eBestType.Overall Then
             For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
                 If Driver.DriverID = aMessage.BestDriver AndAlso Driver.CarID = aMessage.CarID Then
                     If aMessage.SectorType = Enums.eSectorTypes.BestTheoretical Then
                         ' MaxDoubleValue means no theoretical best exists yet. It is skipped so
                         ' the column keeps its previous value.
-                        If aMessage.NewTheoreticalBestLap(Core.Timing.Sectors.cSectorTheoreticalBest) <> Timing.TimeSpanDouble.MaxDoubleValue Then
-                            UpdateTimeDataTypeValue(Driver.TheoreticalBestLap, Driver, NameOf(Driver.TheoreticalBestLap), aMessage.NewTheoreticalBestLap(Core.Timing.Sectors.cSectorTheoreticalBest))
+                        If aMessage.NewTheoreticalBestLap(3) <> Double.MaxValue Then
+                            UpdateTimeDataTypeValue(Driver.TheoreticalBestLap, Driver, NameOf(Driver.TheoreticalBestLap), aMessage.NewTheoreticalBestLap(3))
                             ' Relies on a grid column named exactly after the property. Renaming
                             ' either side breaks this lookup.
                             myDGV.InvalidateColumn(myDGV.Columns(NameOf(Driver.TheoreticalBestLap)).Index)

@@ -50,7 +50,7 @@ Public Class InOutLapScoreboard
 
         ' The name is passed as a function, so exports use the worksheet name at export time,
         ' including any later rename.
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Me.Name)
+        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.DGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.DGV.ExportScoreboardToExcel, Function() Me.Name)
         Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
 
         ' The binding pushes each text change straight into TimeZoneOffset, without waiting for
@@ -63,7 +63,7 @@ Public Class InOutLapScoreboard
 
     End Sub
 
-    Public ReadOnly Property ControlID As Guid Implements Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements Core.Definitions.UIUpdate.Interfaces.IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -168,31 +168,31 @@ Public Class InOutLapScoreboard
 
 #Region "Project Object"
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout, IWorksheetControl.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar
+    Public Function GetRibbonBar() As DevComponents.DotNetBar.RibbonBar() Implements IProjectObject.GetRibbonBar, IWorksheetControl.GetRibbonBar
         Dim myRibbonColl As List(Of RibbonBar) = New List(Of RibbonBar)
 
         ' The save, export, live Excel export and offset ribbon bars are returned in this order.
         myRibbonColl.Add(mySaveSaveAsController.rbn_1)
         myRibbonColl.Add(myCsvExportController.rbn_1)
-        myRibbonColl.Add(myScoreboardControl.ScoreboardDGV.LiveExcelExportConfiguration.ControllerRibbonBar)
+        myRibbonColl.Add(myScoreboardControl.DGV.LiveExcelExportConfiguration.ControllerRibbonBar)
         myRibbonColl.Add(RibbonBar1)
         Return myRibbonColl.ToArray
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl, IWorksheetControl.GetWorksheetProjectControl
         Return Me
     End Function
 
     ''' <summary>
     ''' The value always comes from the save controller, and assignments are ignored.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControl.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -200,11 +200,11 @@ Public Class InOutLapScoreboard
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As XmlElement) Implements IProjectObject.LoadFromXML, IWorksheetControl.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 
-    Public Overloads Property Name As String Implements IProjectObject.Name
+    Public Overloads Property Name As String Implements IProjectObject.Name, IFilterableControl.Name, IProjectObject.WorksheetName, IWorksheetControl.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -218,7 +218,7 @@ Public Class InOutLapScoreboard
         End Set
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IProjectObject.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As XmlElement) Implements IProjectObject.SaveToXML, IWorksheetControl.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
@@ -287,7 +287,7 @@ Public Class InOutLapScoreboard
     ''' Returning False vetoes the close when the user keeps a live Excel export running. If the
     ''' user confirms, the export is stopped before the control is closed.
     ''' </summary>
-    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
+    Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
         If myScoreboardControl.DGV.LiveExcelExportConfiguration.IsExporting Then
             If System.Windows.Forms.MessageBox.Show("An Excel Live Export is still active. Are you sure you want to close this worksheet?", "Confirm close worksheet", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 myScoreboardControl.DGV.LiveExcelExportConfiguration.StopExporting()
@@ -308,7 +308,7 @@ Public Class InOutLapScoreboard
         Return Nothing
     End Function
 
-    Public Property UpdatedSinceOpen As Boolean Implements IWorksheetControlInternal.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             ' Always reports True, and assignments are ignored.
             Return True
@@ -317,7 +317,7 @@ Public Class InOutLapScoreboard
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
@@ -327,25 +327,30 @@ Public Class InOutLapScoreboard
     ''' True means initial data arrives as a BulkRefreshDataUIUpdateMessage, which is handled by the
     ''' batched path above.
     ''' </summary>
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements ISessionUpdateControl.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return True
         End Get
     End Property
 
-    Public Property ReinitializationFlag As Boolean = False Implements IWorksheetControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean = False Implements IUIUpdateControl.ReinitializationFlag
 
-    Public Event RequestCloseWorksheet(aSender As Object, aWorksheet As IWorksheetControl) Implements IWorksheetControl.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(aSender As Object, aWorksheetName As String) Implements IWorksheetControl.WorksheetNameChanged
-    Public Event AddNewWorksheet(aSender As Object, anIWorksheetControl As IWorksheetControlInternal) Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
 
-    Public ReadOnly Property KeepOpen As Boolean Implements IWorksheetControl.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.ScoreboardIcon
         End Get

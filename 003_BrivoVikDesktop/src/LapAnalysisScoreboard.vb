@@ -51,7 +51,7 @@ Public Class LapAnalysisScoreboard
         ' The delegates bind to the ScoreboardDGV instance that exists at this point, so
         ' myScoreboardControl must already be created. The name lambda is evaluated on each
         ' export, so exports pick up later renames.
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Me.Name)
+        myCsvExportController = New CsvExportController(AddressOf DirectCast(myScoreboardControl.ScoreboardDGV, ScoreboardDGVInternal(Of LapAnalysisScoreboardDataContainer)).ExportScoreboardToCsv, AddressOf DirectCast(myScoreboardControl.ScoreboardDGV, ScoreboardDGVInternal(Of LapAnalysisScoreboardDataContainer)).ExportScoreboardToExcel, Function() Me.Name)
 
         Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
 
@@ -117,7 +117,7 @@ Public Class LapAnalysisScoreboard
     ''' One ID per instance, fixed for the control's lifetime.
     ''' </summary>
     Private myControlID As Guid = Guid.NewGuid()
-    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -209,30 +209,30 @@ Public Class LapAnalysisScoreboard
 
 #Region "IWorksheetControlInternal Implementation"
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
 
         ' A new array is built on every call. The bars are ordered save/save-as, CSV export, then
         ' scoreboard settings.
         Return New List(Of RibbonBar) From {mySaveSaveAsController.rbn_1, myCsvExportController.rbn_1, RibbonBar1}.ToArray
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
-    Public Property IsAddedToProject As Boolean Implements IWorksheetControlInternal.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IWorksheetControlInternal.IsAddedToProject, IProjectObject.IsAddedToProject
         Get
             ' This is derived from the save controller, so the setter ignores assignments.
             Return mySaveSaveAsController.IsAddedToProject
@@ -242,12 +242,12 @@ Public Class LapAnalysisScoreboard
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.LoadFromXML, IProjectObject.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
 
     End Sub
 
-    Public Shadows Property Name As String Implements IWorksheetControlInternal.Name
+    Public Shadows Property Name As String Implements IFilterableControl.Name, IProjectObject.Name, IWorksheetControlInternal.WorksheetName, IProjectObject.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -263,7 +263,7 @@ Public Class LapAnalysisScoreboard
     End Property
 
 
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControlInternal.SaveToXML, IProjectObject.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
@@ -271,7 +271,7 @@ Public Class LapAnalysisScoreboard
     ''' <summary>
     ''' Closing is never vetoed; the inner control is always closed and True returned.
     ''' </summary>
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         myScoreboardControl.CloseControl()
         Return True
     End Function
@@ -280,17 +280,25 @@ Public Class LapAnalysisScoreboard
 
     End Function
 
-    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As System.Drawing.Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.ScoreboardIcon
         End Get
     End Property
 
-    Public Event RequestCloseWorksheet(obj As Object) Implements IWorksheetControlInternal.RequestCloseWorksheet
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControlInternal.RequestCloseWorksheet
 
-    Public Event WorksheetNameChanged(Sender As Object, aNewName As String) Implements IWorksheetControlInternal.WorksheetNameChanged
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControlInternal.WorksheetNameChanged
 
-    Public Event AddNewWorksheet(ByVal aControlName As String, ByVal aControl As WinFormsControls.Workbook.IWorksheetControlInternal) Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControlInternal.AddNewWorksheet
+
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
 
 #End Region
 
@@ -317,7 +325,7 @@ Public Class LapAnalysisScoreboard
 #Region "IProjectObject Implementation"
     Public Event AddObjectToProject(sender As Object, e As AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
 
-    Public Sub RaiseAddObjectToProjectEvent()
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
         RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Me.Name))
     End Sub
 
@@ -376,13 +384,13 @@ Public Class LapAnalysisScoreboard
 #End Region
 
 #Region "IConfigurableScoreboardAppearance Implementation"
-    Public ReadOnly Property KeepOpen As Boolean Implements IConfigurableScoreboardAppearance.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property WorksheetControl As Control Implements IConfigurableScoreboardAppearance.WorksheetControl
+    Public ReadOnly Property WorksheetControl As Control Implements IWorksheetControlInternal.WorksheetControl
         Get
             Return Me
         End Get
@@ -395,11 +403,11 @@ Public Class LapAnalysisScoreboard
 
 #End Region
 
-    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateSourceControl.BroadcastUIUpdateMessages
+    Public Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
 
-    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateSourceControl.GetDatabaseMessages
+    Public Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 

@@ -362,7 +362,7 @@ Public Class LoopCrossingsScoreboard
 #Region "IUIUpdateControl Implementation"
 
     Private myControlID As Guid = Guid.NewGuid()
-    Public ReadOnly Property ControlID As Guid Implements Interfaces.IUIUpdateControl.ControlID
+    Public ReadOnly Property ControlID As Guid Implements Interfaces.IUIUpdateControl.ControlID, IWorksheetControl.ControlID
         Get
             Return myControlID
         End Get
@@ -627,21 +627,21 @@ Public Class LoopCrossingsScoreboard
 
 #Region "IWorksheetControlInternal Implementation"
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControl.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar, IProjectObject.GetRibbonBar
         Return {RibbonBar1, mySaveSaveAsController.rbn_1, myCsvExportController.rbn_1}
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlBase.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControl.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
 
-    Public Property IsAddedToProject As Boolean Implements IWorksheetControlBase.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IWorksheetControl.IsAddedToProject, IProjectObject.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -650,7 +650,7 @@ Public Class LoopCrossingsScoreboard
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
         Try
             Dim node = parentXMLElement.SelectSingleNode("ReverseOrder")
             If node IsNot Nothing Then
@@ -673,7 +673,7 @@ Public Class LoopCrossingsScoreboard
         End If
     End Sub
 
-    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
         Dim xmlDoc = parentXMLElement.OwnerDocument
         Dim reverseElem = xmlDoc.CreateElement("ReverseOrder")
         reverseElem.InnerText = chb_ReverseOrder.Checked.ToString()
@@ -690,7 +690,7 @@ Public Class LoopCrossingsScoreboard
 
 #Region "IWorksheetControl implementation"
 
-    Public Property Name As String Implements IWorksheetControl.Name
+    Public Property Name As String Implements IFilterableControl.Name, IProjectObject.Name, IWorksheetControl.WorksheetName, IProjectObject.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -701,17 +701,19 @@ Public Class LoopCrossingsScoreboard
         End Set
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlBase.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControlBase.RequestCloseWorksheet
-    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControlBase.WorksheetNameChanged
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
     Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
 
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet, IProjectObject.CloseWorksheet
         myFilterTimer.Stop()
         myFilterTimer.Dispose()
         myPaintTimer.Stop()
@@ -724,7 +726,7 @@ Public Class LoopCrossingsScoreboard
         Return Nothing
     End Function
 
-    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.Resources.ScoreboardIcon
         End Get
@@ -740,12 +742,16 @@ Public Class LoopCrossingsScoreboard
 
 #Region "ISaveableContainerToProjectFolder"
 
-    Public Sub RaiseAddObjectToProjectEvent() Implements IWorksheetControlBase.RaiseAddObjectToProjectEvent
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
         RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
     End Sub
 
-    Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IWorksheetControlBase.AddObjectToProject
+    Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
 
     Public Function Load(filePath As String) As Boolean Implements IProjectObject.Load
         mySaveSaveAsController.SetValues(filePath)

@@ -54,7 +54,7 @@ Public Class MainPitStopScoreboard
         myScoreboardControl = New MainPitStopScoreboardControl
         ' The name is passed as a lambda so exports use the current worksheet name after a rename,
         ' not the name at construction.
-        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ExportScoreboardToCsv, AddressOf myScoreboardControl.ScoreboardDGV.ExportScoreboardToExcel, Function() Me.Name)
+        myCsvExportController = New CsvExportController(AddressOf myScoreboardControl.ExportScoreboardToCsv, AddressOf DirectCast(myScoreboardControl.ScoreboardDGV, PitStopDGV).ExportScoreboardToExcel, Function() Me.Name)
 
         ' Only the grid is hosted here; the scoreboard control itself is never added to Controls.
         Me.Controls.Add(myScoreboardControl.ScoreboardDGV)
@@ -88,7 +88,7 @@ Public Class MainPitStopScoreboard
 #Region "IUIUpdateControl implementation"
 
 
-    ReadOnly Property ControlID As Guid Implements UIUpdate.Interfaces.IUIUpdateControl.ControlID
+    ReadOnly Property ControlID As Guid Implements UIUpdate.Interfaces.IUIUpdateControl.ControlID, IWorksheetControl.ControlID, IConfigurableScoreboardAppearance.ControlID
         Get
             Return myControlID
         End Get
@@ -157,25 +157,25 @@ Public Class MainPitStopScoreboard
 
     End Function
 #End Region
-    ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout
+    ReadOnly Property CanBeSavedInLayout As Boolean Implements IWorksheetControlInternal.CanBeSavedInLayout, IProjectObject.CanBeSavedInLayout
         Get
             Return True
         End Get
     End Property
 
-    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControlInternal.GetRibbonBar, IProjectObject.GetRibbonBar
         Return (New List(Of RibbonBar)({Me.rbn_1, mySaveSaveAsController.rbn_1, myCsvExportController.rbn_1})).ToArray
     End Function
 
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IWorksheetControlInternal.GetWorksheetProjectControl, IProjectObject.GetWorksheetProjectControl
         Return Me
     End Function
     ''' <summary>
     ''' The add-to-project state is owned by mySaveSaveAsController. Values assigned through this
     ''' setter are discarded.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements UIUpdate.Interfaces.IUIUpdateControl.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IWorksheetControl.IsAddedToProject, IProjectObject.IsAddedToProject
         Get
             Return mySaveSaveAsController.IsAddedToProject
         End Get
@@ -183,11 +183,11 @@ Public Class MainPitStopScoreboard
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements UIUpdate.Interfaces.IConfigurationControl.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControl.LoadFromXML, IProjectObject.LoadFromXML
         myScoreboardControl.LoadFromXML(parentXMLElement)
     End Sub
 
-    Public Overloads Property Name() As String Implements IWorksheetControlInternal.Name, IProjectObject.Name
+    Public Overloads Property Name() As String Implements IFilterableControl.Name, IProjectObject.Name, IWorksheetControlInternal.WorksheetName, IProjectObject.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -197,17 +197,24 @@ Public Class MainPitStopScoreboard
             If value <> MyBase.Name Then
                 MyBase.Name = value
                 RaiseEvent WorksheetNameChanged(Me, value)
+                RaiseEvent ObjectNameChanged(Me, value)
             End If
         End Set
     End Property
 
-    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements UIUpdate.Interfaces.IConfigurationControl.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControl.SaveToXML, IProjectObject.SaveToXML
         myScoreboardControl.SaveToXML(parentXMLElement)
     End Sub
 
-    Public Event RequestCloseWorksheet(sender As Object) Implements IWorksheetControlInternal.RequestCloseWorksheet
-    Public Event WorksheetNameChanged(sender As Object, aNewName As String) Implements IWorksheetControlInternal.WorksheetNameChanged, IProjectObject.ObjectNameChanged
-    Public Event AddNewWorksheet(aNewWorksheetName As String, aplugInControl As IWorksheetControlInternal) Implements IWorksheetControlInternal.AddNewWorksheet
+    Public Event RequestCloseWorksheet As RequestCloseWorksheetEventHandler Implements IWorksheetControl.RequestCloseWorksheet
+    Public Event WorksheetNameChanged As WorksheetNameChangedEventHandler Implements IWorksheetControl.WorksheetNameChanged
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Public Event AddNewWorksheet As AddNewWorksheetEventHandler Implements IWorksheetControl.AddNewWorksheet
+
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
 
     ReadOnly Property FilterObject As FilterObject Implements IFilterableControl.FilterObject
         Get
@@ -280,7 +287,7 @@ Public Class MainPitStopScoreboard
     ''' Closes the scoreboard control and then unsubscribes from the same view model instance used
     ''' in the constructor.
     ''' </summary>
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         myScoreboardControl.CloseControl()
         RemoveHandler ScoreboardAppearanceViewModel.ChangeLaptimeInSeconds, AddressOf HandleChangeLaptimeInSeconds
 
@@ -291,7 +298,7 @@ Public Class MainPitStopScoreboard
 
     End Function
 
-    Public Property UpdatedSinceOpen As Boolean Implements IWorksheetControlInternal.UpdatedSinceOpen
+    Public Property UpdatedSinceOpen As Boolean Implements IProjectObject.UpdatedSinceOpen
         Get
             ' Always reports the worksheet as updated; assigned values are ignored.
             Return True
@@ -301,27 +308,27 @@ Public Class MainPitStopScoreboard
         End Set
     End Property
 
-    Public ReadOnly Property KeepOpen As Boolean Implements IWorksheetControlInternal.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property UseBulkInitialization As Boolean Implements IWorksheetControlInternal.UseBulkInitialization
+    Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
         Get
             Return False
         End Get
     End Property
 
-    Public Property ReinitializationFlag As Boolean Implements IWorksheetControlInternal.ReinitializationFlag
+    Public Property ReinitializationFlag As Boolean Implements IUIUpdateControl.ReinitializationFlag
 
-    ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon
+    ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.PitStopScoreboard
         End Get
@@ -333,7 +340,7 @@ Public Class MainPitStopScoreboard
         End Get
     End Property
 
-    Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IWorksheetControlInternal.BroadcastUIUpdateMessages
+    Function BroadcastUIUpdateMessages() As List(Of IUIUpdateMessage) Implements IUIUpdateControl.BroadcastUIUpdateMessages
         Return Nothing
     End Function
 
@@ -343,7 +350,7 @@ Public Class MainPitStopScoreboard
         End Get
     End Property
 
-    Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IWorksheetControlInternal.GetDatabaseMessages
+    Function GetDatabaseMessages() As List(Of IUIDbMessage) Implements IUIUpdateControl.GetDatabaseMessages
         Return Nothing
     End Function
 End Class

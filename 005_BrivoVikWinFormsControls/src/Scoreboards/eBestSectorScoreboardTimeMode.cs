@@ -16,5 +16,15 @@ public enum eBestSectorScoreboardTimeMode
     [Display(Name = "Best X")]
     XBest,
     [Display(Name = "Best X%")]
-    XPercentBest
+    XPercentBest,
+    [Display(Name = "Best")]
+    Best,
+    [Display(Name = "Best False Theo")]
+    BestFalseTheo,
+    [Display(Name = "Average Top X")]
+    AveTopX,
+    [Display(Name = "Geometric Top X")]
+    GeoTopX,
+    [Display(Name = "Legal Theo")]
+    LegalTheo
 }
