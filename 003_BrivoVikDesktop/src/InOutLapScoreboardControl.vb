@@ -277,6 +277,19 @@ Partial Public Class InOutLapScoreboardControl
         End If
     End Sub
 
+    ''' <summary>
+    ''' No pit exit is reported for the first stint, so while its out time of day is still unset it
+    ''' is worked back from the in-lap time of day and the stint's start and end times, once both
+    ''' are known. Later stints are left alone.
+    ''' </summary>
+    Private Sub TryWorkaroundSetOutLapTODUsingInLapTOD(isFirstStint As Boolean, item As InOutLapScoreboardDataContainer)
+        If Not isFirstStint OrElse Not item.OutLapTimeOfDay.IsValueInvalid Then Return
+        If item.InLapOriginalTimeOfDay = Double.MinValue OrElse item.StartTime.IsValueInvalid OrElse item.EndTime.IsValueInvalid Then Return
+        Dim pitOutTOD = item.InLapOriginalTimeOfDay - (item.EndTime.Value - item.StartTime.Value)
+        item.OutLapOriginalTimeOfDay = pitOutTOD
+        UpdateTimeDataTypeValue(item.OutLapTimeOfDay, item, NameOf(item.OutLapTimeOfDay), ApplyOffset(pitOutTOD, TotalOffset))
+    End Sub
+
     Private Sub UpdateOutLapTimeOfDay(anUpdateMessage As PitstopUIUpdateMessage, anAllowRefresh As Boolean)
         Dim stintNumber = anUpdateMessage.PitStopIndex + 1
         Dim theItem = GetItemByStintAndCar(stintNumber, anUpdateMessage.ItemID)
