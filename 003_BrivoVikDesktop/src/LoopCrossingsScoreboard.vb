@@ -813,6 +813,22 @@ Public Class LoopCrossingsScoreboard
         IO.File.WriteAllText(aFilePath, sb.ToString())
     End Sub
 
+    ''' <summary>
+    ''' Session time in seconds as m:ss.fff, or h:mm:ss.fff from one hour on.
+    ''' </summary>
+    Private Shared Function FormatSessionTime(seconds As Double) As String
+        Return BeldeVel.Core.NETStandard.Helpers.LapTimeStrings.GetTimeString(seconds)
+    End Function
+
+    ''' <summary>
+    ''' Time of day in seconds, shifted by the total offset and wrapped into one day, as
+    ''' HH:mm:ss.fff. Example: 3600 s with a total offset of -2 h gives "23:00:00.000".
+    ''' </summary>
+    Private Function FormatTimeOfDay(seconds As Double) As String
+        Dim lShifted As Double = ((seconds + TotalOffsetHours * 3600) Mod 86400 + 86400) Mod 86400
+        Return TimeSpan.FromMilliseconds(Math.Round(lShifted * 1000)).ToString("hh\:mm\:ss\.fff")
+    End Function
+
     Private Shared Function EscapeCsv(s As String) As String
         If s Is Nothing Then Return ""
         ' Quoting is used only when needed. Embedded quotes are doubled. Example: a,"b becomes
