@@ -482,7 +482,7 @@ Public Class LapAnalysisScoreboardControl
 
                 If timeMode = currentScoreboardTimeMode Then
                     If aSectorName = "Best Lap" AndAlso aTime > 0 Then
-                        UpdateTimeDataTypeValue(lItem.BestLapTime, lItem, NameOf(lItem.SectorTime), aTime)
+                        UpdateTimeDataTypeValue(lItem.BestLapTime, lItem, NameOf(lItem.BestLapTime), aTime)
                     Else
                         Dim lSectorCorrelationItem As SectorCorrelationItem = lItem.SectorList.Where(Function(x) x.SectorName = aSectorName).FirstOrDefault
                         Dim lSectorIndex As Integer = lItem.SectorList.IndexOf(lSectorCorrelationItem)
@@ -931,7 +931,7 @@ Public Class LapAnalysisScoreboardControl
 
                 Dim lNewBestLap = GetBestTime(timeMode, lDriver.CarID, "Best Lap", Nothing)
                 If lNewBestLap > 0 Then
-                    UpdateTimeDataTypeValue(lDriver.BestLapTime, lDriver, NameOf(lDriver.SectorTime), lNewBestLap)
+                    UpdateTimeDataTypeValue(lDriver.BestLapTime, lDriver, NameOf(lDriver.BestLapTime), lNewBestLap)
                 End If
             ElseIf lDriver.SortCategory = LapAnalysisScoreboardDataContainer.LapAnalysisScoreboardCategory.DriverContainer Then
                 Dim lSectorCount As Integer = 0
@@ -948,7 +948,7 @@ Public Class LapAnalysisScoreboardControl
 
                 Dim lNewBestLap = GetBestTime(timeMode, lDriver.CarID, "Best Lap", lDriver.DriverName)
                 If lNewBestLap > 0 Then
-                    UpdateTimeDataTypeValue(lDriver.BestLapTime, lDriver, NameOf(lDriver.SectorTime), lNewBestLap)
+                    UpdateTimeDataTypeValue(lDriver.BestLapTime, lDriver, NameOf(lDriver.BestLapTime), lNewBestLap)
                 End If
             End If
         Next
@@ -1049,7 +1049,7 @@ Public Class LapAnalysisScoreboardControl
     ''' Sets the class-leader flag on every row of the car; it is true only at class position 1.
     ''' </summary>
     Public Sub PositionUIUpdateMessage(message As PositionUIUpdateMessage)
-        If message.PosType = PositionUIUpdateMessage.PositionType.ClassPosition Then
+        If message.PosType = Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ClassPosition Then
             For Each lItem As LapAnalysisScoreboardDataContainer In myList.OriginalList
                 If lItem.CarID = message.ItemID Then
                     lItem.IsClassLeader = (message.Position = 1)

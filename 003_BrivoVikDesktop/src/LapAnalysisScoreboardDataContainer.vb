@@ -27,6 +27,8 @@ Public Class LapAnalysisScoreboardDataContainer
         Space2
         LastLap
         CurrentLap
+        LapContainer = AllCars
+        DriverContainer = RefDrivers
     End Enum
 
     Private myDriverName As String = ""

@@ -3,4 +3,4 @@ namespace BrivoVik.WinFormsControls.Scoreboards;
 /// <summary>
 /// Disabled is value 0, so an unset override means Disabled.
 /// </summary>
-public enum eFilterManualOverride { Disabled, Visible, Hidden}
+public enum eFilterManualOverride { Disabled, Visible, Hidden, ForceVisible = Visible, ForcedInvisible = Hidden }
