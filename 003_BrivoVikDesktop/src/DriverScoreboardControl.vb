@@ -187,7 +187,7 @@ Public Class DriverScoreboardControl
 
     Public Sub HandleCarUIUpdateMessage(aMessage As CarUIUpdateMessage)
         Select Case aMessage.CarMessageType
-            Case CarUIUpdateMessage.MessageType.Car_Add
+            Case CarUIUpdateMessage.MessageType.Add
                 'discard stuff we already know about
                 For Each Car As BaseUICar In myListOfCars
                     If Car.CarID = aMessage.ItemID Then

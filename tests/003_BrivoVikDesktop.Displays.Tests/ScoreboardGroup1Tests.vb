@@ -1,13 +1,15 @@
 Imports System.Threading
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports BrivoVik.Desktop
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
 ''' <summary>
-''' The crossing order and best sector scoreboards as the program joins them to DataDistribution:
-''' registered as update controls and fed by timing messages through the feed queue.
+''' The crossing order and driver scoreboards as the program joins them: registered with
+''' DataDistribution and fed by timing messages through the feed queue, or handed the update
+''' messages the UI update manager delivers.
 ''' </summary>
 Public Class ScoreboardGroup1Tests
     Implements IDisposable
@@ -88,6 +90,30 @@ Public Class ScoreboardGroup1Tests
         Assert.Equal(2, lGrid.Rows.Count)
         Assert.Equal({"1", "2", "3"}, CrossingOrder(lGrid, 0))
         Assert.Equal({"2", "1", "3"}, CrossingOrder(lGrid, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TheDriverScoreboardShowsEachDriversRowAndMarksWhoIsInTheCar()
+        ' Delivered as the UI update manager delivers them: to the worksheet and to its filter.
+        Dim lScoreboard As New DriverScoreboard()
+        myForm.Controls.Add(lScoreboard)
+        myForm.Show()
+        Dim lGrid As DataGridView = lScoreboard.Controls.OfType(Of DataGridView).Single()
+        Dim lCar As New CarUIUpdateMessage("7", Guid.Empty, "GT3", Drawing.Color.Red, CarUIUpdateMessage.MessageType.Add, "Team A", "", "", False, Guid.Empty, "#7", BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid, 1)
+        lScoreboard.FilterObject.ReceiveUIUpdateMessage(lCar)
+        lScoreboard.ReceiveUIUpdateMessage(lCar)
+        lScoreboard.ReceiveUIUpdateMessage(New DriverUIUpdateMessage("7", Guid.Empty, "Alpha", "Gold", 12, 3600, 3500, 3600, Nothing, Nothing, Nothing, Nothing, Nothing, Double.MaxValue))
+        lScoreboard.ReceiveUIUpdateMessage(New DriverUIUpdateMessage("7", Guid.Empty, "Beta", "Silver", 1, 100, 100, 100, Nothing, Nothing, Nothing, Nothing, Nothing, Double.MaxValue))
+        ' Beta completes a lap in car 7, so Beta is in the car and Alpha out of it.
+        lScoreboard.ReceiveUIUpdateMessage(New LapUIUpdateMessage("7", Guid.Empty, Guid.NewGuid(), Guid.Empty, 13, 95.0, "Beta", eTrackStatus.Green, 3700, False, False, 1, 1, True, 0, False, False, 36000, 1, 1))
+        Application.DoEvents()
+
+        Dim lRows = lGrid.Rows.Cast(Of DataGridViewRow).Select(Function(x) DirectCast(x.DataBoundItem, FullDriverScoreboardDataContainer)).OrderBy(Function(x) x.DriverID).ToList()
+        Assert.Equal({"Alpha", "Beta"}, lRows.Select(Function(x) x.DriverID))
+        Assert.All(lRows, Sub(x) Assert.Equal("GT3", x.CategoryID))
+        Assert.Equal({"Gold", "Silver"}, lRows.Select(Function(x) x.DriverCategorisation))
+        Assert.Equal({12.0, 1.0}, lRows.Select(Function(x) x.NumberOfLaps.Value))
+        Assert.Equal({False, True}, lRows.Select(Function(x) x.IsInCar))
     End Sub
 
 End Class
