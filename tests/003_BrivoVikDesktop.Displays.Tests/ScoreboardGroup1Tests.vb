@@ -1,13 +1,15 @@
 Imports System.Threading
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports BrivoVik.Desktop
+Imports BrivoVik.WinFormsControls.Scoreboards
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
 ''' <summary>
-''' The crossing order and driver scoreboards as the program joins them: registered with
+''' The crossing order, driver and best sector scoreboards as the program joins them: registered with
 ''' DataDistribution and fed by timing messages through the feed queue, or handed the update
 ''' messages the UI update manager delivers.
 ''' </summary>
@@ -114,6 +116,46 @@ Public Class ScoreboardGroup1Tests
         Assert.Equal({"Gold", "Silver"}, lRows.Select(Function(x) x.DriverCategorisation))
         Assert.Equal({12.0, 1.0}, lRows.Select(Function(x) x.NumberOfLaps.Value))
         Assert.Equal({False, True}, lRows.Select(Function(x) x.IsInCar))
+    End Sub
+
+    Private Shared Sub ReceiveTrackWithoutSectors(aScoreboard As BestSectorScoreboard)
+        Dim lTrack As New TrackDefinition(New List(Of SectorInfo), New List(Of SectorInfo), New List(Of SectorInfo), New List(Of SpeedTrapInfo), New List(Of SectorInfo), New List(Of LoopInfo), "Oval", 2000.0, 4, "")
+        aScoreboard.ReceiveUIUpdateMessage(New TrackUIUpdateMessage("All", 0, lTrack))
+    End Sub
+
+    Private Shared Function ShownBoards(aScoreboard As BestSectorScoreboard) As String()
+        Return aScoreboard.Controls.OfType(Of BestSectorScoreboardControl).Where(Function(x) x.IsVisible).Select(Function(x) x.SectorName).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TheBestSectorScoreboardShowsTheBoardsTheLayoutSelects()
+        Dim lScoreboard As New BestSectorScoreboard()
+        myForm.Controls.Add(lScoreboard)
+        myForm.Show()
+        ' A track without sectors gives the lap time, theoretical and rolling lap boards, all shown.
+        ReceiveTrackWithoutSectors(lScoreboard)
+        Assert.Equal({"Lap Time", "Theo", "Rolling"}, ShownBoards(lScoreboard))
+
+        ' A layout in which only the lap time board is ticked.
+        Dim lDocument As New Xml.XmlDocument()
+        lDocument.LoadXml("<Worksheet><ScoreboardSelectionFilter>" &
+                          "<ListOfSelectedObjects><ObjectString>Lap Time</ObjectString></ListOfSelectedObjects>" &
+                          "<ListOfKnownObjects><ObjectString>Lap Time</ObjectString><ObjectString>Theo</ObjectString><ObjectString>Rolling</ObjectString></ListOfKnownObjects>" &
+                          "</ScoreboardSelectionFilter></Worksheet>")
+        lScoreboard.LoadFromXML(lDocument.DocumentElement)
+        Assert.Equal({"Lap Time"}, ShownBoards(lScoreboard))
+        ' The last shown board carries the one scroll bar.
+        Assert.Equal(ScrollBars.Vertical, lScoreboard.Controls.OfType(Of BestSectorScoreboardControl).First().ScrollBars)
+
+        ' Saved and opened again before the track is known, the boards made later keep the choice.
+        Dim lSaved As New Xml.XmlDocument()
+        lSaved.AppendChild(lSaved.CreateElement("Worksheet"))
+        lScoreboard.SaveToXML(lSaved.DocumentElement)
+        Dim lReopened As New BestSectorScoreboard()
+        myForm.Controls.Add(lReopened)
+        lReopened.LoadFromXML(lSaved.DocumentElement)
+        ReceiveTrackWithoutSectors(lReopened)
+        Assert.Equal({"Lap Time"}, ShownBoards(lReopened))
     End Sub
 
 End Class
