@@ -498,7 +498,7 @@ Public Class UIScoreboard
 
       ' A message for an unknown car creates a row only when it is an Add. Other message types for
       ' unknown cars are dropped.
-      If anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.Add OrElse anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.NewCar OrElse anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.All Then
+      If anUpdateMessage.CarMessageType = CarUIUpdateMessage.MessageType.Add Then
          'Car doesn't already exists - add it
          Dim toAdd As CarUIUpdateMessage = anUpdateMessage
          Dim newRow = GetNewDataContainer(toAdd.ItemID, toAdd.CarColor, toAdd.CategoryString)
@@ -579,9 +579,9 @@ Public Class UIScoreboard
       For Each Row In myList.OriginalList
          If Row.CarID = aMessage.ItemID Then
             Select Case aMessage.PosType
-               Case PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionType.ePositionUpdate_Overall
+               Case PositionUIUpdateMessage.PositionType.Overall
                   myScoreboardControl.UpdateTimeDataTypeValue(Row.Position, Row, "Position", aMessage.Position)
-               Case PositionUIUpdateMessage.PositionType.InClass, PositionUIUpdateMessage.PositionType.ePositionUpdate_Class, PositionUIUpdateMessage.PositionType.PositionInCategory
+               Case PositionUIUpdateMessage.PositionType.Category
                   Row.PositionInClass = aMessage.Position
             End Select
          End If
@@ -594,11 +594,11 @@ Public Class UIScoreboard
    Private Sub HandleGapUIUpdateMessage(aMessage As GapUIUpdateMessage)
       For Each Row In myList.OriginalList
          If Row.CarID = aMessage.ItemID Then
-            If aMessage.GapType = GapUIUpdateMessage.PositionType.OverallPosition Then
+            If aMessage.GapType = GapUIUpdateMessage.PositionType.Overall Then
                myScoreboardControl.UpdateTimeDataTypeValue(Row.GapToLeader, Row, "GapToLeader", aMessage.Gap)
                myScoreboardControl.UpdateTimeDataTypeValue(Row.Interval, Row, "Interval", aMessage.Interval)
                myScoreboardControl.UpdateTimeDataTypeValue(Row.NumberOfLapsBehind, Row, "NumberOfLapsBehind", aMessage.LapsBack)
-            ElseIf aMessage.GapType = GapUIUpdateMessage.PositionType.ClassPosition Then
+            ElseIf aMessage.GapType = GapUIUpdateMessage.PositionType.Category Then
                myScoreboardControl.UpdateTimeDataTypeValue(Row.GapToClassLeader, Row, "GapToClassLeader", aMessage.Gap)
                myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalClass, Row, "IntervalClass", aMessage.Interval)
                myScoreboardControl.UpdateTimeDataTypeValue(Row.NumberOfLapsBehindClass, Row, "NumberOfLapsBehindClass", aMessage.LapsBack)
@@ -611,16 +611,16 @@ Public Class UIScoreboard
    ''' Interval to the car behind or in front, overall or in class.
    ''' </summary>
    Private Sub HandleIntervalUIUpdateMessage(aMessage As IntervalUIUpdateMessage)
-      Dim lIsClass As Boolean = aMessage.GapType = GapUIUpdateMessage.PositionType.ClassPosition
+      Dim lIsClass As Boolean = aMessage.GapType = GapUIUpdateMessage.PositionType.Category
       For Each Row In myList.OriginalList
          If Row.CarID = aMessage.ItemID Then
-            If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.behind Then
+            If aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.ToCarBehind Then
                If lIsClass Then
                   myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalToCarBehindClass, Row, "IntervalToCarBehindClass", aMessage.Interval)
                Else
                   myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalToCarBehind, Row, "IntervalToCarBehind", aMessage.Interval)
                End If
-            ElseIf aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.infront Then
+            ElseIf aMessage.IntervalType = IntervalUIUpdateMessage.eIntervalType.ToCarAhead Then
                If lIsClass Then
                   myScoreboardControl.UpdateTimeDataTypeValue(Row.IntervalClass, Row, "IntervalClass", aMessage.Interval)
                Else
