@@ -248,16 +248,16 @@ Public Class BestSectorScoreboard
         ' Only session-level averages are used. Other value types, and calculation types other
         ' than the two means, change nothing.
         If aMessage.CompetitorLevel = eCompetitorLevel.Session Then
-            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.LapTime OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SectorTime OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrapDelta Then
+            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrapDelta Then
                 For Each lCurControl In Me.myListOfControls
                     Dim lSectorName As String = aMessage.SectorName
-                    If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.LapTime Then
+                    If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap Then
                         ' Lap time averages carry no sector name, so they are routed to the board
                         ' named "Lap Time".
                         lSectorName = "Lap Time"
                     End If
                     If lCurControl.SectorName.ToLower = lSectorName.ToLower Then
-                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.ArithmeticMean Then
+                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                             lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
                         ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.GeometricMean Then
                             lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)

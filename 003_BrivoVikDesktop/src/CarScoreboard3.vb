@@ -674,7 +674,7 @@ Public Class CarScoreboard3
             ' Only on the last-lap flag is the stint's consumption final. The following stop,
             ' index StintNumber+1, gets pit-in energy = start - consumed. Example: 100 - 37.5 =
             ' 62.5.
-            If aMessage.StintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.Stint_Last_Lap_Flag Then
+            If aMessage.StintMessageType = StintUIUpdateMessage.StintMessageTypeEnum.EndOfStint Then
                 Dim thisPitStop = myListOfPitstops.FirstOrDefault(Function(x) x.PitStopIndex = aMessage.StintNumber + 1)
                 If thisPitStop IsNot Nothing Then
                     thisPitStop.SetEnergyAtPitIn(aMessage.EnergyAtStintStart.Value - aMessage.EnergyConsumedInStint.Value)
@@ -803,7 +803,7 @@ Public Class CarScoreboard3
     Private Sub HandlePitStopUIUpdateMessage(ByVal aMessage As PitstopUIUpdateMessage)
         If aMessage.ItemID = myCarID Then
             Select Case aMessage.MessageType
-                Case PitstopUIUpdateMessage.PitStopMessageType.In_And_Out
+                Case PitstopUIUpdateMessage.PitStopMessageType.NewStop
                     Dim resetBS = False
                     If aMessage.PitStopIndex > 0 Then
                         ' The binding source is reset only when the first pit stop row appears in
@@ -854,7 +854,7 @@ ResetPitStopBindingSource:
                     ' The laps scoreboard receives In_And_Out messages even when PitStopIndex is 0
                     ' or below and no pit stop row is touched.
                     myLapScoreboard.HandlePitMessage(aMessage)
-                Case PitstopUIUpdateMessage.PitStopMessageType.Out
+                Case PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver
                     ' Out messages only update an existing row; if no row has this index the
                     ' message is dropped.
                     For index = 0 To myListOfPitstops.Count - 1
@@ -865,7 +865,7 @@ ResetPitStopBindingSource:
                             Return
                         End If
                     Next
-                Case PitstopUIUpdateMessage.PitStopMessageType.TyreOnly
+                Case PitstopUIUpdateMessage.PitStopMessageType.UpdateFuelOnly
                     ' No early Return here, so every row carrying this index is updated.
                     For index = 0 To myListOfPitstops.Count - 1
                         If myListOfPitstops(index).PitStopIndex = aMessage.PitStopIndex Then
@@ -873,7 +873,7 @@ ResetPitStopBindingSource:
                             myListOfPitstops(index).RaisePropertyChangedEvent("FuelOnly")
                         End If
                     Next
-                Case PitstopUIUpdateMessage.PitStopMessageType.FuelAndTyre
+                Case PitstopUIUpdateMessage.PitStopMessageType.PitIn
                     While myListOfPitstops.Count < aMessage.PitStopIndex - 1
                         Dim newPitstop As New PitStopScoreboardDataContainer(aMessage.PitStopIndex)
                         AddHandler newPitstop.NotifyColumnChangedEvent, AddressOf NotifyPitStopColumnChanged
@@ -909,7 +909,7 @@ ResetPitStopBindingSource:
     End Sub
 
     Private Sub HandleBestXUIUpdateMessage(ByVal aMessage As XBestAverageUIUpdateMessage)
-        If aMessage.ItemID = myCarID AndAlso aMessage.CompetitorLevel = eCompetitorLevel.CAR AndAlso aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.X_Best_Lap_Average Then
+        If aMessage.ItemID = myCarID AndAlso aMessage.CompetitorLevel = eCompetitorLevel.CAR AndAlso aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
             For index = 0 To myListOfStints.Count - 1
                 ' For this calculation type DriverID holds the zero-based stint number; a
                 ' non-numeric value makes Integer.Parse throw.

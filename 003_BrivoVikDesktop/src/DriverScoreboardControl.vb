@@ -201,7 +201,7 @@ Public Class DriverScoreboardControl
 
             ' Both message types overwrite the colour. The category is kept when the message
             ' carries the broadcast value.
-            Case CarUIUpdateMessage.MessageType.Category_Change, CarUIUpdateMessage.MessageType.CarReportName_Change
+            Case CarUIUpdateMessage.MessageType.OnlyUpdate
                 For Each Car As BaseUICar In myListOfCars
                     If Car.CarID = aMessage.ItemID Then
                         Car.CarColor = aMessage.CarColor
@@ -291,8 +291,8 @@ Public Class DriverScoreboardControl
 
     Public Sub HandleBestSectorUIUpdateMessage(aMessage As BestSectorUIUpdateMessage)
 
-        ' Only best types after Overall in the enum order are applied. Overall itself is not.
-        If aMessage.BestType > Enums.eBestType.Overall Then
+        ' As for best laps: the driver's own best and every higher level are applied.
+        If aMessage.BestType >= Enums.eBestType.PersonalBestLap Then
             For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
                 If Driver.DriverID = aMessage.BestDriver AndAlso Driver.CarID = aMessage.CarID Then
                     If aMessage.SectorType = Enums.eSectorTypes.BestTheoretical Then
@@ -347,10 +347,10 @@ Public Class DriverScoreboardControl
                 If Driver.DriverID = aMessage.DriverID AndAlso Driver.CarID = aMessage.ItemID Then
                     ' A calculation type other than these two leaves the row unchanged but still
                     ' ends the search.
-                    If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.NormalAverage Then
+                    If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                         UpdateTimeDataTypeValue(Driver.XBestLapsAverage, Driver, NameOf(Driver.XBestLapsAverage), aMessage.AverageValue)
                         myDGV.InvalidateColumn(myDGV.Columns(NameOf(Driver.XBestLapsAverage)).Index)
-                    ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XPercentBestLapAverage Then
+                    ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                         UpdateTimeDataTypeValue(Driver.XPercentBestLapsAverage, Driver, NameOf(Driver.XPercentBestLapsAverage), aMessage.AverageValue)
                         myDGV.InvalidateColumn(myDGV.Columns(NameOf(Driver.XPercentBestLapsAverage)).Index)
 

@@ -338,7 +338,7 @@ Partial Public Class FullTrackMap2
             HandleSafetyCarMessage(anUpdateMessage)
         ElseIf TypeOf anUpdateMessage Is CarUIUpdateMessage Then
             ' Class highlighting is refreshed only when it is enabled and a car changed category.
-            If myHighlightMyClasses = True AndAlso DirectCast(anUpdateMessage, CarUIUpdateMessage).CarMessageType = CarUIUpdateMessage.MessageType.ChangeCategory Then
+            If myHighlightMyClasses = True AndAlso DirectCast(anUpdateMessage, CarUIUpdateMessage).CarMessageType = CarUIUpdateMessage.MessageType.OnlyUpdate Then
                 UpdateClassHighlight()
             End If
         ElseIf TypeOf anUpdateMessage Is BulkGpsUIUpdateMessage Then

@@ -162,7 +162,7 @@ Partial Public Class InOutLapScoreboardControl
 
     Public Sub HandlePositionUIUpdateMessage(aMessage As PositionUIUpdateMessage)
         ' Other position types are ignored. Every row of the car gets the class position.
-        If aMessage.PosType = PositionUIUpdateMessage.PositionType.ClassPosition Then
+        If aMessage.PosType = PositionUIUpdateMessage.PositionType.Category Then
             For Each item In myList.OriginalList
                 If item.CarID = aMessage.ItemID Then item.PositionInClass = aMessage.Position
             Next
@@ -242,14 +242,14 @@ Partial Public Class InOutLapScoreboardControl
     Public Sub HandlePitstopUIUpdateMessage(anUpdateMessage As PitstopUIUpdateMessage, anAllowRefresh As Boolean)
         ' Stop indexes of zero or below are ignored for every message type.
         If anUpdateMessage.PitStopIndex <= 0 Then Return
-        If anUpdateMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.ConfirmedPitStopMessage Then
+        If anUpdateMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
             'if all ok, handle together. Otherwise a bit of a mess
             UpdateOutLapNumber(anUpdateMessage, anAllowRefresh)
             UpdateOutLapTimeOfDay(anUpdateMessage, anAllowRefresh)
             If anUpdateMessage.PitStopIndex > 0 Then
                 UpdateInLapTimeOfDay(anUpdateMessage, anAllowRefresh)
             End If
-        ElseIf anUpdateMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.PitInStatusUpdate Then
+        ElseIf anUpdateMessage.MessageType = PitstopUIUpdateMessage.PitStopMessageType.PitIn Then
             UpdateInLapTimeOfDay(anUpdateMessage, anAllowRefresh)
         End If
         ' Runs for confirmed stops and for pit-in status updates alike.
@@ -402,7 +402,7 @@ Partial Public Class InOutLapScoreboardControl
                 myLastPitInCommit.Add(newCar.CarID, -1)
                 myUICarManager.AddCar(newCar)
             ' Update and Delete both only change colour and category. No rows are removed.
-            Case CarUIUpdateMessage.MessageType.Update, CarUIUpdateMessage.MessageType.Delete
+            Case CarUIUpdateMessage.MessageType.OnlyUpdate, CarUIUpdateMessage.MessageType.Delete
                 For Each c In myListOfCars
                     If c.CarID = aMessage.ItemID Then
                         c.CarColor = aMessage.CarColor

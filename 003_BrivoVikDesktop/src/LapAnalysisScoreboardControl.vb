@@ -281,7 +281,7 @@ Public Class LapAnalysisScoreboardControl
         ' A car already known by CarID returns at once, so a repeated Update message changes
         ' nothing, not even colour or category.
         Select Case aMessage.CarMessageType
-            Case CarUIUpdateMessage.MessageType.Update
+            Case CarUIUpdateMessage.MessageType.Add
                 For Each lCar As BaseUICar In myListOfCars
                     If lCar.CarID = aMessage.ItemID Then
                         Exit Sub
@@ -604,23 +604,23 @@ Public Class LapAnalysisScoreboardControl
         ' block. The calculation type selects the mode: Time is XBest, PercentBest is
         ' XPercentBest, InX is XInX. A cell is repainted only when that mode is the one shown.
         If aMessage.CompetitorLevel = Enums.eCompetitorLevel.CarLevel Then
-            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Best OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Average Then
+            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector Then
                 For Each lItem As LapAnalysisScoreboardDataContainer In myList.OriginalList
 
                     If lItem.SortCategory = LapAnalysisScoreboardDataContainer.LapAnalysisScoreboardCategory.LapContainer AndAlso lItem.CarID = aMessage.ItemID Then
 
                         Dim lSectorName As String = aMessage.SectorName
 
-                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Best Then
+                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap Then
                             lSectorName = "Best Lap"
-                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, Nothing, eLapAnalysisScoreboardTimeMode.XBest)
 
                                 If TimeMode = eLapAnalysisScoreboardTimeMode.XBest Then
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
                                     myDGV.Invalidate()
                                 End If
-                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, Nothing, eLapAnalysisScoreboardTimeMode.XPercentBest)
                                 If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -635,14 +635,14 @@ Public Class LapAnalysisScoreboardControl
                             End If
                         End If
 
-                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, Nothing, eLapAnalysisScoreboardTimeMode.XBest)
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XBest Then
                                 UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), aMessage.SectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
                                 myDGV.Invalidate()
                             End If
 
-                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, Nothing, eLapAnalysisScoreboardTimeMode.XPercentBest)
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                 UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), aMessage.SectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -660,15 +660,15 @@ Public Class LapAnalysisScoreboardControl
 
                         Dim lSectorName As String = aMessage.SectorName
 
-                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Best Then
+                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap Then
                             lSectorName = "Best Lap"
-                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XBest)
                                 If TimeMode = eLapAnalysisScoreboardTimeMode.XBest Then
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
                                     myDGV.Invalidate()
                                 End If
-                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XPercentBest)
                                 If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -683,7 +683,7 @@ Public Class LapAnalysisScoreboardControl
                             End If
                         End If
 
-                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XBest)
 
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XBest Then
@@ -691,7 +691,7 @@ Public Class LapAnalysisScoreboardControl
                                 myDGV.Invalidate()
                             End If
 
-                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XPercentBest)
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                 UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), aMessage.SectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -712,7 +712,7 @@ Public Class LapAnalysisScoreboardControl
             End If
 
         ElseIf aMessage.CompetitorLevel = Enums.eCompetitorLevel.DriverLevel Then
-            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Best OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Average Then
+            If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector Then
                 For Each lItem In myList.OriginalList
                     ' At driver level, rows are matched by car and DriverID whatever their sort
                     ' category.
@@ -720,9 +720,9 @@ Public Class LapAnalysisScoreboardControl
 
                         Dim lSectorName As String = aMessage.SectorName
 
-                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.X_Best Then
+                        If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap Then
                             lSectorName = "Best Lap"
-                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                            If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
 
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XBest)
 
@@ -730,7 +730,7 @@ Public Class LapAnalysisScoreboardControl
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
                                     myDGV.Invalidate()
                                 End If
-                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                            ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                                 UpdateSector(aMessage.ItemID, aMessage.AverageValue, lSectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XPercentBest)
                                 If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                     UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), lSectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -747,14 +747,14 @@ Public Class LapAnalysisScoreboardControl
                             End If
                         End If
 
-                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.Time Then
+                        If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XBest)
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XBest Then
                                 UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), aMessage.SectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
                                 myDGV.Invalidate()
                             End If
 
-                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.PercentBest Then
+                        ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent Then
                             UpdateSector(aMessage.ItemID, aMessage.AverageValue, aMessage.SectorName, lItem.DriverID, eLapAnalysisScoreboardTimeMode.XPercentBest)
                             If TimeMode = eLapAnalysisScoreboardTimeMode.XPercentBest Then
                                 UpdateSectorListElement(lItem, NameOf(lItem.SectorList), lItem.GetSectorList(), aMessage.SectorName, aMessage.SectorIndex, Enums.eSectorTypes.standard, aMessage.AverageValue)
@@ -1049,7 +1049,7 @@ Public Class LapAnalysisScoreboardControl
     ''' Sets the class-leader flag on every row of the car; it is true only at class position 1.
     ''' </summary>
     Public Sub PositionUIUpdateMessage(message As PositionUIUpdateMessage)
-        If message.PosType = Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.ClassPosition Then
+        If message.PosType = Core.Definitions.UIUpdate.Implementations.Messages.PositionUIUpdateMessage.PositionType.Category Then
             For Each lItem As LapAnalysisScoreboardDataContainer In myList.OriginalList
                 If lItem.CarID = message.ItemID Then
                     lItem.IsClassLeader = (message.Position = 1)

@@ -500,7 +500,7 @@ Public Class LapChartScoreboardControl
     Dim carId As String = m.ItemID
 
     ' Only gap-to-car-in-front messages carry laps down; negative values are clamped to 0.
-    If m.GapType = GapUIUpdateMessage.PositionType.GapToCarInFront Then
+    If m.GapType = GapUIUpdateMessage.PositionType.Overall Then
       ' Keep authoritative running count
       myCurrentLapsDownByCar(carId) = Math.Max(0, m.LapsBack)
 
