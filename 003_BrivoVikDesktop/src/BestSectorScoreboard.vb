@@ -247,7 +247,7 @@ Public Class BestSectorScoreboard
     Private Sub HandleBestXUIUpdateMessage(aMessage As XBestAverageUIUpdateMessage, aBlockRefresh As Boolean)
         ' Only session-level averages are used. Other value types, and calculation types other
         ' than the two means, change nothing.
-        If aMessage.CompetitorLevel = eCompetitorLevel.Session Then
+        If aMessage.CompetitorLevel = eCompetitorLevel.Car Then
             If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.SpeedTrapDelta Then
                 For Each lCurControl In Me.myListOfControls
                     Dim lSectorName As String = aMessage.SectorName

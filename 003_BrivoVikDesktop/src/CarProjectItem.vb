@@ -692,17 +692,17 @@ Public Class CarProjectItem
 
 
     ''' <summary>
-    ''' Always sends a CleanStart message with an empty GUID. The tyre name is empty when no
+    ''' Always sends an OnlyUpdateCarOptions message with an empty GUID. The tyre name is empty when no
     ''' manufacturer is set.
     ''' </summary>
     Public Sub SubmitUIUpdateMessage()
         If myTyreManufacturer Is Nothing Then
             myUIUpdateMessageManager.EnqueueMessageToBothQueues(
-        New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, myCarColor, CarUIUpdateMessage.MessageType.CleanStart, myTeamName, myCarMake, "", IsCustomCategory,
+        New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, myCarColor, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions, myTeamName, myCarMake, "", IsCustomCategory,
                                myUIControlID, CarReportName, LineStyle, LineWidth, MarkerStyle, MarkerSize, MarkerColour))
         Else
             myUIUpdateMessageManager.EnqueueMessageToBothQueues(
-        New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, myCarColor, CarUIUpdateMessage.MessageType.CleanStart, myTeamName, myCarMake, myTyreManufacturer.TyreManufacturerName, IsCustomCategory,
+        New CarUIUpdateMessage(myCarID, Guid.Empty, myCurrentCategoryID, myCarColor, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions, myTeamName, myCarMake, myTyreManufacturer.TyreManufacturerName, IsCustomCategory,
                                myUIControlID, CarReportName, LineStyle, LineWidth, MarkerStyle, MarkerSize, MarkerColour))
         End If
     End Sub

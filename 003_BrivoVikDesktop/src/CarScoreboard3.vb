@@ -909,7 +909,7 @@ ResetPitStopBindingSource:
     End Sub
 
     Private Sub HandleBestXUIUpdateMessage(ByVal aMessage As XBestAverageUIUpdateMessage)
-        If aMessage.ItemID = myCarID AndAlso aMessage.CompetitorLevel = eCompetitorLevel.CAR AndAlso aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
+        If aMessage.ItemID = myCarID AndAlso aMessage.CompetitorLevel = eCompetitorLevel.Stint AndAlso aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
             For index = 0 To myListOfStints.Count - 1
                 ' For this calculation type DriverID holds the zero-based stint number; a
                 ' non-numeric value makes Integer.Parse throw.

@@ -342,7 +342,7 @@ Public Class DriverScoreboardControl
 
         ' Only competitor-level averages belong on this per-driver board. Other levels are
         ' dropped.
-        If aMessage.CompetitorLevel = eCompetitorLevel.eCompetitor Then
+        If aMessage.CompetitorLevel = eCompetitorLevel.Driver Then
             For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
                 If Driver.DriverID = aMessage.DriverID AndAlso Driver.CarID = aMessage.ItemID Then
                     ' A calculation type other than these two leaves the row unchanged but still

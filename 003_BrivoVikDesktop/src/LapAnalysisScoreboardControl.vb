@@ -603,7 +603,7 @@ Public Class LapAnalysisScoreboardControl
         ' the message's sector name by the second block. X_Average only goes through the second
         ' block. The calculation type selects the mode: Time is XBest, PercentBest is
         ' XPercentBest, InX is XInX. A cell is repainted only when that mode is the one shown.
-        If aMessage.CompetitorLevel = Enums.eCompetitorLevel.CarLevel Then
+        If aMessage.CompetitorLevel = Enums.eCompetitorLevel.Car Then
             If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector Then
                 For Each lItem As LapAnalysisScoreboardDataContainer In myList.OriginalList
 
@@ -711,7 +711,7 @@ Public Class LapAnalysisScoreboardControl
 
             End If
 
-        ElseIf aMessage.CompetitorLevel = Enums.eCompetitorLevel.DriverLevel Then
+        ElseIf aMessage.CompetitorLevel = Enums.eCompetitorLevel.Driver Then
             If aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Lap OrElse aMessage.ValueType = XBestAverageUIUpdateMessage.ValueTypeEnum.Sector Then
                 For Each lItem In myList.OriginalList
                     ' At driver level, rows are matched by car and DriverID whatever their sort

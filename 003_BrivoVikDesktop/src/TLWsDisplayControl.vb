@@ -220,7 +220,7 @@ Public Class TLWsDisplayControl
 
 	Public Sub HandleCarUIUpdateMessage(aMessage As CarUIUpdateMessage)
 		Select Case aMessage.CarMessageType
-			Case CarUIUpdateMessage.MessageType.OnlyUpdate
+			Case CarUIUpdateMessage.MessageType.Add
 				' Only the first CarUpdate for a car registers it. Later ones do not change
 				' name or colour.
 				For Each item In myListOfCars
@@ -233,7 +233,7 @@ Public Class TLWsDisplayControl
 
 				myListOfCars.Add(xBaseUICar)
 				myUICarManager.AddCar(xBaseUICar)
-			Case CarUIUpdateMessage.MessageType.UpdateCategoryColour, CarUIUpdateMessage.MessageType.UpdateCarColour
+			Case CarUIUpdateMessage.MessageType.OnlyUpdate, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions
 
 				For Each xCar In myListOfCars
 					If xCar.CarID = aMessage.ItemID Then

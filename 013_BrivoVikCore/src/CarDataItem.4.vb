@@ -221,11 +221,11 @@ Partial Public Class CarDataItem
                                                                  XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myXBestLapsAverageManager.WaitingForDatabase And Not bestAverage = Double.MaxValue,
-                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.None, "",
+                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.Car, "",
                                                                  myXBestLapsAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myXBestLapsAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, Enums.eCompetitorLevel.Car, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         End If
@@ -242,11 +242,11 @@ Partial Public Class CarDataItem
                                                                  XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myXPercentBestLapsAverageManager.WaitingForDatabase And Not bestPercentAverage = Double.MaxValue,
-                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.None, "",
+                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.Car, "",
                                                                  myXPercentBestLapsAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myXPercentBestLapsAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, Enums.eCompetitorLevel.Car, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         Else
@@ -270,11 +270,11 @@ Partial Public Class CarDataItem
                                                                  XBestAverageUIUpdateMessage.ValueTypeEnum.Lap,
                                                                  -1, "",
                                                                  Not myMovingLaptimeAverageManager.WaitingForDatabase And Not bestMovingAverage = Double.MaxValue,
-                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.None, "",
+                                                                 XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.Car, "",
                                                                  myMovingLaptimeAverageManager.WorstValue)
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             ElseIf myMovingLaptimeAverageManager.WaitingForDatabase Then
-                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.None, "")
+                Dim theMessage = New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, Enums.eCompetitorLevel.Car, "")
                 myUIUpdateMessageManager.EnqueueMessageToBothQueues(theMessage)
             End If
         End If

@@ -189,27 +189,27 @@ Partial Public Class CarDataItem
         ' message is sent only while the manager waits for the database, using the constructor
         ' without a value.
         If newAverage < Double.MaxValue And newAverage > 0 Then
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, "", myXBestLapsAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, "", myXBestLapsAverageManager.WorstValue))
         Else
             If myXBestLapsAverageManager.WaitingForDatabase Then
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, ""))
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, ""))
             End If
         End If
         newAverage = myXPercentBestLapsAverageManager.Average
         If newAverage < Double.MaxValue And newAverage > 0 Then
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Driver, "", myXPercentBestLapsAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myXPercentBestLapsAverageManager.WorstValue))
         Else
             If myXPercentBestLapsAverageManager.WaitingForDatabase Then
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Driver, ""))
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, ""))
             End If
         End If
         newAverage = myMovingLaptimeAverageManager.Average
         If newAverage < Double.MaxValue And newAverage > 0 Then
             ' The moving average always reports an item count of 1 rather than a lap count.
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Driver, "", myMovingLaptimeAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
         Else
             If myMovingLaptimeAverageManager.WaitingForDatabase Then
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Driver, ""))
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, aControl.ControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, ""))
             End If
         End If
         ' Each of these lists is checked for Nothing here, so this method can run before they are
@@ -275,26 +275,26 @@ Partial Public Class CarDataItem
         Dim messages As New List(Of BaseUIUpdateMessage)
         Dim newAverage As Double = myXBestLapsAverageManager.Average
         If newAverage < Double.MaxValue And newAverage > 0 Then
-            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, "", myXBestLapsAverageManager.WorstValue))
+            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, "", myXBestLapsAverageManager.WorstValue))
         Else
             If myXBestLapsAverageManager.WaitingForDatabase Then
-                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, ""))
+                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, ""))
             End If
         End If
         newAverage = myXPercentBestLapsAverageManager.Average
         If newAverage < Double.MaxValue And newAverage > 0 Then
-            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Driver, "", myXPercentBestLapsAverageManager.WorstValue))
+            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myXPercentBestLapsAverageManager.WorstValue))
         Else
             If myXPercentBestLapsAverageManager.WaitingForDatabase Then
-                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Driver, ""))
+                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, ""))
             End If
         End If
         newAverage = myMovingLaptimeAverageManager.Average
         If newAverage < Double.MaxValue And newAverage > 0 Then
-            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Driver, "", myMovingLaptimeAverageManager.WorstValue))
+            messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And newAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
         Else
             If myMovingLaptimeAverageManager.WaitingForDatabase Then
-                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Driver, ""))
+                messages.Add(New XBestAverageUIUpdateMessage(myCarID, aControlID, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, ""))
             End If
         End If
 
@@ -350,7 +350,7 @@ Partial Public Class CarDataItem
 
                 ' No range check is made here. A Double.MaxValue average is still sent, with its
                 ' last flag then False.
-                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, "", aWorstValue))
+                myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, "", aWorstValue))
         End Select
     End Sub
     ''' <summary>
@@ -363,7 +363,7 @@ Partial Public Class CarDataItem
         ' While the manager waits for the database, a message is sent with its flag forced to
         ' False.
         If myXBestLapsAverageManager.WaitingForDatabase Then
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXBestLapsAverageManager.Average, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Driver, "", myXBestLapsAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXBestLapsAverageManager.Average, myXBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest, eCompetitorLevel.Car, "", myXBestLapsAverageManager.WorstValue))
         End If
 
         For Each driverItem As DriverDataItem In myListOfDrivers
@@ -406,7 +406,7 @@ Partial Public Class CarDataItem
             Case "Lap"
 
                 If aNewAverage < Double.MaxValue And aNewAverage > 0 Then
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Driver, "", myXPercentBestLapsAverageManager.WorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myXPercentBestLapsAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myXPercentBestLapsAverageManager.WorstValue))
                 End If
         End Select
     End Sub

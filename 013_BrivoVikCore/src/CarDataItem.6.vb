@@ -20,7 +20,7 @@ Partial Public Class CarDataItem
         If myXPercentBestLapsAverageManager.WaitingForDatabase Then
             ' The average is pushed here only while the manager still waits for the database, with
             ' the boolean argument False.
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.CarData, "", myXPercentBestLapsAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myXPercentBestLapsAverageManager.Average, myXPercentBestLapsAverageManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myXPercentBestLapsAverageManager.WorstValue))
         End If
 
         For Each lDriverData As DriverDataItem In myListOfDrivers
@@ -54,7 +54,7 @@ Partial Public Class CarDataItem
                 ' Double.MaxValue marks "no average yet". It and non-positive values are not sent.
                 ' Component names other than "Lap" are ignored.
                 If aNewAverage < Double.MaxValue And aNewAverage > 0 Then
-                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
+                    myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, aNewAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", Not myMovingLaptimeAverageManager.WaitingForDatabase And aNewAverage <> Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
                 End If
         End Select
     End Sub
@@ -70,7 +70,7 @@ Partial Public Class CarDataItem
         If myMovingLaptimeAverageManager.WaitingForDatabase Then
             ' Unlike the percentage update, this does not pass the new quantities on to the
             ' drivers.
-            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.CarData, "", myMovingLaptimeAverageManager.WorstValue))
+            myUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.Lap, -1, "", False, XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
         End If
 
         For Each lSectorInfo As SectorTimeInfo In mySectorInfoList
@@ -405,7 +405,7 @@ Partial Public Class CarDataItem
 
         ' This is the same pre-increment as in UpdateGapAndIntervalCategory, applied only to
         ' sector-time updates.
-        If gapUpdateType = eGapUpdateType.SectorTime Then
+        If gapUpdateType = eGapUpdateType.AtSectorCrossing Then
             lNumberOfLapsCompleted += 1
             lNumberOfLapsInCurrentStint += 1
         End If
@@ -428,7 +428,7 @@ Partial Public Class CarDataItem
         Dim lNumberOfLapsCompleted As Integer = myNumberOfLapsCompleted
         Dim lNumberOfLapsInCurrentStint As Integer = GetNumberOfLapsInCurrentStint
 
-        If gapUpdateType = eGapUpdateType.SectorTime Then
+        If gapUpdateType = eGapUpdateType.AtSectorCrossing Then
             ' sector gap times comes so fast that the display will still show the time of the previous sector when displaying the gap. So the number of laps completed and the number of laps in the current stint needs to be preincremented for the overall gap update and interval update, otherwise the intervals will flicker. This takes care of this
             lNumberOfLapsCompleted += 1
             lNumberOfLapsInCurrentStint += 1
@@ -438,7 +438,7 @@ Partial Public Class CarDataItem
         ' Unlike the gap message, this interval message always uses the ongoing lap (+1). Its last
         ' argument is True only for lap-time updates. The overall method queues no interval
         ' message of its own.
-        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.ToCarAhead, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.LapTime))
+        myUIUpdateMessageManager.EnqueueMessageToBothQueues(New IntervalUIUpdateMessage(myCarID, Guid.Empty, interval, IntervalUIUpdateMessage.eIntervalType.ToCarAhead, GapUIUpdateMessage.PositionType.Category, myCurrentStint.StintIndex, myNumberOfLapsCompleted + 1, GetNumberOfLapsInCurrentStint() + 1, gapUpdateType = eGapUpdateType.AtStartFinish))
 
         ' As in the overall version, the gap is stored under IntervalClass.
         myBasicGraphCurrentData(BasicGraphTypeModule.BasicGraphTypes.GapToClassLeader) = gap
@@ -454,8 +454,8 @@ Partial Public Class CarDataItem
 
         ' These are rebuilt from the stored state for a single control, with lap counts that are
         ' not incremented and the LapTime update type. This lets a view be refilled on entry.
-        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToOverallLeader, myIntervalOverall, GapUIUpdateMessage.PositionType.Overall, myNumberOfLapsBehind, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
-        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToClassLeader, myIntervalClass, GapUIUpdateMessage.PositionType.Category, myNumberOfLapsBehindClass, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.LapTime))
+        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToOverallLeader, myIntervalOverall, GapUIUpdateMessage.PositionType.Overall, myNumberOfLapsBehind, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.AtStartFinish))
+        lReturnList.Add(New GapUIUpdateMessage(myCarID, aControlID, myGapToClassLeader, myIntervalClass, GapUIUpdateMessage.PositionType.Category, myNumberOfLapsBehindClass, myCurrentStint.StintIndex, myNumberOfLapsCompleted, GetNumberOfLapsInCurrentStint(), CurrentLapID, myCurrentStint.StintID, eGapUpdateType.AtStartFinish))
 
         Return lReturnList
     End Function

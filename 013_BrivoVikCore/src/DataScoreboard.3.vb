@@ -168,8 +168,8 @@ Partial Public Class DataScoreboard
                         End If
                     End If
 
-                    Me.UpdateCarPositionAndInterval(lCarDataItem, eGapUpdateType.Normal)
-                    Me.UpdateCarClassPositionAndInterval(lCarDataItem, eGapUpdateType.Normal)
+                    Me.UpdateCarPositionAndInterval(lCarDataItem, eGapUpdateType.AtStartFinish)
+                    Me.UpdateCarClassPositionAndInterval(lCarDataItem, eGapUpdateType.AtStartFinish)
                     If (myIsRaceMode = False And myIsWecQualiMode = True) Then
                         myUIUpdateManager.EnqueueMessageToBothQueues(lCarDataItem.GetWECQualiResultUIUpdateMessage(Guid.Empty))
                     End If

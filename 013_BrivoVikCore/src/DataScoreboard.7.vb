@@ -190,8 +190,8 @@ Partial Public Class DataScoreboard
             myListOfCars.Sort(myScoreboardSorter)
         End If
 
-        UpdateCarPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGUT_Normal)
-        UpdateCarClassPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGUT_Normal)
+        UpdateCarPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
+        UpdateCarClassPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
 
         ' The WEC qualifying message is sent only outside race mode.
         If (Not myIsRaceMode And myIsWecQualiMode) Then

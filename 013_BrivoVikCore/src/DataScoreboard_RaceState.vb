@@ -87,7 +87,7 @@ Partial Public Class DataScoreboard
                         End If
                         ' The interval is stored on the car ahead as its interval to the car
                         ' behind. The flag is True only for session-time updates.
-                        myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                        myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                     Else
                         ' The first car has nobody ahead, so its own interval is 0.
                         myIntervalToCarBehindGenuine = 0
@@ -96,7 +96,7 @@ Partial Public Class DataScoreboard
                     ' Double.MaxValue marks that nobody is behind the last car.
                     If iCarIndex = myListOfCars.Count - 1 Then
                         ' Reset the interval for the car that's last behind.
-                        myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                        myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                     End If
                 End If
             Else
@@ -114,17 +114,17 @@ Partial Public Class DataScoreboard
                             ' while the first car is passed 0.
                             myListOfCars.Item(iCarIndex).CalculateTimeRequiredForWECPole(myListOfCars.Item(0).WecQualiTime)
 
-                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         Else
                             myIntervalToCarBehindGenuine = 0
                             myListOfCars.Item(iCarIndex).CalculateTimeRequiredForWECPole(0)
                         End If
                         ' Outside race mode, the gap update type is always session time whatever
                         ' gapUpdateType was, and no laps are logged for the leader.
-                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
                         If iCarIndex = myListOfCars.Count - 1 Then
                             ' Reset the interval for the car that's last behind.
-                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         End If
                     End If
 
@@ -136,14 +136,14 @@ Partial Public Class DataScoreboard
                             If myListOfCars.Item(iCarIndex - 1).BestLap < Double.MaxValue Then
                                 myIntervalToCarBehindGenuine = myListOfCars.Item(iCarIndex).BestLap - myListOfCars.Item(iCarIndex - 1).BestLap
                             End If
-                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         Else
                             myIntervalToCarBehindGenuine = 0
                         End If
-                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
                         If iCarIndex = myListOfCars.Count - 1 Then
                             ' Reset the interval for the car that's last behind.
-                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         End If
                     End If
                 End If
@@ -241,14 +241,14 @@ Partial Public Class DataScoreboard
                         Else
                             myIntervalToCarBehindGenuine = myListOfCars.Item(iCarIndex).StartFinishElapsedTime - myListOfCars.Item(iCarIndex - 1).StartFinishElapsedTime
                         End If
-                        myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                        myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                     Else
                         myIntervalToCarBehindGenuine = 0
                     End If
                     myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, myNewNumberOfLapsLoggedForLeader, myIntervalToCarBehindGenuine, gapUpdateType)
                     If iCarIndex = myListOfCars.Count - 1 Then
                         ' Reset the interval for the car that's last behind.
-                        myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                        myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                     End If
                 End If
             Else
@@ -262,12 +262,12 @@ Partial Public Class DataScoreboard
 
                             myListOfCars.Item(iCarIndex).CalculateTimeRequiredForWECPole(myListOfCars.Item(0).WecQualiTime)
 
-                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         Else
                             myIntervalToCarBehindGenuine = 0
                             myListOfCars.Item(iCarIndex).CalculateTimeRequiredForWECPole(0)
                         End If
-                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
 
                     End If
 
@@ -278,14 +278,14 @@ Partial Public Class DataScoreboard
                             If myListOfCars.Item(iCarIndex - 1).BestLap < Double.MaxValue Then
                                 myIntervalToCarBehindGenuine = myListOfCars.Item(iCarIndex).BestLap - myListOfCars.Item(iCarIndex - 1).BestLap
                             End If
-                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex - 1).UpdateIntervalToCarBehindOverall(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         Else
                             myIntervalToCarBehindGenuine = 0
                         End If
-                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                        myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
                         If iCarIndex = myListOfCars.Count - 1 Then
                             ' Reset the interval for the car that's last behind.
-                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                            myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                         End If
                     End If
 
@@ -377,7 +377,7 @@ Partial Public Class DataScoreboard
                 Else
                     myIntervalToCarBehindGenuine = 0
                 End If
-                myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, myNewNumberOfLapsLoggedForLeader, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateLapSector)
+                myListOfCars.Item(iCarIndex).UpdateGapAndIntervalOverall(myGapToLeaderGenuineTime, myNewNumberOfLapsLoggedForLeader, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtSectorCrossing)
                 If iCarIndex = myListOfCars.Count - 1 Then
                     ' Reset the interval for the car that's last behind.
                     myListOfCars.Item(iCarIndex).UpdateIntervalToCarBehindOverall(Double.MaxValue, False)
@@ -445,14 +445,14 @@ Partial Public Class DataScoreboard
                                 Else
                                     myIntervalToCarBehindGenuine = myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).StartFinishElapsedTime - myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).StartFinishElapsedTime
                                 End If
-                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                             Else
                                 myIntervalToCarBehindGenuine = 0
                             End If
                             myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateGapAndIntervalCategory(myGapToLeaderGenuineTime, myNewNumberOfLapsLoggedForLeader, myIntervalToCarBehindGenuine, gapUpdateType)
                             If iCarIndex = myCategoryCorrelationItem.ListOfCompetitors.Count - 1 Then
                                 ' Reset the interval for the car that's last behind.
-                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                             End If
 
                         End If
@@ -465,15 +465,15 @@ Partial Public Class DataScoreboard
                                         myIntervalToCarBehindGenuine = myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).WecQualiTime - myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).WecQualiTime
                                     End If
                                     myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).CalculateTimeRequiredForWECPole_Category(myCategoryCorrelationItem.ListOfCompetitors.Item(0).WecQualiTime)
-                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                                 Else
                                     myIntervalToCarBehindGenuine = 0
                                     myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).CalculateTimeRequiredForWECPole_Category(0)
                                 End If
-                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateGapAndIntervalCategory(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateGapAndIntervalCategory(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
                                 If iCarIndex = myCategoryCorrelationItem.ListOfCompetitors.Count - 1 Then
                                     ' Reset the interval for the car that's last behind.
-                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                                 End If
                             End If
                         Else
@@ -483,14 +483,14 @@ Partial Public Class DataScoreboard
                                     If myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).BestLap < Double.MaxValue Then
                                         myIntervalToCarBehindGenuine = myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).BestLap - myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).BestLap
                                     End If
-                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex - 1).UpdateIntervalToCarBehindClass(myIntervalToCarBehindGenuine, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                                 Else
                                     myIntervalToCarBehindGenuine = 0
                                 End If
-                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateGapAndIntervalCategory(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime)
+                                myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateGapAndIntervalCategory(myGapToLeaderGenuineTime, 0, myIntervalToCarBehindGenuine, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
                                 If iCarIndex = myCategoryCorrelationItem.ListOfCompetitors.Count - 1 Then
                                     ' Reset the interval for the car that's last behind.
-                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.eGapUpdateSessionTime))
+                                    myCategoryCorrelationItem.ListOfCompetitors.Item(iCarIndex).UpdateIntervalToCarBehindClass(Double.MaxValue, (gapUpdateType = Core.Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish))
                                 End If
                             End If
                         End If

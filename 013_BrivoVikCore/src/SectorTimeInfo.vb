@@ -210,7 +210,7 @@ Public Class SectorTimeInfo
                         ' placeholder with value -1 so the display shows the calculation as
                         ' pending.
                         myUIUpdateManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, Me.mySectorType, -1,
-                                                                                                          Me.mySectorName, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.freshCeB, ""))
+                                                                                                          Me.mySectorName, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, ""))
 
                     End If
 
@@ -474,7 +474,7 @@ Public Class SectorTimeInfo
         Dim uiMessages As New List(Of BaseUIUpdateMessage)
         ' The message is flagged valid only when the manager is no longer waiting for the
         ' database and the average is not the MaxValue sentinel.
-        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myBestXItemsManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.freshCeB, "", worstValue))
+        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myBestXItemsManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.Car, "", worstValue))
         ' A top-speed sector also sends its average as a speed under the top-speed sector
         ' name. The worst (slowest) time turns into the lowest speed.
         If (Me.isTopSpeedSector AndAlso newAverage.IsValid) Then
@@ -485,7 +485,7 @@ Public Class SectorTimeInfo
                 averageSpeed *= 0.621371
                 worstValueSpeed *= 0.621371
             End If
-            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myBestXItemsManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.freshCeB, "", worstValueSpeed))
+            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myBestXItemsManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.Car, "", worstValueSpeed))
 
         End If
 
@@ -497,7 +497,7 @@ Public Class SectorTimeInfo
     Private Function GetBestXPercentMessages(ByVal componentName As String, ByVal newAverage As Double, ByVal numberOfItemsInAverage As Integer) As List(Of BaseUIUpdateMessage)
 
         Dim uiMessages As New List(Of BaseUIUpdateMessage)
-        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myBestXPercentItemsManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.freshCeB, "", myBestXPercentItemsManager.WorstValue))
+        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myBestXPercentItemsManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myBestXPercentItemsManager.WorstValue))
         If (Me.isTopSpeedSector AndAlso newAverage.IsValid) Then
             Dim averageSpeed As Double = (mySectorDistance / newAverage) * 3.6
             Dim worstValueSpeed As Double = (mySectorDistance / myBestXPercentItemsManager.WorstValue) * 3.6
@@ -505,7 +505,7 @@ Public Class SectorTimeInfo
                 averageSpeed *= 0.621371
                 worstValueSpeed *= 0.621371
             End If
-            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myBestXPercentItemsManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.freshCeB, "", worstValueSpeed))
+            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myBestXPercentItemsManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", worstValueSpeed))
         End If
         Return uiMessages
 
@@ -517,7 +517,7 @@ Public Class SectorTimeInfo
         Dim uiMessages As New List(Of BaseUIUpdateMessage)
         ' The moving average always reports an item count of 1 rather than the manager's
         ' count.
-        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myMovingLaptimeAverageManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.freshCeB, "", myMovingLaptimeAverageManager.WorstValue))
+        uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, newAverage, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, Not myMovingLaptimeAverageManager.WaitingForDatabase And Not newAverage = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
         If (Me.isTopSpeedSector AndAlso newAverage.IsValid) Then
             Dim averageSpeed As Double = (mySectorDistance / newAverage) * 3.6
             Dim worstValueSpeed As Double = (mySectorDistance / myMovingLaptimeAverageManager.WorstValue) * 3.6
@@ -525,7 +525,7 @@ Public Class SectorTimeInfo
                 averageSpeed *= 0.621371
                 worstValueSpeed *= 0.621371
             End If
-            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myMovingLaptimeAverageManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.freshCeB, "", worstValueSpeed))
+            uiMessages.Add(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, averageSpeed, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, XBestAverageUIUpdateMessage.ValueTypeEnum.TopSpeed, -1, myTopSpeedSectorName, Not myMovingLaptimeAverageManager.WaitingForDatabase And Not averageSpeed = Double.MaxValue, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.Car, "", worstValueSpeed))
         End If
         Return uiMessages
 
@@ -538,7 +538,7 @@ Public Class SectorTimeInfo
         ' While the manager waits for database rows, an invalid-flagged message keeps the
         ' display in the pending state after the count changes.
         If (myBestXItemsManager.WaitingForDatabase) Then  ' Still waiting for enough items to calculate
-            aUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myBestXItemsManager.Average, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.freshCeB, "", myBestXItemsManager.WorstValue))
+            aUIUpdateMessageManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myBestXItemsManager.Average, myBestXItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.xbest, eCompetitorLevel.Car, "", myBestXItemsManager.WorstValue))
         End If
 
     End Sub
@@ -547,14 +547,14 @@ Public Class SectorTimeInfo
     Public Sub UpdatePercentageForXPercentBestLaps(ByVal aNewPercentage As Integer, ByVal aTotalNumberOfLapsCompleted As Integer)
         myBestXPercentItemsManager.UpdatePercentageForXPercentBestLaps(aNewPercentage, aTotalNumberOfLapsCompleted)
         If (myBestXPercentItemsManager.WaitingForDatabase) Then  ' Still waiting for enough items to calculate
-            myUIUpdateManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myBestXPercentItemsManager.Average, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.freshCeB, "", myBestXPercentItemsManager.WorstValue))
+            myUIUpdateManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myBestXPercentItemsManager.Average, myBestXPercentItemsManager.NumberOfItemsInCalculation, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.XBestPercent, eCompetitorLevel.Car, "", myBestXPercentItemsManager.WorstValue))
         End If
     End Sub
 
     Public Sub UpdateMovingLaptimeAverageQuantities(ByVal newTotalWindowSize As Integer, ByVal newBestWindowSize As Integer)
         myMovingLaptimeAverageManager.UpdateMovingLaptimeAverageQuantities(newTotalWindowSize, newBestWindowSize)
         If (myMovingLaptimeAverageManager.WaitingForDatabase) Then  ' Still waiting for enough items to calculate
-            myUIUpdateManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.freshCeB, "", myMovingLaptimeAverageManager.WorstValue))
+            myUIUpdateManager.EnqueueMessageToBothQueues(New XBestAverageUIUpdateMessage(myCarID, Guid.Empty, myMovingLaptimeAverageManager.Average, 1, XBestAverageUIUpdateMessage.MessageTypeEnum.Update, mySectorType, -1, mySectorName, False, XBestAverageUIUpdateMessage.CalculationTypeEnum.movingAverage, eCompetitorLevel.Car, "", myMovingLaptimeAverageManager.WorstValue))
         End If
     End Sub
     ''' <summary>
