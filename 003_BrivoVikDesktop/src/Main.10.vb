@@ -232,8 +232,8 @@ Partial Public Class Main
 					' car the same way.
 					Dim cdi As CarDataItem = myDataDistribution.GetNewCar(emn.Cars(I), emn.Cars(I),
 																	   "Unknown", "Unknown", "", "",
-																	   myDataDistribution.CurrentSessionID, ncp.CarColor, False,
-					 ncp.LineStyle)
+																	   myDataDistribution.CurrentSessionID, ncp.CarColor, False, ncp.CarReportName,
+					 ncp.LineStyle, New BrivoVik.Core.CarDataItemInitializationObject(ncp.LineWidth, ncp.MarkerColour, ncp.MarkerSize, ncp.MarkerStyle))
 
 					myListOfAllCarDataItems.Add(cdi)
 				End If

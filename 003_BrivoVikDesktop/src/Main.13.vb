@@ -187,7 +187,7 @@ Partial Public Class Main
         Next
 
         For Each dir As System.IO.DirectoryInfo In dirInfo.GetDirectories
-            Dim newNode = myProject.AddNewFolder("Tree1", dir.Name, ProjectUtilities.GenerateNodeIndexList(aRootNode), ProjectFolderChildSortMode.SortAscending)
+            Dim newNode = myProject.AddNewFolder("Tree1", dir.Name, ProjectUtilities.GenerateNodeIndexList(aRootNode), ProjectFolderChildSortMode.Alphabetical)
             RecursiveImportFromTemplate(newNode, aProjectObjectType, dir.FullName)
         Next
     End Sub
@@ -296,7 +296,7 @@ Partial Public Class Main
 
             'need to match the node text and session name
             If mySessionNode.Text <> aSessionName Then
-                myDataDistribution.DatabaseSharedMem.AddUpdateMessageToQueue(New DB_GeneralUpdateMessage("SessionTable", "UserAppliedSessionName=@SessionName", "ID=@ID", New GenericParameter("@SessionName", mySessionNode.Text), New GenericParameter("@ID", aSessionID.ToString)))
+                myDataDistribution.DatabaseSharedMem.AddUpdateMessageToQueue(New DB_GeneralUpdateMessage("SessionTable", "UserAppliedSessionName=@SessionName", "ID=@ID", {New GenericParameter("@SessionName", mySessionNode.Text), New GenericParameter("@ID", aSessionID.ToString)}))
             End If
 
             ActivateSessionNode(mySessionNode)
@@ -351,7 +351,7 @@ Partial Public Class Main
             If TypeOf currentItem Is SessionProjectItem Then
                 myProject.RenameItem("Tree1", currentItem.InMemoryID, aSessionName)
                 If DirectCast(currentItem, SessionProjectItem).Name <> aSessionName Then
-                    myDataDistribution.DatabaseSharedMem.AddUpdateMessageToQueue(New DB_GeneralUpdateMessage("SessionTable", "UserAppliedSessionName=@SessionName", "ID=@ID", New GenericParameter("@SessionName", DirectCast(currentItem, SessionProjectItem).Name), New GenericParameter("@ID", DirectCast(currentItem, SessionProjectItem).SessionID.ToString)))
+                    myDataDistribution.DatabaseSharedMem.AddUpdateMessageToQueue(New DB_GeneralUpdateMessage("SessionTable", "UserAppliedSessionName=@SessionName", "ID=@ID", {New GenericParameter("@SessionName", DirectCast(currentItem, SessionProjectItem).Name), New GenericParameter("@ID", DirectCast(currentItem, SessionProjectItem).SessionID.ToString)}))
                 End If
 
                 DirectCast(currentItem, SessionProjectItem).SessionNameFromNetwork = aSessionNameFromNetwork

@@ -275,7 +275,7 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
 
     Private Function GetConnectionOptionsMessage() As ConnectionOptionsUIUpdateMessage
         If myLastConnectionOption Is Nothing Then Return Nothing
-        Return New ConnectionOptionsUIUpdateMessage(myLastConnectionOption.AdditionalConnectionInformation.ToDictionary())
+        Return New ConnectionOptionsUIUpdateMessage(myLastConnectionOption.AdditionalConnectionInformation.ToDictionary(Function(k) k.Key, Function(k) k.Value))
     End Function
 
     Public ReadOnly Property UseBulkInitialization As Boolean Implements IUIUpdateControl.UseBulkInitialization
@@ -354,7 +354,7 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
 
         For Each aCar As CarProjectItem In myListOfCarProjectItems
             If aCar.CarID = aMessage.ItemID Then
-                Dim aDriver As DriverProjectItem = aCar.ListOfDrivers.FirstOrDefault(Function(driver As DriverProjectItem) driver.ID = aMessage.DriverID)
+                Dim aDriver As DriverProjectItem = aCar.ListOfDrivers.FirstOrDefault(Function(driver As DriverProjectItem) driver.ID = aMessage.DriverName)
                 If aDriver IsNot Nothing Then
                     If aDriver.IsActivated = False Then
                         aDriver.IsActivated = True

@@ -402,7 +402,7 @@ Partial Public Class Main
                             If chartObj IsNot Nothing AndAlso chartObj.Length > 0 AndAlso chartObj(0) IsNot Nothing Then
                                 chartObj(0).PageOrientation = item.Orientation
                                 If TypeOf chartObj(0) Is JSONLineChartItem Then
-                                    report.AddChart(chartObj(0))
+                                    report.AddChart(DirectCast(chartObj(0), JSONLineChartItem))
                                 Else
                                     If TypeOf chartObj(0) Is JSONStrategyOverview Then
                                         report.AddStrategyOverview(chartObj(0))

@@ -41,7 +41,7 @@ Partial Public Class Main
                     ' below.
                     If TypeOf theChartArray(0) Is JSONLineChartItem Then
                         DirectCast(theChartArray(0), JSONLineChartItem).PageOrientation = ReportingGlobals.PageOrientation.Landscape
-                        myReport.AddChart(theChartArray(0))
+                        myReport.AddChart(DirectCast(theChartArray(0), JSONLineChartItem))
                     ElseIf TypeOf theChartArray(0) Is JSONStrategyOverview Then
                         DirectCast(theChartArray(0), JSONStrategyOverview).PageOrientation = ReportingGlobals.PageOrientation.Landscape
                         myReport.AddStrategyOverview(theChartArray(0))

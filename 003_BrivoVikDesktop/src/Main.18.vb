@@ -53,7 +53,7 @@ Partial Public Class Main
           ' The driver node sits at level 3 under the session alias and the car. Its parent
           ' aliases {aSessionAlias, aSuffix} pair with the values {aSessionID, {myCarID}} in the
           ' same order.
-          aUIInterface.AddAtLevel(aSuffix & "_Driver", {myDriver}, {aSessionAlias, aSuffix}, {aSessionID, {myCarID}}.ToList, 3)
+          aUIInterface.AddAtLevel(aSuffix & "_Driver", {myDriver}, {aSessionAlias, aSuffix}, {aSessionID, New String() {myCarID}}.ToList, 3)
 
           myLastDriver = myDriver
 
@@ -72,19 +72,19 @@ Partial Public Class Main
           If myStintList IsNot Nothing AndAlso myStintList.Count > 0 Then
             ' The "_AllStints" node carries the whole list for the driver, while "_Stints" below
             ' gets one node per stint. Both sit at level 4 under session, car and driver.
-            aUIInterface.AddAtLevel(aSuffix & "_AllStints", myStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllStints", myStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
             For Each myStint In myStintList
 
 
-              aUIInterface.AddAtLevel(aSuffix & "_Stints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+              aUIInterface.AddAtLevel(aSuffix & "_Stints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
             Next
           Else
             ' Both stint nodes are still added with an empty array when the driver has no stints,
             ' so every driver gets the same set of child nodes.
-            aUIInterface.AddAtLevel(aSuffix & "_Stints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_Stints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
-            aUIInterface.AddAtLevel(aSuffix & "_AllStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
           End If
 
 
@@ -100,16 +100,16 @@ Partial Public Class Main
           myLongStintList = myLongStintList.Distinct.ToList
 
           If myLongStintList IsNot Nothing AndAlso myLongStintList.Count > 0 Then
-            aUIInterface.AddAtLevel(aSuffix & "_AllLongStints", myLongStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllLongStints", myLongStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
             For Each myStint In myLongStintList
 
-              aUIInterface.AddAtLevel(aSuffix & "_LongStints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+              aUIInterface.AddAtLevel(aSuffix & "_LongStints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
             Next
 
           Else
-            aUIInterface.AddAtLevel(aSuffix & "_LongStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
-            aUIInterface.AddAtLevel(aSuffix & "_AllLongStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_LongStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllLongStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
           End If
 
@@ -126,15 +126,15 @@ Partial Public Class Main
           myShortStintList = myShortStintList.Distinct.ToList
 
           If myShortStintList IsNot Nothing AndAlso myShortStintList.Count > 0 Then
-            aUIInterface.AddAtLevel(aSuffix & "_AllShortStints", myShortStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllShortStints", myShortStintList.ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
             For Each myStint In myShortStintList
 
-              aUIInterface.AddAtLevel(aSuffix & "_ShortStints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+              aUIInterface.AddAtLevel(aSuffix & "_ShortStints", {myStint}, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
             Next
           Else
-            aUIInterface.AddAtLevel(aSuffix & "_ShortStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
-            aUIInterface.AddAtLevel(aSuffix & "_AllShortStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, {myCarID}, {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_ShortStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
+            aUIInterface.AddAtLevel(aSuffix & "_AllShortStints", (New List(Of String)).ToArray, {aSessionAlias, aSuffix, aSuffix & "_Driver"}, {aSessionID, New String() {myCarID}, New String() {myLastDriver}}.ToList, 4)
 
           End If
 
@@ -161,7 +161,7 @@ Partial Public Class Main
     myDataDistribution.ForceCheckeredFlag()
   End Sub
 
-  Public Sub HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String) Implements IUIUpdateControl.HandleShowMessageBoxToUser
+  Public Sub HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String)
 
     ' Passing the workbook as the owner keeps the message box above that window.
     Dim myWorkbook As Workbook = GetActiveWorkbook()
@@ -174,7 +174,7 @@ Partial Public Class Main
   End Sub
 
 
-  Public Sub HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String, ByVal aMessageBoxIcon As MessageBoxIcon) Implements IUIUpdateControl.HandleShowMessageBoxToUser
+  Public Sub HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String, ByVal aMessageBoxIcon As MessageBoxIcon)
 
     Dim myWorkbook As Workbook = GetActiveWorkbook()
     If myWorkbook Is Nothing Then
@@ -185,7 +185,7 @@ Partial Public Class Main
 
   End Sub
 
-  Public Function HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String, ByVal buttons As MessageBoxButtons, ByVal anIcon As MessageBoxIcon) As DialogResult Implements IUIUpdateControl.HandleShowMessageBoxToUser
+  Public Function HandleShowMessageBoxToUser(ByVal aMessage As String, ByVal aCaption As String, ByVal buttons As MessageBoxButtons, ByVal anIcon As MessageBoxIcon) As DialogResult
 
     Dim myResult As DialogResult
 
@@ -232,7 +232,7 @@ Partial Public Class Main
   End Function
 
 
-  Public Sub RenameWorksheetItem(ByVal aWorksheetControl As IWorksheetControl, ByVal aNewName As String) Implements IUIUpdateControl.RenameWorksheetItem
+  Public Sub RenameWorksheetItem(ByVal aWorksheetControl As IWorksheetControl, ByVal aNewName As String)
     ' Project objects already added to the project are renamed through the "Tree1" project tree.
     ' An InMemoryID of Guid.Empty means there is nothing to rename there, so the call is skipped.
     ' All other controls get the new name set directly.
@@ -322,7 +322,7 @@ Partial Public Class Main
     End If
   End Sub
 
-  Public Sub AddDriverToCar(ByVal aCarID As String, ByVal aDriver As DriverDataItem) Implements IUIUpdateControl.AddDriverToCar
+  Public Sub AddDriverToCar(ByVal aCarID As String, ByVal aDriver As DriverDataItem)
     myDataDistribution.AddDriverToCar(aCarID, aDriver)
   End Sub
 

@@ -459,7 +459,7 @@ Partial Public Class Main
             Dim projectName = Path.GetFileNameWithoutExtension(sourceProjectPath.TrimEnd(Path.DirectorySeparatorChar))
             ' The destination is named after the project file, not after the folder that holds
             ' it.
-            Dim destinationFolder = Path.Combine(Globals.MY_HOME_FOLDER, "Projects", projectName)
+            Dim destinationFolder = Path.Combine(Global.BrivoVik.Core.Globals.MY_HOME_FOLDER, "Projects", projectName)
 
             ' Check if destination already exists
             If Directory.Exists(destinationFolder) Then

@@ -7,7 +7,6 @@ Partial Public Class Main
 
 #Region "UI related variables"
 
-    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 #End Region
 
 #Region "Project related variables"
@@ -92,7 +91,7 @@ Partial Public Class Main
         For Each xCarProjItem As CarProjectItem In myListOfCarProjectItems
             Dim xNewItem As BrivoVik.Core.CarDataItem = myDataDistribution.GetNewCar(xCarProjItem.CarID, xCarProjItem.CarNumber, xCarProjItem.CurrentCategoryID, xCarProjItem.CurrentCategoryID, xCarProjItem.TeamName, xCarProjItem.CarMake, myDataDistribution.CurrentSessionID, xCarProjItem.CarColor, xCarProjItem.IsCustomCategory, xCarProjItem.CarReportName, xCarProjItem.LineStyle, New BrivoVik.Core.CarDataItemInitializationObject(xCarProjItem.LineWidth, xCarProjItem.MarkerColour, xCarProjItem.MarkerSize, xCarProjItem.MarkerStyle))
             For Each xDriverProjItem As DriverProjectItem In xCarProjItem.ListOfDrivers
-                xNewItem.AddDriver(New BrivoVik.Core.DriverDataItem("", xDriverProjItem.ID, xDriverProjItem.Colour, xDriverProjItem.ID, BrivoVik.Core.EnumConversions.ConvertGaltaTorToOxyLineStyle(xDriverProjItem.LineStyle), myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, xCarProjItem.CarID, myDataDistribution.StatsSettingsContainer, xDriverProjItem.DriverCategorisation, False))
+                xNewItem.AddDriver(New BrivoVik.Core.DriverDataItem("", xDriverProjItem.ID, xDriverProjItem.Colour, xDriverProjItem.ID, xDriverProjItem.LineStyle, myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, xCarProjItem.CarID, myDataDistribution.CurrentSessionID, myDataDistribution.StatsSettingsContainer, xDriverProjItem.DriverCategorisation, False))
                 ' Driver options go out as a UI update message after the driver is added to the
                 ' car data item, once per driver.
                 myDataDistribution.UIUpdateManager.EnqueueMessageToBothQueues(New DriverOptionsUIUpdateMessage(xCarProjItem.CarID, xDriverProjItem.ID, xDriverProjItem.DriverCategorisation, xDriverProjItem.LineStyle, xDriverProjItem.LineWidth, xDriverProjItem.Colour, xDriverProjItem.ReportName, xDriverProjItem.MaxDrivingTimeHours, xDriverProjItem.MinDrivingTimeHours, xDriverProjItem.MarkerStyle, xDriverProjItem.MarkerSize, xDriverProjItem.MarkerColour, xDriverProjItem.IsActivated))
@@ -421,7 +420,7 @@ Partial Public Class Main
                 Dim xNewProjectItem As DevComponents.AdvTree.Node = myProject.AddNewItem("Tree1", xNewParentNode, xAddNewItemToTreeForm.NewItemName, anObjectType)
                 ' Sorts the new node's parent so it lands in sorter order. The dialog tree is
                 ' removed before the worksheet opens in the current workbook.
-                myProject.SortTreeNodes("Tree1", New ProjectTreeSorter, xNewProjectItem.Parent)
+                myProject.SortTreeNodes("Tree1", New BrivoVik.ProjectFramework.ProjectTreeSorter, xNewProjectItem.Parent)
                 myProject.RemoveTree("Tree1", xAddNewItemToTreeForm.tre_MainTree)
 
                 If openItemAfterLoad = True Then
@@ -458,7 +457,7 @@ Partial Public Class Main
                 Return False
             Else
                 Dim xNewProjectItem As DevComponents.AdvTree.Node = myProject.AddNewItem("Tree1", xNewParentNode, xAddNewItemToTreeForm.NewItemName, anObject)
-                myProject.SortTreeNodes("Tree1", New ProjectTreeSorter, xNewParentNode)
+                myProject.SortTreeNodes("Tree1", New BrivoVik.ProjectFramework.ProjectTreeSorter, xNewParentNode)
 
                 If openItemAfterLoad = True Then
                     GetCurrentWorkbook.AddWorksheetFromNode(xNewProjectItem)

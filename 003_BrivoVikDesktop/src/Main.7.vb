@@ -139,7 +139,7 @@ Partial Public Class Main
 
     Public Sub HandleContextMenuNewFolder(sender As Object, e As EventArgs)
         Dim menuItem As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
-        Dim sortMode As ProjectFolderChildSortMode = ProjectFolderChildSortMode.Ascending
+        Dim sortMode As ProjectFolderChildSortMode = ProjectFolderChildSortMode.Alphabetical
         Dim currentNode As Node = DirectCast(CType(menuItem.Owner, ContextMenuStrip).SourceControl, AdvTree).SelectedNode
         If currentNode IsNot Nothing AndAlso currentNode.Tag IsNot Nothing Then
             ' Walks up to the nearest folder ancestor so the new folder inherits that folder's
@@ -451,7 +451,7 @@ Partial Public Class Main
     ''' Called by background work from any thread, and marshals the update to the UI thread when
     ''' a context is available.
     ''' </summary>
-    Public Sub HandleUpdateProgressOfBackgroundProcess(aPercentage As Integer) Implements IUIUpdateControl.HandleUpdateProgressOfBackgroundProcess
+    Public Sub HandleUpdateProgressOfBackgroundProcess(aPercentage As Integer)
         ' to update the UI
         If UISyncContext Is Nothing Then
             HandleUpdateProgressOfBackgroundProcessOnUI(aPercentage)
@@ -472,7 +472,7 @@ Partial Public Class Main
     ''' Called when background work ends. It closes the progress dialog and shows the result
     ''' notice.
     ''' </summary>
-    Public Sub HandleBackgroundProcessFinished(sender As Object, e As BackgroundWorkerFinishedEventArgs) Implements IUIUpdateControl.HandleBackgroundProcessFinished
+    Public Sub HandleBackgroundProcessFinished(sender As Object, e As BackgroundWorkerFinishedEventArgs)
         If UISyncContext Is Nothing Then
             HandleBackgroundProcessFinishedOnUI(sender, e)
         Else

@@ -425,7 +425,7 @@ Partial Public Class Main
 
     End Sub
 
-    Public Function GetItemProjectPath(aTreeName As String, aFilePath As String) As String Implements IUIUpdateControl.GetItemProjectPath
+    Public Function GetItemProjectPath(aTreeName As String, aFilePath As String) As String
 
         ' Without a loaded project, an empty path is returned.
         If myProject IsNot Nothing Then
@@ -447,7 +447,7 @@ Partial Public Class Main
 
     End Function
 
-    Public Function GetTreeNodeUsingProjectPath(aProjectPathString As String, aName As String, anObjectType As Type) As DevComponents.AdvTree.Node Implements IUIUpdateControl.GetTreeNodeUsingProjectPath
+    Public Function GetTreeNodeUsingProjectPath(aProjectPathString As String, aName As String, anObjectType As Type) As DevComponents.AdvTree.Node
 
         ' Without a loaded project, no node is returned.
         If myProject IsNot Nothing Then

@@ -323,7 +323,7 @@ Partial Public Class Main
 
             'we need to load the children of the championship config folder so that we have a list of championships to search through
             myProject.OpenAllChildrenOfNode(myProject.GetFolderNodeById("Tree1", "ChampConfig"))
-            Dim aForm As New LocalReplaySelectorForm(aChampionship, aProtocolIdFromFile, AddressOf myProject.GetChampionshipById)
+            Dim aForm As New LocalReplaySelectorForm(aChampionship, aProtocolIdFromFile, AddressOf GetChampionshipById)
 
             If aForm.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 aProtocolID = aForm.ActiveChampionship.ConnectionProtocolID

@@ -433,7 +433,7 @@ Partial Public Class Main
 
         ' The workbook close timer ticks every 15000 ms, that is 15 s.
         myWorkbookCloseTimer.Interval = 15000
-        AddHandler myWorkbookCloseTimer.Tick, AddressOf myCloseWorkbook
+        AddHandler myWorkbookCloseTimer.Tick, AddressOf WorkbookCloseTimerExpired
         ' Attached before HandleSoftwareStart so any ProjectLoaded change raised during
         ' startup is already relayed to ConnectButtonEnabled.
         AddHandler PropertyChanged, AddressOf HandleMePropertyChanged
@@ -489,7 +489,7 @@ Partial Public Class Main
     ''' The list is empty when no track is active. Otherwise it holds just the track options
     ''' message addressed to the requesting control.
     ''' </summary>
-    Private Function GetUIUpdateInitializationMessages(targetControlId As Guid) As List(Of IUIUpdateMessage) Implements IUIUpdateControl.GetUIUpdateInitializationMessages
+    Private Function GetUIUpdateInitializationMessages(targetControlId As Guid) As List(Of IUIUpdateMessage)
         Dim myMessages As New List(Of IUIUpdateMessage)
 
         Dim ActiveTrack As TrackProjectItem = Me.GetActiveTrack()

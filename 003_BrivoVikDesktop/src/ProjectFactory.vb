@@ -91,7 +91,7 @@ Public Class ProjectFactory
                                                          Function()
                                                              Dim lDefinitions As New List(Of LapNumericTagItemDefinition)
 
-                                                             For Each lInfo In Globals.LAP_NUMERIC_TAG_INFOS
+                                                             For Each lInfo In Core.Globals.LAP_NUMERIC_TAG_INFOS
                                                                  lDefinitions.Add(New LapNumericTagItemDefinition(lInfo.ID, lInfo.Name))
                                                              Next
 
@@ -251,7 +251,7 @@ Public Class ProjectFactory
                          GetType(LiveExcelExportProfile), New ProjectObjectProperties(".lep", My.Resources.Resources.Excel_16, My.Resources.Resources.Excel,
                                                                    Function()
                                                                        Dim lDefinitions As New List(Of LapNumericTagItemDefinition)
-                                                                       For Each lInfo In Globals.LAP_NUMERIC_TAG_INFOS
+                                                                       For Each lInfo In Core.Globals.LAP_NUMERIC_TAG_INFOS
                                                                            lDefinitions.Add(New LapNumericTagItemDefinition(lInfo.ID, lInfo.Name))
                                                                        Next
                                                                        ' Only NotImplementedException is caught. It is
@@ -345,7 +345,7 @@ Public Class ProjectFactory
 #Region "Add Project Folder Descriptors"
         ' Only the car folder sorts its children alphabetically. The others take the descriptor's
         ' default mode.
-        lReturnValue.Add(New Definitions.PlugInFramework.ProjectFolderDescriptor("Car Configuration", "CarConfig", "ComponentsOrganizationalNode", ProjectFolderChildSortMode.SortAlphbetically))
+        lReturnValue.Add(New Definitions.PlugInFramework.ProjectFolderDescriptor("Car Configuration", "CarConfig", "ComponentsOrganizationalNode", ProjectFolderChildSortMode.Alphabetical))
         lReturnValue.Add(New Definitions.PlugInFramework.ProjectFolderDescriptor("Category Configuration", "CategoryConfig", "ComponentsOrganizationalNode"))
         lReturnValue.Add(New Definitions.PlugInFramework.ProjectFolderDescriptor("Tyre Manufacturer", "TyreManu", "ComponentsOrganizationalNode"))
         lReturnValue.Add(New Definitions.PlugInFramework.ProjectFolderDescriptor("Car Filters", "CarFilters", "ComponentsOrganizationalNode"))

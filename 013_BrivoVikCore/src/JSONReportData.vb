@@ -210,6 +210,7 @@ Public Class ReportTrackingData
     ReportProfile
     AutoReport
     Website
+    File
   End Enum
   Private myReportSource As eReportSource
   ''' <summary>

@@ -92,6 +92,7 @@ namespace DevComponents.AdvTree
         public bool DragDropEnabled { get; set; } = true;
         public bool DragDropNodeCopyEnabled { get; set; } = true;
         public bool MultiSelect { get; set; }
+        public eMultiSelectRule MultiSelectRule { get; set; }
         public bool CellEdit { get; set; }
         public bool HotTracking { get; set; }
         public bool ExpandButtonVisible { get; set; } = true;
@@ -686,7 +687,8 @@ namespace DevComponents.AdvTree
                     BeginCellEdit(n.Cells[0]);
                     return;
                 }
-                if (MultiSelect && (ModifierKeys & Keys.Control) == Keys.Control && SelectedNode != null)
+                if (MultiSelect && (ModifierKeys & Keys.Control) == Keys.Control && SelectedNode != null
+                    && (MultiSelectRule == eMultiSelectRule.AnyNode || n.Parent == SelectedNode.Parent))
                 {
                     // Ctrl+click adds the node to, or takes it out of, the selection.
                     if (_selectedNodes.Contains(n)) _selectedNodes.Remove(n); else _selectedNodes.Add(n);
