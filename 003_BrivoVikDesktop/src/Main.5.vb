@@ -90,7 +90,9 @@ Partial Public Class Main
         If myProject.DatabaseEngine = "sqlite" Then
             ' The path is wrapped in single quotes so that spaces in the directory stay part of
             ' one value.
-            Return "Data Source='" & GetDatabasePath() & "\HHDatabase.ixberen2';"
+            ' SQLite opens the file itself, past Mono's translation of backslashes, so the path
+            ' takes the platform's separator.
+            Return "Data Source='" & (GetDatabasePath() & "\HHDatabase.ixberen2").Replace("\"c, IO.Path.DirectorySeparatorChar) & "';"
         Else
             Return "DataSource='" & GetDatabasePath() & "\HHDatabase.ixberen';Max Database Size=4091"
         End If

@@ -11,5 +11,15 @@ namespace DevComponents.DotNetBar.Controls
 
         public DataGridViewX(System.ComponentModel.IContainer container) { container?.Add(this); }
 
+        /// <summary>
+        /// Only the user adds rows through the grid's blank last row. Mono also raises this when code adds an item to the
+        /// bound list, and its base then adds a second item and fails; an add while the grid has no focus is the code's.
+        /// </summary>
+        protected override void OnUserAddedRow(DataGridViewRowEventArgs e)
+        {
+            if (!ContainsFocus) return;
+            base.OnUserAddedRow(e);
+        }
+
     }
 }

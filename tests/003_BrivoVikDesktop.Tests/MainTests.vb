@@ -1,0 +1,178 @@
+Imports System.IO
+Imports System.Threading
+Imports BrivoVik.Desktop
+Imports DevComponents.DotNetBar
+Imports Xunit
+
+' WinForms under Mono (libgdiplus) takes one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Main and its workbook behind the licence check: the tests create Main as the start does once
+''' the licence has passed (the never shown invoke form, the UI context, no plug-ins).
+''' </summary>
+Public Class MainTests
+    Implements IClassFixture(Of MainTests.StartedMain)
+
+    ''' <summary>
+    ''' The program finds its data folder beside the entry assembly, which a test domain has none
+    ''' of: an empty program beside the test's copy of the data is run once to be it.
+    ''' </summary>
+    Private Shared Sub EnsureEntryAssembly()
+        If Reflection.Assembly.GetEntryAssembly() IsNot Nothing Then Exit Sub
+        Dim myFolder As String = Path.GetDirectoryName(GetType(MainTests).Assembly.Location)
+        Dim myPath As String = Path.Combine(myFolder, "EntryHost.exe")
+        If Not File.Exists(myPath) Then
+            Dim myAssembly = AppDomain.CurrentDomain.DefineDynamicAssembly(New Reflection.AssemblyName("EntryHost"), Reflection.Emit.AssemblyBuilderAccess.Save, myFolder)
+            Dim myType = myAssembly.DefineDynamicModule("EntryHost", "EntryHost.exe").DefineType("EntryHost.Program", Reflection.TypeAttributes.Public Or Reflection.TypeAttributes.Sealed)
+            Dim myMain = myType.DefineMethod("Main", Reflection.MethodAttributes.Public Or Reflection.MethodAttributes.Static, GetType(Void), {GetType(String())})
+            myMain.GetILGenerator().Emit(Reflection.Emit.OpCodes.Ret)
+            myType.CreateType()
+            myAssembly.SetEntryPoint(myMain, Reflection.Emit.PEFileKinds.ConsoleApplication)
+            myAssembly.Save("EntryHost.exe")
+        End If
+        AppDomain.CurrentDomain.ExecuteAssembly(myPath)
+    End Sub
+
+    ''' <summary>
+    ''' Main as the start creates it once the licence has passed, once for the class as once a
+    ''' process in the program (its modules are set up once); its windows close with the class.
+    ''' </summary>
+    Public Class StartedMain
+        Implements IDisposable
+
+        Public ReadOnly Property Main As Main
+
+        Public Sub New()
+            EnsureEntryAssembly()
+            UserOptions.Initialize(UserOptions.UserOptionsMode.Local)
+            ' The program's own settings (Friend in the program): no project remembered from before.
+            Dim mySettings = DirectCast(GetType(Main).Assembly.GetType("BrivoVik.Desktop.My.MySettings").GetProperty("Default").GetValue(Nothing), Configuration.ApplicationSettingsBase)
+            mySettings("MRU_ProjectPath") = ""
+            mySettings("CleanShutdown") = False
+            If MainModule.FORM_FOR_INVOKE Is Nothing Then
+                MainModule.FORM_FOR_INVOKE = New FormForInvoke
+                MainModule.FORM_FOR_INVOKE.Show()
+            End If
+            MainModule.UISyncContext = SynchronizationContext.Current
+            Main = New Main(New Dictionary(Of Guid, PlugInInformation), Nothing)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each myWorkbook As Workbook In Main.ListOfWorkbooks.ToList()
+                Main.RemoveWorkbook(myWorkbook)
+                myWorkbook.Dispose()
+            Next
+            For Each myForm As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible).ToList()
+                myForm.Close()
+            Next
+        End Sub
+    End Class
+
+    Private ReadOnly myMain As Main
+
+    Public Sub New(aStartedMain As StartedMain)
+        myMain = aStartedMain.Main
+    End Sub
+
+    ''' <summary>
+    ''' The workbook in use stays open when a project closes (the others close with it).
+    ''' </summary>
+    Private Shared Sub UseFirstWorkbook(aMain As Main)
+        aMain.ListOfWorkbooks(0).Activate()
+        TreeOf(aMain.ListOfWorkbooks(0)).Focus()
+    End Sub
+
+    Private Shared Function CommandTexts(aWorkbook As Workbook) As List(Of String)
+        Dim myTexts As New List(Of String)
+        Dim myRibbon As RibbonControl = DirectCast(aWorkbook.Controls.Find("RibbonControl1", False).Single(), RibbonControl)
+        For Each myTab As RibbonTabItem In myRibbon.Items.OfType(Of RibbonTabItem)()
+            For Each myBar As RibbonBar In myTab.Panel.Controls.OfType(Of RibbonBar)()
+                For Each myItem As BaseItem In myBar.Items
+                    myTexts.Add(myTab.Text & "/" & myItem.Text)
+                Next
+            Next
+        Next
+        Return myTexts
+    End Function
+
+    <Fact>
+    Public Sub MainShowsAWorkbookWhoseRibbonHoldsTheCommands()
+        Dim myWorkbook As Workbook = Assert.Single(myMain.ListOfWorkbooks)
+        Assert.True(myWorkbook.Visible)
+        Assert.Same(myMain, myWorkbook.Main)
+        Assert.Equal("Workbook 1", myWorkbook.WorkbookName)
+
+        Dim myCommands As List(Of String) = CommandTexts(myWorkbook)
+        Assert.Contains("File/New Project", myCommands)
+        Assert.Contains("File/Open Project", myCommands)
+        Assert.Contains("Timing/Connect", myCommands)
+        Assert.Contains("Project Items/Cars", myCommands)
+        Assert.Contains("Displays/Scoreboard", myCommands)
+        Assert.Contains("Layouts and Reports/New Layout", myCommands)
+    End Sub
+
+    ''' <summary>
+    ''' Answers the new-project window the way a user does: a folder, a name, the empty project.
+    ''' </summary>
+    Private Shared Function AnswerNewProjectForm(aDirectory As String, aName As String) As EventHandler
+        Return Sub(sender, e)
+                   For Each myForm As NewProjectForm In Application.OpenForms.OfType(Of NewProjectForm)().ToList()
+                       If Not myForm.Visible Then Continue For
+                       myForm.ProjectDirectory = aDirectory
+                       myForm.ProjectName = aName
+                       DirectCast(myForm.Controls.Find("btn_Ok", True).Single(), Button).PerformClick()
+                   Next
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub NewProjectIsSavedWithItsDatabaseAndTreeAndLoadsBack()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(myFolder)
+        ' The new-project window lists the template projects kept in the user's documents.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Spa")
+        AddHandler Application.Idle, myAnswer
+        Try
+            Assert.True(myMain.CreateNewProject())
+            RemoveHandler Application.Idle, myAnswer
+
+            Assert.True(myMain.ProjectLoaded)
+            Dim myProjectFolder As String = Path.Combine(myFolder, "Spa")
+            Dim myProjectFile As String = Assert.Single(Directory.GetFiles(myProjectFolder, "Spa.*"))
+            Assert.NotEmpty(Directory.GetFiles(myProjectFolder, "HHDatabase*", SearchOption.AllDirectories))
+            Dim myTree As DevComponents.AdvTree.AdvTree = TreeOf(myMain.ListOfWorkbooks(0))
+            Dim myNodeTexts As List(Of String) = AllNodeTexts(myTree.Nodes)
+            Assert.Contains("Car Configuration", myNodeTexts)
+            Assert.Contains("Layouts", myNodeTexts)
+
+            UseFirstWorkbook(myMain)
+            myMain.SaveAndCloseProject()
+            Assert.False(myMain.ProjectLoaded)
+            Assert.Empty(TreeOf(myMain.ListOfWorkbooks(0)).Nodes)
+
+            Assert.True(myMain.OpenProject(myProjectFile))
+            Assert.True(myMain.ProjectLoaded)
+            Assert.Equal(myNodeTexts, AllNodeTexts(TreeOf(myMain.ListOfWorkbooks(0)).Nodes))
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+            UseFirstWorkbook(myMain)
+            myMain.CloseProject()
+        End Try
+    End Sub
+
+    Private Shared Function TreeOf(aWorkbook As Workbook) As DevComponents.AdvTree.AdvTree
+        Return DirectCast(aWorkbook.Controls.Find("AdvTree1", False).Single(), DevComponents.AdvTree.AdvTree)
+    End Function
+
+    Private Shared Function AllNodeTexts(aNodes As DevComponents.AdvTree.NodeCollection) As List(Of String)
+        Dim myTexts As New List(Of String)
+        For Each myNode As DevComponents.AdvTree.Node In aNodes
+            myTexts.Add(myNode.Text)
+            myTexts.AddRange(AllNodeTexts(myNode.Nodes))
+        Next
+        Return myTexts
+    End Function
+
+End Class
