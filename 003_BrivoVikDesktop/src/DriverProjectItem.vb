@@ -63,16 +63,26 @@ Public Class DriverProjectItem : Implements INotifyPropertyChanged, IObjectPlotA
     ''' <summary>
     ''' The stored limits are in seconds, and null stays null; 9000 s gives 150 minutes.
     ''' </summary>
-    Public ReadOnly Property MinDrivingTimeMinutes As Double?
+    Public Property MinDrivingTimeMinutes As Double?
         Get
             Return _minDrivingTime / 60
         End Get
+        Set(value As Double?)
+            _minDrivingTime = value * 60
+            OnPropertyChanged(New PropertyChangedEventArgs(NameOf(MinDrivingTimeMinutes)))
+            SubmitUIUpdateMessage()
+        End Set
     End Property
 
-    Public ReadOnly Property MaxDrivingTimeMinutes As Double?
+    Public Property MaxDrivingTimeMinutes As Double?
         Get
             Return _maxDrivingTime / 60
         End Get
+        Set(value As Double?)
+            _maxDrivingTime = value * 60
+            OnPropertyChanged(New PropertyChangedEventArgs(NameOf(MaxDrivingTimeMinutes)))
+            SubmitUIUpdateMessage()
+        End Set
     End Property
 
     <DisplayName("Report Name")>
@@ -106,10 +116,15 @@ Public Class DriverProjectItem : Implements INotifyPropertyChanged, IObjectPlotA
     End Property
 
     <DisplayName("Initial Drive Time (s)")>
-    Public ReadOnly Property InitialDrivingTimeSeconds As Double?
+    Public Property InitialDrivingTimeSeconds As Double?
         Get
             Return _initialDrivingTime
         End Get
+        Set(value As Double?)
+            _initialDrivingTime = value
+            OnPropertyChanged(New PropertyChangedEventArgs(NameOf(InitialDrivingTimeSeconds)))
+            SubmitUIUpdateMessage()
+        End Set
     End Property
 
 #Region "IObjectPlotAppearance"

@@ -352,7 +352,7 @@ Public Class ReportProfileControl
     ''' Comment images are copied from the UI first so they are part of the file. The existing file
     ''' is overwritten, and write or serialization errors reach the caller.
     ''' </summary>
-    Public Sub Save(ByVal aFilePath As String)
+    Public Sub Save(ByVal aFilePath As String) Implements IProjectObject.Save
         PopulateReportProfileImages()
 
         Using myStreamWriter As New IO.StreamWriter(aFilePath, False)
@@ -365,7 +365,7 @@ Public Class ReportProfileControl
     ''' Returns False on any failure and True otherwise. If deserialization fails, the current
     ''' profile and its bindings are unchanged.
     ''' </summary>
-    Public Function Load(ByVal aFilePath As String) As Boolean
+    Public Function Load(ByVal aFilePath As String) As Boolean Implements IProjectObject.Load
         Try
             Using myStreamReader As New IO.StreamReader(aFilePath)
                 Dim x As New System.Xml.Serialization.XmlSerializer(ReportProfile.GetType)
@@ -459,8 +459,18 @@ Public Class ReportProfileControl
 
     Public Event AddObjectToProject As EventHandler(Of AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
     Public Property InMemoryID As Guid Implements IProjectObject.InMemoryID
+    Public Event ObjectNameChanged As ObjectNameChangedEventHandler Implements IProjectObject.ObjectNameChanged
 
-    Public Overloads Property Name As String Implements IProjectObject.Name
+    Public Function Clone() As IProjectObject Implements IProjectObject.Clone
+        Return DirectCast(MemberwiseClone(), IProjectObject)
+    End Function
+
+    Public Sub RaiseAddObjectToProjectEvent() Implements IProjectObject.RaiseAddObjectToProjectEvent
+        RaiseEvent AddObjectToProject(Me, New AddObjectToProjectEventArgs(Me, Name))
+    End Sub
+
+
+    Public Overloads Property Name As String Implements IProjectObject.Name, IProjectObject.WorksheetName, IWorksheetControlInternal.WorksheetName
         Get
             Return MyBase.Name
         End Get
@@ -495,7 +505,7 @@ Public Class ReportProfileControl
         End Set
     End Property
 
-    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout
+    Public ReadOnly Property CanBeSavedInLayout As Boolean Implements IProjectObject.CanBeSavedInLayout, IWorksheetControlInternal.CanBeSavedInLayout
         Get
             Return False
         End Get
@@ -504,18 +514,18 @@ Public Class ReportProfileControl
     ''' <summary>
     ''' Only rbn_Auto and rbn_CustomReport are exposed. RibbonBar1 is not returned.
     ''' </summary>
-    Public Function GetRibbonBar() As RibbonBar() Implements IProjectObject.GetRibbonBar
+    Public Function GetRibbonBar() As RibbonBar() Implements IProjectObject.GetRibbonBar, IWorksheetControlInternal.GetRibbonBar
         Return New DevComponents.DotNetBar.RibbonBar() {rbn_Auto, rbn_CustomReport}
     End Function
 
-    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl
+    Public Function GetWorksheetProjectControl() As IProjectObject Implements IProjectObject.GetWorksheetProjectControl, IWorksheetControlInternal.GetWorksheetProjectControl
         Return Me
     End Function
 
     ''' <summary>
     ''' Always True, and the setter stores nothing.
     ''' </summary>
-    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject
+    Public Property IsAddedToProject As Boolean Implements IProjectObject.IsAddedToProject, IWorksheetControlInternal.IsAddedToProject
         Get
             Return True
         End Get
@@ -525,11 +535,11 @@ Public Class ReportProfileControl
         End Set
     End Property
 
-    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.LoadFromXML
+    Public Sub LoadFromXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.LoadFromXML, IWorksheetControlInternal.LoadFromXML
 
     End Sub
 
-    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.SaveToXML
+    Public Sub SaveToXML(parentXMLElement As Xml.XmlElement) Implements IProjectObject.SaveToXML, IWorksheetControlInternal.SaveToXML
 
     End Sub
 
@@ -681,7 +691,7 @@ Public Class ReportProfileControl
 #Region "IWorksheetControlInternal implemented elements"
 
 
-    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed
+    Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControlInternal.RenameAllowed, IProjectObject.RenameAllowed
         Get
             Return True
         End Get
@@ -714,11 +724,11 @@ Public Class ReportProfileControl
 
 
     Private Sub rb_AutoReport_CheckedChanged(sender As Object, e As EventArgs)
-        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(ReportProfileControl.ReportProfile.AutoReport)))
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(ReportProfile.AutoReport)))
     End Sub
 
     Private Sub rb_CustomReport_CheckedChanged(sender As Object, e As EventArgs)
-        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(ReportProfileControl.ReportProfile.AutoReport)))
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(ReportProfile.AutoReport)))
     End Sub
 
 #Region "Image buttonts"
@@ -744,7 +754,7 @@ Public Class ReportProfileControl
 
 #End Region
 
-    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet
+    Public Function CloseWorksheet() As Boolean Implements IWorksheetControlInternal.CloseWorksheet, IProjectObject.CloseWorksheet
         Return True
     End Function
 
@@ -752,13 +762,13 @@ Public Class ReportProfileControl
 
     End Function
 
-    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon
+    Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControlInternal.WorksheetIcon, IProjectObject.WorksheetIcon
         Get
             Return My.Resources.ReportProfile
         End Get
     End Property
 
-    Public ReadOnly Property KeepOpen As Boolean Implements IWorksheetControlInternal.KeepOpen
+    Public ReadOnly Property KeepOpen As Boolean Implements IProjectObject.KeepOpen
         Get
             Return False
         End Get
