@@ -26,6 +26,7 @@ Partial Public Class Workbook
         myWorkbookDockControl = New WorkbookDockControl(aWorkbookName, aListOfGlobalFilters, AddressOf aMain.GetNewControl, Me) With {.Dock = DockStyle.Fill}
         Controls.Add(myWorkbookDockControl)
         myWorkbookDockControl.BringToFront()
+        AddHandler myWorkbookDockControl.DotNetBarManager1.DockTabChange, AddressOf HandleDockTabChange
         WorkbookName = aWorkbookName
 
         BuildRibbon()

@@ -223,12 +223,9 @@ Partial Public Class Workbook
 #Region "Project and status"
 
     ''' <summary>
-    ''' Called once a project is loaded: the tab changes of the dock control now refresh the
-    ''' worksheet ribbon tabs and a double click on a tree node opens its item here.
+    ''' Called once a project is loaded and its tree is in this workbook: the project's node opens.
     ''' </summary>
     Public Sub InitializeWorkbook()
-        RemoveHandler myWorkbookDockControl.DotNetBarManager1.DockTabChange, AddressOf HandleDockTabChange
-        AddHandler myWorkbookDockControl.DotNetBarManager1.DockTabChange, AddressOf HandleDockTabChange
         If AdvTree1.Nodes.Count > 0 Then AdvTree1.Nodes(0).Expand()
     End Sub
 
