@@ -159,6 +159,7 @@ Public Class MainTests
             RemoveHandler Application.Idle, myAnswer
             UseFirstWorkbook(myMain)
             myMain.CloseProject()
+            Directory.Delete(myFolder, True)
         End Try
     End Sub
 
