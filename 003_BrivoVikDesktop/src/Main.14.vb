@@ -229,9 +229,9 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
         For Each aCarItem As CarProjectItem In myListOfCarProjectItems
             If aCarItem.TyreManufacturer Is Nothing Then
                 ' A car without a tyre manufacturer is sent with an empty manufacturer name.
-                aResult.Add(New CarUIUpdateMessage(aCarItem.CarID, aTargetControlID, CarProjectItem.NO_CALCULATION_REQUIRED, aCarItem.CarColor, CarUIUpdateMessage.MessageType.Setup, aCarItem.TeamName, aCarItem.CarMake, "", aCarItem.IsCustomCategory, myControlID, aCarItem.CarReportName, aCarItem.LineStyle, aCarItem.LineWidth, aCarItem.MarkerStyle, aCarItem.MarkerSize, aCarItem.MarkerColour))
+                aResult.Add(New CarUIUpdateMessage(aCarItem.CarID, aTargetControlID, CarProjectItem.NO_CALCULATION_REQUIRED, aCarItem.CarColor, CarUIUpdateMessage.MessageType.Add, aCarItem.TeamName, aCarItem.CarMake, "", aCarItem.IsCustomCategory, myControlID, aCarItem.CarReportName, aCarItem.LineStyle, aCarItem.LineWidth, aCarItem.MarkerStyle, aCarItem.MarkerSize, aCarItem.MarkerColour))
             Else
-                aResult.Add(New CarUIUpdateMessage(aCarItem.CarID, aTargetControlID, CarProjectItem.NO_CALCULATION_REQUIRED, aCarItem.CarColor, CarUIUpdateMessage.MessageType.Setup, aCarItem.TeamName, aCarItem.CarMake, aCarItem.TyreManufacturer.TyreManufacturerName, aCarItem.IsCustomCategory, myControlID, aCarItem.CarReportName, aCarItem.LineStyle, aCarItem.LineWidth, aCarItem.MarkerStyle, aCarItem.MarkerSize, aCarItem.MarkerColour))
+                aResult.Add(New CarUIUpdateMessage(aCarItem.CarID, aTargetControlID, CarProjectItem.NO_CALCULATION_REQUIRED, aCarItem.CarColor, CarUIUpdateMessage.MessageType.Add, aCarItem.TeamName, aCarItem.CarMake, aCarItem.TyreManufacturer.TyreManufacturerName, aCarItem.IsCustomCategory, myControlID, aCarItem.CarReportName, aCarItem.LineStyle, aCarItem.LineWidth, aCarItem.MarkerStyle, aCarItem.MarkerSize, aCarItem.MarkerColour))
             End If
 
             For Each aDriverItem As DriverProjectItem In aCarItem.ListOfDrivers

@@ -100,9 +100,9 @@ Partial Public Class Main
                         ' The category string is the same literal that the category check below
                         ' skips, so this echo carries the car's current configuration without
                         ' asking for a category change.
-                        message2 = New CarUIUpdateMessage(car.CarID, Guid.Empty, "%^&*&^%", car.CarColor, CarUIUpdateMessage.MessageType.Configuration, car.TeamName, car.CarMake, car.TyreManufacturer.TyreManufacturerName, car.IsCustomCategory, myControlID, New Guid() {DataDistribution.DATA_DISTRIBUTION_UI_ID}, car.CarReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour)
+                        message2 = New CarUIUpdateMessage(car.CarID, Guid.Empty, "%^&*&^%", car.CarColor, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions, car.TeamName, car.CarMake, car.TyreManufacturer.TyreManufacturerName, car.IsCustomCategory, myControlID, New Guid() {DataDistribution.DATA_DISTRIBUTION_UI_ID}, car.CarReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour)
                     Else
-                        message2 = New CarUIUpdateMessage(car.CarID, Guid.Empty, "%^&*&^%", car.CarColor, CarUIUpdateMessage.MessageType.Configuration, car.TeamName, car.CarMake, "", car.IsCustomCategory, myControlID, New Guid() {DataDistribution.DATA_DISTRIBUTION_UI_ID}, car.CarReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour)
+                        message2 = New CarUIUpdateMessage(car.CarID, Guid.Empty, "%^&*&^%", car.CarColor, CarUIUpdateMessage.MessageType.OnlyUpdateCarOptions, car.TeamName, car.CarMake, "", car.IsCustomCategory, myControlID, New Guid() {DataDistribution.DATA_DISTRIBUTION_UI_ID}, car.CarReportName, car.LineStyle, car.LineWidth, car.MarkerStyle, car.MarkerSize, car.MarkerColour)
                     End If
                     ' The echo is sent every time a data distribution message arrives for a known
                     ' car, whether or not anything changed.

@@ -21,6 +21,11 @@ namespace BeldeVel.Core.WinForms.Helpers
         /// </summary>
         const string EMPTY_IMAGE_BASE64 = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAABGdBTUEAALGPC/xhBQAAAAlwSFlzAAAOwgAADsIBFShKgAAAABp0RVh0U29mdHdhcmUAUGFpbnQuTkVUIHYzLjUuMTFH80I3AAAADUlEQVQYV2P4//8/AwAI/AL+iF8G4AAAAABJRU5ErkJggg";
 
+        /// <summary>
+        /// No image: Mono takes only an Image from Format, .NET shows none for the DataSourceNullValue.
+        /// </summary>
+        static readonly Image NO_IMAGE = new Bitmap(1, 1);
+
         string propertyName;
         object dataSource;
         string dataMember;
@@ -38,6 +43,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         /// </summary>
         public static implicit operator Binding(Base64ImageBinding eb) {
             Binding b = new Binding(eb.propertyName, eb.dataSource, eb.dataMember, true, DataSourceUpdateMode.OnPropertyChanged);
+            b.DataSourceNullValue = NO_IMAGE;
             b.Format += new ConvertEventHandler(HandleImageBindingFormat);
             b.Parse += new ConvertEventHandler(HandleImageBindingParse);
             return b;
@@ -50,7 +56,7 @@ namespace BeldeVel.Core.WinForms.Helpers
             // Gets called when the image is displayed
             Image? img = ImageHelpers.Base64ToImage((string)e.Value);
             if (img == null) {
-                e.Value = null; return;
+                e.Value = NO_IMAGE; return;
             }
             e.Value = img;
         }
@@ -60,7 +66,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         private static void HandleImageBindingParse(object sender, ConvertEventArgs e)
         {
             // Called when the image changes and the we want to save the data
-            if (e.Value == null || e.Value == DBNull.Value) {
+            if (e.Value == null || e.Value == DBNull.Value || e.Value == NO_IMAGE) {
                 e.Value = "";
                 return;
             }

@@ -1,0 +1,72 @@
+Imports System.IO
+Imports System.Reflection
+Imports BrivoVik.Core
+Imports BrivoVik.Desktop
+Imports Xunit
+
+''' <summary>
+''' Main's report path, with the Main the other tests of the class share (Main once a process).
+''' </summary>
+Partial Public Class MainTests
+
+    ''' <summary>
+    ''' The error box Main shows when the desktop cannot open the finished file is answered.
+    ''' </summary>
+    Private Shared Sub CloseMessageBoxes(sender As Object, e As EventArgs)
+        For Each myForm As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f.GetType().Name.Contains("MessageBox")).ToList()
+            myForm.Close()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AReportProfileGeneratesItsHtmlReportThroughMainsReportPath()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(myFolder)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        Dim myReportFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "BrivoVik", "Reporting")
+        Directory.CreateDirectory(myReportFolder)
+        Dim myTitle As String = "Profile Report " & Guid.NewGuid().ToString("N")
+        Dim myReportFile As String = Path.Combine(myReportFolder, myTitle & ".html")
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Monza")
+        AddHandler Application.Idle, myAnswer
+        Try
+            Assert.True(myMain.CreateNewProject())
+            RemoveHandler Application.Idle, myAnswer
+
+            ' The control the project tree's report profile node is made with.
+            Dim myControl As ReportProfileControl = DirectCast(GetType(Main).GetMethod("GetReportProfileControl", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(myMain, Nothing), ReportProfileControl)
+            Assert.NotNull(myControl)
+            Dim myDataDistribution As DataDistribution = DirectCast(GetType(Main).GetProperty("DataDistribution", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(myMain), DataDistribution)
+
+            Dim myProfile As ReportProfile = myControl.ReportProfile
+            myProfile.ReportTitle = myTitle
+            myProfile.IncludeTitlePage = True
+            myProfile.EventName = "Monza 6 Hours"
+            myProfile.SessionName = "Race 1"
+            myProfile.ReportFormat = BeldeVel.ReportGeneration.Globals.eReportFormat.HTML_Format
+            Dim myChapter As New ReportChapter With {.ChapterName = "Race"}
+            myChapter.Sessions.Add(New ReportChapterSessionItem With {.SessionID = myDataDistribution.CurrentSessionID, .IsSelected = True})
+            myProfile.ListOfChapters.Add(myChapter)
+
+            AddHandler Application.Idle, AddressOf CloseMessageBoxes
+            myMain.GenerateReportFromProfile(myControl)
+            RemoveHandler Application.Idle, AddressOf CloseMessageBoxes
+
+            Dim myHtml As String = File.ReadAllText(myReportFile)
+            Assert.DoesNotContain("/* HH DATA */", myHtml)
+            Assert.Contains("<title>" & myTitle & "</title>", myHtml)
+            Dim myPages As String = myHtml.Substring(myHtml.IndexOf("report-wrapper"))
+            Assert.Contains("Race 1", myPages)
+            Assert.Contains("Monza 6 Hours", myPages)
+            Assert.Contains("window.hhData=", myHtml)
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+            RemoveHandler Application.Idle, AddressOf CloseMessageBoxes
+            UseFirstWorkbook(myMain)
+            myMain.CloseProject()
+            Directory.Delete(myFolder, True)
+            File.Delete(myReportFile)
+        End Try
+    End Sub
+
+End Class
