@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Desktop
@@ -12,41 +11,20 @@ Imports Xunit
 Public Class LapOverviewTests
     Implements IDisposable
 
-    Private ReadOnly myDataDistribution As DataDistribution
     Private ReadOnly myForm As New Form()
-
-    Public Sub New()
-        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
-        ' Made as the program's main window makes it: UI updates flow, its own timer and scoreboard
-        ' thread run.
-        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), False, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
-    End Sub
+    ' Made as the program's main window makes it: UI updates flow, its own timer and scoreboard
+    ' thread run.
+    Private ReadOnly myDataDistribution As DataDistribution = NewLiveDataDistribution(aSortScoreboardAtSectors:=False)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        myDataDistribution.StopUIUpdateTimer()
-        myDataDistribution.StopScoreboardMessageProcessingThread()
-        myForm.Dispose()
+        myDataDistribution.StopAndClose(myForm)
     End Sub
 
     Private Function ShowLapOverview() As LapOverview
         Dim lWorksheet As New LapOverviewWorksheetControl()
-        myForm.Controls.Add(lWorksheet)
-        myForm.Show()
-        myDataDistribution.RegisterIUIUpdateControl(lWorksheet)
+        myDataDistribution.ShowRegistered(myForm, lWorksheet)
         Return DirectCast(lWorksheet.Controls.Find("LapOverview1", True).Single(), LapOverview)
     End Function
-
-    ''' <summary>
-    ''' Runs the UI update tick, as the program's timer does, until the condition holds.
-    ''' </summary>
-    Private Sub TickUntil(aCondition As Func(Of Boolean))
-        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until aCondition() OrElse DateTime.Now > lDeadline
-            myDataDistribution.UpdateUIControls()
-            Application.DoEvents()
-            Thread.Sleep(50)
-        Loop
-    End Sub
 
     Private Shared Function LapsOf(anOverview As LapOverview, aCarID As String) As List(Of LapOverviewLap)
         Dim lCar = anOverview.ElementOwners.OriginalList.FirstOrDefault(Function(x) x.CarID = aCarID)
@@ -58,21 +36,20 @@ Public Class LapOverviewTests
         Dim lOverview As LapOverview = ShowLapOverview()
 
         ' Car 7 stops on lap 3: in at 280, out at 310, and its best lap (95) on lap 2.
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
-            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
             New ClassInformationMessage("GT3", "GT3"),
-            New CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
+            Competitor("7", "GT3", "Team A", "Porsche"),
             New DriverMessage("Anna", "Alpha", "7", True),
             New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
-            New BasicTimeCrossingMessage("7", 100.0, 1, 100.0, False, True),
-            New BasicTimeCrossingMessage("7", 95.0, 2, 195.0, False, True),
+            Crossing("7", 100.0, 1, 100.0),
+            Crossing("7", 95.0, 2, 195.0),
             New PitInMessage("7", 280.0),
             New BasicTimeCrossingMessage("7", 110.0, 3, 305.0, True, True),
             New PitOutMessage("7", 310.0, 30.0, -1),
-            New BasicTimeCrossingMessage("7", 100.0, 4, 405.0, False, True),
-            New BasicTimeCrossingMessage("7", 96.0, 5, 501.0, False, True)})
+            Crossing("7", 100.0, 4, 405.0),
+            Crossing("7", 96.0, 5, 501.0))
 
-        TickUntil(Function() LapsOf(lOverview, "7").Count >= 5 AndAlso LapsOf(lOverview, "7").Any(Function(x) x.IsOutLap AndAlso x.StartTime = 310.0))
+        myDataDistribution.TickUntil(Function() LapsOf(lOverview, "7").Count >= 5 AndAlso LapsOf(lOverview, "7").Any(Function(x) x.IsOutLap AndAlso x.StartTime = 310.0))
 
         Dim lLaps = LapsOf(lOverview, "7")
         Assert.Equal({1, 2, 3, 4, 5}, lLaps.Select(Function(x) x.LapNumber))

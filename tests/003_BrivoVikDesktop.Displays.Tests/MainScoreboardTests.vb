@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Desktop
@@ -14,17 +13,10 @@ Public Class MainScoreboardTests
     Implements IDisposable
 
     Private ReadOnly myForm As New Form()
-    Private ReadOnly myDataDistribution As DataDistribution
-
-    Public Sub New()
-        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
-        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), True, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
-    End Sub
+    Private ReadOnly myDataDistribution As DataDistribution = NewLiveDataDistribution(aSortScoreboardAtSectors:=True)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        myDataDistribution.StopScoreboardMessageProcessingThread()
-        myDataDistribution.StopUIUpdateTimer()
-        myForm.Dispose()
+        myDataDistribution.StopAndClose(myForm)
     End Sub
 
     ''' <summary>
@@ -39,19 +31,18 @@ Public Class MainScoreboardTests
     ''' passes car 1 on lap 2.
     ''' </summary>
     Private Sub FeedTwoLaps()
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
-            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
             New ClassInformationMessage("GT3", "GT3"),
-            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
-            New CompetitorMessage("2", "2", 0, 0, "GT3", "Team B", "Audi"),
-            New CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+            Competitor("1", "GT3", "Team A", "Porsche"),
+            Competitor("2", "GT3", "Team B", "Audi"),
+            Competitor("3", "GT3", "Team C", "BMW"),
             New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
-            New BasicTimeCrossingMessage("3", 100.0, 1, 100.0, False, True),
-            New BasicTimeCrossingMessage("1", 101.0, 1, 101.0, False, True),
-            New BasicTimeCrossingMessage("2", 102.0, 1, 102.0, False, True),
-            New BasicTimeCrossingMessage("3", 95.0, 2, 195.0, False, True),
-            New BasicTimeCrossingMessage("2", 94.0, 2, 196.0, False, True),
-            New BasicTimeCrossingMessage("1", 99.0, 2, 200.0, False, True)})
+            Crossing("3", 100.0, 1, 100.0),
+            Crossing("1", 101.0, 1, 101.0),
+            Crossing("2", 102.0, 1, 102.0),
+            Crossing("3", 95.0, 2, 195.0),
+            Crossing("2", 94.0, 2, 196.0),
+            Crossing("1", 99.0, 2, 200.0))
     End Sub
 
     ''' <summary>
@@ -61,20 +52,14 @@ Public Class MainScoreboardTests
     ''' throw.
     ''' </summary>
     Private Sub TickUntil(aCondition As Func(Of Boolean))
-        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until aCondition() OrElse DateTime.Now > lDeadline
-            myDataDistribution.UpdateUIControls()
-            Thread.Sleep(50)
-        Loop
+        myDataDistribution.TickUntil(aCondition, aRunMessageLoop:=False)
     End Sub
 
     <Fact>
     Public Sub TheMainScoreboardShowsTheCarsInRaceOrderWithTheirGaps()
         Dim lScoreboard As New UIScoreboard()
         lScoreboard.Dock = DockStyle.Fill
-        myForm.Controls.Add(lScoreboard)
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard.FilterObject)
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard)
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject, aShowForm:=False)
 
         FeedTwoLaps()
 
@@ -92,8 +77,7 @@ Public Class MainScoreboardTests
     <Fact>
     Public Sub ACarScoreboardShowsTheLapsOfItsOwnCarOnly()
         Dim lCarScoreboard As New CarScoreboard3("2")
-        myForm.Controls.Add(lCarScoreboard)
-        myDataDistribution.RegisterIUIUpdateControl(lCarScoreboard)
+        myDataDistribution.ShowRegistered(myForm, lCarScoreboard, aShowForm:=False)
         Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
         Dim lLaps = Function() lLapGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, CarScoreboardDataContainer)).Where(Function(x) x.Laptime.Value < Double.MaxValue).ToList()
 

@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
@@ -16,58 +15,31 @@ Imports Xunit
 Public Class ScoreboardGroup1Tests
     Implements IDisposable
 
-    Private ReadOnly myDataDistribution As DataDistribution
     Private ReadOnly myForm As New Form()
-
-    Public Sub New()
-        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
-        ' Made as the program's main window makes it: UI updates flow, its own timer and scoreboard
-        ' thread run.
-        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), False, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
-    End Sub
+    ' Made as the program's main window makes it: UI updates flow, its own timer and scoreboard
+    ' thread run.
+    Private ReadOnly myDataDistribution As DataDistribution = NewLiveDataDistribution(aSortScoreboardAtSectors:=False)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        myDataDistribution.StopUIUpdateTimer()
-        myDataDistribution.StopScoreboardMessageProcessingThread()
-        myForm.Dispose()
-    End Sub
-
-    Private Sub Show(aDisplay As Control)
-        aDisplay.Dock = DockStyle.Fill
-        myForm.Controls.Add(aDisplay)
-        myForm.Show()
-        myDataDistribution.RegisterIUIUpdateControl(aDisplay)
-    End Sub
-
-    Private Sub Feed(ParamArray aMessages As BaseTimingMessage())
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(aMessages.ToList())
-    End Sub
-
-    Private Sub TickUntil(aCondition As Func(Of Boolean))
-        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until aCondition() OrElse DateTime.Now > lDeadline
-            myDataDistribution.UpdateUIControls()
-            Application.DoEvents()
-            Thread.Sleep(50)
-        Loop
+        myDataDistribution.StopAndClose(myForm)
     End Sub
 
     ''' <summary>
     ''' Session, class and three cars with their drivers, then lap 1 crossed in the order 1, 2, 3.
     ''' </summary>
     Private Sub FeedRaceStart()
-        Feed(New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
              New ClassInformationMessage("GT3", "GT3"),
-             New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
-             New CompetitorMessage("2", "2", 0, 0, "GT3", "Team B", "Audi"),
-             New CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+             Competitor("1", "GT3", "Team A", "Porsche"),
+             Competitor("2", "GT3", "Team B", "Audi"),
+             Competitor("3", "GT3", "Team C", "BMW"),
              New DriverMessage("Anna", "Alpha", "1", True),
              New DriverMessage("Ben", "Beta", "2", True),
              New DriverMessage("Carl", "Gamma", "3", True),
              New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
-             New BasicTimeCrossingMessage("1", 100.0, 1, 100.0, False, True),
-             New BasicTimeCrossingMessage("2", 101.0, 1, 101.0, False, True),
-             New BasicTimeCrossingMessage("3", 103.0, 1, 103.0, False, True))
+             Crossing("1", 100.0, 1, 100.0),
+             Crossing("2", 101.0, 1, 101.0),
+             Crossing("3", 103.0, 1, 103.0))
     End Sub
 
     Private Shared Function CrossingOrder(aGrid As DataGridView, aRow As Integer) As String()
@@ -78,17 +50,15 @@ Public Class ScoreboardGroup1Tests
 
     <Fact>
     Public Sub TheCrossingOrderScoreboardShowsEachLapsCarsInTheOrderTheyCrossedTheLine()
-        Dim lScoreboard As New CrossingOrderScoreboard()
-        Show(lScoreboard)
+        Dim lScoreboard As New CrossingOrderScoreboard With {.Dock = DockStyle.Fill}
+        myDataDistribution.ShowRegistered(myForm, lScoreboard)
         Dim lGrid As DataGridView = lScoreboard.Controls.OfType(Of CrossingOrderScoreboardDGV).Single()
 
         FeedRaceStart()
         ' Lap 2: car 2 passes car 1 and leads across the line.
-        Feed(New BasicTimeCrossingMessage("2", 93.0, 2, 194.0, False, True),
-             New BasicTimeCrossingMessage("1", 95.0, 2, 195.0, False, True),
-             New BasicTimeCrossingMessage("3", 96.0, 2, 199.0, False, True))
+        myDataDistribution.Feed(Crossing("2", 93.0, 2, 194.0), Crossing("1", 95.0, 2, 195.0), Crossing("3", 96.0, 2, 199.0))
 
-        TickUntil(Function() CrossingOrder(lGrid, 1).SequenceEqual({"2", "1", "3"}))
+        myDataDistribution.TickUntil(Function() CrossingOrder(lGrid, 1).SequenceEqual({"2", "1", "3"}))
         Assert.Equal(2, lGrid.Rows.Count)
         Assert.Equal({"1", "2", "3"}, CrossingOrder(lGrid, 0))
         Assert.Equal({"2", "1", "3"}, CrossingOrder(lGrid, 1))

@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports BeldeVel.Core.NETStandard.GeographicLib
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Communication.Implementation.Messages
@@ -18,27 +17,11 @@ Imports Xunit
 Public Class TrackMapTests
     Implements IDisposable
 
-    Private ReadOnly myDataDistribution As DataDistribution
     Private ReadOnly myForm As New Form With {.ClientSize = New Drawing.Size(300, 300)}
-
-    Public Sub New()
-        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
-        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), False, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
-    End Sub
+    Private ReadOnly myDataDistribution As DataDistribution = NewLiveDataDistribution(aSortScoreboardAtSectors:=False)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        myDataDistribution.StopUIUpdateTimer()
-        myDataDistribution.StopScoreboardMessageProcessingThread()
-        myForm.Dispose()
-    End Sub
-
-    Private Sub TickUntil(aCondition As Func(Of Boolean))
-        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until aCondition() OrElse DateTime.Now > lDeadline
-            myDataDistribution.UpdateUIControls()
-            Application.DoEvents()
-            Thread.Sleep(50)
-        Loop
+        myDataDistribution.StopAndClose(myForm)
     End Sub
 
     ''' <summary>
@@ -72,25 +55,22 @@ Public Class TrackMapTests
     <Fact>
     Public Sub TheFullTrackMapPlacesACarFromItsGpsPositionOnTheTrackContour()
         Dim lMap As New FullTrackMap2 With {.CarPositionMode = eFullTrackMapCarPositionMode.GPS, .CarScalingValue = 100}
-        myForm.Controls.Add(lMap)
-        myForm.Show()
-        myDataDistribution.RegisterIUIUpdateControl(lMap)
+        myDataDistribution.ShowRegistered(myForm, lMap)
 
         Dim lTrack As TrackMapDefinition = RectangleTrack()
         ' The track item sends the active track's contour to every display.
         myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(lTrack))
         ' Car 7 is on the track's east side, three steps north of the south-east corner.
         Dim lOnTrack As TrackMapPoint = lTrack.Points(13)
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
-            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
-            New CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
-            New CarGpsPointMessage(DateTime.Now, "7", lOnTrack.Latitude, lOnTrack.Longitude, 50, False, False, True, eGpsPointValidity.GPS Or eGpsPointValidity.All, Nothing)})
+        myDataDistribution.Feed(RaceSession(),
+            Competitor("7", "GT3", "Team A", "Porsche"),
+            New CarGpsPointMessage(DateTime.Now, "7", lOnTrack.Latitude, lOnTrack.Longitude, 50, False, False, True, eGpsPointValidity.GPS Or eGpsPointValidity.All, Nothing))
 
         Dim lCar As FullTrackMapCar2 = Nothing
-        TickUntil(Function()
-                      lCar = lMap.ListOfCars.OfType(Of FullTrackMapCar2).FirstOrDefault(Function(c) c.CarID = "7")
-                      Return lCar IsNot Nothing AndAlso lCar.GpsX <> 0 AndAlso lCar.X > 0
-                  End Function)
+        myDataDistribution.TickUntil(Function()
+                                         lCar = lMap.ListOfCars.OfType(Of FullTrackMapCar2).FirstOrDefault(Function(c) c.CarID = "7")
+                                         Return lCar IsNot Nothing AndAlso lCar.GpsX <> 0 AndAlso lCar.X > 0
+                                     End Function)
 
         ' The contour is fitted, centred, into the map with a 35 pixel margin (the margin of a map
         ' this small), keeping its shape; north is up. The car's marker (radius 14 at half size)
@@ -109,21 +89,18 @@ Public Class TrackMapTests
     <Fact>
     Public Sub APointThatIsNoGpsFixMovesNoCar()
         Dim lMap As New FullTrackMap2 With {.CarPositionMode = eFullTrackMapCarPositionMode.GPS}
-        myForm.Controls.Add(lMap)
-        myForm.Show()
-        myDataDistribution.RegisterIUIUpdateControl(lMap)
+        myDataDistribution.ShowRegistered(myForm, lMap)
         Dim lTrack As TrackMapDefinition = RectangleTrack()
         myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(lTrack))
 
         ' Car 8's point is only a track position, car 7's a GPS fix.
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
-            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
-            New CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
-            New CompetitorMessage("8", "8", 0, 0, "GT3", "Team B", "Audi"),
+        myDataDistribution.Feed(RaceSession(),
+            Competitor("7", "GT3", "Team A", "Porsche"),
+            Competitor("8", "GT3", "Team B", "Audi"),
             New CarGpsPointMessage(DateTime.Now, "8", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.TrackPosition, Nothing),
-            New CarGpsPointMessage(DateTime.Now, "7", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.GPS, Nothing)})
+            New CarGpsPointMessage(DateTime.Now, "7", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.GPS, Nothing))
 
-        TickUntil(Function() lMap.ListOfCars.Count = 2 AndAlso lMap.ListOfCars.OfType(Of FullTrackMapCar2).Any(Function(c) c.CarID = "7" AndAlso c.GpsX <> 0))
+        myDataDistribution.TickUntil(Function() lMap.ListOfCars.Count = 2 AndAlso lMap.ListOfCars.OfType(Of FullTrackMapCar2).Any(Function(c) c.CarID = "7" AndAlso c.GpsX <> 0))
 
         Dim lCars = lMap.ListOfCars.OfType(Of FullTrackMapCar2).ToDictionary(Function(c) c.CarID)
         Assert.NotEqual(0.0, lCars("7").GpsX)

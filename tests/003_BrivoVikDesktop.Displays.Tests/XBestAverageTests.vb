@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Desktop
@@ -12,50 +11,34 @@ Imports Xunit
 Public Class XBestAverageTests
     Implements IDisposable
 
-    Private ReadOnly myDataDistribution As DataDistribution
     Private ReadOnly myForm As New Form()
-
-    Public Sub New()
-        UserOptions.Initialize(UserOptions.UserOptionsMode.Server)
-        myDataDistribution = New DataDistribution(False, New List(Of CarDataItem), New Random(), False, False, 0, New RaceProjectionSettingsContainer(), Nothing, False, False)
-    End Sub
+    Private ReadOnly myDataDistribution As DataDistribution = NewLiveDataDistribution(aSortScoreboardAtSectors:=False)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        myDataDistribution.StopUIUpdateTimer()
-        myDataDistribution.StopScoreboardMessageProcessingThread()
-        myForm.Dispose()
+        myDataDistribution.StopAndClose(myForm)
     End Sub
 
     <Fact>
     Public Sub TheDriverScoreboardShowsEachDriversXBestLapAverageFromTheFeed()
         Dim lScoreboard As New DriverScoreboard()
         lScoreboard.Dock = DockStyle.Fill
-        myForm.Controls.Add(lScoreboard)
-        myForm.Show()
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard.FilterObject)
-        myDataDistribution.RegisterIUIUpdateControl(lScoreboard)
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)
         Dim lGrid As DataGridView = lScoreboard.Controls.OfType(Of DataGridView).Single()
         Dim lAverage = Function(aDriverID As String) lGrid.Rows.Cast(Of DataGridViewRow).Select(Function(x) DirectCast(x.DataBoundItem, FullDriverScoreboardDataContainer)).
                                                      Where(Function(x) x.DriverID = aDriverID).Select(Function(x) x.XBestLapsAverage.Value).FirstOrDefault()
 
         ' X set to 3 as the options do it; Alpha drives three laps in car 1.
         myDataDistribution.UpdateXBestNumberOfLaps(3)
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
-            New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
             New ClassInformationMessage("GT3", "GT3"),
-            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
+            Competitor("1", "GT3", "Team A", "Porsche"),
             New DriverMessage("Anna", "Alpha", "1", True),
             New HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
-            New BasicTimeCrossingMessage("1", 100.0, 1, 100.0, False, True),
-            New BasicTimeCrossingMessage("1", 95.0, 2, 195.0, False, True),
-            New BasicTimeCrossingMessage("1", 96.0, 3, 291.0, False, True)})
+            Crossing("1", 100.0, 1, 100.0),
+            Crossing("1", 95.0, 2, 195.0),
+            Crossing("1", 96.0, 3, 291.0))
 
-        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
-        Do Until Math.Abs(lAverage("Alpha") - 97.0) < 0.001 OrElse DateTime.Now > lDeadline
-            myDataDistribution.UpdateUIControls()
-            Application.DoEvents()
-            Thread.Sleep(50)
-        Loop
+        myDataDistribution.TickUntil(Function() Math.Abs(lAverage("Alpha") - 97.0) < 0.001)
 
         Assert.Equal(97.0, lAverage("Alpha"), 3)
     End Sub

@@ -1,5 +1,4 @@
 using System.IO;
-using System.Threading;
 using System.Windows.Forms;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.DataContainers;
@@ -8,6 +7,7 @@ using BrivoVik.WinFormsControls.Scoreboards;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
 using GalveZa.Core.Definitions.Communication.Messages;
 using Xunit;
+using static BrivoVik.WinFormsControls.Tests.LiveDataDistribution;
 
 namespace BrivoVik.WinFormsControls.Tests;
 
@@ -22,27 +22,14 @@ public class BestSectorScoreboardExportTests : IDisposable
         public void Export(string aFilePath) => ExportToCSV(aFilePath);
     }
 
-    private readonly DataDistribution myDataDistribution = new DataDistribution(false, new List<CarDataItem>(), new Random(), true, false, 0, new RaceProjectionSettingsContainer(), null, false, false);
+    private readonly DataDistribution myDataDistribution = LiveDataDistribution.Start();
     private readonly Form myForm = new Form();
     private readonly string myFile = Path.Combine(Path.GetTempPath(), "BrivoVikWinFormsControls.Tests." + Guid.NewGuid().ToString("N") + ".csv");
 
     public void Dispose()
     {
-        myDataDistribution.StopScoreboardMessageProcessingThread();
-        myDataDistribution.StopUIUpdateTimer();
-        myForm.Dispose();
+        myDataDistribution.StopAndClose(myForm);
         File.Delete(myFile);
-    }
-
-    private void TickUntil(Func<bool> aCondition)
-    {
-        DateTime deadline = DateTime.Now.AddSeconds(20);
-        while (!aCondition() && DateTime.Now < deadline)
-        {
-            myDataDistribution.UpdateUIControls();
-            Application.DoEvents();
-            Thread.Sleep(50);
-        }
     }
 
     private static string[] Fields(string aLine, string aSeparator) =>
@@ -55,28 +42,21 @@ public class BestSectorScoreboardExportTests : IDisposable
     public void TheCsvExportWritesTheRowsTheBoardShows()
     {
         var scoreboard = new ExportingBestSectorScoreboard();
-        myForm.Controls.Add(scoreboard);
-        myForm.Show();
-        // As the program's InitializeControl: the board's filter object, then the board.
-        myDataDistribution.RegisterIUIUpdateControl(scoreboard.FilterObject);
-        myDataDistribution.RegisterIUIUpdateControl(scoreboard);
+        myDataDistribution.ShowRegistered(myForm, scoreboard);
 
         // A track without sectors: the board has its lap time, theoretical and rolling lap grids.
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(new List<BaseTimingMessage>
-        {
-            new SessionInfoMessage("R1", "Race 1", eSessionType.eRace, new RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
             new AdvTrackInformationMessage(new List<SectorInfo>(), new List<SectorInfo>(), new List<SectorInfo>(), new List<SpeedTrapInfo>(), new List<SectorInfo>(), "Oval", 2000.0, 4, ""),
             new ClassInformationMessage("GT3", "GT3"),
             new ClassInformationMessage("GT4", "GT4"),
-            new CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
-            new CompetitorMessage("12", "12", 0, 0, "GT4", "Team B", "Aston Martin"),
-            new CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
-            new BasicTimeCrossingMessage("7", 100.0, 1, 100.0, false, true),
-            new BasicTimeCrossingMessage("12", 101.0, 1, 101.0, false, true),
-            new BasicTimeCrossingMessage("3", 102.0, 1, 102.0, false, true),
-        });
+            Competitor("7", "GT3", "Team A", "Porsche"),
+            Competitor("12", "GT4", "Team B", "Aston Martin"),
+            Competitor("3", "GT3", "Team C", "BMW"),
+            Crossing("7", 100.0, 1, 100.0),
+            Crossing("12", 101.0, 1, 101.0),
+            Crossing("3", 102.0, 1, 102.0));
         var grids = scoreboard.Controls.OfType<BestSectorScoreboardControl>().ToList;
-        TickUntil(() => grids().Count == 3 && grids().All(x => x.RowCount == 3));
+        myDataDistribution.TickUntil(() => grids().Count == 3 && grids().All(x => x.RowCount == 3));
         Assert.Equal(3, grids().Count);
 
         // The user unticks GT4 in the board's filter.

@@ -1,15 +1,14 @@
 using System.Drawing;
-using System.Threading;
 using System.Windows.Forms;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.Enums;
 using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.Core.Definitions.UIUpdate.Interfaces;
-using BrivoVik.WinFormsControls.Filtering;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
 using BrivoVik.WinFormsControls.Scoreboards.UserInterfaces;
 using GalveZa.Core.Definitions.Communication.Messages;
 using Xunit;
+using static BrivoVik.WinFormsControls.Tests.LiveDataDistribution;
 
 // The scoreboards are WinForms controls on one UI thread: one test at a time.
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -23,50 +22,10 @@ namespace BrivoVik.WinFormsControls.Tests;
 /// </summary>
 public class ScoreboardTests : IDisposable
 {
-    // As the program's start makes it: UI update messages not blocked, its UI update timer and
-    // scoreboard thread started by the constructor.
-    private readonly DataDistribution myDataDistribution = new DataDistribution(false, new List<CarDataItem>(), new Random(), true, false, 0, new RaceProjectionSettingsContainer(), null, false, false);
+    private readonly DataDistribution myDataDistribution = LiveDataDistribution.Start();
     private readonly Form myForm = new Form();
 
-    public void Dispose()
-    {
-        myDataDistribution.StopScoreboardMessageProcessingThread();
-        myDataDistribution.StopUIUpdateTimer();
-        myForm.Dispose();
-    }
-
-    /// <summary>
-    /// As the program's InitializeControl: the worksheet's filter object first, then the worksheet.
-    /// </summary>
-    private void Show(Control aWorksheet)
-    {
-        myForm.Controls.Add(aWorksheet);
-        myForm.Show();
-        if (aWorksheet is IFilterableControl filterable)
-        {
-            myDataDistribution.RegisterIUIUpdateControl(filterable.FilterObject);
-        }
-        myDataDistribution.RegisterIUIUpdateControl((IUIUpdateControl)aWorksheet);
-    }
-
-    private void Feed(params BaseTimingMessage[] aMessages)
-    {
-        myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(aMessages.ToList());
-    }
-
-    /// <summary>
-    /// Runs the UI update tick, as the program's timer does, until the condition holds.
-    /// </summary>
-    private void TickUntil(Func<bool> aCondition)
-    {
-        DateTime deadline = DateTime.Now.AddSeconds(20);
-        while (!aCondition() && DateTime.Now < deadline)
-        {
-            myDataDistribution.UpdateUIControls();
-            Application.DoEvents();
-            Thread.Sleep(50);
-        }
-    }
+    public void Dispose() => myDataDistribution.StopAndClose(myForm);
 
     /// <summary>
     /// Three GT3 cars over three laps: 7 leads lap 1, 3 passes it on lap 2 and 12 on lap 3, so the
@@ -74,21 +33,21 @@ public class ScoreboardTests : IDisposable
     /// </summary>
     private void FeedThreeLaps()
     {
-        Feed(new SessionInfoMessage("R1", "Race 1", eSessionType.eRace, new RMonitorProtocol(), DateTime.Now),
+        myDataDistribution.Feed(RaceSession(),
              new ClassInformationMessage("GT3", "GT3"),
-             new CompetitorMessage("7", "7", 0, 0, "GT3", "Team A", "Porsche"),
-             new CompetitorMessage("12", "12", 0, 0, "GT3", "Team B", "Audi"),
-             new CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+             Competitor("7", "GT3", "Team A", "Porsche"),
+             Competitor("12", "GT3", "Team B", "Audi"),
+             Competitor("3", "GT3", "Team C", "BMW"),
              new HeartbeatMessage(eTrackStatus.Green, -1, 3600, 1),
-             new BasicTimeCrossingMessage("7", 100.0, 1, 100.0, false, true),
-             new BasicTimeCrossingMessage("3", 101.0, 1, 101.0, false, true),
-             new BasicTimeCrossingMessage("12", 102.0, 1, 102.0, false, true),
-             new BasicTimeCrossingMessage("3", 94.0, 2, 195.0, false, true),
-             new BasicTimeCrossingMessage("7", 95.5, 2, 195.5, false, true),
-             new BasicTimeCrossingMessage("12", 95.0, 2, 197.0, false, true),
-             new BasicTimeCrossingMessage("3", 95.0, 3, 290.0, false, true),
-             new BasicTimeCrossingMessage("12", 94.0, 3, 291.0, false, true),
-             new BasicTimeCrossingMessage("7", 96.5, 3, 292.0, false, true));
+             Crossing("7", 100.0, 1, 100.0),
+             Crossing("3", 101.0, 1, 101.0),
+             Crossing("12", 102.0, 1, 102.0),
+             Crossing("3", 94.0, 2, 195.0),
+             Crossing("7", 95.5, 2, 195.5),
+             Crossing("12", 95.0, 2, 197.0),
+             Crossing("3", 95.0, 3, 290.0),
+             Crossing("12", 94.0, 3, 291.0),
+             Crossing("7", 96.5, 3, 292.0));
     }
 
     private static string[] ShownCars(DataGridView aGrid) =>
@@ -98,11 +57,11 @@ public class ScoreboardTests : IDisposable
     public void AScoreboardShowsARowPerCarInRaceOrderAfterAFewLaps()
     {
         var scoreboard = new AttackModeScoreboardUserInterface();
-        Show(scoreboard);
+        myDataDistribution.ShowRegistered(myForm, scoreboard);
         DataGridView grid = scoreboard.Controls.OfType<DataGridView>().Single();
 
         FeedThreeLaps();
-        TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "3", "12", "7" }));
+        myDataDistribution.TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "3", "12", "7" }));
 
         Assert.Equal(new[] { "3", "12", "7" }, ShownCars(grid));
     }
@@ -111,12 +70,12 @@ public class ScoreboardTests : IDisposable
     public void AScoreboardOpenedMidRaceIsBroughtUpToTheRaceOrderWhenRegistered()
     {
         FeedThreeLaps();
-        TickUntil(() => myDataDistribution.ListOfCars.Count == 3 && myDataDistribution.ListOfCars.All(x => x.NumberOfLapsCompleted == 3));
+        myDataDistribution.TickUntil(() => myDataDistribution.ListOfCars.Count == 3 && myDataDistribution.ListOfCars.All(x => x.NumberOfLapsCompleted == 3));
 
         var scoreboard = new AttackModeScoreboardUserInterface();
-        Show(scoreboard);
+        myDataDistribution.ShowRegistered(myForm, scoreboard);
         DataGridView grid = scoreboard.Controls.OfType<DataGridView>().Single();
-        TickUntil(() => ShownCars(grid).Length == 3);
+        myDataDistribution.TickUntil(() => ShownCars(grid).Length == 3);
 
         Assert.Equal(new[] { "3", "12", "7" }, ShownCars(grid));
     }
@@ -143,7 +102,7 @@ public class ScoreboardTests : IDisposable
         Send(new PositionUIUpdateMessage("7", Guid.Empty, 2, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
         // A class position does not move a car on the overall board.
         Send(new PositionUIUpdateMessage("7", Guid.Empty, 1, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
-        TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "12", "7" }));
+        myDataDistribution.TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "12", "7" }));
 
         Assert.Equal(new[] { "12", "7" }, ShownCars(grid));
         Assert.Equal(new[] { 1.0, 2.0 }, grid.Rows.Cast<DataGridViewRow>().Select(r => ((AttackModeScoreboardDataContainer)r.DataBoundItem).Position.Value));
