@@ -1,18 +1,17 @@
+using ProjNet.CoordinateSystems;
+using ProjNet.CoordinateSystems.Transformations;
+
 namespace BeldeVel.Core.NETStandard.GeographicLib;
 
 /// <summary>
 /// A position given by latitude and longitude (degrees, WGS84) together with its UTM easting and
-/// northing in metres, in the way GeographicLib's GeoCoords gives them. A zone below 1 picks the
+/// northing in metres, in the way GeographicLib's GeoCoords gives them (projected by ProjNET). A zone below 1 picks the
 /// standard UTM zone of the position (with the Norway and Svalbard exceptions); 1 to 60 forces
 /// that zone. Southern positions carry the 10,000 km false northing.
 /// </summary>
 public class GeoCoords
 {
-    private const double SemiMajorAxis = 6378137.0;
-    private const double Flattening = 1.0 / 298.257223563;
-    private const double ScaleFactor = 0.9996;
-    private const double FalseEasting = 500000.0;
-    private const double FalseNorthingSouth = 10000000.0;
+    private static readonly CoordinateTransformationFactory TransformationFactory = new CoordinateTransformationFactory();
 
     public GeoCoords(double latitude, double longitude, int zone = -1)
     {
@@ -21,41 +20,12 @@ public class GeoCoords
             zone = StandardZone(latitude, longitude);
         }
 
-        double e2 = Flattening * (2 - Flattening);
-        double e4 = e2 * e2;
-        double e6 = e4 * e2;
-        double ep2 = e2 / (1 - e2);
-
-        double phi = latitude * Math.PI / 180.0;
-        double centralMeridian = (zone - 1) * 6 - 180 + 3;
-        double deltaLambda = (longitude - centralMeridian) * Math.PI / 180.0;
-
-        double sinPhi = Math.Sin(phi);
-        double cosPhi = Math.Cos(phi);
-        double tanPhi = Math.Tan(phi);
-
-        double n = SemiMajorAxis / Math.Sqrt(1 - e2 * sinPhi * sinPhi);
-        double t = tanPhi * tanPhi;
-        double c = ep2 * cosPhi * cosPhi;
-        double a = cosPhi * deltaLambda;
-
-        // Meridian arc from the equator to the latitude.
-        double m = SemiMajorAxis * ((1 - e2 / 4 - 3 * e4 / 64 - 5 * e6 / 256) * phi
-                                    - (3 * e2 / 8 + 3 * e4 / 32 + 45 * e6 / 1024) * Math.Sin(2 * phi)
-                                    + (15 * e4 / 256 + 45 * e6 / 1024) * Math.Sin(4 * phi)
-                                    - (35 * e6 / 3072) * Math.Sin(6 * phi));
-
-        Easting = FalseEasting + ScaleFactor * n * (a
-                                                    + (1 - t + c) * Math.Pow(a, 3) / 6
-                                                    + (5 - 18 * t + t * t + 72 * c - 58 * ep2) * Math.Pow(a, 5) / 120);
-
-        Northing = ScaleFactor * (m + n * tanPhi * (a * a / 2
-                                                    + (5 - t + 9 * c + 4 * c * c) * Math.Pow(a, 4) / 24
-                                                    + (61 - 58 * t + t * t + 600 * c - 330 * ep2) * Math.Pow(a, 6) / 720));
-        if (latitude < 0)
-        {
-            Northing += FalseNorthingSouth;
-        }
+        // The transverse Mercator projection itself is ProjNET's.
+        var utm = ProjectedCoordinateSystem.WGS84_UTM(zone, latitude >= 0);
+        var transformation = TransformationFactory.CreateFromCoordinateSystems(GeographicCoordinateSystem.WGS84, utm);
+        double[] eastingNorthing = transformation.MathTransform.Transform(new[] { longitude, latitude });
+        Easting = eastingNorthing[0];
+        Northing = eastingNorthing[1];
     }
 
     public double Easting { get; }
