@@ -4,6 +4,6 @@ Partial Public Class CarProjectItem
     ''' The category text of a car message that leaves the car's category as it is (the marker
     ''' that HandleCarUIUpdateMessage and the car items pass over).
     ''' </summary>
-    Public Const NO_CALCULATION_REQUIRED As String = "%^&*&^%"
+    Public Const NO_CALCULATION_REQUIRED As String = Global.BrivoVik.Core.Globals.IGNORE_FIELD_STRING
 
 End Class

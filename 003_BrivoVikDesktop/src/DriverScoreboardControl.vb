@@ -24,7 +24,7 @@ Public Class DriverScoreboardControl
     Private myDriverReportNameDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
     Private myDriverCategorisationDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
-    Private Const myMagicBroadcastValueString As String = "%^&*&^%"
+    Private Const myMagicBroadcastValueString As String = Global.BrivoVik.Core.Globals.IGNORE_FIELD_STRING
 
     Public ReadOnly Property DGV As ScoreboardDGVInternal(Of FullDriverScoreboardDataContainer)
         Get
