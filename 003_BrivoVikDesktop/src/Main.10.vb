@@ -346,9 +346,10 @@ Partial Public Class Main
 				Dim rb As RibbonBar = New RibbonBar
 				rb.LicenseKey = "F962CEC7-CD8F-4911-A9E9-CAB39962FC1F"
 				rb.Text = lbar.BarName
-				' Plug-in ribbon bars are enabled only while ProjectLoaded is true. The binding
-				' follows Main's PropertyChanged.
-				rb.DataBindings.Add(New Binding("Enabled", Me, "ProjectLoaded", False, DataSourceUpdateMode.OnPropertyChanged))
+				' Plug-in ribbon bars are enabled only while ProjectLoaded is true, following Main's
+				' PropertyChanged.
+				rb.Enabled = ProjectLoaded
+				AddHandler PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(ProjectLoaded) Then rb.Enabled = ProjectLoaded
 				rti.Panel.Controls.Add(rb)
 				For Each lbut As Desktop.Definitions.PlugInFramework.HHRibbonButton In lbar.Buttons
 					Dim ebut As ButtonItem = New ButtonItem(lbut.ButtonText, lbut.ButtonText)

@@ -460,7 +460,9 @@ Partial Public Class Main
         myDataDistribution.ImportData_MultipleFiles(aFilePaths, aProtocolID, aSessionType, aMergeSessions)
 
         myProgressDialog.StartPosition = FormStartPosition.CenterParent
-        myProgressDialog.ShowDialog()
+        Using myDialog As ProgressDialog = myProgressDialog
+            myDialog.ShowDialog()
+        End Using
 
     End Sub
 

@@ -107,7 +107,9 @@ Partial Public Class Main
         myProgressDialog = New ProgressDialog(False, "Advancing replay")
         If myDataDistribution.SeekSessionTime(Double.MaxValue) Then
             myProgressDialog.StartPosition = FormStartPosition.CenterParent
-            myProgressDialog.ShowDialog()
+            Using myDialog As ProgressDialog = myProgressDialog
+                myDialog.ShowDialog()
+            End Using
         End If
     End Sub
 
@@ -135,7 +137,9 @@ Partial Public Class Main
         If form.ShowDialog() = DialogResult.OK AndAlso
                myDataDistribution.SeekSessionTime(form.TotalTime) Then
             myProgressDialog.StartPosition = FormStartPosition.CenterParent
-            myProgressDialog.ShowDialog()
+            Using myDialog As ProgressDialog = myProgressDialog
+                myDialog.ShowDialog()
+            End Using
         End If
     End Sub
 

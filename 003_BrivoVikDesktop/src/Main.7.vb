@@ -441,7 +441,9 @@ Partial Public Class Main
                                                        aSessionProjectItem.Name,
                                                        GetDatabaseConnectionString(myProject.DatabaseEngine), aSessionProjectItem.SessionIDFromNetwork())
                     myProgressDialog.StartPosition = FormStartPosition.CenterParent
-                    myProgressDialog.ShowDialog()
+                    Using myDialog As ProgressDialog = myProgressDialog
+                        myDialog.ShowDialog()
+                    End Using
                 End If
             End If
         End If
@@ -487,7 +489,6 @@ Partial Public Class Main
         If myProgressDialog IsNot Nothing Then
             ' cleanup after background process
             myProgressDialog.Close()
-            myProgressDialog.Dispose()
             ' Clearing the field makes any progress report that arrives after completion a
             ' no-op through the null check in the progress handler.
             myProgressDialog = Nothing

@@ -462,7 +462,9 @@ Partial Public Class Main
         End If
 
         myProgressDialog.StartPosition = FormStartPosition.CenterParent
-        myProgressDialog.ShowDialog()
+        Using myDialog As ProgressDialog = myProgressDialog
+            myDialog.ShowDialog()
+        End Using
     End Sub
 
     Public Function SelectActiveSession() As Boolean

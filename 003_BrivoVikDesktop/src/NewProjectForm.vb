@@ -99,7 +99,8 @@ Public Class NewProjectForm
         AddHandler tb_ProjectName.KeyPress, AddressOf HandleKeyPress_ProjectName
 
         ' This folder must exist, as GetDirectories throws if it does not.
-        Dim dirTemplateProjects As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        Dim dirTemplateProjects As New DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\BrivoVik\Template Projects")
+        dirTemplateProjects.Create()
         Dim allDirectories() As DirectoryInfo = dirTemplateProjects.GetDirectories()
 
         Dim projectTemplates As New List(Of String)

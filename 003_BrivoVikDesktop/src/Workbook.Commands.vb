@@ -70,6 +70,10 @@ Partial Public Class Workbook
         Dim mySettingsBar As RibbonBar = AddBar(myFileTab, "Settings", False)
         AddCommand(mySettingsBar, "Export Settings", Sub() myMain.ExportSettings())
         AddCommand(mySettingsBar, "Import Settings", Sub() myMain.LoadSettings())
+        AddCommand(mySettingsBar, "Options", Sub()
+                                                 Dim myOptionsControl As GenericEditingControl = myMain.HandleCreateGenericControl(UserOptions.GetInstance, "Options", Nothing)
+                                                 If myOptionsControl IsNot Nothing Then myMain.AddControl(myOptionsControl, Me)
+                                             End Sub)
         Dim myWindowBar As RibbonBar = AddBar(myFileTab, "Window", False)
         AddCommand(myWindowBar, "New Workbook", Sub() myMain.AddNewWorkbook(FormWindowState.Normal))
         AddCommand(myWindowBar, "Full Screen", Sub() myMain.MakeApplicationFullScreen())
@@ -157,7 +161,8 @@ Partial Public Class Workbook
     Private Function AddBar(aTab As RibbonTabItem, aText As String, aNeedsProject As Boolean) As RibbonBar
         Dim myBar As New RibbonBar With {.Text = aText, .Size = New Size(10, 90)}
         If aNeedsProject Then
-            myBar.DataBindings.Add(New Binding("Enabled", myMain, "ProjectLoaded", False, DataSourceUpdateMode.OnPropertyChanged))
+            myBar.Enabled = myMain.ProjectLoaded
+            AddHandler myMain.PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(Main.ProjectLoaded) Then myBar.Enabled = myMain.ProjectLoaded
         End If
         aTab.Panel.Controls.Add(myBar)
         Return myBar
