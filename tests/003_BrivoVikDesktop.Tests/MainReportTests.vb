@@ -22,7 +22,6 @@ Partial Public Class MainTests
     Public Sub AReportProfileGeneratesItsHtmlReportThroughMainsReportPath()
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         Dim myReportFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "BrivoVik", "Reporting")
         Directory.CreateDirectory(myReportFolder)
         Dim myTitle As String = "Profile Report " & Guid.NewGuid().ToString("N")

@@ -130,8 +130,6 @@ Public Class MainTests
     Public Sub NewProjectIsSavedWithItsDatabaseAndTreeAndLoadsBack()
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
-        ' The new-project window lists the template projects kept in the user's documents.
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Spa")
         AddHandler Application.Idle, myAnswer
         Try

@@ -1,0 +1,115 @@
+Imports System.Configuration
+Imports System.IO
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Desktop
+Imports DevComponents.DotNetBar
+Imports Xunit
+
+''' <summary>
+''' What a user meets on the way through Main: the ribbon after a new project, an import's progress
+''' dialog, the settings a form saves, the template projects. With the Main the class shares.
+''' </summary>
+Partial Public Class MainTests
+
+    ''' <summary>
+    ''' A new project in a new folder, answered as a user does; the test's body runs with it.
+    ''' </summary>
+    Private Sub WithNewProject(aName As String, aBody As Action(Of String))
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(myFolder)
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, aName)
+        AddHandler Application.Idle, myAnswer
+        Try
+            Assert.True(myMain.CreateNewProject())
+            RemoveHandler Application.Idle, myAnswer
+            aBody(myFolder)
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+            UseFirstWorkbook(myMain)
+            myMain.CloseProject()
+            Directory.Delete(myFolder, True)
+        End Try
+    End Sub
+
+    Private Shared Function Bars(aWorkbook As Workbook) As List(Of RibbonBar)
+        Dim myRibbon As RibbonControl = DirectCast(aWorkbook.Controls.Find("RibbonControl1", False).Single(), RibbonControl)
+        Return myRibbon.Items.OfType(Of RibbonTabItem)().SelectMany(Function(t) t.Panel.Controls.OfType(Of RibbonBar)()).ToList()
+    End Function
+
+    <Fact>
+    Public Sub ANewProjectEnablesTheWorkbooksBars()
+        Assert.Contains(Bars(myMain.ListOfWorkbooks(0)), Function(b) Not b.Enabled)
+        WithNewProject("Imola", Sub(aFolder) Assert.All(Bars(myMain.ListOfWorkbooks(0)), Sub(b) Assert.True(b.Enabled, b.Text)))
+    End Sub
+
+    <Fact>
+    Public Sub AnImportThroughMainReturnsWithTheWorkbookEnabledAgain()
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        WithNewProject("Sebring",
+                       Sub(aFolder)
+                           Dim myFile As String = Path.Combine(aFolder, "Race.csv")
+                           File.WriteAllText(myFile, "NUMBER,CLASS,DRIVER,LAP,LAP_TIME,ELAPSED,FLAG,LOCATION,S01,S02,S03" & vbCrLf &
+                                                     "3,GTP,A. Berg,1,1:40.000,1:40.000,green,,30.000,40.000,30.000" & vbCrLf)
+                           ' The closing "Data import completed." box is answered.
+                           AddHandler Application.Idle, AddressOf CloseMessageBoxes
+                           Try
+                               myMain.ImportData_MultipleFiles({New List(Of String) From {myFile}}.ToList(), New Guid("DCC37CBB-FBAD-4BEF-9C1D-AB5363FAF5DB"), eSessionType.Race, False)
+                           Finally
+                               RemoveHandler Application.Idle, AddressOf CloseMessageBoxes
+                           End Try
+                           Assert.True(myMain.ListOfWorkbooks(0).Enabled)
+                           Assert.Empty(Application.OpenForms.OfType(Of ProgressDialog)())
+                           Assert.Contains("GTP", AllNodeTexts(TreeOf(myMain.ListOfWorkbooks(0)).Nodes))
+                       End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSavedByAFormLoadAgainWithTheirValues()
+        Using myForm As New SetPitInForm()
+            Dim myValue As Boolean = myForm.AddSfAndPitOut
+            ' The check box's property saves the program's settings at once.
+            myForm.AddSfAndPitOut = Not myValue
+            Try
+                ' The next start's settings, read from the saved file.
+                Dim myLoaded = DirectCast(Activator.CreateInstance(GetType(Main).Assembly.GetType("BrivoVik.Desktop.My.MySettings"), True), ApplicationSettingsBase)
+                Assert.Equal(Not myValue, myLoaded("ForceCarsToPitInAddSfAndPitOut"))
+                ' Settings never set keep their default values (UserOptions reads this one as a number).
+                Assert.Equal("60", myLoaded("ELMSGTCCustomStopTime"))
+            Finally
+                myForm.AddSfAndPitOut = myValue
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASavedTemplateIsOfferedByTheNewProjectWindow()
+        Dim myTemplate As String = "Template " & Guid.NewGuid().ToString("N")
+        Dim myAnswer As EventHandler = Sub(sender, e)
+                                           For Each myForm As TemplateProjectNameForm In Application.OpenForms.OfType(Of TemplateProjectNameForm)().Where(Function(f) f.Visible).ToList()
+                                               myForm.Controls.Find("tb_TemplateName", True).Single().Text = myTemplate
+                                               myForm.TemplateName = myTemplate
+                                               DirectCast(myForm.Controls.Find("btn_OK", True).Single(), ButtonX).PerformClick()
+                                           Next
+                                       End Sub
+        Dim myTemplateFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\BrivoVik\Template Projects\" & myTemplate
+        WithNewProject("Suzuka",
+                       Sub(aFolder)
+                           AddHandler Application.Idle, myAnswer
+                           Try
+                               myMain.SaveCurrentProjectAsTemplate()
+                           Finally
+                               RemoveHandler Application.Idle, myAnswer
+                           End Try
+                           Try
+                               Using myForm As New NewProjectForm(True, "")
+                                   Dim myTree = DirectCast(myForm.Controls.Find("AdvTree1", True).Single(), DevComponents.AdvTree.AdvTree)
+                                   Assert.Contains(myTemplate, AllNodeTexts(myTree.Nodes))
+                               End Using
+                           Finally
+                               Directory.Delete(myTemplateFolder, True)
+                           End Try
+                       End Sub)
+    End Sub
+
+End Class
