@@ -60,6 +60,12 @@ Partial Public Class MainTests
                            End Try
                            Assert.True(myMain.ListOfWorkbooks(0).Enabled)
                            Assert.Empty(Application.OpenForms.OfType(Of ProgressDialog)())
+                           ' The imported car's class reaches the tree with the next UI updates.
+                           Dim myEnd As DateTime = DateTime.Now.AddSeconds(10)
+                           While Not AllNodeTexts(TreeOf(myMain.ListOfWorkbooks(0)).Nodes).Contains("GTP") AndAlso DateTime.Now < myEnd
+                               Application.DoEvents()
+                               Threading.Thread.Sleep(10)
+                           End While
                            Assert.Contains("GTP", AllNodeTexts(TreeOf(myMain.ListOfWorkbooks(0)).Nodes))
                        End Sub)
     End Sub
