@@ -101,7 +101,8 @@ Public Class AddNewItemToTreeForm
         ' Set before the bindings are added so the text box shows defaultName as soon as it binds.
         NewItemName = defaultName
         tb_ItemName.DataBindings.Add(New Binding("Text", Me, "NewItemName", False, DataSourceUpdateMode.OnPropertyChanged))
-        btn_Ok.DataBindings.Add(New Binding("Enabled", Me, "OkButtonEnabled", False, DataSourceUpdateMode.OnPropertyChanged))
+        btn_Ok.Enabled = OkButtonEnabled
+        AddHandler PropertyChanged, Sub(sender, e) If e.PropertyName = NameOf(OkButtonEnabled) Then btn_Ok.Enabled = OkButtonEnabled
         ' The caller's list object is kept, not a copy; on OK it is cleared and refilled in place,
         ' so the caller reads the result from the list it passed in.
         myRootIndexList = aRootIndexList

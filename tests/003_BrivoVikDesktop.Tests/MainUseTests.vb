@@ -89,6 +89,21 @@ Partial Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub APickWindowsOkFollowsTheSelectedItem()
+        Dim myRoot As New DevComponents.AdvTree.Node("Sessions") With {.Tag = New BrivoVik.ProjectFramework.ProjectTreeFolder()}
+        Dim myItem As New DevComponents.AdvTree.Node("Race") With {.Tag = New BrivoVik.ProjectFramework.ProjectTreeNodeItem()}
+        myRoot.Nodes.Add(myItem)
+        Using myForm As New AddNewItemToTreeForm(myRoot, "", New List(Of Integer), AddNewItemToTreeForm.FormType.OpenItem, "Open Item")
+            Dim myOk As Control = myForm.Controls.Find("btn_Ok", True).Single()
+            myForm.Show()
+            Application.DoEvents()
+            Assert.False(myOk.Enabled)
+            DirectCast(myForm.Controls.Find("tre_MainTree", True).Single(), DevComponents.AdvTree.AdvTree).SelectedNode = myItem
+            Assert.True(myOk.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ASavedTemplateIsOfferedByTheNewProjectWindow()
         Dim myTemplate As String = "Template " & Guid.NewGuid().ToString("N")
         Dim myAnswer As EventHandler = Sub(sender, e)

@@ -10,6 +10,21 @@ namespace BrivoVik.WinFormsControls.Properties
 
         public static Settings Default => defaultInstance;
 
+        // Mono's settings provider writes a setting still at its default (never set) with an empty
+        // value, which loads again as Color.Empty, 0 or "": each such setting takes its value first.
+        public Settings()
+        {
+            SettingsSaving += (sender, e) =>
+            {
+                foreach (SettingsPropertyValue value in PropertyValues)
+                {
+                    // Read first: Mono knows a value is its default only once it has been read.
+                    object currentValue = value.PropertyValue;
+                    if (value.UsingDefaultValue) value.PropertyValue = currentValue;
+                }
+            };
+        }
+
         [UserScopedSetting]
         [DefaultSettingValue("Purple")]
         public Color BestTimeOverallColour
