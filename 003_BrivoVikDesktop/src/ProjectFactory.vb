@@ -1340,7 +1340,7 @@ Public Class ProjectFactory
 #Region "Shared Methods"
     ''' <summary>
     ''' Maps each enum member to its control or item type. NetworkProfile, BasicGraphControl,
-    ''' ProjectItemRootNode, BasicFolder, GapTrackMap and StrategyPlanner have no case and return
+    ''' ProjectItemRootNode, BasicFolder and StrategyPlanner have no case and return
     ''' Nothing. A returned type is not necessarily registered in the properties dictionary, so
     ''' CreateNewObject can still return Nothing for it.
     ''' </summary>
@@ -1362,6 +1362,8 @@ Public Class ProjectFactory
                 Return GetType(RaceControlMessagesDisplay)
             Case IProjectObjectTypes.TLWs
                 Return GetType(TLWsDisplay)
+            Case IProjectObjectTypes.GapTrackMap
+                Return GetType(WinFormsControls.TrackMaps.GapTrackMap.GapTrackMapControl)
             Case IProjectObjectTypes.CircleTrackMap
                 Return GetType(CircleTrackMap2)
             Case IProjectObjectTypes.FullTrackMap
