@@ -45,6 +45,7 @@ Public Class UIScoreboardDataContainer
     ''' Identity for both interfaces is the car number. Two rows built with the same car ID
     ''' report the same ItemID.
     ''' </summary>
+    <Browsable(False)>
     Public ReadOnly Property ItemID As String Implements IIdentifiableDataContainer.ItemID, IDegradeBest.ItemID
         Get
             Return CarID
@@ -53,6 +54,7 @@ Public Class UIScoreboardDataContainer
     ''' <summary>
     ''' Text of Position as TimeDataType formats it, not the number itself.
     ''' </summary>
+    <Browsable(False)>
     Public ReadOnly Property SecondarySortID As String Implements IIdentifiableDataContainer.SecondarySortID
         Get
             Return Position.ToString
@@ -1197,6 +1199,7 @@ Public Class UIScoreboardDataContainer
     ''' Writes through to the base CarColor, which starts as the colour passed to the
     ''' constructor.
     ''' </summary>
+    <Browsable(False)>
     Public Property RowColour As Color Implements IHighlightRow.RowColour
         Get
             Return MyBase.CarColor
