@@ -74,6 +74,22 @@ Public Class MainScoreboardTests
         Assert.Equal(4.0, lRows("1").Interval.Value, 3)
     End Sub
 
+    ''' <summary>
+    ''' The headers come from Data\DefaultColumnNames.txt beside the program; the rows' internal
+    ''' identity and colour are no columns.
+    ''' </summary>
+    <Fact>
+    Public Sub TheMainScoreboardsHeadersComeFromTheDefaultColumnNames()
+        Dim lScoreboard As New UIScoreboard()
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject, aShowForm:=False)
+        FeedTwoLaps()
+        TickUntil(Function() Rows(lScoreboard).Count = 3)
+
+        Dim lColumns = lScoreboard.dgv_MainGridView.Columns
+        Assert.Equal({"Pos", "No.", "Best Lap"}, {lColumns("Position").HeaderText, lColumns("CarNumber").HeaderText, lColumns("BestLapTime").HeaderText})
+        Assert.DoesNotContain(lColumns.Cast(Of DataGridViewColumn)(), Function(x) {"ItemID", "SecondarySortID", "RowColour"}.Contains(x.Name))
+    End Sub
+
     <Fact>
     Public Sub ACarScoreboardShowsTheLapsOfItsOwnCarOnly()
         Dim lCarScoreboard As New CarScoreboard3("2")

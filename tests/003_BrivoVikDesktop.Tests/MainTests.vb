@@ -113,6 +113,40 @@ Public Class MainTests
     End Sub
 
     ''' <summary>
+    ''' Each command of the Displays tab's More Displays bar, and the gap track map's, opens its
+    ''' display as a worksheet of the workbook through Main.
+    ''' </summary>
+    <Fact>
+    Public Sub EveryDisplayCommandOpensItsDisplayInTheWorkbook()
+        Dim myWorkbook As Workbook = myMain.ListOfWorkbooks(0)
+        Dim myRibbon As RibbonControl = DirectCast(myWorkbook.Controls.Find("RibbonControl1", False).Single(), RibbonControl)
+        Dim myBars = myRibbon.Items.OfType(Of RibbonTabItem)().Single(Function(x) x.Text = "Displays").Panel.Controls.OfType(Of RibbonBar)()
+        Dim myCommands = myBars.Single(Function(x) x.Text = "More Displays").Items.OfType(Of ButtonItem)().ToList()
+        myCommands.Add(myBars.Single(Function(x) x.Text = "New Display").Items.OfType(Of ButtonItem)().Single(Function(x) x.Text = "GapTrackMap"))
+        Try
+            For Each myCommand As ButtonItem In myCommands
+                Dim myBefore = WorksheetsOf(myWorkbook)
+                myCommand.PerformClick()
+                Assert.True(WorksheetsOf(myWorkbook).Except(myBefore).Count() = 1, myCommand.Text)
+            Next
+            Assert.Single(WorksheetsOf(myWorkbook).Where(Function(x) TypeOf x.Controls(0) Is WinFormsControls.TrackMaps.GapTrackMap.GapTrackMapControl))
+        Finally
+            myWorkbook.CloseAllTabs()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The worksheets of the workbook, each holding one display.
+    ''' </summary>
+    Private Shared Function WorksheetsOf(aControl As Control) As List(Of Control)
+        Dim myList As New List(Of Control)
+        For Each myChild As Control In aControl.Controls
+            If TypeOf myChild Is Worksheet Then myList.Add(myChild) Else myList.AddRange(WorksheetsOf(myChild))
+        Next
+        Return myList
+    End Function
+
+    ''' <summary>
     ''' Answers the new-project window the way a user does: a folder, a name, the empty project.
     ''' </summary>
     Private Shared Function AnswerNewProjectForm(aDirectory As String, aName As String) As EventHandler
