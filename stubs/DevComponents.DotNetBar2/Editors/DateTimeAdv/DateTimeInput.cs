@@ -6,7 +6,7 @@ using DevComponents.DotNetBar;
 
 namespace DevComponents.Editors.DateTimeAdv
 {
-    public class DateTimeInput : DateTimePicker
+    public class DateTimeInput : DateTimePicker, System.ComponentModel.ISupportInitialize
     {
         private eDateTimePickerFormat _format = eDateTimePickerFormat.Short;
         private eDateTimeSelectorVisibility _selector = eDateTimeSelectorVisibility.DateSelector;
@@ -41,5 +41,9 @@ namespace DevComponents.Editors.DateTimeAdv
                 ShowUpDown = value == eDateTimeSelectorVisibility.TimeSelector;
             }
         }
+
+        public void BeginInit() { }
+
+        public void EndInit() { }
     }
 }
