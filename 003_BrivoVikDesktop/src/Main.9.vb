@@ -82,14 +82,16 @@ Partial Public Class Main
                 Next
             ElseIf GetType(IHTMLScrapeTSMessageParser).IsAssignableFrom(aCommInterfaceDefinition.InterfaceType) = True Then
                 For i As Integer = 0 To aCommInterfaceDefinition.NumberOfEndPoints - 1
-                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).IPAddressKey)
+                    ' The championship editor keeps the page under "Website" ("Website 2", ... for later endpoints).
+                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = "Website" & If(i > 0, " " & (i + 1).ToString, ""))
                     ' No port is read for this kind of interface, so -1 is passed.
                     aNetworkInfoList.Add(New SocketConnectionInformation(IPAddress.Value, -1, False))
                 Next
             ElseIf GetType(IWebSocketMessageParser).IsAssignableFrom(aCommInterfaceDefinition.InterfaceType) = True Then
                 For i As Integer = 0 To aCommInterfaceDefinition.NumberOfEndPoints - 1
                     Dim aUrl As Uri = Nothing
-                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).IPAddressKey)
+                    ' The championship editor keeps the address under "URL".
+                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = "URL")
                     ' The string is only checked to be an absolute URL; the raw setting text is
                     ' stored, not the parsed Uri.
                     If Uri.TryCreate(IPAddress.Value, UriKind.Absolute, aUrl) = False Then
@@ -102,7 +104,8 @@ Partial Public Class Main
             ElseIf GetType(ISignalrMessageParser).IsAssignableFrom(aCommInterfaceDefinition.InterfaceType) = True Then
                 For i As Integer = 0 To aCommInterfaceDefinition.NumberOfEndPoints - 1
                     Dim aUrl As Uri = Nothing
-                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).IPAddressKey)
+                    ' The championship editor keeps the address under "URL".
+                    Dim IPAddress As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = "URL")
                     If Uri.TryCreate(IPAddress.Value, UriKind.Absolute, aUrl) = False Then
                         MessageBox.Show("The URL must be a valid absolute URL", "Invalid URL", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Return Nothing
@@ -155,7 +158,8 @@ Partial Public Class Main
                     Dim PortNumberString As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).PortKey)
                     Dim UserName As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).UserNameKey)
                     Dim Password As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).PasswordKey)
-                    Dim FtpFolderPath As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = aCommInterfaceDefinition.SocketConnectionDefinitions(i).FtpDirectoryKey)
+                    ' The grid's "FTP Client" row chooses the client ("FTP Directory" is an option, not a grid row).
+                    Dim FtpClient As KeyValuePair(Of String) = aConnectionSettings.Find(Function(x) x.Key = "FTP Client" & If(i > 0, " " & (i + 1).ToString, ""))
 
                     If PortNumberString.Value Is Nothing OrElse PortNumberString.Value = "" Then
                         MessageBox.Show("You must enter a valid port number for the select championship before connecting.", "Invalid port", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -168,7 +172,7 @@ Partial Public Class Main
                         Return Nothing
                     End If
 
-                    aNetworkInfoList.Add(New SocketConnectionInformation(IPAddress.Value, aPort, UserName.Value, Password.Value, False, FtpFolderPath.Value))
+                    aNetworkInfoList.Add(New SocketConnectionInformation(IPAddress.Value, aPort, UserName.Value, Password.Value, False, FtpClient.Value))
                 Next
             ElseIf GetType(IWebDAVTSMessageParser).IsAssignableFrom(aCommInterfaceDefinition.InterfaceType) = True Then
                 For i As Integer = 0 To aCommInterfaceDefinition.NumberOfEndPoints - 1

@@ -25,7 +25,8 @@ Public Class CommunicationInterfaceFactory
     ''' <summary>
     ''' Fills the registry from every concrete class of anAssembly that carries TSMessageParserAttribute,
     ''' as the program's start does for its own assemblies and plug-ins. A later class with an ID already
-    ''' registered replaces the earlier one. The parser is made with its constructor that takes the
+    ''' registered replaces the earlier one, unless the earlier one derives from it (the derived class
+    ''' is kept). The parser is made with its constructor that takes the
     ''' connection options where it has one, else with its parameterless constructor.
     ''' </summary>
     Public Shared Sub RegisterMessageParsers(ByVal anAssembly As Reflection.Assembly)
@@ -33,6 +34,7 @@ Public Class CommunicationInterfaceFactory
             If lType.IsAbstract OrElse Not GetType(IMessageParser).IsAssignableFrom(lType) Then Continue For
             Dim lAttribute = CType(Attribute.GetCustomAttribute(lType, GetType(TSMessageParserAttribute), False), TSMessageParserAttribute)
             If lAttribute Is Nothing Then Continue For
+            If CommunicationInterfaceDefinitions.ContainsKey(lAttribute.ID) AndAlso CommunicationInterfaceDefinitions(lAttribute.ID).InterfaceType.IsSubclassOf(lType) Then Continue For
 
             Dim lParserType As Type = lType
             Dim lOptionsConstructor = lParserType.GetConstructor({GetType(CommunicationInterfaceOptions)})
