@@ -353,8 +353,7 @@ Public Class NASCARRaceDataProtocol
     End Function
 
     ''' <summary>
-    ''' Takes Unix milliseconds. For example, 90,000,000 ms is 90,000 s, one day plus 3600 s, which
-    ''' returns 3600.
+    ''' Takes Unix seconds. For example, 90,000 s is one day plus 3600 s, which returns 3600.
     ''' </summary>
     Private Function GetSecondsSinceStartOfDay(aSeconds As Double) As Double
 

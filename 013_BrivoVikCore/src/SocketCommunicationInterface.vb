@@ -77,7 +77,8 @@ Public Class SocketCommunicationInterface
             TypeOf aMessageParser Is AlKamelPremiumProtocol OrElse
             TypeOf aMessageParser Is MultiloopProtocol OrElse
             TypeOf aMessageParser Is GenericMultiloopProtocol Then lTrimNulls = False Else lTrimNulls = True ' Add any more message parsers here that do not want null trimming'
-            ' UTF-8 applies unless one of these three parsers supplies its own encoding. The
+            ' UTF-8 applies unless one of these three parsers supplies its own encoding, or the
+            ' parser reads bytes (no encoding: the socket hands on the bytes as received). The
             ' encoding and trimming are passed only to the plain ClientSocket, not to
             ' SslTcpClient.
             If TypeOf aMessageParser Is MultiloopProtocol Then
@@ -86,6 +87,8 @@ Public Class SocketCommunicationInterface
                 lEncoding = GenericMultiloopProtocol.MsgStringEncoding
             ElseIf TypeOf aMessageParser Is WigeProtocol Then
                 lEncoding = WigeProtocol.MsgStringEncoding
+            ElseIf TypeOf aMessageParser Is IByteArraySocketTSMessageParser Then
+                lEncoding = Nothing
             End If
 
             '  check if this connection should use Ssl

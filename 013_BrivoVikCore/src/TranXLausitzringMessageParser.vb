@@ -283,8 +283,7 @@ Public Class TranXLausitzringMessageParser
     End Function
 
     Private Function GetTimeOfDayAndSessionTimeFromStamp(ByVal aStamp As Double) As Tuple(Of Double, Double)
-        ' The stamp is milliseconds since 1970-01-01, so 60000 gives 00:01:00 and a time of day of
-        ' 60 s.
+        ' The stamp is seconds since 1970-01-01, so 60 gives 00:01:00 and a time of day of 60 s.
         Dim TODTime = DateTimeExtensions.GetDateTimeFromUnixTimestampMillisecond(1970, aStamp)
         ' If no session start time was set or it failed to parse, this counts from
         ' DateTime.MinValue.

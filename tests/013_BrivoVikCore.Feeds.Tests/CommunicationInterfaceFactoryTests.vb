@@ -75,4 +75,54 @@ Public Class CommunicationInterfaceFactoryTests
         Assert.Null(CommunicationInterfaceFactory.GetCommunicationInterfaceForLiveConnection(New CollectingReceiver(), Nothing, New List(Of SocketConnectionInformation), lUnknown, NoOptions()))
     End Sub
 
+    ''' <summary>
+    ''' Connects aProtocolID through the factory to a listener on 127.0.0.1, sends what aData gives
+    ''' for the listener's port once the connection is made, and waits for aCondition.
+    ''' </summary>
+    Private Shared Function ReceiveThroughFactory(aProtocolID As Guid, aOptions As Dictionary(Of String, String), aData As Func(Of Integer, Byte()), aCondition As Func(Of List(Of BaseTimingMessage), Boolean)) As List(Of BaseTimingMessage)
+        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(RMonitorProtocol).Assembly)
+        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
+        lListener.Start()
+        Dim lPort = CType(lListener.LocalEndpoint, IPEndPoint).Port
+        Dim lReceiver As New CollectingReceiver()
+        Dim lData = aData(lPort)
+        Dim lInterface = CommunicationInterfaceFactory.GetCommunicationInterfaceForLiveConnection(lReceiver, Nothing, New List(Of SocketConnectionInformation) From {New SocketConnectionInformation("127.0.0.1", lPort, False)}, aProtocolID, New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(aOptions)))
+        lInterface.StartInterface()
+        Try
+            Using lServer = lListener.AcceptTcpClient()
+                lServer.GetStream().Write(lData, 0, lData.Length)
+                Assert.True(lReceiver.WaitFor(aCondition))
+                Return lReceiver.GetMessagesFromQueue()
+            End Using
+        Finally
+            lInterface.StopInterface()
+            lListener.Stop()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub TranXPassingRecordArrivesAsItsBytesAndGivesTheCarAndItsCrossing()
+        Dim lConfig = Path.GetTempFileName()
+        ' A passing record (type 1): header, transponder 1234 (field 3), stamp in microseconds
+        ' (field 4), between SOR &H8E and EOR &H8F, read on the start/finish line "host:port-1".
+        Dim lMessages = ReceiveThroughFactory(New Guid("{657942E7-BA79-4D94-8DF1-EF467BF52E9C}"), New Dictionary(Of String, String) From {{"TranX Config File Path", lConfig}},
+            Function(aPort)
+                File.WriteAllText(lConfig, $"{{""StartFinishLines"":[""127.0.0.1:{aPort}-1""],""InPitStartFinishLines"":[""pit""]}}")
+                Return New Byte() {&H8E, 0, 0, 0, 0, 0, 0, 0, 1, 0, 3, 4}.Concat(BitConverter.GetBytes(1234UI)).Concat({CByte(4), CByte(8)}).Concat(BitConverter.GetBytes(1700000000000000UL)).Concat({CByte(&H8F)}).ToArray()
+            End Function,
+            Function(m) m.OfType(Of BasicTimeCrossingMessage).Any())
+        Assert.Equal("1234", lMessages.OfType(Of CompetitorMessage).Single().CompetitorID)
+    End Sub
+
+    <Fact>
+    Public Sub TimeServiceTeamStreamPassIsDatedFromItsUnixMillisecondsAndKept()
+        ' The pass comes 60 s after the session start: its ms are the Unix milliseconds of 10:01.
+        Dim lPassMs = (New DateTime(2026, 12, 15, 10, 1, 0) - New DateTime(1970, 1, 1)).TotalMilliseconds
+        Dim lMessages = ReceiveThroughFactory(New Guid("{CF10CA3B-522D-4CB8-835A-761A1C2908BE}"), New Dictionary(Of String, String),
+            Function(aPort) Encoding.UTF8.GetBytes("<session><name>Spa</name><start>15.12.2026 10:00:00</start><loop><id>1</id><name>FL</name><func>F</func></loop></session>" &
+                                                   $"<pass><nr>7</nr><ms>{lPassMs}</ms><loop>FL</loop></pass>" & vbCrLf),
+            Function(m) m.OfType(Of LoopCrossingMessage).Any())
+        Assert.Equal(60.0, lMessages.OfType(Of HeartbeatMessage).Last().SessionTime, 3)
+    End Sub
+
 End Class

@@ -12,7 +12,8 @@ namespace BeldeVel.Core.NETStandard.Communication;
 /// TCP client of a timing feed. ConnectToSocket starts a background thread that connects, reads
 /// and, when the connection fails, drops, stays silent longer than the timeout or the server
 /// reports an error, connects again after a short wait. What arrives is decoded with the given
-/// encoding (null characters trimmed if asked) and handed on as UTF-8 bytes.
+/// encoding (null characters trimmed if asked) and handed on as UTF-8 bytes; without an encoding
+/// the bytes are handed on as received.
 /// </summary>
 public class ClientSocket : IClientSocket
 {
@@ -47,7 +48,7 @@ public class ClientSocket : IClientSocket
         ConnectionInformation = aConnectionInformation;
         myTimeout = aTimeout;
         myTrimNullCharacters = aTrimNullCharacters;
-        myEncoding = anEncoding ?? Encoding.UTF8;
+        myEncoding = anEncoding;
         myErrorRetryAttempts = anErrorRetryAttempts;
     }
 
@@ -115,10 +116,12 @@ public class ClientSocket : IClientSocket
 
     /// <summary>
     /// What is handed on for the bytes just read: decoded with the socket's encoding (a character
-    /// split between two reads waits in the decoder), nulls trimmed if asked, as UTF-8.
+    /// split between two reads waits in the decoder), nulls trimmed if asked, as UTF-8; without an
+    /// encoding (no decoder) the bytes as received.
     /// </summary>
     protected virtual ReadOnlyMemory<byte> ConvertReceivedData(Decoder aDecoder, byte[] aBuffer, int aCount)
     {
+        if (aDecoder == null) return aBuffer.AsSpan(0, aCount).ToArray();
         var chars = new char[aDecoder.GetCharCount(aBuffer, 0, aCount)];
         int charCount = aDecoder.GetChars(aBuffer, 0, aCount, chars, 0);
         string text = new string(chars, 0, charCount);
@@ -217,7 +220,7 @@ public class ClientSocket : IClientSocket
 
     private void ReadUntilClosed(Stream aStream)
     {
-        var decoder = myEncoding.GetDecoder();
+        var decoder = myEncoding?.GetDecoder();
         var buffer = new byte[RECEIVE_BUFFER_LENGTH];
         int count;
         while ((count = aStream.Read(buffer, 0, buffer.Length)) > 0)

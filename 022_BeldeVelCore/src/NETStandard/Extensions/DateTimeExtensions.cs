@@ -23,18 +23,20 @@ public static class DateTimeExtensions
     }
 
     /// <summary>
-    /// The UTC date and time that lies the given number of milliseconds after 1 January 1970 00:00 UTC.
+    /// The UTC date and time that lies the given number of seconds (with their milliseconds as
+    /// fraction, as GetUnixTimestampMillisecond gives them) after 1 January 1970 00:00 UTC.
     /// </summary>
-    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this double unixTimeStampMilliseconds)
+    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this double unixTimeStampSeconds)
     {
-        return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(unixTimeStampMilliseconds);
+        return new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(unixTimeStampSeconds);
     }
 
     /// <summary>
-    /// The UTC date and time that lies the given number of milliseconds after 1 January of the given year, 00:00 UTC.
+    /// The UTC date and time that lies the given number of seconds (with their milliseconds as
+    /// fraction) after 1 January of the given year, 00:00 UTC.
     /// </summary>
-    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this int year, double unixTimeStampMilliseconds)
+    public static DateTime GetDateTimeFromUnixTimestampMillisecond(this int year, double unixTimeStampSeconds)
     {
-        return new DateTime(year, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddMilliseconds(unixTimeStampMilliseconds);
+        return new DateTime(year, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(unixTimeStampSeconds);
     }
 }
