@@ -113,9 +113,11 @@ Partial Public Module MainModule
 
     ''' <summary>
     ''' The importer registry from the core's DataImporterAttribute classes and the plug-ins'
-    ''' importers; the protocol registry in RegisterMessageParsers.
+    ''' importers; the protocol registry in RegisterMessageParsers; the timing message serializer
+    ''' that the timing server and its clients use.
     ''' </summary>
     Private Sub FillRegistries(aKnownPlugins As Dictionary(Of Guid, PlugInInformation))
+        MessageSerialization.Initialize()
         DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
         For Each myInformation As PlugInInformation In aKnownPlugins.Values
             Dim myImporters As List(Of Type) = myInformation.Plugin.GetDataImporters()

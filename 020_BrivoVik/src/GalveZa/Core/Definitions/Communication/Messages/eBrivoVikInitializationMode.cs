@@ -3,7 +3,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
     public enum eBrivoVikInitializationMode
     {
         Full,
-        FullInitializationMode,
+        FullInitializationMode = Full,
         LiveDataOnewayMode,
         ResubscriptionMode,
         Simple,
