@@ -19,6 +19,7 @@ Imports NLog
 ''' This parses the live feed and recorded or archived feed lines into timing messages. It keeps
 ''' per-session state: the start time, entered cars, laps and track status.
 ''' </summary>
+<TSMessageParser("{CCE266CF-2145-4B93-93D6-6AED35C79150}", "F1 SignalR", "1.0.0")>
 Public Class F1SignalrMessageParser
     Implements ISignalrMessageParser
     Implements ITextReplayTSMessageParser
@@ -155,6 +156,10 @@ Public Class F1SignalrMessageParser
     ''' through ParseFile.
     ''' </summary>
     Public Function ProcessWebSocketData(topic As String, data As Object) As BaseTimingMessage() Implements ISignalrMessageParser.ProcessWebSocketData
+        ' SignalrCommunicationInterface hands over "time|hub|method|[json]": the method is the
+        ' topic and the one object in the brackets its data.
+        Dim lLine As String() = If(TypeOf data Is String, CStr(data).Split({"|"c}, 4), New String() {})
+        If lLine.Length = 4 Then topic = lLine(2) : data = JsonConvert.DeserializeObject(Of JArray)(lLine(3), New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None}).First
         Dim subMessages As New List(Of BaseTimingMessage)
         Dim messageTime As DateTime = DateTime.UtcNow
         Dim serializedMessage As JObject

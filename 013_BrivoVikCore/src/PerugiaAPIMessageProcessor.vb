@@ -219,6 +219,8 @@ Public Class PerugiaAPIMessageProcessor
                 Dim catString = "Unknown"
                 If transito.iscritto.classe IsNot Nothing Then
                     catString = CType(transito.iscritto.classe, String)
+                    ' The class is announced before its car, as the ITS, EWC and RIS parsers do.
+                    list.Add(New ClassInformationMessage(catString, catString))
                 End If
                 list.Add(New CompetitorMessage(transito.iscritto.numero, transito.iscritto.numero, 1, 0, catString, transito.iscritto.team, transito.iscritto.mezzo))
                 For Each driver In transito.iscritto.piloti
