@@ -201,7 +201,7 @@ Public Class Report
     ''' <summary>
     ''' Lays out the pages and builds the title, comments and content pages into the template.
     ''' It then writes the data to a .jstmp file and produces HTML and/or PDF as the profile
-    ''' asks, opening each result. The Reporting folder under My Documents must already exist,
+    ''' asks, opening each result. The Reporting folder under My Documents is created first,
     ''' because File.CreateText does not create folders.
     ''' </summary>
     Public Sub WriteHTML(aReportName As String,
@@ -257,6 +257,7 @@ Public Class Report
         End Using
 
         Dim lReportFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\BrivoVik\Reporting\"
+        System.IO.Directory.CreateDirectory(lReportFolder)
         Dim lHTMLFilePath As String
         Dim lJSFilePath As String
 
