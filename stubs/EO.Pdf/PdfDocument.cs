@@ -87,6 +87,13 @@ namespace EO.Pdf
 
         public void Save(string fileName)
         {
+            if (Pages.Count == 0)
+            {
+                // EO saves a document without pages (the report starts its merges from one);
+                // PDFsharp refuses to, so the empty document is written as it stands.
+                File.WriteAllBytes(fileName, EmptyPdf());
+                return;
+            }
             using (var output = new SharpDocument())
             {
                 var sources = new Dictionary<byte[], SharpDocument>();
@@ -117,6 +124,26 @@ namespace EO.Pdf
                 }
                 output.Save(fileName);
             }
+        }
+
+        private static byte[] EmptyPdf()
+        {
+            string[] objects = { "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [] /Count 0 >>" };
+            var text = new System.Text.StringBuilder("%PDF-1.4\n");
+            var offsets = new List<int>();
+            for (int i = 0; i < objects.Length; i++)
+            {
+                offsets.Add(text.Length);
+                text.Append(i + 1).Append(" 0 obj\n").Append(objects[i]).Append("\nendobj\n");
+            }
+            int xref = text.Length;
+            text.Append("xref\n0 ").Append(objects.Length + 1).Append("\n0000000000 65535 f \n");
+            foreach (int offset in offsets)
+            {
+                text.Append(offset.ToString("D10")).Append(" 00000 n \n");
+            }
+            text.Append("trailer\n<< /Size ").Append(objects.Length + 1).Append(" /Root 1 0 R >>\nstartxref\n").Append(xref).Append("\n%%EOF\n");
+            return System.Text.Encoding.ASCII.GetBytes(text.ToString());
         }
 
         private static void AddOutlines(SharpOutlineCollection outlines, PdfBookmarkCollection bookmarks, Dictionary<PdfPage, SharpPage> pageMap)

@@ -9,17 +9,20 @@ Imports Xunit
 ''' </summary>
 Partial Public Class MainTests
 
+    Private Shared ReadOnly myShownBoxes As New List(Of String)
+
     ''' <summary>
-    ''' The error box Main shows when the desktop cannot open the finished file is answered.
+    ''' An error box Main shows is noted and answered.
     ''' </summary>
     Private Shared Sub CloseMessageBoxes(sender As Object, e As EventArgs)
         For Each myForm As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f.GetType().Name.Contains("MessageBox")).ToList()
+            myShownBoxes.Add(myForm.Text)
             myForm.Close()
         Next
     End Sub
 
     <Fact>
-    Public Sub AReportProfileGeneratesItsHtmlReportThroughMainsReportPath()
+    Public Sub AReportProfileGeneratesItsHtmlAndPdfReportThroughMainsReportPath()
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
@@ -27,6 +30,8 @@ Partial Public Class MainTests
         Directory.CreateDirectory(myReportFolder)
         Dim myTitle As String = "Profile Report " & Guid.NewGuid().ToString("N")
         Dim myReportFile As String = Path.Combine(myReportFolder, myTitle & ".html")
+        Dim myPdfFile As String = Path.ChangeExtension(myReportFile, ".pdf")
+        DesktopOpener.Install()
         Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Monza")
         AddHandler Application.Idle, myAnswer
         Try
@@ -43,7 +48,7 @@ Partial Public Class MainTests
             myProfile.IncludeTitlePage = True
             myProfile.EventName = "Monza 6 Hours"
             myProfile.SessionName = "Race 1"
-            myProfile.ReportFormat = BeldeVel.ReportGeneration.Globals.eReportFormat.HTML_Format
+            myProfile.ReportFormat = BeldeVel.ReportGeneration.Globals.eReportFormat.HTML_Format Or BeldeVel.ReportGeneration.Globals.eReportFormat.PDF_Format
             Dim myChapter As New ReportChapter With {.ChapterName = "Race"}
             myChapter.Sessions.Add(New ReportChapterSessionItem With {.SessionID = myDataDistribution.CurrentSessionID, .IsSelected = True})
             myProfile.ListOfChapters.Add(myChapter)
@@ -59,6 +64,11 @@ Partial Public Class MainTests
             Assert.Contains("Race 1", myPages)
             Assert.Contains("Monza 6 Hours", myPages)
             Assert.Contains("window.hhData=", myHtml)
+            ' Both files are made and handed to the desktop's opener, and no error is shown.
+            Assert.True(File.Exists(myPdfFile))
+            Assert.True(DesktopOpener.WasOpened(myReportFile))
+            Assert.True(DesktopOpener.WasOpened(myPdfFile))
+            Assert.Empty(myShownBoxes)
         Finally
             RemoveHandler Application.Idle, myAnswer
             RemoveHandler Application.Idle, AddressOf CloseMessageBoxes
@@ -66,6 +76,7 @@ Partial Public Class MainTests
             myMain.CloseProject()
             Directory.Delete(myFolder, True)
             File.Delete(myReportFile)
+            File.Delete(myPdfFile)
         End Try
     End Sub
 
