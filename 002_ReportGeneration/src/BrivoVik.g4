@@ -4,10 +4,14 @@
  * The evaluator compares operator tokens by their implicit names: '/' must stay T__5 and
  * '+' T__6. Implicit tokens are numbered in order of first appearance, so the rules that hold
  * ',' and '.' come before expr: ',' '.' '(' ')' '*' '/' '+' '-'.
+ * Braces are skipped: CarProfileString({CarReportName(mainCars)}) takes the call inside them
+ * as its parameter, whose text the text-template parser reads. A syntax error (also a character
+ * of no token) stops the parse with an exception, which the caller reports.
  */
 grammar BrivoVik;
 
 init
+@init { ErrorHandler = new BailErrorStrategy(); }
 	: expr
 	;
 
@@ -45,3 +49,5 @@ ID			: [a-zA-Z_] [a-zA-Z_0-9]* ;
 DIGIT		: [0-9] ;
 PARAMVALUE	: '\'' ~['\r\n]* '\'' ;
 WS			: [ \t\r\n]+ -> skip ;
+BRACES		: [{}] -> skip ;
+ERRORCHAR	: . ;

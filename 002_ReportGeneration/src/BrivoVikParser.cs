@@ -37,7 +37,7 @@ public partial class BrivoVikParser : Parser {
 	protected static PredictionContextCache sharedContextCache = new PredictionContextCache();
 	public const int
 		T__0=1, T__1=2, T__2=3, T__3=4, T__4=5, T__5=6, T__6=7, T__7=8, ID=9, 
-		DIGIT=10, PARAMVALUE=11, WS=12;
+		DIGIT=10, PARAMVALUE=11, WS=12, BRACES=13, ERRORCHAR=14;
 	public const int
 		RULE_init = 0, RULE_functionParamList = 1, RULE_number = 2, RULE_expr = 3, 
 		RULE_functionParamRule = 4, RULE_digitSequence = 5, RULE_compileUnit = 6;
@@ -51,7 +51,7 @@ public partial class BrivoVikParser : Parser {
 	};
 	private static readonly string[] _SymbolicNames = {
 		null, null, null, null, null, null, null, null, null, "ID", "DIGIT", "PARAMVALUE", 
-		"WS"
+		"WS", "BRACES", "ERRORCHAR"
 	};
 	public static readonly IVocabulary DefaultVocabulary = new Vocabulary(_LiteralNames, _SymbolicNames);
 
@@ -116,6 +116,7 @@ public partial class BrivoVikParser : Parser {
 	public InitContext init() {
 		InitContext _localctx = new InitContext(Context, State);
 		EnterRule(_localctx, 0, RULE_init);
+		 ErrorHandler = new BailErrorStrategy(); 
 		try {
 			EnterOuterAlt(_localctx, 1);
 			{
@@ -748,7 +749,7 @@ public partial class BrivoVikParser : Parser {
 	}
 
 	private static int[] _serializedATN = {
-		4,1,12,68,2,0,7,0,2,1,7,1,2,2,7,2,2,3,7,3,2,4,7,4,2,5,7,5,2,6,7,6,1,0,
+		4,1,14,68,2,0,7,0,2,1,7,1,2,2,7,2,2,3,7,3,2,4,7,4,2,5,7,5,2,6,7,6,1,0,
 		1,0,1,1,1,1,1,1,5,1,20,8,1,10,1,12,1,23,9,1,3,1,25,8,1,1,2,1,2,1,2,3,2,
 		30,8,2,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,1,3,3,3,43,8,3,1,3,1,3,
 		1,3,1,3,1,3,1,3,5,3,51,8,3,10,3,12,3,54,9,3,1,4,1,4,1,4,3,4,59,8,4,1,5,

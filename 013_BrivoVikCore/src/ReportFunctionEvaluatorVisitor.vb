@@ -410,8 +410,8 @@ Public Class ReportFunctionEvaluatorVisitor
         Dim lexer As BrivoVikLexer = New BrivoVikLexer(New Antlr4.Runtime.AntlrInputStream(aFunctionString))
         Dim tokens As New CommonTokenStream(lexer)
         Dim parser As New BrivoVikParser(tokens)
-        ' ANTLR's default error strategy reports syntax errors and recovers instead of
-        ' throwing, so a malformed formula can still yield a partial tree.
+        ' The grammar's init rule stops at a syntax error with an exception, so a malformed
+        ' formula yields no tree.
         Dim tree As IParseTree = parser.init()
         ' Each string gets a new visitor but the same dictionary, so rewritten subformulas
         ' share evaluators with the outer formula.

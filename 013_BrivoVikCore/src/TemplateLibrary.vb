@@ -27,7 +27,7 @@ Public Class TemplateLibrary
         ' The four-string overload passes a second label before the formula. The three-string
         ' form, as on the line above, passes the label and formula only. Format "0.000" rounds to
         ' three decimals: 93.4567 shows as 93.457.
-        template1.AddNewYFunction("Best Lap", "Best", "(Min(LapTime(mainSession,mainCars))", New ChannelTemplateOptions With {.FormatString = "0.000"})
+        template1.AddNewYFunction("Best Lap", "Best", "Min(LapTime(mainSession,mainCars))", New ChannelTemplateOptions With {.FormatString = "0.000"})
         ListOfTemplates.Add(template1)
 
         Dim template2 = New ReportChannelTemplate("bestXLapTimeSummary", "{CarReportName(mainCars)}")

@@ -1,0 +1,42 @@
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions
+Imports Newtonsoft.Json
+Imports Xunit
+
+''' <summary>
+''' The auto report's template library as Main loads the user's library file (JSON), with the
+''' formulas of 013's own templates.
+''' </summary>
+Public Class TemplateLibraryTests
+
+    ''' <summary>
+    ''' A car profile manager that knows one session, by the report name it is shown with.
+    ''' </summary>
+    Private Class OneSession
+        Inherits ServerCarProfileManager
+        Public Sub New()
+            MyBase.New(1)
+        End Sub
+        Public Overrides Function GetSessionByID(aSessionID As String) As SessionProfileItem
+            Return If(aSessionID = "s1", New SessionProfileItem With {.ReportName = "Race 1"}, Nothing)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub TheLibrarysOwnSessionNameFormulaLoadsAndAMissingBracketStopsTheLoad()
+        Dim lLibrary As New TemplateLibrary
+        lLibrary.BuildListOfTemplates()
+        Dim lJson As String = JsonConvert.SerializeObject(lLibrary)
+        Dim lLoaded As TemplateLibrary = JsonConvert.DeserializeObject(Of TemplateLibrary)(lJson)
+
+        ' CarProfileString({SessionReportName(mainSession)}): the text inside the braces, filled in.
+        Dim lFormula As String = lLoaded.ListOfTemplates(0).ChannelFunctionStringX.FunctionString
+        Dim lEvaluator As BaseFunctionEvaluator = ReportFunctionEvaluatorVisitor.ParseTree(lFormula, New Dictionary(Of String, String()) From {{"mainSession", {"s1"}}},
+            Nothing, New List(Of CarProfileItem), New StatisticsSettingsContainer(), New OneSession(), BrivoVikCoreGlobals.eSoftwareMode.STANDALONE_SOFTWARE, Nothing)
+        Assert.Equal("Race 1", lEvaluator.GetElementByIndex(0).ScalarValue())
+
+        ' A formula without its closing bracket makes the load fail, which Main reports to the user.
+        Assert.ThrowsAny(Of Exception)(Function() JsonConvert.DeserializeObject(Of TemplateLibrary)(lJson.Replace("""Min(LapTime(mainSession,mainCars))""", """Min(LapTime(mainSession,mainCars)""")))
+    End Sub
+
+End Class
