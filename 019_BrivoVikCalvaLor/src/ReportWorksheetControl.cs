@@ -1631,7 +1631,15 @@ namespace BrivoVik.CalvaLor
 				UpdateToggleUi();
 			};
 			UpdateToggleUi();
-			// only the local service status and the log are shown on this worksheet's ribbon
+			// the Excel file (typed or chosen with "..."), its sheets and the toggle, then the local
+			// service status and the log
+			var btnBrowse = new ButtonItem("btnBrowseRpt", "...");
+			btnBrowse.Click += (s, e) => BrowseForFile();
+			_ribbonBar.Items.Add(_txtRibbonPath);
+			_ribbonBar.Items.Add(btnBrowse);
+			_ribbonBar.Items.Add(_txtRibbonSheet);
+			_ribbonBar.Items.Add(_txtRibbonPitSheet);
+			_ribbonBar.Items.Add(_btnToggle);
 			_lblService = new LabelItem("lblServiceRpt") { Text = "Webservice: -" };
 			_ribbonBar.Items.Add(_lblService);
 			var btnLog = new ButtonItem("btnLogRpt", "Log");
