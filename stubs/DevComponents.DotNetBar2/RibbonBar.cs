@@ -61,6 +61,25 @@ namespace DevComponents.DotNetBar
         {
             _panel.FlowDirection = LayoutOrientation == eOrientation.Vertical ? FlowDirection.TopDown : FlowDirection.LeftToRight;
             _panel.ShowItems(Items);
+            SizeToItems();
+        }
+
+        /// <summary>
+        /// A bar made in code without a size (a worksheet's or plug-in's bar) takes, in the ribbon,
+        /// the width its items need, as DotNetBar's ribbon lays it out; a bar given a size keeps it.
+        /// </summary>
+        private void SizeToItems()
+        {
+            if (Parent is RibbonPanel && (Width <= 1 || Height <= 1))
+            {
+                Size = new Size(_panel.GetPreferredSize(Size.Empty).Width + 8, 90);
+            }
+        }
+
+        protected override void OnParentChanged(EventArgs e)
+        {
+            base.OnParentChanged(e);
+            SizeToItems();
         }
 
         public BaseItem GetItem(string name)
