@@ -109,6 +109,7 @@ Partial Public Class Main
         If File.Exists(STRATEGY_TOOLS_SETTINGS_FILE_PATH) Then
             myStrategyParameters.Load(STRATEGY_TOOLS_SETTINGS_FILE_PATH)
         End If
+        WinFormsControls.WinFormsControlsUserOptions.LoadSettings()
 
         If Not myStrategyParameters.StrategyToolsParameterSets.Any(Function(x) x.Name = "ALL") Then
             myStrategyParameters.StrategyToolsParameterSets.Add(New StrategyToolsParameterSet())

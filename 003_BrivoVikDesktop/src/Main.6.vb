@@ -168,9 +168,10 @@ Partial Public Class Main
                 ' Walks backwards so each index stays valid if closing a workbook removes it from
                 ' myListOfWorkbooks. The workbook holding focus stays open with only its tabs
                 ' closed; every other workbook form is closed.
+                Dim lKeptWorkbook As Workbook = GetCurrentWorkbook()
                 For i As Integer = myListOfWorkbooks.Count - 1 To 0 Step -1
                     myListOfWorkbooks(i).CloseProject()
-                    If myListOfWorkbooks(i).ContainsFocus = False Then
+                    If myListOfWorkbooks(i) IsNot lKeptWorkbook Then
                         CType(myListOfWorkbooks(i), System.Windows.Forms.Form).Close()
                     Else
                         myListOfWorkbooks(i).CloseAllTabs()
@@ -226,9 +227,10 @@ Partial Public Class Main
                 myDataDistribution.EndCommunication()
                 myDataDistribution.DisconnectDatabase()
 
+                Dim lKeptWorkbook As Workbook = GetCurrentWorkbook()
                 For i As Integer = myListOfWorkbooks.Count - 1 To 0 Step -1
                     myListOfWorkbooks(i).CloseProject()
-                    If myListOfWorkbooks(i).ContainsFocus = False Then
+                    If myListOfWorkbooks(i) IsNot lKeptWorkbook Then
                         CType(myListOfWorkbooks(i), System.Windows.Forms.Form).Close()
                     Else
                         myListOfWorkbooks(i).CloseAllTabs()

@@ -1,19 +1,19 @@
 namespace BeldeVel.Core.NETStandard.Enums
 {
     /// <summary>
-    /// Line dash style of a chart series; the first five follow System.Drawing.Drawing2D.DashStyle's numbers.
+    /// Line dash style of a chart series; None is 0 and each other value is System.Drawing.Drawing2D.DashStyle's number plus one.
     /// </summary>
     public enum eDashStyle
     {
-        Solid = 0,
-        Dash = 1,
-        Dot = 2,
-        DashDot = 3,
-        DashDotDot = 4,
-        DashDash,
-        DashStyleSolid,
-        None,
-        Unknown2,
-        eDS_Solid,
+        None = 0,
+        Solid = 1,
+        Dash = 2,
+        Dot = 3,
+        DashDot = 4,
+        DashDotDot = 5,
+        DashDash = Dash,
+        DashStyleSolid = Solid,
+        Unknown2 = 2,
+        eDS_Solid = Solid,
     }
 }
