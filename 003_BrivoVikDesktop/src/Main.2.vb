@@ -106,6 +106,8 @@ Partial Public Class Main
 
         logger.InfoExt("{51189A63-FF3D-448E-882C-FB5F1B36DCAA}", "BrivoVik 64 bits: " & Environment.Is64BitProcess.ToString())
 
+        ApiHelpers.ReplayRepoPath = Path.Combine(APP_DATA_FOLDER, "Replays")
+
         If File.Exists(STRATEGY_TOOLS_SETTINGS_FILE_PATH) Then
             myStrategyParameters.Load(STRATEGY_TOOLS_SETTINGS_FILE_PATH)
         End If

@@ -20,6 +20,13 @@ Partial Public Class Main
     End Sub
 
     ''' <summary>
+    ''' Announces that the property of the given name changed.
+    ''' </summary>
+    Private Sub RaisePropertyChanged(aPropertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(aPropertyName))
+    End Sub
+
+    ''' <summary>
     ''' Announces that the setting behind the property of the same name changed.
     ''' </summary>
     Private Sub OnSettingChanged(aSetting As SettingNames)

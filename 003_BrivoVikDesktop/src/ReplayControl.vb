@@ -18,6 +18,11 @@ Public Class ReplayControl
     Public Event Pause()
     Public Event SeekToEnd()
     Public Event SeekToSessionTime()
+    Public Event ReplaySpeedChanged(aSpeed As Integer)
+
+    Private Sub sli_ReplaySpeed_ValueChanged(sender As Object, e As EventArgs) Handles sli_ReplaySpeed.ValueChanged
+        RaiseEvent ReplaySpeedChanged(sli_ReplaySpeed.Value)
+    End Sub
 
     Private Sub UpdateButton()
         Select Case myReplayMode

@@ -84,6 +84,7 @@ Partial Public Class Workbook
         Dim myReplayBar As RibbonBar = AddBar(myTimingTab, "Replay", True)
         AddCommand(myReplayBar, "Replay Database", Sub() myMain.ReplayDatabase())
         AddCommand(myReplayBar, "Replay Championship", Sub() myMain.StartReplayFromActiveChampionship())
+        AddCommand(myReplayBar, "Replay Repository", Sub() myMain.StartReplayFromRepositoryFromActiveChampionship())
         AddCommand(myReplayBar, "Stop Replay", Sub() myMain.StopReplay())
         AddCommand(myReplayBar, "Auto Replay Export", Sub() myMain.ShowAutoReplayExportControl(Me))
         Dim myImportBar As RibbonBar = AddBar(myTimingTab, "Import", True)
@@ -257,6 +258,10 @@ Partial Public Class Workbook
 
     Private Sub HandleSeekToSessionTime() Handles WorkbookToolbar1.SeekToSessionTime
         myMain.SeekToSessionTime()
+    End Sub
+
+    Private Sub HandleReplaySpeedChanged(aSpeed As Integer) Handles WorkbookToolbar1.ReplaySpeedChanged
+        myMain.ReplaySpeed = aSpeed
     End Sub
 
     Private Sub HandleNodeDoubleClick(sender As Object, e As DevComponents.AdvTree.TreeNodeMouseEventArgs) Handles AdvTree1.NodeDoubleClick

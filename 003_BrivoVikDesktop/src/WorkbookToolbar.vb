@@ -38,6 +38,7 @@ Public Class WorkbookToolbar
         AddHandler ReplayControl1.Pause, AddressOf HandleReplayControlPause
         AddHandler ReplayControl1.SeekToEnd, AddressOf HandleReplayControlSeekToEnd
         AddHandler ReplayControl1.SeekToSessionTime, AddressOf HandleReplayControlSeekToSessionTime
+        AddHandler ReplayControl1.ReplaySpeedChanged, AddressOf HandleReplayControlSpeedChanged
 
     End Sub
 
@@ -121,6 +122,11 @@ Public Class WorkbookToolbar
     Public Event PauseReplay()
     Public Event SeekToEndOfReplay()
     Public Event SeekToSessionTime()
+    Public Event ReplaySpeedChanged(aSpeed As Integer)
+
+    Private Sub HandleReplayControlSpeedChanged(aSpeed As Integer)
+        RaiseEvent ReplaySpeedChanged(aSpeed)
+    End Sub
 
     Private Sub HandleReplayControlPlay()
         RaiseEvent PlayReplay()

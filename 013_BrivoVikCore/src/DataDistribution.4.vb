@@ -305,11 +305,9 @@ Partial Public Class DataDistribution
             Next
         End If
 
-        If myRecoveryMode = False Then
-            ' Per-car messages built during the crossing are submitted after the directly returned
-            ' ones.
-            SubmitAllDBMessagesFromAllCars()
-        End If
+        ' Per-car messages built during the crossing are submitted after the directly returned
+        ' ones; in recovery mode the call clears them, as the basic crossing does.
+        SubmitAllDBMessagesFromAllCars()
     End Sub
 
     Public Sub HandlePitInMessage(message As PitInMessage)

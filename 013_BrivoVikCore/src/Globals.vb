@@ -75,8 +75,9 @@ Public Module Globals
       ErrorEncountered = 512
       Failed = 1024
       InternalError1 = 2048
-      Accept = 4096
-      Reject = 8192
+      ' The answers Yes and No to Main's "Clear Scoreboard?" question.
+      Accept = Yes
+      Reject = No
       Cancel = 16384
    End Enum
 

@@ -19,15 +19,16 @@ namespace BrivoVik.Core.Definitions
         {
             Local,
             Server,
-            Analysis,
-            DEVELOPER,
             FullSoftware,
-            Normal,
-            PC,
             PRIMARY,
             Remote,
             STANDALONE_SOFTWARE,
-            ViewMode
+            ViewMode,
+            // The desktop's local database under the names its callers use.
+            Analysis = Local,
+            DEVELOPER = Local,
+            Normal = Local,
+            PC = Local
         }
 
         public static bool ShowLapTimesAsSpeed;

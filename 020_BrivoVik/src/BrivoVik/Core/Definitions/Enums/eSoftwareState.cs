@@ -10,9 +10,10 @@ namespace BrivoVik.Core.Definitions.Enums
         Instanciated,
         NotConnected,
         Replay,
-        RunningReplay,
         SessionRecording,
         Simulation,
         New,
+        // A replay under the name the main window's toolbar knows.
+        RunningReplay = Replay,
     }
 }
