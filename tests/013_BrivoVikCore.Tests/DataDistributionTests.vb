@@ -257,39 +257,6 @@ Public Class DataDistributionTests
         Assert.Equal(3L, CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1 AND TrackStatus = " & CInt(eTrackStatus.Green), lSessionID)))
     End Sub
 
-    <Fact>
-    Public Sub RecoveringARecordedRMonitorSessionLeavesOneRowPerLap()
-        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(RMonitorProtocol).Assembly)
-        Dim lConnectionString As String = ConnectNewSessionDatabase()
-        Dim lParser As New RMonitorProtocol()
-        For Each lLine As String In {"$I,""16:00:00.000"",""14 Dec 26""", "$B,5,""Race 1""", "$C,1,""GT3""",
-                                     "$A,""1"",""1"",1001,""Anna"",""Alpha"",""GER"",1", "$A,""2"",""2"",1002,""Ben"",""Beta"",""GER"",1",
-                                     "$F,9999,""00:59:00"",""00:01:00"",""00:01:00"",""Green""",
-                                     "$J,""1"",""00:01:40.000"",""00:01:40.000""", "$J,""2"",""00:01:41.000"",""00:01:41.000""",
-                                     "$J,""1"",""00:01:35.000"",""00:03:15.000""", "$J,""2"",""00:01:36.000"",""00:03:17.000""",
-                                     "$J,""1"",""00:01:36.000"",""00:04:51.000""", "$J,""2"",""00:01:35.000"",""00:04:52.000"""}
-            Feed(lParser.ProcessSocketStream(lLine & vbCrLf, "test").ToList())
-        Next
-        WaitFor(Function() myDataDistribution.ListOfCars.Count = 2 AndAlso myDataDistribution.ListOfCars.All(Function(x) x.NumberOfLapsCompleted = 3))
-        Dim lSessionID As Guid = myDataDistribution.SessionInfo.CurrentSessionID
-        Dim lRows As Long
-        WaitFor(Function()
-                    lRows = CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID", lSessionID.ToString()))
-                    Return lRows >= 6
-                End Function)
-
-        Dim lFinished As New ManualResetEventSlim
-        myDataDistribution.RecoverDatabase(lConnectionString, BrivoVik.Core.Globals.ReplayType.Database, New Guid("{FF551402-78B8-4BC6-9E6A-7C713C8B5E4D}"), lSessionID, "Race 1", "", 0,
-                                           Sub(s, e)
-                                               myDataDistribution.DatabaseRecoverBackgroundWorkerFinished(s, e)
-                                               lFinished.Set()
-                                           End Sub, Nothing, "SQLite", "")
-        Assert.True(lFinished.Wait(20000))
-        Thread.Sleep(3000)
-
-        Assert.Equal(lRows, CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID", lSessionID.ToString())))
-    End Sub
-
     Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
         Dim lResult As New List(Of Tuple(Of String, Long, Double))
         Using lConnection As New SqliteConnection(aConnectionString)

@@ -1,0 +1,48 @@
+Imports System.ComponentModel
+Imports System.IO
+Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Enums
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+Imports BrivoVik.Desktop
+Imports Xunit
+
+''' <summary>
+''' Main's replay side, with the Main the other tests of the class share (Main once a process).
+''' </summary>
+Partial Public Class MainTests
+
+    Private Shared Function ReplayControlOf(aWorkbook As Workbook) As ReplayControl
+        Dim myToolbar As WorkbookToolbar = DirectCast(aWorkbook.Controls.Find("WorkbookToolbar1", True).Single(), WorkbookToolbar)
+        Return DirectCast(myToolbar.Controls.Find("ReplayControl1", True).Single(), ReplayControl)
+    End Function
+
+    <Fact>
+    Public Sub TheReplayControlShowsDuringAReplayAndItsSpeedReachesTheReplay()
+        Dim myControl As ReplayControl = ReplayControlOf(myMain.ListOfWorkbooks(0))
+        ' The state and status a running replay reports (DataDistribution.StartCommunicationForReplay).
+        myMain.ReceiveUIUpdateMessage(New SoftwareStatusUIUpdateMessage(Guid.Empty, Guid.Empty, eSoftwareState.RunningReplay, eSoftwareStatus.ConnectedAndRunning, "Running replay", ""))
+        Try
+            Assert.True(myControl.Enabled)
+            Assert.True(myControl.Parent.Width > 0 AndAlso myControl.Width > 0)
+
+            Dim myChanged As New List(Of String)
+            Dim myHandler As PropertyChangedEventHandler = Sub(s, e) myChanged.Add(e.PropertyName)
+            AddHandler myMain.PropertyChanged, myHandler
+            DirectCast(myControl.Controls.Find("sli_ReplaySpeed", True).Single(), TrackBar).Value = 4
+            RemoveHandler myMain.PropertyChanged, myHandler
+            Assert.Equal(4, myMain.ReplaySpeed)
+            Assert.Contains(NameOf(Main.ReplaySpeed), myChanged)
+        Finally
+            myMain.ReceiveUIUpdateMessage(New SoftwareStatusUIUpdateMessage(Guid.Empty, Guid.Empty, eSoftwareState.NotConnected, eSoftwareStatus.ReplayFinished, "", ""))
+        End Try
+        Assert.False(myControl.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TheOnlineReplayRepositoryStandsBesideTheReplayCommandsWithItsFolderSet()
+        Dim myCommands As List(Of String) = CommandTexts(myMain.ListOfWorkbooks(0))
+        Assert.Contains("Timing/Replay Repository", myCommands)
+        Assert.Equal(Path.Combine(Globals.APP_DATA_FOLDER, "Replays"), ApiHelpers.ReplayRepoPath)
+    End Sub
+
+End Class
