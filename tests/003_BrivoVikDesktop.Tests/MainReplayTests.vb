@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports BrivoVik.Desktop
@@ -43,6 +44,32 @@ Partial Public Class MainTests
         Dim myCommands As List(Of String) = CommandTexts(myMain.ListOfWorkbooks(0))
         Assert.Contains("Timing/Replay Repository", myCommands)
         Assert.Equal(Path.Combine(Globals.APP_DATA_FOLDER, "Replays"), ApiHelpers.ReplayRepoPath)
+    End Sub
+
+    <Fact>
+    Public Sub TheDesktopsDatabaseModesReadTheProjectsDatabase()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(myFolder)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Imola")
+        AddHandler Application.Idle, myAnswer
+        Try
+            Assert.True(myMain.CreateNewProject())
+            RemoveHandler Application.Idle, myAnswer
+
+            ' The modes the desktop's callers ask with (the auto report's car profile manager, session
+            ' reports, the multi-session scoreboard, analysis) reach the project's database.
+            For Each myMode In {BrivoVikCoreGlobals.eSoftwareMode.DEVELOPER, BrivoVikCoreGlobals.eSoftwareMode.Normal, BrivoVikCoreGlobals.eSoftwareMode.PC, BrivoVikCoreGlobals.eSoftwareMode.Analysis}
+                Using myContext = BaseDatabaseInterface.GetDBContext(myMode)
+                    Assert.Equal(0, myContext.Stints.Count())
+                End Using
+            Next
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+            UseFirstWorkbook(myMain)
+            myMain.CloseProject()
+            Directory.Delete(myFolder, True)
+        End Try
     End Sub
 
 End Class
