@@ -81,7 +81,7 @@ Public Class CsvImportTests
         Dim crossings = messages.OfType(Of BasicTimeCrossingMessage).ToList()
         Assert.Equal({"3", "9", "3"}, crossings.Select(Function(c) c.CarID))
         Assert.Equal({100.0, 102.0, 199.0}, crossings.Select(Function(c) c.SessionTime))
-        Assert.Equal({"Green", "Yellow", "Green"}, messages.OfType(Of HeartbeatMessage).Select(Function(h) h.TrackStatus.ToString()))
+        Assert.Equal({CInt(eTrackStatus.Green), CInt(eTrackStatus.Yellow), CInt(eTrackStatus.Green)}, messages.OfType(Of HeartbeatMessage).Select(Function(h) CInt(h.TrackStatus)))
         ' The pit row gives a pit in before its crossing and a pit out after it.
         Dim pitIn = messages.IndexOf(Assert.Single(messages.OfType(Of PitInMessage)))
         Dim pitOut = messages.IndexOf(Assert.Single(messages.OfType(Of PitOutMessage)))
