@@ -72,4 +72,50 @@ Partial Public Class MainTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AReplayFromTheProjectDatabaseStartsItsOwnSessionWhenTheScoreboardIsCleared()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(myFolder)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Spa")
+        ' "Clear Scoreboard?" answered Yes.
+        Dim myYes As EventHandler = Sub(sender, e)
+                                        For Each myForm As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f.Text = "Clear Scoreboard?").ToList()
+                                            myForm.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
+                                        Next
+                                    End Sub
+        AddHandler Application.Idle, myAnswer
+        Try
+            Assert.True(myMain.CreateNewProject())
+            RemoveHandler Application.Idle, myAnswer
+            CommunicationInterfaceFactory.RegisterMessageParsers(GetType(RMonitorProtocol).Assembly)
+            Dim myDataDistribution As DataDistribution = DirectCast(GetType(Main).GetProperty("DataDistribution", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(myMain), DataDistribution)
+
+            ' A session recorded from an RMonitor feed.
+            Dim myParser As New RMonitorProtocol()
+            myDataDistribution.TandSMessageReceiver.AddMessagesToQueue(myParser.ProcessSocketStream(String.Join(vbCrLf, "$B,5,""Race 1""", "$C,1,""GT3""", "$A,""1"",""1"",1001,""Anna"",""Alpha"",""GER"",1",
+                "$F,9999,""00:59:00"",""00:01:00"",""00:01:00"",""Green""", "$J,""1"",""00:01:40.000"",""00:01:40.000""", "$J,""1"",""00:01:35.000"",""00:03:15.000""") & vbCrLf, "").ToList())
+            Dim myDeadline As DateTime = DateTime.Now.AddSeconds(20)
+            Do Until myDataDistribution.ListOfCars.Any(Function(c) c.NumberOfLapsCompleted = 2) OrElse DateTime.Now > myDeadline
+                Application.DoEvents()
+                Threading.Thread.Sleep(50)
+            Loop
+            Dim myRecorded As Guid = myDataDistribution.CurrentSessionID
+
+            AddHandler Application.Idle, myYes
+            myMain.StartReplayFromDatabase("Race 1", myDataDistribution.CurrentDatabaseConnectionString, myRecorded, New Guid("{FF551402-78B8-4BC6-9E6A-7C713C8B5E4D}"), Nothing, "sqlite")
+            RemoveHandler Application.Idle, myYes
+
+            Assert.NotEqual(myRecorded, myDataDistribution.CurrentSessionID)
+            Assert.NotEqual(Guid.Empty, myDataDistribution.CurrentSessionID)
+            myMain.StopReplay()
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+            RemoveHandler Application.Idle, myYes
+            UseFirstWorkbook(myMain)
+            myMain.CloseProject()
+            Directory.Delete(myFolder, True)
+        End Try
+    End Sub
+
 End Class
