@@ -211,6 +211,52 @@ Public Class DataDistributionTests
         End Using
     End Sub
 
+    Private Function ConnectNewSessionDatabase() As String
+        Dim lFile As String = Path.Combine(myDirectory, "HHDatabase.ixberen2")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "HHDatabase_v24.ixberen2"), lFile)
+        Dim lConnectionString As String = SQLiteDatabaseInterface.GetDatabaseConnectionStringFromFilePath(lFile)
+        myDataDistribution.ConnectToExistingDatabase_SQLite("HHDatabase", lConnectionString, True)
+        Return lConnectionString
+    End Function
+
+    Private Shared Function Scalar(aConnectionString As String, aSql As String, aSessionID As String) As Object
+        Using lConnection As New SqliteConnection(aConnectionString)
+            lConnection.Open()
+            Using lCommand As New SqliteCommand(aSql, lConnection)
+                lCommand.Parameters.AddWithValue("@SessionID", aSessionID)
+                Return lCommand.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub TheTimingFlagCommandsChangeTheTrackStatusAndRecordAYellowSegment()
+        Dim lConnectionString As String = ConnectNewSessionDatabase()
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+        Dim lSessionID As String = myDataDistribution.SessionInfo.CurrentSessionID.ToString()
+
+        myDataDistribution.ForceFullCourseYellowFlag()
+        WaitFor(Function() myDataDistribution.SessionInfo.GetTrackStatus() = eTrackStatus.FullCourseYellow)
+        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM YellowFlagSegmentsTable WHERE SessionID = @SessionID AND TrackStatus = " & CInt(eTrackStatus.FullCourseYellow), lSessionID)) > 0)
+        myDataDistribution.ForceCheckeredFlag()
+        WaitFor(Function() myDataDistribution.SessionInfo.GetTrackStatus() = eTrackStatus.Chequered)
+        myDataDistribution.ForceGreenFlag()
+        WaitFor(Function() myDataDistribution.SessionInfo.GetTrackStatus() = eTrackStatus.Green)
+    End Sub
+
+    <Fact>
+    Public Sub AStoredLapCarriesTheSessionsTrackStatus()
+        Dim lConnectionString As String = ConnectNewSessionDatabase()
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+        Dim lSessionID As String = myDataDistribution.SessionInfo.CurrentSessionID.ToString()
+
+        ' The crossings carry no status of their own: the session was green.
+        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1", lSessionID)) = 3)
+        Assert.Equal(3L, CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1 AND TrackStatus = " & CInt(eTrackStatus.Green), lSessionID)))
+    End Sub
+
     Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
         Dim lResult As New List(Of Tuple(Of String, Long, Double))
         Using lConnection As New SqliteConnection(aConnectionString)
