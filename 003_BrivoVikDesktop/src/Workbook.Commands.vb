@@ -197,9 +197,11 @@ Partial Public Class Workbook
     End Sub
 
     Private Sub ImportEntryList()
-        Using myForm As New TimingAndScoringDataImportForm()
-            If myForm.ShowDialog(Me) = DialogResult.OK AndAlso myForm.GetFiles().Count > 0 AndAlso myForm.GetFiles()(0).Count > 0 Then
-                myMain.ImportEntryList(myForm.GetFiles()(0)(0), myForm.GetProtocolID())
+        ' One file type for each entry-list importer; the type picked gives the importer.
+        Dim myImporters = Global.BrivoVik.Core.DataImportFactory.EntryListImporterDefinitions.Values.OrderBy(Function(x) x.Name).ToList()
+        Using myDialog As New OpenFileDialog With {.Filter = String.Join("|", myImporters.Select(Function(x) x.Name & "|*.*"))}
+            If myDialog.ShowDialog(Me) = DialogResult.OK Then
+                myMain.ImportEntryList(myDialog.FileName, myImporters(myDialog.FilterIndex - 1).ID)
             End If
         End Using
     End Sub

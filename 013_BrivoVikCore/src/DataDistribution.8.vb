@@ -584,15 +584,11 @@ Partial Public Class DataDistribution
         Dim aFilePaths As String() = CType(e.Argument(0), String())
         Dim aProtocolID As Guid = CType(e.Argument(1), Guid)
 
-        Dim aDataImporter As DataImport.Interfaces.IDataImporter = DataImportFactory.GetDataImporter(aProtocolID)
-        Dim aResult As DataImportResult = aDataImporter.StartDataImport(aFilePaths, False, SessionInfo.CurrentSessionType, False)
+        Dim anEntryListImporter As BaseEntryListImporter = DataImportFactory.GetEntryListImporter(aProtocolID)
+        Dim aTimingMessages As List(Of BaseTimingMessage) = anEntryListImporter.Importfile(aFilePaths(0))
 
-        If aResult IsNot Nothing AndAlso aResult.TimingMessages IsNot Nothing Then
-            MassReadListOfMessages(aResult.TimingMessages, CType(sender, System.ComponentModel.BackgroundWorker))
-            Me.myDatabaseInterface.ProcessAllDataBaseTimingMessages(sender, e)
-        End If
-
-        e.Result = aResult
+        MassReadListOfMessages(aTimingMessages, CType(sender, System.ComponentModel.BackgroundWorker))
+        Me.myDatabaseInterface.ProcessAllDataBaseTimingMessages(sender, e)
 
     End Sub
 

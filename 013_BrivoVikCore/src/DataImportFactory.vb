@@ -6,6 +6,22 @@ Public Class DataImportFactory
     Public Shared Property DataImporterDefinitions As New Dictionary(Of Guid, DataImporterDefinition)
 
     ''' <summary>
+    ''' The entry-list importers (BaseEntryListImporter with DataImporterAttribute), filled with the
+    ''' data importers; Import Entry List offers these.
+    ''' </summary>
+    Public Shared Property EntryListImporterDefinitions As New Dictionary(Of Guid, DataImporterDefinition)
+
+    Public Shared Function GetEntryListImporter(anImporterID As Guid) As BaseEntryListImporter
+        Dim myDefinition As DataImporterDefinition = Nothing
+
+        If EntryListImporterDefinitions.TryGetValue(anImporterID, myDefinition) Then
+            Return CType(Activator.CreateInstance(myDefinition.InterfaceType), BaseEntryListImporter)
+        End If
+
+        Return Nothing
+    End Function
+
+    ''' <summary>
     ''' Returns Nothing for an unknown ID. Otherwise it creates a new instance on each call, which
     ''' needs a public parameterless constructor on InterfaceType.
     ''' </summary>
@@ -27,6 +43,14 @@ Public Class DataImportFactory
     ''' </summary>
     Public Shared Sub LoadDataImporterDefinitions(aTypes As IEnumerable(Of Type))
         For Each myType As Type In aTypes
+            If Not myType.IsAbstract AndAlso GetType(BaseEntryListImporter).IsAssignableFrom(myType) Then
+                Dim myEntryListAttribute = CType(Attribute.GetCustomAttribute(myType, GetType(DataImporterAttribute), False), DataImporterAttribute)
+                If myEntryListAttribute IsNot Nothing Then
+                    EntryListImporterDefinitions(myEntryListAttribute.ID) = New DataImporterDefinition With {.ID = myEntryListAttribute.ID, .Name = myEntryListAttribute.Name, .InterfaceType = myType}
+                End If
+                Continue For
+            End If
+
             If myType.IsAbstract OrElse Not GetType(IDataImporter).IsAssignableFrom(myType) Then
                 Continue For
             End If

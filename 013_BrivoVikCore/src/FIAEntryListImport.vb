@@ -7,6 +7,7 @@ Imports GalveZa.Core.Definitions.Communication.Messages
 ''' Turns each PDF page's text into class, competitor and driver messages. A line containing "N°"
 ''' starts a new class, and every other line is tried as an entry row.
 ''' </summary>
+<BrivoVik.Core.Definitions.DataImport.Implementation.DataImporter("{9C4A2F61-3B7E-4D08-8E15-6A0B2C9D7F43}", "FIA Entry List (PDF)", "1.0.0")>
 Public Class FIAEntryListImport
    Inherits BaseEntryListImporter
 

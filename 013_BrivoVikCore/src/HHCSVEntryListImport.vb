@@ -6,6 +6,7 @@ Imports System.Text.RegularExpressions
 ''' Row 0 is the header. Driver columns are found from "Driver n Name" and "Driver n Report Name"
 ''' headers, where n starts at 1.
 ''' </summary>
+<BrivoVik.Core.Definitions.DataImport.Implementation.DataImporter("{5B0E8C3A-6F1D-4C52-9A77-2E4D1B8F6C10}", "Entry List (CSV)", "1.0.0")>
 Public Class HHCSVEntryListImport
    Inherits BaseEntryListImporter
 

@@ -69,12 +69,14 @@ Public Class WigeSectorXMLImport
                DateTime.TryParse(tSessionStartTimeElement.Value, tSessionStartTime)
            Else
                Dim tResult As DataImportResult = New DataImportResult With {
-             .IsSuccessful = False
+             .IsSuccessful = False,
+             .ImportInformation = New List(Of DataImportInformationElement)
            }
                tResult.ImportInformation.Add(New DataImportInformationElement() With {
                    .Level = eDataImportInformationLevel.IMPORTANT_INFORMATION,
                    .UserInformation = "No session start time was provided in the file."
                })
+               Return tResult
            End If
 
            Dim CarElements As IEnumerable(Of XElement) = _

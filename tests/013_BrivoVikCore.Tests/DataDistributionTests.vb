@@ -211,6 +211,51 @@ Public Class DataDistributionTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The session database a project holds, copied from the shipped template and connected.
+    ''' </summary>
+    Private Sub ConnectSessionDatabase()
+        Dim lFile As String = Path.Combine(myDirectory, "HHDatabase.ixberen2")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "HHDatabase_v24.ixberen2"), lFile)
+        myDataDistribution.ConnectToExistingDatabase_SQLite("HHDatabase", SQLiteDatabaseInterface.GetDatabaseConnectionStringFromFilePath(lFile), True)
+    End Sub
+
+    <Fact>
+    Public Sub AnExportedEntryListImportedBackGivesItsCarsClassesAndDrivers()
+        ConnectSessionDatabase()
+        ' As Main.ExportEntryList writes it: the car with the most drivers sets the driver columns.
+        Dim lFile As String = Path.Combine(myDirectory, "EntryList.csv")
+        File.WriteAllLines(lFile, {
+            "Car #,Car Report Name,Class,Tyre Manufacturer,Team Name,Car Make,Car Colour,Driver 1 Name, Driver 1 Report Name,Driver 2 Name, Driver 2 Report Name",
+            "7,Car 7,LMP2,Michelin,Team Red,Oreca,#FF0000,Anna Berg,A. BERG,Carl Dahl,C. DAHL",
+            "12,Car 12,GT3,Pirelli,Team Blue,Porsche,#0000FF,Eva Fors,E. FORS,,"})
+        ' As the start fills the registry and Import Entry List offers its importers.
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim lImporter = DataImportFactory.EntryListImporterDefinitions.Values.Single(Function(x) x.InterfaceType Is GetType(HHCSVEntryListImport))
+
+        myDataDistribution.ImportEntryList({lFile}, lImporter.ID)
+        WaitFor(Function() Car("7") IsNot Nothing AndAlso Car("12") IsNot Nothing AndAlso Car("7").ListOfDrivers.Count = 2 AndAlso Car("12").ListOfDrivers.Count = 1)
+
+        Assert.Equal(2, myDataDistribution.ListOfCars.Count)
+        Assert.Equal({"LMP2", "GT3"}, {Car("7").CurrentCategoryID, Car("12").CurrentCategoryID})
+    End Sub
+
+    <Fact>
+    Public Sub AWigeFileWithoutAStartTimeEndsWithTheImportersMessage()
+        ConnectSessionDatabase()
+        Dim lFile As String = Path.Combine(myDirectory, "Sectors.xml")
+        File.WriteAllText(lFile, "<SectorAnalysis><Event><Name>Test</Name><Heat><Name>Race</Name></Heat></Event></SectorAnalysis>")
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
+        AddHandler myDataDistribution.BackgroundProcessFinished, Sub(sender, e) lFinished = e
+
+        myDataDistribution.ImportData_MultipleFiles(New List(Of List(Of String)) From {New List(Of String) From {lFile}}, New Guid("96E97004-C8B4-42FC-B841-FF105C90B087"), eSessionType.Race, False)
+        WaitFor(Function() lFinished IsNot Nothing)
+
+        Assert.False(lFinished.IsSuccessful)
+        Assert.Contains("No session start time was provided in the file.", lFinished.MessageToShowToUser)
+    End Sub
+
     Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
         Dim lResult As New List(Of Tuple(Of String, Long, Double))
         Using lConnection As New SqliteConnection(aConnectionString)
