@@ -9,14 +9,34 @@ namespace BrivoVik.StrategySimulation.Tests;
 
 public class PlannerOverviewTests
 {
-    private static StrategyPlannerOptions MakeOptions()
+    private static StrategyToolsParameters MakeParameters()
     {
         var parameters = new StrategyToolsParameters();
         var car7 = new StrategyToolsParameterSet { Name = "7", RaceDurationHours = 4 };
         car7.TyreSpecsBindable.Add(new TyreSpecParameters { Name = "Soft" });
         car7.EngineMapsBindable.Add(new EngineMapParameters { Name = "Race" });
         parameters.StrategyToolsParameterSets.Add(car7);
-        return new StrategyPlannerOptions(parameters);
+        return parameters;
+    }
+
+    private static StrategyPlannerOptions MakeOptions() => new(MakeParameters());
+
+    private static void Click(DevComponents.DotNetBar.RibbonBar bar, string text) =>
+        ((DevComponents.DotNetBar.ButtonItem)bar.Items.Cast<DevComponents.DotNetBar.BaseItem>().Single(i => i.Text == text)).PerformClick();
+
+    [Fact]
+    public void AScenarioOfTheWorksheetGeneratesAStrategyFromItsBar()
+    {
+        var worksheet = new StrategyPlannerWorksheetControl(MakeParameters());
+        Click(worksheet.GetRibbonBar()[0], "Add Scenario");
+        var scenario = worksheet.Controls.OfType<DevComponents.DotNetBar.TabControl>().Single().Controls.OfType<StrategyPlannerControl>().Single();
+
+        Click(scenario.RibbonBar, "Generate Strategy");
+
+        var strategy = scenario.Overview.SelectedStrategy;
+        Assert.Equal("7", strategy.CarID);
+        Assert.True(strategy.Stints.Count >= 2);
+        Assert.True(strategy.Stints.Last().EndTime >= 4 * 3600);
     }
 
     [Fact]
