@@ -458,6 +458,7 @@ Partial Public Class Main
         myProgressDialog = New ProgressDialog(False, "Importing Data")
 
         myDataDistribution.ImportData_MultipleFiles(aFilePaths, aProtocolID, aSessionType, aMergeSessions)
+        myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.Import)
 
         myProgressDialog.StartPosition = FormStartPosition.CenterParent
         myProgressDialog.ShowDialog()

@@ -56,6 +56,7 @@ Partial Public Class Main
             RemoveHandler myActiveTrackProjectItem.CustomGhostsChanged, AddressOf HandleCustomGhostChanged
             RemoveHandler myActiveTrackProjectItem.TechnicalPitStopsChanged, AddressOf HandleTechnicalPitStopChanged
             RemoveHandler myActiveTrackProjectItem.TrackOptionsUIMessageBroadcastRequired, AddressOf HandleTrackOptionsUIMessageBroadcastRequired
+            RemoveHandler myActiveTrackProjectItem.GhostSectorAdded, AddressOf HandleGhostSectorAdded
         End If
     End Sub
 
@@ -66,6 +67,7 @@ Partial Public Class Main
             AddHandler myActiveTrackProjectItem.CustomGhostsChanged, AddressOf HandleCustomGhostChanged
             AddHandler myActiveTrackProjectItem.TechnicalPitStopsChanged, AddressOf HandleTechnicalPitStopChanged
             AddHandler myActiveTrackProjectItem.TrackOptionsUIMessageBroadcastRequired, AddressOf HandleTrackOptionsUIMessageBroadcastRequired
+            AddHandler myActiveTrackProjectItem.GhostSectorAdded, AddressOf HandleGhostSectorAdded
         End If
     End Sub
 
@@ -95,8 +97,14 @@ Partial Public Class Main
             HandleTrackOptionsUIMessageBroadcastRequired(Me, myActiveTrackProjectItem.GetTrackOptionsUIUpdateMessage(System.Guid.Empty, System.Guid.Empty))
             HandleTechnicalPitStopChanged(Me, myActiveTrackProjectItem.GetTechnicalPitStopChangedEventArgs())
             HandleCustomGhostChanged(Me, myActiveTrackProjectItem.GetCustomGhostChangedEventArgs())
+            myGhostSectorPlugIn.ResetGhostSectorList(myActiveTrackProjectItem.ListOfGhostSectors.ToList())
+            myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.Track)
 
         End If
+    End Sub
+
+    Private Sub HandleGhostSectorAdded(aGhostSectorDescription As GhostSectorDescription)
+        myGhostSectorPlugIn.AddNewGhostSector(aGhostSectorDescription.GhostSectorName, aGhostSectorDescription.StartTimeLine, aGhostSectorDescription.EndTimeLine, aGhostSectorDescription.ReconstructionSector)
     End Sub
 
     Public Sub ImportTrack()
@@ -467,6 +475,7 @@ Partial Public Class Main
                 ' Pushes the new championship's parameters once, since the handler only fires on
                 ' later changes.
                 HandleChampionshipParametersUIUpdateMessageBroadcastRequired(Me, newChampionship.GetChampionshipParametersUIUpdateMessage())
+                myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.Championship)
             End If
         End If
     End Sub

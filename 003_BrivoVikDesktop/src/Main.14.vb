@@ -153,6 +153,9 @@ Partial Public Class Main
                 Dim aMessage As TrackOptionsUIUpdateMessage = CType(anUpdateMessage, TrackOptionsUIUpdateMessage)
                 myActiveTrackProjectItem.HandleTrackParametersChanged(aMessage)
             End If
+        ElseIf TypeOf anUpdateMessage Is TrackUIUpdateMessage Then
+            ' The ghost sectors map sector names to timing lines through the feed's track.
+            myGhostSectorPlugIn.TrackDefinition = CType(anUpdateMessage, TrackUIUpdateMessage).TrackDefinition
         ElseIf TypeOf anUpdateMessage Is LapUIUpdateMessage Then
             Dim aMessage As LapUIUpdateMessage = CType(anUpdateMessage, LapUIUpdateMessage)
             ' Only the leader's lap count is kept.

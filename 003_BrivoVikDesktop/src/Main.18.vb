@@ -349,6 +349,7 @@ Partial Public Class Main
     Dim myCarOptionsForm As New CarQuickOptions(ListOfCarProjectItems, ListOfCategories.ToList(), ListOfTyreManufacturers, Me, myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, myDataDistribution.CurrentSessionID, myDataDistribution.StatsSettingsContainer)
 
     myCarOptionsForm.ShowDialog(aWorkbook)
+    myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.ConfigureCars)
 
     ' The project is saved after the dialog closes, whatever result it returned.
     If myProject IsNot Nothing Then

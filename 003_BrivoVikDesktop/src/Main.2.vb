@@ -137,6 +137,10 @@ Partial Public Class Main
             myDataDistribution.RegisterIUIUpdateControl(myTowAnalysisUIUpdateControl)
         End If
 
+        ' Times the active track's ghost sectors from the crossings (ActivateTrack hands it them).
+        myGhostSectorPlugIn = New GhostSectorPlugIn(myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, myDataDistribution.DatabaseSharedMem)
+        myDataDistribution.RegisterIUIUpdateControl(myGhostSectorPlugIn)
+
         With myDataDistribution.StatsSettingsContainer
             .MovingAverageLapsAfter = UserOptions.GetInstance.MovingAverageDefaultLapsAfter
             .MovingAverageLapsBefore = UserOptions.GetInstance.MovingAverageDefaultLapsBefore

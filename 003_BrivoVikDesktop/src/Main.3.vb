@@ -330,6 +330,7 @@ Partial Public Class Main
             If aWorkbook IsNot Nothing Then
                 aWorkbook.AddNewWorksheet(lNewObject)
             End If
+            myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.CreateDisplays)
         End If
     End Sub
 

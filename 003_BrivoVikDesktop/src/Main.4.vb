@@ -102,7 +102,8 @@ Partial Public Class Main
                 If UserOptions.GetInstance().UseNewProjectWizard Then
                     ' The wizard is attached to the first workbook, which requires at least
                     ' one workbook.
-                    myListOfWorkbooks(0).AddNewProjectWizard(New NewProjectWelcomeScreen)
+                    myNewProjectWizard = New NewProjectWelcomeScreen
+                    myListOfWorkbooks(0).AddNewProjectWizard(myNewProjectWizard)
                 End If
 
                 Return True

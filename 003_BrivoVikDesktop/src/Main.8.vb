@@ -592,6 +592,7 @@ Partial Public Class Main
             ConnectButtonEnabled = False
 
             myDataDistribution.StartCommunication(socketConnectionInfo, aProtocolID, aResetScoreboardResult, anOptions, AddressOf SetConnectButtonEnabled)
+            myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.Import)
 
             ' The options are recorded only once communication has been started.
             myLastConnectionOption = anOptions

@@ -501,6 +501,11 @@ Partial Public Class Main
     Private myListOfMessagesForBroadcast As New List(Of IUIUpdateMessage)
 
     Private myActiveTrackProjectItem As TrackProjectItem
+    Private myGhostSectorPlugIn As GhostSectorPlugIn
+    ''' <summary>
+    ''' The new project's wizard: each step advances when the user does it.
+    ''' </summary>
+    Private myNewProjectWizard As NewProjectWelcomeScreen
 
     Private myFullTrackData As FullTrackMapRawDataContainer
     Private myFullTrackDefinition As TrackMapDefinition

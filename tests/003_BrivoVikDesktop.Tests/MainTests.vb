@@ -163,6 +163,100 @@ Public Class MainTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' File/New Project in a new folder, answered as a user does; the user options ask for the wizard.
+    ''' </summary>
+    Private Function CreateProjectWithWizard(aFolder As String) As Boolean
+        Directory.CreateDirectory(aFolder)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
+        UserOptions.GetInstance().UseNewProjectWizard = True
+        Dim myAnswer As EventHandler = AnswerNewProjectForm(aFolder, "Spa")
+        AddHandler Application.Idle, myAnswer
+        Try
+            Return myMain.CreateNewProject()
+        Finally
+            RemoveHandler Application.Idle, myAnswer
+        End Try
+    End Function
+
+    Private Sub CloseProject(aFolder As String)
+        UseFirstWorkbook(myMain)
+        myMain.CloseProject()
+        Directory.Delete(aFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub TheNewProjectWizardAdvancesWhenAChampionshipIsActivated()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Try
+            Assert.True(CreateProjectWithWizard(myFolder))
+            Dim myWizard As NewProjectWelcomeScreen = ControlsOf(myMain.ListOfWorkbooks(0)).OfType(Of NewProjectWelcomeScreen).Single()
+            Dim myStates As New List(Of NewProjectWelcomeScreen.eWizardState)
+            AddHandler myWizard.StateChanged, Sub(anOldState, aNewState) myStates.Add(aNewState)
+
+            ' The user adds a championship (Project Items/Championship), which activates it.
+            Dim myAnswer As EventHandler = Sub(sender, e)
+                                               For Each myForm In Application.OpenForms.OfType(Of AddNewItemToTreeForm)().Where(Function(f) f.Visible).ToList()
+                                                   DirectCast(myForm.Controls.Find("btn_Ok", True).Single(), Button).PerformClick()
+                                               Next
+                                           End Sub
+            AddHandler Application.Idle, myAnswer
+            myMain.AddNewChampionshipProjectItem()
+            RemoveHandler Application.Idle, myAnswer
+
+            Assert.Equal(NewProjectWelcomeScreen.eWizardState.Track, Assert.Single(myStates))
+        Finally
+            CloseProject(myFolder)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AGhostSectorOfTheActiveTrackIsTimedFromTwoCrossings()
+        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
+        Try
+            Assert.True(CreateProjectWithWizard(myFolder))
+            ' The user adds a ghost sector from trap A to trap B in the active track's editor.
+            myMain.GetActiveTrack().ListOfGhostSectors.Add(New Core.GhostSectorDescription("A to B", "A", "B", ""))
+
+            ' A feed names the track's traps and, later on, car 1 crosses A at 10 s and B at 25 s.
+            Dim myData = DirectCast(GetType(Main).GetProperty("DataDistribution", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(myMain), Core.DataDistribution)
+            Dim myPlugIn = DirectCast(GetType(Main).GetField("myGhostSectorPlugIn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(myMain), GhostSectorPlugIn)
+            myData.TandSMessageReceiver.AddMessagesToQueue(New List(Of GalveZa.Core.Definitions.Communication.Messages.BaseTimingMessage) From {
+                New GalveZa.Core.Definitions.Communication.Messages.AdvTrackInformationMessage(New List(Of Core.Definitions.DataContainers.SectorInfo), New List(Of Core.Definitions.DataContainers.SectorInfo), New List(Of Core.Definitions.DataContainers.SectorInfo),
+                    New List(Of Core.Definitions.DataContainers.SpeedTrapInfo) From {New Core.Definitions.DataContainers.SpeedTrapInfo("A", 0), New Core.Definitions.DataContainers.SpeedTrapInfo("B", 1)}, New List(Of Core.Definitions.DataContainers.SectorInfo), "Spa", 7000.0, 0, ""),
+                New GalveZa.Core.Definitions.Communication.Messages.CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche")})
+            TickUntil(myData, Function() myPlugIn.TrackDefinition IsNot Nothing)
+            myData.TandSMessageReceiver.AddMessagesToQueue(New List(Of GalveZa.Core.Definitions.Communication.Messages.BaseTimingMessage) From {
+                New GalveZa.Core.Definitions.Communication.Messages.SpeedTrapCrossingMessage("1", "A", 200.0, 1, 0, -1, 10.0, True),
+                New GalveZa.Core.Definitions.Communication.Messages.SpeedTrapCrossingMessage("1", "B", 210.0, 1, 0, -1, 25.0, True)})
+            TickUntil(myData, Function() myPlugIn.GetAllLastLaps(Guid.Empty).Any())
+
+            Assert.Equal(15.0, myPlugIn.GetAllLastLaps(Guid.Empty).First().SectorTime, 3)
+        Finally
+            CloseProject(myFolder)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs the UI update tick, as the program's timer does, until the condition holds.
+    ''' </summary>
+    Private Shared Sub TickUntil(aData As Core.DataDistribution, aCondition As Func(Of Boolean))
+        Dim myDeadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until aCondition() OrElse DateTime.Now > myDeadline
+            aData.UpdateUIControls()
+            Application.DoEvents()
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
+    Private Shared Function ControlsOf(aControl As Control) As IEnumerable(Of Control)
+        Return aControl.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(ControlsOf(c)))
+    End Function
+
+    Private Shared Function AllNodes(aNodes As DevComponents.AdvTree.NodeCollection) As IEnumerable(Of DevComponents.AdvTree.Node)
+        Return aNodes.Cast(Of DevComponents.AdvTree.Node).SelectMany(Function(n) {n}.Concat(AllNodes(n.Nodes)))
+    End Function
+
     Private Shared Function TreeOf(aWorkbook As Workbook) As DevComponents.AdvTree.AdvTree
         Return DirectCast(aWorkbook.Controls.Find("AdvTree1", False).Single(), DevComponents.AdvTree.AdvTree)
     End Function
