@@ -334,6 +334,7 @@ Partial Public Class Main
             If aWorkbook IsNot Nothing Then
                 aWorkbook.AddNewWorksheet(lNewObject)
             End If
+            myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.CreateDisplays)
         End If
     End Sub
 
