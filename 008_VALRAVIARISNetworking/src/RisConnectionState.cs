@@ -12,19 +12,22 @@ namespace VALRAVIA.RIS.Networking
         StoppedStreaming,
         Reconnecting,
         Disconnecting,
-        Uninitialized,
-        Configuring,
-        WaitingForServerConfiguration,
-        Synchronizing,
-        Connected,
-        Paused,
-        Retrying,
-        ServerStopping,
-        Faulted,
         Disconnected,
         DisconnectedEndPoint,
         ConnectionFailed,
         AuthenticationFailed,
-        ConnectionLost
+        ConnectionLost,
+        // The RIS SDK's names that BaseRisSdkWrapper reads, each joined to the state it stands for;
+        // the connection never waits for a server configuration nor synchronizes (it streams
+        // straight after the login), so those two stand alone.
+        WaitingForServerConfiguration,
+        Synchronizing,
+        Uninitialized = Idle,
+        Configuring = Authenticating,
+        Connected = Streaming,
+        Paused = StoppedStreaming,
+        Retrying = Reconnecting,
+        ServerStopping = DisconnectedEndPoint,
+        Faulted = ConnectionFailed
     }
 }

@@ -17,7 +17,10 @@ namespace VALRAVIA.RIS.Sdk
 
         public event EventHandler<RisConnectionStateChangedEventArgs> ConnectionStateChanged;
 
-        public RisConnectionState ConnectionState => _connection.ConnectionState;
+        // The SDK reports every failure as Faulted; the connection tells its three apart.
+        public RisConnectionState ConnectionState =>
+            _connection.ConnectionState == RisConnectionState.AuthenticationFailed || _connection.ConnectionState == RisConnectionState.ConnectionLost
+                ? RisConnectionState.Faulted : _connection.ConnectionState;
 
         public Management Management { get; }
 

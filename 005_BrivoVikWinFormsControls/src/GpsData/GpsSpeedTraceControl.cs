@@ -74,7 +74,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 	    private double _enforcedMaxYAxis = 350;
 		private bool _filterSpeed = true;
         private int _speedFilterWindowSize = 4;
-        private double _gpsSampleRateHz = 5.0;
+        private double _gpsSampleRateHz = 10.0;
         private double _maxAccThresholdG = 8;
         /// <summary>
         /// For example, 5 Hz gives 0.2 s. It is read at every recalculation.
@@ -746,7 +746,8 @@ namespace BrivoVik.WinFormsControls.GpsData
 			bgw.RunWorkerCompleted += Bg_RunWorkerCompleted;
 			bgw.DoWork += Bg_DoWork;
 			var continuousProgressForm = new ContinuousProgressForm("Loading sessions and laps");
-			bgw.RunWorkerAsync(new AddLapsFormBgWorkerObject(continuousProgressForm, null));
+			// The worker starts once the form is shown, so its completion never closes it before.
+			continuousProgressForm.Shown += (s, a) => bgw.RunWorkerAsync(new AddLapsFormBgWorkerObject(continuousProgressForm, null));
 			continuousProgressForm.ShowDialog();
 		}
         

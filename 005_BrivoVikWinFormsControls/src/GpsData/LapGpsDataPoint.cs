@@ -4,8 +4,9 @@ namespace BrivoVik.WinFormsControls.GpsData;
 
 /// <summary>
 /// One GPS point of a lap in the GPS speed trace: where and when it was received, its speed
-/// (km/h) and the distance into the lap worked out from the points before it, with the flags
-/// the speed filters and the acceleration calculation set. OtherData holds the extra channels
+/// (m/s, as fed and as the acceleration filter reads it; km/h for the graph) and the distance
+/// into the lap worked out from the points before it, with the flags the speed filters and the
+/// acceleration calculation set. OtherData holds the extra channels
 /// (throttle, brake, ...) that the database keeps as a JSON object in OtherDataString.
 /// </summary>
 public class LapGpsDataPoint
@@ -15,7 +16,7 @@ public class LapGpsDataPoint
     public double Longitude { get; set; }
     public string GPSType { get; set; }
     public double Speed { get; set; }
-    public double SpeedForGraph => Speed;
+    public double SpeedForGraph => Speed * 3.6;
     public bool SpeedValid { get; set; }
     public double Distance { get; set; }
     public bool DistanceValid { get; set; }

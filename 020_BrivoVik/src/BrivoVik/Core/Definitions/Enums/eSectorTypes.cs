@@ -39,7 +39,6 @@ namespace BrivoVik.Core.Definitions.Enums
         DistanceToNextCar,
         DU_Unknown,
         eSectorTimedCount,
-        Estimate,
         eTimedSectors,
         FinishLine,
         FlyingSector,
@@ -54,7 +53,6 @@ namespace BrivoVik.Core.Definitions.Enums
         LastSplitTimes,
         LeaderDifference,
         LiveTimeSector,
-        Loop,
         MainSectors,
         NonOnTrackFastest,
         NonOnTrackLast,
@@ -72,7 +70,6 @@ namespace BrivoVik.Core.Definitions.Enums
         NormalSector,
         NoSectors,
         NTSTiming,
-        OnTrack,
         OnTrackPitFastest,
         OnTrackPitIn,
         OnTrackPitLast,
@@ -116,5 +113,10 @@ namespace BrivoVik.Core.Definitions.Enums
         XBest,
         XInX,
         XPercentBest,
+        // The on-track sector as the core sends it (live and from the database) and as the track
+        // maps read it: one mode under four names.
+        OnTrack = OnTrackSector,
+        Estimate = OnTrackSector,
+        Loop = OnTrackSector,
     }
 }

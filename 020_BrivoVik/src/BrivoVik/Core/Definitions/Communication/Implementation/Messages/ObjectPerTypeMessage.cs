@@ -13,14 +13,17 @@ namespace BrivoVik.Core.Definitions.Communication.Implementation.Messages
         TrackPosition = 1 << 0,
         LiveTelemetry = 1 << 1,
         All = TrackPosition | LiveTelemetry,
-        Corrected = 1 << 2,
-        ValidPointFromGPS = 1 << 3,
-        GPS = 1 << 4,
-        GpsAntennaValid = 1 << 5,
-        Valid = 1 << 6,
-        Location = 1 << 7,
-        Telemetry = 1 << 8,
-        NotLocatedSatellite = 1 << 9,
+        // Names the readers and senders use for the same three meanings: a position to place the
+        // car (maps, off-track, crossing order), a telemetry sample (speed trace, exporter's bit 2),
+        // or both.
+        GPS = TrackPosition,
+        ValidPointFromGPS = TrackPosition,
+        GpsAntennaValid = TrackPosition,
+        Location = TrackPosition,
+        Corrected = LiveTelemetry,
+        Telemetry = LiveTelemetry,
+        NotLocatedSatellite = LiveTelemetry,
+        Valid = All,
     }
     public enum ePitCommitAction
     {
