@@ -5,7 +5,10 @@ Imports BrivoVik.Core.Definitions.Communication.Messages
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
+Imports BrivoVik.Core.Definitions
 Imports BrivoVik.Desktop
+Imports BrivoVik.WinFormsControls.GpsData
+Imports BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
@@ -93,11 +96,11 @@ Public Class TrackMapTests
         Dim lTrack As TrackMapDefinition = RectangleTrack()
         myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(lTrack))
 
-        ' Car 8's point is only a track position, car 7's a GPS fix.
+        ' Car 8's point is a telemetry sample without a position, car 7's a GPS fix.
         myDataDistribution.Feed(RaceSession(),
             Competitor("7", "GT3", "Team A", "Porsche"),
             Competitor("8", "GT3", "Team B", "Audi"),
-            New CarGpsPointMessage(DateTime.Now, "8", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.TrackPosition, Nothing),
+            New CarGpsPointMessage(DateTime.Now, "8", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.NotLocatedSatellite, Nothing),
             New CarGpsPointMessage(DateTime.Now, "7", lTrack.Points(5).Latitude, lTrack.Points(5).Longitude, 50, False, False, True, eGpsPointValidity.GPS, Nothing))
 
         myDataDistribution.TickUntil(Function() lMap.ListOfCars.Count = 2 AndAlso lMap.ListOfCars.OfType(Of FullTrackMapCar2).Any(Function(c) c.CarID = "7" AndAlso c.GpsX <> 0))
@@ -106,6 +109,80 @@ Public Class TrackMapTests
         Assert.NotEqual(0.0, lCars("7").GpsX)
         Assert.Equal(0.0, lCars("8").GpsX)
         Assert.Equal(0.0, lCars("8").GpsY)
+    End Sub
+
+    <Fact>
+    Public Sub AlKamelGpsPointsPlaceTheCarOnTheFullTrackMapAndFillTheSpeedTracesLapInKmh()
+        Dim lDirectory As String = myDataDistribution.ConnectNewSessionDatabase()
+        Try
+            Dim lMap As New FullTrackMap2 With {.CarPositionMode = eFullTrackMapCarPositionMode.GPS}
+            myDataDistribution.ShowRegistered(myForm, lMap)
+            myDataDistribution.SendUIUpdateMessage(New TrackContourUIUpdateMessage2(RectangleTrack()))
+            myDataDistribution.Feed(RaceSession(), Competitor("7", "GT3", "Team A", "Porsche"), Crossing("7", 60.0, 1, 60.0))
+            ' The feed's rgps lines, ten a second: car 7 drives north up the east side, 2 m a step.
+            Dim lParser As New AlKamelPremiumProtocol()
+            For i As Integer = 0 To 9
+                myDataDistribution.Feed(lParser.ProcessSocketStream($"JSON:::{{""rgps"":{{""7"":{{""lat"":{45000000 + 18 * i},""lon"":9001000}}}}}}" & vbCrLf, "test"))
+            Next
+            myDataDistribution.Feed(Crossing("7", 61.0, 2, 121.0))
+            myDataDistribution.TickUntil(Function() lMap.ListOfCars.OfType(Of FullTrackMapCar2).Any(Function(c) c.CarID = "7" AndAlso c.GpsX <> 0) AndAlso
+                                             BaseDatabaseInterface.GetDBContext(BrivoVikCoreGlobals.eSoftwareMode.Local).LapTables.Count() >= 2)
+
+            ' The speed trace's Add Laps, with the car's laps ticked in the lap selection.
+            Dim lTrace As New GpsSpeedTraceControl()
+            myForm.Controls.Add(lTrace)
+            Dim lAnswer As EventHandler = Sub(s, e)
+                                              For Each lSelect In Application.OpenForms.OfType(Of SelectLapsForGPSAnalysisForm)().Where(Function(f) f.Visible).ToList()
+                                                  For Each lSession As TreeNode In lSelect.Controls.OfType(Of TreeView)().Single().Nodes
+                                                      For Each lCar As TreeNode In lSession.Nodes
+                                                          For Each lLap As TreeNode In lCar.Nodes
+                                                              lLap.Checked = True
+                                                          Next
+                                                      Next
+                                                  Next
+                                                  lSelect.DialogResult = DialogResult.OK
+                                              Next
+                                          End Sub
+            AddHandler Application.Idle, lAnswer
+            lTrace.GetRibbonBar()(0).Items.OfType(Of DevComponents.DotNetBar.ButtonItem)().Single(Function(b) b.Text = "Add Laps").PerformClick()
+            RemoveHandler Application.Idle, lAnswer
+
+            ' 2 m each tenth of a second is 20 m/s, plotted as 72 km/h.
+            Dim lPoints = lTrace.CurrentlyShownLaps.Single().Lap.Lap.GpsPoints
+            Assert.Equal(10, lPoints.Count)
+            Assert.InRange(lPoints.Last().SpeedForGraph, 71.0, 73.0)
+        Finally
+            myDataDistribution.DisconnectSessionDatabase(lDirectory)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnOnTrackSectorCrossingMovesTheCarOnTheFullTrackMapAndTheGapTrackMap()
+        Dim lMap As New FullTrackMap2()
+        Dim lGapMap As New GapTrackMapControl()
+        myDataDistribution.ShowRegistered(myForm, lMap)
+        myDataDistribution.ShowRegistered(myForm, lGapMap)
+        ' Al Kamel's track frame: sectors S1 (line 3 to 1), S2 (1 to 2) and S3 (2 to 3).
+        Dim lTrack = New AlKamelPremiumProtocol().ProcessSocketStream("JSON:::{""timing"":{""session"":{""track"":{""info"":{""shortName"":""Ring"",""numberOfSectors"":3," &
+                                                                      """timingLoops"":{""a"":{""index"":0,""name"":""SF""}}}}}}}" & vbCrLf, "test")
+        myDataDistribution.Feed(RaceSession(), Competitor("7", "GT3", "Team A", "Porsche"))
+        myDataDistribution.Feed(lTrack)
+        Dim lCar As FullTrackMapCar2 = Nothing
+        Dim lGapCar As GapTrackMapCar = Nothing
+        myDataDistribution.TickUntil(Function()
+                                         lCar = lMap.ListOfCars.OfType(Of FullTrackMapCar2).FirstOrDefault(Function(c) c.CarID = "7")
+                                         lGapCar = lGapMap.ListOfCars.OfType(Of GapTrackMapCar).FirstOrDefault(Function(c) c.CarID = "7")
+                                         Return lCar IsNot Nothing AndAlso lGapCar IsNot Nothing
+                                     End Function)
+        Dim lBefore As Date = lCar.LastComputerTimeOfSectorCrossing
+
+        ' Car 7 crosses the line, then the end of S1 into S2.
+        myDataDistribution.Feed(New AdvSectorTimeLineCrossing("7", "3", 36000, -1, True, 0),
+                                New AdvSectorTimeLineCrossing("7", "1", 36020, 20, False, 20))
+        myDataDistribution.TickUntil(Function() lCar.LastComputerTimeOfSectorCrossing > lBefore AndAlso lGapCar.CurrentSectorIndex = 1)
+
+        Assert.True(lCar.LastComputerTimeOfSectorCrossing > lBefore)
+        Assert.Equal(1, lGapCar.CurrentSectorIndex)
     End Sub
 
     ''' <summary>

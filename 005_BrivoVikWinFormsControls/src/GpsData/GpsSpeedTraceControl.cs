@@ -746,9 +746,16 @@ namespace BrivoVik.WinFormsControls.GpsData
 			bgw.RunWorkerCompleted += Bg_RunWorkerCompleted;
 			bgw.DoWork += Bg_DoWork;
 			var continuousProgressForm = new ContinuousProgressForm("Loading sessions and laps");
-			// The worker starts once the form is shown, so its completion never closes it before.
-			continuousProgressForm.Shown += (s, a) => bgw.RunWorkerAsync(new AddLapsFormBgWorkerObject(continuousProgressForm, null));
+			// The worker starts once the form is shown, so its completion never closes it before;
+			// the lap selection opens once the progress form's dialog has ended.
+			var workerObject = new AddLapsFormBgWorkerObject(continuousProgressForm, null);
+			continuousProgressForm.Shown += (s, a) => bgw.RunWorkerAsync(workerObject);
 			continuousProgressForm.ShowDialog();
+			if(workerObject.Results == null)
+				MessageBox.Show("There was an error loading the laps and cars.  Please contact support.", "Error loading laps", MessageBoxButtons.OK,
+					MessageBoxIcon.Error);
+			else
+				ShowAddLapsForm(workerObject.Results);
 		}
         
         /// <summary>
@@ -800,11 +807,6 @@ namespace BrivoVik.WinFormsControls.GpsData
 			var formQuery = (AddLapsFormBgWorkerObject)e.Result;
 			formQuery.Form.Close();
 			formQuery.Form.Dispose();
-			if(formQuery.Results == null)
-				MessageBox.Show("There was an error loading the laps and cars.  Please contact support.", "Error loading laps", MessageBoxButtons.OK,
-					MessageBoxIcon.Error);
-			else
-				ShowAddLapsForm(formQuery.Results);
 		}
 
 		/// <summary>

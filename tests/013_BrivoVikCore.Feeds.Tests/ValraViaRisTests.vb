@@ -1,0 +1,73 @@
+Imports System.Collections.ObjectModel
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports BeldeVel.Core.NETStandard.Communication
+Imports BrivoVik.Core.Definitions.Communication
+Imports Google.Protobuf
+Imports VALRAVIA.RIS.Protocol.v1
+Imports Xunit
+
+''' <summary>
+''' The ValraVia RIS feed as the program connects it: the interface starts its timing SDK, which logs
+''' in to the server through part 008's connection.
+''' </summary>
+Public Class ValraViaRisTests
+
+    Private Shared Function ReadBytes(aStream As Stream, aCount As Integer) As Byte()
+        Dim lBuffer(aCount - 1) As Byte
+        Dim lRead As Integer = 0
+        While lRead < aCount
+            Dim n = aStream.Read(lBuffer, lRead, aCount - lRead)
+            If n = 0 Then Throw New EndOfStreamException()
+            lRead += n
+        End While
+        Return lBuffer
+    End Function
+
+    Private Shared Function Int32At(aBytes As Byte(), anOffset As Integer) As Integer
+        Return (CInt(aBytes(anOffset)) << 24) Or (CInt(aBytes(anOffset + 1)) << 16) Or (CInt(aBytes(anOffset + 2)) << 8) Or aBytes(anOffset + 3)
+    End Function
+
+    Private Shared Function Int32Bytes(aValue As Integer) As Byte()
+        Return {CByte((aValue >> 24) And 255), CByte((aValue >> 16) And 255), CByte((aValue >> 8) And 255), CByte(aValue And 255)}
+    End Function
+
+    <Fact>
+    Public Sub ALoginTheServerAcceptsReportsTheTimingConnectionAsConnected()
+        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
+        lListener.Start()
+        ' A RIS server speaking part 008's frames (length, type name, protobuf): it answers the login
+        ' request and keeps the line open.
+        Dim lServing = Task.Run(Sub()
+                                    Using lClient = lListener.AcceptTcpClient()
+                                        Dim lStream = lClient.GetStream()
+                                        Dim lBody = ReadBytes(lStream, Int32At(ReadBytes(lStream, 4), 0))
+                                        Dim lRequest = RisRequest.Parser.ParseFrom(lBody.Skip(4 + Int32At(lBody, 0)).ToArray())
+                                        Dim lType = Encoding.UTF8.GetBytes(GetType(CommandResponse).FullName)
+                                        Dim lPayload = New CommandResponse With {.ConversationId = lRequest.ConversationId}.ToByteArray()
+                                        Dim lFrame = Int32Bytes(4 + lType.Length + lPayload.Length).Concat(Int32Bytes(lType.Length)).Concat(lType).Concat(lPayload).ToArray()
+                                        lStream.Write(lFrame, 0, lFrame.Length)
+                                        While lStream.ReadByte() >= 0
+                                        End While
+                                    End Using
+                                End Sub)
+        Dim lOptions As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"Username", "user"}, {"Password", "secret"}}))
+        Dim lInterface As New ValraViaRISInterface(New CollectingReceiver(), New IndyCarRISMessageParser(lOptions),
+                                                   New SocketConnectionInformation("127.0.0.1:" & CType(lListener.LocalEndpoint, IPEndPoint).Port, 0, False), lOptions)
+
+        lInterface.StartInterface()
+        Dim lEnd = DateTime.UtcNow.AddSeconds(10)
+        While DateTime.UtcNow < lEnd AndAlso lInterface.ConnectionStatus.Single().ConnectionStatus <> eCommunicationInterfaceStatus.Connected
+            Thread.Sleep(20)
+        End While
+        Dim lStatus = lInterface.ConnectionStatus.Single().ConnectionStatus
+        lInterface.StopInterface()
+        lListener.Stop()
+
+        Assert.Equal(eCommunicationInterfaceStatus.Connected, lStatus)
+    End Sub
+
+End Class
