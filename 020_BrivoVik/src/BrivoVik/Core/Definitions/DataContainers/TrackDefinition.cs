@@ -469,16 +469,18 @@ namespace BrivoVik.Core.Definitions.DataContainers
             TimedSector,
             MiniSector,
             ClosedSector,
-            TrackSector,
             Sector,
             Point,
             Apex,
             LPRASpeedTrap,
-            eTrackSector,
-            eNonTrackSector,
             SectorBeforeFinishLine,
             FinishLine,
-            NON_TRACK_SECTOR,
+            // The database keeps a sector's type as the number the core writes (0 on track, 3 non
+            // track); the names its readers test for those two.
+            TrackSector = OnTrack,
+            eTrackSector = OnTrack,
+            eNonTrackSector = NonTrack,
+            NON_TRACK_SECTOR = NonTrack,
         }
 
         public enum eLoopType

@@ -8,14 +8,12 @@ namespace BrivoVik.Core.Definitions.Enums
         CompetitorEditor,
         Connected,
         ConnectedAndRunning,
-        Connecting,
         ConnectingToNetwork,
         ConnectionFailure,
         ConnectionNotPossible,
         Disabled,
         Disconnected,
         Initializing,
-        NotConnected,
         Ok,
         Paused,
         PausedReplay,
@@ -23,7 +21,6 @@ namespace BrivoVik.Core.Definitions.Enums
         PreparingToRunReplay,
         RaceEditor,
         ReconnectFailure,
-        Reconnecting,
         Replay,
         Replay_Paused,
         ReplayCompleted,
@@ -35,5 +32,10 @@ namespace BrivoVik.Core.Definitions.Enums
         Simulation,
         Timeout,
         Waiting,
+        // The connection states as DataDistribution sets them, under the names the connection lamp
+        // reads.
+        Connecting = AttemptingToConnect,
+        Reconnecting = AttemptingToReconnect,
+        NotConnected = Disconnected,
     }
 }

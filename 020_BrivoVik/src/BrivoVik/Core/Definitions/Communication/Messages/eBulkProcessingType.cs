@@ -6,12 +6,14 @@ namespace BrivoVik.Core.Definitions.Communication.Messages
     public enum eBulkProcessingType {  Start, End,
         BeginIgnoreLapCrossingsFromStreamingIfAlreadySeen,
         StopIgnoreLapCrossingsFromStreamingIfAlreadySeen,
-        Finish,
-        StartProcessing,
-        EndProcessing,
-        Starting,
-        NewSessionFound,
-        BulkProcessingStarting,
-        BulkProcessingComplete,
+        // The bulk markers as the feeds and the replay server send them (Swiss Timing's closing
+        // marker is NewSessionFound) and as DataDistribution reads them.
+        Starting = Start,
+        StartProcessing = Start,
+        BulkProcessingStarting = Start,
+        Finish = End,
+        EndProcessing = End,
+        NewSessionFound = End,
+        BulkProcessingComplete = End,
     }
 }
