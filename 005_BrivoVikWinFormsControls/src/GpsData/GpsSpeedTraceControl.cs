@@ -74,7 +74,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 	    private double _enforcedMaxYAxis = 350;
 		private bool _filterSpeed = true;
         private int _speedFilterWindowSize = 4;
-        private double _gpsSampleRateHz = 5.0;
+        private double _gpsSampleRateHz = 10.0;
         private double _maxAccThresholdG = 8;
         /// <summary>
         /// For example, 5 Hz gives 0.2 s. It is read at every recalculation.
@@ -746,8 +746,16 @@ namespace BrivoVik.WinFormsControls.GpsData
 			bgw.RunWorkerCompleted += Bg_RunWorkerCompleted;
 			bgw.DoWork += Bg_DoWork;
 			var continuousProgressForm = new ContinuousProgressForm("Loading sessions and laps");
-			bgw.RunWorkerAsync(new AddLapsFormBgWorkerObject(continuousProgressForm, null));
+			// The worker starts once the form is shown, so its completion never closes it before;
+			// the lap selection opens once the progress form's dialog has ended.
+			var workerObject = new AddLapsFormBgWorkerObject(continuousProgressForm, null);
+			continuousProgressForm.Shown += (s, a) => bgw.RunWorkerAsync(workerObject);
 			continuousProgressForm.ShowDialog();
+			if(workerObject.Results == null)
+				MessageBox.Show("There was an error loading the laps and cars.  Please contact support.", "Error loading laps", MessageBoxButtons.OK,
+					MessageBoxIcon.Error);
+			else
+				ShowAddLapsForm(workerObject.Results);
 		}
         
         /// <summary>
@@ -799,11 +807,6 @@ namespace BrivoVik.WinFormsControls.GpsData
 			var formQuery = (AddLapsFormBgWorkerObject)e.Result;
 			formQuery.Form.Close();
 			formQuery.Form.Dispose();
-			if(formQuery.Results == null)
-				MessageBox.Show("There was an error loading the laps and cars.  Please contact support.", "Error loading laps", MessageBoxButtons.OK,
-					MessageBoxIcon.Error);
-			else
-				ShowAddLapsForm(formQuery.Results);
 		}
 
 		/// <summary>

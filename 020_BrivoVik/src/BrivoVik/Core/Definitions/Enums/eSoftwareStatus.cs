@@ -8,20 +8,17 @@ namespace BrivoVik.Core.Definitions.Enums
         CompetitorEditor,
         Connected,
         ConnectedAndRunning,
-        Connecting,
         ConnectingToNetwork,
         ConnectionFailure,
         ConnectionNotPossible,
         Disabled,
         Disconnected,
         Initializing,
-        NotConnected,
         Ok,
         PausedReplay,
         PreparingToRunReplay,
         RaceEditor,
         ReconnectFailure,
-        Reconnecting,
         Replay,
         ReplayCompleted,
         ReplayFailure,
@@ -36,5 +33,10 @@ namespace BrivoVik.Core.Definitions.Enums
         ReplayRunning = ConnectedAndRunning,
         Paused = PausedReplay,
         Replay_Paused = PausedReplay,
+        // The connection states as DataDistribution sets them, under the names the connection lamp
+        // reads.
+        Connecting = AttemptingToConnect,
+        Reconnecting = AttemptingToReconnect,
+        NotConnected = Disconnected,
     }
 }
