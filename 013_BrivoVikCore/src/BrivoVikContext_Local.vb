@@ -26,6 +26,7 @@ Public Class BrivoVikContext_Local
     Protected Overrides Sub OnConfiguring(optionsBuilder As DbContextOptionsBuilder)
         MyBase.OnConfiguring(optionsBuilder)
         optionsBuilder.UseSqlite(_connectionString)
+        optionsBuilder.ReplaceService(Of Query.IQueryTranslationPreprocessorFactory, VisualBasicQueryTranslationPreprocessorFactory)()
     End Sub
 
     ''' <summary>

@@ -50,7 +50,6 @@ Partial Public Class MainTests
     Public Sub TheDesktopsDatabaseModesReadTheProjectsDatabase()
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Imola")
         AddHandler Application.Idle, myAnswer
         Try
@@ -64,6 +63,8 @@ Partial Public Class MainTests
                     Assert.Equal(0, myContext.Stints.Count())
                 End Using
             Next
+            ' The auto report's car profile manager asks in VB's string comparisons, which EF Core 3.1 takes rewritten.
+            Assert.Empty(New DesktopCarProfileManager(New List(Of CarProjectItem), Nothing, Nothing, Nothing, False).GetAllStintIDsForDriver("S", "7", "D"))
         Finally
             RemoveHandler Application.Idle, myAnswer
             UseFirstWorkbook(myMain)
@@ -76,7 +77,6 @@ Partial Public Class MainTests
     Public Sub AReplayFromTheProjectDatabaseStartsItsOwnSessionWhenTheScoreboardIsCleared()
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Spa")
         ' "Clear Scoreboard?" answered Yes.
         Dim myYes As EventHandler = Sub(sender, e)

@@ -200,7 +200,6 @@ Public Class MainTests
     ''' </summary>
     Private Function CreateProjectWithWizard(aFolder As String) As Boolean
         Directory.CreateDirectory(aFolder)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         UserOptions.GetInstance().UseNewProjectWizard = True
         Dim myAnswer As EventHandler = AnswerNewProjectForm(aFolder, "Spa")
         AddHandler Application.Idle, myAnswer
