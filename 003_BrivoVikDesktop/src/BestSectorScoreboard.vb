@@ -106,27 +106,27 @@ Public Class BestSectorScoreboard
     End Sub
 
     Private Sub HandleBestSectorUIUpdateMessage(aMessage As BestSectorUIUpdateMessage, aBlockRefresh As Boolean)
-        ' Only best types above 2 reach the boards. Messages at level 2 or below are dropped
-        ' without any update.
-        If aMessage.BestType > 2 Then
+        ' Only the car's own bests and above reach the boards (a driver's personal best alone is
+        ' not the car's); lower levels are dropped without any update.
+        If aMessage.BestType > eBestType.PersonalBestLap Then
             If aMessage.SectorType = eSectorTypes.Track Then
                 ' Element 3 of NewTheoreticalBestLap feeds board 1. Double.MaxValue and values of
                 ' zero or less mean there is no usable theoretical lap, so they are skipped.
                 If aMessage.NewTheoreticalBestLap(3) <> Double.MaxValue AndAlso aMessage.NewTheoreticalBestLap(3) > 0 AndAlso Me.myListOfControls.Count > 1 Then
                     ' The same theoretical value goes into five time modes, so board 1 shows it
                     ' whichever mode the user picks.
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
-                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XBest, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XPercentBest, myTimeMode)
+                    myListOfControls(1).HandleNewBestSector(aMessage.CarID, aMessage.NewTheoreticalBestLap(3), aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestRolling, myTimeMode)
                 End If
             End If
             For Each lCurControl In Me.myListOfControls
                 ' Sector boards are matched on type and index, not on name as the speed trap and
                 ' rolling lap paths do.
                 If lCurControl.SectorType = aMessage.SectorType AndAlso lCurControl.SectorIndex = aMessage.SectorIndex Then
-                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo, myTimeMode)
                 End If
             Next
         End If
@@ -139,10 +139,10 @@ Public Class BestSectorScoreboard
     Private Sub HandleBestSpeedTrapUIUpdateMessage(aMessage As BestSpeedTrapUIUpdateMessage, aBlockRefresh As Boolean)
         ' Speed trap boards are matched on trap name, and only boards of type SpeedTrap are
         ' considered.
-        If aMessage.BestSectorType > 2 Then
+        If aMessage.BestSectorType > eBestType.PersonalBestLap Then
             For Each lCurControl In Me.myListOfControls
                 If lCurControl.SectorType = eSectorTypes.SpeedTrap AndAlso lCurControl.SectorName = aMessage.TrapName Then
-                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.TrapSpeed, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
+                    lCurControl.HandleNewBestSector(aMessage.CarID, aMessage.TrapSpeed, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo, myTimeMode)
                 End If
             Next
         End If
@@ -155,29 +155,29 @@ Public Class BestSectorScoreboard
     End Sub
 
     Private Sub HandleBestLapUIUpdateMessage(aMessage As BestLapUIUpdateMessage, aBlockRefresh As Boolean)
-        If aMessage.BestType > 2 Then
+        If aMessage.BestType > eBestType.PersonalBestLap Then
             If Me.myListOfControls.Count > 0 Then
                 ' Board 0 takes lap times in three modes. Its AveTopX and GeoTopX values come only
                 ' from XBestAverage messages.
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo, myTimeMode)
+                myListOfControls(0).HandleNewBestSector(aMessage.CarID, aMessage.LapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestRolling, myTimeMode)
                 If aMessage.BestLapBestSectorsInformation IsNot Nothing Then
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SectorTimesFromBestLap
                         ' The lookup returns Nothing when no board has this name and type, so
                         ' every sector named in the best-lap information must already have a
                         ' board.
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Track).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Track).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.NonTrackSectorsFromBestLap
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Pit).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.Pit).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SpeedSectorsFromBestLap
                         ' Speed sectors and speed traps are both looked up as SpeedTrap boards.
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
                     Next
                     For Each lCurSecTime In aMessage.BestLapBestSectorsInformation.SpeedTrapsFromBestLap
-                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
+                        GetBestSectorScoreboardControlForSector(lCurSecTime.SectorName, eSectorTypes.SpeedTrap).HandleNewBestSector(aMessage.CarID, lCurSecTime.SectorTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
                     Next
                 End If
             End If
@@ -207,11 +207,11 @@ Public Class BestSectorScoreboard
         ' all five modes.
         If aMessage.BestLevel > eBestType.CarSession Then
             If Me.myListOfControls.Count > 2 Then
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestFalseTheo, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.Best, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
-                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestLap, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestTheo, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XBest, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XPercentBest, myTimeMode)
+                myListOfControls(2).HandleNewBestSector(aMessage.ItemID, aMessage.BestRollingLapTime, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestRolling, myTimeMode)
             End If
 
             If aMessage.ListOfSectorTimes IsNot Nothing Then
@@ -219,7 +219,7 @@ Public Class BestSectorScoreboard
                     For Each lCurSector In aMessage.ListOfSectorTimes
                         ' Names are compared without case and the sector type is ignored, so every
                         ' board with a matching name receives the LegalTheo value.
-                        If lCurSector.Key.ToLower = lCurControl.SectorName.ToLower Then lCurControl.HandleNewBestSector(aMessage.ItemID, lCurSector.Value, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.LegalTheo, myTimeMode)
+                        If lCurSector.Key.ToLower = lCurControl.SectorName.ToLower Then lCurControl.HandleNewBestSector(aMessage.ItemID, lCurSector.Value, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.BestRolling, myTimeMode)
                     Next
                 Next
             End If
@@ -258,9 +258,9 @@ Public Class BestSectorScoreboard
                     End If
                     If lCurControl.SectorName.ToLower = lSectorName.ToLower Then
                         If aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.XBest Then
-                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.AveTopX, myTimeMode)
+                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XBest, myTimeMode)
                         ElseIf aMessage.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.GeometricMean Then
-                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.GeoTopX, myTimeMode)
+                            lCurControl.HandleNewBestSector(aMessage.ItemID, aMessage.AverageValue, aBlockRefresh, WinFormsControls.Scoreboards.eBestSectorScoreboardTimeMode.XPercentBest, myTimeMode)
                         End If
                     End If
                 Next

@@ -38,6 +38,7 @@ Public Class BestsScoreboardControl
         myDriverReportNameDictionary = aDriverReportNameDictionary
         ' The list and grid are set up before the All Drivers row is added.
         SetListAndDGV(myList, myDGV)
+        SetAppearanceOptions()
         'Add All Drivers Row
         AddNewItem(New BestLapsScoreboardDataContainer("All Drivers", "All Drivers"))
         ' ResetBS runs after the All Drivers row is added, so that row is present in the first

@@ -507,7 +507,7 @@ Public Class LapAnalysisScoreboardControl
 
 
         Select Case Me.TimeMode
-            Case eLapAnalysisScoreboardTimeMode.BestLap
+            Case eLapAnalysisScoreboardTimeMode.BestTheo
                 lCurrentSectorType = Enums.eSectorTypes.best
             Case eLapAnalysisScoreboardTimeMode.XBest
                 lCurrentSectorType = Enums.eSectorTypes.XBest

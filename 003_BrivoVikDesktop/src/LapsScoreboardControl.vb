@@ -95,6 +95,7 @@ Public Class LapsScoreboardControl
         myScoreboardDGV = New CarScoreboardDGV(myList)
 
         MyBase.SetListAndDGV(myList, myScoreboardDGV)
+        MyBase.SetAppearanceOptions()
 
         ResetBS()
     End Sub

@@ -326,8 +326,8 @@ Partial Public Class MainPitStopScoreboardControl
     End Sub
 
     ''' <summary>
-    ''' A pit-in fills every per-stop value for one slot, while a pit-out only updates the out
-    ''' driver of a slot that already exists.
+    ''' A completed stop (NewStop) fills every per-stop value for one slot, while an out-driver
+    ''' update only updates the out driver of a slot that already exists.
     ''' </summary>
     Public Sub HandlePitStopUIUpdateMessage(aMessage As Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage)
         If aMessage.PitStopIndex > 0 Then
@@ -339,7 +339,7 @@ Partial Public Class MainPitStopScoreboardControl
             ' ignored by the check above.
             Dim invCnt = aMessage.PitStopIndex - 1
 
-            If aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.PitIn Then
+            If aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
                 For Each ctrl In myList.OriginalList
                     ' Every car is padded to the same number of stop slots, not only the car
                     ' in the message, so each pit-stop index lines up across the whole board.
@@ -423,7 +423,7 @@ Partial Public Class MainPitStopScoreboardControl
                         aDGVItemUpdated = ctrl.UpdateValues(DATA_TO_SHOW, myUseReverseOrder, myPitstopUnderYellowBetweenBrackets) Or aDGVItemUpdated
                     End If
                 Next
-            ElseIf aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.NewStop Then
+            ElseIf aMessage.MessageType = Core.Definitions.UIUpdate.Implementations.Messages.PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver Then
                 ' Find the pitstop & update the DriverOut list
                 Dim aRecord = myList.OriginalList.FirstOrDefault(Function(x) x.CarID = aMessage.ItemID)
                 If aRecord IsNot Nothing Then

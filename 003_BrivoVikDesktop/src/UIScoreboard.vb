@@ -533,6 +533,10 @@ Public Class UIScoreboard
          HandleCarUIUpdateMessage(anUpdateMessage, True)
       ElseIf TypeOf anUpdateMessage Is LapUIUpdateMessage Then
          myScoreboardControl.HandleLapMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is BestLapUIUpdateMessage Then
+         HandleBestLapUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is SecondBestLapUIUpdateMessage Then
+         HandleSecondBestLapUIUpdateMessage(anUpdateMessage)
       ElseIf TypeOf anUpdateMessage Is PositionUIUpdateMessage Then
          HandlePositionUIUpdateMessage(anUpdateMessage)
       ElseIf TypeOf anUpdateMessage Is GapUIUpdateMessage Then
@@ -584,6 +588,27 @@ Public Class UIScoreboard
                Case PositionUIUpdateMessage.PositionType.Category
                   Row.PositionInClass = aMessage.Position
             End Select
+         End If
+      Next
+   End Sub
+
+   ''' <summary>
+   ''' The car's own best (car, class or overall best; a driver's personal best alone is not the
+   ''' car's). The message carries the car in CarID, its ItemID is "All".
+   ''' </summary>
+   Private Sub HandleBestLapUIUpdateMessage(aMessage As BestLapUIUpdateMessage)
+      If aMessage.BestType < eBestType.CarBestLap Then Exit Sub
+      For Each Row In myList.OriginalList
+         If Row.CarID = aMessage.CarID Then
+            myScoreboardControl.UpdateTimeDataTypeValue(Row.BestLapTime, Row, "BestLapTime", aMessage.LapTime)
+         End If
+      Next
+   End Sub
+
+   Private Sub HandleSecondBestLapUIUpdateMessage(aMessage As SecondBestLapUIUpdateMessage)
+      For Each Row In myList.OriginalList
+         If Row.CarID = aMessage.CarID Then
+            myScoreboardControl.UpdateTimeDataTypeValue(Row.SecondBestLapTime, Row, "SecondBestLapTime", aMessage.LapTime)
          End If
       Next
    End Sub

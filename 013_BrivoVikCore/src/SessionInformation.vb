@@ -1235,7 +1235,7 @@ Public Class SessionInformation
         If myLastTimeSinceTimeOfDayUpdate = Date.MinValue Then
             Return Double.MaxValue
         End If
-        Dim utcNow As Double = Date.UtcNow.GetUnixTimestampMillisecond()
+        Dim utcNow As Double = Date.UtcNow.TimeOfDay.TotalSeconds
         Return GetCorrectedTimeOfDay() - utcNow
     End Function
 

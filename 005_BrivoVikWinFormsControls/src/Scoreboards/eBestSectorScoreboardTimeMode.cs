@@ -16,15 +16,5 @@ public enum eBestSectorScoreboardTimeMode
     [Display(Name = "Best X")]
     XBest,
     [Display(Name = "Best X%")]
-    XPercentBest,
-    [Display(Name = "Best")]
-    Best,
-    [Display(Name = "Best False Theo")]
-    BestFalseTheo,
-    [Display(Name = "Average Top X")]
-    AveTopX,
-    [Display(Name = "Geometric Top X")]
-    GeoTopX,
-    [Display(Name = "Legal Theo")]
-    LegalTheo
+    XPercentBest
 }
