@@ -282,6 +282,7 @@ Partial Public Class Main
 
     Private Sub HandleIWorksheetControlClosing(sender As BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl)
         myListOfWorksheetObjects.Remove(sender)
+        DeInitializeControl(sender)
     End Sub
 
     Public Function OpenCarProjectItemFromTree() As DevComponents.AdvTree.Node

@@ -29,6 +29,7 @@ Partial Public Class Workbook
     Private myProjectFilePath As String = ""
     Private myTrackStatus As eTrackStatus = eTrackStatus.Green
     Private myWorksheetRibbonTabs As New List(Of RibbonTabItem)
+    Private myBoundsBeforeFullScreen As Rectangle
 
     ''' <summary>
     ''' Raised from FormClosing before the window closes; a handler may cancel the close.
@@ -202,12 +203,21 @@ Partial Public Class Workbook
         RefreshWorksheetRibbonTabs(Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Main's Full Screen: the tabs are locked and the window covers its whole screen without its
+    ''' border; unlocking gives the window its border and its place back.
+    ''' </summary>
     Public Sub LockWorkbook()
         myWorkbookDockControl.LockWorkbook()
+        myBoundsBeforeFullScreen = Bounds
+        FormBorderStyle = FormBorderStyle.None
+        Bounds = Screen.FromControl(Me).Bounds
     End Sub
 
     Public Sub UnlockWorkbook()
         myWorkbookDockControl.UnlockWorkbook()
+        FormBorderStyle = FormBorderStyle.Sizable
+        Bounds = myBoundsBeforeFullScreen
     End Sub
 
     Private Sub HandleDockTabChange(sender As Object, e As DockTabChangeEventArgs)

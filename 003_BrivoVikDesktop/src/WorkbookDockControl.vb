@@ -114,6 +114,10 @@ Public Class WorkbookDockControl
         ' mouse handlers to the remaining tabs.
         AddHandler DotNetBarManager1.DockTabClosing, AddressOf HandleDockTabClosing
         AddHandler DotNetBarManager1.DockTabClosed, AddressOf HandleDockTabClosed
+        ' A layout (the manager's Definition) keeps each worksheet's type and saved state with its
+        ' tab, so that its worksheets come back.
+        AddHandler DotNetBarManager1.SerializeItem, AddressOf HandleSerializeItem
+        AddHandler DotNetBarManager1.DeserializeItem, AddressOf HandleDeserializeItem
 
         AddHandler Panel1.ClosePanel, AddressOf HandleCloseMaximizePanel
     End Sub
@@ -149,6 +153,39 @@ Public Class WorkbookDockControl
 
     Private Sub HandleDockTabClosed()
         'Adds mouse down handler to any unhandled tabs (to catch duplicates)
+        AddMouseDownHandlersToAllTabs()
+    End Sub
+
+    ''' <summary>
+    ''' Writes a tab's worksheet into the layout as Duplicate Worksheet copies it: its type and its
+    ''' SaveToXML state. Worksheets that cannot be saved in a layout are left out.
+    ''' </summary>
+    Private Sub HandleSerializeItem(sender As Object, e As SerializeItemEventArgs)
+        If Not TypeOf e.Item Is DockContainerItem OrElse Not TypeOf CType(e.Item, DockContainerItem).Control Is Worksheet Then Exit Sub
+        Dim aWorksheetControl As IWorksheetControl = CType(CType(e.Item, DockContainerItem).Control, Worksheet).WorksheetControl
+        If aWorksheetControl Is Nothing OrElse Not aWorksheetControl.CanBeSavedInLayout Then Exit Sub
+        e.CustomXmlElement.SetAttribute("WorksheetType", aWorksheetControl.GetType().AssemblyQualifiedName)
+        aWorksheetControl.SaveToXML(e.CustomXmlElement)
+    End Sub
+
+    ''' <summary>
+    ''' Brings a layout's worksheet back into its tab: a new control of the stored type with the
+    ''' stored state. A tab whose worksheet can't be made stays empty (ApplyLayout closes it).
+    ''' </summary>
+    Private Sub HandleDeserializeItem(sender As Object, e As SerializeItemEventArgs)
+        If e.CustomXmlElement Is Nothing OrElse Not TypeOf e.Item Is DockContainerItem Then Exit Sub
+        Dim aType As Type = Type.GetType(e.CustomXmlElement.GetAttribute("WorksheetType"))
+        If aType Is Nothing Then Exit Sub
+        Dim aDockContainerItemTab As DockContainerItem = CType(e.Item, DockContainerItem)
+        Dim aControl As IWorksheetControl = myWorksheetControlCreator.Invoke(aType, aDockContainerItemTab.Text)
+        If aControl Is Nothing Then Exit Sub
+        aControl.LoadFromXML(e.CustomXmlElement)
+        aControl.WorksheetName = aDockContainerItemTab.Text
+        aDockContainerItemTab.Icon = aControl.WorksheetIcon
+        Dim aNewWorksheet As Worksheet = New Worksheet(aDockContainerItemTab, myWorkbook)
+        AddNameChangedHandlerToControl(aControl)
+        aNewWorksheet.AddControl(aControl)
+        aDockContainerItemTab.Control = aNewWorksheet
         AddMouseDownHandlersToAllTabs()
     End Sub
     ''' <summary>

@@ -1,11 +1,12 @@
 // Stand-in for DevComponents.DotNetBar.DotNetBarManager (DevComponents DotNetBar), as the document docking of a user control or
 // form: it knows the dock sites, lists their Bars, raises DockTabClosing/DockTabClosed/DockTabChange for them, and builds the
-// document bars that a Definition names.
+// document bars that a Definition names, with their docked items; SerializeItem/DeserializeItem carry each item's own data.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Linq;
 using System.Windows.Forms;
+using System.Xml;
 using System.Xml.Linq;
 
 namespace DevComponents.DotNetBar
@@ -21,6 +22,8 @@ namespace DevComponents.DotNetBar
         public event DockTabClosingEventHandler DockTabClosing;
         public event EventHandler DockTabClosed;
         public event DockTabChangeEventHandler DockTabChange;
+        public event SerializeItemEventHandler SerializeItem;
+        public event SerializeItemEventHandler DeserializeItem;
 
         public List<eShortcut> AutoDispatchShortcuts { get; } = new List<eShortcut>();
         public string LicenseKey { get; set; }
@@ -68,8 +71,10 @@ namespace DevComponents.DotNetBar
         }
 
         /// <summary>
-        /// The layout as XML. Setting it replaces the document bars of the fill dock site with one empty bar for each
-        /// &lt;bar&gt; element under &lt;documents&gt;, named and shown as the element says.
+        /// The layout as XML. Setting it replaces the document bars of the fill dock site with one bar for each
+        /// &lt;bar&gt; element under &lt;documents&gt;, named and shown as the element says, holding the docked items
+        /// that the bar's &lt;items&gt; names. An item's own data (SerializeItem) is its &lt;custom&gt; element, which
+        /// DeserializeItem hands back once the item is in its bar.
         /// </summary>
         public string Definition
         {
@@ -79,7 +84,7 @@ namespace DevComponents.DotNetBar
                     new XElement("bar", new XAttribute("name", b.Name ?? ""), new XAttribute("text", b.Text ?? ""),
                         new XAttribute("visible", b.Visible ? "true" : "false"),
                         new XElement("items", b.Items.OfType<DockContainerItem>().Select(i =>
-                            new XElement("dockcontainer", new XAttribute("name", i.Name ?? ""), new XAttribute("text", i.Text ?? "")))))));
+                            ItemElement(i))))));
                 return new XElement("dotnetbar", new XAttribute("version", "6"), docs).ToString(SaveOptions.DisableFormatting);
             }
             set
@@ -104,8 +109,27 @@ namespace DevComponents.DotNetBar
                     bar.Visible = (string)e.Attribute("visible") != "false";
                     _fill.Controls.Add(bar);
                     bar.Dock = DockStyle.Fill;
+                    foreach (XElement i in e.Element("items")?.Elements("dockcontainer") ?? Enumerable.Empty<XElement>())
+                    {
+                        var item = new DockContainerItem((string)i.Attribute("name") ?? "", (string)i.Attribute("text") ?? "");
+                        bar.Items.Add(item);
+                        XElement custom = i.Element("custom");
+                        var doc = new XmlDocument();
+                        DeserializeItem?.Invoke(this, new SerializeItemEventArgs(item, (XmlElement)doc.ReadNode(i.CreateReader()),
+                            custom == null ? null : (XmlElement)doc.ReadNode(custom.CreateReader())));
+                    }
                 }
             }
+        }
+
+        private XElement ItemElement(DockContainerItem i)
+        {
+            var e = new XElement("dockcontainer", new XAttribute("name", i.Name ?? ""), new XAttribute("text", i.Text ?? ""));
+            var doc = new XmlDocument();
+            XmlElement custom = doc.CreateElement("custom");
+            SerializeItem?.Invoke(this, new SerializeItemEventArgs(i, doc.CreateElement("dockcontainer"), custom));
+            if (custom.HasAttributes || custom.HasChildNodes) e.Add(XElement.Parse(custom.OuterXml));
+            return e;
         }
 
         internal void OnDockTabClosing(Bar bar, DockTabClosingEventArgs e) => DockTabClosing?.Invoke(bar, e);
