@@ -59,15 +59,31 @@ Public Class LiveSessionTests
     End Sub
 
     <Fact>
-    Public Sub ACarScoreboardShowsTheStoredLapsOfItsInitialisation()
-        ' The batch the UI update manager hands a newly opened car scoreboard: the user options
-        ' (as the manager adds them to every batch) and the car's stored laps.
+    Public Sub ACarScoreboardOpenedAfterTheLapsShowsTheStoredLaps()
+        ' The stored laps come from the session database.
+        Dim lDirectory As String = myDataDistribution.ConnectNewSessionDatabase()
+        FeedTwoLaps()
+        myDataDistribution.TickUntil(Function() myDataDistribution.DataScoreboard.ListOfCars.Any(Function(x) x.CarID = "1" AndAlso x.NumberOfLapsCompleted = 2), aRunMessageLoop:=False)
+
+        Dim lCarScoreboard As New CarScoreboard3("1")
+        myDataDistribution.ShowRegistered(myForm, lCarScoreboard, aShowForm:=False)
+        Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
+        Dim lLaps = Function() Rows(Of CarScoreboardDataContainer)(lLapGrid).Where(Function(x) x.Laptime.Value < Double.MaxValue).Select(Function(x) x.Laptime.Value).ToArray()
+        myDataDistribution.TickUntil(Function() lLaps().Length = 2, aRunMessageLoop:=False)
+        myDataDistribution.DisconnectSessionDatabase(lDirectory)
+
+        Assert.Equal({100.0, 95.0}, lLaps())
+    End Sub
+
+    <Fact>
+    Public Sub ACarScoreboardTakesTheUserOptionsInItsBatchOfStoredLaps()
+        ' A batch as the UI update manager hands it: the user options among the stored laps.
         Dim lCarScoreboard As New CarScoreboard3("1")
         myForm.Controls.Add(lCarScoreboard)
         Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
         lCarScoreboard.ReceiveUIUpdateMessage(New BulkRefreshDataUIUpdateMessage(lCarScoreboard.ControlID, New List(Of IUIUpdateMessage) From {
-            New UserOptionsUIUpdateMessage(Guid.Empty, 5, 20, 5, 3, False),
             New LapUIUpdateMessage("1", Guid.Empty, Guid.NewGuid(), Guid.Empty, 1, 100.0, "Alpha", eTrackStatus.Green, 100, False, False, 1, 1, True, 0, False, False, 36100, 1, 1),
+            New UserOptionsUIUpdateMessage(Guid.Empty, 5, 20, 5, 3, False),
             New LapUIUpdateMessage("1", Guid.Empty, Guid.NewGuid(), Guid.Empty, 2, 95.0, "Alpha", eTrackStatus.Green, 195, False, False, 1, 1, True, 0, False, False, 36195, 1, 2)},
             eBulkMessageSource.DatabaseInitialization))
 

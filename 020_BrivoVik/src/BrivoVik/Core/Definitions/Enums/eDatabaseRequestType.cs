@@ -15,8 +15,7 @@ namespace BrivoVik.Core.Definitions.Enums
         EventEntrySetup,
         FullFieldEstimatedTimeFromStart,
         FullSessionDbMessages,
-        Get_Car_Laps,
-        Get_Historic_Numeric_Tags_By_Competitor_And_Category,
+        Get_Historic_Numeric_Tags_By_Competitor_And_Category = 14,
         Get_Session_Status,
         GetAllCars,
         GetAllCategories,
@@ -61,5 +60,9 @@ namespace BrivoVik.Core.Definitions.Enums
         USER_OPTIONS,
         YellowFlags,
         YellowFlagSegments,
+
+        // The car scoreboard's read of one car's laps (with their sectors, speed traps and pit
+        // stops), under the name it asks by; the other members keep their numbers.
+        Get_Car_Laps = LapsAndSectorsCar,
     }
 }
