@@ -52,6 +52,7 @@ Partial Public Class MainTests
             myChapter.Sessions.Add(New ReportChapterSessionItem With {.SessionID = myDataDistribution.CurrentSessionID, .IsSelected = True})
             myProfile.ListOfChapters.Add(myChapter)
 
+            myShownBoxes.Clear()
             AddHandler Application.Idle, AddressOf CloseMessageBoxes
             myMain.GenerateReportFromProfile(myControl)
             RemoveHandler Application.Idle, AddressOf CloseMessageBoxes

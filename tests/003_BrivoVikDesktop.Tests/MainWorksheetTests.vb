@@ -113,13 +113,5 @@ Partial Public Class MainTests
         Assert.Equal(myBounds, myWorkbook.Bounds)
     End Sub
 
-    Private Shared Function AllNodes(aNodes As DevComponents.AdvTree.NodeCollection) As List(Of DevComponents.AdvTree.Node)
-        Dim myNodes As New List(Of DevComponents.AdvTree.Node)
-        For Each myNode As DevComponents.AdvTree.Node In aNodes
-            myNodes.Add(myNode)
-            myNodes.AddRange(AllNodes(myNode.Nodes))
-        Next
-        Return myNodes
-    End Function
 
 End Class
