@@ -717,7 +717,12 @@ namespace DevComponents.AdvTree
                 NodeMouseUp?.Invoke(this, args);
                 OnNodeClick(args);
                 if (e.Button == MouseButtons.Right && n.ContextMenu is ContextMenuStrip strip)
+                {
+                    // Show(control, point) gives the menu its SourceControl in .NET; Mono sets it only on its own
+                    // right-click path, through its internal SetSourceControl, which this calls where it exists.
+                    typeof(ContextMenuStrip).GetMethod("SetSourceControl", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)?.Invoke(strip, new object[] { this });
                     strip.Show(this, e.Location);
+                }
                 else if (e.Button == MouseButtons.Right && n.ContextMenu is ContextMenu menu)
                     menu.Show(this, e.Location);
             }

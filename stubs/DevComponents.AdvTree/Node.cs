@@ -70,7 +70,8 @@ namespace DevComponents.AdvTree
 
         public string Tooltip { get; set; }
 
-        public ElementStyle Style { get; set; }
+        private ElementStyle _style;
+        public ElementStyle Style { get => _style; set { _style = value; Invalidate(); } }
         public ElementStyle StyleSelected { get; set; }
         public ElementStyle StyleMouseOver { get; set; }
 

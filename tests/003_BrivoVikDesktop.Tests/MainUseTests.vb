@@ -133,4 +133,29 @@ Partial Public Class MainTests
                        End Sub)
     End Sub
 
+    <Fact>
+    Public Sub AChampionshipIsActivatedFromItsNodesRightClickMenu()
+        WithNewProject("Monza", Sub(aFolder)
+                                    AddHandler Application.Idle, AddressOf AnswerAddNewItemForm
+                                    myMain.AddNewChampionshipProjectItem()
+                                    myMain.AddNewChampionshipProjectItem()
+                                    RemoveHandler Application.Idle, AddressOf AnswerAddNewItemForm
+                                    Dim myTree = TreeOf(myMain.ListOfWorkbooks(0))
+                                    myTree.ExpandAll()
+                                    Dim myFirst = AllNodes(myTree.Nodes).First(Function(n) TypeOf n.Tag Is BrivoVik.ProjectFramework.ProjectTreeNodeItem AndAlso DirectCast(n.Tag, BrivoVik.ProjectFramework.ProjectTreeNodeItem).ObjectType Is GetType(ChampionshipProjectItem))
+                                    Assert.NotSame(myFirst, BrivoVik.ProjectFramework.ProjectUtilities.GetActiveChildNode(myFirst.Parent, "ActiveChampionship"))
+
+                                    ' A right-click on the first championship's row, then its menu's Activate.
+                                    Dim myPoint As New Drawing.Point(5, Enumerable.Range(0, 500).Select(Function(y) y * 4).First(Function(y) myTree.GetNodeAt(5, y) Is myFirst))
+                                    For Each myName In {"OnMouseDown", "OnMouseUp"}
+                                        GetType(Control).GetMethod(myName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(myTree, {New MouseEventArgs(MouseButtons.Right, 1, myPoint.X, myPoint.Y, 0)})
+                                    Next
+                                    Dim myMenu = DirectCast(myFirst.ContextMenu, ContextMenuStrip)
+                                    myMenu.Items.OfType(Of ToolStripMenuItem)().Single(Function(x) x.Text = "&Activate Championship").PerformClick()
+                                    myMenu.Close()
+
+                                    Assert.Same(myFirst, BrivoVik.ProjectFramework.ProjectUtilities.GetActiveChildNode(myFirst.Parent, "ActiveChampionship"))
+                                End Sub)
+    End Sub
+
 End Class
