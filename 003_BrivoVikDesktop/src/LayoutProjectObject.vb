@@ -300,6 +300,7 @@ Public Class LayoutProjectObject
       ' Only a successful normal load refreshes BackupLayout.lay. A restore does not copy the
       ' backup onto itself.
       If Not isRestore Then
+        System.IO.Directory.CreateDirectory(APP_DATA_FOLDER)
         System.IO.File.Copy(aFilePath, System.IO.Path.Combine(APP_DATA_FOLDER, "BackupLayout.lay"), True)
       End If
 

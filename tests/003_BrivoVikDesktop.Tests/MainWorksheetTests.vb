@@ -81,8 +81,8 @@ Partial Public Class MainTests
     Public Sub ALayoutBringsBackItsWorksheets()
         Dim myFolder As String = NewProjectWithABoard("Zandvoort", "Layout Board")
         Try
-            ' The program's data folder, which loading a layout keeps its backup in.
-            Directory.CreateDirectory(BrivoVik.Desktop.Globals.APP_DATA_FOLDER)
+            ' A fresh account: the program's data folder, which loading a layout keeps its backup in, is not there yet.
+            If Directory.Exists(BrivoVik.Desktop.Globals.APP_DATA_FOLDER) Then Directory.Delete(BrivoVik.Desktop.Globals.APP_DATA_FOLDER, True)
             ' New Layout, the Add New Item window answered: the layout is saved in the project.
             AddHandler Application.Idle, AddressOf AnswerAddNewItemForm
             myMain.AddNewLayoutToProject()
