@@ -263,7 +263,7 @@ Partial Public Class Workbook
 
     Public Sub HandleRaceStatusChange(aTrackStatus As eTrackStatus)
         myTrackStatus = aTrackStatus
-        WorkbookToolbar1.UpdateTrackStatusString(aTrackStatus.ToString())
+        WorkbookToolbar1.UpdateTrackStatusString(BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(aTrackStatus))
     End Sub
 
     Public Sub UpdateSessionInfo(aSessionInfo As String)

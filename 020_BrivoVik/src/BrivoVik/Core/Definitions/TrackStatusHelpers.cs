@@ -26,9 +26,9 @@ namespace BrivoVik.Core.Definitions
 
         public static string GetTrackStatusAsString(eTrackStatus aTrackStatus)
         {
-            // GetName returns null for a numeric value with no enum member, which maps to
-            // "Unknown".
-            return System.Enum.GetName(typeof(eTrackStatus), aTrackStatus) ?? "Unknown";
+            // A numeric value with no enum member maps to "Unknown"; a status under several names
+            // (the joins at the end of eTrackStatus) gives its first.
+            return typeof(eTrackStatus).GetFields(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static).FirstOrDefault(f => (eTrackStatus)f.GetValue(null) == aTrackStatus)?.Name ?? "Unknown";
         }
 
         public static Boolean IsTrackStatusRed(eTrackStatus aTrackStatus)
