@@ -115,8 +115,7 @@ namespace DevComponents.DotNetBar
                         bar.Items.Add(item);
                         XElement custom = i.Element("custom");
                         var doc = new XmlDocument();
-                        DeserializeItem?.Invoke(this, new SerializeItemEventArgs(item, (XmlElement)doc.ReadNode(i.CreateReader()),
-                            custom == null ? null : (XmlElement)doc.ReadNode(custom.CreateReader())));
+                        DeserializeItem?.Invoke(this, new SerializeItemEventArgs(item, custom == null ? null : (XmlElement)doc.ReadNode(custom.CreateReader())));
                     }
                 }
             }
@@ -127,7 +126,7 @@ namespace DevComponents.DotNetBar
             var e = new XElement("dockcontainer", new XAttribute("name", i.Name ?? ""), new XAttribute("text", i.Text ?? ""));
             var doc = new XmlDocument();
             XmlElement custom = doc.CreateElement("custom");
-            SerializeItem?.Invoke(this, new SerializeItemEventArgs(i, doc.CreateElement("dockcontainer"), custom));
+            SerializeItem?.Invoke(this, new SerializeItemEventArgs(i, custom));
             if (custom.HasAttributes || custom.HasChildNodes) e.Add(XElement.Parse(custom.OuterXml));
             return e;
         }

@@ -7,16 +7,13 @@ namespace DevComponents.DotNetBar
 {
     public class SerializeItemEventArgs : EventArgs
     {
-        public SerializeItemEventArgs(BaseItem item, XmlElement itemXmlElement, XmlElement customXmlElement)
+        public SerializeItemEventArgs(BaseItem item, XmlElement customXmlElement)
         {
             Item = item;
-            ItemXmlElement = itemXmlElement;
             CustomXmlElement = customXmlElement;
         }
 
         public BaseItem Item { get; }
-        /// <summary>The element that holds the item.</summary>
-        public XmlElement ItemXmlElement { get; }
         /// <summary>The item's element for the handler's own data; null on loading when nothing was stored.</summary>
         public XmlElement CustomXmlElement { get; }
     }

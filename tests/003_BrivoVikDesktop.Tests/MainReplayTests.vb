@@ -48,29 +48,18 @@ Partial Public Class MainTests
 
     <Fact>
     Public Sub TheDesktopsDatabaseModesReadTheProjectsDatabase()
-        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(myFolder)
-        Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, "Imola")
-        AddHandler Application.Idle, myAnswer
-        Try
-            Assert.True(myMain.CreateNewProject())
-            RemoveHandler Application.Idle, myAnswer
-
-            ' The modes the desktop's callers ask with (the auto report's car profile manager, session
-            ' reports, the multi-session scoreboard, analysis) reach the project's database.
-            For Each myMode In {BrivoVikCoreGlobals.eSoftwareMode.DEVELOPER, BrivoVikCoreGlobals.eSoftwareMode.Normal, BrivoVikCoreGlobals.eSoftwareMode.PC, BrivoVikCoreGlobals.eSoftwareMode.Analysis}
-                Using myContext = BaseDatabaseInterface.GetDBContext(myMode)
-                    Assert.Equal(0, myContext.Stints.Count())
-                End Using
-            Next
-            ' The auto report's car profile manager asks in VB's string comparisons, which EF Core 3.1 takes rewritten.
-            Assert.Empty(New DesktopCarProfileManager(New List(Of CarProjectItem), Nothing, Nothing, Nothing, False).GetAllStintIDsForDriver("S", "7", "D"))
-        Finally
-            RemoveHandler Application.Idle, myAnswer
-            UseFirstWorkbook(myMain)
-            myMain.CloseProject()
-            Directory.Delete(myFolder, True)
-        End Try
+        WithNewProject("Imola",
+                       Sub(aFolder)
+                           ' The modes the desktop's callers ask with (the auto report's car profile manager, session
+                           ' reports, the multi-session scoreboard, analysis) reach the project's database.
+                           For Each myMode In {BrivoVikCoreGlobals.eSoftwareMode.DEVELOPER, BrivoVikCoreGlobals.eSoftwareMode.Normal, BrivoVikCoreGlobals.eSoftwareMode.PC, BrivoVikCoreGlobals.eSoftwareMode.Analysis}
+                               Using myContext = BaseDatabaseInterface.GetDBContext(myMode)
+                                   Assert.Equal(0, myContext.Stints.Count())
+                               End Using
+                           Next
+                           ' The auto report's car profile manager asks in VB's string comparisons, which EF Core 3.1 takes rewritten.
+                           Assert.Empty(New DesktopCarProfileManager(New List(Of CarProjectItem), Nothing, Nothing, Nothing, False).GetAllStintIDsForDriver("S", "7", "D"))
+                       End Sub)
     End Sub
 
     <Fact>

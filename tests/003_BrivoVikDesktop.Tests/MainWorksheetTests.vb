@@ -36,7 +36,6 @@ Partial Public Class MainTests
     Private Function NewProjectWithABoard(aProjectName As String, aBoardName As String) As String
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "BrivoVikMainTests_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(myFolder)
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\ZENDARIX Timing\Template Projects")
         Dim myAnswer As EventHandler = AnswerNewProjectForm(myFolder, aProjectName)
         AddHandler Application.Idle, myAnswer
         Assert.True(myMain.CreateNewProject())
@@ -47,9 +46,7 @@ Partial Public Class MainTests
 
     Private Sub CloseProjectAndDelete(aFolder As String)
         RemoveHandler Application.Idle, AddressOf AnswerAddNewItemForm
-        UseFirstWorkbook(myMain)
-        myMain.CloseProject()
-        Directory.Delete(aFolder, True)
+        CloseProject(aFolder)
     End Sub
 
     <Fact>

@@ -1,3 +1,5 @@
+Imports System.IO
+
 ''' <summary>
 ''' The desktop's opener (xdg-open) as the tests meet it: a script put first on PATH that writes
 ''' down each file the program hands it, so nothing opens while the report path goes on.
