@@ -8,6 +8,9 @@ Imports BrivoVik.Core.Definitions.Communication
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
+' The protocol registry is shared by the tests that fill it, as the program's start fills it once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The protocol registry as the program's start fills it from the parsers' TSMessageParserAttribute,
 ''' and the live connection the factory builds from it.
