@@ -1,5 +1,6 @@
 Imports DevComponents.DotNetBar
 Imports BeldeVel.Core.NETStandard.Helpers
+Imports BeldeVel.Core.NETStandard.Extensions
 Imports BeldeVel.Core.WinForms.Controls
 Imports BeldeVel.Core.WinForms.Helpers
 Imports BrivoVik.Core.Definitions.Enums
@@ -468,7 +469,7 @@ Public Class CarStopwatch
     ''' the last stop time while the car is pitted and a stop has been timed.
     ''' </summary>
     Private Sub RefreshCarStatusLabel()
-        Dim lText As String = myCarStatus.ToString().ToUpperInvariant()
+        Dim lText As String = myCarStatus.GetFirstName().ToUpperInvariant()
         If myCarStatus = eCarStatus.Pitted AndAlso myLastStopTime <> Double.MaxValue Then
             lText &= " " & LapTimeStrings.GetTimeStringTruncated(myLastStopTime)
         End If

@@ -4,14 +4,15 @@ namespace LiveDataConnection.Models.Enumerations
     {
         OFFLINE,
         Live,
-        BandieraVerde,
         BandieraGialla_FullCourseYellow,
         BandieraGialla_SafetyCar,
         BandieraGialla_VirtualSafetyCar,
-        BandieraRossa,
         BandieraScacchi,
         RedFlag,
         SessionSuspended,
         GREEN_FLAG,
+        // The flags as the timing sets them (Italian), under the names the live-state reader knows.
+        BandieraVerde = GREEN_FLAG,
+        BandieraRossa = RedFlag,
     }
 }

@@ -14,4 +14,13 @@ public static class EnumExtensions
     {
         return value.GetType().GetField(value.ToString())?.GetCustomAttribute<T>();
     }
+
+    /// <summary>
+    /// The member's first declared name, or null for a number with no member. A value under
+    /// several names (the joins at an enum's end) gives its first, where ToString may give any.
+    /// </summary>
+    public static string GetFirstName(this Enum value)
+    {
+        return value.GetType().GetFields(BindingFlags.Public | BindingFlags.Static).FirstOrDefault(f => f.GetValue(null).Equals(value))?.Name;
+    }
 }

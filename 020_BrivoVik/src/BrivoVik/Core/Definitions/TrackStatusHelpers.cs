@@ -1,3 +1,4 @@
+using BeldeVel.Core.NETStandard.Extensions;
 using BrivoVik.Core.Definitions.Enums;
 using System;
 
@@ -28,7 +29,7 @@ namespace BrivoVik.Core.Definitions
         {
             // A numeric value with no enum member maps to "Unknown"; a status under several names
             // (the joins at the end of eTrackStatus) gives its first.
-            return typeof(eTrackStatus).GetFields(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Static).FirstOrDefault(f => (eTrackStatus)f.GetValue(null) == aTrackStatus)?.Name ?? "Unknown";
+            return aTrackStatus.GetFirstName() ?? "Unknown";
         }
 
         public static Boolean IsTrackStatusRed(eTrackStatus aTrackStatus)

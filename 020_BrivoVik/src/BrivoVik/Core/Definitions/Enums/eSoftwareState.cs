@@ -3,8 +3,6 @@ namespace BrivoVik.Core.Definitions.Enums
     public enum eSoftwareState
     {
         Archive,
-        Connecting,
-        ConnectingToNetwork,
         eIsIdle,
         Idle,
         Instanciated,
@@ -15,5 +13,8 @@ namespace BrivoVik.Core.Definitions.Enums
         New,
         // A replay under the name the main window's toolbar knows.
         RunningReplay = Replay,
+        // A live connection (starting, connected, lost or failed) under the name the toolbar knows.
+        Connecting = Simulation,
+        ConnectingToNetwork = Simulation,
     }
 }

@@ -8,8 +8,6 @@ namespace BrivoVik.Core.Definitions.Enums
         CompetitorEditor,
         Connected,
         ConnectedAndRunning,
-        ConnectingToNetwork,
-        ConnectionFailure,
         ConnectionNotPossible,
         Disabled,
         Disconnected,
@@ -38,5 +36,8 @@ namespace BrivoVik.Core.Definitions.Enums
         Connecting = AttemptingToConnect,
         Reconnecting = AttemptingToReconnect,
         NotConnected = Disconnected,
+        // A connection being set up, and a failed or lost one, as the connection lamp reads them.
+        ConnectingToNetwork = AttemptingToConnect,
+        ConnectionFailure = ReconnectFailure,
     }
 }

@@ -33,11 +33,13 @@ namespace BrivoVik.Core.Definitions.Communication.Implementation.Messages
         CommitPitIn,
         CommitPitOutBlend,
         CommitPitOutViaBlend,
-        PitIn,
-        INITIATE,
-        BLEND,
-        BlendOut,
-        PitCommit,
-        ReleaseBrake,
+        // The feeds' pit-in commit line, pit out into the blend and the blend line, under the names
+        // the track map reads.
+        INITIATE = CommitPitIn,
+        PitCommit = CommitPitIn,
+        PitIn = CommitPitIn,
+        BlendOut = CommitPitOutBlend,
+        ReleaseBrake = CommitPitOutViaBlend,
+        BLEND = CommitPitOutViaBlend,
     }
 }

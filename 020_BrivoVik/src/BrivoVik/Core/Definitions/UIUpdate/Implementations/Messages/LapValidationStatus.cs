@@ -4,7 +4,8 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
     {
         Invalid,
         OK,
-        Out,
-        Valid,
+        // A lap invalidated (track limits) and reinstated, under the names the displays read.
+        Out = Invalid,
+        Valid = OK,
     }
 }

@@ -2,11 +2,13 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 {
     public enum eRaceEndMode
     {
-        Distance,
-        Duration,
         LapBased,
-        Laps,
-        LapsAndTime,
         TimeBased,
+        // The estimated race's end (by laps or by time) under the names the session clock and the
+        // overview read.
+        Distance = LapBased,
+        Laps = LapBased,
+        Duration = TimeBased,
+        LapsAndTime = TimeBased,
     }
 }
