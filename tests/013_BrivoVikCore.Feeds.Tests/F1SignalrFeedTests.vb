@@ -13,7 +13,7 @@ Imports Xunit
 ''' </summary>
 Public Class F1SignalrFeedTests
 
-    Private Shared Sub Answer(context As HttpListenerContext, listener As HttpListener)
+    Friend Shared Sub Answer(context As HttpListenerContext, listener As HttpListener)
         Dim path = context.Request.Url.AbsolutePath
         Dim json As String
         If path.EndsWith("/negotiate") Then
