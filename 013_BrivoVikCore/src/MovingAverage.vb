@@ -283,10 +283,10 @@ Public Class MovingAverage
 
             ' Only laps with one of these TrackStatus codes count, and pit, in and out laps are
             ' excluded.
-            sqlWhereClause &= " AND (LapTable.TrackStatus = " & 0 &
-                " OR LapTable.TrackStatus = " & 6 &
-                " OR LapTable.TrackStatus = " & 9 &
-                " OR LapTable.TrackStatus = " & 4 &
+            sqlWhereClause &= " AND (LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Green) &
+                " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Yellow) &
+                " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Checkered) &
+                " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.VirtualSafetyCar) &
                 ") AND (LapTable.Pit = 0 AND LapTable.InLap = 0 AND LapTable.OutLap = 0)"
 
             ' Asks for the newest newTotalWindowSize clean laps with a value above zero.

@@ -253,10 +253,10 @@ Public Class XBestAverage
         sqlWhereClause &= mySubjectIdColumn(mySubjectIdColumn.Count - 1).ToString & "=" & sqlParamName2
 
         ' Only laps with one of these TrackStatus codes are read.
-        sqlWhereClause &= " AND (LapTable.TrackStatus = " & 0 &
-            " OR LapTable.TrackStatus = " & 6 &
-            " OR LapTable.TrackStatus = " & 9 &
-            " OR LapTable.TrackStatus = " & 4 &
+        sqlWhereClause &= " AND (LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Green) &
+            " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Yellow) &
+            " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.Checkered) &
+            " OR LapTable.TrackStatus = " & CInt(Definitions.Enums.eTrackStatus.VirtualSafetyCar) &
             ")"
 
         'Would like to get rid of first laps.  These are sometime the fastest laps and shouldn't be counted.
