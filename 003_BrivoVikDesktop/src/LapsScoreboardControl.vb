@@ -366,7 +366,7 @@ Public Class LapsScoreboardControl
             ' A checkered status leaves the previous flag in place, so a race ended by a red
             ' flag still shows red.
             If Not aMessage.TrackStatus = eTrackStatus.Checkered Then 'only want the red flag there when the race ends due to a red flag
-                aLapDataContainer.FlagType = aMessage.TrackStatus.ToString
+                aLapDataContainer.FlagType = TrackStatusHelpers.GetTrackStatusAsString(aMessage.TrackStatus)
             End If
             If listIsEmpty Then ResetBS()
         End If

@@ -359,7 +359,7 @@ Public Class LiveExcelExportControlPanel
             WriteValueToWorkbook(aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber,
                                  aMessage.DriverName, "Driver")
             WriteValueToWorkbook(aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber,
-                                 aMessage.TrackStatus.ToString, "Track Status")
+                                 BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(aMessage.TrackStatus), "Track Status")
 
             WriteValueToWorkbook(aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber,
                                  aMessage.Position, "Position")
@@ -392,7 +392,7 @@ Public Class LiveExcelExportControlPanel
             WriteValueToWorkbook(aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber,
                                  aMessage.SectorTime, "S" & aMessage.SectorIndex + 1)
             WriteValueToWorkbook(aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber,
-                                 aMessage.TrackStatus.ToString, "Track Status")
+                                 BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(aMessage.TrackStatus), "Track Status")
         End If
     End Sub
 

@@ -826,7 +826,7 @@ Public Class LiveExcelExportProfile
 
                 End If
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.DriverName, "Driver")
-                WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.TrackStatus.ToString, "Track Status")
+                WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(aMessage.TrackStatus), "Track Status")
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.Position, "Position")
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.PositionInClass, "Position In Class")
                 WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, aMessage.IsJokerLap, "Joker Lap")

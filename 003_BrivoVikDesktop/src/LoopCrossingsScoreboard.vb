@@ -284,7 +284,7 @@ Public Class LoopCrossingsScoreboard
             Case eTrackStatus.SlowZone : Return "Slow Zone"
             Case eTrackStatus.SlowZone60 : Return "Slow Zone 60"
             Case eTrackStatus.SlowZone120 : Return "Slow Zone 120"
-            Case Else : Return status.ToString()
+            Case Else : Return BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(status)
         End Select
     End Function
 

@@ -1374,7 +1374,7 @@ namespace BrivoVik.CalvaLor
 					_lastGapSeconds.TryGetValue(car, out gapSeconds);
 					_lastLivePosition.TryGetValue(car, out livePosition);
 				}
-				_history.UpsertLapMessage(car, lap, position, m.StintLapNumber, m.IsInLap, isOutLap, m.ElapsedTime, m.Laptime, trackStatus.ToString(), neutralised, _safetyCarDeployed, m.DriverName, gapSeconds, livePosition);
+				_history.UpsertLapMessage(car, lap, position, m.StintLapNumber, m.IsInLap, isOutLap, m.ElapsedTime, m.Laptime, BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(trackStatus), neutralised, _safetyCarDeployed, m.DriverName, gapSeconds, livePosition);
 				_history.SetCurrentLap(car, lap);
 				// CALVALOR: on the out-lap, compare the driver with the previous lap's one
 				if (isOutLap && lap > 1)

@@ -307,7 +307,7 @@ partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksheetCont
                     break;
                 default:
                     rowElements.TrackStatusLabel.BackColor = Color.Transparent;
-                    rowElements.TrackStatusLabel.Text = trackStatus.ToString();
+                    rowElements.TrackStatusLabel.Text = BrivoVik.Core.Definitions.TrackStatusHelpers.GetTrackStatusAsString(trackStatus);
                     break;
             }
 
