@@ -66,19 +66,43 @@ namespace DevComponents.DotNetBar
 
         /// <summary>
         /// A bar made in code without a size (a worksheet's or plug-in's bar) takes, in the ribbon,
-        /// the width its items need, as DotNetBar's ribbon lays it out; a bar given a size keeps it.
+        /// the width its items need, as DotNetBar's ribbon lays it out; a bar given a size keeps it,
+        /// made larger where its items need more, so that none is cut at its edge (the ribbon scrolls).
+        /// A bar docked at the top or bottom of a worksheet wraps its items into rows and takes the
+        /// height they need at its width.
         /// </summary>
         private void SizeToItems()
         {
-            if (Parent is RibbonPanel && (Width <= 1 || Height <= 1))
+            int title = _titleVisible && !string.IsNullOrEmpty(Text) ? _title.Height : 0;
+            if (Parent is RibbonPanel)
             {
-                Size = new Size(_panel.GetPreferredSize(Size.Empty).Width + 8, 90);
+                _panel.WrapContents = false;
+                Size need = _panel.GetPreferredSize(Size.Empty) + new Size(8, title);
+                if (Width <= 1 || Height <= 1) Size = new Size(need.Width, 90);
+                else Size = new Size(Math.Max(Width, need.Width), Math.Max(Height, need.Height));
+            }
+            else if ((Dock == DockStyle.Top || Dock == DockStyle.Bottom) && Width > 1)
+            {
+                _panel.WrapContents = true;
+                Height = _panel.GetPreferredSize(new Size(Width, 0)).Height + title;
             }
         }
 
         protected override void OnParentChanged(EventArgs e)
         {
             base.OnParentChanged(e);
+            SizeToItems();
+        }
+
+        protected override void OnSizeChanged(EventArgs e)
+        {
+            base.OnSizeChanged(e);
+            SizeToItems();
+        }
+
+        protected override void OnDockChanged(EventArgs e)
+        {
+            base.OnDockChanged(e);
             SizeToItems();
         }
 
