@@ -350,11 +350,13 @@ Partial Public Class Main
         If isFullScreen Then
             For Each aWorkbook As Workbook In myListOfWorkbooks
                 aWorkbook.UnlockWorkbook()
+                aWorkbook.SetFullScreen(False)
             Next
         Else
 
             For Each aWorkbook As Workbook In myListOfWorkbooks
                 aWorkbook.LockWorkbook()
+                aWorkbook.SetFullScreen(True)
             Next
         End If
 

@@ -203,21 +203,29 @@ Partial Public Class Workbook
         RefreshWorksheetRibbonTabs(Nothing)
     End Sub
 
-    ''' <summary>
-    ''' Main's Full Screen: the tabs are locked and the window covers its whole screen without its
-    ''' border; unlocking gives the window its border and its place back.
-    ''' </summary>
     Public Sub LockWorkbook()
         myWorkbookDockControl.LockWorkbook()
-        myBoundsBeforeFullScreen = Bounds
-        FormBorderStyle = FormBorderStyle.None
-        Bounds = Screen.FromControl(Me).Bounds
     End Sub
 
     Public Sub UnlockWorkbook()
         myWorkbookDockControl.UnlockWorkbook()
-        FormBorderStyle = FormBorderStyle.Sizable
-        Bounds = myBoundsBeforeFullScreen
+    End Sub
+
+    ''' <summary>
+    ''' Main's Full Screen: the window covers its whole screen without its border; turned off, it
+    ''' gets its border and its place back. A window already in (or out of) full screen stays so,
+    ''' keeping the place it had before.
+    ''' </summary>
+    Public Sub SetFullScreen(aFullScreen As Boolean)
+        If aFullScreen = (FormBorderStyle = FormBorderStyle.None) Then Exit Sub
+        If aFullScreen Then
+            myBoundsBeforeFullScreen = Bounds
+            FormBorderStyle = FormBorderStyle.None
+            Bounds = Screen.FromControl(Me).Bounds
+        Else
+            FormBorderStyle = FormBorderStyle.Sizable
+            Bounds = myBoundsBeforeFullScreen
+        End If
     End Sub
 
     Private Sub HandleDockTabChange(sender As Object, e As DockTabChangeEventArgs)
