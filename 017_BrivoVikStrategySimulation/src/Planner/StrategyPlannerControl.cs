@@ -84,7 +84,8 @@ namespace BrivoVik.StrategySimulation.Planner
 
         public void UpdateSessionLength(double raceDurationHours)
         {
-            _overview.SetRaceDuration(raceDurationHours * 3600, aSendMessage: false);
+            // The extra time goes with the duration (SetRaceDuration reads both) and stays as it is.
+            _overview.SetRaceDuration(raceDurationHours * 3600, _overview.ExtraTimeSeconds, aSendMessage: false);
         }
 
         public void ReceiveUIUpdateMessage(IUIUpdateMessage anUpdateMessage)
