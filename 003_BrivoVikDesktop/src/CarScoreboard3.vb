@@ -440,7 +440,7 @@ Public Class CarScoreboard3
             End If
         ElseIf TypeOf anUpdateMessage Is BestLapUIUpdateMessage Then
             Dim lBestLap = CType(anUpdateMessage, BestLapUIUpdateMessage)
-            If lIsThisCar Then
+            If lBestLap.CarID = myCarID Then
                 myLapScoreboard.HandleNewBestLapForThisCar(lBestLap, True)
                 myBestsScoreboard.HandleBestLapUIUpdateMessage(lBestLap)
             Else
@@ -448,7 +448,7 @@ Public Class CarScoreboard3
             End If
         ElseIf TypeOf anUpdateMessage Is BestSectorUIUpdateMessage Then
             Dim lBestSector = CType(anUpdateMessage, BestSectorUIUpdateMessage)
-            If lIsThisCar Then
+            If lBestSector.CarID = myCarID Then
                 myLapScoreboard.HandleNewBestSectorForThisCar(lBestSector, anAllowRefresh)
                 myBestsScoreboard.HandleBestSectorUIUpdateMessage(lBestSector)
             Else
@@ -456,7 +456,7 @@ Public Class CarScoreboard3
             End If
         ElseIf TypeOf anUpdateMessage Is BestSpeedTrapUIUpdateMessage Then
             Dim lBestTrap = CType(anUpdateMessage, BestSpeedTrapUIUpdateMessage)
-            If lIsThisCar Then
+            If lBestTrap.CarID = myCarID Then
                 myLapScoreboard.HandleNewBestSpeedTrapForThisCar(lBestTrap)
                 myBestsScoreboard.HandleSpeedTrapMessage(lBestTrap)
             Else
