@@ -229,6 +229,11 @@ Partial Public Class DataDistribution
     End Function
 
     Private Sub HandleBulkTimingMessage(ByVal aMessage As BulkTimingMessage)
+        ' A recover handles its messages on its own worker, while recovery mode keeps them out of the database.
+        If myRecoveryMode Then
+            RunReplayBGWorker(Nothing, New DoWorkEventArgs(New BulkTimingMessage() {aMessage}))
+            Return
+        End If
         ' Only the database timer and scoreboard processing are stopped here, and UI updates keep
         ' running. RunReplayBGWorkerFinished restarts both.
         myDatabaseInterface.StopTimer()
