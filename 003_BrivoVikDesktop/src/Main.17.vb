@@ -41,7 +41,7 @@ Partial Public Class Main
                     Dim theList = (From sectors In theDBContext.TrackSectorTables
                                    Join sessions In theDBContext.SessionTables
                                   On sectors.TrackID Equals sessions.TrackID
-                                   Where (sessions.ID = theSessionID) And (sectors.SectorType = TrackDefinition.SectorType.TimedSector Or sectors.SectorType = TrackDefinition.SectorType.MiniSector)
+                                   Where (sessions.ID = theSessionID) And (sectors.SectorType = CInt(TrackDefinition.SectorType.TimedSector) Or sectors.SectorType = CInt(TrackDefinition.SectorType.MiniSector))
                                    Order By sectors.SectorType, sectors.SectorIndex
                                    Select sectors.SectorName).ToList
                     If theList IsNot Nothing AndAlso theList.Count > 0 Then
@@ -64,7 +64,7 @@ Partial Public Class Main
                     Dim theList2 = (From speedTraps In theDBContext.TrackSectorTables
                                    Join sessions In theDBContext.SessionTables
                                   On speedTraps.TrackID Equals sessions.TrackID
-                                   Where (sessions.ID = theSessionID) And (speedTraps.SectorType = TrackDefinition.SectorType.SpeedTrap Or speedTraps.SectorType = TrackDefinition.SectorType.ClosedSector)
+                                   Where (sessions.ID = theSessionID) And (speedTraps.SectorType = CInt(TrackDefinition.SectorType.SpeedTrap) Or speedTraps.SectorType = CInt(TrackDefinition.SectorType.ClosedSector))
                                    Select speedTraps.SectorName).ToList
                     If theList2 IsNot Nothing AndAlso theList2.Count > 0 Then
                         For Each theSpeedTrapName In theList2
