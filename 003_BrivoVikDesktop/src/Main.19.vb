@@ -32,7 +32,10 @@ Partial Public Class Main
             If myReplays Is Nothing OrElse Not myReplays.Series.Any Then
                 pleaseWaitForm.Show()
                 myReplays = Await ApiHelpers.GetReplays()
-                pleaseWaitForm.Hide()
+                ' The download below starts from the form's Shown, which a form raises once (under Mono not again
+                ' for a later ShowDialog): the download waits in a form of its own.
+                pleaseWaitForm.CloseWithoutCancel()
+                pleaseWaitForm = New PleaseWaitForm(cancellationTokenSource)
             End If
             If myReplays Is Nothing Then
                 pleaseWaitForm.Close()
