@@ -46,8 +46,8 @@ Partial Public Class FullTrackMap2
     ''' These sizing values raise no change notification and trigger no redraw. A new value shows
     ''' only at the next repaint from elsewhere.
     ''' </summary>
-    Public Property CarScalingValue As Double
-    Public Property RefCarScalingValue As Double
+    Public Property CarScalingValue As Double = 100
+    Public Property RefCarScalingValue As Double = 100
     Public Property ArrowSize As Double
     Public Property CornerScaling As Double
     Public Property SectorLabelSize As Double
