@@ -116,6 +116,12 @@ namespace BeldeVel.Core.WinForms.Controls
 
                     float scale = Math.Min((float)available.Width / measured.Width, (float)available.Height / measured.Height);
                     float size = Math.Max(MINIMUM_FONT_SIZE, MEASURE_FONT_SIZE * scale);
+                    // Rounding makes the text a pixel or two larger at the scaled size than at 100 times
+                    // the scale; Mono draws no line that does not fit whole, so the size steps down to fit.
+                    while (size > MINIMUM_FONT_SIZE && !TextFits(text, size, available))
+                    {
+                        size = Math.Max(MINIMUM_FONT_SIZE, size - 0.5f);
+                    }
                     if (Math.Abs(Font.Size - size) < 0.1f)
                     {
                         return;
@@ -130,6 +136,15 @@ namespace BeldeVel.Core.WinForms.Controls
             finally
             {
                 myScaling = false;
+            }
+        }
+
+        private bool TextFits(string text, float size, Size available)
+        {
+            using (Font font = new Font(Font.FontFamily, size, Font.Style))
+            {
+                Size measured = TextRenderer.MeasureText(text, font);
+                return measured.Width <= available.Width && measured.Height <= available.Height;
             }
         }
 
