@@ -32,7 +32,7 @@ Public Class TrackMapTests
     ''' corner, ten points a side; each point holds its latitude and longitude and, as X and Y, its
     ''' UTM easting and northing.
     ''' </summary>
-    Private Shared Function RectangleTrack() As TrackMapDefinition
+    Friend Shared Function RectangleTrack() As TrackMapDefinition
         Dim lCorners = {(45.0, 9.0), (45.0, 9.001), (45.001, 9.001), (45.001, 9.0), (45.0, 9.0)}
         Dim lDefinition As New TrackMapDefinition()
         Dim lDistance As Double = 0
