@@ -22,21 +22,25 @@ Public Class SectorColumnsTests
 
     ''' <summary>
     ''' A class, car 7 and its driver, Al Kamel V2's track frame (S1 from line 3 to 1, S2 from 1 to
-    ''' 2, S3 from 2 to 3, and a speed trap), then car 7 laps it in 20 + 30 + 40 s and 19 + 29 + 39 s.
+    ''' 2, S3 from 2 to 3, and a speed trap), then car 7 laps it in 20 + 30 + 40 s and then in the
+    ''' sector times of each of aLaps.
     ''' </summary>
-    Private Sub FeedTwoLapsOfThreeSectors()
+    Private Sub FeedLapsOfThreeSectors(ParamArray aLaps As Double()())
         myDataDistribution.Feed(RaceSession(), New ClassInformationMessage("GT3", "GT3"), Competitor("7", "GT3", "Team A", "Porsche"), New DriverMessage("", "Anna", "7", True))
         myDataDistribution.Feed(New AlKamelPremiumProtocol().ProcessSocketStream("JSON:::{""timing"":{""session"":{""track"":{""info"":{""shortName"":""Ring"",""numberOfSectors"":3," &
                                                                                  """timingLoops"":{""a"":{""index"":0,""name"":""SF""}}}}}}}" & vbCrLf, "test"))
-        myDataDistribution.Feed(New AdvSectorTimeLineCrossing("7", "3", 36000, -1, True, 0),
-                                New AdvSectorTimeLineCrossing("7", "1", 36020, 20, False, 20),
-                                New AdvSectorTimeLineCrossing("7", "2", 36050, 30, False, 50),
-                                New AdvSectorTimeLineCrossing("7", "3", 36090, 40, True, 90),
-                                Crossing("7", 90.0, 1, 90.0),
-                                New AdvSectorTimeLineCrossing("7", "1", 36109, 19, False, 109),
-                                New AdvSectorTimeLineCrossing("7", "2", 36138, 29, False, 138),
-                                New AdvSectorTimeLineCrossing("7", "3", 36177, 39, True, 177),
-                                Crossing("7", 87.0, 2, 177.0))
+        Dim lMessages As New List(Of BaseTimingMessage) From {New AdvSectorTimeLineCrossing("7", "3", 36000, -1, True, 0)}
+        Dim lTime As Double = 0
+        Dim lLapNumber As Integer = 0
+        For Each lLap In {New Double() {20, 30, 40}}.Concat(aLaps)
+            For lSector = 0 To 2
+                lTime += lLap(lSector)
+                lMessages.Add(New AdvSectorTimeLineCrossing("7", CStr(lSector + 1), 36000 + lTime, lLap(lSector), lSector = 2, lTime))
+            Next
+            lLapNumber += 1
+            lMessages.Add(Crossing("7", lLap.Sum(), lLapNumber, lTime))
+        Next
+        myDataDistribution.Feed(lMessages.ToArray())
     End Sub
 
     Private Shared Function SectorTimes(aList As SectorList2) As Double()
@@ -50,7 +54,7 @@ Public Class SectorColumnsTests
         Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
         Dim lLap = Function() lLapGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, CarScoreboardDataContainer)).FirstOrDefault(Function(x) x.LapNumber = 1)
 
-        FeedTwoLapsOfThreeSectors()
+        FeedLapsOfThreeSectors({19, 29, 39})
         myDataDistribution.TickUntil(Function() lLap() IsNot Nothing AndAlso SectorTimes(lLap().SectorList).SequenceEqual({20.0, 30.0, 40.0}))
 
         Assert.Equal({20.0, 30.0, 40.0}, SectorTimes(lLap().SectorList))
@@ -66,11 +70,26 @@ Public Class SectorColumnsTests
         Dim lCar = Function() lGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, LapAnalysisScoreboardDataContainer)).
                               FirstOrDefault(Function(x) x.SortCategory = LapAnalysisScoreboardDataContainer.LapAnalysisScoreboardCategory.LapContainer)
 
-        FeedTwoLapsOfThreeSectors()
+        FeedLapsOfThreeSectors({19, 29, 39})
         myDataDistribution.TickUntil(Function() lCar() IsNot Nothing AndAlso SectorTimes(lCar().SectorList).Contains(39.0))
 
         ' The car's best sectors, each in the one column of its sector.
         Assert.Equal({19.0, 29.0, 39.0}, lCar().SectorList.Select(Function(x) x.Value).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TheCarsBestLapsTabShowsItsBestLapAndBestSectors()
+        Dim lCarScoreboard As New CarScoreboard3("7")
+        myDataDistribution.ShowRegistered(myForm, lCarScoreboard)
+        Dim lBestsGrid = lCarScoreboard.Controls.Find("pan_BestLaps", True).Single().Controls.OfType(Of DataGridView)().Single()
+        Dim lAllDrivers = Function() lBestsGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(x) DirectCast(x.DataBoundItem, BestLapsScoreboardDataContainer)).First(Function(x) x.DriverName = "All Drivers")
+
+        ' The core sends car 7's bests addressed to all, with the car in CarID.
+        FeedLapsOfThreeSectors({19, 31, 40}, {20, 30, 39})
+        myDataDistribution.TickUntil(Function() SectorTimes(lAllDrivers().SectorList).SequenceEqual({19.0, 30.0, 39.0}) AndAlso lAllDrivers().BestLapTime.Value = 89.0)
+
+        Assert.Equal(89.0, lAllDrivers().BestLapTime.Value)
+        Assert.Equal({19.0, 30.0, 39.0}, SectorTimes(lAllDrivers().SectorList))
     End Sub
 
 End Class
