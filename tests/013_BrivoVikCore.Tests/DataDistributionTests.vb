@@ -258,6 +258,19 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub AnAlKamelPremiumLapUnderAGreenSessionIsStoredGreen()
+        Dim lConnectionString As String = ConnectNewSessionDatabase()
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+        Dim lSessionID As String = myDataDistribution.SessionInfo.CurrentSessionID.ToString()
+
+        ' Car 1's second lap as the Al Kamel V2 feed sends its finish-line crossing.
+        Feed(New AlKamelPremiumProtocol().ProcessSocketStream("JSON:::{""timing"":{""liveEvents"":{""fl"":{""dayTime"":36195000,""elapsedTime"":195000,""lapTime"":95000,""lapNumber"":2,""participant"":""1""}}}}" & vbCrLf, "test").ToList())
+        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND CarID = '1' AND LapNumber = 2 AND Laptime > 0", lSessionID)) = 1)
+        Assert.Equal(CLng(eTrackStatus.Green), CLng(Scalar(lConnectionString, "SELECT TrackStatus FROM LapTable WHERE SessionID = @SessionID AND CarID = '1' AND LapNumber = 2", lSessionID)))
+    End Sub
+
+    <Fact>
     Public Sub AnExportedEntryListImportedBackGivesItsCarsClassesAndDrivers()
         ConnectNewSessionDatabase()
         ' As Main.ExportEntryList writes it: the car with the most drivers sets the driver columns.

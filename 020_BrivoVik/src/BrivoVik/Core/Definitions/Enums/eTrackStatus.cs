@@ -42,7 +42,6 @@ namespace BrivoVik.Core.Definitions.Enums
         NoTiming,
         NotStarted,
         Offline,
-        Offtrack,
         PrepareForFCY,
         PreRace,
         RaceSession,
@@ -166,5 +165,6 @@ namespace BrivoVik.Core.Definitions.Enums
         NoChange = Unknown_None,
         Invalid = InvalidStatus,
         ZoneOnly = SlipstreamOff,
+        Offtrack = Unknown,
     }
 }
