@@ -546,7 +546,7 @@ Public Class RISMessageParser
                     lLapInProgress /= 1000.0
 
                     If lLapInProgress < 3400 Then
-                        lReturnList.Add(New LaptimeResultsUpdateMessage(lCarID, lLapNumber, lLapTime / 1000, lLapInProgress, -1, lFinalSector / 1000.0))
+                        lReturnList.Add(New LaptimeResultsUpdateMessage(lCarID, lLapNumber, lLapTime / 1000, lLapInProgress, -1, lFinalSector / 1000.0 - mySessionStartTime.TimeOfDay().TotalSeconds))
                     End If
                 End If
 

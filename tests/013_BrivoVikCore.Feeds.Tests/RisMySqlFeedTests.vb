@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports BeldeVel.Core.NETStandard.Communication
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports MySqlConnector
 Imports Xunit
@@ -64,6 +65,38 @@ Public Class RisMySqlFeedTests
                 Assert.DoesNotContain("no dollar line", raw)
             Finally
                 feed.StopInterface()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClassGapOfTwoCarsIsTheDifferenceOfTheirCrossings()
+        Using conn = OpenDatabase()
+            Execute(conn, "DROP TABLE IF EXISTS trame")
+            Execute(conn, "CREATE TABLE trame (id INT PRIMARY KEY AUTO_INCREMENT, car_index INT NOT NULL, message TEXT NOT NULL, id_session VARCHAR(20) NOT NULL)")
+            ' Start 12:34:56.789; the cars of class GT3 cross at 100 s and 102.7 s (time of day in ms).
+            For Each line In {SessionLine("Race 1"), "$PI;1;1;;Team A;Car A;ALPHA Anna" & New String(";"c, 17) & "GT3", "$PI;1;2;;Team B;Car B;BETA Ben" & New String(";"c, 17) & "GT3",
+                              "$CH;1;1;45396789;0;100000;;1;;", "$CH;2;1;45399489;0;102700;;1;;"}
+                Execute(conn, "INSERT INTO trame (car_index, message, id_session) VALUES (0, @p0, '7')", line)
+            Next
+
+            Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"Session ID", "7"}}))
+            Dim distribution As New DataDistribution()
+            distribution.StartScoreboardMessageProcessingThread()
+            Dim feed As New MySQLInterface(distribution.TandSMessageReceiver, New RISMessageParser(options), New SocketConnectionInformation(Host, Port, User, Password, False))
+            feed.StartInterface()
+            Try
+                Dim deadline = Date.UtcNow.AddSeconds(10)
+                While Date.UtcNow < deadline AndAlso Not distribution.ListOfCars.Any(Function(c) c.CarID = "2" AndAlso c.NumberOfLapsCompleted = 1)
+                    Threading.Thread.Sleep(100)
+                End While
+                Threading.Thread.Sleep(1200)
+
+                Dim classGap = distribution.ListOfCars.First(Function(c) c.CarID = "2").GetGapMessages(Guid.Empty).OfType(Of GapUIUpdateMessage).Single(Function(g) g.GapType = GapUIUpdateMessage.PositionType.Category)
+                Assert.Equal(2.7, classGap.Gap, 3)
+            Finally
+                feed.StopInterface()
+                distribution.StopScoreboardMessageProcessingThread()
             End Try
         End Using
     End Sub
