@@ -127,6 +127,9 @@ Public Class SocketCommunicationInterface
         If TypeOf myMessageParser Is IRequestSendTimingDataMessageParser Then
             AddHandler CType(myMessageParser, IRequestSendTimingDataMessageParser).RequestSendTimingData, AddressOf HandleRequestSendTimingData
         End If
+        If TypeOf myMessageParser Is ISocketServerTSMessageParser Then
+            AddHandler CType(myMessageParser, ISocketServerTSMessageParser).SubmitBaseTimingMessage, AddressOf HandleSubmitBaseTimingMessage
+        End If
         ' Start-up messages are queued once here. The timer asks for them again while the
         ' receiver's initialization flag is set.
         Dim lMessages() As BaseTimingMessage = myMessageParser.GetInitializationMessages
@@ -389,6 +392,10 @@ Public Class SocketCommunicationInterface
 
     Private Sub HandleRequestSendTimingData(sender As Object, e As RequestSendTimingDataEventArgs)
         Me.myMessageReceiver.AddMessagesToQueue(e.Messages)
+    End Sub
+
+    Private Sub HandleSubmitBaseTimingMessage(sender As Object, e As SubmitBaseTimingMessageEventArgs)
+        Me.myMessageReceiver.AddMessagesToQueue(e.TimingMessages)
     End Sub
 
 End Class

@@ -80,9 +80,10 @@ Public Class CommunicationInterfaceFactoryTests
 
     ''' <summary>
     ''' Connects aProtocolID through the factory to a listener on 127.0.0.1, sends what aData gives
-    ''' for the listener's port once the connection is made, and waits for aCondition.
+    ''' for the listener's port once the connection is made, then each of aRecords as its own packet,
+    ''' and waits for aCondition.
     ''' </summary>
-    Private Shared Function ReceiveThroughFactory(aProtocolID As Guid, aOptions As Dictionary(Of String, String), aData As Func(Of Integer, Byte()), aCondition As Func(Of List(Of BaseTimingMessage), Boolean)) As List(Of BaseTimingMessage)
+    Private Shared Function ReceiveThroughFactory(aProtocolID As Guid, aOptions As Dictionary(Of String, String), aData As Func(Of Integer, Byte()), aCondition As Func(Of List(Of BaseTimingMessage), Boolean), ParamArray aRecords As String()) As List(Of BaseTimingMessage)
         CommunicationInterfaceFactory.RegisterMessageParsers(GetType(RMonitorProtocol).Assembly)
         Dim lListener As New TcpListener(IPAddress.Loopback, 0)
         lListener.Start()
@@ -94,6 +95,10 @@ Public Class CommunicationInterfaceFactoryTests
         Try
             Using lServer = lListener.AcceptTcpClient()
                 lServer.GetStream().Write(lData, 0, lData.Length)
+                For Each lRecord In aRecords.Select(Function(x) Encoding.UTF8.GetBytes(x & vbCrLf))
+                    Threading.Thread.Sleep(100)
+                    lServer.GetStream().Write(lRecord, 0, lRecord.Length)
+                Next
                 Assert.True(lReceiver.WaitFor(aCondition))
                 Return lReceiver.GetMessagesFromQueue()
             End Using
@@ -126,6 +131,21 @@ Public Class CommunicationInterfaceFactoryTests
                                                    $"<pass><nr>7</nr><ms>{lPassMs}</ms><loop>FL</loop></pass>" & vbCrLf),
             Function(m) m.OfType(Of LoopCrossingMessage).Any())
         Assert.Equal(60.0, lMessages.OfType(Of HeartbeatMessage).Last().SessionTime, 3)
+    End Sub
+
+    <Fact>
+    Public Sub TimeServiceMultipleSectorsLapWhoseFinishCrossingComesFirstArrivesWithoutAFurtherSplit()
+        ' Two loops, finish (1) and split (2), make two sectors. Car 7 crosses the finish (DataID 7)
+        ' before its lap record (DataID 6), and no further split follows.
+        Dim lMessages = ReceiveThroughFactory(New Guid("{BC050506-AA8A-4F9D-84EC-0793CAE4C530}"), New Dictionary(Of String, String), Function(aPort) New Byte() {},
+            Function(m) m.OfType(Of BasicTimeCrossingMessage).Any(),
+            "DataID=12,LoopID=1,LoopName=""FL"",IsFinish=1,FirstLoopOfSection=0,LastLoopOfSection=1",
+            "DataID=12,LoopID=2,LoopName=""I1"",IsFinish=0,FirstLoopOfSection=1,LastLoopOfSection=0",
+            "DataID=5,HeatID=1,HeatName=""Race"",HeatType=""R"",Status=""green"",TimeStarted=36000000000",
+            "DataID=2,EnrollmentID=70,StartNumber=""7""",
+            "DataID=7,HeatID=1,EnrollmentID=70,LastLoopID=1,LastTOD=36092345000",
+            "DataID=6,HeatID=1,EnrollmentID=70,LastLap=92345000,LastLapTOD=36092345000,Laps=1")
+        Assert.Equal(92.345, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
     End Sub
 
 End Class
