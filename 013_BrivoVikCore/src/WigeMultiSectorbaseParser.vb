@@ -105,7 +105,7 @@ Public MustInherit Class WigeMultiSectorbaseParser
         Dim lTime As Double = lDayTimeDouble - (GetSessionStartTime().Hour * 3600) - (GetSessionStartTime().Minute * 60) - GetSessionStartTime.Second - (GetSessionStartTime.Millisecond / 1000)
 
         Dim lSpeed As Double = -1
-        If aTimeNode.Descendants("SPEED") IsNot Nothing Then
+        If aTimeNode.Descendants("SPEED").Count > 0 Then
             lSpeed = StringFunctions.ParseStringAsDouble(aTimeNode.Descendants("SPEED")(0).InnerText)
             ' -1 means no speed, and no speed trap message is emitted for it.
             If Double.IsNaN(lSpeed) Then lSpeed = -1
