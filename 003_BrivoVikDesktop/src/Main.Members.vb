@@ -1,6 +1,4 @@
 Imports System.ComponentModel
-Imports System.IO
-Imports System.Net.Http
 Imports System.Threading
 Imports BrivoVik.Core
 
@@ -51,31 +49,14 @@ Partial Public Class Main
     End Function
 
     ''' <summary>
-    ''' Downloads the replay file through the progress handler (which moves the wait form's bar)
-    ''' into its temporary file beside the replay's place in the repository, then moves it there
-    ''' and returns that path. The wait form that shows the download closes when it ends, however
-    ''' it ends; a failure or a cancel throws to the caller.
+    ''' Downloads the replay file through ApiHelpers.DownloadReplayFile, its progress moving the wait
+    ''' form's bar, and returns its path (Nothing on a cancel or a failure, which that routine tells
+    ''' the user). The wait form that shows the download closes when it ends, however it ends.
     ''' </summary>
     Private Async Function DownloadContentAsync(aProgressHandler As DownloadProgressMessageHandler, anUrl As String, aReplayFile As ReplayFile, aProgress As IProgress(Of ProgressInfo), aCancellationToken As CancellationToken) As Task(Of String)
         Dim myWaitForm As PleaseWaitForm = Application.OpenForms.OfType(Of PleaseWaitForm)().LastOrDefault()
         Try
-            Dim myFilePath As String = ApiHelpers.GetFilePathForReplayFile(aReplayFile)
-            Dim myTempFilePath As String = ApiHelpers.GetFilePathForTempReplayFile(aReplayFile)
-            Directory.CreateDirectory(Path.GetDirectoryName(myTempFilePath))
-
-            Using myClient As New HttpClient(aProgressHandler, False)
-                Using myResponse As HttpResponseMessage = Await myClient.GetAsync(anUrl, HttpCompletionOption.ResponseHeadersRead, aCancellationToken)
-                    myResponse.EnsureSuccessStatusCode()
-                    Using mySource As Stream = Await myResponse.Content.ReadAsStreamAsync(), myTarget As FileStream = File.Create(myTempFilePath)
-                        Await mySource.CopyToAsync(myTarget, 81920, aCancellationToken)
-                    End Using
-                End Using
-            End Using
-            aProgress?.Report(New ProgressInfo With {.Percentage = 100})
-
-            If File.Exists(myFilePath) Then File.Delete(myFilePath)
-            File.Move(myTempFilePath, myFilePath)
-            Return myFilePath
+            Return Await ApiHelpers.DownloadReplayFile(anUrl, aReplayFile, Sub(aTotal, aDone, aPercentage) aProgress?.Report(New ProgressInfo With {.Percentage = If(aPercentage, 0)}), aCancellationToken)
         Finally
             myWaitForm?.CloseWithoutCancel()
         End Try

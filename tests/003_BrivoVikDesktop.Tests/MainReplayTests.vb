@@ -107,4 +107,44 @@ Partial Public Class MainTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AReplayWhoseFileAnswers404GivesNoFileAndTellsTheUser()
+        ' The file link on 127.0.0.1 answers 404.
+        Dim myListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        myListener.Start()
+        myListener.BeginAcceptTcpClient(Sub(r)
+                                            Try
+                                                Using myClient = myListener.EndAcceptTcpClient(r), myReader As New StreamReader(myClient.GetStream())
+                                                    While myReader.ReadLine() <> ""
+                                                    End While
+                                                    Dim myAnswer As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 404 Not Found" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)
+                                                    myClient.GetStream().Write(myAnswer, 0, myAnswer.Length)
+                                                End Using
+                                            Catch ex As ObjectDisposedException
+                                                ' The listener was stopped.
+                                            End Try
+                                        End Sub, Nothing)
+        Dim myReplay As New ReplayFile("s3", "i3", Guid.NewGuid().ToString("N"), "Race 3 replay", "race3.txt", "RMonitor", "p", "RMonitor")
+        myShownBoxes.Clear()
+        Dim myWaitForm As New PleaseWaitForm(New Threading.CancellationTokenSource)
+        myWaitForm.Show()
+        ' Main's download as the repository command calls it, with its wait form; the box is answered
+        ' from a timer (Mono raises no Idle in a box shown while events are pumped).
+        Using myTimer As New Timer With {.Interval = 50}
+            AddHandler myTimer.Tick, AddressOf CloseMessageBoxes
+            myTimer.Start()
+            Dim myDownload = DirectCast(GetType(Main).GetMethod("DownloadContentAsync", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(myMain, {New DownloadProgressMessageHandler(myWaitForm), "http://127.0.0.1:" & CType(myListener.LocalEndpoint, Net.IPEndPoint).Port & "/race3.txt", myReplay, New Progress(Of ProgressInfo)(AddressOf myWaitForm.SetProgressValue), Threading.CancellationToken.None}), Task(Of String))
+            While Not myDownload.IsCompleted
+                Application.DoEvents()
+            End While
+            myListener.Stop()
+            Assert.Null(myDownload.Result)
+        End Using
+        Assert.Equal({"Cannot download replay file"}, myShownBoxes)
+        Assert.False(myWaitForm.Visible)
+        Dim myFolder As String = Path.GetDirectoryName(ApiHelpers.GetFilePathForReplayFile(myReplay))
+        Assert.Empty(Directory.GetFiles(myFolder))
+        Directory.Delete(myFolder)
+    End Sub
+
 End Class
