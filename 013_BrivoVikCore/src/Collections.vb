@@ -173,10 +173,10 @@ Public Class PitThresholdItemDescription
     <DisplayName("Category Name")>
     Public Property CategoryName() As String
         Get
-            Return _CategoryName
+            Return MyBase.CategoryName
         End Get
         Set(ByVal value As String)
-            _CategoryName = value
+            MyBase.CategoryName = value
         End Set
     End Property
 
@@ -189,10 +189,10 @@ Public Class PitThresholdItemDescription
     <DisplayName("Green Pit Stop Threshold Time")>
     Public Property GreenThresholdTime() As Double
         Get
-            Return _GreenThresholdTime
+            Return MyBase.GreenThresholdTime
         End Get
         Set(ByVal value As Double)
-            _GreenThresholdTime = value
+            MyBase.GreenThresholdTime = value
         End Set
     End Property
 
@@ -201,10 +201,10 @@ Public Class PitThresholdItemDescription
     <DisplayName("Yellow Pit Stop Threshold Time")>
     Public Property YellowThresholdTime() As Double
         Get
-            Return _YellowThresholdTime
+            Return MyBase.YellowThresholdTime
         End Get
         Set(ByVal value As Double)
-            _YellowThresholdTime = value
+            MyBase.YellowThresholdTime = value
         End Set
     End Property
 

@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports BrivoVik.Core.Definitions.UIUpdate.Interfaces
@@ -255,6 +256,20 @@ Public Class DataDistributionTests
         ' The crossings carry no status of their own: the session was green.
         WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1", lSessionID)) = 3)
         Assert.Equal(3L, CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1 AND TrackStatus = " & CInt(eTrackStatus.Green), lSessionID)))
+    End Sub
+
+    <Fact>
+    Public Sub ATracksPitThresholdMakesAStopFromALongGreenLap()
+        Dim lControl As New UIControlRecorder
+        myDataDistribution.RegisterIUIUpdateControl(lControl)
+        ' As the track item hands its rows on: a Clone of each.
+        myDataDistribution.HandlePitThresholdLapTimeListChanged(New List(Of ManualPitStopDetectionThresholdItem) From {New PitThresholdItemDescription("GT3", 120, 200).Clone()})
+        Feed(RaceStart())
+        Feed(New List(Of BaseTimingMessage) From {New BasicTimeCrossingMessage("1", 150.2, 2, 250.2, False, True)})
+        WaitFor(Function() LastOf(Of PitstopUIUpdateMessage)(lControl, "1", Function(x) x.StopTime > 0) IsNot Nothing)
+
+        Assert.Equal(1, Car("1").NumberOfPitStops)
+        Assert.Equal(30.2, LastOf(Of PitstopUIUpdateMessage)(lControl, "1").StopTime, 3)
     End Sub
 
     <Fact>
