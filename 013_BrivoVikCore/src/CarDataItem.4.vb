@@ -114,7 +114,7 @@ Partial Public Class CarDataItem
             ' it.
             Dim theOutLapTime = myStartFinishElapsedTime - myLastPitOutSessionTime
 
-            Dim theNewInOutLapMessage = New InOutLapUIUpdateMessage(myCarID, Guid.Empty, eInOutLapType.InLap, myNumberOfPitstops, theOutLapTime, 1, GetLapNumber(elapsedTime))
+            Dim theNewInOutLapMessage = New InOutLapUIUpdateMessage(myCarID, Guid.Empty, eInOutLapType.OutLap, myNumberOfPitstops, theOutLapTime, 1, GetLapNumber(elapsedTime))
             myUIUpdateMessageManager.EnqueueMessageToBothQueues(theNewInOutLapMessage)
         End If
 

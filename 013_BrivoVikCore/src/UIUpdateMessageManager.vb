@@ -995,8 +995,8 @@ Public Class UIUpdateMessageManager
 							' Example: out lap + 1 value 95, tempAfterStop 30 and
 							' tempStationaryTime 25 give 95 - 55 = 40.
 							Dim tempInLapDelta = tempLaptimeAtnOutLapP1 - (tempAfterStop + tempStationaryTime)
-							tempListOfUIUpdateMessage.Add(New InOutLapUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, eInOutLapType.OutLap, tempPitStopIndex, tempOutLapDelta, -1, tempInLapnumber))
-							tempListOfUIUpdateMessage.Add(New InOutLapUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, eInOutLapType.InLap, tempPitStopIndex, tempInLapDelta, 1, tempInLapnumber + 1))
+							tempListOfUIUpdateMessage.Add(New InOutLapUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, eInOutLapType.InLap, tempPitStopIndex, tempOutLapDelta, -1, tempInLapnumber))
+							tempListOfUIUpdateMessage.Add(New InOutLapUIUpdateMessage(tempDriverID, tempUIRoutingObject.TargetControlID, eInOutLapType.OutLap, tempPitStopIndex, tempInLapDelta, 1, tempInLapnumber + 1))
 						End If
 					Next
 					If tempUIRoutingObject.UseBulkMessage Then

@@ -286,6 +286,20 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub TheLapsAroundAStopComeAsItsInLapAndOutLapTimes()
+        Dim lControl As New UIControlRecorder
+        myDataDistribution.RegisterIUIUpdateControl(lControl)
+        myDataDistribution.HandlePitThresholdLapTimeListChanged(New List(Of ManualPitStopDetectionThresholdItem) From {New PitThresholdItemDescription("GT3", 120, 200).Clone()})
+        Feed(RaceStart())
+        ' A 150.2 s lap (a 30.2 s stop, out at 280.4), then the out lap to the line at 350.2.
+        Feed(New List(Of BaseTimingMessage) From {New BasicTimeCrossingMessage("1", 150.2, 2, 250.2, False, True), New BasicTimeCrossingMessage("1", 100.0, 3, 350.2, False, True)})
+        WaitFor(Function() lControl.Received.OfType(Of InOutLapUIUpdateMessage)().Count(Function(x) x.ItemID = "1") >= 2)
+
+        Assert.Equal(150.2, LastOf(Of InOutLapUIUpdateMessage)(lControl, "1", Function(x) x.InOutLapType = eInOutLapType.InLap).LapTime, 3)
+        Assert.Equal(69.8, LastOf(Of InOutLapUIUpdateMessage)(lControl, "1", Function(x) x.InOutLapType = eInOutLapType.OutLap).LapTime, 3)
+    End Sub
+
+    <Fact>
     Public Sub AnExportedEntryListImportedBackGivesItsCarsClassesAndDrivers()
         ConnectNewSessionDatabase()
         ' As Main.ExportEntryList writes it: the car with the most drivers sets the driver columns.
