@@ -788,7 +788,7 @@ Public Class CarScoreboard3
 
             For index = 0 To myListOfPitstops.Count - 1
                 If myListOfPitstops(index).PitStopIndex = aMessage.PitStopIndex Then
-                    If aMessage.InOutLapType = eInOutLapType.InLap Then
+                    If aMessage.InOutLapType = eInOutLapType.In_Lap_Type Then
                         myPitstopDGV.UpdateTimeDataTypeValue(myListOfPitstops(index).InLapTime, myListOfPitstops(index), "InLapTime", aMessage.LapTime)
                     Else
                         myPitstopDGV.UpdateTimeDataTypeValue(myListOfPitstops(index).OutLapTime, myListOfPitstops(index), "OutLapTime", aMessage.LapTime)
