@@ -30,7 +30,8 @@ Partial Public Class MainTests
                                GetType(Main).GetMethod("HandleCreateConnectionEvent", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(myMain,
                                    {mySettings, myTsl, New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))})
                                Dim myDeadline As DateTime = DateTime.Now.AddSeconds(20)
-                               Do Until myLabel.Text.StartsWith("Connected to") OrElse DateTime.Now > myDeadline
+                               ' As Main, which lets the user disconnect only once the connection attempt has completed.
+                               Do Until (myLabel.Text.StartsWith("Connected to") AndAlso myMain.ConnectButtonEnabled) OrElse DateTime.Now > myDeadline
                                    Application.DoEvents()
                                    Threading.Thread.Sleep(50)
                                Loop

@@ -35,10 +35,10 @@ Public Class F1SignalrConnectionTests
         CommunicationInterfaceFactory.RegisterMessageParsers(GetType(F1SignalrMessageParser).Assembly)
         Dim lF1 = CommunicationInterfaceFactory.CommunicationInterfaceDefinitions.Values.Single(Function(d) d.InterfaceType Is GetType(F1SignalrMessageParser))
         Dim lDataDistribution As New DataDistribution()
+        Dim lConnectionCompleted As New ManualResetEventSlim()
         Try
             lDataDistribution.StartCommunication(New List(Of SocketConnectionInformation) From {New SocketConnectionInformation($"http://127.0.0.1:{lPort}", -1, False)}, lF1.ID, False,
-                                                 New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))), Sub()
-                                                                                                                                                                End Sub)
+                                                 New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))), AddressOf lConnectionCompleted.Set)
             Dim lDeadline = DateTime.Now.AddSeconds(20)
             Do Until lDataDistribution.IsNetworkConnected OrElse DateTime.Now > lDeadline
                 Thread.Sleep(50)
@@ -46,6 +46,8 @@ Public Class F1SignalrConnectionTests
             ' The hub started: its clock runs between messages as any connected feed's does.
             Assert.True(lDataDistribution.IsNetworkConnected)
         Finally
+            ' As Main, which lets the user disconnect only once the connection attempt has completed.
+            lConnectionCompleted.Wait(20000)
             lDataDistribution.EndCommunication()
             lListener.Stop()
         End Try

@@ -25,17 +25,19 @@ Public Class FlagFeedTests
         CommunicationInterfaceFactory.RegisterMessageParsers(GetType(DataDistribution).Assembly)
         Dim lProtocolID = CommunicationInterfaceFactory.CommunicationInterfaceDefinitions.Values.Single(Function(d) d.InterfaceType Is aParserType).ID
         Dim lData As New DataDistribution()
+        Dim lConnectionCompleted As New Threading.ManualResetEventSlim()
         lData.StartScoreboardMessageProcessingThread()
         Try
             lData.StartCommunication(New List(Of SocketConnectionInformation) From {aConnection}, lProtocolID, False,
-                                     New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(anOptions)), Sub()
-                                                                                                                          End Sub)
+                                     New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(anOptions)), AddressOf lConnectionCompleted.Set)
             Dim lDeadline = DateTime.Now.AddSeconds(20)
             Do Until lData.SessionInfo.GetTrackStatus() = anExpected OrElse DateTime.Now > lDeadline
                 Threading.Thread.Sleep(100)
             Loop
             Assert.Equal(anExpected, lData.SessionInfo.GetTrackStatus())
         Finally
+            ' As Main, which lets the user disconnect only once the connection attempt has completed.
+            lConnectionCompleted.Wait(20000)
             lData.EndCommunication()
             lData.StopScoreboardMessageProcessingThread()
         End Try

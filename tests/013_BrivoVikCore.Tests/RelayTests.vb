@@ -33,12 +33,12 @@ Public Class RelayTests
         lProbe.Stop()
         Dim lServer As New DataDistribution(False, New List(Of CarDataItem), New Random(), False, True, lPort, New RaceProjectionSettingsContainer(), Nothing, False, False)
         Dim lClient As New DataDistribution()
+        Dim lConnectionCompleted As New Threading.ManualResetEventSlim()
         lClient.StartScoreboardMessageProcessingThread()
         Try
             Assert.True(lServer.CommunicationServerStarted)
             lClient.StartCommunication(New List(Of SocketConnectionInformation) From {New SocketConnectionInformation("127.0.0.1", lPort, False)}, New Guid("{CAF7608F-FB53-4A77-BC91-4C4FB212FB77}"), False,
-                                       New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"read history", "true"}})), Sub()
-                                                                                                                                                                                       End Sub)
+                                       New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"read history", "true"}})), AddressOf lConnectionCompleted.Set)
             ' The server takes up a client's request on its next tick: the entry is offered until the client has it.
             Dim lEntry As New List(Of BaseTimingMessage) From {
                 New SessionInfoMessage("R1", "Race 1", eSessionType.eRace, New RMonitorProtocol(), DateTime.Now),
@@ -57,6 +57,8 @@ Public Class RelayTests
                                            lClient.ListOfCars.Any(Function(c) c.CarID = "1" AndAlso c.NumberOfLapsCompleted = 2)))
             Assert.Equal(95.0, lClient.ListOfCars.Single().BestLap, 3)
         Finally
+            ' As Main, which lets the user disconnect only once the connection attempt has completed.
+            lConnectionCompleted.Wait(20000)
             lClient.EndCommunication()
             lClient.StopScoreboardMessageProcessingThread()
             lServer.StopScoreboardMessageProcessingThread()
