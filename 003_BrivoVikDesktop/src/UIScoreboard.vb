@@ -545,6 +545,10 @@ Public Class UIScoreboard
          HandleIntervalUIUpdateMessage(anUpdateMessage)
       ElseIf TypeOf anUpdateMessage Is GpsUIUpdateMessage Then
          HandleGpsUIUpdateMessage(anUpdateMessage)
+      ElseIf TypeOf anUpdateMessage Is CarStatusUIUpdateMessage Then
+         For Each Row In myList.OriginalList
+            If Row.CarID = anUpdateMessage.ItemID Then Row.UpdateStatus(CType(anUpdateMessage, CarStatusUIUpdateMessage).CarStatus)
+         Next
       ElseIf TypeOf anUpdateMessage Is KilowattUIUpdateMessage Then
          myScoreboardControl.HandleKilowattMessage(anUpdateMessage)
       ElseIf TypeOf anUpdateMessage Is StintTyresUIUpdateMessage Then

@@ -90,6 +90,23 @@ Public Class MainScoreboardTests
         Assert.DoesNotContain(lColumns.Cast(Of DataGridViewColumn)(), Function(x) {"ItemID", "SecondarySortID", "RowColour"}.Contains(x.Name))
     End Sub
 
+    ''' <summary>
+    ''' Set All Cars Pit In for one car, as its dialog hands it on: that car's status message makes
+    ''' its row "Pit In"; the others stay "Running".
+    ''' </summary>
+    <Fact>
+    Public Sub APitEntryMakesThatCarsStatusPitIn()
+        Dim lScoreboard As New UIScoreboard()
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject, aShowForm:=False)
+        FeedTwoLaps()
+        TickUntil(Function() Rows(lScoreboard).Count = 3 AndAlso Rows(lScoreboard).All(Function(x) x.NumberOfLaps = 2))
+
+        myDataDistribution.SetAllCarsToPitIn("2", False)
+        TickUntil(Function() Rows(lScoreboard).Any(Function(x) x.Status <> "Running"))
+
+        Assert.Equal({"Running", "Pit In", "Running"}, Rows(lScoreboard).OrderBy(Function(x) x.CarID).Select(Function(x) x.Status).ToArray())
+    End Sub
+
     <Fact>
     Public Sub ACarScoreboardShowsTheLapsOfItsOwnCarOnly()
         Dim lCarScoreboard As New CarScoreboard3("2")
