@@ -146,7 +146,7 @@ Partial Public Module MainModule
 
     ''' <summary>
     ''' Creates Main, which runs until its last workbook closes, then saves Main's settings
-    ''' (MainModule.2.vb: waits on Main in the build).
+    ''' (its body: MainModule.RunMain.vb).
     ''' </summary>
     Partial Private Sub RunMain(aKnownPlugins As Dictionary(Of Guid, PlugInInformation), aProjectPath As String)
     End Sub
