@@ -1279,7 +1279,7 @@ Public Class ProjectFactory
         'Upgrade the project tree structure
         UpgradeProjectTree(aTree)
 
-        'In V1, this code set up a set of default championships/events.  It's no longer necessary.  Besides, it's a big typing task, and error prone (see Issue #117).
+        'In V1, this code set up a set of default championships/events.  It's no longer necessary.  Besides, it's a big typing task, and error prone.
         'Thus, remove all of the championship from the project
         Dim lNode As Node = aProject.GetFolderNodeById("Tree1", "ChampConfig")
         If lNode IsNot Nothing Then
