@@ -315,7 +315,7 @@ Public Class DriverProjectItem : Implements INotifyPropertyChanged, IObjectPlotA
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "Colour", Colour.ToArgb.ToString, lOurElem)
 
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "LineStyle", CInt(LineStyle).ToString, lOurElem)
-        XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "LineWidth", CInt(LineWidth).ToString, lOurElem)
+        XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "LineWidth", LineWidth.ToString, lOurElem)
 
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "MarkerColour", MarkerColour.ToArgb.ToString, lOurElem)
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "MarkerSize", MarkerSize.ToString, lOurElem)

@@ -379,8 +379,8 @@ Partial Public Class FullTrackMap2
             Dim distance As Double = 50
             Dim newCarID As String = String.Empty
             For Each car As FullTrackMapCar2 In active.ListOfCars
-                Dim x1 = CDbl(car.X)
-                Dim y1 = CDbl(car.Y)
+                Dim x1 = car.X
+                Dim y1 = car.Y
                 Dim dist = Math.Sqrt(Math.Pow(x1 - col, 2) + Math.Pow(y1 - row, 2))
                 If dist < distance Then
                     'We're getting closer

@@ -172,7 +172,7 @@ Partial Public Class Main
                 For i As Integer = myListOfWorkbooks.Count - 1 To 0 Step -1
                     myListOfWorkbooks(i).CloseProject()
                     If myListOfWorkbooks(i) IsNot lKeptWorkbook Then
-                        CType(myListOfWorkbooks(i), System.Windows.Forms.Form).Close()
+                        myListOfWorkbooks(i).Close()
                     Else
                         myListOfWorkbooks(i).CloseAllTabs()
                     End If
@@ -231,7 +231,7 @@ Partial Public Class Main
                 For i As Integer = myListOfWorkbooks.Count - 1 To 0 Step -1
                     myListOfWorkbooks(i).CloseProject()
                     If myListOfWorkbooks(i) IsNot lKeptWorkbook Then
-                        CType(myListOfWorkbooks(i), System.Windows.Forms.Form).Close()
+                        myListOfWorkbooks(i).Close()
                     Else
                         myListOfWorkbooks(i).CloseAllTabs()
                     End If

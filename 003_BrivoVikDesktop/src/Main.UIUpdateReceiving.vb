@@ -353,7 +353,7 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
     ''' </summary>
     Public Function HandleDriverUIUpdateMessage(message As DriverUIUpdateMessage) As Boolean
 
-        Dim aMessage As DriverUIUpdateMessage = CType(message, DriverUIUpdateMessage)
+        Dim aMessage As DriverUIUpdateMessage = message
 
         For Each aCar As CarProjectItem In myListOfCarProjectItems
             If aCar.CarID = aMessage.ItemID Then
@@ -405,7 +405,7 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
         ' ignored.
         If message.SenderID <> DataDistribution.DATA_DISTRIBUTION_UI_ID Then Return
 
-        Dim aMessage As DriverOptionsUIUpdateMessage = CType(message, DriverOptionsUIUpdateMessage)
+        Dim aMessage As DriverOptionsUIUpdateMessage = message
         For Each aCar As CarProjectItem In myListOfCarProjectItems
             If aCar.CarID = message.ItemID Then
                 For Each aDriver As DriverProjectItem In aCar.ListOfDrivers

@@ -303,7 +303,7 @@ Public Class SessionClock
             Dim newSessionTimeRemaining As Integer
             ' Session time is in seconds and the user length in hours: 1.5 h at 600 s elapsed
             ' gives 5400 - 600 = 4800. The result goes negative once the length has passed.
-            newSessionTimeRemaining = (UserSuppliedTimeRemaining * CInt(3600) - mySessionTime)
+            newSessionTimeRemaining = (UserSuppliedTimeRemaining * 3600 - mySessionTime)
             If newSessionTimeRemaining <> mySessionTimeRemaining Then mySessionTimeRemaining = newSessionTimeRemaining : lTimeUpdated = True
         Else
             ' A negative value or Double.MaxValue means no remaining time was supplied. The
@@ -315,7 +315,7 @@ Public Class SessionClock
                 If aSessionTime >= 0 AndAlso aSessionTime <> Double.MaxValue Then
                     If UserOptions.GetInstance.SessionLength >= 0 AndAlso UserOptions.GetInstance.SessionLength <> Double.MaxValue Then
                         Dim newSessionTimeRemaining As Integer
-                        newSessionTimeRemaining = (UserOptions.GetInstance.SessionLength * CInt(3600) - aSessionTime)
+                        newSessionTimeRemaining = (UserOptions.GetInstance.SessionLength * 3600 - aSessionTime)
                         If mySessionTimeRemaining <> newSessionTimeRemaining Then mySessionTimeRemaining = newSessionTimeRemaining : lTimeUpdated = True
                     End If
                 End If

@@ -191,7 +191,7 @@ Public Class TimingAndScoringDataImportForm
 
         ' Dialog height is a base of 140 plus 35 for each row after the first, both scaled. For
         ' example, 3 rows at scale 1 give 140 + 2 * 35 = 210.
-        Dim AdditionalHeight As Integer = 140 * UIScaleMultiplicator + Math.Max(0, CInt(myProtocolFileDescriptions.Count) - 1) * (35 * UIScaleMultiplicator)
+        Dim AdditionalHeight As Integer = 140 * UIScaleMultiplicator + Math.Max(0, myProtocolFileDescriptions.Count - 1) * (35 * UIScaleMultiplicator)
 
         Me.Height = AdditionalHeight
 
