@@ -418,8 +418,8 @@ Public Class CircleTrackMap2
             Me._customGhosts,
             AddressOf Me.GetCarColour,
             AddressOf Me.IsCarAllowedToBeDrawnDueToPitCommit,
-            10,
-            10,
+            FontSize,
+            TrackWidth,
             CarMarkerSize,
             "F",
             "F&T"

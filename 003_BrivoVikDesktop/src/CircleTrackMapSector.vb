@@ -103,10 +103,10 @@ Public Class CircleTrackMapSector
 
   Public Sub Draw(myGraphics As Graphics, myPen As Pen, aBrush As Brush)
     myGraphics.DrawLine(myPen, New PointF(CSng(myCenterX), CSng(myCenterY)), New PointF(CSng(mySectorX), CSng(mySectorY)))
-    myGraphics.DrawString(mySectorName, New Font("Microsoft Sans Serif", 14, FontStyle.Bold), aBrush, New PointF(CSng(myTextX), CSng(myTextY)))
+    myGraphics.DrawString(mySectorName, New Font("Microsoft Sans Serif", SectorLabelFontSize, FontStyle.Bold), aBrush, New PointF(CSng(myTextX), CSng(myTextY)))
     ' Measured after drawing so that the next layout pass can center the label.
-    myTextWidth = CInt(myGraphics.MeasureString(mySectorName, New Font("Microsoft Sans Serif", 14, FontStyle.Bold)).Width)
-    myTextHeight = CInt(myGraphics.MeasureString(mySectorName, New Font("Microsoft Sans Serif", 14, FontStyle.Bold)).Height)
+    myTextWidth = CInt(myGraphics.MeasureString(mySectorName, New Font("Microsoft Sans Serif", SectorLabelFontSize, FontStyle.Bold)).Width)
+    myTextHeight = CInt(myGraphics.MeasureString(mySectorName, New Font("Microsoft Sans Serif", SectorLabelFontSize, FontStyle.Bold)).Height)
   End Sub
 
   Public Function Clone() As CircleTrackMapSector

@@ -148,7 +148,7 @@ Public Class SessionProjectItem
         End Set
     End Property
 
-    Private _LineStyle As BeldeVel.Core.NETStandard.Enums.eDashStyle = CType(1, BeldeVel.Core.NETStandard.Enums.eDashStyle)
+    Private _LineStyle As BeldeVel.Core.NETStandard.Enums.eDashStyle = BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid
     Public Property LineStyle As BeldeVel.Core.NETStandard.Enums.eDashStyle
         Get
             Return _LineStyle

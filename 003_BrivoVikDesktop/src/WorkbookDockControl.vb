@@ -531,7 +531,7 @@ Public Class WorkbookDockControl
         If TypeOf (e.DockContainerItem.Control) Is Worksheet Then
             ' A confirmation is asked here only for one event source. The middle-click and "Close
             ' Tab" paths already ask before calling CloseDockTab.
-            If e.Source = CType(1, eEventSource) Then
+            If e.Source = eEventSource.Mouse Then
                 If My.Settings.ConfirmBeforeClosingWorksheet Then
                     Dim aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
                     If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then
