@@ -28,7 +28,6 @@ Public Class AverageLapTimeManualParameterEntryControl
     ''' </summary>
     Protected Overrides Function StringValueIsValid(aValue As String) As Boolean
         Dim lTemp As Double
-        Dim lReturn = Double.TryParse(aValue, lTemp)
-        Return lReturn
+        Return Double.TryParse(aValue, lTemp)
     End Function
 End Class

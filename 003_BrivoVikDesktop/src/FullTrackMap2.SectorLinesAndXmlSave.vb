@@ -275,9 +275,7 @@ Partial Public Class FullTrackMap2
         ' Atan only returns values in (-π/2, π/2), so the side of the track the normal points to
         ' is not fixed. Sector lines are drawn both ways from the centre, so this does not matter
         ' for them.
-        Dim aAngle As Double = Math.Atan(aSlope)
-
-        Return aAngle
+        Return Math.Atan(aSlope)
     End Function
 
     Private Shared Sub SetCornerNumberLabelPositions(rotationAngle As Double, aTrackDefinitionContainer As TrackMapDefinitionContainer, anAutoScaleTranslationTransform As AutoScaleTranslationTransform, listOfCornerLabelPoints As List(Of PointF), listOfCorderLabelTrackPoints As List(Of PointF), cornersPP As List(Of ProcessedTrackMapCorner))
