@@ -35,20 +35,20 @@ Public Class CompassDisplay
         Me.BackColor = Color.White
         ' Everything scales with the smaller side divided by 200. At the designer size of 226 x
         ' 207 that is 1.035, so each arm is about 67 pixels.
-        Dim fontToerning As Double = Math.Min(Me.Height, Me.Width) / 200
+        Dim scaleFactor As Double = Math.Min(Me.Height, Me.Width) / 200
 
         Dim aPointF As New PointF(Me.Width / 2, Me.Height / 2)
 
         ' Draw the radial line.
-        Dim penWidth As Single = 4 * fontToerning
-        Dim nPenWidth As Single = 6 * fontToerning
+        Dim penWidth As Single = 4 * scaleFactor
+        Dim nPenWidth As Single = 6 * scaleFactor
         Dim penColour As Color = Color.Black
         Dim nPenColour As Color = Color.Red
 
         Using pen1 As New Pen(penColour, penWidth)
-            Using arial15Font As New Font("Microsoft Sans Serif", CSng(15 * fontToerning), FontStyle.Bold)
+            Using arial15Font As New Font("Microsoft Sans Serif", CSng(15 * scaleFactor), FontStyle.Bold)
                 Using shadowBlack = New SolidBrush(penColour)
-                    DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, "N", shadowBlack, New PointF(aPointF.X, aPointF.Y - 65 * fontToerning - 10 * fontToerning))
+                    DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, "N", shadowBlack, New PointF(aPointF.X, aPointF.Y - 65 * scaleFactor - 10 * scaleFactor))
 
                     If Me.WindSpeedKMH IsNot Nothing Then
                         Dim windSpeedString As String = "km/h"
@@ -57,11 +57,11 @@ Public Class CompassDisplay
                         If UserOptions.GetInstance.UnitsScheme = Enums.eUnitsScheme.Imperial Then
                             windSpeedString = "mph"
                         End If
-                        DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, Me.WindSpeedKMH.Value.ToString("0.0") & " " & windSpeedString, shadowBlack, New PointF(aPointF.X, aPointF.Y + 65 * fontToerning + 15 * fontToerning))
+                        DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, Me.WindSpeedKMH.Value.ToString("0.0") & " " & windSpeedString, shadowBlack, New PointF(aPointF.X, aPointF.Y + 65 * scaleFactor + 15 * scaleFactor))
                     End If
 
                     If Me.CurrentBearing IsNot Nothing Then
-                        DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, Me.CurrentBearing.Value.ToString("0.0") & " º", shadowBlack, New PointF(aPointF.X, aPointF.Y + 65 * fontToerning + 35 * fontToerning))
+                        DrawingFunctions.DrawCenteredString(e.Graphics, arial15Font, Me.CurrentBearing.Value.ToString("0.0") & " º", shadowBlack, New PointF(aPointF.X, aPointF.Y + 65 * scaleFactor + 35 * scaleFactor))
                     End If
 
                 End Using
@@ -69,10 +69,10 @@ Public Class CompassDisplay
             ' The arrow cap marks north at the top of the vertical arm. It is reset before the
             ' horizontal arm so that arm gets no arrowhead.
             pen1.StartCap = LineCap.ArrowAnchor
-            e.Graphics.DrawLine(pen1, New PointF(aPointF.X, aPointF.Y - 65 * fontToerning), New PointF(aPointF.X, aPointF.Y + 65 * fontToerning))
+            e.Graphics.DrawLine(pen1, New PointF(aPointF.X, aPointF.Y - 65 * scaleFactor), New PointF(aPointF.X, aPointF.Y + 65 * scaleFactor))
 
             pen1.StartCap = LineCap.NoAnchor
-            e.Graphics.DrawLine(pen1, New PointF(aPointF.X - 65 * fontToerning, aPointF.Y), New PointF(aPointF.X + 65 * fontToerning, aPointF.Y))
+            e.Graphics.DrawLine(pen1, New PointF(aPointF.X - 65 * scaleFactor, aPointF.Y), New PointF(aPointF.X + 65 * scaleFactor, aPointF.Y))
         End Using
 
 
@@ -87,8 +87,8 @@ Public Class CompassDisplay
                 Dim dx As Double = Math.Sin(radians)
                 ' Y is subtracted because screen Y grows downward, so 0 degrees points up.
                 Dim dy As Double = Math.Cos(radians)
-                Dim X1 As Double = 65 * fontToerning * dx + aPointF.X
-                Dim Y1 As Double = aPointF.Y - 65 * fontToerning * dy
+                Dim X1 As Double = 65 * scaleFactor * dx + aPointF.X
+                Dim Y1 As Double = aPointF.Y - 65 * scaleFactor * dy
                 Dim X2 As Double = aPointF.X
                 Dim Y2 As Double = aPointF.Y
 

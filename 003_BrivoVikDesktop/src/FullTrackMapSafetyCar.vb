@@ -40,9 +40,9 @@ Public Class FullTrackMapSafetyCar
 
         ' Fixed at 1, so the marker size follows only the map scale: scale 1.5 gives a 42-pixel
         ' octagon.
-        Dim fontToerning As Double = 1
+        Dim scaleFactor As Double = 1
 
-        Dim carDiameter As Single = 28 * fontToerning * aTrackMapScaleValue
+        Dim carDiameter As Single = 28 * scaleFactor * aTrackMapScaleValue
         Dim textColour As Color
         Dim borderPath As PointF()
         Dim fillPath As PointF()
