@@ -320,7 +320,7 @@ Public Class CronococaEnhancedRMonitorProtocol
                     Dim resultCatName = myCategoryAlias.GetCategoryDescription(categoryId)
                     Return {
                         New RawTextMessage(aString),
-                        New CompetitorMessage(carNumber, carNumber, -999, 11, resultCatName, "", "%^&*&^%")
+                        New CompetitorMessage(carNumber, carNumber, -999, eOverallCompStatus.RaceUnknown, resultCatName, "", "%^&*&^%")
                     }
                 Catch ex As Exception
                     ' If parsing fails, return raw message

@@ -73,7 +73,7 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                         Try
                             Dim tempCarNumber As String = tempSplit(2).Trim(""""c).Trim
                             If Me.IsCarNumberValue(tempCarNumber) = False Then Return {New RawTextMessage(aString)}
-                            Return {New RawTextMessage(aString), New CompetitorMessage(tempCarNumber, tempCarNumber, -999, 11, "Unknown", "", "%^&*&^%")}
+                            Return {New RawTextMessage(aString), New CompetitorMessage(tempCarNumber, tempCarNumber, -999, eOverallCompStatus.RaceUnknown, "Unknown", "", "%^&*&^%")}
                         Catch ex As Exception
                             Return {New RawTextMessage(aString)}
                         End Try
@@ -129,16 +129,16 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                     ' Slot 0 holds the raw text and slot 1 the competitor. The driver messages
                     ' follow from slot 2.
                     Dim tempBaseMessages(tempArraySize + 2 - 1) As BaseTimingMessage
-                    Dim tempStatus As Integer = 11
+                    Dim tempStatus As Integer = eOverallCompStatus.RaceUnknown
                     Dim tempStatusString As String = tempSplit(6).Trim(""""c).Trim
                     ' "Ret" and "Retired" map to 7 and "Excluded" to 8. Any other text keeps 11.
                     Select Case tempStatusString
                         Case "Ret"
-                            tempStatus = 7
+                            tempStatus = eOverallCompStatus.Retired
                         Case "Retired"
-                            tempStatus = 7
+                            tempStatus = eOverallCompStatus.Retired
                         Case "Excluded"
-                            tempStatus = 8
+                            tempStatus = eOverallCompStatus.Excluded
                     End Select
                     tempBaseMessages(0) = New RawTextMessage(aString)
                     tempBaseMessages(1) = New CompetitorMessage(tempCarNumber, tempCarNumber, tempStartNumber, tempStatus, myCategoryAlias.GetCategoryDescription(tempClassName), "", "%^&*&^%")
@@ -181,7 +181,7 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                             Dim tempCategoryID = tempSplit(3)
                             If Me.IsCarNumberValue(tempCarNumber) = False Then Return {New RawTextMessage(aString)}
                             Dim tempClassDescription = myCategoryAlias.GetCategoryDescription(tempCategoryID)
-                            Return {New RawTextMessage(aString), New CompetitorMessage(tempCarNumber, tempCarNumber, -999, 11, tempClassDescription, "", "%^&*&^%")}
+                            Return {New RawTextMessage(aString), New CompetitorMessage(tempCarNumber, tempCarNumber, -999, eOverallCompStatus.RaceUnknown, tempClassDescription, "", "%^&*&^%")}
                         Catch ex As Exception
                             Return {New RawTextMessage(aString)}
                         End Try
@@ -204,7 +204,7 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                         tempStartNumber = ""
                     End If
                     Dim tempDriverList As New List(Of DriverMessage)
-                    Dim tempRetirementState As Integer = 11
+                    Dim tempRetirementState As Integer = eOverallCompStatus.RaceUnknown
                     If tempStartNumber.Contains("/") = False AndAlso tempCustomerName.Contains("/") = False AndAlso tempCustomerName <> "" Then
                         If Me.IsCarInPits(tempCarNumber) = True Then
                             tempDriverList.Add(New DriverMessage("", tempCustomerName, tempCarNumber, False))
@@ -220,14 +220,14 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                         Dim tempRetirementStatus = tempSplit(6).Trim(""""c).Trim
                         Select Case tempRetirementStatus
                             Case "Ret"
-                                tempRetirementState = 7
+                                tempRetirementState = eOverallCompStatus.Retired
                             Case "Retired"
-                                tempRetirementState = 7
+                                tempRetirementState = eOverallCompStatus.Retired
                             Case "Excluded"
-                                tempRetirementState = 8
+                                tempRetirementState = eOverallCompStatus.Excluded
                         End Select
                     Else
-                        tempRetirementState = 11
+                        tempRetirementState = eOverallCompStatus.RaceUnknown
                     End If
 
                     Dim tempClassColor As String = ""

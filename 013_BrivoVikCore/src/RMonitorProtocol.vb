@@ -311,7 +311,7 @@ Imports GalveZa.Core.Definitions.Communication.Messages
                             myCarNumberString,
                             myTransponderID,
                             myOverallRacingPosition,
-                            11,
+                            eOverallCompStatus.RaceUnknown,
                             myCategoryAlias.GetCategoryDescription(myCategoryName),
                             "%^&*&^%",
                             "%^&*&^%")
@@ -376,7 +376,7 @@ Imports GalveZa.Core.Definitions.Communication.Messages
                         myCarNumberString,
                         myTransponderID,
                         -999,
-                        11,
+                        eOverallCompStatus.RaceUnknown,
                         myCategoryAlias.GetCategoryDescription(myCategoryName),
                         "%^&*&^%",
                         "%^&*&^%")

@@ -1,7 +1,6 @@
 ''' <summary>
-''' Competitor status codes that the RMonitor parsers put in CompetitorMessage.Status; the numbers
-''' are the ones ImsaEnhancedRMonitorProtocol3sectors writes as plain integers (11 for a competitor
-''' still running or of unknown state, 7 retired, 8 excluded).
+''' Competitor status codes that the RMonitor parsers put in CompetitorMessage.Status: 11 for a
+''' competitor still running or of unknown state, 7 retired, 8 excluded.
 ''' </summary>
 Public Enum eOverallCompStatus
     Retired = 7
