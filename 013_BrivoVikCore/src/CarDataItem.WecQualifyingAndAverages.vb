@@ -258,7 +258,7 @@ Partial Public Class CarDataItem
                 Dim messageList As List(Of BaseUIUpdateMessage) = item.GetAllUIUpdateMessages
                 If messageList IsNot Nothing Then
                     For Each dr As BaseUIUpdateMessage In messageList
-                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(CType(dr, BaseUIUpdateMessage))
+                        myUIUpdateMessageManager.EnqueueMessageToBothQueues(dr)
                     Next
                 End If
             Next

@@ -885,7 +885,7 @@ Public Class ITSMessageParser
                 End If
 
 
-                aMessageList.Add(New HeartbeatMessage(eTrackStatus.Invalid, -1, -1.0, sessionTime, CDbl(sessionTime)))
+                aMessageList.Add(New HeartbeatMessage(eTrackStatus.Invalid, -1, -1.0, sessionTime, sessionTime))
                 ' The cursor advances only for processed passings. Passings with no car number
                 ' or from finished cars do not move it.
                 LastPassingId = aPassingObject.data_id

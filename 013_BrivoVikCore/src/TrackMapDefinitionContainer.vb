@@ -215,7 +215,7 @@ Public Class TrackMapDefinitionContainer
         Dim lDiff As System.Double
         Dim lCounterIdx As Integer = 0
         For Each lTMP As Definitions.DataContainers.TrackMapPoint In points
-            lDiff = Math.Abs(aDistance - CType(lTMP, Definitions.DataContainers.TrackMapPoint).Distance)
+            lDiff = Math.Abs(aDistance - lTMP.Distance)
             lDiffOld = Math.Min(lDiffOld, lDiff)
             If lDiff = 0 Then Return lCounterIdx
             If lDiff > lDiffOld Then Return lCounterIdx - 1

@@ -32,7 +32,7 @@ Public Class WebSocketClientInterface
 
         ' This handler is attached once, for the object's whole life. Each send goes to whichever
         ' client StartInterface created most recently.
-        AddHandler CType(myMessageParser, IWebSocketMessageParser).SendDataToServer, AddressOf HandleSendDataToServer
+        AddHandler myMessageParser.SendDataToServer, AddressOf HandleSendDataToServer
     End Sub
 
 
@@ -97,7 +97,7 @@ Public Class WebSocketClientInterface
                                                        RaiseEvent ConnectionStatusChanged(Me, New CommunicationInterfaceConnectionChangedEventArgs(New List(Of CommunicationInterfaceConnectionStatusChangedItem) From {
                                                                                                                                                                       New CommunicationInterfaceConnectionStatusChangedItem(myCommunicationInterfaceStatus, CStr(1), "")
                                                                                                                                                                   }, ""))
-                                                       CType(myMessageParser, IWebSocketMessageParser).HandleSocketConnectionMade()
+                                                       myMessageParser.HandleSocketConnectionMade()
                                                    End Sub)
 
         myWebSocket.MessageReceived.Subscribe(Sub(x)
@@ -105,7 +105,7 @@ Public Class WebSocketClientInterface
                                                   ' no messages, and only a non-null array is queued.
                                                   Dim messages() = myMessageParser.ProcessWebSocketData(x.Text)
                                                   If Not messages Is Nothing Then
-                                                      CType(myMessageReceiver, ITandSMessageRecevier).AddMessagesToQueue(messages.ToList())
+                                                      myMessageReceiver.AddMessagesToQueue(messages.ToList())
                                                   End If
                                               End Sub)
 
