@@ -707,13 +707,13 @@ Partial Public Class DataScoreboard
             myListOfCarsForEstimatedFinishTime.Sort(New EstimatedTimeRemainingSorter)
             firstCar = myListOfCarsForEstimatedFinishTime(0)
             If (myRaceProjectionSettingsContainer.RaceFinishMode = Definitions.UIUpdate.Implementations.Messages.eRaceFinishMode.eRFM_NumberOfLaps) Then
-                Dim dummy As Boolean = False
+                Dim hasRunOnce As Boolean = False
                 Dim loopcount As Integer = 3
                 Dim j = 0
-                ' The loop runs at least once, because dummy starts False, and at most three
+                ' The loop runs at least once, because hasRunOnce starts False, and at most three
                 ' times. It stops early once the car at the head of the list stays the same after
                 ' a re-sort.
-                While ((firstCar.CarID <> myListOfCarsForEstimatedFinishTime(0).CarID OrElse dummy = False) AndAlso j < loopcount)
+                While ((firstCar.CarID <> myListOfCarsForEstimatedFinishTime(0).CarID OrElse hasRunOnce = False) AndAlso j < loopcount)
 
                     j = j + 1
                     firstCar = myListOfCarsForEstimatedFinishTime(0)
@@ -722,7 +722,7 @@ Partial Public Class DataScoreboard
                     firstCarRaceFinishTime = CorrectRaceFinishTime(officialRaceFinishTime, firstCar)
 
                     firstCar.UpdateRaceFinishCalculation(firstCarRaceFinishTime, officialSessionLength, raceFinishCalculationContainer, currentSessionTime)
-                    dummy = True
+                    hasRunOnce = True
 
                     'Only if the finish time is sensible
                     If firstCar.EstimatedFinishTime <> Double.MaxValue Then

@@ -1096,9 +1096,9 @@ Public Class MultiloopProtocol
 
         ' The time found in the text is converted to ticks of TIME_PRECISION to match the hex
         ' field it replaces. If there is no match, the hex field is used.
-        Dim foo = Regex.Matches(message, "\d{1,2}:\d{2}:\d{2}\.\d{3}")
-        If foo.Count > 0 Then
-            returnValue = CInt(LapTimeStrings.ConvertTimeStringToDouble(foo(0).Value) * TIME_PRECISION)
+        Dim timeMatches = Regex.Matches(message, "\d{1,2}:\d{2}:\d{2}\.\d{3}")
+        If timeMatches.Count > 0 Then
+            returnValue = CInt(LapTimeStrings.ConvertTimeStringToDouble(timeMatches(0).Value) * TIME_PRECISION)
         End If
 
         Return returnValue

@@ -452,8 +452,8 @@ Public Class TimingRisSdkWrapper
 
         Dim SpeedDiff As Double? = Nothing
         If results.LiveDiff?.Ahead IsNot Nothing Then
-            Dim Test = TimeSpan.FromTicks(CLng((results.LiveDiff.Ahead) * 10))
-            SpeedDiff = Test.TotalSeconds()
+            Dim gapAhead = TimeSpan.FromTicks(CLng((results.LiveDiff.Ahead) * 10))
+            SpeedDiff = gapAhead.TotalSeconds()
         Else
             SpeedDiff = Nothing
         End If
