@@ -271,7 +271,6 @@ Public MustInherit Class BaseReportElement
             For Each aSet As AliasSet In ListOfJoinedAliasSets
                 ' Rename aliases and functions and series datapoints
                 ' Handle special case of multiple substring occurrence within different function entries from parallel variable values
-                ' Ref: #86
                 Dim ListOfDuplicatedAliases = aSet.GetAllDuplicatedAliases()
 
                 ' Handle the naming and new functions & coresp. series titles
