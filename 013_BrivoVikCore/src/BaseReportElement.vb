@@ -227,7 +227,7 @@ Public MustInherit Class BaseReportElement
                     Next
                     ' Non-level nodes carry level -1, matching the level used to select their
                     ' aliases.
-                    Dim theNewNode = New BaseSeriesBuilderNode(ListOfValues, ListOfAliases, CType(-1, eItemLevel))
+                    Dim theNewNode = New BaseSeriesBuilderNode(ListOfValues, ListOfAliases, eItemLevel.None)
                     aSeriesBuilder.AddChildNodeToNode(theNewNode, aNode)
                 Next
             Next
@@ -253,7 +253,7 @@ Public MustInherit Class BaseReportElement
             Dim NewTree As New SeriesBuilderTree()
             ' Level 0 with no parent node, so the first level accepts every value of its
             ' aliases.
-            BuildTree(CType(0, eItemLevel), anInterface, ListOfRequiredAliases, Nothing, NewTree) 'Candidate for a function in UI
+            BuildTree(eItemLevel.Session, anInterface, ListOfRequiredAliases, Nothing, NewTree) 'Candidate for a function in UI
             ' Must run after BuildTree, because the non-level nodes hang under the leaves of
             ' the level tree.
             AddAllNonLevelIDsToTree(anInterface, ListOfRequiredAliases, NewTree)

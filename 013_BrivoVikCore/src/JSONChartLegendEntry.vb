@@ -8,7 +8,7 @@ Public Class JSONChartLegendEntry
 
     Public Property lineWidth As Integer = 2
     Public Property markerColour As String
-    Public Property markerStyle As eMarkerStyle = 0
+    Public Property markerStyle As eMarkerStyle = eMarkerStyle.None
     Public Property markerSize As Integer = 10
 
     ''' <summary>

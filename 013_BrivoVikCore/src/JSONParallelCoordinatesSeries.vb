@@ -10,7 +10,7 @@ Public Class JSONParallelCoordinatesSeries
 
     Public Sub New(aSeriesName As String, aSeriesColour As Drawing.Color, data As List(Of Double))
         points = data
-        legend = New JSONChartLegendEntry(aSeriesName, aSeriesColour, CType(1, BeldeVel.Core.NETStandard.Enums.eDashStyle))
+        legend = New JSONChartLegendEntry(aSeriesName, aSeriesColour, BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid)
     End Sub
 
 End Class
