@@ -109,17 +109,17 @@ namespace BeldeVel.DataFileAccess.Pi
             // original path from that copy. Any stale copy is deleted first because File.Move
             // fails when the destination exists. If reconstruction throws, the copy is left on
             // disk.
-            string text = Path.Combine(directoryName, fileNameWithoutExtension + "_Copy.pds");
-            if (File.Exists(text))
+            string copyPath = Path.Combine(directoryName, fileNameWithoutExtension + "_Copy.pds");
+            if (File.Exists(copyPath))
             {
-                File.Delete(text);
+                File.Delete(copyPath);
             }
-            File.Move(_fileName, text);
-            using (BinaryReader dataFileReader = new BinaryReader(new FileStream(text, FileMode.Open)))
+            File.Move(_fileName, copyPath);
+            using (BinaryReader dataFileReader = new BinaryReader(new FileStream(copyPath, FileMode.Open)))
             {
                 PiConstantsHelpers.ReconstructFile(_fileName, _constants, dataFileReader, _constantsFileInfomation, shortComment, longComment);
             }
-            File.Delete(text);
+            File.Delete(copyPath);
         }
 
         /// <summary>
@@ -132,11 +132,11 @@ namespace BeldeVel.DataFileAccess.Pi
             {
                 // The new name is resolved in the current file's directory. A name equal to the
                 // current path is ignored.
-                string text = Path.Combine(Path.GetDirectoryName(_fileName), (string)value);
-                if (!(_fileName == text))
+                string newFilePath = Path.Combine(Path.GetDirectoryName(_fileName), (string)value);
+                if (!(_fileName == newFilePath))
                 {
-                    File.Move(_fileName, text);
-                    _fileName = text;
+                    File.Move(_fileName, newFilePath);
+                    _fileName = newFilePath;
                 }
             }
             else
@@ -160,25 +160,25 @@ namespace BeldeVel.DataFileAccess.Pi
                             // Shift applied to every lap number, based on the lap numbers read at
                             // construction. Example: start lap 3 set to 1 gives a shift of 2, so
                             // last lap 10 becomes 8 and best lap 7 becomes 5.
-                            int num = _constantsFileInfomation.StartLapNumber - (int)value;
+                            int lapShift = _constantsFileInfomation.StartLapNumber - (int)value;
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_FIRST_LAP, SeekOrigin.Begin);
                             binaryWriter.Write((int)value);
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_LAST_LAP, SeekOrigin.Begin);
-                            binaryWriter.Write(_constantsFileInfomation.EndLapNumber - num);
+                            binaryWriter.Write(_constantsFileInfomation.EndLapNumber - lapShift);
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_BEST_LAP, SeekOrigin.Begin);
-                            binaryWriter.Write(_constantsFileInfomation.BestLapNumber - num);
+                            binaryWriter.Write(_constantsFileInfomation.BestLapNumber - lapShift);
                             using BinaryReader binaryReader = new BinaryReader(stream, Encoding.UTF8, leaveOpen: true);
                             binaryReader.BaseStream.Seek((long)_readerProperties.ADDRESS_NUMBER_OF_LAP_MARKERS, SeekOrigin.Begin);
                             // Two 64-bit values: the marker count, then the marker table's
                             // position. Both are narrowed to uint.
-                            uint num2 = (uint)binaryReader.ReadUInt64();
-                            uint num3 = (uint)binaryReader.ReadUInt64();
-                            for (int i = 0; i < num2; i++)
+                            uint lapMarkerCount = (uint)binaryReader.ReadUInt64();
+                            uint lapMarkersAddress = (uint)binaryReader.ReadUInt64();
+                            for (int i = 0; i < lapMarkerCount; i++)
                             {
                                 // Each marker's lap number is rewritten consecutively from the new
                                 // first lap. Example: first lap 5 with three markers gives 5, 6,
                                 // 7.
-                                binaryWriter.BaseStream.Seek((long)num3 + (long)i * (long)_readerProperties.LENGTH_LAP_MARKER + (long)_readerProperties.OFFSET_LAP_NUMBER, SeekOrigin.Begin);
+                                binaryWriter.BaseStream.Seek((long)lapMarkersAddress + (long)i * (long)_readerProperties.LENGTH_LAP_MARKER + (long)_readerProperties.OFFSET_LAP_NUMBER, SeekOrigin.Begin);
                                 binaryWriter.Write(Convert.ToInt32(i + (int)value));
                             }
                             break;
@@ -186,25 +186,25 @@ namespace BeldeVel.DataFileAccess.Pi
                     case ePiFileParameterUpdate.Track:
                         {
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_TRACK, SeekOrigin.Begin);
-                            string text2 = (string)value;
+                            string trackName = (string)value;
                             // Field width is the larger of the new text length and the track-name
                             // length read at construction. Example: stored 12 with new text "Spa"
                             // gives a width of 12.
-                            PiConstantsHelpers.WriteString(binaryWriter, text2, Math.Max(text2.Length, _constantsFileInfomation.TrackNameLength));
+                            PiConstantsHelpers.WriteString(binaryWriter, trackName, Math.Max(trackName.Length, _constantsFileInfomation.TrackNameLength));
                             break;
                         }
                     case ePiFileParameterUpdate.Driver:
                         {
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_DRIVER, SeekOrigin.Begin);
-                            string text4 = (string)value;
-                            PiConstantsHelpers.WriteString(binaryWriter, text4, Math.Max(text4.Length, _constantsFileInfomation.DriverNameLength));
+                            string driverName = (string)value;
+                            PiConstantsHelpers.WriteString(binaryWriter, driverName, Math.Max(driverName.Length, _constantsFileInfomation.DriverNameLength));
                             break;
                         }
                     case ePiFileParameterUpdate.Car:
                         {
                             binaryWriter.BaseStream.Seek((long)_readerProperties.ADDRESS_CAR, SeekOrigin.Begin);
-                            string text3 = (string)value;
-                            PiConstantsHelpers.WriteString(binaryWriter, text3, Math.Max(text3.Length, _constantsFileInfomation.CarNameLength));
+                            string carName = (string)value;
+                            PiConstantsHelpers.WriteString(binaryWriter, carName, Math.Max(carName.Length, _constantsFileInfomation.CarNameLength));
                             break;
                         }
                     case ePiFileParameterUpdate.DriverComment:

@@ -35,30 +35,30 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
 
         public IEnumerable<double?> GetData(PiDataFile dataFile, BinaryReader binaryReader, double startTime, double duration)
         {
-            List<double?> list = _values.GetData(dataFile, binaryReader, startTime, duration).ToList();
+            List<double?> input = _values.GetData(dataFile, binaryReader, startTime, duration).ToList();
             // A scalar child must yield exactly one non-null value, or Single or Value throws.
             if (_values.DataStructure == ePIFunctionDataStructure.Scalar)
             {
                 _dataStructure = ePIFunctionDataStructure.Scalar;
-                return new List<double?> { Math.Abs(list.Single().Value) };
+                return new List<double?> { Math.Abs(input.Single().Value) };
             }
             // Frequency and DataStructure reflect the last GetData call.
             _freq = _values.Frequency;
-            List<double?> list2 = new List<double?>();
-            foreach (double? item in list)
+            List<double?> result = new List<double?>();
+            foreach (double? item in input)
             {
                 // Null samples stay null so the positions stay aligned in time.
                 if (!item.HasValue)
                 {
-                    list2.Add(null);
+                    result.Add(null);
                 }
                 else
                 {
-                    list2.Add(Math.Abs(item.Value));
+                    result.Add(Math.Abs(item.Value));
                 }
             }
             _dataStructure = ePIFunctionDataStructure.Vector;
-            return list2;
+            return result;
         }
 
         private double sliceValue(bool scalar, List<double> list, int i)

@@ -42,9 +42,9 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
         {
             // All three inputs are evaluated first so their DataStructure and Frequency are set
             // before being read below.
-            List<double?> list = _condition.GetData(dataFile, binaryReader, startTime, duration).ToList();
-            IEnumerable<double?> data = _trueNode.GetData(dataFile, binaryReader, startTime, duration);
-            IEnumerable<double?> data2 = _falseNode.GetData(dataFile, binaryReader, startTime, duration);
+            List<double?> conditionData = _condition.GetData(dataFile, binaryReader, startTime, duration).ToList();
+            IEnumerable<double?> trueData = _trueNode.GetData(dataFile, binaryReader, startTime, duration);
+            IEnumerable<double?> falseData = _falseNode.GetData(dataFile, binaryReader, startTime, duration);
             bool dataStructureScalarCondition = _condition.DataStructure == ePIFunctionDataStructure.Scalar;
             bool dataStructureScalarTrue = _trueNode.DataStructure == ePIFunctionDataStructure.Scalar;
             bool dataStructureScalarFalse = _falseNode.DataStructure == ePIFunctionDataStructure.Scalar;
@@ -53,53 +53,53 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
                 _dataStructure = ePIFunctionDataStructure.Scalar;
                 // Only a condition of exactly 1.0 selects the true branch. Any other value,
                 // including null, selects false.
-                if (list.Single() == 1.0)
+                if (conditionData.Single() == 1.0)
                 {
                     _freq = _trueNode.Frequency;
-                    return data;
+                    return trueData;
                 }
                 _freq = _falseNode.Frequency;
-                return data2;
+                return falseData;
             }
             _dataStructure = ePIFunctionDataStructure.Vector;
-            double?[] array = data.ToArray();
-            double?[] array2 = data2.ToArray();
-            double?[] array3 = list.ToArray();
-            List<double?> list2 = new List<double?>();
+            double?[] trueValues = trueData.ToArray();
+            double?[] falseValues = falseData.ToArray();
+            double?[] conditionValues = conditionData.ToArray();
+            List<double?> result = new List<double?>();
             // Common rate is the LCM of the vector inputs' frequencies. Example: condition at 20
             // and true branch at 50 gives 100.
-            int num = _condition.Frequency;
+            int commonFrequency = _condition.Frequency;
             if (!dataStructureScalarTrue)
             {
-                num = MathHelpers.LCM(_condition.Frequency, _trueNode.Frequency);
+                commonFrequency = MathHelpers.LCM(_condition.Frequency, _trueNode.Frequency);
             }
             if (!dataStructureScalarFalse)
             {
-                num = MathHelpers.LCM(num, _falseNode.Frequency);
+                commonFrequency = MathHelpers.LCM(commonFrequency, _falseNode.Frequency);
                 // Each vector input is upsampled to the common rate over the same start time and
                 // duration, so the indices line up.
-                array2 = MathHelpers.UpSampleListAligned(array2, _falseNode.Frequency, num, startTime, duration, true, false).ToArray();
+                falseValues = MathHelpers.UpSampleListAligned(falseValues, _falseNode.Frequency, commonFrequency, startTime, duration, true, false).ToArray();
             }
             if (!dataStructureScalarTrue)
             {
-                array = MathHelpers.UpSampleListAligned(array, _trueNode.Frequency, num, startTime, duration, true, false).ToArray();
+                trueValues = MathHelpers.UpSampleListAligned(trueValues, _trueNode.Frequency, commonFrequency, startTime, duration, true, false).ToArray();
             }
-            array3 = MathHelpers.UpSampleListAligned(array3, _condition.Frequency, num, startTime, duration, true, false).ToArray();
-            _freq = num;
+            conditionValues = MathHelpers.UpSampleListAligned(conditionValues, _condition.Frequency, commonFrequency, startTime, duration, true, false).ToArray();
+            _freq = commonFrequency;
             // Output length follows the condition. Where a vector branch runs out, the output is
             // null.
-            for (int i = 0; i < array3.Length; i++)
+            for (int i = 0; i < conditionValues.Length; i++)
             {
-                if (array3[i] == 1.0)
+                if (conditionValues[i] == 1.0)
                 {
-                    list2.Add(elementAt(dataStructureScalarTrue, array, i));
+                    result.Add(elementAt(dataStructureScalarTrue, trueValues, i));
                 }
                 else
                 {
-                    list2.Add(elementAt(dataStructureScalarFalse, array2, i));
+                    result.Add(elementAt(dataStructureScalarFalse, falseValues, i));
                 }
             }
-            return list2;
+            return result;
         }
 
         /// <summary>
