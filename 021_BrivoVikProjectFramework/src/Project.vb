@@ -354,17 +354,17 @@ Public Class Project
             Dim projectTreeIndex As Integer = 0
             ' ProjectTree elements are accepted only after the ProjectFrameworkProject root
             ' has been seen. A file with no such root is rejected at the end of the loop.
-            Dim ProjectFrameworkousFullFileSave As Boolean = False
+            Dim rootElementFound As Boolean = False
             While Not xmlReader.EOF
                 ' Every Case must advance the reader, either by Read or by a tree's Load. A
                 ' branch that doesn't advance leaves the loop spinning forever on the same
                 ' node.
                 Select Case xmlReader.Name
                     Case "ProjectFrameworkProject"
-                        ProjectFrameworkousFullFileSave = True
+                        rootElementFound = True
                         xmlReader.Read()
                     Case "ProjectTree"
-                        If ProjectFrameworkousFullFileSave Then
+                        If rootElementFound Then
                             If xmlReader.IsStartElement Then
                                 If projectTreeIndex < myProjectTreeCollection.Count Then
                                     ' Trees are matched by position, not by name: the n-th
@@ -405,7 +405,7 @@ Public Class Project
                         xmlReader.Read()
                 End Select
             End While
-            If Not ProjectFrameworkousFullFileSave Then Return False
+            If Not rootElementFound Then Return False
             xmlReader.Close()
             ' Each secondary tree is rebuilt as a deep copy of its main tree's root. After a
             ' load they all mirror the main tree, and a main tree with no nodes makes Nodes(0)

@@ -362,7 +362,7 @@ Public Class ProjectTree
 		End If
 
 		Dim newProjectObjectInMemoryID As Guid = Guid.NewGuid
-		Dim toptica As New ProjectTreeNodeItem(objectType, newProjectObjectInMemoryID, objectName, fileExtension)
+		Dim nodeItem As New ProjectTreeNodeItem(objectType, newProjectObjectInMemoryID, objectName, fileExtension)
 
 
 
@@ -384,15 +384,15 @@ Public Class ProjectTree
 		End Try
 
 		' The tag takes the runtime type of the object the factory created.
-		toptica.ObjectType = newTreeObject.GetType
+		nodeItem.ObjectType = newTreeObject.GetType
 
 
 		Dim newNode As New Node(objectName)
 		newNode.ContextMenu = Me.myFactory.GetContextMenu(objectType)
 		newNode.CheckBoxVisible = showCheckBoxesNodeItem
 		newNode.Image = myFactory.GetImageForObject(objectType)
-		newNode.DataKey = toptica.GetType
-		newNode.Tag = toptica
+		newNode.DataKey = nodeItem.GetType
+		newNode.Tag = nodeItem
 
 		node.Nodes.Add(newNode)
 		node.Expand()
@@ -403,8 +403,8 @@ Public Class ProjectTree
 			newNodeInTree.ContextMenu = Me.myFactory.GetContextMenu(objectType)
 			newNodeInTree.CheckBoxVisible = showCheckBoxesNodeItem
 			newNodeInTree.Image = myFactory.GetImageForObject(objectType)
-			newNodeInTree.DataKey = toptica.GetType
-			newNodeInTree.Tag = toptica
+			newNodeInTree.DataKey = nodeItem.GetType
+			newNodeInTree.Tag = nodeItem
 
 
 			node = advTree.Nodes(localIndexList(0))
@@ -525,7 +525,7 @@ Public Class ProjectTree
 
 
 		Dim newProjectObjectInMemoryID As Guid = Guid.NewGuid
-		Dim toptica As New ProjectTreeNodeItem(newObject.GetType, newProjectObjectInMemoryID, objectName, fileExtension)
+		Dim nodeItem As New ProjectTreeNodeItem(newObject.GetType, newProjectObjectInMemoryID, objectName, fileExtension)
 
 
 		newObject.Name = objectName
@@ -548,8 +548,8 @@ Public Class ProjectTree
 		newNode.ContextMenu = Me.myFactory.GetContextMenu(newObject.GetType)
 		newNode.CheckBoxVisible = Me.showCheckBoxesNodeItem
 		newNode.Image = myFactory.GetImageForObject(newObject.GetType)
-		newNode.DataKey = toptica.GetType
-		newNode.Tag = toptica
+		newNode.DataKey = nodeItem.GetType
+		newNode.Tag = nodeItem
 
 
 		node.Nodes.Add(newNode)
@@ -564,8 +564,8 @@ Public Class ProjectTree
 			newNodeTree.ContextMenu = Me.myFactory.GetContextMenu(newObject.GetType)
 			newNodeTree.CheckBoxVisible = Me.showCheckBoxesNodeItem
 			newNodeTree.Image = myFactory.GetImageForObject(newObject.GetType)
-			newNodeTree.DataKey = toptica.GetType
-			newNodeTree.Tag = toptica
+			newNodeTree.DataKey = nodeItem.GetType
+			newNodeTree.Tag = nodeItem
 
 
 			node = advtree.Nodes(aList(0))
@@ -1345,14 +1345,14 @@ Public Class ProjectTree
 		Dim sourceSystemPath = sourceSystemPathA.Trim(vbNullChar).TrimEnd("\"c)
 
 		Dim destinSystemPath As String = Me.GetNodeFilePath(e.NewParentNode)
-		Dim batlePlan As String = ""
-		Dim newLongName As String = batlePlan
+		Dim sourceFolderName As String = ""
+		Dim newLongName As String = sourceFolderName
 		'full code to get foldername
 		Dim splittedPath As String() = sourceSystemPath.Split(New String() {"\"}, StringSplitOptions.None) ' String split
 
 		If splittedPath IsNot Nothing AndAlso splittedPath.Count > 0 Then
-			batlePlan = splittedPath(splittedPath.Count - 1)
-			newLongName = batlePlan
+			sourceFolderName = splittedPath(splittedPath.Count - 1)
+			newLongName = sourceFolderName
 		Else
 			e.Cancel = True
 			Return
@@ -1519,7 +1519,7 @@ Public Class ProjectTree
 
 		objectFileName = Me.IncrementFolderName(node, objectFileName)
 
-		Dim toptica As New ProjectTreeFolder(objectFileName, aChildSortMode, aDragDropBlockID)
+		Dim folderItem As New ProjectTreeFolder(objectFileName, aChildSortMode, aDragDropBlockID)
 
 		Dim baseFilePath As String = myBasefilepath
 
@@ -1528,8 +1528,8 @@ Public Class ProjectTree
 		newNode.CheckBoxVisible = showCheckBoxesFolder
 
 
-		newNode.Tag = toptica
-		newNode.DataKey = toptica.GetType
+		newNode.Tag = folderItem
+		newNode.DataKey = folderItem.GetType
 		newNode.Text = objectFileName
 		newNode.ContextMenu = aContextMenu
 		newNode.Image = My.Resources.Folder_Close_16
@@ -1553,8 +1553,8 @@ Public Class ProjectTree
 			newNode.CheckBoxVisible = showCheckBoxesFolder
 
 
-			newNode.Tag = toptica
-			newNode.DataKey = toptica.GetType
+			newNode.Tag = folderItem
+			newNode.DataKey = folderItem.GetType
 			newNode.Text = objectFileName
 			newNode.ContextMenu = aContextMenu
 			newNode.Image = My.Resources.Folder_Close_16
