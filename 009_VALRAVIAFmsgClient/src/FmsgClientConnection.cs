@@ -340,10 +340,10 @@ namespace VALRAVIA.Fmsg.Client
             
             lock (_SyncState)
             {
-                // Ready states are 0 (before any UpdateState), Disconnected, DisconnectedEndPoint
+                // Ready states are Idle (before any UpdateState), Disconnected, DisconnectedEndPoint
                 // and Error.
                 if (!_StoppingEventLoop && !_RequestedNewConnection &&
-                    (this.ClientConnectionState != 0 && this.ClientConnectionState != FmsgClientConnectionState.Disconnected &&
+                    (this.ClientConnectionState != FmsgClientConnectionState.Idle && this.ClientConnectionState != FmsgClientConnectionState.Disconnected &&
                      this.ClientConnectionState != FmsgClientConnectionState.DisconnectedByEndPoint &&
                      this.ClientConnectionState != FmsgClientConnectionState.Error))
                 {
@@ -414,10 +414,10 @@ namespace VALRAVIA.Fmsg.Client
             
             lock (_SyncState)
             {
-                // Rejected while stopping, while another Disconnect is pending, and in state 0
+                // Rejected while stopping, while another Disconnect is pending, and in state Idle
                 // (the value before any UpdateState), Disconnecting, Disconnected,
                 // DisconnectedEndPoint or Error.
-                if (this._StoppingEventLoop || _RequestedDisconnect || (this.ClientConnectionState == 0 ||
+                if (this._StoppingEventLoop || _RequestedDisconnect || (this.ClientConnectionState == FmsgClientConnectionState.Idle ||
                                            this.ClientConnectionState == FmsgClientConnectionState.Disconnecting ||
                                            this.ClientConnectionState == FmsgClientConnectionState.Disconnected ||
                                            this.ClientConnectionState == FmsgClientConnectionState.DisconnectedByEndPoint ||

@@ -957,7 +957,7 @@ public class Car
         // The tiny extra time lets the car land just past the lap or pit boundary instead of a
         // rounding error short of it. Without it, the strict comparisons in StepOnTrack could miss
         // the event.
-        this.NextStep = nextStop + 0.000001;
+        this.NextStep = nextStop + Simulator.EPSILON;
     }
 
     private void UpdateWarmUpValues()

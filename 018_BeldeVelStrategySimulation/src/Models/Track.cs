@@ -90,7 +90,7 @@ public class Track
             
             // The extra 1e-6 makes the next step land just past the change. For example, a change
             // at 600 with the time at 590 gives 10.000001.
-            _nextStep = ( _nextStatusChangeTime - currentTime ) + 1e-6;
+            _nextStep = ( _nextStatusChangeTime - currentTime ) + Simulator.EPSILON;
 
             if (_nextStep < 0)
                 _nextStep = double.MaxValue;
@@ -104,7 +104,7 @@ public class Track
             _nextStatusChange     = _trackStatusChangeStack.Pop();
             _nextStatusChangeTime = _nextStatusChange.Time;
 
-            _nextStep = ( _nextStatusChangeTime - currentTime ) + 1e-6;
+            _nextStep = ( _nextStatusChangeTime - currentTime ) + Simulator.EPSILON;
 
             // Changes already due are applied straight to the status without setting
             // StatusChanged. The loop skips ahead to the first change still pending.
@@ -118,7 +118,7 @@ public class Track
                 {
                     _nextStatusChangeTime = _nextStatusChange.Time;
 
-                    _nextStep = ( _nextStatusChangeTime - currentTime ) + 1e-6;
+                    _nextStep = ( _nextStatusChangeTime - currentTime ) + Simulator.EPSILON;
                 }
                 else
                     _nextStep = double.MaxValue;
