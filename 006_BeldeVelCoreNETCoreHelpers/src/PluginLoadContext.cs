@@ -48,8 +48,7 @@ public class PluginLoadContext : AssemblyLoadContext {
         assemblyPath = _resolver.ResolveAssemblyToPath(assemblyName);
         if (assemblyPath != null)
         {
-            Assembly ret = LoadFromAssemblyPath(assemblyPath);
-            return ret;
+            return LoadFromAssemblyPath(assemblyPath);
         }
 
 

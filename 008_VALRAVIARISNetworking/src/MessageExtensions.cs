@@ -14,8 +14,7 @@ namespace VALRAVIA.RIS.Networking
         {
             string protobuf_message_type = message.GetType().Namespace + "." + message.GetType().Name;
             byte[] encoded = message.ToByteArray();
-            VALRAVIA.Fmsg.Protocol.FmsgMessage fmsgMsg = new FmsgMessage(protobuf_message_type, encoded);
-            return fmsgMsg;
+            return new FmsgMessage(protobuf_message_type, encoded);
         }
 
         /// <summary>

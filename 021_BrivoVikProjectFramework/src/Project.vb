@@ -516,12 +516,10 @@ Public Class Project
             If y.TreeName = aTreeName Then
                 If Not TypeOf aNode.Tag Is ProjectTreeFolder Then
                     Dim indexList As List(Of Integer) = ProjectUtilities.GenerateNodeIndexList(aNode.Parent)
-                    Dim newObject = y.ImportObjectFromFile(aFilePath, anObjectType, indexList)
-                    Return newObject
+                    Return y.ImportObjectFromFile(aFilePath, anObjectType, indexList)
                 Else
                     Dim indexList As List(Of Integer) = ProjectUtilities.GenerateNodeIndexList(aNode)
-                    Dim newObject = y.ImportObjectFromFile(aFilePath, anObjectType, indexList)
-                    Return newObject
+                    Return y.ImportObjectFromFile(aFilePath, anObjectType, indexList)
                 End If
             End If
         Next

@@ -382,8 +382,7 @@ namespace BeldeVel.Core.WinForms.Helpers
                 return 0;
             }
 
-            long FileBytes = new System.IO.FileInfo(TheFile).Length;
-            return FileBytes;
+            return new System.IO.FileInfo(TheFile).Length;
         }
 
         /// <summary>
