@@ -88,7 +88,7 @@ Public Class AutoReplayExportForm
         Return True
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

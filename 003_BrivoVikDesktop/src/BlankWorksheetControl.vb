@@ -80,7 +80,7 @@ Public Class BlankWorksheetControl
 
     Public Event AddNewWorksheet As Global.BrivoVik.Desktop.Definitions.Worksheet.AddNewWorksheetEventHandler Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.AddNewWorksheet
 
-    Public Function GetRibbonBars() As Global.BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Global.BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

@@ -569,7 +569,7 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
 
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

@@ -1229,7 +1229,7 @@ ResetPitStopBindingSource:
 
 #Region "IObject with RibbonBars"
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
 
     End Function
 

@@ -206,7 +206,7 @@ Public Class CarStopwatch
 
     End Sub
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
 

@@ -897,7 +897,7 @@ Public Class ChampionshipProjectItem
         ' We don't support being loaded to the project XML - this is done internally for the connection information etc.
     End Sub
 
-    Public Function GetRibbonBars() As BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         ' We don't have any custom ribbon bars so we don't need to override this method and just return "Nothing"
         Return Nothing
     End Function

@@ -252,7 +252,7 @@ Public Class ConnectionStatusWorksheet
     ''' <summary>
     ''' The ribbon is supplied only through GetRibbonBar.
     ''' </summary>
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
 

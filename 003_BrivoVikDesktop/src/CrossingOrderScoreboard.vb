@@ -198,7 +198,7 @@ Public Class CrossingOrderScoreboard
         myScoreboardControl.CloseControl()
         Return True
     End Function
-    Public Function GetRibbonBars() As Desktop.Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Desktop.Definitions.PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
     End Function
     ''' <summary>
     ''' Reads always return True and writes are not stored, so the sheet always counts as changed.

@@ -313,7 +313,7 @@ Public Class DriverScoreboard
         Return True
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

@@ -105,8 +105,8 @@ Public Class FilterWorksheetControl
 		Return True
 	End Function
 
-	Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements IWorksheetControl.GetRibbonBars
-		Dim lRibbonBar() As MibeRio
+	Public Function GetRibbonBars() As PlugInFramework.HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
+		Dim lRibbonBar() As HHRibbonBar
 		Return lRibbonBar
 	End Function
 

@@ -111,7 +111,7 @@ Public Class GenericEditingControl
     End Function
 
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

@@ -304,7 +304,7 @@ Public Class InOutLapScoreboard
     ''' <summary>
     ''' Returns Nothing. The ribbon bars are supplied by GetRibbonBar instead.
     ''' </summary>
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
 

@@ -553,7 +553,7 @@ Public Class IndyCarClock
     End Function
 
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
     End Function
 
     Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed

@@ -276,7 +276,7 @@ Public Class LapAnalysisScoreboard
         Return True
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
 
     End Function
 

@@ -317,7 +317,7 @@ Public Class LapChartScoreboard
         Return DirectCast(MemberwiseClone(), IProjectObject)
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
 
     End Function
 

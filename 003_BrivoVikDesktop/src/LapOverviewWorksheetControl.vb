@@ -317,7 +317,7 @@ Public Class LapOverviewWorksheetControl
     End Function
 
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.HHRibbonBar() Implements WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBars
 
     End Function
 

@@ -1678,7 +1678,7 @@ Public Class LiveExcelExportProfile
         Return True
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
 

@@ -722,7 +722,7 @@ Public Class LoopCrossingsScoreboard
         Return True
     End Function
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

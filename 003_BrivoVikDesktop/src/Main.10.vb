@@ -342,7 +342,7 @@ Partial Public Class Main
 		Dim nw As New Workbook(Me, GetDefaultWorkbookName(), myListOfWorkbooks, aWindowState, myRand, myDictionaryOfKnownPlugins.Values.ToList, myListOfGlobalFilters)
 		For Each ltab As Desktop.Definitions.PlugInFramework.HHRibbonTab In CustomRibbonTabs
 			Dim rti As RibbonTabItem = nw.RibbonControl1.CreateRibbonTab(ltab.TabName, ltab.TabName)
-			For Each lbar As Desktop.Definitions.PlugInFramework.MibeRio In ltab.Bars
+			For Each lbar As Desktop.Definitions.PlugInFramework.HHRibbonBar In ltab.Bars
 				Dim rb As RibbonBar = New RibbonBar
 				rb.LicenseKey = "F962CEC7-CD8F-4911-A9E9-CAB39962FC1F"
 				rb.Text = lbar.BarName

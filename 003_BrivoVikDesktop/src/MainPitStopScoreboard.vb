@@ -294,7 +294,7 @@ Public Class MainPitStopScoreboard
         Return True
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
 
     End Function
 

@@ -246,7 +246,7 @@ Public Class NewProjectWelcomeScreen
         Return True
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
     End Function
 
     Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon

@@ -175,7 +175,7 @@ Public Class PitLightStatusWorksheet
         Return True
     End Function
 
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

@@ -6,12 +6,12 @@ Public Class PlugInRibbonBarHelpers
 #Region "Private Functions"
 
     ''' <summary>
-    ''' Returns Nothing for Nothing input; otherwise one RibbonBar per MibeRio, in input order.
+    ''' Returns Nothing for Nothing input; otherwise one RibbonBar per HHRibbonBar, in input order.
     ''' </summary>
-    Public Shared Function ConvertMibeRiosToRibbonBars(aListOfMibeRios As MibeRio(), aParentWorkbook As Workbook) As RibbonBar()
-        If aListOfMibeRios Is Nothing Then Return Nothing
+    Public Shared Function ConvertHHRibbonBarsToRibbonBars(aListOfHHRibbonBars As HHRibbonBar(), aParentWorkbook As Workbook) As RibbonBar()
+        If aListOfHHRibbonBars Is Nothing Then Return Nothing
         Dim ToReturn As New List(Of RibbonBar)
-        For Each Bar As MibeRio In aListOfMibeRios
+        For Each Bar As HHRibbonBar In aListOfHHRibbonBars
             Dim NewRibbonBar As New RibbonBar() With {.LicenseKey = "YOUR-DOTNETBAR-LICENSE-KEY"}
             NewRibbonBar.Text = Bar.BarName
             ToReturn.Add(NewRibbonBar)

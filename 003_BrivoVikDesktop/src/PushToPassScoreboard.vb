@@ -157,7 +157,7 @@ Public Class PushToPassScoreboard : Implements BrivoVik.WinFormsControls.Workboo
     End Sub
     Private Function IWorksheetControl_CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
     End Function
-    Public Function GetRibbonBars() As MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
     Public Function GetWorksheetProjectControl() As BeldeVel.ProjectFramework.Definitions.IProjectObject Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetWorksheetProjectControl

@@ -637,7 +637,7 @@ Partial Public Class RaceControlMessagesDisplay
         Return True
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
 
     End Function
 

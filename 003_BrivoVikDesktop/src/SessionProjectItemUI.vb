@@ -201,7 +201,7 @@ Public Class SessionProjectItemUI
         Return True
     End Function
 
-    Public Function GetRibbonBars() As PlugInFramework.MibeRio() Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.WinFormsControls.Workbook.IWorksheetControlInternal.GetRibbonBars
 
     End Function
 

@@ -305,7 +305,7 @@ Public Class TLWsDisplay
         Return DirectCast(MemberwiseClone(), IProjectObject)
     End Function
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControlInternal.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControlInternal.GetRibbonBars
         Return Nothing
     End Function
 

@@ -339,7 +339,7 @@ Public Class TimeOfDayClock
     Private Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
         Return True
     End Function
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
 
     End Function
     Public ReadOnly Property RenameAllowed As Boolean Implements IWorksheetControl.RenameAllowed

@@ -604,7 +604,7 @@ Public Class TrackGapDisplay
     End Function
 
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         Return Nothing
     End Function
 

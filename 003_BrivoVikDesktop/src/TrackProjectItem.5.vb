@@ -69,7 +69,7 @@ Partial Public Class TrackProjectItem
         End If
     End Sub
 
-    Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
         ' This worksheet contributes no ribbon bars; the array is empty, not Nothing.
         Return {}
     End Function

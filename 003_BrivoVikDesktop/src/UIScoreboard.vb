@@ -719,7 +719,7 @@ Public Class UIScoreboard
 
    End Function
 
-   Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+   Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
       Return Nothing
    End Function
 

@@ -200,7 +200,7 @@ Public Class WECQualiScoreboard
     ''' With no Return statement this always yields Nothing; the toolbar is supplied by GetRibbonBar
     ''' instead.
     ''' </summary>
-    Public Function GetRibbonBars() As Definitions.PlugInFramework.MibeRio() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
+    Public Function GetRibbonBars() As Definitions.PlugInFramework.HHRibbonBar() Implements Global.BrivoVik.Desktop.Definitions.Worksheet.IWorksheetControl.GetRibbonBars
 
     End Function
 

@@ -333,7 +333,7 @@ Public Class WeatherDisplay
   ''' </summary>
   ''' <returns></returns>
   ''' <remarks></remarks>
-  Public Function GetRibbonBars() As MibeRio() Implements IWorksheetControl.GetRibbonBars
+  Public Function GetRibbonBars() As HHRibbonBar() Implements IWorksheetControl.GetRibbonBars
 
   End Function
 

@@ -656,7 +656,7 @@ Public Class WorkbookDockControl
             Dim aWorksheetControlInternal As IWorksheetControlInternal = CType(aWorksheetControl, IWorksheetControlInternal)
             aRibbonBars = aWorksheetControlInternal.GetRibbonBar()
         ElseIf myDictionaryOfRibbonBars.ContainsKey(aWorksheetControl.ControlID) = False Then
-            aRibbonBars = PlugInRibbonBarHelpers.ConvertMibeRiosToRibbonBars(aWorksheetControl.GetRibbonBars(), Nothing)
+            aRibbonBars = PlugInRibbonBarHelpers.ConvertHHRibbonBarsToRibbonBars(aWorksheetControl.GetRibbonBars(), Nothing)
             myDictionaryOfRibbonBars.Add(aWorksheetControl.ControlID, New BuiltRibbonBarContainer With {.RibbonBars = aRibbonBars})
         Else
             aRibbonBars = myDictionaryOfRibbonBars(aWorksheetControl.ControlID).RibbonBars

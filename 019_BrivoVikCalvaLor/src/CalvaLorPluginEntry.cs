@@ -109,7 +109,7 @@ internal class CalvaLorPluginEntry : IBrivoVikPlugin
         var tab = new HHRibbonTab("CalvaLor");
         _ribbonTabs.Add(tab);
 
-        var toolsBar = new MibeRio("Tools");
+        var toolsBar = new HHRibbonBar("Tools");
         tab.Bars.Add(toolsBar);
 
         // Each icon is rendered at 48 px once, when the tabs are built.

@@ -803,7 +803,7 @@ namespace BrivoVik.CalvaLor
             return true;
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

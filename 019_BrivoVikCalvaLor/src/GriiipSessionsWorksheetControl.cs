@@ -506,7 +506,7 @@ namespace BrivoVik.CalvaLor
 			return true;
 		}
 
-		public MibeRio[] GetRibbonBars()
+		public HHRibbonBar[] GetRibbonBars()
 		{
 			return null;
 		}

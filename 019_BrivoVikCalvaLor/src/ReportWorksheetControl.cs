@@ -2477,7 +2477,7 @@ namespace BrivoVik.CalvaLor
 			return true;
 		}
 
-		public MibeRio[] GetRibbonBars() => null;
+		public HHRibbonBar[] GetRibbonBars() => null;
 
 		public RibbonBar[] GetRibbonBar() => new[] { _ribbonBar };
 

@@ -4,7 +4,7 @@ Imports DevComponents.DotNetBar
 Imports Xunit
 
 ''' <summary>
-''' A plug-in's ribbon bars as the workbook shows them: each MibeRio becomes a RibbonBar whose
+''' A plug-in's ribbon bars as the workbook shows them: each HHRibbonBar becomes a RibbonBar whose
 ''' buttons hand the click to the plug-in's command with the workbook that holds them.
 ''' </summary>
 Public Class PlugInRibbonTests
@@ -13,10 +13,10 @@ Public Class PlugInRibbonTests
     Public Sub PlugInBarBecomesRibbonBarAndClickReachesCommandWithWorkbook()
         Using aWorkbook As New Workbook()
             Dim clickedWith As Object = Nothing
-            Dim bar As New MibeRio("Plug-in tools")
+            Dim bar As New HHRibbonBar("Plug-in tools")
             bar.Buttons.Add(New HHRibbonButton("Export", Nothing, Sub(sender) clickedWith = sender))
 
-            Dim bars = PlugInRibbonBarHelpers.ConvertMibeRiosToRibbonBars({bar}, aWorkbook)
+            Dim bars = PlugInRibbonBarHelpers.ConvertHHRibbonBarsToRibbonBars({bar}, aWorkbook)
 
             Assert.Equal("Plug-in tools", bars.Single().Text)
             Dim button = Assert.IsType(Of ButtonItem)(bars.Single().Items(0))

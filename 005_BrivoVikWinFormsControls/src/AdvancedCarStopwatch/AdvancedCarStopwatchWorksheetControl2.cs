@@ -629,7 +629,7 @@ partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksheetCont
         return true;
     }
 
-    public MibeRio[] GetRibbonBars()
+    public HHRibbonBar[] GetRibbonBars()
     {
         return null;
     }

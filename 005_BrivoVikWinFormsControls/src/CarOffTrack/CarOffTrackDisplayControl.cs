@@ -591,7 +591,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
         /// <summary>
         /// This is separate from GetRibbonBar, which returns the option ribbon.
         /// </summary>
-        public Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+        public Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

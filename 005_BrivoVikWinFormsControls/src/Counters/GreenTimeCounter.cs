@@ -100,7 +100,7 @@ namespace BrivoVik.WinFormsControls.Counters
 
         public List<IUIUpdateMessage> GetInitializationMessages(Guid aTargetControlID) => null;
 
-        public MibeRio[] GetRibbonBars() => null;
+        public HHRibbonBar[] GetRibbonBars() => null;
 
         public DevComponents.DotNetBar.RibbonBar[] GetRibbonBar() => null;
 

@@ -441,7 +441,7 @@ namespace BrivoVik.WinFormsControls.Export
             return [ribbonBar1];
         }
 
-        public MibeRio[]? GetRibbonBars()
+        public HHRibbonBar[]? GetRibbonBars()
         {
             return null;
         }

@@ -2600,7 +2600,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 			return new[] { ribbonBar1 };
 		}
 
-		public MibeRio[] GetRibbonBars()
+		public HHRibbonBar[] GetRibbonBars()
 		{
 			return null;
 		}

@@ -395,7 +395,7 @@ namespace BrivoVik.WinFormsControls.Graphing
         /// Implementation of <see cref="IUIUpdateControl.GetRibbonBars">IUIUpdateControl.GetRibbonBars</see>
         /// </summary>
         /// <returns></returns>
-        public BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+        public BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

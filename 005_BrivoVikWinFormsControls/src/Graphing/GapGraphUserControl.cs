@@ -1136,7 +1136,7 @@ namespace BrivoVik.WinFormsControls.Graphing
             };
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

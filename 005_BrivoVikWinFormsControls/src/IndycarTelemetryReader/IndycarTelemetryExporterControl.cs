@@ -204,7 +204,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 			return null;
 		}
 
-		public MibeRio[] GetRibbonBars()
+		public HHRibbonBar[] GetRibbonBars()
 		{
 			return null;
 		}

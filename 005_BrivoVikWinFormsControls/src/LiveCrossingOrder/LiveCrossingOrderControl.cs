@@ -1444,7 +1444,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
             return true;
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

@@ -255,7 +255,7 @@ namespace BrivoVik.WinFormsControls.Push2Pass
             return new[] {RibbonBar2};
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

@@ -1023,7 +1023,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
         public bool RenameAllowed => true;
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

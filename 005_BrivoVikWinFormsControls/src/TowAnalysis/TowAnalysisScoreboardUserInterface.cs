@@ -216,7 +216,7 @@ public class TowAnalysisScoreboardUserInterface : UserControl, IWorksheetControl
         return true;
     }
 
-    public MibeRio[] GetRibbonBars() => null;
+    public HHRibbonBar[] GetRibbonBars() => null;
 
     public bool RenameAllowed => true;
 

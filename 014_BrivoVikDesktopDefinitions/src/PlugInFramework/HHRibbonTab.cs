@@ -14,6 +14,6 @@ namespace BrivoVik.Desktop.Definitions.PlugInFramework
         /// <summary>
         /// Bars cannot be replaced but starts empty; add bars to the list itself.
         /// </summary>
-        public List<MibeRio> Bars { get; } = new List<MibeRio>();
+        public List<HHRibbonBar> Bars { get; } = new List<HHRibbonBar>();
     }
 }

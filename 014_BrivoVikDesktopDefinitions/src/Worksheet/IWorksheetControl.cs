@@ -39,7 +39,7 @@ namespace BrivoVik.Desktop.Definitions.Worksheet
 
         void LoadFromXML(XmlElement parentXMLElement);
 
-        MibeRio[] GetRibbonBars();
+        HHRibbonBar[] GetRibbonBars();
 
         DevComponents.DotNetBar.RibbonBar[] GetRibbonBar();
 

@@ -353,7 +353,7 @@ namespace BrivoVik.StrategySimulation.Planner
             return true;
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

@@ -1451,7 +1451,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
             return new RibbonBar[] { _basicControls.rbn_BasicOptions, _csvExporter.rbn_CSVExport, _legendController.RibbonBar, ribbonBar1, _axisLimitsController.RibbonBar };
         }
 
-        public MibeRio[] GetRibbonBars()
+        public HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

@@ -190,7 +190,7 @@ public class AttackModeScoreboardUserInterface : UserControl, IWorksheetControlI
         return true;
     }
 
-    public BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+    public BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
     {
         return null;
     }

@@ -299,7 +299,7 @@ public partial class ChampionshipPointsScoreboardUserInterface : UserControl, IW
         return true;
     }
 
-    public MibeRio[] GetRibbonBars()
+    public HHRibbonBar[] GetRibbonBars()
     {
         return null;
     }

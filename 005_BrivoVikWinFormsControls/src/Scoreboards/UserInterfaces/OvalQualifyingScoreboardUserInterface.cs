@@ -287,7 +287,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces
         /// <see cref="IWorksheetControl.GetRibbonBars"/>
         /// </summary>
         /// <returns></returns>
-        public BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+        public BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
         {
             // Returns null, unlike GetRibbonBar, which returns an empty array.
             return null;

@@ -314,7 +314,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.UserInterfaces
         /// <see cref="IWorksheetControl.GetRibbonBars"/>
         /// </summary>
         /// <returns></returns>
-        public BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+        public BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
         {
             // Returns null, unlike GetRibbonBar, which returns RibbonBar1.
             return null;

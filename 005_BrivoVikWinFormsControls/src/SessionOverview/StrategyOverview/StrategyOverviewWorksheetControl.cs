@@ -546,7 +546,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview
         #endregion
 
         #region GetRibbonBars
-        public BrivoVik.Desktop.Definitions.PlugInFramework.MibeRio[] GetRibbonBars()
+        public BrivoVik.Desktop.Definitions.PlugInFramework.HHRibbonBar[] GetRibbonBars()
         {
             return null;
         }

@@ -1396,7 +1396,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
         return true;
     }
 
-    public MibeRio[] GetRibbonBars()
+    public HHRibbonBar[] GetRibbonBars()
     {
         return null;
     }

@@ -2,9 +2,9 @@ using System.Collections.Generic;
 
 namespace BrivoVik.Desktop.Definitions.PlugInFramework
 {
-    public class MibeRio
+    public class HHRibbonBar
     {
-        public MibeRio(string aBarName)
+        public HHRibbonBar(string aBarName)
         {
             BarName = aBarName;
         }
