@@ -1550,7 +1550,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 return dgvC;
             } else
             {
-                Columnnnn dgvC = new Columnnnn();
+                HHLabelColumn dgvC = new HHLabelColumn();
                 dgvC.ReadOnly = true;
                 dgvC.DataPropertyName = aName;
                 dgvC.Name = aName;
@@ -4043,7 +4043,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             }
         }
 
-        private class Columnnnn : DataGridViewColumn
+        private class HHLabelColumn : DataGridViewColumn
         {
             public override int GetPreferredWidth(DataGridViewAutoSizeColumnMode autoSizeColumnMode, bool fixedHeight)
             {
