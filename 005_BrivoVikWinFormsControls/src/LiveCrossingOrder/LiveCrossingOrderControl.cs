@@ -503,7 +503,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                             // emergency vehicles are deployed, the first one stops the rotation.
                             if ((numberOfEmergencyCars > 0) && (numberOfPacesCars > 0) && (((LiveCrossingOrderSafetyCar)myCombinedList[i]).IsMaybeEmergencyVehicle))
                             {
-                                carsToMove.Add((LiveCrossingOrderCar)myCombinedList[i]);
+                                carsToMove.Add(myCombinedList[i]);
                             }
                             else
                             {
@@ -512,7 +512,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                                 // "SCA".
                                 if (_isLeMans && numberOfPacesCars > 1 && myCombinedList[i].ItemID != "SCA")
                                 {
-                                    carsToMove.Add((LiveCrossingOrderCar)myCombinedList[i]);
+                                    carsToMove.Add(myCombinedList[i]);
                                 }
                                 else
                                 {
@@ -522,7 +522,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                         }
                         else
                         {
-                            carsToMove.Add((LiveCrossingOrderCar)myCombinedList[i]);
+                            carsToMove.Add(myCombinedList[i]);
                         }
                     }
                 }
@@ -545,7 +545,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder
                         if (myCombinedList[i].OverallPosition == fastestTime)
                             break;
 
-                        carsToMove.Add((LiveCrossingOrderCar)myCombinedList[i]);
+                        carsToMove.Add(myCombinedList[i]);
                     }
                 }
 

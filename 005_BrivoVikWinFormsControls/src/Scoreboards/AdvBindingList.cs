@@ -413,7 +413,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                         {
                             T o = item;
 
-                            SortStructure sortContainer = new SortStructure(((T)o).ItemID, prop.GetValue(o), ((T)o).SecondarySortID, ((ICategorizedSortItem)o).SortCategory);
+                            SortStructure sortContainer = new SortStructure(o.ItemID, prop.GetValue(o), o.SecondarySortID, ((ICategorizedSortItem)o).SortCategory);
                             sortedList.Add(sortContainer);
 
                         }
@@ -424,7 +424,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                         {
                             T o = item;
 
-                            SortStructure sortContainer = new SortStructure(((T)o).ItemID, prop.GetValue(o), ((T)o).SecondarySortID, 0);
+                            SortStructure sortContainer = new SortStructure(o.ItemID, prop.GetValue(o), o.SecondarySortID, 0);
                             sortedList.Add(sortContainer);
 
                         }
@@ -1260,7 +1260,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 {
                     foreach (T item in myOriginalList)
                     {
-                        IDisposable key = (IDisposable)o.GetValue((object)item);
+                        IDisposable key = (IDisposable)o.GetValue(item);
                         if (key != null)
                             key.Dispose();
                     }
@@ -1269,7 +1269,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 {
                     foreach (T item in myOriginalList)
                     {
-                        List<TimeDataType> key = (List<TimeDataType>)o.GetValue((object)item);
+                        List<TimeDataType> key = (List<TimeDataType>)o.GetValue(item);
                         if (key != null)
                         {
                             foreach (TimeDataType item2 in key)
@@ -1283,7 +1283,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     {
                     foreach (T item in myOriginalList)
                     {
-                        SectorList2 key = (SectorList2)o.GetValue((object)item);
+                        SectorList2 key = (SectorList2)o.GetValue(item);
                         if (key != null)
                         {
                             foreach (SectorCorrelationItem item2 in key)

@@ -3052,7 +3052,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 {
                     foreach (TimeDataType aSegTdt in (List<TimeDataType>)aTdt.PropInfo.GetValue(anObjectToUpdate))
                     {
-                        UpdateTimeDataTypeFlag(value, updateMode, (TimeDataType)aSegTdt);
+                        UpdateTimeDataTypeFlag(value, updateMode, aSegTdt);
                     }
                 }
             }

@@ -59,7 +59,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             }
             catch (Exception ex)
             {
-                ((BeldeVel.Core.NETStandard.Logging.ExtendedLogger)logger).Error(ex, "{3164678C-A7C9-42AD-B3E8-6F2C589DEAA9}", "Error resetting scroll locations in car scoreboard");
+                logger.Error(ex, "{3164678C-A7C9-42AD-B3E8-6F2C589DEAA9}", "Error resetting scroll locations in car scoreboard");
             }
         }
     }

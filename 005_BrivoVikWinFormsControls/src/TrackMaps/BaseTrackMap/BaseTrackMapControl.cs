@@ -1183,7 +1183,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                     continue;
                 }
 
-                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit((BaseTrackMapCar)uiCar) == false)
+                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit(uiCar) == false)
                 {
                     continue;
                 }
@@ -1210,7 +1210,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                                 // so only the fuel-only ghost matches here.
                                 if (ghostCar.CarID.Replace("-F", "") == uiCar.CarID)
                                 {
-                                    ghostCar.Draw(aGraphics, aCarColour, GetBorderColour((BaseTrackMapCar)uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
+                                    ghostCar.Draw(aGraphics, aCarColour, GetBorderColour(uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
                                 }
                             }
                         }
@@ -1232,7 +1232,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                                 // followed car ID here.
                                 if (ghostCar.CarID.Replace("-F&T", "") == uiCar.CarID)
                                 {
-                                    ghostCar.Draw(aGraphics, aCarColour, GetBorderColour((BaseTrackMapCar)uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
+                                    ghostCar.Draw(aGraphics, aCarColour, GetBorderColour(uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
                                 }
                             }
                         }
@@ -1250,7 +1250,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                         {
                             if (GetGhostCar(uiCar.CarID + "-" + customGhost.DisplayName, true) is BaseTrackMapCar ghostCar)
                             {
-                                ghostCar.Draw(aGraphics, aCarColour, GetBorderColour((BaseTrackMapCar)uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
+                                ghostCar.Draw(aGraphics, aCarColour, GetBorderColour(uiCar), myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, false, true, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
                             }
                         }
                     }
@@ -1261,10 +1261,10 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                 // A crossing order above zero gives a definite allowed or not-allowed status, plus
                 // the cars needing to pit when that list is non-trivial. Without a crossing order
                 // an allowed wave-by is shown as likely.
-                if (isPrimaryCar && ((BaseTrackMapCar)uiCar).SafetyCarCrossingOrder > 0)
+                if (isPrimaryCar && uiCar.SafetyCarCrossingOrder > 0)
                 {
                     string safetyCarWaveByStatusString = null;
-                    if (((BaseTrackMapCar)uiCar).SafetyCarWaveByAllowed == false)
+                    if (uiCar.SafetyCarWaveByAllowed == false)
                     {
                         safetyCarWaveByStatusString = "NO Wave By";
                     }
@@ -1273,20 +1273,20 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                         safetyCarWaveByStatusString = "Wave By ALLOWED";
                     }
 
-                    if (((BaseTrackMapCar)uiCar).CarsToPitForWaveBy.Length > 1)
+                    if (uiCar.CarsToPitForWaveBy.Length > 1)
                     {
-                        stringForWaveBy += uiCar.CarID + ": " + safetyCarWaveByStatusString + "; {" + ((BaseTrackMapCar)uiCar).CarsToPitForWaveBy + "} | ";
+                        stringForWaveBy += uiCar.CarID + ": " + safetyCarWaveByStatusString + "; {" + uiCar.CarsToPitForWaveBy + "} | ";
                     }
                     else
                     {
                         stringForWaveBy += uiCar.CarID + ": " + safetyCarWaveByStatusString + " | ";
                     }
-                } else if (isPrimaryCar && ((BaseTrackMapCar)uiCar).SafetyCarWaveByAllowed == true)
+                } else if (isPrimaryCar && uiCar.SafetyCarWaveByAllowed == true)
                 {
                     stringForWaveBy += uiCar.CarID + ": Wave By LIKELY |";
                 }
 
-                ((BaseTrackMapCar)uiCar).Draw(aGraphics, aCarColour, GetBorderColour((BaseTrackMapCar)uiCar), this.myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, true, false, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
+                uiCar.Draw(aGraphics, aCarColour, GetBorderColour(uiCar), this.myUICarCarManager.GetCategoryColour(uiCar.CategoryID), this.BlackBackground, true, false, aRefTrackMapScaleValue, this.ShouldHighlightLeaders());
             }
         }
 
@@ -1308,13 +1308,13 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
             if (this.myFollowCarsEnabled == false ||
                 (this.myListOfCarsToFollow.Contains(uiCar.CarID) == false && this.myListOfSecondaryCarsToFollow.Contains(uiCar.CarID) == false))
             {
-                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit((BaseTrackMapCar)uiCar) == false)
+                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit(uiCar) == false)
                 {
                     continue;
                 }
-                Color aCarColour = this.GetCarColour((BaseTrackMapCar)uiCar);
+                Color aCarColour = this.GetCarColour(uiCar);
 
-                Color carBorderColour = this.GetBorderColour((BaseTrackMapCar)uiCar);
+                Color carBorderColour = this.GetBorderColour(uiCar);
                 uiCar.Draw(aGraphics,
                     aCarColour, carBorderColour,
                     this.myUICarCarManager.GetCategoryColour(uiCar.CategoryID),
@@ -1337,13 +1337,13 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
             if (this.myFollowCarsEnabled == false ||
                 (this.myListOfCarsToFollow.Contains(uiCar.CarID) == false && this.myListOfSecondaryCarsToFollow.Contains(uiCar.CarID) == false))
             {
-                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit((BaseTrackMapCar)uiCar) == false)
+                if (uiCar.IsInPits || this.IsCarAllowedToBeDrawnDueToPitCommit(uiCar) == false)
                 {
                     continue;
                 }
 
-                Color aCarColour = this.GetCarColour((BaseTrackMapCar)uiCar);
-                Color carBorderColour = this.GetBorderColour((BaseTrackMapCar)uiCar);
+                Color aCarColour = this.GetCarColour(uiCar);
+                Color carBorderColour = this.GetBorderColour(uiCar);
 
                 uiCar.Draw(aGraphics,
                     aCarColour,
