@@ -411,9 +411,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     {
                         foreach (T item in Items)
                         {
-                            T o = item;
-
-                            SortStructure sortContainer = new SortStructure(o.ItemID, prop.GetValue(o), o.SecondarySortID, ((ICategorizedSortItem)o).SortCategory);
+                            SortStructure sortContainer = new SortStructure(item.ItemID, prop.GetValue(item), item.SecondarySortID, ((ICategorizedSortItem)item).SortCategory);
                             sortedList.Add(sortContainer);
 
                         }
@@ -422,9 +420,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     {
                         foreach (T item in Items)
                         {
-                            T o = item;
-
-                            SortStructure sortContainer = new SortStructure(o.ItemID, prop.GetValue(o), o.SecondarySortID, 0);
+                            SortStructure sortContainer = new SortStructure(item.ItemID, prop.GetValue(item), item.SecondarySortID, 0);
                             sortedList.Add(sortContainer);
 
                         }

@@ -682,7 +682,6 @@ public class SwissTimingKafkaMessageParser : IKafkaMessageParser, IDatabaseRepla
             var estimatedDuration = session.EstimatedDuration != TimeSpan.Zero ?
                 (double?)session.EstimatedDuration.TotalSeconds :
                 null;
-            var sessionLength = estimatedDuration;
             var numLaps = session.NumLaps;
             var raceLengthMode = MapRaceLengthMode( session );
 
@@ -693,7 +692,7 @@ public class SwissTimingKafkaMessageParser : IKafkaMessageParser, IDatabaseRepla
                 this,
                 messageTime,
                 numLaps,
-                sessionLength,
+                estimatedDuration,
                 raceLengthMode )
             {
                 UTCOffset = session.EstimatedStartTime.Offset.TotalHours

@@ -752,14 +752,13 @@ public class StrategyOverview : StrategyOverviewDesignable
 			List<KeyValuePair<string, object>> list = new List<KeyValuePair<string, object>>();
 			list.Add(new KeyValuePair<string, object>("@DriverName", driverSelectionForm.DriverName));
 			list.Add(new KeyValuePair<string, object>("@StintID", strategyOverviewStint.ID.ToString()));
-			var aParams = list;
-			DbUpdateMessage anAddDbMessage = new DbUpdateMessage("UPDATE Stint SET DriverID = @DriverName WHERE StintID = @StintID", aParams);
+			DbUpdateMessage anAddDbMessage = new DbUpdateMessage("UPDATE Stint SET DriverID = @DriverName WHERE StintID = @StintID", list);
 			EventHandler<SubmitDBMessageEventArgs> submitDBInsertMessage = this.SubmitDBInsertMessage;
 			if (submitDBInsertMessage != null)
 			{
 				submitDBInsertMessage(this, new SubmitDBMessageEventArgs(anAddDbMessage));
 			}
-			anAddDbMessage = new DbUpdateMessage("UPDATE LapTable SET DriverID = @DriverName WHERE StintID = @StintID", aParams);
+			anAddDbMessage = new DbUpdateMessage("UPDATE LapTable SET DriverID = @DriverName WHERE StintID = @StintID", list);
 			EventHandler<SubmitDBMessageEventArgs> submitDBInsertMessage2 = this.SubmitDBInsertMessage;
 			if (submitDBInsertMessage2 != null)
 			{
