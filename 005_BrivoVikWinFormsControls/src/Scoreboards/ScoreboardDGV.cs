@@ -2247,11 +2247,11 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                                 // the reference with the same mode. On a column without delta, it
                                 // starts Absolute against this row. NotifyColumnChanged makes the
                                 // next smart tick repaint the column.
-                                if (aTdt.DeltaValueDisplayMode > 0 && aTdt.IsReference)
+                                if (aTdt.DeltaValueDisplayMode > TimeDataType.eDeltaValueDisplayMode.None && aTdt.IsReference)
                                 {
                                     TimeDataType.eDeltaValueDisplayMode aDeltaMode = (TimeDataType.eDeltaValueDisplayMode)(((int)aTdt.DeltaValueDisplayMode + 1) % 3);
 
-                                    if (aDeltaMode == 0)
+                                    if (aDeltaMode == TimeDataType.eDeltaValueDisplayMode.None)
                                     {
                                         ClearDeltaFromColumn(aPropName);
                                         NotifyColumnChanged(aPropName);
@@ -2262,7 +2262,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                                         NotifyColumnChanged(aPropName);
                                     }
                                 }
-                                else if (aTdt.DeltaValueDisplayMode > 0)
+                                else if (aTdt.DeltaValueDisplayMode > TimeDataType.eDeltaValueDisplayMode.None)
                                 {
                                     SetColumnToDelta(aPropName, aRow, aTdt.DeltaValueDisplayMode);
                                     NotifyColumnChanged(aPropName);
