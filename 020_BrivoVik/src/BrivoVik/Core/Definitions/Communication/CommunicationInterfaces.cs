@@ -304,8 +304,7 @@ namespace BrivoVik.Core.Definitions.Communication
         ReplayCompleted,
         ReplaySocketAccepted,
         Running,
-        // The names DataDistribution reads (in the first commit's order) and the interfaces send,
-        // joined to the first commit's states.
+        // The names DataDistribution reads and the interfaces send, joined to the states above.
         ConnectingFailed = ConnectionFailedToInitiate,
         ConnectFailed = ConnectionFailedToInitiate,
         ConnectionFailed = ConnectionFailedToInitiate,
