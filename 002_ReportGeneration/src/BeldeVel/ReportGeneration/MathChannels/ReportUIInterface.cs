@@ -44,7 +44,7 @@ namespace BeldeVel.ReportGeneration.MathChannels
 					{
 						foreach (AliasIdNode vChildren in vChild.Children)
 						{
-							if (IsChildOfValue_Recurse_ValidParentsFound(aChildValue, aChildLevel, vChildren))
+							if (IsChildOfValue_Recurse_ValidParentsFound(aChildAlias, aChildValue, aChildLevel, vChildren))
 							{
 								return true;
 							}
@@ -70,6 +70,25 @@ namespace BeldeVel.ReportGeneration.MathChannels
 			}
 
 			return false;
+		}
+
+		private bool IsChildOfValue_Recurse_ValidParentsFound(string aChildAlias, string[] aChildValue, int aChildLevel, AliasIdNode aNode)
+		{
+			if (aNode.Level < aChildLevel)
+			{
+				foreach (AliasIdNode vChildren in aNode.Children)
+				{
+					if (IsChildOfValue_Recurse_ValidParentsFound(aChildAlias, aChildValue, aChildLevel, vChildren))
+					{
+						return true;
+					}
+				}
+				return false;
+			}
+
+			return (aNode.Level == aChildLevel) &&
+			       (aChildAlias == aNode.AliasID) &&
+			       Enumerable.SequenceEqual<string>(aNode.Values, aChildValue);
 		}
 
 		private bool IsChildOfValue_Recurse_ValidParentsFound(string[] aChildValue, int aChildLevel, AliasIdNode aNode)
@@ -142,7 +161,7 @@ namespace BeldeVel.ReportGeneration.MathChannels
 				foreach (AliasIdNode vNode in _topNodes)
 				{
 					// The aliases are copied per root. aListOfParentValues is passed as is, and
-					// the recursion removes matched heads from it.
+					// the recursion works on trimmed copies of it.
 					if (AddAtLevel_Recurse(anAliasToAdd, aValueToAdd, Enumerable.ToList<string>(aParentAliases), aListOfParentValues, vNode, aLevel))
 					{
 						vResult = true;
@@ -182,8 +201,8 @@ namespace BeldeVel.ReportGeneration.MathChannels
 				{
 					if (Enumerable.SequenceEqual<string>(aNode.Values, aListOfParentValues[0]))
 					{
-						aListOfParentValues.RemoveAt(0);
-						aParentAliases.RemoveAt(0);
+						aListOfParentValues = Enumerable.ToList<string[]>(Enumerable.Skip<string[]>(aListOfParentValues, 1));
+						aParentAliases = Enumerable.ToList<string>(Enumerable.Skip<string>(aParentAliases, 1));
 
 						bool vResult = false;
 
