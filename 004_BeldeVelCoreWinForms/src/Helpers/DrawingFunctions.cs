@@ -24,7 +24,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         public static PointF GetPointForTopLeftOfStringFromCenter(PointF aCenterPoint, Graphics aGraphics, string aString, Font aFont)
         {
             SizeF textSize = aGraphics.MeasureString(aString, aFont);
-            return new PointF(aCenterPoint.X - (textSize.Width / 2), aCenterPoint.Y + (textSize.Height / 2));
+            return new PointF(aCenterPoint.X - (textSize.Width / 2), aCenterPoint.Y - (textSize.Height / 2));
         }
 
         /// <summary>
