@@ -97,12 +97,12 @@ namespace BeldeVel.Core.WinForms.Helpers
                         return "";
                     }
                 }
-                // Cuts at the last occurrence of extension until none remain, then appends it
+                // Cuts trailing copies of extension until none remain, then appends it
                 // once. For example, "a.txt.txt" gives "a.txt", and "my.txtfile.txt" gives
-                // "my.txt". The extension must be non-empty or this loop never ends.
-                while (returnString.LastIndexOf(extension) != -1)
+                // "my.txtfile.txt". The extension must be non-empty or this loop never ends.
+                while (returnString.EndsWith(extension))
                 {
-                    returnString = returnString.Substring(0, returnString.LastIndexOf(extension));
+                    returnString = returnString.Substring(0, returnString.Length - extension.Length);
                 }
 
                 returnString += extension;
@@ -250,9 +250,16 @@ namespace BeldeVel.Core.WinForms.Helpers
         /// </summary>
         public static bool FilenameIsOK(string fileName)
         {
-            string filename = Path.GetFileName(fileName);
-            string directoryName = Path.GetDirectoryName(fileName);
-            return (!filename.Intersect(Path.GetInvalidFileNameChars()).Any() && !directoryName.Intersect(Path.GetInvalidPathChars()).Any());
+            try
+            {
+                string filename = Path.GetFileName(fileName);
+                string directoryName = Path.GetDirectoryName(fileName);
+                return (!filename.Intersect(Path.GetInvalidFileNameChars()).Any() && !directoryName.Intersect(Path.GetInvalidPathChars()).Any());
+            }
+            catch (ArgumentException)
+            {
+                return false;
+            }
         }
 
         /// <summary>
