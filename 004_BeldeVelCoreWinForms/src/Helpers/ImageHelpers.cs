@@ -42,7 +42,8 @@ namespace BeldeVel.Core.WinForms.Helpers
                 return null;
             }
 
-            using (MemoryStream memoryStream = new MemoryStream(byteBuffer, 0, byteBuffer.Length))
+            // The stream stays open for the lifetime of the returned image.
+            MemoryStream memoryStream = new MemoryStream(byteBuffer, 0, byteBuffer.Length);
             {
                 memoryStream.Write(byteBuffer, 0, byteBuffer.Length);
                 Image? img = null;
