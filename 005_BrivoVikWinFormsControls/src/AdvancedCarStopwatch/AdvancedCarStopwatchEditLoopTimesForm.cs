@@ -57,7 +57,10 @@ public partial class AdvancedCarStopwatchEditLoopTimesForm : BaseHHForm
 
 	private void btn_Close_Click(object sender, EventArgs e)
 	{
-		// Close stays blocked while the last cell edit left a repeated loop name.
+		// Close stays blocked while the current loops contain a repeated loop name.
+		_anyDuplicate = _loopTimes.GroupBy(x => x.LoopName)
+			.Any(g => g.Count() > 1)
+		;
 		if (_anyDuplicate)
 		{
 			MessageBox.Show("Please remove duplicated value");
@@ -149,15 +152,15 @@ public partial class AdvancedCarStopwatchEditLoopTimesForm : BaseHHForm
 			return;
 		}
 
-		foreach (DataGridViewCell cell in dgv_ReferenceTimes.SelectedCells)
+		foreach (DataGridViewRow row in dgv_ReferenceTimes.SelectedCells.Cast<DataGridViewCell>().Select(c => c.OwningRow).Distinct().ToList())
 		{
 			// The uncommitted new row cannot be removed, so it is skipped.
-			if (cell.Selected && !dgv_ReferenceTimes.Rows[cell.RowIndex].IsNewRow)
+			if (row.Index >= 0 && !row.IsNewRow)
 			{
 				DialogResult dr = MessageBox.Show("Are you sure you want to delete the sector", "Confirm delete", MessageBoxButtons.YesNo);
 				if (dr == DialogResult.Yes)
 				{
-					dgv_ReferenceTimes.Rows.RemoveAt(cell.RowIndex);
+					dgv_ReferenceTimes.Rows.Remove(row);
 				}
 			}
 		}
