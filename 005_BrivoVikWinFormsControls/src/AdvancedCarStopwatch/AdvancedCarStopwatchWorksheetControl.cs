@@ -164,7 +164,7 @@ public partial class AdvancedCarStopwatchWorksheetControl : UserControl, IWorksh
     private void HandleEditLoopTimes(object sender, EventArgs e)
     {
         // On Cancel the current list and layout are kept unchanged.
-        var frm = new AdvancedCarStopwatchEditLoopTimesForm(_loops, false);
+        var frm = new AdvancedCarStopwatchEditLoopTimesForm(_loops.Select(x => new LoopTimes(x.LoopName, x.LoopAlias, x.Keep)).ToList(), false);
         if (frm.ShowDialog() == DialogResult.OK)
         {
             // Entries with an empty LoopName are dropped here, so they never get an alias or a
