@@ -656,6 +656,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
 
         protected override void Dispose(bool disposing)
         {
+            BlackListChanged -= OnBlackListChanged;
             if (disposing && components != null)
             {
                 components.Dispose();
