@@ -232,7 +232,16 @@ namespace BrivoVik.WinFormsControls.Filtering
 
             // ToList copies the value tuples, so the clone's driver selection is independent.
             return new FilterObject(ListOfDrivers.ToList(), clonedListOfCars, clonedListOfCategories,
-                                    ShowClassLeaders, clonedListOfKnownCategories, clonedSessionCategories);
+                                    ShowClassLeaders, clonedListOfKnownCategories, clonedSessionCategories)
+            {
+                ShowPlatinum = this.ShowPlatinum,
+                ShowGold = this.ShowGold,
+                ShowSilver = this.ShowSilver,
+                ShowBronze = this.ShowBronze,
+                ShowInCar = this.ShowInCar,
+                FilterName = this.FilterName,
+                ClassesToShowLeader = new List<string>(this.ClassesToShowLeader)
+            };
         }
 
         #endregion
