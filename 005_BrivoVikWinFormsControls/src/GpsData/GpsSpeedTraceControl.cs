@@ -2132,7 +2132,7 @@ namespace BrivoVik.WinFormsControls.GpsData
 			{
 				case eDataPointCalculationType.Gps:
 					var currentLap = lap.GetLapGpsDataPointEnumerable(_gpsSpeedSourceMode).ToList();
-					var lastPoint = currentLap.LastOrDefault();
+					var lastPoint = currentLap.LastOrDefault(x => !ReferenceEquals(x, dataPoint));
 					if (lastPoint == null)
 					{
 						dataPoint.Distance = 0;
