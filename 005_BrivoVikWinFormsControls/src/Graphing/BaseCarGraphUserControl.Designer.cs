@@ -529,9 +529,9 @@ namespace BrivoVik.WinFormsControls.Graphing
                 return;
             }
 
-            if (IsHandleCreated)
+            if (IsHandleCreated && InvokeRequired)
             {
-                BeginInvoke(new Action(CleanupResources));
+                Invoke(new Action(CleanupResources));
             }
             else
             {
