@@ -47,7 +47,7 @@ public class GapGraphEditReferenceTimesForm : BaseHHForm
 	{
 
 		InitializeComponent();
-		// Binds the lap text box to a property that only has a getter.
+		// Binds the lap text box to the reference lap time property.
 		tb_refLapTime.DataBindings.Add("Text", this, "LapTimeForReference", true, DataSourceUpdateMode.OnPropertyChanged);
 		// Keeps EnableSectorUpdate in step with the sector radio button, so callers can read the
 		// choice after the dialog closes.
@@ -94,6 +94,7 @@ public class GapGraphEditReferenceTimesForm : BaseHHForm
 	public double LapTimeForReference
 	{
 		get { return _lapTime; }
+		set { _lapTime = value; }
 	}
 
 	#endregion
@@ -190,7 +191,7 @@ public class GapGraphEditReferenceTimesForm : BaseHHForm
 
 		foreach (DataGridViewCell cell in dgv_ReferenceTimes.SelectedCells)
 		{
-			if (cell.Selected && e.Button == MouseButtons.Right)
+			if (cell.RowIndex >= 0 && cell.Selected && e.Button == MouseButtons.Right)
 			{
 				// The new-entry row cannot be removed with RemoveAt.
 				if (dgv_ReferenceTimes.Rows[cell.RowIndex].IsNewRow == false)
