@@ -614,6 +614,11 @@ namespace BrivoVik.WinFormsControls.Graphing
 
             _plotModel.Series.Remove(aSeries);
 
+            _pinnedLegendSeries.Remove(aSeries);
+            if (ReferenceEquals(_hoveredLegendSeries, aSeries))
+                _hoveredLegendSeries = null;
+            ApplyLegendHighlight(_pinnedLegendSeries.Any() ? _pinnedLegendSeries : null);
+
             _plotModel.InvalidatePlot(true);
 
             RefreshChart();
