@@ -283,13 +283,21 @@ public partial class RennoFenAxisLimitsController : UserControl, INotifyProperty
                     XAxisMinimum = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
                     break;
                 case "MaxX":
-                    XAxisMaximum = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
+                    var maxX = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
+                    var minXElement = parentXMLElement["MinX"];
+                    var minX = minXElement != null ? double.Parse(minXElement.InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) : _xAxis.ActualMinimum;
+                    _xAxis.Zoom(minX, maxX);
+                    RefreshChart?.Invoke(this, new EventArgs());
                     break;
                 case "MinY":
                     YAxisMinimum = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
                     break;
                 case "MaxY":
-                    YAxisMaximum = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
+                    var maxY = double.Parse(parentXMLElement.ChildNodes[i].InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture);
+                    var minYElement = parentXMLElement["MinY"];
+                    var minY = minYElement != null ? double.Parse(minYElement.InnerText, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) : _yAxis.ActualMinimum;
+                    _yAxis.Zoom(minY, maxY);
+                    RefreshChart?.Invoke(this, new EventArgs());
                     break;
                 case "MovingWindowForXAxisEnabled":
                     _plot.MovingWindowForXAxisEnabled = bool.Parse(parentXMLElement.ChildNodes[i].InnerText);
