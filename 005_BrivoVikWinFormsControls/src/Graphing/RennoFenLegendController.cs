@@ -554,6 +554,7 @@ namespace BrivoVik.WinFormsControls.Graphing
                             // The field is written directly so that loading does not set
                             // _graphTitleCustomized. The saved flag decides that instead.
                             _graphTitle = parentXMLElement.ChildNodes[i].InnerText;
+                            NotifyPropertyChanged(nameof(GraphTitle));
                             break;
                         }
                     case "DefaultGraphTitle":
