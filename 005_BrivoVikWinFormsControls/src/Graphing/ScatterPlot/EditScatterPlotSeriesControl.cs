@@ -56,6 +56,7 @@ public class EditScatterPlotSeriesControl : UserControl
                                  }
                              };
         refreshTimer.Start();
+        Disposed += (s, e) => refreshTimer.Dispose();
 
         // Setting index 0 may not raise SelectedIndexChanged if it is already 0, so the grid is
         // filled directly. With no series, the grid stays empty.
