@@ -1000,7 +1000,7 @@ public partial class ScatterPlotCarItem:BaseUICar {
 	}
 	private bool SanitizedListContainsUniqueX(MultivariateSample sanitizedPoints) {
 		for(int ctr = 1;ctr<sanitizedPoints.Count;ctr++) {
-			if(!ReferenceEquals(sanitizedPoints.Columns(0,ctr,0),sanitizedPoints.Columns(0,0,0)))
+			if(!object.Equals(sanitizedPoints.Columns(0,ctr,0),sanitizedPoints.Columns(0,0,0)))
 				return true;
 		}
 		return false;
