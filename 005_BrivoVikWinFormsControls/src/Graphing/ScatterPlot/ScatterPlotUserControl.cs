@@ -956,7 +956,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
 
             // The car manager builds car items through GetCarItem and disposes them through the
             // given callback.
-            _carManager = new UICarManager<ScatterPlotCarItem>(Color.Black, _cars, GetCarItem, disposeCar: x => x.Dispose());
+            _carManager = new UICarManager<ScatterPlotCarItem>(Color.Black, _cars, GetCarItem, disposeCar: x => { if (!_previousCars.Contains(x)) x.Dispose(); });
 
             _basicControls = new RennoFenBasicControls(_scatterGraph);
 
@@ -1657,7 +1657,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
                     case "SeriesList":
                         // For the older SeriesList format, per-driver mode is inferred from
                         // whether the first SeriesInfo has a DriverID.
-                        if (((XmlElement)parentXMLElement.ChildNodes[i]).SelectSingleNode("SeriesInfo").SelectSingleNode("DriverID") != null)
+                        if (((XmlElement)parentXMLElement.ChildNodes[i]).SelectSingleNode("SeriesInfo")?.SelectSingleNode("DriverID") != null)
                         {
                             OneSeriesPerDriver = true;
                         }
@@ -1667,7 +1667,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
                         }
                         List<IPlotSeriesSettingsContainer> loadedSeriesLegacy = new List<IPlotSeriesSettingsContainer>();
                         BeldeVel.Core.NETStandard.Helpers.XMLHelperFunctions.LoadISaveableList(loadedSeriesLegacy, (XmlElement)parentXMLElement.ChildNodes[i], "SeriesInfo", () => GetSeriesSettingContainer(""));
-                        _loadedSeries = loadedSeriesLegacy.ToDictionary(s => s.CarID);
+                        _loadedSeries = loadedSeriesLegacy.GroupBy(s => s.CarID).ToDictionary(g => g.Key, g => g.First());
                         break;
 
                     case "FilterObject":
@@ -2406,11 +2406,11 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
                 return;
             }
 
-            // As in CloseWorksheet, cleanup is queued while a handle exists and runs directly
-            // otherwise.
+            // Unlike CloseWorksheet, cleanup runs directly here, because base dispose destroys the
+            // handle before a queued call could run.
             if (IsHandleCreated)
             {
-                BeginInvoke(new Action(CleanupResources));
+                CleanupResources();
             }
             else
             {
