@@ -109,6 +109,10 @@ public class LogReader : ILogReader
             // Only the hour parts are compared, e.g. a telemetry hour of 18 and a start hour of 14
             // give 4, which selects Eastern.
             var offSet = telemetryRecord.SessionElapsedTime.Hours - _sessionStartLocalTimeOffset.Hours;
+            if (offSet < 0)
+            {
+                offSet += 24;
+            }
 
             switch (offSet)
             {
@@ -194,6 +198,7 @@ public class LogReader : ILogReader
         }
         catch (Exception ex)
         {
+            throw;
         }
     }
 
@@ -219,7 +224,7 @@ public class LogReader : ILogReader
         if (contentParts[RECORD_TYPE] == "$P")
         {
             // Short lines, other sources and non-numeric car numbers are dropped before any field
-            // is converted. The Convert calls use the current culture and throw on malformed text.
+            // is converted. The Convert calls use the invariant culture and throw on malformed text.
             if (contentParts.Length < 14 ||
                 !sources.Contains(contentParts[TELEMETRY_SOURCE]) ||
                 !_carNumbersOnly.IsMatch(contentParts[TELEMETRY_CAR_NUMBER]))
@@ -228,13 +233,13 @@ public class LogReader : ILogReader
             }
 
             var telemetryRecord = new TelemetryRecord(contentParts[TELEMETRY_CAR_NUMBER],
-                TimeSpan.Parse(contentParts[TELEMETRY_TIME_OF_DAY]),
-                Convert.ToDouble(contentParts[TELEMETRY_SPEED]),
-                Convert.ToInt32(contentParts[TELEMETRY_RPM]),
-                Convert.ToInt32(contentParts[TELEMETRY_GEAR]),
-                Convert.ToDouble(contentParts[TELEMETRY_THROTTLE]),
-                Convert.ToDouble(contentParts[TELEMETRY_BRAKE]),
-                ConvertRadiansToDegrees(Convert.ToDouble(contentParts[TELEMETRY_STEERING])),
+                TimeSpan.Parse(contentParts[TELEMETRY_TIME_OF_DAY], CultureInfo.InvariantCulture),
+                Convert.ToDouble(contentParts[TELEMETRY_SPEED], CultureInfo.InvariantCulture),
+                Convert.ToInt32(contentParts[TELEMETRY_RPM], CultureInfo.InvariantCulture),
+                Convert.ToInt32(contentParts[TELEMETRY_GEAR], CultureInfo.InvariantCulture),
+                Convert.ToDouble(contentParts[TELEMETRY_THROTTLE], CultureInfo.InvariantCulture),
+                Convert.ToDouble(contentParts[TELEMETRY_BRAKE], CultureInfo.InvariantCulture),
+                ConvertRadiansToDegrees(Convert.ToDouble(contentParts[TELEMETRY_STEERING], CultureInfo.InvariantCulture)),
                 contentParts[TELEMETRY_SOURCE]
             );
 
@@ -250,7 +255,8 @@ public class LogReader : ILogReader
         {
             // Until a $U line has been read the start/finish list is empty, so only "PI" crossings
             // are kept.
-            if (_startFinishLines.Contains(contentParts[LINE_CROSSING_TYPE]) || contentParts[LINE_CROSSING_TYPE] == "PI")
+            if (contentParts.Length > LINE_CROSSING_TRACK_STATUS &&
+                (_startFinishLines.Contains(contentParts[LINE_CROSSING_TYPE]) || contentParts[LINE_CROSSING_TYPE] == "PI"))
             {
                 var lineRecord = new LineRecord(contentParts[LINE_CROSSING_CAR_NUMBER],
                     contentParts[LINE_CROSSING_TYPE],
@@ -262,6 +268,10 @@ public class LogReader : ILogReader
         }
         else if (contentParts[RECORD_TYPE] == "$C")
         {
+            if (contentParts.Length <= COMPLETED_LAPS_TRACK_STATUS)
+            {
+                return;
+            }
             var completedLapRecord = new CompletedLapRecord(contentParts[COMPLETED_LAPS_CAR_NUMBER],
                 ConvertHexToInt(contentParts[COMPLETED_LAPS]),
                 HexTimeToTimeSpan(contentParts[COMPLETED_LAPS_LAST_LAPTIME]),
@@ -273,7 +283,7 @@ public class LogReader : ILogReader
         else if (contentParts[RECORD_TYPE] == "$T")
         {
             // The first $T line supplies the track name. Later $T lines are ignored.
-            if (!_gotTrackName)
+            if (!_gotTrackName && contentParts.Length > TRACK_NAME)
             {
                 _trackName = contentParts[TRACK_NAME];
                 _gotTrackName = true;
@@ -281,6 +291,10 @@ public class LogReader : ILogReader
         }
         else if (contentParts[RECORD_TYPE] == "$E")
         {
+            if (contentParts.Length <= ENTRY_DRIVER_NAME)
+            {
+                return;
+            }
             var entryRecord = new EntryRecord(contentParts[ENTRY_CAR_NUMBER],
                 contentParts[ENTRY_DRIVER_NAME]
             );
@@ -291,7 +305,7 @@ public class LogReader : ILogReader
         {
             // Index 4 here holds the $H subtype. Only "G" lines carry the start time, as hex Unix
             // seconds, at index 5.
-            if (contentParts[TRACK_NAME] == "G")
+            if (contentParts.Length > 5 && contentParts[TRACK_NAME] == "G")
             {
                 if (!_gotSessionStartTime)
                 {
