@@ -82,7 +82,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.FileWriter
 				{
 					Directory.CreateDirectory($"{_outputPath}\\{_logFileName}\\Car{car.Number}");
 
-					// Tracks the header once per car, not once per file.
+					// Records whether this car has had a header written; each empty file gets one.
 					bool headerSet = false;
 
 					foreach (var lap in car.Laps)
@@ -91,7 +91,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.FileWriter
 						// a file is opened per lap.
 						using (TextWriter tw = new StreamWriter(WriterHelpers.GetFilePath(_outputPath, _logFileName, _exportOption, car, lap, "csv"), true))
 						{
-							if (!headerSet)
+							if (((StreamWriter)tw).BaseStream.Length == 0)
 							{
 								WriteCsvHeader(tw);
 
@@ -144,7 +144,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.FileWriter
 		{
 			// Null values and a null lap number print as empty fields. Steering uses "#.00", so
 			// 3.456 gives "3.46" and 0.5 gives ".50".
-			tw.WriteLine($"{record.CarNumber},{lap.StintNumber},{lap.Number},{record.ElapsedLapTime},{record.Speed},{record.RPM},{record.Gear},{record.Throttle},{record.Brake},{record.Steering.Value:#.00},{record.PctRemain},{record.DeployActive},{record.RegenActive},{record.SessionElapsedTime},{record.LapDistance}");
+			tw.WriteLine($"{record.CarNumber},{lap.StintNumber},{lap.Number},{record.ElapsedLapTime},{record.Speed},{record.RPM},{record.Gear},{record.Throttle},{record.Brake},{record.Steering:#.00},{record.PctRemain},{record.DeployActive},{record.RegenActive},{record.SessionElapsedTime},{record.LapDistance}");
 		}
 	}
 }
