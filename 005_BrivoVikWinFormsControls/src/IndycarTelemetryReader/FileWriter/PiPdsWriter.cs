@@ -71,12 +71,13 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.FileWriter
 
 				// Laps are added to the same file one after another, and the file is written once
 				// after the last lap.
+				var records = new List<TelemetryRecord>();
 				foreach (var lap in stint)
 				{
-					var records = lap.GetUniqueTelemetryRecords(_telemetrySource);
-
-					AddDataToFile(stintFile, lap, records);
+					records.AddRange(lap.GetUniqueTelemetryRecords(_telemetrySource));
 				}
+
+				AddDataToFile(stintFile, stint.First(), records);
 
 				var writer = new PiFileWriter(new PiFileWriterOptions() { OpenWrittenFile = false });
 				writer.WriteFile(outputFileName, stintFile);
