@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.IO;
 using BrivoVik.WinFormsControls.IndycarTelemetryReader.DataParsing;
@@ -88,9 +89,9 @@ public class PiTxtWriter : IFileWriter
         // records.
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            // Interpolation formats numbers with the current culture, so the decimal separator
-            // depends on the machine's settings.
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.Speed}");
+            // Numbers are formatted with the invariant culture, so the decimal separator is
+            // always a point whatever the machine's settings.
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.Speed}"));
         }
     }
 
@@ -101,7 +102,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.RPM}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.RPM}"));
         }
     }
 
@@ -112,7 +113,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.Gear}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.Gear}"));
         }
     }
 
@@ -123,7 +124,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.Throttle}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.Throttle}"));
         }
     }
 
@@ -134,7 +135,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.Brake}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.Brake}"));
         }
     }
 
@@ -148,7 +149,7 @@ public class PiTxtWriter : IFileWriter
             // Steering is read through .Value, so a record without steering throws
             // InvalidOperationException. The value is in degrees, e.g. 12.3456 is written as
             // "12.35" and 0.5 as "0.50".
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.Steering.Value:#0.00}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.Steering.Value:#0.00}"));
         }
     }
 
@@ -159,7 +160,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.PctRemain}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.PctRemain}"));
         }
     }
 
@@ -170,7 +171,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.DeployActive}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.DeployActive}"));
         }
     }
 
@@ -181,7 +182,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.RegenActive}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.RegenActive}"));
         }
     }
 
@@ -192,7 +193,7 @@ public class PiTxtWriter : IFileWriter
 
         foreach (var record in lap.GetUniqueTelemetryRecords(eTelemetrySource.L))
         {
-            tw.WriteLine($"{record.ElapsedLapTime.TotalSeconds}\t{record.LapDistance}");
+            tw.WriteLine(FormattableString.Invariant($"{record.ElapsedLapTime.TotalSeconds}\t{record.LapDistance}"));
         }
     }
 }
