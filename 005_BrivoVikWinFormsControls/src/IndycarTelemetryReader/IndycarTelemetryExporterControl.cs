@@ -651,9 +651,15 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader
 			// Changing the timer does not recall a callback that has already been dispatched, so
 			// this flag is what stops a run that fires just after Stop.
 			if (!_exportRunning) return;
+			// Timer callbacks arrive on a thread-pool thread; the export shows forms, so it runs on the UI thread.
+			if (InvokeRequired)
+			{
+				BeginInvoke((Action)(() => HandleTimerCallback(state)));
+				return;
+			}
 			try
 			{
-				if (_activeSessionId != Guid.Empty)
+				if (_activeSessionId != Guid.Empty && _waitingForm == null)
 				{
 					RunExporter();
 				}
