@@ -352,7 +352,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder {
 
 			maxX = Math.Max( maxX, bounds.X + bounds.Width );
 
-			int lastSectorIndex = LastSectorIndexCrossing;
+			int lastSectorIndex = LastSectorIndexCrossing == int.MaxValue ? -1 : LastSectorIndexCrossing;
 			using ( SolidBrush greenBrush = new SolidBrush( Color.Lime ) ) {
 				for ( int i = 0; i <= lastSectorIndex; i++ ) {
 					g.FillRectangle( greenBrush, Convert.ToSingle( sectorIndicationInitialOffset + i * ( rectWidth + rectSpacing ) ), Convert.ToSingle( heightPerCar * counter ) + rectOffset + 2f, rectWidth, rectHeight );
@@ -429,7 +429,7 @@ namespace BrivoVik.WinFormsControls.LiveCrossingOrder {
 			StringWritingFunctions.WriteStringToStint( canvasWidth, StringDrawerCache, heightPerCar, g, sectorIndicationInitialOffset + ( rectWidth + rectSpacing ) * myNumberOfSectors + 2 + heightPerCar, (float)yOffsetCorrection,
 				 textColour, 1000, HorizontalAlignment.Left, fontStyle );
 
-			int lastSectorIndex = LastSectorIndexCrossing;
+			int lastSectorIndex = LastSectorIndexCrossing == int.MaxValue ? -1 : LastSectorIndexCrossing;
 
 			using ( SolidBrush greenBrush = new SolidBrush( Color.Lime ) ) {
 				for ( int i = 0; i <= lastSectorIndex; i++ ) {
