@@ -113,7 +113,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.AdditionalForms
             {
                 if (cell.Selected == true && e.Button == MouseButtons.Right)
                 {
-                    if (dgv_Manufacturers.Rows[cell.RowIndex].IsNewRow) continue;
+                    if (cell.RowIndex < 0 || dgv_Manufacturers.Rows[cell.RowIndex].IsNewRow) continue;
                     dgv_Manufacturers.Rows.RemoveAt(cell.RowIndex);
                 }
             }
