@@ -182,7 +182,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     //then we must create a new property descriptor depending on the values in here.
                     int numItemsInCollection = (from b in OriginalList.Select(item => new { item, collection = descriptor.GetValue(item) })
                                                 where b.collection != null
-                                                select ((ICollection)b.collection).Count).Max();
+                                                select ((ICollection)b.collection).Count).DefaultIfEmpty(0).Max();
 
                     Type itemType = null;
                     if (typeof(ICollection).IsAssignableFrom(descriptor.PropertyType))
@@ -471,7 +471,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 {
                     // Counts consecutive entries equal to the previous one. FindCore2 then skips
                     // that many matches of the same ItemID text.
-                    if ((object.Equals(previousItem, sortedList[i])))
+                    if ((object.Equals(previousItem, sortedList[i].ItemID)))
                     {
                         secondaryIndex++;
                     }
@@ -493,7 +493,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                         findContainers[i] = findContainers[newIndex];
                         findContainers[newIndex] = tempFindContainer;
                     }
-                    previousItem = sortedList[i];
+                    previousItem = sortedList[i].ItemID;
 
                 }
                 // Cleared so the sort keys are not kept between sorts.
@@ -608,7 +608,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     for (int i = 0; i <= this.Count - 1; i++)
                     {
                         o = this.Items[i];
-                        if (((System.Collections.IList)propInfo.GetValue(o, null))[listNumber].Equals(key))
+                        if (object.Equals(((System.Collections.IList)propInfo.GetValue(o, null))[listNumber], key))
                         {
                             if (FindCounterVar < findCounter)
                             {
@@ -627,7 +627,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                 for (int i = 0; i <= this.Count - 1; i++)
                 {
                     o = this.Items[i];
-                    if (propInfo.GetValue(o, null).Equals(key))
+                    if (object.Equals(propInfo.GetValue(o, null), key))
                     {
                         if (FindCounterVar < findCounter)
                         {
