@@ -93,7 +93,7 @@ Public Class LiveSessionTests
     <Fact>
     Public Sub TheBestSectorScoreboardShowsEachCarsBestSector()
         Dim lScoreboard As New BestSectorScoreboard()
-        myDataDistribution.ShowRegistered(myForm, lScoreboard)
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)
         Dim lSector = Function() lScoreboard.Controls.OfType(Of BestSectorScoreboardControl)().FirstOrDefault(Function(x) x.SectorName = "S1")
         Dim lBests = Function() If(lSector() Is Nothing, {}, Rows(Of BestSectorScoreboardDataContainer)(lSector()).OrderBy(Function(x) x.CarID).Select(Function(x) x.SectorTime.Value).ToArray())
 

@@ -1133,7 +1133,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
         {
             if (m is CarUIUpdateMessage carMessage)
             {
-                HandleCarUIUpdateMessage(carMessage, false);
+                HandleCarUIUpdateMessage(carMessage, !isBulk);
                 return;
             }
 
