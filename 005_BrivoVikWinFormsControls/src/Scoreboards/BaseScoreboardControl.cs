@@ -77,7 +77,8 @@ namespace BrivoVik.WinFormsControls.Scoreboards
         
         public virtual void HandleUserOptionsUIUpdateMessage(BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.UserOptionsUIUpdateMessage message)
         {
-            ScoreboardAppearanceViewModel.LaptimeInSpeed = message.SpeedAsLapTime;
+            if (myAppearanceOptions != null)
+                myAppearanceOptions.LaptimeInSpeed = message.SpeedAsLapTime;
         }
 
         public ScoreboardAppearanceViewModel ScoreboardAppearanceViewModel
@@ -321,7 +322,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             var theList = aRow.GetSectorList();
             
-            UpdateSectorListElement((T)aRow, aSectorListName, theList, aSectorName, aSectorIndex, aSectorPriority, aSectorTime);
+            UpdateSectorListElement_LeaveBest((T)aRow, aSectorListName, theList, aSectorName, aSectorIndex, aSectorPriority, aSectorTime);
         }
 
         protected void AddSectorToLapsList(string aSectorName, int aSectorIndex, int aLapNumber, double aSectorTime, BrivoVik.Core.Definitions.Enums.eSectorTypes aSectorPriority, string aSectorListName, ISectorListDataContainer aRow)
@@ -433,8 +434,11 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             // Track length goes to the grid before the sector-type check, so speed calculations
             // update on every scoreboard, including ones without sector lists.
-            myDGV.TrackLength = myTrackMessage.TrackDefinition.TrackLength;
-            myDGV.UpdateAllTimeDataTypeItems(myTrackMessage.TrackDefinition.TrackLength, eUpdateTimeDataTypeMode.LengthForSpeedCalculation);
+            if (myTrackMessage.TrackDefinition != null)
+            {
+                myDGV.TrackLength = myTrackMessage.TrackDefinition.TrackLength;
+                myDGV.UpdateAllTimeDataTypeItems(myTrackMessage.TrackDefinition.TrackLength, eUpdateTimeDataTypeMode.LengthForSpeedCalculation);
+            }
 
             if (!(typeof(ISectorListDataContainer).IsAssignableFrom(typeof(T))))
                 return;
