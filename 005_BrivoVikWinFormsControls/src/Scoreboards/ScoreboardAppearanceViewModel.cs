@@ -160,6 +160,12 @@ namespace BrivoVik.WinFormsControls.Scoreboards {
             if (ChangeDGVFont != null) {
                 ChangeDGVFont(this.Font);
             }
+            if (ShowHeaderRowChanged != null) {
+                ShowHeaderRowChanged(myShowHeaderRow);
+            }
+            if (ColorWithTrackStatusChanged != null) {
+                ColorWithTrackStatusChanged(_colorWithTrackStatus);
+            }
             if (AutosizeColumnsToggleChanged != null) {
                 AutosizeColumnsToggleChanged(myAutoSizeColumnsToggle);
             }
