@@ -145,7 +145,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
             if (carToUpdate == null || carToUpdate.DriverId != message.DriverID)
                 return;
 
-            var driversToUpdate = _list.Where(x => x.CarID == message.ItemID);
+            var driversToUpdate = _list.OriginalList.Where(x => x.CarID == message.ItemID);
             foreach (var driver in driversToUpdate)
                 driver.DriverReportName = message.ReportName;
         }
@@ -161,7 +161,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
             if (car != null)
                 car.DriverId = message.DriverName;
 
-            var driversToUpdate = _list.Where(x => x.CarID == message.ItemID);
+            var driversToUpdate = _list.OriginalList.Where(x => x.CarID == message.ItemID);
             foreach (var driver in driversToUpdate)
                 UpdateDriverInCar(message.DriverName, driver);
         }
@@ -254,7 +254,8 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
                 var uiCar = _carManagerList.FirstOrDefault(x => x.CarID == indyCarQualifyingUIUpdateMessage.ItemID);
                 if (uiCar != null)
                 {
-                    UpdateDriverInCar(uiCar.DriverId, existingCar);
+                    if (uiCar.DriverId != null)
+                        UpdateDriverInCar(uiCar.DriverId, existingCar);
 
                     // The marker value leaves the team name unset.
                     if (uiCar.TeamName != "%^&*&^%")
