@@ -388,7 +388,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
                 ChampionshipPointsScoreboardDataContainer? uiCar = _cars.FirstOrDefault(x => x.CarID == aMessage.ItemID);
                 if (uiCar != null)
                 {
-                    uiCar.Position.SetValue(aMessage.Position);
+                    uiCar.PositionInClass = aMessage.Position;
                     // Every position update recalculates all cars and re-ranks the manufacturers.
                     RecalculatePointsForAllCars();
                 }
@@ -400,7 +400,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
                 ChampionshipPointsScoreboardDataContainer? Scar = _cars.FirstOrDefault(x => x.CarID == aMessage.ItemID);
                 if (Scar != null)
                 {
-                    Scar.PositionInClass = aMessage.Position;
+                    Scar.Position.SetValue(aMessage.Position);
                     RecalculatePointsForAllCars();
                 }
             }
@@ -471,6 +471,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls
                 {
                     UpdateVisibleList();
                     UpdatePreviousPoints();
+                    UpdateManufacturerPoints();
                 }
             }
         }
