@@ -230,10 +230,13 @@ public class MultiSessionScoreboardControl : BaseScoreboardControl<MultiSessionS
             }
             UpdateTimeDataTypeValue(row.BestLapTimeThisSession, row, nameof(row.BestLapTimeThisSession), bestLapMsg.LapTime);
             row.BestLapTimeThisSession.SetDisplayInSeconds(myAppearanceOptions.LaptimeInSeconds);
-            // The lap is stored twice: under the last selected session, and under Guid.Empty as a
-            // live mirror. Both keys are overwritten on every message, so only the newest lap
-            // reported is kept.
-            row.BestLapTimeDictionary[_selectedSessions.Last()] = bestLapMsg.LapTime;
+            // The lap is stored twice: under the active session when it is selected, and under
+            // Guid.Empty as a live mirror. Both keys are overwritten on every message, so only the
+            // newest lap reported is kept.
+            if (_selectedSessions.Contains(_activeSessionID))
+            {
+                row.BestLapTimeDictionary[_activeSessionID] = bestLapMsg.LapTime;
+            }
             row.BestLapTimeDictionary[Guid.Empty] = bestLapMsg.LapTime;
 
             UpdateRowBestLapTimeInformation(row);
