@@ -317,7 +317,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                             {
                                 TimeDataType tdt = GetTimeDataTypeVariable(dgvColumn.DataPropertyName, aContainer);
 
-                                if (tdt.RepaintRequired)
+                                if (tdt != null && tdt.RepaintRequired)
                                 {
                                     RepaintRequired = true;
                                     tdt.RepaintRequired = false;
@@ -3575,7 +3575,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 		/// </summary>
 		private void ScoreboardDGV_KeyUp(object sender, KeyEventArgs e)
 		{
-			if (mySelectedCell is not null && this.SelectedCells.Count == 0 && e.Control && e.KeyCode == Keys.C)
+			if (mySelectedCell is not null && mySelectedCell.Value is not null && this.SelectedCells.Count == 0 && e.Control && e.KeyCode == Keys.C)
 			{
 				Clipboard.SetDataObject(mySelectedCell.Value.ToString(), true);
 			}
@@ -3893,7 +3893,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 									highlightCellsDictionary.Add(aCell.OwningColumn.DataPropertyName.Replace("[", "").Replace("]", ""), aCatColour.GetHTMLOfColour());
 								}
 							}
-							else if (aCell.OwningColumn.DataPropertyName == "TyreManufacturer")
+							else if (aCell.OwningColumn.DataPropertyName == "TyreManufacturer" && aCell.Value != null)
 							{
 								Color aColour = GetTyreColour(aCell.Value.ToString());
 
