@@ -56,6 +56,11 @@ namespace BrivoVik.WinFormsControls.Scoreboards
                     {
                     }
                 }
+
+                if (HorizontalLocation >= 0 & HorizontalLocation < aDGV.ColumnCount)
+                {
+                    aDGV.FirstDisplayedScrollingColumnIndex = HorizontalLocation;
+                }
             }
             catch (Exception ex)
             {
