@@ -257,10 +257,9 @@ namespace BrivoVik.WinFormsControls.Scoreboards
             // First check if the sector is already in the list
             foreach (SectorCorrelationItem aCorrelation in this)
             {
-                // An item whose name already exists in its category is dropped. This includes the
-                // empty name, so no second unnamed item is added while any unnamed item of that
-                // category exists.
-                if (aCorrelation.SectorName == aSector.SectorName && aCorrelation.SectorPriority == aSector.SectorPriority)
+                // An item whose name already exists in its category is dropped. An empty name is
+                // not matched here, so unnamed items at other indices can still be added.
+                if (!string.IsNullOrEmpty(aSector.SectorName) && aCorrelation.SectorName == aSector.SectorName && aCorrelation.SectorPriority == aSector.SectorPriority)
                 {
                     return;
                 }
