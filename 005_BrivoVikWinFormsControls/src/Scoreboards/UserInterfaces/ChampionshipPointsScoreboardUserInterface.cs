@@ -68,6 +68,7 @@ public partial class ChampionshipPointsScoreboardUserInterface : UserControl, IW
         Controls.Add(_manufacturersScoreboardControl.ScoreboardDGV);
 
         ScoreboardMode = ChampionshipScoreboard.eChampionshipScoreboardMode.Cars;
+        SetScoreboardsVisibility();
         // Each list item is a tuple: Item1 is the DisplayAttribute name shown to the user, Item2
         // is the enum value that binds to ScoreboardMode.
         cmb_ChampionshipMode.ComboBoxEx!.DisplayMember = "Item1";
