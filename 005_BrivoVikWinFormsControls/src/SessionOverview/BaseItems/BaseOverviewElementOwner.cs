@@ -69,6 +69,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
         private double _trackLength;
         private optionsType myOptions;
         private PointF myTopLeftLocation;
+        private int myTitleXOffset;
 
         #endregion
 
@@ -194,6 +195,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
         /// </summary>
         public virtual void PaintDrawableElementOwner(Graphics g, int aScrollOffset, optionsType anOptions)
         {
+            myTitleXOffset = aScrollOffset;
             Color borderColor = GetBorderColour(anOptions);
             Color backgroundColor = GetBackgroundColor(anOptions);
             if (ColorFunctionsWinForms.GetTextColor(backgroundColor) == Color.Black)
@@ -373,9 +375,9 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
 
         protected Rectangle GetMyBoundingRectangle()
         {
-            // Covers the title cell: ElementsXOffset wide and one row tall, starting at the row's
-            // X.
-            return new Rectangle((int)myTopLeftLocation.X, (int)myTopLeftLocation.Y, myOptions.ElementsXOffset , myOptions.HeightForRow);
+            // Covers the title cell: ElementsXOffset wide and one row tall, starting at the X
+            // where the title cell was last painted.
+            return new Rectangle(myTitleXOffset, (int)myTopLeftLocation.Y, myOptions.ElementsXOffset , myOptions.HeightForRow);
         }
         #endregion
     }
