@@ -101,8 +101,8 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
                     return;
                 }
 
-                // Zero and negative offsets are ignored without a notification.
-                if (value <= 0)
+                // Negative offsets are ignored without a notification.
+                if (value < 0)
                 {
                     return;
                 }
@@ -243,13 +243,13 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
 
             if (raceTimeDuration != null)
             {
-                hasChanged = hasChanged || UpdateRaceTimeDuration(raceTimeDuration: (double)raceTimeDuration);
-                hasChanged = hasChanged || UpdateExtraTime(extraTime: (double)extraTime);
+                hasChanged = UpdateRaceTimeDuration(raceTimeDuration: (double)raceTimeDuration) || hasChanged;
+                hasChanged = UpdateExtraTime(extraTime: (double)extraTime) || hasChanged;
             }
 
             if (raceLapDuration != null)
             {
-                hasChanged = hasChanged || UpdateRaceDistanceDuration(raceDistanceDuration: (int)raceLapDuration);
+                hasChanged = UpdateRaceDistanceDuration(raceDistanceDuration: (int)raceLapDuration) || hasChanged;
             }
             
             // if something changed then refresh the scale
