@@ -149,8 +149,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
                 LapUIUpdateMessage updateMessage = (LapUIUpdateMessage)aMessage.Clone();
 
                 // Matched by race lap number. A lap not held by this stint is numbered one past
-                // the combined stint's current last lap, which needs that stint to already hold a
-                // lap.
+                // the combined stint's current last lap, or 1 when that stint holds no laps yet.
                 var lap = _stintLapContainer.StintLaps.Where(s => s.LapNumber == updateMessage.LapNumber).FirstOrDefault();
 
                 if (lap != null  )
@@ -159,7 +158,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
                 }
                 else
 				{
-                    updateMessage.StintLapNumber = CombinedStint.StintLapContainer.StintLaps.Last().StintLapNumber + 1;
+                    updateMessage.StintLapNumber = (CombinedStint.StintLapContainer.StintLaps.LastOrDefault()?.StintLapNumber ?? 0) + 1;
                 }
 
                 CombinedStint.HandleLapUIUpdateMessage(updateMessage, aRefreshAllowed);
