@@ -102,8 +102,8 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
                 double gradient = linFit.Parameters[0].Estimate.Value;
                 double intercept = linFit.Parameters[1].Estimate.Value;
 
-                // With three or more enabled laps, every lap still disabled is flagged
-                // DisabledByEnhanced, so the next call re-enables it.
+                // With three or more enabled laps, every lap still disabled was disabled by the
+                // user, so it is not flagged DisabledByEnhanced and stays disabled.
                 foreach (StintLapV2 lap in _stintLaps)
                 {
                     if (lap.Enabled)
@@ -112,7 +112,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StintAnalysis
                     }
                     else
                     {
-                        lap.DisabledByEnhanced = true;
+                        lap.DisabledByEnhanced = false;
                     }
                 }
             }
