@@ -18,11 +18,11 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview
         {
             InitializeComponent();
 
-            // Must run after InitializeComponent, because MainPanel is created there. Rows are 250
+            // Must run after InitializeComponent, because MainPanel is created there. Rows are 521
             // wide, 30 high and 5 apart, and the panel's size is set to follow the number of rows.
             myUpDownRemovableParameterManager = new UpDownRemovableParameterManager<StrategyOverviewAnnotationConfigControl>(MainPanel,
                 () => new StrategyOverviewAnnotationConfigControl(),
-                new UpDownRemovableParameterOptions() { WidthPerElements = 250, HeightPerElement = 30, SpacingBetweenElements = 5, UpDownRemovableParameterParentControlSizeOptions = eUpDownRemovableParameterParentControlSizeOptions.AdjustSizeDependingOnElements });
+                new UpDownRemovableParameterOptions() { WidthPerElements = 521, HeightPerElement = 30, SpacingBetweenElements = 5, UpDownRemovableParameterParentControlSizeOptions = eUpDownRemovableParameterParentControlSizeOptions.AdjustSizeDependingOnElements });
         }
 
         /// <summary>
