@@ -383,6 +383,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview
             base.HandleElementWidthChanged();
             myDriverNameCache.RecalculationRequired = true;
             myNumberOfLapsCache.RecalculationRequired = true;
+            myNumberOfGreenLapsCache.RecalculationRequired = true;
             myAverageLapTimeCache.RecalculationRequired = true;
             myBestLapTimeCache.RecalculationRequired = true;
             myBestTheoLapTimeCache.RecalculationRequired = true;
