@@ -638,7 +638,7 @@ public class TowAnalysisScoreboardControl : BaseScoreboardControl<TowAnalysisSco
     /// </summary>
     private void OnTowGapToCarInFrontThresholdChanged()
     {
-        foreach (var car in _list)
+        foreach (var car in _list.OriginalList)
         {
             var previousBest = car.GetUpdatedNoTowTime(TowGapToCarInFrontThreshold);
 
