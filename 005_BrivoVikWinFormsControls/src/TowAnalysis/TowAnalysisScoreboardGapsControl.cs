@@ -391,6 +391,12 @@ namespace BrivoVik.WinFormsControls.TowAnalysis
                 new ScoreboardAppearanceViewModel.HighlightAllRowsEventHandler(HandleHighlightAllRows);
             _appearanceViewModel.UnhighlightAllRows -=
                 new ScoreboardAppearanceViewModel.UnhighlightAllRowsEventHandler(HandleUnhighlightAllRows);
+            _appearanceViewModel.ChangeDGVFont -=
+                new ScoreboardAppearanceViewModel.ChangeDGVFontEventHandler(HandleChangeFont);
+            _appearanceViewModel.CopyToClipboard -=
+                new ScoreboardAppearanceViewModel.CopyToClipboardEventHandler(HandleCopyToClipboard);
+            _appearanceViewModel.ScoreboardAppearanceOptionsChanged -=
+                new EventHandler(HandleScoreboardAppearanceOptionsChanged);
 
             // Stopped before disposal so no tick runs after closing.
             _timer.Stop();
