@@ -575,7 +575,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
         var got_rate = gpsMessage.OtherData.TryGetValue("EnergyRefillRate", out refillRate);
         // A missing, null, zero or negative rate leaves the previous EnergyRefillTime in place, so
         // the division never sees zero.
-        if(got_rate && refillRate != null && refillRate > 0)
+        if(got_rate && refillRate != null && refillRate > 0 && energyRemaining != null)
         {
             // Treats 100 as full. Example: 40 remaining with a refill rate of 2 gives (100 - 40) /
             // 2 = 30. A value above 100 clamps to 0.
@@ -667,7 +667,12 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
             {
                 if (car.CarID == aPosMessage.ItemID)
                 {
-                    car.IsClassLeader = ((PositionUIUpdateMessage)anUpdateMessage).Position == 1;
+                    bool isClassLeader = ((PositionUIUpdateMessage)anUpdateMessage).Position == 1;
+                    if (car.IsClassLeader != isClassLeader)
+                    {
+                        car.IsClassLeader = isClassLeader;
+                        RefreshFilter();
+                    }
                 }
             }
         }
