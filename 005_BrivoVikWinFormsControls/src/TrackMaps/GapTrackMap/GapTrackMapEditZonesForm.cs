@@ -124,7 +124,7 @@ namespace BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
             // Each selected cell on a zone row gets its own confirmation, not each row.
             foreach (DataGridViewCell cell in dgv_trackZones.SelectedCells)
             {
-                if (cell.Selected && !dgv_trackZones.Rows[cell.RowIndex].IsNewRow)
+                if (cell.RowIndex >= 0 && cell.Selected && !dgv_trackZones.Rows[cell.RowIndex].IsNewRow)
                 {
                     var res = 
                         MessageBox.Show("Are you sure you want to delete the zone", "Confirm delete", MessageBoxButtons.YesNo);
