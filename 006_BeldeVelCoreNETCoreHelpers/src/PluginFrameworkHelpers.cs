@@ -260,13 +260,11 @@ public class PluginFrameworkHelpers {
 
         // FileVersion is null when the DLL has no version resource.
         string dllVersion = FileVersionInfo.GetVersionInfo(dllPath).FileVersion;
-        if (dllVersion == null)
+        if (dllVersion == null || !Version.TryParse(dllVersion, out Version dllVersionNumber))
         {
             _logger.DebugExt("{C7D87FD8-32A2-4CC7-94A9-BFCCD1A8CDC8}", "Could not get version info for " + dllPath);
             return null;
         }
-
-        Version dllVersionNumber = Version.Parse(dllVersion);
 
         return new PluginToLoadModel(Path.GetFileName(dllPath), dllPath, dllVersionNumber);
     }
