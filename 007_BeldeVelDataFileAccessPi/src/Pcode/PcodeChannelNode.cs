@@ -63,8 +63,8 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
                         {
                             // Converts between the dimension's default unit and the channel's
                             // unit. If no value comes back, the raw sample is kept. A null sample
-                            // throws at item.Value.
-                            double? doubleValue = UnitConversionHelpers.ConvertToDisplayValue(item.Value, defaultUnitForDimension, piChannelProperties.Unit);
+                            // stays null.
+                            double? doubleValue = item.HasValue ? UnitConversionHelpers.ConvertToDisplayValue(item.Value, defaultUnitForDimension, piChannelProperties.Unit) : (double?)null;
                             double? result;
                             double? value;
                             if (doubleValue.HasValue)
