@@ -75,11 +75,15 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
             List<double?> list = new List<double?>();
             foreach (double? item in data)
             {
-                // Null and NaN samples are dropped rather than kept, so the output can be shorter
-                // than the input.
+                // Null and NaN samples are kept as null, so the output stays the same length as
+                // the input.
                 if (item.HasValue && !double.IsNaN(item.Value))
                 {
                     list.Add(valueNodeItemToResult(item));
+                }
+                else
+                {
+                    list.Add(null);
                 }
             }
             _dataStructure = ePIFunctionDataStructure.Vector;
