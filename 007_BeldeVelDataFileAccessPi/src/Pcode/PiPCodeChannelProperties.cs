@@ -2,6 +2,7 @@ using BeldeVel.Core.Units;
 using BeldeVel.DataFileAccess.Core.Interfaces;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -193,9 +194,8 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
 
             switch (id)
             {
-                // double.Parse uses the current culture, so the decimal separator in the XML must
-                // match it.
-                case "Num": return new PcodeConstantNode(double.Parse(element.Attribute("Value").Value));
+                // Numbers in the XML are parsed with the invariant culture.
+                case "Num": return new PcodeConstantNode(double.Parse(element.Attribute("Value").Value, CultureInfo.InvariantCulture));
                 case "ChannelValue": return new PcodeChannelNode(element.Attribute("ChannelName").Value);
                 case "Abs": return CreateAbsNode(element);
                 case "Add":
@@ -264,7 +264,7 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
             List<double> coefficients = new List<double>();
             foreach (var val in values)
             {
-                if (double.TryParse(val, out double coeff))
+                if (double.TryParse(val, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double coeff))
                 {
                     coefficients.Add(coeff);
                 }
@@ -355,7 +355,7 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
 
         #region Auxillary functions
         /// <summary>
-        /// Space-separated numbers in the current culture. Tokens that do not parse are dropped
+        /// Space-separated numbers in the invariant culture. Tokens that do not parse are dropped
         /// silently, so "1  2 x 3" gives [1, 2, 3].
         /// </summary>
         private List<double> ParceDoubleFromString(string text)
@@ -364,7 +364,7 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
             var values = text.Split(' ');
             foreach (var number in values)
             {
-                if (double.TryParse(number, out double val))
+                if (double.TryParse(number, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double val))
                 {
                     outputValues.Add(val);
                 }
@@ -399,7 +399,7 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
 
         public IEnumerable<double?>? GetData(PiDataFile dataFile, System.IO.BinaryReader binaryReader, double startTime, double duration)
         {
-            return rootNode.GetData(dataFile,binaryReader,startTime, duration);
+            return rootNode?.GetData(dataFile,binaryReader,startTime, duration);
         }
     }
 }
