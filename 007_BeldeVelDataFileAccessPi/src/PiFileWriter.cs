@@ -268,11 +268,15 @@ namespace BeldeVel.DataFileAccess.Pi
 
                         foreach(var item in info.DataPoints)
                         {
-                            // Null samples are skipped, so fewer doubles can be stored than the
+                            // Null samples are written as NaN, so the stored doubles match the
                             // DataPoints count written as the data length.
                             if(item.HasValue)
                             {
                                 writer.Write(item.Value * unitGain + unitOffset);
+                            }
+                            else
+                            {
+                                writer.Write(double.NaN);
                             }
                         }
                     }
