@@ -39,9 +39,11 @@ namespace VALRAVIA.RIS.Networking
 
         private static bool AddressLooksLikeAHostname(string address)
         {
-            // A name with no dots and at most one colon. "server:23232" qualifies, but dotted IPv4
-            // text and IPv6 text such as "::1" do not.
-            return !string.IsNullOrWhiteSpace(address) && !address.Contains(".") && address.Split(':').Length <= 2;
+            // A name with at most one colon whose host part is not dotted IPv4 text. "server:23232"
+            // and "host.example:23232" qualify, but dotted IPv4 text and IPv6 text such as "::1" do not.
+            IPAddress parsedHost;
+            return !string.IsNullOrWhiteSpace(address) && address.Split(':').Length <= 2 &&
+                   (!address.Contains(".") || !IPAddress.TryParse(address.Split(':')[0], out parsedHost));
         }
 
         private void ParseHostnameAndPort(string address)
