@@ -303,9 +303,16 @@ namespace VALRAVIA.RIS.Networking
                     {
                         try
                         {
-                            HandleFmsgClientConnectionMessageReceived(
-                                new FmsgClientConnectionReceivedMessageEventArgs(
-                                    _FmsgClientConnection.ReceiveMsg()));
+                            var receivedMsg = _FmsgClientConnection.ReceiveMsg();
+                            try
+                            {
+                                HandleFmsgClientConnectionMessageReceived(
+                                    new FmsgClientConnectionReceivedMessageEventArgs(receivedMsg));
+                            }
+                            catch (Exception handleEx)
+                            {
+                                _Logger.Debug($"Failed to handle message: {handleEx.Message}");
+                            }
                         }
                         catch (Exception ex)
                         {
@@ -389,6 +396,14 @@ namespace VALRAVIA.RIS.Networking
                 var checkTimeout = System.Diagnostics.Debugger.IsAttached ? 500 : 20;
                 if (DateTime.Now - startTime >= new TimeSpan(0, 0, 0, checkTimeout))
                 {
+                    try
+                    {
+                        _FmsgClientConnection.Disconnect();
+                    }
+                    finally
+                    {
+                        UpdateConnectionState(RisConnectionState.ConnectionFailed, "A timeout has occurred while trying to connect.");
+                    }
                     throw new NetworkingException("A timeout has occurred while trying to connect.", ErrorCodes.Timeout);
                 }
             }
@@ -398,6 +413,11 @@ namespace VALRAVIA.RIS.Networking
                 case RisConnectionState.ConnectionFailed:
                     throw new NetworkingException(
                         "Failed to connect.",
+                        ErrorCodes.ConnectFailed);
+                case RisConnectionState.DisconnectedEndPoint:
+                case RisConnectionState.ConnectionLost:
+                    throw new NetworkingException(
+                        "The connection was lost while connecting.",
                         ErrorCodes.ConnectFailed);
                 // Disconnected here follows the Disconnect triggered by an ExceptionResponse
                 // during login, so it is reported as a failed login.
