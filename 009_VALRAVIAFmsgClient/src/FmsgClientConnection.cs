@@ -327,6 +327,8 @@ namespace VALRAVIA.Fmsg.Client
                 {
                     case FmsgClientConnectionState.Connected:
                     case FmsgClientConnectionState.Error:
+                    case FmsgClientConnectionState.Disconnected:
+                    case FmsgClientConnectionState.DisconnectedByEndPoint:
 
                         if (args.Message.Length > 0)
                         {
@@ -342,7 +344,7 @@ namespace VALRAVIA.Fmsg.Client
             {
                 // Ready states are Idle (before any UpdateState), Disconnected, DisconnectedEndPoint
                 // and Error.
-                if (!_StoppingEventLoop && !_RequestedNewConnection &&
+                if (_StoppingEventLoop || _RequestedNewConnection ||
                     (this.ClientConnectionState != FmsgClientConnectionState.Idle && this.ClientConnectionState != FmsgClientConnectionState.Disconnected &&
                      this.ClientConnectionState != FmsgClientConnectionState.DisconnectedByEndPoint &&
                      this.ClientConnectionState != FmsgClientConnectionState.Error))
