@@ -53,7 +53,8 @@ public static class BinaryReaderExtensions
     /// <param name="nibblePos">0 = low nibble, 1 = high nibble</param>
     public static sbyte ReadSInt4(this BinaryReader br,int nibblePos)
     {
-	return (sbyte)(-16 + ((br.ReadByte() >> (nibblePos * 4)) & 0xF));
+	var nibble = (br.ReadByte() >> (nibblePos * 4)) & 0xF;
+	return (sbyte)(nibble >= 8 ? nibble - 16 : nibble);
     }
     
     public static float ReadSingleBigEndian(this BinaryReader br)
