@@ -55,7 +55,7 @@ public static class GetChannelDataHelpers
 	    var fileEnd = (runningCount + fdSampleCount - 1);
 	    // Work out if this file matches the required data
  
-	    if ((normalisedStartSampleIndex <= fileEnd) && (fileStart <= normalisedEndSampleIndex))
+	    if ((fdSampleCount > 0) && (normalisedStartSampleIndex <= fileEnd) && (fileStart <= normalisedEndSampleIndex))
 	    {
 		// We have some data that needs to be read from this file.
 		var channelData = df.GetChannelData(channelProperties).ToList();
