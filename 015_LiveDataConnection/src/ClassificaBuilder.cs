@@ -40,7 +40,11 @@ namespace LiveDataConnection
             // Rows are formatted before being stored, so every stored row is already formatted.
             riga.FormattaRigaClassifica();
             // Posizione is 1-based: Posizione 3 on a five-row list replaces index 2, while a
-            // position past the end is appended.
+            // position past the end is stored at its index, with empty slots before it until their rows arrive.
+            while (Classifica.Count < riga.Posizione - 1)
+            {
+                Classifica.Add(null!);
+            }
             if (Classifica.Count < riga.Posizione)
             {
                 Classifica.Add(riga);
