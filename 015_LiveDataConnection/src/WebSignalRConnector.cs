@@ -203,7 +203,15 @@ namespace LiveDataConnection
                 // The local list is updated before the server call, so a duplicate (event, race,
                 // session) throws here and no second AddToGroup is sent.
                 AddHubGroup(raceId, sessionId);
-                hubConnection.InvokeAsync("AddToGroup", indirizzoGruppo).Wait();
+                try
+                {
+                    hubConnection.InvokeAsync("AddToGroup", indirizzoGruppo).Wait();
+                }
+                catch
+                {
+                    RemoveHubGroup(raceId, sessionId);
+                    throw;
+                }
 
                 //Task per aggiornare valori di partenza prima di sottoscrivere evento
                 //Sfrutto task per evitare deadlock a causa del monitor ClassificheHandler che viene utilizzato anche per l'elaborazione di eventuali eventi ricevuti
@@ -380,7 +388,15 @@ namespace LiveDataConnection
                     indirizzoGruppo = eventId.ToString() + "_" + raceId.ToString() + "_" + sessionId;
 
                 AddHubGroup(raceId, sessionId);
-                await hubConnection.InvokeAsync("AddToGroup", indirizzoGruppo);
+                try
+                {
+                    await hubConnection.InvokeAsync("AddToGroup", indirizzoGruppo);
+                }
+                catch
+                {
+                    RemoveHubGroup(raceId, sessionId);
+                    throw;
+                }
 
                 //Task per aggiornare valori di partenza in modo asincrono
                 await AggiornaValoriPrecedentiSessioneLive();
