@@ -105,6 +105,8 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             catch (Exception)
             {
             }
+
+            _client = null;
         }
 
         /// <summary>
