@@ -1250,7 +1250,7 @@ public class SwissTimingKafkaMessageParser : IKafkaMessageParser, IDatabaseRepla
             if( sessionId != _activeSessionId )
             {
                 // Event belongs to a session that is not yet (or no longer) active — skip it.
-                return retList;
+                continue;
             }
 
             var carNumber = ev.Competitor?.SessionCompetitorId ?? "";
