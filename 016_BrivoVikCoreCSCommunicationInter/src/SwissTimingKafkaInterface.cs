@@ -712,10 +712,14 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
 
                     if (tsTpo != null && tsTpo.Offset != Offset.Unset)
                     {
-                        _eventListsSeekHighWatermark = wm.High.Value;
                         Logger.InfoExt("{D5E6F7A8-9ABC-DEF0-1234-567890123456}", $"Kafka seeking {tp} to session start (offset {tsTpo.Offset}, watermark {wm.High.Value})");
                         _consumer.Seek(tsTpo);
-                        seeked = true;
+                        // Offset.End: no message since the session start, so nothing to catch up on here.
+                        if (tsTpo.Offset != Offset.End)
+                        {
+                            _eventListsSeekHighWatermark = wm.High.Value;
+                            seeked = true;
+                        }
                     }
                     else
                     {
