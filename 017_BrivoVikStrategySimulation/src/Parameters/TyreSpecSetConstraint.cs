@@ -101,7 +101,7 @@ namespace BrivoVik.StrategySimulation.Parameters
         public static bool operator ==(TyreSpecSetConstraint lhs, TyreSpecSetConstraint rhs)
         {
             if (lhs is null)
-                return false;
+                return rhs is null;
             return lhs.Equals(rhs);
         }
         /// <summary>
