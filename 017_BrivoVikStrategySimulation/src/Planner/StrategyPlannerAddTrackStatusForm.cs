@@ -33,7 +33,8 @@ namespace BrivoVik.StrategySimulation.Planner
             }
         }
         private readonly string[] TRACK_STATUS_TYPES = { "Safety Car",
-                                                         "Full Course Yellow"};
+                                                         "Full Course Yellow",
+                                                         "Virtual Safety Car"};
 
         public double StartTimeOfTrackStatus { get; set; } = 1.0;
         public int LapsDurationOfTrackStatus { get; set; } = 5;
@@ -120,6 +121,7 @@ namespace BrivoVik.StrategySimulation.Planner
                     tb_Duration.DataBindings.Add("Text", this, "LapsDurationOfTrackStatus", true, DataSourceUpdateMode.OnPropertyChanged);
                     break;
                 case "Full Course Yellow":
+                case "Virtual Safety Car":
                     lci_Duration.Text = "Duration [s]:";
                     tb_Duration.DataBindings.Clear();
                     tb_Duration.DataBindings.Add("Text", this, "SecondsDurationOfTrackStatus", true, DataSourceUpdateMode.OnPropertyChanged);
