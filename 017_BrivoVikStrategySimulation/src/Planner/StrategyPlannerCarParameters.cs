@@ -14,7 +14,7 @@ namespace BrivoVik.StrategySimulation.Planner
 {
     public class StrategyPlannerCarParameters : IStrategyPlannerCarParameters, ISaveableToXML
     {
-        public Guid Guid => Guid.NewGuid();
+        public Guid Guid { get; } = Guid.NewGuid();
 
         public string Name { get; }
 
