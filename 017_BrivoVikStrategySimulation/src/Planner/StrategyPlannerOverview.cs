@@ -426,6 +426,9 @@ public class StrategyPlannerOverview :
         ElementOwners.OriginalList.Remove(strategy);
         ElementOwners.RefreshDoubleFilter();
 
+        if (_refStrategy == strategy)
+            _refStrategy = ElementOwners.FirstOrDefault();
+
         UpdateResults();
     }
     public void DeleteSelectedStrategy()
@@ -474,7 +477,7 @@ public class StrategyPlannerOverview :
         // Now simulate stints until the end of the race
         AddStintToSelectedStrategy();
         // Between these loops the selected stint is always the last one in the strategy stints list.
-        for (int _i = 0; _selectedStint.EndTime < RaceVisualiserOptions.CarParameters.FirstOrDefault().RaceParameters.RaceDuration && _i < 100; _i++)
+        for (int _i = 0; _selectedStint is not null && _selectedStint.EndTime < RaceVisualiserOptions.CarParameters.FirstOrDefault().RaceParameters.RaceDuration && _i < 100; _i++)
         {
             AddStintToSelectedStrategy();
         }
