@@ -288,13 +288,13 @@ namespace BrivoVik.StrategySimulation.Planner
 
         private void btn_OK_Click(object sender, EventArgs e)
         {
-            if (_engineMaps != null && _engineMaps.Count > 0)
+            if (_engineMaps != null && _engineMaps.Count > 0 && cmb_EngineMap.SelectedIndex >= 0)
             {
                 // Valid because the combo items mirror _engineMaps index for index.
                 StintEngineMap = _engineMaps[cmb_EngineMap.SelectedIndex];
             }
 
-            if (_tyreSpecifications != null && _tyreSpecifications.Count > 0)
+            if (_tyreSpecifications != null && _tyreSpecifications.Count > 0 && cmb_SpecificationFL.SelectedIndex >= 0)
             {
                 TyreSpecificationFL = _tyreSpecifications[cmb_SpecificationFL.SelectedIndex];
                 TyreSpecificationFR = _tyreSpecifications[cmb_SpecificationFR.SelectedIndex];
