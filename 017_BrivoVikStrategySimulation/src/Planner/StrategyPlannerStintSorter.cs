@@ -19,6 +19,11 @@ namespace BrivoVik.StrategySimulation.Planner
 
         public int Compare(StrategyPlannerStint? x, StrategyPlannerStint? y)
         {
+            if (ReferenceEquals(x, y))
+            {
+                return 0;
+            }
+
             if (!x.Dragging && !y.Dragging)
             {
                 return x.StartTime.CompareTo(y.StartTime);
