@@ -169,7 +169,7 @@ namespace BrivoVik.StrategySimulation.Planner
         private void Tab_Scenarios_TabItemClose(object sender, DevComponents.DotNetBar.TabStripActionEventArgs e)
         {
             // Remove control from List
-            TabItem aTab = tab_Scenarios.SelectedTab;
+            TabItem aTab = e.Tab;
             // Removing the tab and the list entry together keeps them in step. A closed scenario
             // is then no longer saved or sent messages.
             if (aTab == null) return;
