@@ -143,7 +143,7 @@ namespace BeldeVel.StrategySimulation.Strategy
         public override string ToString()
         {
             // Each lap is written on its own line after the summary line.
-            return $"{StartTime} to {EndTime} ({Time} s) - {NumberOfLaps} laps - {FuelConsumed} L\r\n{string.Join("\r\n", Laps)}";
+            return $"{StartTime} to {EndTime} ({Time} s) - {NumberOfLaps} laps - {FuelConsumed} L\r\n{string.Join("\r\n", Laps ?? new List<StrategyResultLap>())}";
         }
     }
 }
