@@ -171,7 +171,7 @@ namespace BeldeVel.StrategySimulation.Strategy
         {
             if (lhs is null)
             {
-                return false;
+                return rhs is null;
             }
 
             return lhs.Equals(rhs);
