@@ -479,7 +479,7 @@ namespace BrivoVik.CalvaLor
                         if (lapRow != null && lapRow["StintLap"] != DBNull.Value)
                             stintLap = (int)lapRow["StintLap"];
                     }
-                    double? lastIn = r["First"] != DBNull.Value ? (double?)(double)r["First"] : null;
+                    double? lastIn = r["LastIn"] != DBNull.Value ? (double?)(double)r["LastIn"] : null;
                     int? livePosition = r["LivePosition"] != DBNull.Value ? (int?)(int)r["LivePosition"] : null;
                     bool? driverChanged = r["DriverChanged"] != DBNull.Value ? (bool?)(bool)r["DriverChanged"] : null;
                     // These casts rely on every pit row being written through UpsertPit, which
