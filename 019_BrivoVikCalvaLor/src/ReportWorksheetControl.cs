@@ -610,7 +610,7 @@ namespace BrivoVik.CalvaLor
 			int x = cell.Left + 14, y = cell.Top + cell.Height / 2;
 			SmoothingMode previous = g.SmoothingMode;
 			g.SmoothingMode = SmoothingMode.AntiAlias;
-			if (value <= cfg.TyreMax4)
+			if (value <= 0)
 			{
 				// within tolerance: no symbol
 			}
