@@ -295,7 +295,7 @@ namespace BrivoVik.Core.Definitions.DataContainers
 
         /// <summary>
         /// ExpectedTime and AliasNames are shared with the copy, so edits to either show in both.
-        /// EndTimelineName is not copied, so the copy's end timeline is null.
+        /// Both timeline names are copied, so the copy's timeline lookups match the source.
         /// </summary>
         public TrackMapSector Clone()
         {
@@ -310,6 +310,7 @@ namespace BrivoVik.Core.Definitions.DataContainers
             aCopy.ExpectedTime = ExpectedTime;
             aCopy.AliasNames = AliasNames;
             aCopy.StartTimelineName = StartTimelineName;
+            aCopy.EndTimelineName = EndTimelineName;
             return aCopy;
         }
     }
@@ -352,8 +353,8 @@ namespace BrivoVik.Core.Definitions.DataContainers
         public List<TrackMapCorner> Corners { get; set; } = new List<TrackMapCorner>();
 
         /// <summary>
-        /// Copies only IsClosed, points and sectors. The copy's slow-zone, marshall and corner
-        /// lists are new and empty.
+        /// Copies IsClosed and every list, cloning each element of points, sectors, slow-zone,
+        /// marshall and corner lists.
         /// </summary>
         public ContourDefinition Clone()
         {
@@ -361,7 +362,10 @@ namespace BrivoVik.Core.Definitions.DataContainers
             {
                 IsClosed = this.IsClosed,
                 Points = this.Points.Select(x => x.Clone()).ToList(),
-                Sectors = this.Sectors.Select(x => x.Clone()).ToList()
+                Sectors = this.Sectors.Select(x => x.Clone()).ToList(),
+                SlowZoneSectors = this.SlowZoneSectors.Select(x => x.Clone()).ToList(),
+                MarshallSectors = this.MarshallSectors.Select(x => x.Clone()).ToList(),
+                Corners = this.Corners.Select(x => x.Clone()).ToList()
             };
         }
     }
