@@ -178,15 +178,15 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         }
 
         /// <summary>
-        /// TrackStatus can only be given a value through myTrackStatus, which the constructors and
-        /// derived types write.
+        /// TrackStatus is given a value through myTrackStatus, which the constructors and
+        /// derived types write, or through the private setter when deserializing.
         /// </summary>
         protected eTrackStatus myTrackStatus;
         [JsonProperty(PropertyName = "ts")]
         public eTrackStatus TrackStatus
         {
             get => myTrackStatus;
-            private set { }
+            private set { myTrackStatus = value; }
         }
 
         [JsonProperty(PropertyName = "et")]
