@@ -12,13 +12,15 @@ namespace GalveZa.Core.Definitions.Communication.Messages
         private string myCarID;
 
         /// <summary>
-        /// Read-only: CarID is set only through the constructor taking aCarID, so the parameterless
-        /// constructor leaves it null.
+        /// Read-only to callers: CarID is set through the constructor taking aCarID or by deserialization;
+        /// the parameterless constructor alone leaves it null.
         /// </summary>
         [JsonPropertyName("cid")]
+        [JsonInclude]
         public string CarID
         {
             get { return myCarID; }
+            private set { myCarID = value; }
         }
 
         public ClearPitStopFlagMessage()
