@@ -169,11 +169,11 @@ namespace GalveZa.Core.Definitions.Communication.Messages
         }
 
         /// <summary>
-        /// CompetitorID, TeamName and CarMake must all be non-null, or this throws.
+        /// CompetitorID must be non-null, or this throws.
         /// </summary>
         public int GetHashCode(CompetitorMessage obj)
         {
-            return (obj.CompetitorID.Length + obj.TeamName.Length + obj.CarMake.Length);
+            return (obj.CompetitorID.GetHashCode());
         }
     }
 }
