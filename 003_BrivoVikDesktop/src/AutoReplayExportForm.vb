@@ -27,7 +27,7 @@ Public Class AutoReplayExportForm
     ''' </summary>
     Public ReadOnly Property ExportFolder As String
         Get
-            ' The path is trimmed here. StartExport checks and creates the untrimmed text.
+            ' The path is trimmed here. StartExport checks and creates this same trimmed path.
             Return txt_FolderPath.Text.Trim()
         End Get
     End Property
@@ -148,9 +148,9 @@ Public Class AutoReplayExportForm
 
         ' A missing folder is created here. If that fails, the control stays stopped and shows the
         ' error.
-        If Not IO.Directory.Exists(txt_FolderPath.Text) Then
+        If Not IO.Directory.Exists(ExportFolder) Then
             Try
-                IO.Directory.CreateDirectory(txt_FolderPath.Text)
+                IO.Directory.CreateDirectory(ExportFolder)
             Catch ex As Exception
                 MessageBox.Show("The selected folder does not exist and could not be created." & Environment.NewLine & ex.Message, "Invalid folder", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
