@@ -71,9 +71,9 @@ Public Class BasicInfoControl
 
     Public Function GetCorrectedTimeOfDay() As Double
         Dim timeSpan = (DateTime.Now - myLastTimeSinceTimeOfDayUpdate)
-        ' Only the Seconds and Milliseconds parts of the elapsed span are added. For example, 3600
+        ' The whole elapsed span in seconds is added. For example, 3600
         ' set 2.5 s ago returns 3602.5.
-        Return myTimeOfDay + timeSpan.Seconds + timeSpan.Milliseconds / 1000
+        Return myTimeOfDay + timeSpan.TotalSeconds
     End Function
 
     Public Sub SetTimeRemaining(ByVal time As Double)
@@ -88,11 +88,12 @@ Public Class BasicInfoControl
         Dim myTimeMinutes As Integer
         Dim myTimeSeconds As Integer
 
-        ' Int floors hours and minutes, but CInt rounds the seconds. For example, 3725.6 gives 1,
+        ' The size of the time is rounded to whole seconds, then Int floors hours and minutes. For example, 3725.6 gives 1,
         ' 2 and 6, shown as "1:02:06".
-        myTimeHours = Int(myTimeRemaining / 3600)
-        myTimeMinutes = Int(((myTimeRemaining - (myTimeHours * 3600))) / 60)
-        myTimeSeconds = CInt((myTimeRemaining - (myTimeHours * 3600)) - (myTimeMinutes * 60))
+        Dim myTimeAbs As Double = Math.Round(Math.Abs(myTimeRemaining))
+        myTimeHours = Int(myTimeAbs / 3600)
+        myTimeMinutes = Int(((myTimeAbs - (myTimeHours * 3600))) / 60)
+        myTimeSeconds = CInt((myTimeAbs - (myTimeHours * 3600)) - (myTimeMinutes * 60))
 
         ' This is an implicit Integer-to-String conversion. Minutes and seconds are then padded to
         ' two digits, but hours are never padded.
@@ -107,7 +108,7 @@ Public Class BasicInfoControl
             myTimeSecondsString = "0" & myTimeSecondsString
         End If
 
-        Return myTimeHours & ":" & myTimeMinutesString & ":" & myTimeSecondsString
+        Return If(myTimeRemaining < 0 AndAlso myTimeAbs > 0, "-", "") & myTimeHours & ":" & myTimeMinutesString & ":" & myTimeSecondsString
 
     End Function
 
@@ -123,9 +124,10 @@ Public Class BasicInfoControl
         Dim mySessionTimeMinutes As Integer
         Dim mySessionTimeSeconds As Integer
 
-        mySessionTimeHours = Int(SessionTime / 3600)
-        mySessionTimeMinutes = Int(((SessionTime - (mySessionTimeHours * 3600))) / 60)
-        mySessionTimeSeconds = CInt((SessionTime - (mySessionTimeHours * 3600)) - (mySessionTimeMinutes * 60))
+        Dim mySessionTimeRounded As Double = Math.Round(SessionTime)
+        mySessionTimeHours = Int(mySessionTimeRounded / 3600)
+        mySessionTimeMinutes = Int(((mySessionTimeRounded - (mySessionTimeHours * 3600))) / 60)
+        mySessionTimeSeconds = CInt((mySessionTimeRounded - (mySessionTimeHours * 3600)) - (mySessionTimeMinutes * 60))
 
         Dim mySessionTimeMinutesString As String = mySessionTimeMinutes
         Dim mySessionTimeSecondsString As String = mySessionTimeSeconds
@@ -187,9 +189,10 @@ Public Class BasicInfoControl
         Dim g As Graphics = e.Graphics
 
         ' The 45 degree angle runs the gradient diagonally from color1 to color2.
-        Dim gradientBrush As New LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)
+        Using gradientBrush As New LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)
 
-        g.FillRectangle(gradientBrush, Me.ClientRectangle)
+            g.FillRectangle(gradientBrush, Me.ClientRectangle)
+        End Using
     End Sub
 
     Public Sub UpdateTimes(ByVal aLabel As DevComponents.DotNetBar.LabelItem)
