@@ -57,11 +57,12 @@ Public Class BasicScoreboardDGV
                         Dim sectorColour As Color = Color.Gray
                         Dim formulaEPowerModeVal As Integer = 350
                         Integer.TryParse(CStr(WinFormsControlsUserOptions.FormulaEPowerMode), formulaEPowerModeVal)
+                        Dim lPartValue As Double
                         ' 250 is tested first, so a configured power mode of 250 still draws
                         ' orange.
                         If lParts(i) = "250" Then
                             sectorColour = Color.Orange
-                        ElseIf CDbl(lParts(i)) = formulaEPowerModeVal Then
+                        ElseIf Double.TryParse(lParts(i), lPartValue) AndAlso lPartValue = formulaEPowerModeVal Then
                             sectorColour = Color.Blue
                         End If
                         Using sBrush As New SolidBrush(sectorColour)
