@@ -65,7 +65,8 @@ Partial Class BrowserControl
         rbn_2.DragDropSupport = True
         rbn_2.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {btn_Back, btn_Forward, btn_Refresh, btn_Favourites, btn_AddToFavourites, ItemContainer2})
         rbn_2.LicenseKey = "F962CEC7-CD8F-4911-A9E9-CAB39962FC1F"
-        rbn_2.Location = New Point(38, 127)
+        rbn_2.Dock = DockStyle.Top
+        rbn_2.Location = New Point(0, 0)
         rbn_2.Name = "rbn_2"
         rbn_2.Size = New Size(764, 100)
         rbn_2.Style = DevComponents.DotNetBar.eDotNetBarStyle.VS2010
