@@ -167,7 +167,8 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
         webView2.Dock = DockStyle.Fill
         AddHandler webView2.CoreWebView2InitializationCompleted,
                    AddressOf HandleWebView2InitCompleted
-        InitializeAsync()
+        InitializeAsync().ContinueWith(Sub(t) logger.Error(t.Exception, "Error initializing browser"),
+                                       System.Threading.Tasks.TaskContinuationOptions.OnlyOnFaulted)
     End Sub
 
     Private Sub HandleWebView2InitCompleted(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2InitializationCompletedEventArgs)
@@ -223,6 +224,7 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
         ' Create the ContextMenuStrip
         myBookmarkTreeContextMenu = BuildBookmarkContextMenu()
         AddHandler FavouritesList.ListChanged, AddressOf HandleFavouritesListChanged
+        AddHandler Me.Disposed, Sub() RemoveHandler FavouritesList.ListChanged, AddressOf HandleFavouritesListChanged
         AddHandler myFavouritesTree.DataNodeCreated, AddressOf HandleDataNodeCreated
 
         ' add handlers for tree
@@ -585,9 +587,11 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
         End Get
     End Property
 
+    Private ReadOnly myControlID As Guid = Guid.NewGuid()
+
     Public ReadOnly Property ControlID As Guid Implements IWorksheetControl.ControlID
         Get
-            Return Guid.NewGuid()
+            Return myControlID
         End Get
     End Property
 
@@ -631,7 +635,6 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
         btn_Forward.DataBindings.Add("Enabled", webView2, "CanGoForward")
 
         ' Add event handlers:
-        AddHandler btn_Refresh.Click, Sub() webView2.Reload()
         AddHandler tb_Address.KeyUp, AddressOf HandleAddressKeyUp_Address
         AddHandler tb_Search.KeyUp, AddressOf HandleAddressKeyUp_Search
 
