@@ -202,7 +202,7 @@ Public Class CarProjectItem
                 myTyreManufacturer.Unsubscribe(Me)
             End If
             myTyreManufacturer = value
-            myTyreManufacturerID = myTyreManufacturer.ID
+            myTyreManufacturerID = If(myTyreManufacturer Is Nothing, Guid.Empty, myTyreManufacturer.ID)
             If myTyreManufacturer IsNot Nothing Then
                 myTyreManufacturer.Subscribe(Me)
                 RaiseEvent TyreManufacturerChanged(Me, myTyreManufacturer)
@@ -430,8 +430,8 @@ Public Class CarProjectItem
         myUIUpdateMessageManager = aUIUpdateMessageManager
         ' Assigned through the property, which submits a UI message when the ID is not empty, so
         ' the message manager must already be set.
-        CarReportName = myCarID
         myUIControlID = aControlID
+        CarReportName = myCarID
     End Sub
 
     Public Event AddObjectToProject(ByVal sender As Object, ByVal e As AddObjectToProjectEventArgs) Implements IProjectObject.AddObjectToProject
