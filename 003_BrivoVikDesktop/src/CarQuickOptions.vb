@@ -472,6 +472,7 @@ Public Class CarQuickOptions
 
                 ' The stored string is always PNG, whatever the format of the selected file.
                 Dim lImageBase64 = BeldeVel.Core.WinForms.Helpers.ImageHelpers.ImageToBase64(lImage, System.Drawing.Imaging.ImageFormat.Png)
+                lImage.Dispose()
 
                 ' The current item is cast again here. Any item that is not a CarProjectItem is
                 ' left unchanged.
