@@ -78,7 +78,7 @@ Public Class CarScoreboardDataContainer
                Return _driverName
            End Get
            Set(value As String)
-               If _driverName IsNot value Then
+               If Not String.Equals(_driverName, value) Then
                    _driverName = value
                    RaiseNotifyColumnChangedEvent("DriverName")
                End If
