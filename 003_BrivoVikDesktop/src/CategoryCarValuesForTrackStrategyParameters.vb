@@ -138,7 +138,7 @@ Public Class CategoryCarValuesForTrackStrategyParameters(Of T)
 
 			'Is this the new always present row?
 			'Check to see if the name is the same as the existing name, unless it is blank
-			If (From aItem In CType(CType(sender, DataGridView).DataSource, BindingList(Of KeyValuePair(Of T))) Where aItem.Key = aNewKeyValue AndAlso Not aItem Is aCurrentRow).Count > 0 AndAlso aCurrentRow IsNot Nothing Then
+			If Not String.IsNullOrEmpty(aNewKeyValue) AndAlso (From aItem In CType(CType(sender, DataGridView).DataSource, BindingList(Of KeyValuePair(Of T))) Where aItem.Key = aNewKeyValue AndAlso Not aItem Is aCurrentRow).Count > 0 AndAlso aCurrentRow IsNot Nothing Then
 				'There is an existing Name, we shouldn't allow this.
 				CType(sender, DataGridView).Rows(e.RowIndex).ErrorText = "Each ID must be unique"
 				' Cancelling keeps the focus in the cell until the key is unique.
