@@ -551,7 +551,7 @@ Public Class ChampionshipProjectItem
     End Sub
 
     Private Sub btn_selectFTPPath_Click(sender As Object, e As EventArgs) Handles btn_selectFTPPath.Click
-        Dim myFolderBrowserDialog As New FolderBrowserDialog
+        Using myFolderBrowserDialog As New FolderBrowserDialog
         Dim mySameDomainFolder As Boolean
         Dim myHost As String = ""
         Dim myPort As String = ""
@@ -604,7 +604,7 @@ Public Class ChampionshipProjectItem
             End If
             myFTPPathPrefix = myFTPAddress
         End If
-        Dim myFTPWebView As New FTPWebView
+        Using myFTPWebView As New FTPWebView
         AddHandler myFTPWebView.WebView1.LoadFailed, AddressOf HandleLoadFailed
         myFTPWebView.WebView1.LoadUrl(myFTPAddress)
         If myFTPWebView.ShowDialog = DialogResult.OK Then
@@ -650,6 +650,8 @@ Public Class ChampionshipProjectItem
                 Next
             End If
         End If
+        End Using
+        End Using
     End Sub
 
     Private Sub HandleLoadFailed(sender As Object, e As LoadFailedEventArgs)
