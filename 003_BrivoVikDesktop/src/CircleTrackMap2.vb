@@ -444,7 +444,7 @@ Public Class CircleTrackMap2
             Dim str As String
             ' Doubled braces emit literal braces. Example: car 7, allowed, with "12,15" appends
             ' "7: Wave By ALLOWED; {12,15} | " to the running text.
-            If car.CarsToPitForWaveBy.Length > 1 Then
+            If car.CarsToPitForWaveBy.Length > 0 Then
                 str = $"{currentWaveByString}{car.CarID}: {isWaveAllowed}; {{{car.CarsToPitForWaveBy}}} | "
             Else
                 str = $"{currentWaveByString}{car.CarID}: {isWaveAllowed} | "
@@ -843,9 +843,10 @@ Public Class CircleTrackMap2
             'Handle safety car messages
             HandleSafetyCarMessage(CType(anUpdateMessage, SafetyCarUIUpdateMessage))
         ElseIf TypeOf anUpdateMessage Is ResetUIUpdateMessage Then
-            ' Reset clears the safety cars and returns the status to Green. The gap lists are
-            ' reset separately in HandleGapTrackingMessage.
+            ' Reset clears the safety cars and their cached sector times, and returns the status to
+            ' Green. The gap lists are reset separately in HandleGapTrackingMessage.
             myListOfSafetyCars.Clear()
+            mySafetyCarExpectedTimeBySector.Clear()
             myTrackStatus = Core.Definitions.Enums.eTrackStatus.Green
         End If
         MyBase.ReceiveUIUpdateMessage(anUpdateMessage)
