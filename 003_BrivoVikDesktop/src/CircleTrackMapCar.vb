@@ -235,8 +235,7 @@ Public Class CircleTrackMapCar
             labelColor = CarColor
         End If
 
-        Using f As New Font("Arial", CSng(fontSize), FontStyle.Bold)
-            Dim drawFormat As New StringFormat With {
+        Using f As New Font("Arial", CSng(fontSize), FontStyle.Bold), drawFormat As New StringFormat With {
             .Alignment = StringAlignment.Center,
             .LineAlignment = StringAlignment.Center
         }
