@@ -138,6 +138,7 @@ Public Class ColoursUiEditor
                 End If
             Next
         End If
+        f.Dispose()
         ' Raised for car makes whether the dialog was confirmed or cancelled.
         If title = "Car Make / Team" Then
             UserOptions.GetInstance.RaiseEventUpdateOptionsSettingsContainer()
