@@ -36,6 +36,7 @@ Public Class ConnectionStatus
     ' The lamp fits the smaller side minus 4 px and is centred. At 231x205 it is 201 across, at
     ' (15, 2).
     Dim size As Single = Math.Min(Width, Height) - 4
+    If size <= 0 Then Return
     Using lightBrush As New LinearGradientBrush(New RectangleF(New PointF((Width - size) / 2, (Height - size) / 2), New SizeF(size, size)), color1, color2, 45.0F)
       e.Graphics.FillEllipse(lightBrush, (Width - size) / 2, (Height - size) / 2, size, size)
     End Using
