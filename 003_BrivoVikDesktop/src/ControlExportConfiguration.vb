@@ -107,7 +107,7 @@ Public Class ControlExportConfiguration
         Dim frm As LiveExcelExportConfigurationForm
         frm = New LiveExcelExportConfigurationForm(WorkbookPath, WorksheetName, StartingColumn, StartingRow)
 
-        If frm.ShowDialog Then
+        If frm.ShowDialog = DialogResult.OK Then
 
             WorkbookPath = frm.WorkbookPath
             WorksheetName = frm.WorksheetName
@@ -115,6 +115,7 @@ Public Class ControlExportConfiguration
             StartingRow = frm.StartingRow
 
         End If
+        frm.Dispose()
 
     End Sub
 
