@@ -60,7 +60,7 @@ Public Class CrossingOrderScoreboardControl
 
         ' Only the leader's crossing advances the current lap. Every car's crossing is stored
         ' in that lap's row, whatever lap number its message carries.
-        If message.Position = 1 Then
+        If message.Position = 1 AndAlso message.LapNumber > 0 Then
             myCurrentLapNumber = message.LapNumber
         End If
 
@@ -186,6 +186,7 @@ Public Class CrossingOrderScoreboardControl
         MyBase.HandleResetUIUpdateMessage()
         ' Clearing the widest-row count lets rows created after the reset start narrow again.
         myMaxNumberOfCrossings = 0
+        myCurrentLapNumber = 1
     End Sub
 
     Public Property FocusCarID As String
