@@ -307,7 +307,7 @@ Public Class DriverProjectItem : Implements INotifyPropertyChanged, IObjectPlotA
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "DriverID", myID, lOurElem)
         'CarID is handled by the legend itself
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "ReportName", ReportName, lOurElem)
-        XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "MarkerSizeBeenMigrated", hasMarkerSizeBeenMigrated.ToString, aParentElem)
+        XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "MarkerSizeBeenMigrated", hasMarkerSizeBeenMigrated.ToString, lOurElem)
 
         XMLHelperFunctions.WriteToXML(aParentElem.OwnerDocument, "DriverCategorisation", Me.DriverCategorisation, lOurElem)
 
