@@ -68,10 +68,10 @@ Public Class DriverScoreboardControl
                     Changed = True
                 End If
             Else
-                ' The first message for a driver only records the name and leaves Changed false,
-                ' so existing rows are not rewritten until a later message brings a different
-                ' value.
+                ' The first message for a driver records the name and sets Changed, so existing
+                ' rows showing the fallback driver ID are rewritten with it.
                 myDriverReportNameDictionary.Add(aMessage.DriverID, aMessage.ReportName)
+                Changed = True
             End If
 
             If myDriverCategorisationDictionary.ContainsKey(aMessage.DriverID) Then
@@ -210,7 +210,7 @@ Public Class DriverScoreboardControl
                             Car.CategoryID = aMessage.CategoryString
                         End If
 
-                        For Each Driver As FullDriverScoreboardDataContainer In myList
+                        For Each Driver As FullDriverScoreboardDataContainer In myList.OriginalList
                             If Driver.CarID = Car.CarID Then
                                 Driver.CarColor = Car.CarColor
                                 If aMessage.CategoryString <> myMagicBroadcastValueString Then
