@@ -222,8 +222,8 @@ Public Class ExcelExportParameter
       If tmpDirection = eDataEntryDirection.Vertical Then
         tmpSecIncScale = tmpIncrement
         tmpPrImcMode = eIncrementMode.LapNumber
-        tmpPrIncScale = -1
-        tmpSecIncMode = eIncrementMode.LapNumber
+        tmpPrIncScale = tmpIncrement
+        tmpSecIncMode = eIncrementMode.None
       ElseIf tmpDirection = eDataEntryDirection.Horizontal Then
         tmpSecIncScale = -1
         tmpPrImcMode = eIncrementMode.LapNumber
