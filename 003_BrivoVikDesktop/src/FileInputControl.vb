@@ -78,10 +78,13 @@ Public Class FileInputControl
         If UserSelectedFile = "" AndAlso IsRequired = False Then
             Return True
         End If
-        If Not FileHelperFunctionsWinForms.FileCanBeOpenedForWrite(UserSelectedFile) Then
-            MessageBox.Show("The chosen files cannot be accessed or do not exist.")
-            Return False
-        End If
+        Dim aPaths As String() = If(myAllowMultipleFileSelection, UserSelectedFile.Split(";"c), {UserSelectedFile})
+        For Each aPath As String In aPaths
+            If Not FileHelperFunctionsWinForms.FileCanBeOpenedForWrite(aPath) Then
+                MessageBox.Show("The chosen files cannot be accessed or do not exist.")
+                Return False
+            End If
+        Next
         Return True
     End Function
 
