@@ -70,9 +70,12 @@ Public Class FilterControl
         AddHandler myFilterTree.FilterChanged, AddressOf UpdateFilter
     End Sub
     Public Overridable Sub AddNewFilterEditorControl(ByVal aFilterEditorControl As FilterTree)
+        If myFilterTree IsNot Nothing Then RemoveHandler myFilterTree.FilterChanged, AddressOf UpdateFilter
         myFilterTree = aFilterEditorControl
         myFilterTree.Dock = DockStyle.Fill
 
+        RemoveHandler btn_FilterTree.PopupContainerLoad, AddressOf HandlePopupContainerLoad
+        RemoveHandler btn_FilterTree.PopupContainerUnload, AddressOf HandlePopupContainerUnLoad
         AddHandler btn_FilterTree.PopupContainerLoad, AddressOf HandlePopupContainerLoad
         AddHandler btn_FilterTree.PopupContainerUnload, AddressOf HandlePopupContainerUnLoad
         AddHandler myFilterTree.FilterChanged, AddressOf UpdateFilter
@@ -105,6 +108,7 @@ Public Class FilterControl
         AddHandler aform.CloneControlFilterAndAddToProject, AddressOf Me.HandleOptionsFormAddFilterEvent
         ' The dialog is modal, so its two events can only reach this control while it is open.
         aform.ShowDialog()
+        aform.Dispose()
     End Sub
 
     Public Sub ApplyFilterProjectObjectToControl(ByVal aFilterObject As BrivoVik.WinFormsControls.Filtering.FilterObject)
