@@ -304,6 +304,7 @@ Public Class FilterTree
         aFilterObject.ListOfCars.Clear()
         aFilterObject.ListOfDrivers.Clear()
         For Each lCategoryNode As Node In Me.Nodes
+            If lCategoryNode.Tag = "ClassLeader" OrElse lCategoryNode.Tag = "DriverCategorisation" Then Continue For
             ' A checked category stands for all its cars and drivers. Cars are listed only
             ' under unchecked categories, and drivers only under unchecked cars.
             If lCategoryNode.Checked Then
@@ -372,9 +373,8 @@ Public Class FilterTree
     End Function
 
     Private Sub HandleTreeCheck(ByVal sender As Object, ByVal e As AdvTreeCellEventArgs)
-        ' This acts on the selected node, not on the cell in e, so the checked node is taken
-        ' to be the selected one.
-        Dim lSelectedNode As Node = DirectCast(sender, AdvTree).SelectedNode
+        ' This acts on the node that owns the checked cell in e.
+        Dim lSelectedNode As Node = e.Cell.Parent
         If lSelectedNode IsNot Nothing Then
             ' The handler is detached while children are set, so the cascade does not re-enter
             ' this method. It is reattached before the filter is updated and the change is
@@ -444,6 +444,7 @@ Public Class FilterTree
         myFilterObject.ListOfCategories.Clear()
 
         myFilterObject.ShowClassLeaders = aFilterObject.ShowClassLeaders
+        myFilterObject.ClassesToShowLeader = aFilterObject.ClassesToShowLeader
         ' The lists are cleared and then refilled, so the copy does not share list instances
         ' with aFilterObject.
         myFilterObject.ListOfDrivers.AddRange(aFilterObject.ListOfDrivers)
