@@ -94,9 +94,10 @@ Public Class FilterWorksheetControl
 
 	Private Sub btn_FilterManagement_Click(sender As Object, e As EventArgs) Handles btn_FilterManagement.Click
 		' The dialog gets the filterable controls and this sheet's filter, and is modal.
-		Dim aFilterManagaerForm As Form = New GlobalProjectFilterControlOptions(myListOfFilterableControls, myFilterEditorControl.FilterObject)
-		aFilterManagaerForm.StartPosition = FormStartPosition.CenterParent
-		aFilterManagaerForm.ShowDialog()
+		Using aFilterManagaerForm As Form = New GlobalProjectFilterControlOptions(myListOfFilterableControls, myFilterEditorControl.FilterObject)
+			aFilterManagaerForm.StartPosition = FormStartPosition.CenterParent
+			aFilterManagaerForm.ShowDialog()
+		End Using
 	End Sub
 
 	Public Function CloseWorksheet() As Boolean Implements IWorksheetControl.CloseWorksheet
