@@ -206,7 +206,7 @@ Public Class FullScoreboardControl
     End Sub
 
     Public Sub HandleResetGhostSectors()
-        For Each item In myList
+        For Each item In myList.OriginalList
             item.SectorsAndSpeedTraps.ClearList(eSectorTypes.OT_GhostSector_FromCarScoreboard)
             item.SectorsAndSpeedTraps.ClearList(eSectorTypes.OT_GhostSector_ToCarScoreboard)
         Next
