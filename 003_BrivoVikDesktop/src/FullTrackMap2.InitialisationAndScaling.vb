@@ -404,7 +404,7 @@ Partial Public Class FullTrackMap2
             Return myXScaleLog * 100
         End Get
         Set(value As Double)
-            If myXScaleLog = value Then Return
+            If myXScaleLog = value / 100 Then Return
 
             myXScaleLog = value / 100
             OnPropertyChanged(eProps.XScale)
@@ -421,7 +421,7 @@ Partial Public Class FullTrackMap2
             Return myYScaleLog * 100
         End Get
         Set(value As Double)
-            If myYScaleLog = value Then Return
+            If myYScaleLog = value / 100 Then Return
 
             myYScaleLog = value / 100
             OnPropertyChanged(eProps.YScale)
