@@ -113,6 +113,7 @@ Partial Public Class FullTrackMap2
             Dim contourPoints = aTrackDefinitionContainer?.MainTrackContourContainer?.ContourDefinition?.Points
             If contourPoints Is Nothing OrElse contourPoints.Count = 0 Then
                 logger.InfoExt("{D96274B6-B78D-4F28-970C-24A0CE68B5D1}", "Skipping resize: track definition has no points")
+                Return
             End If
 
             ' Extents depend on the rotation, so they are recomputed for this angle before being
@@ -222,7 +223,7 @@ Partial Public Class FullTrackMap2
                     listOfPoints.Add(New PointF(CSng(x), CSng(y)))
                 Next
 
-                If contourContainer.ContourDefinition.Points.Count Mod step_ <> 0 Then
+                If (contourContainer.ContourDefinition.Points.Count - 1) Mod step_ <> 0 Then
                     With contourContainer.ContourDefinition.Points.Last
                         x = (.X)
                         y = (.Y)
