@@ -237,6 +237,7 @@ Partial Public Class FullTrackMap2
                     graphics.DrawEllipse(markerPen, New RectangleF(CSng(calculatedContourParameters.ListOfSectorLabelPoints(i).X - (width / 2)), CSng(calculatedContourParameters.ListOfSectorLabelPoints(i).Y - (width / 2)), CSng(width), CSng(width)))
                 End Using
             Next
+            format.Dispose()
         End If
 
         If myShowMarshallSectorLabels AndAlso contourContainer.MarshallSectorsPP.Count > 1 Then
@@ -255,6 +256,7 @@ Partial Public Class FullTrackMap2
                 Dim p1 As PointF = calculatedContourParameters.ListOfMarshallSectorLabelPoints(i)
                 graphics.DrawString(contourContainer.ContourDefinition.MarshallSectors(i).Name, sectorLabelFont, labelBrush, New PointF(p1.X, p1.Y), format)
             Next
+            format.Dispose()
         End If
 
         If myShowSlowZoneSectorLabels AndAlso contourContainer.SlowZoneSectorsPP.Count > 1 Then
@@ -271,6 +273,7 @@ Partial Public Class FullTrackMap2
                 Dim p1 As PointF = calculatedContourParameters.ListOfSlowZoneSectorLabelPoints(i)
                 graphics.DrawString(contourContainer.ContourDefinition.SlowZoneSectors(i).Name, sectorLabelFont, labelBrush, New PointF(p1.X, p1.Y), format)
             Next
+            format.Dispose()
         End If
 
         If myShowCornerLabels Then
@@ -289,6 +292,7 @@ Partial Public Class FullTrackMap2
                 Dim p1 As PointF = calculatedContourParameters.ListOfCornerLabelPoints(i)
                 graphics.DrawString(contourContainer.ContourDefinition.Corners(i).Name, sectorLabelFont, labelBrush, New PointF(p1.X, p1.Y), format)
             Next
+            format.Dispose()
         End If
 
     End Sub
