@@ -608,9 +608,9 @@ Partial Class FullTrackMap2
         '
         Me.ItemContainerFocusCar.BackgroundStyle.CornerType = DevComponents.DotNetBar.eCornerType.Square
         Me.ItemContainerFocusCar.LayoutOrientation = DevComponents.DotNetBar.eOrientation.Horizontal
-        Me.ItemContainerFocusCar.Name = "ItemContainer333"
+        Me.ItemContainerFocusCar.Name = "ItemContainerFocusCar"
         Me.ItemContainerFocusCar.SubItems.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.chb_FocusOnCarRef, Me.tb_ReferenceCar})
-        Me.ItemContainer333.TitleStyle.CornerType = DevComponents.DotNetBar.eCornerType.Square
+        Me.ItemContainerFocusCar.TitleStyle.CornerType = DevComponents.DotNetBar.eCornerType.Square
         '
         'ItemContainer22
         '
