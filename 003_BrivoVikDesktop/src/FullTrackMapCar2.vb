@@ -559,10 +559,11 @@ Public Class FullTrackMapCar2
 
                 ' The pen width scales with arrow size: arrow size 30 at scale 1 gives a width of
                 ' 4.
-                Dim theRadarPen As New Pen(theCategoryColour, 4 * myArrowSize / 30 * aTrackMapScaleValue)
-                theRadarPen.StartCap = LineCap.ArrowAnchor
+                Using theRadarPen As New Pen(theCategoryColour, 4 * myArrowSize / 30 * aTrackMapScaleValue)
+                    theRadarPen.StartCap = LineCap.ArrowAnchor
 
-                aGraphics.DrawLine(theRadarPen, New PointF(myStartArrowX, myStartArrowY), New PointF(myEndArrowX, myEndArrowY))
+                    aGraphics.DrawLine(theRadarPen, New PointF(myStartArrowX, myStartArrowY), New PointF(myEndArrowX, myEndArrowY))
+                End Using
             End If
 
             Dim theBrushForText = BeldeVel.Core.WinForms.Helpers.ColorFunctionsWinForms.GetBrushForTextColor(carColour)
@@ -601,6 +602,7 @@ Public Class FullTrackMapCar2
             If theAddCarOutLine = False Then
                 aGraphics.DrawString(theString, theFont, theBrushForText, New PointF(myCenterTextSqaureX, myCenterTextSqaureY), theStringFormat)
             End If
+            theStringFormat.Dispose()
 
         End If
 
