@@ -140,15 +140,16 @@ Public Class FullTrackMapSafetyCar
             If isDraw Then
                 ' The arrow width scales with myArrowSize against 30: an arrow size of 30 at scale
                 ' 1 gives a 4-pixel line.
-                Dim selectionPen = New Pen(arrowColour, 4 * myArrowSize / 30 * aTrackMapScaleValue)
-                selectionPen.StartCap = LineCap.ArrowAnchor
-                aGraphics.DrawLine(selectionPen, New PointF(myStartArrowX, myStartArrowY), New PointF(myEndArrowX, myEndArrowY))
+                Using selectionPen = New Pen(arrowColour, 4 * myArrowSize / 30 * aTrackMapScaleValue)
+                    selectionPen.StartCap = LineCap.ArrowAnchor
+                    aGraphics.DrawLine(selectionPen, New PointF(myStartArrowX, myStartArrowY), New PointF(myEndArrowX, myEndArrowY))
+                End Using
             End If
         End If
 
         Dim borderTextFont As Font = DrawingFunctions.GetSharedFont(textSize, FontStyle.Bold)
 
-        Dim stringFormatCenter As New StringFormat
+        Using stringFormatCenter As New StringFormat
         stringFormatCenter.Alignment = StringAlignment.Center
         stringFormatCenter.LineAlignment = StringAlignment.Center
         Dim text = Me.CarID
@@ -157,6 +158,7 @@ Public Class FullTrackMapSafetyCar
             text = myDisplayString
         End If
         aGraphics.DrawString(text, borderTextFont, textBrush, New PointF(Me.myCenterTextSqaureX, Me.myCenterTextSqaureY), stringFormatCenter)
+        End Using
 
     End Sub
 End Class
