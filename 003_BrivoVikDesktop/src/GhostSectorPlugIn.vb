@@ -266,9 +266,9 @@ Public Class GhostSectorPlugIn
                             End If
                         Next
                         If aSpeedTrapInfoFoundFlag = False Then
-                            ' Track sectors are replayed with Double.MaxValue as the sector time,
-                            ' so the stored sector time is not passed on.
-                            Dim aSectorUIUpdateMessage As New SectorUIUpdateMessage(aCarID, Nothing, Nothing, aLapNumber, Double.MaxValue, -1, aSectorName, aDriverID, Enums.eTrackStatus.Undefined, aSectorExitTime, -1, Enums.eSectorTypes.Track, -1, -1, aStintID)
+                            ' Track sectors are replayed with their stored sector time, as on the
+                            ' live path.
+                            Dim aSectorUIUpdateMessage As New SectorUIUpdateMessage(aCarID, Nothing, Nothing, aLapNumber, aSectorTime, -1, aSectorName, aDriverID, Enums.eTrackStatus.Undefined, aSectorExitTime, -1, Enums.eSectorTypes.Track, -1, -1, aStintID)
                             HandleSectorMessage(aSectorUIUpdateMessage, aListOfGhostSectors, aTargetControlID)
                         End If
                     End If
@@ -336,13 +336,14 @@ Public Class GhostSectorPlugIn
     End Property
 
     Public Function GetInitializationMessages(ByVal aTargetControlID As Guid) As List(Of IUIUpdateMessage) Implements Interfaces.IUIUpdateControl.GetInitializationMessages
-        Dim aUIUpdateMessageList As New List(Of BaseUIUpdateMessage)
+        Dim aUIUpdateMessageList As New List(Of IUIUpdateMessage)
         ' The reset comes first so the target screen drops old rows. Definitions, last laps and
         ' best laps then follow, addressed to that control only.
         aUIUpdateMessageList.Add(New GhostSectorResetUIUpdateMessage(aTargetControlID))
         aUIUpdateMessageList.AddRange(GetAllSectorDefinitions(aTargetControlID))
         aUIUpdateMessageList.AddRange(GetAllLastLaps(aTargetControlID))
         aUIUpdateMessageList.AddRange(GetAllBestLaps(aTargetControlID))
+        Return aUIUpdateMessageList
     End Function
 
     Public Sub PaintControl(aSessionUIUpdateMessage As SessionStatusUIUpdateMessage, ByVal aFlashFlag As Boolean) Implements Interfaces.IUIUpdateControl.PaintControl
