@@ -84,7 +84,9 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
                 Dim s As String = myImageString
                 Dim people_img As Image = ImageHelpers.Base64ToImage(s)
 
+                Dim oldImg As Image = PictureBox1.Image
                 PictureBox1.Image = people_img
+                If oldImg IsNot Nothing Then oldImg.Dispose()
 
             End If
         End Set
@@ -241,7 +243,10 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         ' An empty path leaves both the cell and the picture unchanged.
         If file = "" Then Exit Sub
 
-        Dim peopleImg As Image = Image.FromFile(file)
+        Dim peopleImg As Image
+        Using loadedImg As Image = Image.FromFile(file)
+            peopleImg = New Bitmap(loadedImg)
+        End Using
 
         ' A JPEG source is stored as PNG, so the stored text can differ in size from the file.
         Dim myImageString As String = ImageHelpers.ImageToBase64(peopleImg, Imaging.ImageFormat.Png)
@@ -250,7 +255,9 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         Me.myImageString = myImageString
 
         ' Update the control display.
+        Dim oldImg As Image = PictureBox1.Image
         PictureBox1.Image = peopleImg
+        If oldImg IsNot Nothing Then oldImg.Dispose()
         ' While updates are suspended, the picture and the field change but the cell is neither
         ' written nor notified.
         If Not _SuspendUpdate Then
