@@ -314,7 +314,7 @@ Partial Public Class InOutLapScoreboardControl
         If theItem Is Nothing Then
             Dim theCar = GetCarByID(anUpdateMessage.ItemID)
             If theCar Is Nothing Then Return
-            Dim driverName = anUpdateMessage.InDriverName
+            Dim driverName = anUpdateMessage.OutDriverName
             theItem = New InOutLapScoreboardDataContainer(anUpdateMessage.ItemID, theCar.CategoryID, theCar.CarColor, theCar.TyreManufacturerID, Guid.Empty, anUpdateMessage.PitStopIndex + 1, driverName, Double.MaxValue, Double.MaxValue) With {
                 .DriverCategorisation = GetDriverCategorisation(driverName)
             }
@@ -327,8 +327,8 @@ Partial Public Class InOutLapScoreboardControl
 
     Private Sub UpdatePitInCommitPitIn(anUpdateMessage As PitstopUIUpdateMessage, anAllowRefresh As Boolean)
         ' The entry is seeded with -1 when the car is added, so -1 means no pit-in commit has been
-        ' seen yet. The car must have been added before its pit stops arrive.
-        If myLastPitInCommit(anUpdateMessage.ItemID) <> -1 Then
+        ' seen yet. Pit stops for cars with no entry are dropped.
+        If myLastPitInCommit.ContainsKey(anUpdateMessage.ItemID) AndAlso myLastPitInCommit(anUpdateMessage.ItemID) <> -1 Then
             ' Example: pit-in at session time 3605.2 s after a commit at 3590.0 s gives 15.2 s. A
             ' negative result means the commit came after this pit-in, and nothing is stored.
             Dim pitInCommit = anUpdateMessage.PitInSessionTime - myLastPitInCommit(anUpdateMessage.ItemID)
@@ -459,11 +459,9 @@ Partial Public Class InOutLapScoreboardControl
 
     Public Sub HandleDriverUIUpdateMessage(anUpdateMessage As DriverUIUpdateMessage, anAllowRefresh As Boolean)
         Dim driverName = anUpdateMessage.DriverName
-        ' Only the first categorisation seen for a driver is kept here for new rows. Later ones
-        ' reach existing rows only through the loop below.
-        If Not myDriversCategorisations.ContainsKey(driverName) Then
-            myDriversCategorisations.Add(driverName, anUpdateMessage.DriverCategorisation)
-        End If
+        ' The latest categorisation seen for a driver is kept here for new rows. Existing rows
+        ' get it only through the loop below.
+        myDriversCategorisations(driverName) = anUpdateMessage.DriverCategorisation
         ' Without refresh, existing rows keep their old categorisation.
         If Not anAllowRefresh Then
             Return
