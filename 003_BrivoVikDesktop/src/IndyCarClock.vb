@@ -205,8 +205,11 @@ Public Class IndyCarClock
 
 #Region "sizing Code"
     Private Sub IndyCarClock_SizeChanged(sender As Object, e As EventArgs) Handles MyBase.SizeChanged
+        HandleSizeChanged(sender, e)
         UpdateSessionLabel()
     End Sub
+
+    Private myFittedFont As Font
 
     ''' <summary>
     ''' The font is scaled so the text fills the label, then reduced by 2 points. For example, text
@@ -223,8 +226,15 @@ Public Class IndyCarClock
             oGraphics.Dispose()
             Dim runScale As Double = Math.Min(Label1.Width / labelsize.Width, Label1.Height / labelsize.Height)
             Dim myFont As Font = Label1.Font
-            Label1.Font = New Font(myFont.Name, CSng((myFont.SizeInPoints * runScale) + minFontPoints))
-            labelsize = Label1.CreateGraphics.MeasureString(Label1.Text, Label1.Font)
+            Dim newFontPoints As Single = CSng((myFont.SizeInPoints * runScale) + minFontPoints)
+            If newFontPoints > 0 Then
+                Label1.Font = New Font(myFont.Name, newFontPoints)
+                If myFittedFont IsNot Nothing Then myFittedFont.Dispose()
+                myFittedFont = Label1.Font
+            End If
+            Using oLabelGraphics As Graphics = Label1.CreateGraphics
+                labelsize = oLabelGraphics.MeasureString(Label1.Text, Label1.Font)
+            End Using
         End If
     End Sub
 #End Region
@@ -331,6 +341,10 @@ Public Class IndyCarClock
                 myTrackStatus = eTrackStatus.Green Then
                 myGreenTime = myOfficialGreenTime + CInt(anElapsedTime - myElapsedTimeLastGreenUpdate)
                 aNewDataFlag = True
+            ElseIf myTrackStatus <> eTrackStatus.Green Then
+                ' While not green, the baseline follows the elapsed time so counting resumes from
+                ' the held green time.
+                myElapsedTimeLastGreenUpdate = anElapsedTime - (myGreenTime - myOfficialGreenTime)
             End If
 
             If aNewDataFlag AndAlso
@@ -373,6 +387,7 @@ Public Class IndyCarClock
                 myElapsedTimeLastRedUpdate = anElapsedTime
                 myRedTime = CInt(aRedTime)
                 myOfficialRedTime = myRedTime
+                myTimeDiff = CInt(Math.Round(myUserSuppliedTime * 3600 - mySessionLength * 3600 - myRedTime))
                 ' A new official red value restarts the wall-clock baseline.
                 myRedFlagStartOrUpdatedTime = DateTime.Now
                 aNewDataFlag = True
@@ -423,6 +438,7 @@ Public Class IndyCarClock
         Dim lg As New System.Drawing.Drawing2D.LinearGradientBrush(New System.Drawing.Rectangle(New System.Drawing.Point(0, 0), _
                 New System.Drawing.Size(Me.Width, Me.Height)), color1, color2, 45.0F)
         g.FillRectangle(lg, Me.ClientRectangle)
+        lg.Dispose()
     End Sub
 
     Public Function GetRibbonBar() As RibbonBar() Implements IWorksheetControl.GetRibbonBar
@@ -522,7 +538,7 @@ Public Class IndyCarClock
             myGreenTime = 0
             myYellowTime = 0
             myRedTime = 0
-            myTimeDiff = 0
+            myTimeDiff = CInt(Math.Round(myUserSuppliedTime * 3600 - mySessionLength * 3600 - myRedTime))
             myOfficialGreenTime = 0
             myOfficialYellowTime = 0
             myOfficialRedTime = 0
