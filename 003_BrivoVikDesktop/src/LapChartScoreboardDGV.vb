@@ -118,7 +118,7 @@ Public Class LapChartScoreboardDGV
         If aRowIndex >= 0 AndAlso (Me.Columns(e.ColumnIndex).DataPropertyName.Contains("ListOfLapChartItems")) Then
 
             Dim listIndex As Integer = GetListIndexFromColumnName(Me.Columns(e.ColumnIndex).DataPropertyName) - 1           ' minus 1 because the column name starts with C0 for the first lap therefore we have to subtract 1
-            If listIndex >= 0 Then
+            If listIndex >= 0 AndAlso listIndex < myList(aRowIndex).ListOfLapChartItems.Count AndAlso myList(aRowIndex).ListOfLapChartItems(listIndex) IsNot Nothing Then
                 Dim carID As String = myList(aRowIndex).ListOfLapChartItems(listIndex).CarID
 
                 Dim carColour As Color
