@@ -87,6 +87,7 @@ Public Class LapOverview
                 ' other.
                 If (RaceVisualiserOptions.HeatMapLapsByStint) Then
                     RaceVisualiserOptions.HeatMapLapsOverall = False
+                    OnPropertyChanged("HeatMapLapsOverall")
                 End If
                 Refresh()
             End If
@@ -103,6 +104,7 @@ Public Class LapOverview
                 RaceVisualiserOptions.HeatMapLapsOverall = value
                 If (RaceVisualiserOptions.HeatMapLapsOverall) Then
                     RaceVisualiserOptions.HeatMapLapsByStint = False
+                    OnPropertyChanged("HeatMapLapsByStint")
                 End If
                 Refresh()
             End If
