@@ -302,9 +302,9 @@ Public Class LapsScoreboardControl
         ' Checked before GetRow adds rows, so the full rebind at the end only happens for the
         ' first data received.
         If myList.Count = 0 Then listIsEmpty = True
-        ' Lap 0 is accepted here, unlike the best lap, best sector and pit handlers, which
-        ' require lap numbers above 0.
-        If aMessage.LapNumber >= 0 Then
+        ' Like the best lap, best sector and pit handlers, only lap numbers above 0 are
+        ' accepted, since rows are numbered from 1.
+        If aMessage.LapNumber > 0 Then
 
             Dim aLapDataContainer As CarScoreboardDataContainer = GetRow(aMessage.LapNumber, True)
 
