@@ -147,10 +147,11 @@ Public Class LayoutProjectObject
       End Using
 
     Catch ex As Exception
-      ' A failed list write is shown and logged, but saving carries on, so the .wbd files and the
-      ' zip are still written.
+      ' A failed list write is shown and logged, and saving stops so the existing file is left as
+      ' it was.
       System.Windows.Forms.MessageBox.Show(ex.Message, "Error saving workbooks. Please check you have enough space on your disk.", MessageBoxButtons.OK, MessageBoxIcon.Error)
       logger.Error(ex, "{1FC394F2-818A-46A2-8970-7960F1A7E008}", "Error writing workbook list file")
+      Return True
     End Try
 
     For Each aWorkbookInformation In myListOfWorkbookInformation
@@ -162,6 +163,7 @@ Public Class LayoutProjectObject
 
     ' The previous file is kept as "~" plus its name in the same folder. For example, Main.lay
     ' becomes ~Main.lay and is replaced on the next save.
+    Dim movedBackup As String = Nothing
     If IO.File.Exists(aFilePath) Then
       Dim newFileName As String = "~" & ProjectFileNameWithoutDir
       Dim tempProjectLocation As String = ProjectFolderName.TrimEnd("\"c) & "\" & newFileName
@@ -176,6 +178,7 @@ Public Class LayoutProjectObject
       End If
       Try
         IO.File.Move(aFilePath, tempProjectLocation)
+        movedBackup = tempProjectLocation
       Catch ex As Exception
         logger.Error(ex, "{C5019C1A-5FED-4621-ACF3-0E2A0817510D}", "Error renaming layout file to create backup: " & aFilePath & ", " & tempProjectLocation)
       End Try
@@ -186,6 +189,13 @@ Public Class LayoutProjectObject
       IO.File.Copy(aZipFile, aFilePath, True)
     Catch ex As Exception
       logger.Error(ex, "{A392DF91-71A4-4738-B030-FB71C881FAD0}", "Error creating zip from directory: " & aFilePath)
+      If movedBackup IsNot Nothing Then
+        Try
+          IO.File.Copy(movedBackup, aFilePath, True)
+        Catch restoreEx As Exception
+          logger.Error(restoreEx, "{A392DF91-71A4-4738-B030-FB71C881FAD0}", "Error restoring layout file from backup: " & movedBackup & ", " & aFilePath)
+        End Try
+      End If
     End Try
 
 
