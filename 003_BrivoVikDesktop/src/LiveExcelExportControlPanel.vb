@@ -300,8 +300,8 @@ Public Class LiveExcelExportControlPanel
         tb_WorkbookPath.Enabled = True
         btn_SelectWorkbook.Enabled = True
         dgv_ParameterRules.Enabled = True
-        btn_AddRule.Enabled = True
-        btn_RemoveSelectedRule.Enabled = True
+        btn_AddRule.Enabled = ParameterSelected
+        btn_RemoveSelectedRule.Enabled = RuleSelected
 
 
         LiveExcelExportWriter.Instance.AddControlToQuit(myID)
@@ -512,8 +512,8 @@ Public Class LiveExcelExportControlPanel
                     For Each lParam In lSaveList.ListOfParameters
                         myListOfExportParameters.Add(lParam)
                     Next
+                    MessageBox.Show("Configuration successfully imported")
                 End If
-                MessageBox.Show("Configuration successfully imported")
             Catch lEX As Exception
                 'ignore error and do not update the list
             End Try
