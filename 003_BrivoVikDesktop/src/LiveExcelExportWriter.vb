@@ -206,7 +206,7 @@ Public Class LiveExcelExportWriter
             ' Re-queued whatever made GetWorkbook return Nothing, so the write is tried again on
             ' the next pass.
             If xWb Is Nothing Then
-                myQueueOfElementsToWrite.Enqueue(anElem)
+                RequeueElement(anElem)
                 Exit Sub
             End If
 
@@ -262,7 +262,7 @@ Public Class LiveExcelExportWriter
                     Catch ex As Exception
                         ' A failed cell write is re-queued. Macro failures are caught above and
                         ' never reach here.
-                        myQueueOfElementsToWrite.Enqueue(anElem)
+                        RequeueElement(anElem)
 
                     Finally
                         'Clean Up
@@ -278,10 +278,12 @@ Public Class LiveExcelExportWriter
 
                 Case FunctionReturn.InternalError1
 
-                    myQueueOfElementsToWrite.Enqueue(anElem)
+                    RequeueElement(anElem)
+                    ReleaseComObject(xWb)
                     Exit Sub
                 ' The sheet was not found, so the element is dropped.
                 Case Else
+                    ReleaseComObject(xWb)
                     Exit Sub
             End Select
 
@@ -315,7 +317,7 @@ Public Class LiveExcelExportWriter
                 ' Unlike single cells, block writes are retried only when RetryWriteOnFail is set,
                 ' here and in both failure cases below.
                 If anElem.RetryWriteOnFail Then
-                    myQueueOfElementsToWrite.Enqueue(anElem)
+                    RequeueElement(anElem)
                 End If
                 Exit Sub
             End If
@@ -349,7 +351,7 @@ Public Class LiveExcelExportWriter
 
                     Catch ex As Exception
                         If anElem.RetryWriteOnFail Then
-                            myQueueOfElementsToWrite.Enqueue(anElem)
+                            RequeueElement(anElem)
                         End If
 
                     Finally
@@ -366,10 +368,12 @@ Public Class LiveExcelExportWriter
 
                 Case FunctionReturn.InternalError1
                     If anElem.RetryWriteOnFail Then
-                        myQueueOfElementsToWrite.Enqueue(anElem)
+                        RequeueElement(anElem)
                     End If
+                    ReleaseComObject(xWb)
                     Exit Sub
                 Case Else
+                    ReleaseComObject(xWb)
                     Exit Sub
             End Select
 
@@ -449,6 +453,15 @@ Public Class LiveExcelExportWriter
     ''' </summary>
     Private Shared Sub ReleaseComObject(anObject As Object)
         If Marshal.IsComObject(anObject) Then Marshal.ReleaseComObject(anObject)
+    End Sub
+
+    ''' <summary>
+    ''' The writer thread puts a failed element back under the lock that screen threads add under.
+    ''' </summary>
+    Private Sub RequeueElement(ByVal anElem As BaseExcelExportElement)
+        SyncLock Me.myLockObject
+            myQueueOfElementsToWrite.Enqueue(anElem)
+        End SyncLock
     End Sub
 
     Private Function GetWorkbook(aPath As String) As Microsoft.Office.Interop.Excel.Workbook
@@ -563,7 +576,7 @@ Public Class LiveExcelExportWriter
 
                         Catch ex As Exception
                             'in case of error.. dont change anything, try again
-                            myQueueOfElementsToWrite.Enqueue(anElem)
+                            RequeueElement(anElem)
 
                         Finally
                             If xWss IsNot Nothing Then
@@ -578,7 +591,7 @@ Public Class LiveExcelExportWriter
                         End Try
 
                     Case FunctionReturn.InternalError1
-                        myQueueOfElementsToWrite.Enqueue(anElem)
+                        RequeueElement(anElem)
                 End Select
             Catch ex As Exception
                 'In case of error, don't do anything
@@ -653,7 +666,7 @@ Public Class LiveExcelExportWriter
 
                                 Catch ex As Exception
                                     'In case it fails, try again
-                                    myQueueOfElementsToWrite.Enqueue(anElem)
+                                    RequeueElement(anElem)
                                 Finally
                                     If xWss IsNot Nothing Then
                                         ReleaseComObject(xWss)
@@ -674,11 +687,11 @@ Public Class LiveExcelExportWriter
                             Case FunctionReturn.Failed
                                 Exit Sub
                             Case FunctionReturn.InternalError1
-                                myQueueOfElementsToWrite.Enqueue(anElem)
+                                RequeueElement(anElem)
                         End Select
                     Case FunctionReturn.InternalError1
 
-                        myQueueOfElementsToWrite.Enqueue(anElem)
+                        RequeueElement(anElem)
                 End Select
             Catch ex As Exception
                 'Dont do anything
@@ -709,7 +722,7 @@ Public Class LiveExcelExportWriter
             ' Success means no other process holds the file, so the result is False. Any
             ' exception, including a missing file or denied access, is read as open and gives
             ' True.
-            System.IO.File.OpenWrite(aPath).Close()
+            System.IO.File.Open(aPath, FileMode.Open, FileAccess.Write).Close()
             xIsNotAvailable = False
         Catch Ex As Exception
             xIsNotAvailable = True
