@@ -107,7 +107,7 @@ Partial Class LocalReplaySelectorForm
         '
         'ActiveChampionshipLabel
         '
-        Me.ActiveChampionshipLabel.AccessibleRole = System.Windows.Forms.AccessibleRole.ScrollBar
+        Me.ActiveChampionshipLabel.AccessibleRole = System.Windows.Forms.AccessibleRole.StaticText
         Me.ActiveChampionshipLabel.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.ActiveChampionshipLabel.AutoSize = True
         Me.ActiveChampionshipLabel.Font = New System.Drawing.Font("Segoe UI", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point)
