@@ -524,7 +524,7 @@ Public Class LoopCrossingsScoreboard
         ' Start from the most recent end and scan downwards until we find a row
         ' whose SessionTime is not greater than the new row (insertion point above it).
         Dim i As Integer = hi
-        ' The scan covers at most the last numberOfRowsToSort rows. Rows with an equal SessionTime
+        ' This first scan covers at most the last numberOfRowsToSort rows. Rows with an equal SessionTime
         ' stop the scan, so a new row lands after them and ties keep arrival order. For an empty
         ' list, lo is 0 and hi is -1, the loop is skipped and the row is inserted at index 0.
         While i >= lo AndAlso list(i).SessionTime > row.SessionTime
@@ -534,8 +534,11 @@ Public Class LoopCrossingsScoreboard
         ' When the scan ran past lo and lo is 0, the whole list was scanned, so the row belongs at
         ' index 0 and goes through the Insert branch.
         If i < lo AndAlso lo > 0 Then
-            ' All recent rows are later than the new row; append it at the end.
-            list.Add(row)
+            ' All recent rows are later than the new row; keep scanning the older rows.
+            While i >= 0 AndAlso list(i).SessionTime > row.SessionTime
+                i -= 1
+            End While
+            list.Insert(i + 1, row)
         Else
             ' Insert right after position i.
             list.Insert(i + 1, row)
