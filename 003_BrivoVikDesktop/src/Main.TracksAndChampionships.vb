@@ -164,6 +164,8 @@ Partial Public Class Main
                 myFullTrackData = GetNewTrackData(myFullTrackMapFilePath)
                 If Not myFullTrackData Is Nothing Then
                     myFullTrackDefinition = TrackMapDefinition.ConvertFromFullTrackMapRawDataContainer(myFullTrackData)
+                Else
+                    myFullTrackDefinition = Nothing
                 End If
             ElseIf Path.GetExtension(myFullTrackMapFilePath) = ".json" Then
                 Try
@@ -174,9 +176,13 @@ Partial Public Class Main
 
                     If Not myFullTrackDefinition Is Nothing Then
                         myFullTrackData = TrackMapDefinition.ConvertToFullTrackMapRawDataContainer(myFullTrackDefinition)
+                    Else
+                        myFullTrackData = Nothing
                     End If
                 Catch ex As Exception
-
+                    myFullTrackData = Nothing
+                    myFullTrackDefinition = Nothing
+                    MessageBox.Show("Unable to open track map file.")
                 End Try
             End If
 
@@ -219,14 +225,14 @@ Partial Public Class Main
 
         Dim mySectorLine As FullTrackMapDataPoint
 
-        ' The map is read only when this check passes. Otherwise the user sees a message and
+        ' The map is read only when the file can be opened. Otherwise the user sees a message and
         ' Nothing is returned.
-        If FileHelperFunctionsWinForms.FileCanBeOpenedForWrite(aFilePath) = True Then
+        Try
             trackMapFileStream = File.OpenText(aFilePath)
-        Else
+        Catch ex As Exception
             MessageBox.Show("Unable to open track map file.")
             Return Nothing
-        End If
+        End Try
 
         Dim trackList As New List(Of FullTrackMapDataPoint)
 
