@@ -311,11 +311,12 @@ Partial Public Class Main
         'Sanitize the session name for use as a filename
         Dim safeName = String.Join("_", session.SessionName.Split(System.IO.Path.GetInvalidFileNameChars()))
         Dim exportFilePath = System.IO.Path.Combine(exportFolder, $"{safeName}.hhreplay")
+        If IO.File.Exists(exportFilePath) Then exportFilePath = System.IO.Path.Combine(exportFolder, $"{safeName}_{session.SessionID}.hhreplay")
 
         Try
             If IO.File.Exists(replaySourcePath) Then
                 ''Replay file already on disk in the project DatabaseData folder - use it directly.
-                IO.File.Copy(replaySourcePath, exportFilePath)
+                IO.File.Copy(replaySourcePath, exportFilePath, True)
             Else
                 ''Fall back to a DB export (replay file missing or not yet flushed to disk).
                 Dim exportHelper As New Core.RawMessageExport()
