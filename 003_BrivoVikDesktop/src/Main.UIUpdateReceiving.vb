@@ -411,7 +411,7 @@ UserOptions.GetInstance().RefuelCompensatedPitTimesEnabled, UserOptions.GetInsta
                 For Each aDriver As DriverProjectItem In aCar.ListOfDrivers
                     ' Stops at the first matching driver of the matching car.
                     If aDriver.ID = aMessage.DriverID Then
-                        If aDriver.ReportName <> "%^&*&^%" Then
+                        If aMessage.ReportName <> "%^&*&^%" Then
                             aDriver.ReportName = aMessage.ReportName
                         End If
                         Return
