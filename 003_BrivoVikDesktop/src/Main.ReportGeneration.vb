@@ -124,10 +124,9 @@ Partial Public Class Main
             If aChapter.IncludeInReport = True Then
                 Dim myReportStructure = GetReportStructureByID(aChapter.ReportStructureID)
                 If myReportStructure IsNot Nothing Then
-                    ' Session limits apply only when both the maximum and the minimum are above
-                    ' zero. If either is zero, any session count passes. For example, with a
+                    ' Session limits apply only when the maximum is above zero. For example, with a
                     ' maximum of 3 and a minimum of 1, selecting 4 sessions fails as too many.
-                    If myReportStructure.MaximumNumberOfSessions > 0 AndAlso myReportStructure.MinimumNumberOfSessions > 0 Then
+                    If myReportStructure.MaximumNumberOfSessions > 0 Then
                         If aChapter.NumberOfSelectedSessions > myReportStructure.MaximumNumberOfSessions Then
                             SetAllWorkbooksToReportCreationFailed()
                             ' The two branches differ only in singular or plural wording.
