@@ -349,6 +349,7 @@ Partial Public Class Main
     Dim myCarOptionsForm As New CarQuickOptions(ListOfCarProjectItems, ListOfCategories.ToList(), ListOfTyreManufacturers, Me, myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, myDataDistribution.CurrentSessionID, myDataDistribution.StatsSettingsContainer)
 
     myCarOptionsForm.ShowDialog(aWorkbook)
+    myCarOptionsForm.Dispose()
     myNewProjectWizard?.AdvanceWizard(NewProjectWelcomeScreen.eWizardState.ConfigureCars)
 
     ' The project is saved after the dialog closes, whatever result it returned.
@@ -448,6 +449,7 @@ Partial Public Class Main
     If mySetPitinForm.ShowDialog = DialogResult.OK Then
       myDataDistribution.SetAllCarsToPitIn(mySetPitinForm.CarIDList, mySetPitinForm.AddSfAndPitOut)
     End If
+    mySetPitinForm.Dispose()
 
   End Sub
 
@@ -462,7 +464,7 @@ Partial Public Class Main
     End Function
 
     Public Function GetHashCode1(obj As MRUProjectItem) As Integer Implements IEqualityComparer(Of MRUProjectItem).GetHashCode
-      Return obj.ProjectName.Count
+      Return If(obj.ProjectPath, "").GetHashCode()
     End Function
 
   End Class
