@@ -101,6 +101,7 @@ Partial Public Class Main
                 End Sub
             pleaseWaitForm.ProgressBar.Visible = True
             pleaseWaitForm.ShowDialog()
+            pleaseWaitForm.Dispose()
 
             Dim downloadedFilePath As String = Nothing
             ' The task is still Nothing if Shown never fired, and a cancelled download is not
