@@ -142,6 +142,7 @@ Partial Public Class Main
             ' differently written path is treated as another project.
             If myProject.ProjectFilePath = aProjectFilePath Then
                 MessageBox.Show("This project is already open.", "Project open already", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                mySaveProjectTimer.Start()
                 Return False
             Else
                 Call SaveAndCloseProject()
@@ -292,9 +293,8 @@ Partial Public Class Main
                             prjFileContents = prjFileContents.Replace("BrivoVik", "BrivoVik.Desktop")
                             IO.File.WriteAllText(aProjectFilePath, prjFileContents)
                             ' This reopens the rewritten file through this same method, which
-                            ' loads it as version 3. Execution then continues below with the
-                            ' project that call left in myProject.
-                            OpenProject(aProjectFilePath)
+                            ' loads it as version 3, and returns the result of that call.
+                            Return OpenProject(aProjectFilePath)
                         Else
                             MessageBox.Show("The project is an unsupported version.")
                             myProject.Destructor()
@@ -439,6 +439,11 @@ Partial Public Class Main
 
             Return True
         Catch ex As Exception
+            If myProgressDialog IsNot Nothing Then
+                myProgressDialog.Close()
+                myProgressDialog.Dispose()
+                myProgressDialog = Nothing
+            End If
             MessageBox.Show($"Error copying directory: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End Try
