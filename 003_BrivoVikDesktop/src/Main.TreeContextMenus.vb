@@ -334,8 +334,8 @@ Partial Public Class Main
             For index As Integer = selectedNodes.Count - 1 To 0 Step -1
                 Dim tempNode As Node = selectedNodes(index)
                 Dim actualNode As Node = ProjectUtilities.GetTreeNodeFromIndexList(myProject.GetProjectTreeByName("Tree1").MainTree, ProjectUtilities.GenerateNodeIndexList(tempNode))
-                If actualNode IsNot Nothing Then
-                    Dim projectObject As CategoryProjectItem = CType(myProject.GetItem(CType(actualNode.Tag, ProjectTreeNodeItem).InMemoryId), CategoryProjectItem)
+                If actualNode IsNot Nothing AndAlso TypeOf actualNode.Tag Is ProjectTreeNodeItem Then
+                    Dim projectObject As CategoryProjectItem = TryCast(myProject.GetItem(CType(actualNode.Tag, ProjectTreeNodeItem).InMemoryId), CategoryProjectItem)
                     ' An item is removed from the tree only when DeleteCategory returns True.
                     ' Otherwise its node and worksheets stay as they are.
                     If projectObject IsNot Nothing AndAlso DeleteCategory(projectObject) Then
@@ -365,6 +365,7 @@ Partial Public Class Main
         Dim aSessionProjectItem As SessionProjectItem = CType(myProject.OpenItem(selectedNode), SessionProjectItem)
         If aSessionProjectItem IsNot Nothing Then
             ' setup listening to name changes
+            RemoveHandler aSessionProjectItem.NameChanged, AddressOf HandleSessionProjectItemNameChanged
             AddHandler aSessionProjectItem.NameChanged, AddressOf HandleSessionProjectItemNameChanged
             selectedNode.BeginEdit()
         End If
