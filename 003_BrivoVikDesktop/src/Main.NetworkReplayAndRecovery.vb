@@ -234,9 +234,8 @@ Partial Public Class Main
                 ' already cleared.
                 If aWorkbook.CloseWorksheetObject(HTMLScrapeBrowserControl) = True Then
                     HTMLScrapeBrowserControl = Nothing
-                    ' Returning here skips the CDP loop below whenever the scrape browser was
-                    ' closed.
-                    Return
+                    ' Leaving the loop here still lets the CDP loop below run.
+                    Exit For
                 End If
             Next
         End If
@@ -361,17 +360,21 @@ Partial Public Class Main
             'we need to check of this replay data has been exported as part of the brivovik database (new functionality in 8.25 onwards)
 
             If aFirstRow IsNot Nothing AndAlso aFirstRow.StartsWith("!!!") Then
-                ' Remove(0, 4) drops the three marks plus the character after them, e.g. "!!! xyz"
-                ' becomes "xyz"; the rest is base64 gzip JSON.
-                Dim aSerializedObjectString As String = aFirstRow.Remove(0, 4)
-                Dim aJsonSerializerSettings As New JsonSerializerSettings
-                ' Type names in the JSON are ignored, so the header cannot choose which types get
-                ' created.
-                aJsonSerializerSettings.TypeNameHandling = TypeNameHandling.None
+                Try
+                    ' Remove(0, 4) drops the three marks plus the character after them, e.g. "!!! xyz"
+                    ' becomes "xyz"; the rest is base64 gzip JSON.
+                    Dim aSerializedObjectString As String = aFirstRow.Remove(0, 4)
+                    Dim aJsonSerializerSettings As New JsonSerializerSettings
+                    ' Type names in the JSON are ignored, so the header cannot choose which types get
+                    ' created.
+                    aJsonSerializerSettings.TypeNameHandling = TypeNameHandling.None
 
-                Dim aHeader = JsonConvert.DeserializeObject(Of RawMessageExportInfo)(SerializationHelpers.DeSerializeFromBase64GzipJson(aSerializedObjectString, aJsonSerializerSettings).ToString())
+                    Dim aHeader = JsonConvert.DeserializeObject(Of RawMessageExportInfo)(SerializationHelpers.DeSerializeFromBase64GzipJson(aSerializedObjectString, aJsonSerializerSettings).ToString())
 
-                Return aHeader.SessionProtocolIDString
+                    Return aHeader?.SessionProtocolIDString
+                Catch ex As Exception
+                    Return ""
+                End Try
             End If
         End Using
         Return ""
