@@ -120,7 +120,7 @@ Public Class MainPitStopScoreboardDataContainer
     Public Property TotalInLapTime As New TimeDataType("TotalInLapTime", False, True, True, True, "0.000")
 
     <DisplayName("Total Out Lap Time")>
-    Public Property TotalOutLapTime As New TimeDataType("TotalInLapTime", False, True, True, True, "0.000")
+    Public Property TotalOutLapTime As New TimeDataType("TotalOutLapTime", False, True, True, True, "0.000")
 
     <DisplayName("Info")>
     Public Property DataLabel As String
