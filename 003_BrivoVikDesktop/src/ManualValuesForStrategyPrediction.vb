@@ -121,7 +121,7 @@ Public Class ManualStrategyParametersChangedEventArgs : Inherits EventArgs
         Me.StintLengths = aStintLengths
         Me.RefuelRates = aRefuelRates
         Me.AverageLapTimes = anAverageLapTimes
-        Me.LapTimeDegradation = New StrategyParameterContainer(Of Double)(0)
+        Me.LapTimeDegradation = aLapTimeDegradation
         Me.PitLaneTime = aPitLaneTime
         Me.TimeForDriverAndTyreChange = aTimeForDriverAndTyreChange
     End Sub
