@@ -41,9 +41,9 @@ Public Class NLSStopTimeSelectionTree
         AddWatcher(Globals.PROGRAM_DATA_FOLDER + "Default NLS Stop Times")
         AddWatcher(Core.Globals.MY_DOCUMENTS_FOLDER + "NLS Stop Times")
 
-        Me.GetFileList()
-
         AddHandler Me.AfterCheck, AddressOf HandleNLSStopTimeTreeCheckChanged
+
+        Me.GetFileList()
 
         SharedListOfAllNLSStopTimeSelectionTrees.Add(Me)
     End Sub
