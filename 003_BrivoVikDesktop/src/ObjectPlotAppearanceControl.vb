@@ -109,12 +109,13 @@ Public Class ObjectPlotAppearanceControl
         Dim right As Single = left + markerSize
         Dim bottom As Single = top + markerSize
 
+        Using markerBrush As New SolidBrush(markerColour)
         Select Case markerName
             Case "None"
             Case "Circle"
-                e.Graphics.FillEllipse(New SolidBrush(markerColour), left, top, CSng(markerSize), CSng(markerSize))
+                e.Graphics.FillEllipse(markerBrush, left, top, CSng(markerSize), CSng(markerSize))
             Case "Square"
-                e.Graphics.FillRectangle(New SolidBrush(markerColour), left, top, CSng(markerSize), CSng(markerSize))
+                e.Graphics.FillRectangle(markerBrush, left, top, CSng(markerSize), CSng(markerSize))
             Case "Diamond"
                 ' CInt rounds half to even, so a size of 5 gives a half-height of 2. The
                 ' half-width is 5/1.8, about 2.78, so the diamond is slightly wider than tall.
@@ -125,14 +126,14 @@ Public Class ObjectPlotAppearanceControl
                                          New Point(CInt(centerX), CInt(centerY + sideLen)),
                                          New Point(CInt(centerX + (markerSize / 1.8)), CInt(centerY))}
                 ' The fifth point repeats the first. FillPolygon closes the shape either way.
-                e.Graphics.FillPolygon(New SolidBrush(markerColour), points)
+                e.Graphics.FillPolygon(markerBrush, points)
             Case "Triangle"
                 ' The apex sits size/1.5 above the centre and the base size/2 below it. For a size
                 ' of 6 that is 4 above and 3 below, so the triangle is not vertically centred.
                 Dim points As Point() = {New Point(CInt(centerX + (markerSize / 1.8)), CInt(centerY + (markerSize / 2))),
                                          New Point(CInt(centerX), CInt(centerY - (markerSize / 1.5))),
                                          New Point(CInt(centerX - (markerSize / 1.8)), CInt(centerY + (markerSize / 2)))}
-                e.Graphics.FillPolygon(New SolidBrush(markerColour), points)
+                e.Graphics.FillPolygon(markerBrush, points)
             Case "Cross"
                 ' The pen width stays at 2 whatever the marker size.
                 Using myPen = New Pen(markerColour, 2)
@@ -154,8 +155,9 @@ Public Class ObjectPlotAppearanceControl
                     e.Graphics.DrawLine(myPen, New PointF(left, centerY), New PointF(right, centerY))
                 End Using
             Case Else
-                e.Graphics.FillEllipse(New SolidBrush(markerColour), left, top, CSng(markerSize), CSng(markerSize))
+                e.Graphics.FillEllipse(markerBrush, left, top, CSng(markerSize), CSng(markerSize))
         End Select
+        End Using
     End Sub
 #End Region
 
