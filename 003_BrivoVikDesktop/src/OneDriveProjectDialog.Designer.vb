@@ -77,7 +77,7 @@ Partial Class OneDriveProjectDialog
         btnCancel.DialogResult = DialogResult.Cancel
         btnCancel.UseVisualStyleBackColor = True
 
-        Dim knowledgeToolTip As New ToolTip() With {
+        Dim knowledgeToolTip As New ToolTip(Me.components) With {
             .UseAnimation = False,
             .UseFading = False,
             .ShowAlways = False
