@@ -87,21 +87,25 @@ Public Class OptionsForm
                 Select Case btnCell.Name
                     ' if the increase column is clicked, the order value of the column is reduced by one which moves it up in the list
                     Case "IncreaseColumnOrder"
-                        myListOfScoreboardOptions(e.RowIndex).ColumnOrder -= 1
-                        RefreshColumnOrderValues(myListOfScoreboardOptions(e.RowIndex).ColumnOrder, e.RowIndex)
-                        ' Sorting moves items between grid rows, but cell styles stay with the
-                        ' rows. UpdateRows has to run afterwards to restyle each row for its new
-                        ' item.
-                        myListOfScoreboardOptions.Sort(New ColumnOptionComparer)
-                        UpdateRows()
-                        DataGridViewX1.Refresh()
+                        If myListOfScoreboardOptions(e.RowIndex).ColumnOrder > 0 Then
+                            myListOfScoreboardOptions(e.RowIndex).ColumnOrder -= 1
+                            RefreshColumnOrderValues(myListOfScoreboardOptions(e.RowIndex).ColumnOrder, e.RowIndex)
+                            ' Sorting moves items between grid rows, but cell styles stay with the
+                            ' rows. UpdateRows has to run afterwards to restyle each row for its new
+                            ' item.
+                            myListOfScoreboardOptions.Sort(New ColumnOptionComparer)
+                            UpdateRows()
+                            DataGridViewX1.Refresh()
+                        End If
                     ' if the decrease column is clicked, the order value of the column is increased by one which moves it down in the list
                     Case "DecreaseColumnOrder"
-                        myListOfScoreboardOptions(e.RowIndex).ColumnOrder += 1
-                        RefreshColumnOrderValues(myListOfScoreboardOptions(e.RowIndex).ColumnOrder, e.RowIndex)
-                        myListOfScoreboardOptions.Sort(New ColumnOptionComparer)
-                        UpdateRows()
-                        DataGridViewX1.Refresh()
+                        If myListOfScoreboardOptions(e.RowIndex).ColumnOrder < CType(DataGridViewX1.Columns("ColumnOrder"), DevComponents.DotNetBar.Controls.DataGridViewIntegerInputColumn).MaxValue Then
+                            myListOfScoreboardOptions(e.RowIndex).ColumnOrder += 1
+                            RefreshColumnOrderValues(myListOfScoreboardOptions(e.RowIndex).ColumnOrder, e.RowIndex)
+                            myListOfScoreboardOptions.Sort(New ColumnOptionComparer)
+                            UpdateRows()
+                            DataGridViewX1.Refresh()
+                        End If
                 End Select
             End If
         End If
