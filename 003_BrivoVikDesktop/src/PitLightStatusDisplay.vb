@@ -35,6 +35,7 @@ Public Class PitLightStatusDisplay
     ' Small light
     ' --------------
     Dim lightSize As Single = Math.Min(Width - 4, (Height - 4 - 2 * spacing) / 3)
+    If lightSize <= 0 Then Return
     ' --------------
     ' Vertical offset to centre lights
     ' --------------
@@ -135,6 +136,8 @@ Public Class PitLightStatusDisplay
       Dim rect As New RectangleF(rightTextStartX, rightStartY + i * charHeightLabel, rightTextWidth, charHeightLabel)
       e.Graphics.DrawString(charStr, fontLable, Brushes.Black, rect, sf)
     Next
+    sf.Dispose()
+    fontLable.Dispose()
   End Sub
 
   ''' <summary>
