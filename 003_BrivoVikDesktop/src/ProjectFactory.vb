@@ -231,7 +231,7 @@ Public Class ProjectFactory
                                                                    Nothing, myLayoutProjectItem, Function(x As BeldeVel.ProjectFramework.Definitions.IProjectObject)
                                                                                                      myMain.LoadLayout(x)
                                                                                                      Return Nothing
-                                                                                                 End Function, "Layouts")))
+                                                                                                 End Function, "LayoutRootNode")))
         lReturnValue.Add(New KeyValuePair(Of Type, IProjectObjectProperties)(
                          GetType(ReportProfileControl), New ProjectObjectProperties(".rep", My.Resources.Resources.ReportProfile_16,
                                                                    My.Resources.Resources.ReportProfile,
