@@ -71,7 +71,8 @@ Public Class ProjectTreeSorter
                                 Return -1 'x is parseable and y is not so give x a lower sort order so that it is put higher in the tree
                             End If
                         Else 'x is not parseable
-                            Return 1 'x has a higher sort order so that any y is ranked higher in the tree
+                            If Double.TryParse(yNode.Text, y_iOwnerID) Then Return 1 'x has a higher sort order so that a parseable y is ranked higher in the tree
+                            Return String.Compare(xNode.Text, yNode.Text) 'neither is parseable so order by text
                         End If
 
                     Case Else
