@@ -48,8 +48,9 @@ Public Class Push2PassScoreboardControl
     Public Sub ShowConfigForm()
         ' The form gets the same list the sector handler reads, so any edits it makes there
         ' change detection straight away.
-        Dim aConfigForm As New ConfigureP2PScoreboardForm(myListOfSectors)
-        aConfigForm.ShowDialog()
+        Using aConfigForm As New ConfigureP2PScoreboardForm(myListOfSectors)
+            aConfigForm.ShowDialog()
+        End Using
     End Sub
 
     Public Sub HandleUIUpdateMessage(anUpdateMessage As BaseUIUpdateMessage)
