@@ -196,9 +196,9 @@ namespace BeldeVel.Core.WinForms.Helpers
                 string extension = Path.GetExtension(aFileName);
 
                 // The length check keeps names without an extension from looping forever.
-                while (extension.Length > 0 && aFileName.LastIndexOf(extension) != -1)
+                while (extension.Length > 0 && aFileName.EndsWith(extension))
                 {
-                    aFileName = aFileName.Substring(0, aFileName.LastIndexOf(extension));
+                    aFileName = aFileName.Substring(0, aFileName.Length - extension.Length);
                 }
 
                 aFileName = aFileName + "(" + counter.ToString() + ")" + extension;
