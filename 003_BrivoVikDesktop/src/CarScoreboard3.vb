@@ -325,8 +325,8 @@ Public Class CarScoreboard3
     ''' </summary>
     Private Sub SaveCSV(aFilePath As String)
         Dim extension = Path.GetExtension(aFilePath)
-        While aFilePath.LastIndexOf(extension) <> -1
-            aFilePath = aFilePath.Substring(0, aFilePath.LastIndexOf(extension))
+        While aFilePath.EndsWith(extension)
+            aFilePath = aFilePath.Substring(0, aFilePath.Length - extension.Length)
         End While
         Dim newFilePath = aFilePath & " - All Laps" & extension
         newFilePath = FileHelperFunctionsWinForms.IncrementFileName(newFilePath)
