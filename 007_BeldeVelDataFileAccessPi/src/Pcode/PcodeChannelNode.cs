@@ -90,7 +90,7 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
             {
                 IEnumerable<double?> data = piPcodeChannelProperties.GetData(dataFile, binaryReader, startTime, duration);
                 // Read after evaluation, because the root node sets its structure inside GetData.
-                _dataStructure = piPcodeChannelProperties.RootNode.DataStructure;
+                _dataStructure = piPcodeChannelProperties.RootNode?.DataStructure ?? _dataStructure;
                 return data;
             }
             if (Channel == null)
