@@ -22,6 +22,7 @@ public class ReportUIInterfaceTests
 
         Assert.True(ui.IsChildOfValue("mainSession", "mainCars", new[] { "S1" }, new[] { "12" }, 0, 1));
         Assert.True(ui.IsChildOfValue("mainSession", "mainCars_Driver", new[] { "S1" }, new[] { "D1" }, 0, 2));
+        Assert.False(ui.IsChildOfValue("mainSession", "specificCars_Driver", new[] { "S1" }, new[] { "D1" }, 0, 2));
         Assert.False(ui.IsChildOfValue("mainSession", "mainCars", new[] { "S1" }, new[] { "99" }, 0, 1));
         Assert.Equal(new[] { "12" }, ui.GetAllValuesForAGivenAlias("mainCars").Single());
         Assert.Equal(new List<string> { "mainCars" }, ui.GetAllAliasesOfGivenLevelFromList(new List<string> { "mainSession", "mainCars", "unknown" }, 1));
