@@ -36,9 +36,9 @@ public class PiFileTests : IDisposable
         return file;
     }
 
-    private IDataFile WriteAndRead()
+    private IDataFile WriteAndRead(DataFile file = null)
     {
-        var result = new PiFileWriter(new PiFileWriterOptions { OpenWrittenFile = false }).WriteFile(_path, MakeFile());
+        var result = new PiFileWriter(new PiFileWriterOptions { OpenWrittenFile = false }).WriteFile(_path, file ?? MakeFile());
         Assert.True(result.Successful);
         return new PiFileReader().ReadDataFile(new List<string> { _path });
     }
@@ -55,6 +55,26 @@ public class PiFileTests : IDisposable
             Assert.Equal(Enumerable.Range(0, 50).Select(i => (double?)i), read.GetChannelData("Speed"));
             Assert.Equal(Enumerable.Range(1000, 25).Select(i => (double?)i), read.GetChannelData("Rpm"));
             Assert.Equal("Mass=700", string.Join(",", read.ConstantProperties.Select(c => c.Name + "=" + c.Value)));
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
+
+    [Fact]
+    public void NullSample_KeepsItsPlaceAndTheLaterChannel()
+    {
+        var file = MakeFile();
+        ((ChannelProperties)file.ChannelProperties[0]).ChannelData[3] = null;
+        var read = WriteAndRead(file);
+        try
+        {
+            var speed = read.GetChannelData("Speed").ToList();
+            Assert.Equal(50, speed.Count);
+            Assert.True(double.IsNaN(speed[3].Value));
+            Assert.Equal(Enumerable.Range(4, 46).Select(i => (double?)i), speed.Skip(4));
+            Assert.Equal(Enumerable.Range(1000, 25).Select(i => (double?)i), read.GetChannelData("Rpm"));
         }
         finally
         {
