@@ -22,7 +22,7 @@ namespace VALRAVIA.RIS.Networking.Tests
             private readonly Task _Serving;
             private TcpClient _Client;
 
-            public LoginServer(Func<RisRequest, IMessage> reply)
+            public LoginServer(Func<RisRequest, IMessage> reply, Action<Stream> then = null)
             {
                 _Listener.Start();
                 _Serving = Task.Run(() =>
@@ -35,6 +35,7 @@ namespace VALRAVIA.RIS.Networking.Tests
                     Login = LoginCommand.Parser.ParseFrom(Request.Message);
                     var answer = reply(Request);
                     WriteFrame(stream, answer.GetType().FullName, answer.ToByteArray());
+                    then?.Invoke(stream);
                 });
             }
 
@@ -52,7 +53,7 @@ namespace VALRAVIA.RIS.Networking.Tests
                 return (Encoding.UTF8.GetString(body, 4, typeLength), body.Skip(4 + typeLength).ToArray());
             }
 
-            private static void WriteFrame(Stream stream, string type, byte[] payload)
+            internal static void WriteFrame(Stream stream, string type, byte[] payload)
             {
                 var typeBytes = Encoding.UTF8.GetBytes(type);
                 var frame = Int32Bytes(4 + typeBytes.Length + payload.Length).Concat(Int32Bytes(typeBytes.Length))
@@ -102,6 +103,25 @@ namespace VALRAVIA.RIS.Networking.Tests
 
                 connection.Disconnect();
                 Assert.Equal(RisConnectionState.Disconnected, connection.ConnectionState);
+            }
+        }
+
+        [Fact]
+        public void Streaming_AMessageThatCannotBeHandled_DoesNotStopLaterMessages()
+        {
+            using (var server = new LoginServer(request => new CommandResponse { ConversationId = request.ConversationId }, stream =>
+            {
+                LoginServer.WriteFrame(stream, "VALRAVIA.RIS.Protocol.v1.NotKnownHere", new byte[0]);
+                LoginServer.WriteFrame(stream, typeof(CommandResponse).FullName, new CommandResponse { ConversationId = "later" }.ToByteArray());
+            }))
+            using (var connection = new RisConnection(new NoOpLogger()))
+            {
+                var received = new TaskCompletionSource<IMessage>();
+                connection.MessageReceived += (_, message) => received.TrySetResult(message);
+                connection.Connect(server.Address, "user", "secret", EncryptionMethod.None, Client());
+
+                Assert.True(received.Task.Wait(5000));
+                Assert.Equal("later", ((CommandResponse)received.Task.Result).ConversationId);
             }
         }
 
