@@ -77,6 +77,26 @@ namespace VALRAVIA.Fmsg.Client.Tests
         }
 
         [Fact]
+        public void Disconnect_WhileConnectRetries_EndsTheWaitingConnect()
+        {
+            // Nothing listens on the port, so each connect attempt fails and is retried.
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+
+            using (var connection = new FmsgClientConnection())
+            {
+                var connect = connection.ConnectAsync("127.0.0.1", port);
+                Assert.True(SpinWait.SpinUntil(() => connection.ClientConnectionState == FmsgClientConnectionState.Connecting, 5000));
+                connection.Disconnect();
+
+                Assert.True(connect.Wait(5000));
+                Assert.Equal(FmsgClientConnectionState.Disconnected, connection.ClientConnectionState);
+            }
+        }
+
+        [Fact]
         public void EndPointClosing_DisconnectsAndEndsPendingReceive()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
