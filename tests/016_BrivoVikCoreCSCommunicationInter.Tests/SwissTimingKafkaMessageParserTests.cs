@@ -57,6 +57,25 @@ public class SwissTimingKafkaMessageParserTests
     }
 
     [Fact]
+    public void GreenFlagLaterInAnEventList_StartsThatSession()
+    {
+        const string next = "22222222-2222-2222-2222-222222222222";
+        var parser = new SwissTimingKafkaMessageParser();
+        parser.ProcessKafkaMessage("SessionLists",
+            "{\"meetingId\":\"11111111-1111-1111-1111-111111111111\",\"items\":[" +
+            "{\"id\":\"33333333-3333-3333-3333-333333333333\",\"name\":\"Race 1\",\"state\":\"running\",\"type\":\"race\"}," +
+            "{\"id\":\"" + next + "\",\"name\":\"Race 2\",\"state\":\"scheduled\",\"type\":\"race\"}]}", MessageTime);
+
+        var messages = parser.ProcessKafkaMessage("EventLists",
+            "{\"sessionId\":\"" + next + "\",\"items\":[" +
+            "{\"id\":\"e1\",\"realTime\":\"2024-05-01T14:00:00+02:00\",\"message\":{\"message\":\"Pit lane open\"}}," +
+            "{\"id\":\"e2\",\"realTime\":\"2024-05-01T14:05:00+02:00\",\"flag\":{\"type\":\"competitor\",\"flag\":\"green\"}}]}", MessageTime);
+
+        Assert.Equal(next, parser.ActiveSessionId);
+        Assert.Equal(next, Assert.Single(messages.OfType<SessionInfoMessage>()).SessionID);
+    }
+
+    [Fact]
     public void WeatherPayload_GivesWeatherMessage()
     {
         var messages = new SwissTimingKafkaMessageParser().ProcessKafkaMessage("weather",
