@@ -52,4 +52,14 @@ public class PitPenaltyTests
         Assert.Null(PitPenaltyCalculator.Compute(history, "8", out bool isFallback));
         Assert.False(isFallback);
     }
+
+    [Fact]
+    public void CarPitsGiveTheInLapEnergy()
+    {
+        var history = new ReportHistory();
+        AddCar(history, "7", withPit: false);
+        history.UpsertPit("7", 1, 2, 3, 220, 250, 30, 95.5, 90.0, 10.0, 95.5, 12.5, 1);
+
+        Assert.Equal(12.5, Assert.Single(history.GetCarPits("7", 4)).LastIn);
+    }
 }
