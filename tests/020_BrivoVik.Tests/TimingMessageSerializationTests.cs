@@ -20,6 +20,7 @@ namespace BrivoVik.Tests
             var options = new JsonSerializerOptions { DefaultIgnoreCondition = JsonIgnoreCondition.WhenWritingNull, TypeInfoResolver = resolver };
             var serializerOptions = new MessageSerializerOptions<BaseTimingMessage>(options);
             serializerOptions.RegisterTypeForAutoSerialization("AttackModeMessage", typeof(AttackModeMessage));
+            serializerOptions.RegisterTypeForAutoSerialization("ClearPitStopFlagMessage", typeof(ClearPitStopFlagMessage));
             return new SystemTextJsonMessageSerializer<BaseTimingMessage>(serializerOptions);
         }
 
@@ -39,6 +40,16 @@ namespace BrivoVik.Tests
             Assert.True(received.IsActive);
             Assert.Equal(sent.MessageTime, received.MessageTime);
             Assert.Equal("7", unpacked.CarID);
+        }
+
+        [Fact]
+        public void ClearPitStopFlagKeepsItsCarThroughTheRelay()
+        {
+            var serializer = MakeSerializer();
+
+            var received = serializer.DeserializeMessage(serializer.SerializeMessage(new ClearPitStopFlagMessage("7")));
+
+            Assert.Equal("7", Assert.IsType<ClearPitStopFlagMessage>(received).CarID);
         }
     }
 }

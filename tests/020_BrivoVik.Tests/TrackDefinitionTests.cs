@@ -55,5 +55,22 @@ namespace BrivoVik.Tests
             Assert.Equal("", track.GetEndTimeLineFromSectorName("Nope"));
             Assert.Equal("", track.GetPitInTimeLine());
         }
+
+        [Fact]
+        public void ClonedTrackMapKeepsSectorTimelinesAndContourLists()
+        {
+            var map = new TrackMapDefinition();
+            map.Sectors.Add(new TrackMapSector { StartTimelineName = "SF", EndTimelineName = "S1" });
+            var pitLane = new ContourDefinition();
+            pitLane.Corners.Add(new TrackMapCorner());
+            pitLane.SlowZoneSectors.Add(new TrackMapSector { StartTimelineName = "PI", EndTimelineName = "PO" });
+            map.AdditionalContours.Add("Pit", pitLane);
+
+            var copy = (TrackMapDefinition)map.Clone();
+
+            Assert.Equal(new[] { "S1" }, copy.Sectors[0].GetEndTimeLines());
+            Assert.Single(copy.AdditionalContours["Pit"].Corners);
+            Assert.Equal(new[] { "PO" }, Assert.Single(copy.AdditionalContours["Pit"].SlowZoneSectors).GetEndTimeLines());
+        }
     }
 }
