@@ -225,8 +225,8 @@ Public Class ExcelExportParameter
         tmpPrIncScale = tmpIncrement
         tmpSecIncMode = eIncrementMode.None
       ElseIf tmpDirection = eDataEntryDirection.Horizontal Then
-        tmpSecIncScale = -1
-        tmpPrImcMode = eIncrementMode.LapNumber
+        tmpSecIncScale = tmpIncrement
+        tmpPrImcMode = eIncrementMode.None
         tmpPrIncScale = tmpIncrement
         tmpSecIncMode = eIncrementMode.LapNumber
       End If
