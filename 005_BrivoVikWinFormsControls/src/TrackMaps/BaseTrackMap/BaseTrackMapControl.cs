@@ -1278,7 +1278,7 @@ public partial class BaseTrackMapControl : UserControl, IUIUpdateControl, IWorks
                         safetyCarWaveByStatusString = "Wave By ALLOWED";
                     }
 
-                    if (uiCar.CarsToPitForWaveBy.Length > 1)
+                    if (uiCar.CarsToPitForWaveBy.Length > 0)
                     {
                         stringForWaveBy += uiCar.CarID + ": " + safetyCarWaveByStatusString + "; {" + uiCar.CarsToPitForWaveBy + "} | ";
                     }
