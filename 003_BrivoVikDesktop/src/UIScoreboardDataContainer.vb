@@ -93,7 +93,7 @@ Public Class UIScoreboardDataContainer
             Return MyBase.myCarID
         End Get
         Set(ByVal value As String)
-            If MyBase.myCarID IsNot value Then
+            If Not String.Equals(MyBase.myCarID, value) Then
                 MyBase.myCarID = value
                 RaiseNotifyColumnChangedEvent("CarNumber")
             End If
@@ -107,7 +107,7 @@ Public Class UIScoreboardDataContainer
             Return _driverName
         End Get
         Set(ByVal value As String)
-            If _driverName IsNot value Then
+            If Not String.Equals(_driverName, value) Then
                 _driverName = value
                 RaiseNotifyColumnChangedEvent("DriverName")
             End If
@@ -120,7 +120,7 @@ Public Class UIScoreboardDataContainer
             Return _driverReportName
         End Get
         Set(ByVal value As String)
-            If _driverReportName IsNot value Then
+            If Not String.Equals(_driverReportName, value) Then
                 _driverReportName = value
                 RaiseNotifyColumnChangedEvent("DriverReportName")
             End If
@@ -133,7 +133,7 @@ Public Class UIScoreboardDataContainer
             Return _driverCategorisation
         End Get
         Set(ByVal value As String)
-            If _driverCategorisation IsNot value Then
+            If Not String.Equals(_driverCategorisation, value) Then
                 _driverCategorisation = value
                 RaiseNotifyColumnChangedEvent("DriverCategorisation")
             End If
@@ -146,7 +146,7 @@ Public Class UIScoreboardDataContainer
             Return _teamName
         End Get
         Set(ByVal value As String)
-            If _teamName IsNot value Then
+            If Not String.Equals(_teamName, value) Then
                 _teamName = value
                 RaiseNotifyColumnChangedEvent("TeamName")
             End If
@@ -159,7 +159,7 @@ Public Class UIScoreboardDataContainer
             Return _carMake
         End Get
         Set(ByVal value As String)
-            If _carMake IsNot value Then
+            If Not String.Equals(_carMake, value) Then
                 _carMake = value
                 RaiseNotifyColumnChangedEvent("CarMake")
             End If
@@ -172,7 +172,7 @@ Public Class UIScoreboardDataContainer
             Return _tyreManufacturer
         End Get
         Set(ByVal value As String)
-            If _tyreManufacturer IsNot value Then
+            If Not String.Equals(_tyreManufacturer, value) Then
                 _tyreManufacturer = value
                 RaiseNotifyColumnChangedEvent("TyreManufacturer")
             End If
@@ -195,7 +195,7 @@ Public Class UIScoreboardDataContainer
             Return MyBase.myCategoryID
         End Get
         Set(ByVal value As String)
-            If MyBase.myCategoryID IsNot value Then
+            If Not String.Equals(MyBase.myCategoryID, value) Then
                 MyBase.myCategoryID = value
                 RaiseNotifyColumnChangedEvent("Category")
             End If
@@ -377,7 +377,7 @@ Public Class UIScoreboardDataContainer
             Return _stintTyres
         End Get
         Set(ByVal value As String)
-            If _stintTyres IsNot value Then
+            If Not String.Equals(_stintTyres, value) Then
                 _stintTyres = value
                 RaiseNotifyColumnChangedEvent("StintTyres")
             End If
@@ -391,7 +391,7 @@ Public Class UIScoreboardDataContainer
             Return _lastStintTyres
         End Get
         Set(ByVal value As String)
-            If _lastStintTyres IsNot value Then
+            If Not String.Equals(_lastStintTyres, value) Then
                 _lastStintTyres = value
                 RaiseNotifyColumnChangedEvent("LastStintTyres")
             End If
@@ -446,7 +446,7 @@ Public Class UIScoreboardDataContainer
             Return _bestLapBy
         End Get
         Set(ByVal value As String)
-            If _bestLapBy IsNot value Then
+            If Not String.Equals(_bestLapBy, value) Then
                 _bestLapBy = value
                 RaiseNotifyColumnChangedEvent("BestLapBy")
             End If
@@ -519,7 +519,7 @@ Public Class UIScoreboardDataContainer
             Return _status
         End Get
         Set(ByVal value As String)
-            If _status IsNot value Then
+            If Not String.Equals(_status, value) Then
                 _status = value
                 RaiseNotifyColumnChangedEvent("Status")
             End If
@@ -532,7 +532,7 @@ Public Class UIScoreboardDataContainer
             Return _currentSector
         End Get
         Set(ByVal value As String)
-            If _currentSector IsNot value Then
+            If Not String.Equals(_currentSector, value) Then
                 _currentSector = value
                 RaiseNotifyColumnChangedEvent("CurrentSector")
             End If
@@ -593,7 +593,7 @@ Public Class UIScoreboardDataContainer
             Return _safetyCarWaveByAllowed
         End Get
         Set(ByVal value As String)
-            If _safetyCarWaveByAllowed IsNot value Then
+            If Not String.Equals(_safetyCarWaveByAllowed, value) Then
                 _safetyCarWaveByAllowed = value
                 RaiseNotifyColumnChangedEvent("SafetyCarWaveByAllowed")
             End If
@@ -606,7 +606,7 @@ Public Class UIScoreboardDataContainer
             Return _carsToPitForWaveBy
         End Get
         Set(ByVal value As String)
-            If _carsToPitForWaveBy IsNot value Then
+            If Not String.Equals(_carsToPitForWaveBy, value) Then
                 _carsToPitForWaveBy = value
                 RaiseNotifyColumnChangedEvent("CarsToPitForWaveBy")
             End If
@@ -918,7 +918,7 @@ Public Class UIScoreboardDataContainer
             Return _estimatedRaceFinishMode
         End Get
         Set(ByVal value As String)
-            If _estimatedRaceFinishMode IsNot value Then
+            If Not String.Equals(_estimatedRaceFinishMode, value) Then
                 _estimatedRaceFinishMode = value
                 RaiseNotifyColumnChangedEvent("EstimatedRaceFinishMode")
             End If
@@ -1022,7 +1022,7 @@ Public Class UIScoreboardDataContainer
             Return _eLMSGTCAdditionalInfo
         End Get
         Set(ByVal value As String)
-            If _eLMSGTCAdditionalInfo IsNot value Then
+            If Not String.Equals(_eLMSGTCAdditionalInfo, value) Then
                 _eLMSGTCAdditionalInfo = value
                 RaiseNotifyColumnChangedEvent("ELMSGTCAdditionalInfo")
             End If
