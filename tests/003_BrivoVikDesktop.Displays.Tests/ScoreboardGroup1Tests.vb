@@ -65,6 +65,16 @@ Public Class ScoreboardGroup1Tests
     End Sub
 
     <Fact>
+    Public Sub TheCrossingOrderScoreboardTakesLapOneAfterTheLeaderCrossedAtLapZero()
+        Dim lScoreboard As New CrossingOrderScoreboard With {.Dock = DockStyle.Fill}
+        myForm.Controls.Add(lScoreboard)
+        ' The leader's crossing at lap 0 is ignored; car 2 then crosses second on lap 1.
+        For Each lCrossing In {("1", 0, 1, 1), ("2", 1, 2, 2)}
+            lScoreboard.ReceiveUIUpdateMessage(New LapUIUpdateMessage(lCrossing.Item1, Guid.Empty, Guid.NewGuid(), Guid.Empty, lCrossing.Item2, 95.0, "", eTrackStatus.Green, 100.0, eBestType.None, 0, 0, lCrossing.Item3, 0, lCrossing.Item4, lCrossing.Item4, 0, 1, 1, False, False, False, True))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TheDriverScoreboardShowsEachDriversRowAndMarksWhoIsInTheCar()
         ' Delivered as the UI update manager delivers them: to the worksheet and to its filter.
         Dim lScoreboard As New DriverScoreboard()

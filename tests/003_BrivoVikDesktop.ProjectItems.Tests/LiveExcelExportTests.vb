@@ -86,6 +86,22 @@ Public Class LiveExcelExportTests
     End Sub
 
     <Fact>
+    Public Sub AnOldParameterMovesOneIncrementPerLapInItsDirection()
+        ' Older files hold one direction (0 vertical, 1 horizontal) and an increment.
+        For Each myOld In {(ExcelExportParameter.eDataEntryDirection.Vertical, 0), (ExcelExportParameter.eDataEntryDirection.Horizontal, 1)}
+            Dim myDoc As New Xml.XmlDocument()
+            myDoc.LoadXml($"<ExcelExportParameter><DataEntryDirection>{myOld.Item2}</DataEntryDirection><Increment>2</Increment></ExcelExportParameter>")
+            Dim myParameter As New ExcelExportParameter()
+            myParameter.LoadFromXML(myDoc.DocumentElement)
+
+            Dim myRule As ParameterExportRule = myParameter.ListOfRules.Single()
+            Assert.Equal(myOld.Item1, myRule.DataEntryDirection)
+            Assert.Equal(ExcelExportParameter.eIncrementMode.LapNumber, myRule.IncrementMode)
+            Assert.Equal(2, myRule.IncrementScale)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ClientsAreToldWhenTheUserClosesTheWorkbookAndItsValuesAreDropped()
         Dim myPath As String = NewWorkbookFile("Live")
         Dim myID As Guid = Guid.NewGuid()

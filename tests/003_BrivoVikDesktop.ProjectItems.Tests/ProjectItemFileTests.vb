@@ -25,6 +25,7 @@ Public Class ProjectItemFileTests
         myCar.CarReportName = "Porsche #7"
         myCar.CarImage = "car7.png"
         myCar.ExcelWorkbookName = "car7.xlsx"
+        myCar.ListOfDrivers.Add(New DriverProjectItem("C7", myManager, Guid.NewGuid()) With {.MarkerSize = 8})
         Dim myFile As String = TempFile()
         Try
             myCar.Save(myFile)
@@ -40,6 +41,7 @@ Public Class ProjectItemFileTests
             Assert.Equal("Porsche #7", myLoaded.CarReportName)
             Assert.Equal("car7.png", myLoaded.CarImage)
             Assert.Equal("car7.xlsx", myLoaded.ExcelWorkbookName)
+            Assert.Equal(8, myLoaded.ListOfDrivers.Single().MarkerSize)
         Finally
             File.Delete(myFile)
         End Try

@@ -64,4 +64,16 @@ Public Class FilterTreeTests
         Assert.False(CarNode(aTree, "GT3", "7").Checked)
     End Sub
 
+    <Fact>
+    Public Sub CheckingACarPutsItInTheFilterAndClassLeadersIsNoClass()
+        Dim aFilter As FilterObject = NewFilter()
+        Dim aTree As New FilterTree(aFilter)
+
+        CarNode(aTree, "GT3", "12").Checked = True
+
+        Assert.Equal({"12"}, aFilter.ListOfCars.ToArray())
+        Assert.DoesNotContain("Class Leaders", aFilter.ListOfCategories)
+        Assert.DoesNotContain(aFilter.ListOfCars, Function(c) c.EndsWith("-Leader"))
+    End Sub
+
 End Class
