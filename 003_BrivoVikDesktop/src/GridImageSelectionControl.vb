@@ -152,7 +152,9 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
             Dim s As String = myImageString
             Dim people_img As Image = ImageHelpers.Base64ToImage(s)
 
+            Dim oldImg As Image = PictureBox1.Image
             PictureBox1.Image = people_img
+            If oldImg IsNot Nothing Then oldImg.Dispose()
         End If
 
         ' A read-only cell disables the whole control, which also disables the select button.
