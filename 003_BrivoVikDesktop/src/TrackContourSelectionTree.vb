@@ -44,9 +44,10 @@ Public Class TrackContourSelectionTree
         AddWatcher(Globals.PROGRAM_DATA_FOLDER & "Default Track Maps")
         AddWatcher(BrivoVik.Core.Globals.MY_DOCUMENTS_FOLDER & "Track Maps")
 
+        AddHandler Me.AfterCheck, AddressOf HandleTrackTreeCheckChanged
+
         GetFileList()
 
-        AddHandler Me.AfterCheck, AddressOf HandleTrackTreeCheckChanged
         SharedListOfAllTrackContourSelectionTrees.Add(Me)
     End Sub
 
