@@ -86,7 +86,8 @@ Implements IComparer
                                 Else : Return -1
                                 End If
                             Else
-                                Return 1
+                                If Double.TryParse(myAdvNodeY.Text, myDoubleY) Then Return 1
+                                Return String.Compare(myAdvNodeX.Text, myAdvNodeY.Text)
                             End If
 
                         Case Else : Return String.Compare(myAdvNodeX.Text, myAdvNodeY.Text)
