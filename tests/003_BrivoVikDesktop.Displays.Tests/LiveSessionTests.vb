@@ -91,6 +91,18 @@ Public Class LiveSessionTests
     End Sub
 
     <Fact>
+    Public Sub ACarScoreboardPassesOverALapNumberedZero()
+        Dim lCarScoreboard As New CarScoreboard3("1")
+        myForm.Controls.Add(lCarScoreboard)
+        Dim lLapGrid = lCarScoreboard.Controls.Find("pan_AllLaps", True).Single().Controls.OfType(Of CarScoreboardDGV)().Single()
+
+        lCarScoreboard.ReceiveUIUpdateMessage(New LapUIUpdateMessage("1", Guid.Empty, Guid.NewGuid(), Guid.Empty, 0, 0, "Alpha", eTrackStatus.Green, 0, False, False, 1, 1, True, 0, False, False, 36000, 1, 0))
+        lCarScoreboard.ReceiveUIUpdateMessage(New LapUIUpdateMessage("1", Guid.Empty, Guid.NewGuid(), Guid.Empty, 1, 100.0, "Alpha", eTrackStatus.Green, 100, False, False, 1, 1, True, 0, False, False, 36100, 1, 1))
+
+        Assert.Equal({100.0}, Rows(Of CarScoreboardDataContainer)(lLapGrid).Where(Function(x) x.Laptime.Value < Double.MaxValue).Select(Function(x) x.Laptime.Value).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub TheBestSectorScoreboardShowsEachCarsBestSector()
         Dim lScoreboard As New BestSectorScoreboard()
         myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)

@@ -92,4 +92,13 @@ Public Class SectorColumnsTests
         Assert.Equal({19.0, 30.0, 39.0}, SectorTimes(lAllDrivers().SectorList))
     End Sub
 
+    <Fact>
+    Public Sub TheGhostSectorPlugInStartsAScreenWithAReset()
+        Dim lPlugIn As New GhostSectorPlugIn(myDataDistribution.UIUpdateManager, myDataDistribution.DbInbox, myDataDistribution.DatabaseSharedMem)
+
+        Dim lMessages = lPlugIn.GetInitializationMessages(Guid.NewGuid())
+
+        Assert.IsType(Of Global.BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages.GhostSectorResetUIUpdateMessage)(Assert.Single(lMessages))
+    End Sub
+
 End Class
