@@ -130,6 +130,15 @@ Public Class LiveSessionTests
     End Sub
 
     <Fact>
+    Public Sub TheInOutLapScoreboardDropsAPitInOfACarItHasNotSeen()
+        Dim lScoreboard As New InOutLapScoreboardControl()
+
+        lScoreboard.HandlePitstopUIUpdateMessage(New PitstopUIUpdateMessage("9", Guid.Empty, 1, 5, 500, 36500, PitstopUIUpdateMessage.PitStopMessageType.PitIn, 5, "Anna", eTrackStatus.Green), True)
+
+        Assert.Empty(lScoreboard.Items)
+    End Sub
+
+    <Fact>
     Public Sub ThePitStopScoreboardTotalsTheStopTime()
         Dim lScoreboard As New MainPitStopScoreboard()
         myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)
