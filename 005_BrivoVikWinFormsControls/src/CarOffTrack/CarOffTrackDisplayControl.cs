@@ -518,7 +518,7 @@ namespace BrivoVik.WinFormsControls.CarOffTrack
 
         private void HandleEditLoopTimes(object sender, EventArgs e)
         {
-            var dlg = new AdvancedCarStopwatchEditLoopTimesForm(_loops, true);
+            var dlg = new AdvancedCarStopwatchEditLoopTimesForm(_loops.Select(x => new LoopTimes(x.LoopName, x.LoopAlias, x.Keep)).ToList(), true);
             if (dlg.ShowDialog() == DialogResult.OK)
             {
                 // Loops without a name are dropped before the alias lookup is rebuilt.
