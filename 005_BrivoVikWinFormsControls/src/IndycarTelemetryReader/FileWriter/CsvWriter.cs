@@ -144,7 +144,7 @@ namespace BrivoVik.WinFormsControls.IndycarTelemetryReader.FileWriter
 		{
 			// Null values and a null lap number print as empty fields. Steering uses "#.00", so
 			// 3.456 gives "3.46" and 0.5 gives ".50".
-			tw.WriteLine($"{record.CarNumber},{lap.StintNumber},{lap.Number},{record.ElapsedLapTime},{record.Speed},{record.RPM},{record.Gear},{record.Throttle},{record.Brake},{record.Steering:#.00},{record.PctRemain},{record.DeployActive},{record.RegenActive},{record.SessionElapsedTime},{record.LapDistance}");
+			tw.WriteLine(FormattableString.Invariant($"{record.CarNumber},{lap.StintNumber},{lap.Number},{record.ElapsedLapTime},{record.Speed},{record.RPM},{record.Gear},{record.Throttle},{record.Brake},{record.Steering:#.00},{record.PctRemain},{record.DeployActive},{record.RegenActive},{record.SessionElapsedTime},{record.LapDistance}"));
 		}
 	}
 }
