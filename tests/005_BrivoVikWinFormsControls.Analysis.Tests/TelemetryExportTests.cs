@@ -11,11 +11,11 @@ public class TelemetryExportTests
 {
     private static string Crossing(string car, int tenthsOfMs) => $"$L¦0¦0¦0¦{car}¦0¦SF¦0¦{tenthsOfMs:X}¦G";
 
-    private static List<string> OneLapOfCar5(int samples)
+    private static List<string> OneLapOfCar5(int samples, string speedDecimals = "")
     {
         var lines = new List<string> { "$U¦0¦0¦0¦SF*", "$E¦0¦0¦0¦5¦0¦Ann Driver", Crossing("5", 100000) };
         for (var i = 0; i < samples; i++)
-            lines.Add($"$P¦5¦0¦0¦0¦0¦00:00:{11 + i}¦L¦{100 + i}¦{9000 + i}¦5¦80¦0¦0");
+            lines.Add($"$P¦5¦0¦0¦0¦0¦00:00:{11 + i}¦L¦{100 + i}{speedDecimals}¦{9000 + i}¦5¦80¦0¦0");
         lines.Add(Crossing("5", 500000));
         lines.Add("$C¦0¦0¦0¦0¦5¦0¦1¦0¦61A80" + string.Concat(Enumerable.Repeat("¦0", 10)) + "¦G");
         return lines;
@@ -65,5 +65,53 @@ public class TelemetryExportTests
         Assert.True(lap.FastestLapForCar);
         Assert.Equal(44.704, lap.TelemetryRecords[0].LapDistance.Value, 3);
         Assert.Equal(89.408, lap.TelemetryRecords[1].LapDistance.Value, 3);
+    }
+
+    // Two laps of one stint go into one .pds file: each channel stands once and holds the
+    // samples of both laps.
+    [Fact]
+    public void OneFilePerStintHoldsEachChannelOnceWithAllLapsOfTheStint()
+    {
+        var dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(dir);
+        var lines = OneLapOfCar5(25);
+        for (var i = 0; i < 25; i++)
+            lines.Add($"$P¦5¦0¦0¦0¦0¦00:01:{10 + i}¦L¦{200 + i}¦{9000 + i}¦5¦80¦0¦0");
+        lines.Add(Crossing("5", 900000));
+        new LogReader(eTelemetrySource.L).ProcessFile(lines,
+            new PiPdsWriter("", Path.Combine(dir, "out"), "Race", eCsvFileExportTypes.OneFilePerStint, eTelemetrySource.L, false));
+
+        var file = Assert.Single(Directory.GetFiles(dir, "*.pds", SearchOption.AllDirectories));
+        var read = new PiFileReader().ReadDataFile(new List<string> { file });
+        var speeds = read.GetChannelData("Speed").Select(s => Math.Round(s.Value, 6)).ToList();
+        Assert.Equal(new double[] { 100, 124, 200 }, new[] { speeds[0], speeds[24], speeds[25] });
+    }
+
+    // On a machine whose culture writes decimal commas, the feed's "100.5" is still read as
+    // 100.5, and the Pi ASCII and CSV files write it with a point.
+    [Fact]
+    public void DecimalsKeepTheirPointUnderACommaCulture()
+    {
+        var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try
+        {
+            var dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            new LogReader(eTelemetrySource.L).ProcessFile(OneLapOfCar5(25, ".5"), new PiTxtWriter("", Path.Combine(dir, "txt"), "Race"));
+            new LogReader(eTelemetrySource.L).ProcessFile(OneLapOfCar5(25, ".5"),
+                new CsvWriter(eCsvFileExportTypes.OneFilePerCarPerLap, Path.Combine(dir, "csv"), "Race", eTelemetrySource.L));
+
+            var txt = File.ReadAllLines(Directory.GetFiles(Path.Combine(dir, "txt"), "*Lap1 Stint*.txt", SearchOption.AllDirectories).Single());
+            var speedRows = txt.SkipWhile(l => l != "Time\tSpeed[mph]").Skip(1).Take(2).ToList();
+            Assert.Equal(new[] { "11\t100.5", "12\t101.5" }, speedRows);
+            var csv = File.ReadAllLines(Directory.GetFiles(Path.Combine(dir, "csv"), "*Lap1 Stint*.csv", SearchOption.AllDirectories).Single());
+            Assert.Equal(15, csv[1].Split(',').Length);
+            Assert.Equal("100.5", csv[1].Split(',')[4]);
+        }
+        finally
+        {
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+        }
     }
 }
