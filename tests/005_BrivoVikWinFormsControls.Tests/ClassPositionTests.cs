@@ -1,7 +1,10 @@
+using System.Drawing;
 using System.Windows.Forms;
 using BrivoVik.Core;
 using BrivoVik.Core.Definitions.Enums;
+using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using BrivoVik.WinFormsControls.Filtering;
+using BrivoVik.WinFormsControls.Scoreboards.ScoreboardControls;
 using BrivoVik.WinFormsControls.Scoreboards.ScoreboardDataContainers;
 using BrivoVik.WinFormsControls.Scoreboards.UserInterfaces;
 using GalveZa.Core.Definitions.Communication.Messages;
@@ -56,5 +59,26 @@ public class ClassPositionTests : IDisposable
         myDataDistribution.TickUntil(() => ShownCars(grid).SequenceEqual(new[] { "12", "5", "7" }));
 
         Assert.Equal(new[] { "12", "5", "7" }, ShownCars(grid));
+    }
+
+    [Fact]
+    public void TheManufacturersChampionshipScoresByClassPosition()
+    {
+        var board = new ManufacturersChampionshipScoreboardControl();
+        myForm.Controls.Add(board.ScoreboardDGV);
+        myForm.Show();
+        board.ReceiveUIUpdateMessage(new ChampionshipParametersUIUpdateMessage(Guid.Empty, Guid.Empty, false, new Dictionary<int, double> { { 1, 35 }, { 2, 32 } }));
+        board.ReceiveUIUpdateMessage(new CarUIUpdateMessage("1", Guid.Empty, "GTD", Color.Red, CarUIUpdateMessage.MessageType.Add, "", "Porsche", "", false, Guid.Empty, "1", default, 1));
+        board.ReceiveUIUpdateMessage(new CarUIUpdateMessage("2", Guid.Empty, "GTD", Color.Red, CarUIUpdateMessage.MessageType.Add, "", "BMW", "", false, Guid.Empty, "2", default, 1));
+
+        // 1 is ahead overall, 2 leads the class.
+        board.ReceiveUIUpdateMessage(new PositionUIUpdateMessage("1", Guid.Empty, 5, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        board.ReceiveUIUpdateMessage(new PositionUIUpdateMessage("2", Guid.Empty, 6, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        board.ReceiveUIUpdateMessage(new PositionUIUpdateMessage("2", Guid.Empty, 1, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+        board.ReceiveUIUpdateMessage(new PositionUIUpdateMessage("1", Guid.Empty, 2, PositionUIUpdateMessage.PositionType.Category, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+
+        var points = board.ScoreboardDGV.Rows.Cast<DataGridViewRow>().Select(r => (ManufacturersChampionshipDataContainer)r.DataBoundItem).ToDictionary(x => x.Manufacturer, x => x.PointsThisRace);
+        Assert.Equal(35.0, points["BMW"]);
+        Assert.Equal(32.0, points["Porsche"]);
     }
 }
