@@ -227,7 +227,7 @@ Partial Class RaceControlMessagesDisplay
         'tb_TimeNDecimals
         '
         Me.tb_TimeNDecimals.GlobalItem = False
-        Me.tb_ReferenceCar.Name = "tb_TimeNDecimals"
+        Me.tb_TimeNDecimals.Name = "tb_TimeNDecimals"
         Me.tb_TimeNDecimals.Text = "TextBoxItem1"
         Me.tb_TimeNDecimals.TextBoxWidth = 40
         Me.tb_TimeNDecimals.WatermarkColor = System.Drawing.SystemColors.GrayText
@@ -247,7 +247,7 @@ Partial Class RaceControlMessagesDisplay
         'tb_Search
         '
         Me.tb_Search.GlobalItem = False
-        Me.tb_Search.Name = "tb_TimeNDecimals"
+        Me.tb_Search.Name = "tb_Search"
         Me.tb_Search.Caption = "tb_TimeNDecimals"
         Me.tb_Search.WatermarkText = "Search"
         Me.tb_Search.TextBoxWidth = 180
