@@ -52,7 +52,7 @@ Partial Public Class RaceControlMessagesDisplay
                 End If
 
                 ' Need to also update the current message colours
-                For Each aMessage As RaceControlMessage In Me.myBindingList
+                For Each aMessage As RaceControlMessage In Me.myBindingList.OriginalList
                     ' The grid colour is set first, so reading BlackBackground here already gives
                     ' the new value.
                     aMessage.BlackBackground = Me.BlackBackground
@@ -312,7 +312,7 @@ Partial Public Class RaceControlMessagesDisplay
     ''' </summary>
     Private Sub UpdateMessageReferenceCars()
         ' Need to update messages
-        For Each aMessage As RaceControlMessage In Me.myBindingList
+        For Each aMessage As RaceControlMessage In Me.myBindingList.OriginalList
             aMessage.UpdateColouring(myReferenceCars, myUICarManager)
         Next
 
@@ -337,12 +337,12 @@ Partial Public Class RaceControlMessagesDisplay
 
     Private Sub HandleCellClick(Optionalsender As Object, e As DataGridViewCellEventArgs)
         ' Removes the new tick bar on the particular message
-        myBindingList.OriginalList(e.RowIndex).CancelNewItemTick()
+        myBindingList(e.RowIndex).CancelNewItemTick()
 
     End Sub
     Private Sub HandleCellDoubleClick(Optionalsender As Object, e As DataGridViewCellEventArgs)
         ' Resets the Car Colouring on double-click, or set the car to a certain colour
-        Dim aMessage As RaceControlMessage = myBindingList.OriginalList(e.RowIndex)
+        Dim aMessage As RaceControlMessage = myBindingList(e.RowIndex)
 
         If aMessage.IsCarHighlighted Then
             ' An empty car list clears the highlight.
@@ -413,7 +413,7 @@ Partial Public Class RaceControlMessagesDisplay
 
     Private Sub btn_font_Click(sender As Object, e As EventArgs) Handles btn_font.Click
 
-        Dim fd As New FontDialog
+        Using fd As New FontDialog
         fd.Font = Me.DataGridViewX1.DefaultCellStyle.Font
 
 
@@ -429,6 +429,7 @@ Partial Public Class RaceControlMessagesDisplay
             End If
 
         End If
+        End Using
 
     End Sub
 
@@ -664,10 +665,10 @@ Partial Public Class RaceControlMessagesDisplay
         ' An empty path means the save dialog was cancelled.
         If Not String.IsNullOrEmpty(aPath) Then
             Dim content As String = ""
-            For Each message In myBindingList
-                ' Each line holds the received time and the message text, joined by the shared CSV
-                ' separator.
-                content &= message.MessageTime.ToString & Globals.CSVSeparator & message.MessageText & vbNewLine
+            For Each message As RaceControlMessage In myBindingList.OriginalList
+                ' Each line holds the received time and the quoted message text, joined by the
+                ' shared CSV separator.
+                content &= message.MessageTime.ToString & Globals.CSVSeparator & """" & message.MessageText.Replace("""", """""") & """" & vbNewLine
             Next
             Try
                 System.IO.File.WriteAllText(aPath, content)
