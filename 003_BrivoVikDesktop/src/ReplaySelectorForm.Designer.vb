@@ -214,7 +214,7 @@ Partial Class ReplaySelectorForm
         ' 
         ' ActiveChampionshipLabel
         ' 
-        ActiveChampionshipLabel.AccessibleRole = AccessibleRole.ScrollBar
+        ActiveChampionshipLabel.AccessibleRole = AccessibleRole.StaticText
         ActiveChampionshipLabel.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         ActiveChampionshipLabel.AutoSize = True
         ActiveChampionshipLabel.Font = New Font("Segoe UI", 8.25F, FontStyle.Bold, GraphicsUnit.Point)
