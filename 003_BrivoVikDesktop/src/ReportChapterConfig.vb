@@ -317,7 +317,7 @@ Public Class ReportChapterConfig
     End Sub
 
     Private Sub HandleTreeCheck(sender As Object, e As DevComponents.AdvTree.AdvTreeCellEventArgs)
-        Dim lSelectedNode As DevComponents.AdvTree.Node = DirectCast(sender, DevComponents.AdvTree.AdvTree).SelectedNode
+        Dim lSelectedNode As DevComponents.AdvTree.Node = e.Cell.Parent
         If lSelectedNode IsNot Nothing Then
             ' Detached while parent and child states are adjusted, so each cascaded change does
             ' not re-enter this handler.
