@@ -56,6 +56,7 @@ Public Class ReportChapterListControl
             RemoveHandler myControl.MoveChapterUp, AddressOf HandleMoveChapterUp
             RemoveHandler myControl.MoveChapterDown, AddressOf HandleMoveChapterDown
             RemoveHandler myControl.CopyCarSelectionToAllOtherChapters, AddressOf HandleCopyCarSelectionToAllOtherChapters
+            myControl.Dispose()
         Next
         myListOfChapterConfigControls.Clear()
 
@@ -113,6 +114,7 @@ Public Class ReportChapterListControl
         RemoveHandler myChapterConfigControl.MoveChapterUp, AddressOf HandleMoveChapterUp
         RemoveHandler myChapterConfigControl.MoveChapterDown, AddressOf HandleMoveChapterDown
         RemoveHandler myChapterConfigControl.CopyCarSelectionToAllOtherChapters, AddressOf HandleCopyCarSelectionToAllOtherChapters
+        myChapterConfigControl.Dispose()
         RefreshUI()
     End Sub
 
