@@ -49,10 +49,14 @@ Public Class ReportCommentsImagesControl
             ' runs on the scaled image, so both limits hold. For example, 1540x3560 becomes
             ' 770x1780, then 385x890.
             If anImage.Width > 770 Then
-                anImage = ResizeImage(anImage, 770, CInt(770 / anImage.Width * anImage.Height))
+                Dim aResizedImage = ResizeImage(anImage, 770, CInt(770 / anImage.Width * anImage.Height))
+                anImage.Dispose()
+                anImage = aResizedImage
             End If
             If anImage.Height > 890 Then
-                anImage = ResizeImage(anImage, CInt(890 / anImage.Height * anImage.Width), 890)
+                Dim aResizedImage = ResizeImage(anImage, CInt(890 / anImage.Height * anImage.Width), 890)
+                anImage.Dispose()
+                anImage = aResizedImage
             End If
 
             ' The image is stored as PNG text, with its final scaled size passed alongside.
@@ -62,6 +66,7 @@ Public Class ReportCommentsImagesControl
             Dim aName = Path.GetFileNameWithoutExtension(aFilePath).Replace(" ", "")
 
             Me.AddImage(New ReportCommentImageItem(aName, aBase64Value, anImage.Width, anImage.Height, AddressOf HandleAddComment))
+            anImage.Dispose()
         End If
     End Sub
 
@@ -82,6 +87,7 @@ Public Class ReportCommentsImagesControl
 
         'Draw the resized image with the properties set above
         aGraphics.DrawImage(anImage, 0, 0, newWidth, newHeight)
+        aGraphics.Dispose()
 
         Dim imageEncoders() As ImageCodecInfo = ImageCodecInfo.GetImageEncoders()
         Dim anEncoderParameters As EncoderParameters = New EncoderParameters(1)
