@@ -144,7 +144,10 @@ Public Class ReportProfileControl
             If IO.File.Exists(ReportProfile.CustomLogoPath) Then
 
                 ' Images are always stored as PNG, whatever format the source file has.
-                Dim miImageString As String = ImageHelpers.ImageToBase64(Image.FromFile(ReportProfile.CustomLogoPath), System.Drawing.Imaging.ImageFormat.Png)
+                Dim miImageString As String
+                Using miImage As Image = Image.FromFile(ReportProfile.CustomLogoPath)
+                    miImageString = ImageHelpers.ImageToBase64(miImage, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
                 ReportProfile.CustomLogo = miImageString
             End If
         Catch ex As Exception
@@ -252,12 +255,14 @@ Public Class ReportProfileControl
                         ' Up lowers DisplayIndex so the item sorts earlier. Renumbering the others
                         ' must come before the sort, because anIndex is a row position in the list
                         ' as it was before sorting.
+                        If ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex <= 0 Then Return
                         ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex -= 1
                         RefreshColumnOrderValues(ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex, e.RowIndex)
                         ReportProfile.ListOfProfileItems.Sort(Function(x, y) x.DisplayIndex.CompareTo(y.DisplayIndex))
                         DataGridViewX1.Refresh()
 
                     Case "DecreaseColumnOrder"
+                        If ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex >= ReportProfile.ListOfProfileItems.Count - 1 Then Return
                         ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex += 1
                         RefreshColumnOrderValues(ReportProfile.ListOfProfileItems(e.RowIndex).DisplayIndex, e.RowIndex)
                         ReportProfile.ListOfProfileItems.Sort(Function(x, y) x.DisplayIndex.CompareTo(y.DisplayIndex))
@@ -382,7 +387,10 @@ Public Class ReportProfileControl
             If ReportProfile.CustomLogoPath <> "" Then
                 Try
 
-                    Dim miImageString As String = ImageHelpers.ImageToBase64(Image.FromFile(ReportProfile.CustomLogoPath), System.Drawing.Imaging.ImageFormat.Png)
+                    Dim miImageString As String
+                    Using miImage As Image = Image.FromFile(ReportProfile.CustomLogoPath)
+                        miImageString = ImageHelpers.ImageToBase64(miImage, System.Drawing.Imaging.ImageFormat.Png)
+                    End Using
                     ReportProfile.CustomLogo = miImageString
                     ReportProfile.CustomLogoPath = ""
 
@@ -396,7 +404,10 @@ Public Class ReportProfileControl
             If ReportProfile.TrackMapPath <> "" Then
                 Try
 
-                    Dim miImageString As String = ImageHelpers.ImageToBase64(Image.FromFile(ReportProfile.TrackMapPath), System.Drawing.Imaging.ImageFormat.Png)
+                    Dim miImageString As String
+                    Using miImage As Image = Image.FromFile(ReportProfile.TrackMapPath)
+                        miImageString = ImageHelpers.ImageToBase64(miImage, System.Drawing.Imaging.ImageFormat.Png)
+                    End Using
                     ReportProfile.TrackMapImage = miImageString
                     ReportProfile.TrackMapPath = ""
                 Catch ex As Exception
@@ -704,7 +715,10 @@ Public Class ReportProfileControl
         If miFilePath = "" = False Then
 
             ' A JPEG is stored as PNG as well. An empty path leaves the current logo unchanged.
-            Dim miImageString As String = ImageHelpers.ImageToBase64(Image.FromFile(miFilePath), System.Drawing.Imaging.ImageFormat.Png)
+            Dim miImageString As String
+            Using miImage As Image = Image.FromFile(miFilePath)
+                miImageString = ImageHelpers.ImageToBase64(miImage, System.Drawing.Imaging.ImageFormat.Png)
+            End Using
 
             ReportProfile.CustomLogo = miImageString
         End If
@@ -738,7 +752,10 @@ Public Class ReportProfileControl
         Dim miFilePath As String = FileHelperFunctionsWinForms.GetLoadFilePathWithSafetyTest("Images (*.jpeg, *.jpg, *.png)|*.jpeg;*.jpg;*.png", "")
         If miFilePath = "" = False Then
 
-            Dim miImageString As String = ImageHelpers.ImageToBase64(Image.FromFile(miFilePath), System.Drawing.Imaging.ImageFormat.Png)
+            Dim miImageString As String
+            Using miImage As Image = Image.FromFile(miFilePath)
+                miImageString = ImageHelpers.ImageToBase64(miImage, System.Drawing.Imaging.ImageFormat.Png)
+            End Using
 
             ReportProfile.TrackMapImage = miImageString
         End If
