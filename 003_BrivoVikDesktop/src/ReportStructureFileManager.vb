@@ -41,7 +41,7 @@ Public Class ReportStructureFileManager
       {
         .Path = aFilePath,
         .IncludeSubdirectories = True,
-        .NotifyFilter = IO.NotifyFilters.FileName Or IO.NotifyFilters.DirectoryName Or IO.NotifyFilters.Size
+        .NotifyFilter = IO.NotifyFilters.FileName Or IO.NotifyFilters.DirectoryName Or IO.NotifyFilters.Size Or IO.NotifyFilters.LastWrite
       }
       AddHandler myWatcher.Changed, AddressOf HandleFileWatcherEvent
       AddHandler myWatcher.Created, AddressOf HandleFileWatcherEvent
@@ -113,7 +113,11 @@ Public Class ReportStructureFileManager
 
           If myFilePathDictionary.TryGetValue(myRenamedEventArgs.OldFullPath, mySourceStructure) Then
             myFilePathDictionary.Remove(myRenamedEventArgs.OldFullPath)
-            myFilePathDictionary.Add(myRenamedEventArgs.FullPath, mySourceStructure)
+            If IO.Path.GetExtension(myRenamedEventArgs.FullPath) = ".tstr" Then
+              myFilePathDictionary.Add(myRenamedEventArgs.FullPath, mySourceStructure)
+            Else
+              myListOfReportStructures.Remove(mySourceStructure)
+            End If
           ElseIf Not myFilePathDictionary.TryGetValue(e.FullPath, mySourceStructure) Then
             Dim myReportStructure As Core.ReportStructure = ReadReportStructureFile(e.FullPath)
             If myReportStructure IsNot Nothing Then
@@ -121,6 +125,18 @@ Public Class ReportStructureFileManager
               myFilePathDictionary.Add(e.FullPath, myReportStructure)
             End If
           End If
+        ElseIf IO.Directory.Exists(e.FullPath) Then
+          Dim myRenamedEventArgs As IO.RenamedEventArgs = CType(e, IO.RenamedEventArgs)
+          Dim myOldPrefix As String = myRenamedEventArgs.OldFullPath.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+          Dim myMovedPaths As New List(Of String)
+          For Each myOldPath In myFilePathDictionary.Keys
+            If myOldPath.StartsWith(myOldPrefix, StringComparison.Ordinal) Then myMovedPaths.Add(myOldPath)
+          Next
+          For Each myOldPath In myMovedPaths
+            Dim myMovedStructure As Core.ReportStructure = myFilePathDictionary(myOldPath)
+            myFilePathDictionary.Remove(myOldPath)
+            myFilePathDictionary(IO.Path.Combine(e.FullPath, myOldPath.Substring(myOldPrefix.Length))) = myMovedStructure
+          Next
         End If
       ' Any other change type rebuilds everything from disk.
       Case Else
