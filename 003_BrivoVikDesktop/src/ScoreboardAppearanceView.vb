@@ -55,6 +55,10 @@ Public Class ScoreboardAppearanceView
         chb_LaptimeInSeconds.DataBindings.Clear()
         chb_BlackBackground.DataBindings.Clear()
         chb_AutoSizeColumns.DataBindings.Clear()
+        chb_ShowHeaderRow.DataBindings.Clear()
+        chb_ShowRowNumber.DataBindings.Clear()
+        chb_ShowSpeeds.DataBindings.Clear()
+        chb_ColorWithTrackStatus.DataBindings.Clear()
 
 
     End Sub
@@ -84,6 +88,7 @@ Public Class ScoreboardAppearanceView
             End If
 
         End If
+        fontForm.Dispose()
 
     End Sub
 
@@ -120,6 +125,7 @@ Public Class ScoreboardAppearanceView
             If f.ShowDialog() = DialogResult.OK Then
                 ScoreboardAppearanceViewModel.ExecuteUpdateScoreboardColumns(params)
             End If
+            f.Dispose()
 
         End If
 
