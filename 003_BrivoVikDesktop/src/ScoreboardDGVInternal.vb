@@ -59,6 +59,7 @@ Public Class ScoreboardDGVInternal(Of T As IIdentifiableDataContainer)
         If myExportTimer IsNot Nothing Then
             RemoveHandler myExportTimer.Tick, AddressOf HandleExcelExportTimerTick
             myExportTimer.Dispose()
+            LiveExcelExportWriter.Instance.AddControlToQuit(ExcelExportID)
         End If
 
         ' excel export
@@ -160,7 +161,7 @@ Public Class ScoreboardDGVInternal(Of T As IIdentifiableDataContainer)
         If Me.InvokeRequired Then
             Invoke(New HandleWorkbookClosedErrorDelegate(AddressOf HandleWorkbookClosedError), New Object() {aUserAlreadyWarned})
         Else
-            If Not aUserAlreadyWarned Then
+            If Not aUserAlreadyWarned AndAlso LiveExcelExportConfiguration IsNot Nothing Then
                 MessageBox.Show("The workbook " & LiveExcelExportConfiguration.WorkbookPath & " is no longer open.  The export to this workbook has been stopped.")
             End If
 
@@ -213,7 +214,7 @@ Public Class ScoreboardDGVInternal(Of T As IIdentifiableDataContainer)
             Dim totalRows As Integer = RowCount + 1
             Dim totalColumns As Integer = valuesList(0).Count
 
-            Dim cellValues(totalRows, totalColumns) As String
+            Dim cellValues(totalRows - 1, totalColumns - 1) As String
 
             For x As Integer = 0 To totalRows - 1
                 For y As Integer = 0 To totalColumns - 1
@@ -264,7 +265,7 @@ Public Class ScoreboardDGVInternal(Of T As IIdentifiableDataContainer)
                             For Each thisColumn As DataGridViewColumn In Me.Columns
                                 If thisColumn.Name = listOfColumnsInDisplayIndexOrder(j).Name Then
                                     If Me.Rows(i).Cells(thisColumn.Index).Value IsNot Nothing Then
-                                        sw.Write("""" & Me.Rows(i).Cells(thisColumn.Index).Value.ToString() & """" & CSVSeparator)
+                                        sw.Write("""" & Me.Rows(i).Cells(thisColumn.Index).Value.ToString().Replace("""", """""") & """" & CSVSeparator)
                                     Else
                                         sw.Write("""""" & CSVSeparator)
                                     End If
