@@ -461,8 +461,9 @@ Public Class SessionClock
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         Dim g As Graphics = e.Graphics
         ' The colour runs from color1 to color2 at 45 degrees across the whole control.
-        Dim gradientBrush As New Drawing2D.LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)
-        g.FillRectangle(gradientBrush, Me.ClientRectangle)
+        Using gradientBrush As New Drawing2D.LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)
+            g.FillRectangle(gradientBrush, Me.ClientRectangle)
+        End Using
     End Sub
 
 #End Region
@@ -515,6 +516,8 @@ Public Class SessionClock
                     myClockMode = CType(ParentXMLElement.ChildNodes(i).InnerText, ClockModeEnum)
                 Case "UserSuppliedTimeRemainingEnabled"
                     UserSuppliedTimeRemainingEnabled = CType(ParentXMLElement.ChildNodes(i).InnerText, Boolean)
+                Case "UserSuppliedTimeRemaining"
+                    UserSuppliedTimeRemaining = CType(ParentXMLElement.ChildNodes(i).InnerText, Double)
                 Case "AudibleWarningEnabled"
                     AudibleWarningEnabled = CType(ParentXMLElement.ChildNodes(i).InnerText, Boolean)
                 Case "ClockModeAuto"
