@@ -303,9 +303,10 @@ Public Class SessionProjectItem
                 xmlDoc.WriteTo(writer)
             End Using
         Catch ex As Exception
-            ' Failures are logged and swallowed, so the caller gets no sign that the file was not
+            ' Failures are logged and then rethrown, so the caller learns that the file was not
             ' written.
             logger.Error(ex, "{AB494AB7-54BD-4843-9A40-68124B80DB0A}", "Error saving session item")
+            Throw
         End Try
     End Sub
 
