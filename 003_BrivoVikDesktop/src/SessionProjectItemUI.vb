@@ -31,7 +31,7 @@ Public Class SessionProjectItemUI
             If Me.mySessionProjectItem.Name <> value Then
                 mySessionProjectItem.Name = value
                 RaiseEvent WorksheetNameChanged(Me, mySessionProjectItem.Name)
-                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SessionName"))
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("WorksheetName"))
             End If
 
         End Set
