@@ -50,11 +50,11 @@ Public Class SimpleDGV
         myColumnNames = aColumnNames
         Dim aBindingSource As New BindingSource()
         aBindingSource.DataSource = aList
+        AddHandler ColumnAdded, AddressOf HandleCOlumnsAdded
         DataSource = aBindingSource
         aList.AllowNew = True
         aList.AllowRemove = True
         AddHandler aList.ListChanged, AddressOf HandleListChanged
-        AddHandler ColumnAdded, AddressOf HandleCOlumnsAdded
         AddHandler aBindingSource.AddingNew, AddressOf HandleBindingSourceAddingNew
 
     End Sub
@@ -75,7 +75,8 @@ Public Class SimpleDGV
         Select Case e.ListChangedType
             Case ComponentModel.ListChangedType.ItemAdded,
                     ComponentModel.ListChangedType.ItemMoved,
-                    ComponentModel.ListChangedType.ItemChanged
+                    ComponentModel.ListChangedType.ItemChanged,
+                    ComponentModel.ListChangedType.ItemDeleted
 
                 If IsArrayDifferent(CType(sender, BindingList(Of StringContainer))) Then
                     ' Keeps a snapshot so that the next change is compared against the current
