@@ -217,7 +217,10 @@ Public Class StintScoreboardDataContainer
             Return _StintTyres
         End Get
         Set(value As String)
-            _StintTyres = value
+            If _StintTyres <> value Then
+                _StintTyres = value
+                RaiseNotifyColumnChangedEvent("StintTyres")
+            End If
         End Set
     End Property
 
