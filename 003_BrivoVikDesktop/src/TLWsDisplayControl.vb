@@ -138,7 +138,7 @@ Public Class TLWsDisplayControl
 					' Shifts the UTC day time by both offsets in hours and wraps at midnight.
 					' For example, 82800 s (23:00) with offsets 1 + 1.5 h gives 82800 + 9000 =
 					' 91800, and 91800 Mod 86400 = 5400 (01:30).
-					TLW.TLWDayTime.SetValue((TLW.TLWUTCDayTime + (3600) * (myDeltaTimeFromFeed + myDeltaTime)) Mod (24 * 3600))
+					TLW.TLWDayTime.SetValue(((TLW.TLWUTCDayTime + (3600) * (myDeltaTimeFromFeed + myDeltaTime)) Mod (24 * 3600) + (24 * 3600)) Mod (24 * 3600))
 				Next
 
 			End If
@@ -157,7 +157,7 @@ Public Class TLWsDisplayControl
 				For Each TLW In myList
 					' Same formula as in DeltaTime, so the order in which the two offsets
 					' change does not matter.
-					TLW.TLWDayTime.SetValue((TLW.TLWUTCDayTime + (3600) * (myDeltaTimeFromFeed + myDeltaTime)) Mod (24 * 3600))
+					TLW.TLWDayTime.SetValue(((TLW.TLWUTCDayTime + (3600) * (myDeltaTimeFromFeed + myDeltaTime)) Mod (24 * 3600) + (24 * 3600)) Mod (24 * 3600))
 				Next
 
 			End If
