@@ -178,7 +178,7 @@ Public Class TLWsDisplayDataContainer
 
         ' aDeltaTime is in hours and the result wraps at 86400 seconds. Example: 82800 (23:00)
         ' with a delta of 2 gives 90000 Mod 86400 = 3600 (01:00).
-        myTLWDayTime.SetValue((aTLWDayTime + 3600 * aDeltaTime) Mod (24 * 3600))
+        myTLWDayTime.SetValue(((aTLWDayTime + 3600 * aDeltaTime) Mod (24 * 3600) + 24 * 3600) Mod (24 * 3600))
         myTLWDayTime.SetTruncated(False)
         myTLWDayTime.SetDisplayInSeconds(False)
 
