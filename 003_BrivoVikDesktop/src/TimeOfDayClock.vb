@@ -157,8 +157,11 @@ Public Class TimeOfDayClock
         End If
 
         Label1.Font = New Font(old_font.Name, mySize)
+        If Not Object.ReferenceEquals(old_font, Me.Font) Then old_font.Dispose()
 
-        text_size = Label1.CreateGraphics().MeasureString(Label1.Text, Label1.Font)
+        Using measureGraphics As Graphics = Label1.CreateGraphics()
+            text_size = measureGraphics.MeasureString(Label1.Text, Label1.Font)
+        End Using
     End Sub
 
     Private Sub UpdateSessionLabel(sessionTime As Double)
@@ -198,11 +201,12 @@ Public Class TimeOfDayClock
             myStatus = aStatus
 
             Select Case myStatus
-                ' NotStarted leaves ForeColor and myIsCorrectBackColour as the previous status set
-                ' them.
+                ' NotStarted always shows the bright text colour and clears the dark-phase flag.
                 Case Core.Definitions.Enums.eTrackStatus.NotStarted
                     color1 = System.Drawing.Color.Silver
                     color2 = System.Drawing.Color.FromArgb(64, 64, 64)
+                    Label1.ForeColor = System.Drawing.Color.Black
+                    myIsCorrectBackColour = True
                 Case Core.Definitions.Enums.eTrackStatus.Green
                     ' aFlag picks the flash phase. The bright colours are kept whenever flashing
                     ' is off or has been blocked by a click.
@@ -247,13 +251,14 @@ Public Class TimeOfDayClock
         Dim gr As System.Drawing.Graphics = e.Graphics
 
         ' The gradient runs at 45 degrees across the whole control, from color1 to color2.
-        Dim lg1 As New System.Drawing.Drawing2D.LinearGradientBrush( _
+        Using lg1 As New System.Drawing.Drawing2D.LinearGradientBrush( _
             New System.Drawing.Rectangle(New System.Drawing.Point(0, 0), New System.Drawing.Size(Me.Width, Me.Height)),
             color1,
             color2,
             45.0F)
 
-        gr.FillRectangle(lg1, Me.ClientRectangle)
+            gr.FillRectangle(lg1, Me.ClientRectangle)
+        End Using
     End Sub
 
 
@@ -274,6 +279,9 @@ Public Class TimeOfDayClock
         ' The Boolean is written as "True" or "False", which Boolean.Parse reads back on load.
         clockOffsetElement.InnerText = Me.ClockOffsetFromFeed
         parentXMLElement.AppendChild(clockOffsetElement)
+        Dim offsetHoursElement As System.Xml.XmlElement = parentXMLElement.OwnerDocument.CreateElement("TimeOfDayOffsetHours")
+        offsetHoursElement.InnerText = Me.TimeOfDayOffsetHours.ToString("R", System.Globalization.CultureInfo.InvariantCulture)
+        parentXMLElement.AppendChild(offsetHoursElement)
     End Sub
     Public Sub LoadFromXML(ByVal parentXMLElement As System.Xml.XmlElement) Implements IWorksheetControl.LoadFromXML
 
@@ -285,6 +293,8 @@ Public Class TimeOfDayClock
                     ' Boolean.Parse throws on any text other than True or False, in any letter
                     ' case.
                     Me.ClockOffsetFromFeed = Boolean.Parse(parentXMLElement.ChildNodes(loopa).InnerText)
+                Case "TimeOfDayOffsetHours"
+                    Me.TimeOfDayOffsetHours = Double.Parse(parentXMLElement.ChildNodes(loopa).InnerText, System.Globalization.CultureInfo.InvariantCulture)
             End Select
         Next
     End Sub
@@ -400,7 +410,7 @@ Public Class TimeOfDayClock
                 Me.Name = value
                 RaiseEvent WorksheetNameChanged(Me, value)
             End If
-            NotifyPropertyChanged("ClockName")
+            NotifyPropertyChanged(NameOf(WorksheetName))
         End Set
     End Property
     Public ReadOnly Property WorksheetIcon As Icon Implements IWorksheetControl.WorksheetIcon
