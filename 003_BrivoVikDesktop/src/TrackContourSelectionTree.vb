@@ -227,10 +227,10 @@ Public Class TrackContourSelectionTree
                     aParentNode.Nodes.Add(aNode)
                 End If
             ElseIf System.IO.Path.GetExtension(aFilePath) = ".json" Then
-                ' Any failure (hashing, reading, bad JSON) leaves version at 0. Version 0 is not
-                ' above the current version, so such a file is still listed as a normal, checkable
-                ' track.
+                ' Any failure (hashing, reading, bad JSON) is logged and the file is listed as a
+                ' disabled track.
                 Dim version As Integer = 0
+                Dim loadFailed As Boolean = False
                 Try
                     Dim fileMd5 As String = BeldeVel.Core.NETFramework.Helpers.Md5FileSync.GetMd5HashOfFile(aFilePath)
 
@@ -248,14 +248,15 @@ Public Class TrackContourSelectionTree
                         myTrackVersionDictionary.Add(fileMd5, version)
                     End If
                 Catch ex As Exception
-
+                    logger.Error(ex, "{6C1D2E4A-8B3F-4F7E-9A2D-5E0C7B1F3A94}", "Error reading the track map: " & aFilePath)
+                    loadFailed = True
                 End Try
-                ' Only newer maps are blocked. For example, version 2 against
+                ' Newer and unreadable maps are blocked. For example, version 2 against
                 ' CURRENT_TRACK_MAP_VERSION 1 gives a disabled node, while 0 or 1 gives a normal
                 ' node.
-                If version > CURRENT_TRACK_MAP_VERSION Then
+                If version > CURRENT_TRACK_MAP_VERSION OrElse loadFailed Then
                     'Track map version not supported
-                    Dim aNode As New DevComponents.AdvTree.Node(System.IO.Path.GetFileNameWithoutExtension(aFilePath) & " (Please update your version of BrivoVik to use this track)")
+                    Dim aNode As New DevComponents.AdvTree.Node(System.IO.Path.GetFileNameWithoutExtension(aFilePath) & If(loadFailed, " (This track map could not be read)", " (Please update your version of BrivoVik to use this track)"))
                     aNode.Enabled = False
                     aNode.CheckBoxVisible = True
                     aNode.Tag = aFilePath
