@@ -321,11 +321,10 @@ Public Class TrackGapDisplay
             Dim carStatusMessage As CarStatusUIUpdateMessage = anUpdateMessage
             Dim carOfInterest = myListOfCars.OriginalList.FirstOrDefault(Function(x) x.CarID = carStatusMessage.ItemID)
             If carOfInterest IsNot Nothing Then
-                ' InPitlane sets the flag and InPitBox clears it. Every other status leaves
-                ' IsInPits as it was.
-                If carStatusMessage.CarStatus = eCarStatus.InPitlane Then
+                ' InPitlane and InPitBox set the flag. Every other status clears it.
+                If carStatusMessage.CarStatus = eCarStatus.InPitlane OrElse carStatusMessage.CarStatus = eCarStatus.InPitBox Then
                     carOfInterest.IsInPits = True
-                ElseIf carStatusMessage.CarStatus = eCarStatus.InPitBox Then
+                Else
                     carOfInterest.IsInPits = False
                 End If
             End If
