@@ -31,7 +31,10 @@ Partial Public Class TrackProjectItem
             ' BindingList does not override Equals, so this compares references. Replacing the
             ' list with the same instance is a no-op.
             If Object.Equals(_ListOfGhostSectors, value) Then Exit Property
+            If _ListOfGhostSectors IsNot Nothing Then RemoveHandler _ListOfGhostSectors.ListChanged, AddressOf HandleGhostSectorListChanged
             _ListOfGhostSectors = value
+            If _ListOfGhostSectors IsNot Nothing Then AddHandler _ListOfGhostSectors.ListChanged, AddressOf HandleGhostSectorListChanged
+            Me.dgv_ListOfGhostSectors.DataSource = _ListOfGhostSectors
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ListOfGhostSectors"))
         End Set
     End Property
