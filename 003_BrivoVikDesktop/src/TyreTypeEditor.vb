@@ -46,6 +46,8 @@ Public Class TyreTypeEditor
             returnValue = listBox.SelectedItem
         End If
 
+        listBox.Dispose()
+
         Return returnValue
 
     End Function
