@@ -205,7 +205,7 @@ Public Class UIScoreboard
          .CloseOutput = True
       }
       ' CloseOutput makes w.Close also close the file stream.
-      Dim w As XmlWriter = XmlWriter.Create(fileName, settings:=settings)
+      Using w As XmlWriter = XmlWriter.Create(fileName, settings:=settings)
 
       Dim fXML As New XmlDocument()
       Dim dataRoot As XmlElement = fXML.CreateElement("Scoreboard")
@@ -214,6 +214,7 @@ Public Class UIScoreboard
 
       fXML.WriteTo(w)
       w.Close()
+      End Using
    End Sub
 
    Public Sub RefreshFilter() Implements IFilterableControl.RefreshFilter
