@@ -216,6 +216,7 @@ Public Class UIScoreboardDataContainer
         GapToClassLeader.SetValue(Double.MaxValue)
         GapSpeed.SetValue(Double.MaxValue)
         Interval.SetValue(Double.MaxValue)
+        IntervalToCarBehind.SetValue(Double.MaxValue)
         IntervalClass.SetValue(Double.MaxValue)
         IntervalToCarBehindClass.SetValue(Double.MaxValue)
         TheoreticalBestLap.SetValue(Double.MaxValue)
@@ -229,6 +230,7 @@ Public Class UIScoreboardDataContainer
         SafetyCarCrossingOrder.SetValue(Double.MaxValue)
         XBestLapsAverage.SetValue(Double.MaxValue)
         XBestLapsAverageWorstValue.SetValue(Double.MaxValue)
+        XPercentBestLapsAverage.SetValue(Double.MaxValue)
         XPercentBestLapsAverageWorstValue.SetValue(Double.MaxValue)
         MovingLaptimeAverage.SetValue(Double.MaxValue)
         For Each i As TimeDataType In SectorsAndSpeedTraps
