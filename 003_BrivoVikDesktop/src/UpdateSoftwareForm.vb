@@ -169,7 +169,7 @@ Public Class UpdateSoftwareForm
             request.CachePolicy = New System.Net.Cache.HttpRequestCachePolicy(System.Net.Cache.HttpRequestCacheLevel.NoCacheNoStore)
             request.Method = "HEAD"
             request.AllowAutoRedirect = False
-            Dim rsp = CType(request.GetResponse(), HttpWebResponse)
+            Using rsp = CType(request.GetResponse(), HttpWebResponse)
             If rsp.StatusCode.Equals(HttpStatusCode.Found) OrElse rsp.StatusCode.Equals(HttpStatusCode.Moved) OrElse rsp.StatusCode.Equals(HttpStatusCode.Moved) Then
                 If rsp.Headers("Location") IsNot Nothing Then
                     Dim redirectUri = rsp.Headers("Location")
@@ -182,6 +182,7 @@ Public Class UpdateSoftwareForm
                 If indexOf >= 0 Then fileName = contentDispositionHead.Substring(indexOf + "filename=".Length)
                 If fileName.StartsWith("""") AndAlso fileName.EndsWith("""") Then fileName = fileName.Substring(1, fileName.Length - 2)
             End If
+            End Using
         End If
         If String.IsNullOrEmpty(fileName) Then
             fileName = IO.Path.GetFileName(httpUri.LocalPath)
