@@ -687,10 +687,12 @@ Public Class UserOptions
 
                 Case "ReportTemplateLibraryPath2017"
 
-                    ' Only an empty element changes the path, to the default library under
-                    ' PROGRAM_DATA_FOLDER. Non-empty text in this element is not applied here.
+                    ' An empty element sets the path to the default library under
+                    ' PROGRAM_DATA_FOLDER. Non-empty text in this element is applied as the path.
                     If (oElement.InnerText = "") Then
                         ReportTemplateLibraryPath = PROGRAM_DATA_FOLDER & "Default Report Definitions\Templates\DefaultTemplateLibrary.tlib"
+                    Else
+                        ReportTemplateLibraryPath = oElement.InnerText
                     End If
 
                 Case "DefaultScoreboardAutosizeColumns"
