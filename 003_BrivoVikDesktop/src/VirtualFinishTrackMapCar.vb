@@ -139,11 +139,12 @@ Public Class VirtualFinishTrackMapCar
                 fontSize *= 0.8F
             End If
 
-            Dim stringFormatCenter As New StringFormat
+            Using stringFormatCenter As New StringFormat
             stringFormatCenter.Alignment = StringAlignment.Center
             stringFormatCenter.LineAlignment = StringAlignment.Center
             Dim borderTextFont As Font = DrawingFunctions.GetSharedFont(CInt(fontSize), FontStyle.Bold)
             aGraphics.DrawString(Me.LapsRemaining.ToString, borderTextFont, textBrush, New PointF(myCenterTextSquareX, myCenterTextSquareY), stringFormatCenter)
+            End Using
 
         End If
 
