@@ -241,8 +241,9 @@ Public Class WorkbookDockControl
 
                     If aTabFound Then
                         If My.Settings.ConfirmBeforeClosingWorksheet Then
-                            Dim aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
-                            If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then Exit Sub
+                            Using aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
+                                If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then Exit Sub
+                            End Using
                         End If
                         aBar.CloseDockTab(CType(CType(sender, TabItem).AttachedItem, DockContainerItem))
                         Exit Sub
@@ -262,6 +263,8 @@ Public Class WorkbookDockControl
                             ' sender.Tag late-bound, so sender must be this ContextMenuStrip.
                             aMenu.Tag = aTab
                             AddHandler aMenu.ItemClicked, AddressOf HandleContextMenuClick
+                            ' The menu is released after it closes, deferred so the click handling runs first.
+                            AddHandler aMenu.Closed, Sub(aMenuSender As Object, aClosedArgs As ToolStripDropDownClosedEventArgs) Me.BeginInvoke(New MethodInvoker(AddressOf aMenu.Dispose))
                             ' These texts are matched literally in HandleContextMenuClick.
                             ' Renaming an item needs the same change in its Select Case.
                             aMenu.Items.Add("Close Tab")
@@ -325,8 +328,9 @@ Public Class WorkbookDockControl
                     Next
                     If aTabFound Then
                         If My.Settings.ConfirmBeforeClosingWorksheet Then
-                            Dim aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
-                            If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then Exit Sub
+                            Using aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
+                                If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then Exit Sub
+                            End Using
                         End If
                         aBar.CloseDockTab(CType(aTab.AttachedItem, DockContainerItem))
                         Exit Sub
@@ -533,11 +537,12 @@ Public Class WorkbookDockControl
             ' Tab" paths already ask before calling CloseDockTab.
             If e.Source = eEventSource.Mouse Then
                 If My.Settings.ConfirmBeforeClosingWorksheet Then
-                    Dim aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
-                    If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then
-                        e.Cancel = True
-                        Exit Sub
-                    End If
+                    Using aConfirmForm As ConfirmCloseForm = New ConfirmCloseForm
+                        If aConfirmForm.ShowDialog(Me.ParentForm) <> DialogResult.Yes Then
+                            e.Cancel = True
+                            Exit Sub
+                        End If
+                    End Using
                 End If
             End If
             Dim aXtraTab As Worksheet = CType(e.DockContainerItem.Control, Worksheet)
