@@ -116,7 +116,7 @@ Public Class WorkbookInformationComparer
   End Function
 
   Public Overloads Function GetHashCode(obj As WorkbookInformation) As Integer Implements IEqualityComparer(Of WorkbookInformation).GetHashCode
-    Return obj.WorkbookName.Length
+    Return obj.WorkbookID.GetHashCode()
 
   End Function
 End Class
