@@ -563,20 +563,20 @@ Public Class ADACGTPDFImport : Inherits AbstractCSVImporter : Implements IDataIm
       Integer.TryParse(lS3SpeedString, lS3Speed)
 
       If lLapNumber > 0 Then
-        If lLapTime <> Double.MaxValue Then
+        If lLapTime <> Double.MaxValue AndAlso lLapTime <> -1.0 Then
           ' CSV times are in milliseconds: 95432 becomes 95.432 seconds.
           lLapTime = lLapTime / 1000.0
         End If
 
-        If lS1Time <> Double.MaxValue Then
+        If lS1Time <> Double.MaxValue AndAlso lS1Time <> -1.0 Then
           lS1Time = lS1Time / 1000.0
         End If
 
-        If lS2Time <> Double.MaxValue Then
+        If lS2Time <> Double.MaxValue AndAlso lS2Time <> -1.0 Then
           lS2Time = lS2Time / 1000.0
         End If
 
-        If lS3Time <> Double.MaxValue Then
+        If lS3Time <> Double.MaxValue AndAlso lS3Time <> -1.0 Then
           lS3Time = lS3Time / 1000.0
         End If
 
