@@ -166,7 +166,7 @@ Public MustInherit Class AbstractBaseAvergeMC(Of IdType)
 
     Public Overrides Async Function InitializeEvaluator() As Task
 
-        myFunctionEvaluator.InitializeEvaluator()
+        Await myFunctionEvaluator.InitializeEvaluator()
 
     End Function
 
