@@ -108,7 +108,7 @@ Public MustInherit Class AbstractCSVImporter
                 result.Add(New LaptimeResultsUpdateMessage(l.CarID, i, -1, -1, -1, -1))
             Next
 
-            myDictOfLastLap.Item(l.CarID) = l.LapNumber
+            myDictOfLastLap.Item(l.CarID) = l.LapNumber + 1
 
             result.Add(New HeartbeatMessage(l.TrackStatus, -1, -1, l.ElapsedTime, -1))
 
