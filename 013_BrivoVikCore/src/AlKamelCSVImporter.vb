@@ -268,7 +268,7 @@ Public Class AlKamelCSVImporter
                 ' non-empty values. Team and manufacturer are stored untrimmed.
                 If CategoryColumnIndex < myFields.Count Then
                     If myFields(CategoryColumnIndex) IsNot Nothing Then
-                        If myFields(CategoryColumnIndex) <> "" Then
+                        If myFields(CategoryColumnIndex).Trim.Trim(CChar("""")).Trim <> "" Then
                             myImportCar.CarCategory = myCategoryAlias.GetCategoryDescription(myFields(CategoryColumnIndex).Trim, myFields(CategoryColumnIndex).Trim)
                         End If
                     End If
@@ -291,8 +291,8 @@ Public Class AlKamelCSVImporter
                 myImportCar.ListOfLaps.Add(myLap)
                 myLap.ElapsedTime = myRowSessionElapsedTime
                 myLap.LapTimeOfDay = myLapTimeOfDay
-                If myTrackStatusIndex <> -1 Then
-                    Dim myTrackStatusStr As String = myFields(myTrackStatusIndex)
+                If myTrackStatusIndex <> -1 AndAlso myTrackStatusIndex < myFields.Count Then
+                    Dim myTrackStatusStr As String = myFields(myTrackStatusIndex).Trim.Trim(CChar("""")).Trim
                     ' Only "FCY" and "SF" change the status. FCY becomes Caution in North America
                     ' mode and FullCourseYellow otherwise.
                     If myTrackStatusStr = "FCY" Then
@@ -308,7 +308,7 @@ Public Class AlKamelCSVImporter
 
                 Dim myRowLaptNumber As Integer = -1
                 If LapNumberColumnIndex < myFields.Count Then
-                    If Integer.TryParse(myFields(LapNumberColumnIndex), myRowLaptNumber) = False Then
+                    If Integer.TryParse(myFields(LapNumberColumnIndex).Trim.Trim(CChar("""")).Trim, myRowLaptNumber) = False Then
                         myRowLaptNumber = -1
                     End If
                 End If
@@ -328,7 +328,7 @@ Public Class AlKamelCSVImporter
                 ' not in the box, the lap is also flagged as an in lap and its driver is cleared.
                 If myRowLaptNumber <> 1 Then
                     If PitStopTimeIndex < myFields.Count Then
-                        If myFields(PitStopTimeIndex).Trim <> "" Then
+                        If myFields(PitStopTimeIndex).Trim.Trim(CChar("""")).Trim <> "" Then
 
                             If anIsInPits = False Then
                                 myLap.IsInLap_NotInPitsAtStartOfLap = True
@@ -340,7 +340,7 @@ Public Class AlKamelCSVImporter
                 Else
                     ' On lap 1 a pit time only marks a pit out and stores no stop duration.
                     If PitStopTimeIndex < myFields.Count Then
-                        If myFields(PitStopTimeIndex).Trim <> "" Then
+                        If myFields(PitStopTimeIndex).Trim.Trim(CChar("""")).Trim <> "" Then
                             myLap.IsPitOut = True
                         End If
                     End If
@@ -349,7 +349,7 @@ Public Class AlKamelCSVImporter
                 If myRowLaptNumber <> 1 Then
                     Dim myPitTime As Double = -1
                     If PitStopTimeIndex < myFields.Count Then
-                        If myFields(PitStopTimeIndex).Trim <> "" Then
+                        If myFields(PitStopTimeIndex).Trim.Trim(CChar("""")).Trim <> "" Then
                             myPitTime = LapTimeStrings.ConvertTimeStringToDouble(myFields(PitStopTimeIndex).Trim.Trim(CChar("""")).Trim.ToLower)
                             myLap.IsPitOut = True
                             myLap.PitStopTimeIfPitOut = myPitTime
