@@ -57,9 +57,9 @@ Public Class AlKamelPremiumImsa
                     End If
                 Case "record telemetry in the database"
                     If _imsaTelemetryReader Is Nothing Then
-                        myRecordTelemetryInDatabase = (connectionInfo.Value.ToLower = "true")
+                        myRecordTelemetryInDatabase = (Not connectionInfo.Value Is Nothing AndAlso connectionInfo.Value.ToLower = "true")
                     Else
-                        _imsaTelemetryReader.RecordTelemetryInDatabase = (connectionInfo.Value.ToLower = "true")
+                        _imsaTelemetryReader.RecordTelemetryInDatabase = (Not connectionInfo.Value Is Nothing AndAlso connectionInfo.Value.ToLower = "true")
                     End If
                 Case "energy refill rate"
                     If Not connectionInfo.Value Is Nothing Then
