@@ -157,11 +157,11 @@ Partial Public Class AlKamelPremiumProtocol
             If Integer.TryParse(reply.pingRate, pingRate) AndAlso pingRate >= 0 Then
                 ' The interval is one second below the server's ping rate, in milliseconds. For
                 ' example, a pingRate of "10" gives 9000.
-                myHeartbeatInterval = (pingRate - 1) * 1000
+                myHeartbeatInterval = Math.Max(pingRate - 1, 1) * 1000
                 If myHeartbeatTimer Is Nothing Then
-                    ' One-shot timer with a 4000 ms due time and no period. HandleHeartbeatTimer
+                    ' One-shot timer with the heartbeat interval as due time and no period. HandleHeartbeatTimer
                     ' rearms it after each ping. A repeated login reply reuses the existing timer.
-                    myHeartbeatTimer = New System.Threading.Timer(AddressOf HandleHeartbeatTimer, Nothing, 4000, -1)
+                    myHeartbeatTimer = New System.Threading.Timer(AddressOf HandleHeartbeatTimer, Nothing, myHeartbeatInterval, -1)
                 End If
                 ' The channels are joined only after a login reply whose ping rate parses as a
                 ' non-negative integer.
@@ -187,7 +187,7 @@ Partial Public Class AlKamelPremiumProtocol
         ' Setting myStopTimer stops the ping chain because the timer is then not rearmed.
         If Not myStopTimer Then
             SendPingCommand()
-            myHeartbeatTimer.Change(4000, -1)
+            myHeartbeatTimer.Change(myHeartbeatInterval, -1)
         End If
     End Sub
 
