@@ -340,7 +340,7 @@ Partial Public Class AlKamelPremiumProtocol
                 For Each line In lines
                     If String.IsNullOrWhiteSpace(line) Then Continue For
                     ' GPS lines are left out of the replay text unless they also carry "timing".
-                    If line.Contains(If(myGPSType, "")) AndAlso Not line.Contains("timing") Then Continue For
+                    If (line.Contains(If(myGPSType, "")) OrElse (myGPSType.ToLower = "both" AndAlso (line.Contains("gps") OrElse line.Contains("rgps")))) AndAlso Not line.Contains("timing") Then Continue For
                     messageForFiles &= line & vbCrLf & vbCrLf
                 Next
             Else
@@ -419,14 +419,14 @@ Partial Public Class AlKamelPremiumProtocol
             Select Case messageName
                 Case "LOGIN"
                     'We're receiving a reply from the login command
-                    If myIsDatabaseReplay Then Return Nothing
+                    If myIsDatabaseReplay Then Return listOfMessages.ToArray()
                     HandleLoginReply(messageStringToParse)
                 Case "JSON"
                     'Status Or Timing JSON Object
                     Dim messages = HandleDataMessage(messageStringToParse, aMessageReceiveTime)
                     If messages IsNot Nothing Then listOfMessages.AddRange(messages)
                 Case "ERROR"
-                    If myIsDatabaseReplay Then Return Nothing
+                    If myIsDatabaseReplay Then Return listOfMessages.ToArray()
                     HandleErrorReply(messageStringToParse, socketID)
             End Select
         End If
