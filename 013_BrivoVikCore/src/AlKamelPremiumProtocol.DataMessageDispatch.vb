@@ -278,6 +278,7 @@ Partial Public Class AlKamelPremiumProtocol
                             ' follow it in the output.
                             HandleLiveEvent(lResList, bufferedLiveObject)
                         Next
+                        myWaitingLiveObjects.Clear()
 
                         If myHasReceivedReadHistory = False Then
                             ' History counts as done only when this frame is a full snapshot.
