@@ -129,7 +129,7 @@ Partial Public Class AlKamelPremiumProtocol
             If CarExists IsNot Nothing Then
                 If Not carCrossingAdded Then
                     If Not myUseMicroSectorsAsMainSectors Then
-                        Dim scMessage As AdvSectorTimeLineCrossing = New AdvSectorTimeLineCrossing(CarExists.FullCarID, CType(sector, String), accurracyTOD, sectorTime, sector = 3, accuracyElapsed, (sector <> 1))
+                        Dim scMessage As AdvSectorTimeLineCrossing = New AdvSectorTimeLineCrossing(CarExists.FullCarID, CType(sector, String), accurracyTOD, sectorTime, sector = myNumberOfSectors, accuracyElapsed, (sector <> 1))
                         retList.Add(scMessage)
                     Else
                         ' In microsector mode a sector without a time drops the whole message,
@@ -140,7 +140,7 @@ Partial Public Class AlKamelPremiumProtocol
                         End If
                         ' Main sectors are named "S1", "S2" and so on in this mode, next to
                         ' microsector crossings named after their end line.
-                        Dim scMessage As AdvSectorTimeLineCrossing = New AdvSectorTimeLineCrossing(CarExists.FullCarID, "S" & CType(sector, String), accurracyTOD, sectorTime, sector = 3, accuracyElapsed, (sector <> 1))
+                        Dim scMessage As AdvSectorTimeLineCrossing = New AdvSectorTimeLineCrossing(CarExists.FullCarID, "S" & CType(sector, String), accurracyTOD, sectorTime, sector = myNumberOfSectors, accuracyElapsed, (sector <> 1))
                         retList.Add(scMessage)
                     End If
                     carCrossingAdded = True
@@ -205,7 +205,8 @@ Partial Public Class AlKamelPremiumProtocol
         If mySessionStartTime = Double.MaxValue Then Return Nothing
         Dim retList = New List(Of BaseTimingMessage)
 
-        Dim lapTime As Double = CType(ajObj("accumTime"), Long) / 1000
+        Dim lapTime As Double = -1
+        If ajObj("accumTime") IsNot Nothing AndAlso ajObj("accumTime").Type <> JTokenType.Null Then lapTime = CType(ajObj("accumTime"), Long) / 1000
         Dim accurracyTOD As Double = CType(ajObj("dayTime"), Long) / 1000
         Dim accuracyElapsed As Double = accurracyTOD - mySessionStartTime
 
