@@ -314,9 +314,9 @@ Partial Public Class AlKamelPremiumProtocol
                             End If
 
                             If JsonHelpers.MessageHasRequiredFields(hObj, "gapFirstTime") Then
-                                ' Unlike the overall handler, any non-null gap is cast to Long
+                                ' As in the overall handler, only an integer gap is cast to Long
                                 ' here.
-                                If hObj("gapFirstTime").Type <> JTokenType.Null Then gapToFirst = CDbl(CType(hObj("gapFirstTime"), Long) / 1000)
+                                If hObj("gapFirstTime").Type = JTokenType.[Integer] Then gapToFirst = CDbl(CType(hObj("gapFirstTime"), Long) / 1000)
                             End If
 
                             ' Class standings fill the class position and class gap arguments, and
