@@ -363,7 +363,7 @@ Public Class AlKamelStandardProtocol
                 Dim aCompetitor As New CompetitorMessage(aCarID, aCarID, aCarID, 0, aClassKey, aradioNumber, aNumber) 'Will not assign an index to the 
                 Dim aClassInformation As New ClassInformationMessage(aClassKey, aClassKey)
                 ' Layout is raw text, class, competitor, then the drivers from index 3 on.
-                Dim aMessageArray(aListOfDrivers.Count + 3) As BaseTimingMessage
+                Dim aMessageArray(aListOfDrivers.Count + 2) As BaseTimingMessage
                 aMessageArray(0) = New RawTextMessage(DateTime.Now, aRawString, aSocketID)
                 aMessageArray(1) = aClassInformation
                 aMessageArray(2) = aCompetitor
