@@ -22,7 +22,7 @@ Public Class AlKamelPremiumDoubleFeedManager
             If anArray.Count > 0 AndAlso anArray(0).Contains("$PASSING") Then
                 Try
                     If anArray.Count < 5 Then
-                        Return lReturnMsgs.ToArray
+                        Continue For
                     End If
                     Dim lPrefix = anArray(3).Trim()
                     Dim lTransponder = anArray(4).Trim()
