@@ -204,6 +204,7 @@ Public MustInherit Class BaseDatabaseInterface
         'this is a fix to prevent multiple inserts of the same message
         'It removes any subsequent inserts
 
+        If Not allInserts Is Nothing Then
         For i = allInserts.Count - 1 To 0 Step -1
 
             If GetType(DB_AbstractInsertUpdateCheckMessage).IsAssignableFrom(allInserts(i).GetType()) Then
@@ -218,6 +219,7 @@ Public MustInherit Class BaseDatabaseInterface
             End If
 
         Next
+        End If
 
         If Not allInserts Is Nothing Then
             ProcessListOfInsertStatements(allInserts, worker, numInserts)
@@ -226,9 +228,11 @@ Public MustInherit Class BaseDatabaseInterface
 
 
         Dim timeAfterInserts As Date = Date.Now
-        logger.Trace("Number Of insert statements: " & allInserts.Count)
-        logger.Trace("time for inserts is: " & (timeAfterInserts - startTime).TotalSeconds)
-        logger.Trace("avg time for inserts is: " & ((timeAfterInserts - startTime).TotalSeconds / allInserts.Count))
+        If Not allInserts Is Nothing Then
+            logger.Trace("Number Of insert statements: " & allInserts.Count)
+            logger.Trace("time for inserts is: " & (timeAfterInserts - startTime).TotalSeconds)
+            logger.Trace("avg time for inserts is: " & ((timeAfterInserts - startTime).TotalSeconds / allInserts.Count))
+        End If
 
         startTime = Date.Now
         If Not allUpdates Is Nothing Then
@@ -267,9 +271,11 @@ Public MustInherit Class BaseDatabaseInterface
 
         End If
         timeAfterInserts = Date.Now
-        logger.Trace("Number Of update statements: " & allUpdates.Count)
-        logger.Trace("time for updates is: " & (timeAfterInserts - startTime).TotalSeconds)
-        logger.Trace("avg time for updates is: " & ((timeAfterInserts - startTime).TotalSeconds / allUpdates.Count))
+        If Not allUpdates Is Nothing Then
+            logger.Trace("Number Of update statements: " & allUpdates.Count)
+            logger.Trace("time for updates is: " & (timeAfterInserts - startTime).TotalSeconds)
+            logger.Trace("avg time for updates is: " & ((timeAfterInserts - startTime).TotalSeconds / allUpdates.Count))
+        End If
 
         Dim allCancels = mySharedMem.GetCancelSelectSubmissionMessagesFromQueue()
         startTime = Date.Now
@@ -314,7 +320,9 @@ Public MustInherit Class BaseDatabaseInterface
 
         Dim timeAfterSelects As Date = Date.Now
         logger.Trace("time for selects is: " & (timeAfterSelects - startTime).TotalSeconds)
-        logger.Trace("avg time for selects is: " & ((timeAfterSelects - startTime).TotalSeconds / allSelects.Count))
+        If Not allSelects Is Nothing Then
+            logger.Trace("avg time for selects is: " & ((timeAfterSelects - startTime).TotalSeconds / allSelects.Count))
+        End If
 
     End Sub
 
