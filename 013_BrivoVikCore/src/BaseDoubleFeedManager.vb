@@ -166,10 +166,8 @@ Public Class BaseDoubleFeedManager
                 myLoopUsageCount(st.StartTimeLine) = 1
             End If
 
-            If myLoopUsageCount.ContainsKey(st.EndTimeLine) Then
-                myLoopUsageCount(st.EndTimeLine) += 1
-            Else
-                myLoopUsageCount(st.EndTimeLine) = 1
+            If Not myLoopUsageCount.ContainsKey(st.EndTimeLine) Then
+                myLoopUsageCount(st.EndTimeLine) = 0
             End If
         Next
     End Sub
