@@ -108,7 +108,7 @@ Public Class BaseFunctionEvaluatorContainer
     ''' </summary>
     Public Overloads Overrides Function Equals(obj As Object) As Boolean
         'make sure it is a baseFunctionEvaluatorContainer
-        If GetType(BaseFunctionEvaluatorContainer).IsAssignableFrom(obj.GetType) = False Then
+        If obj Is Nothing OrElse GetType(BaseFunctionEvaluatorContainer).IsAssignableFrom(obj.GetType) = False Then
             Return False
         End If
 
@@ -139,9 +139,14 @@ Public Class BaseFunctionEvaluatorContainer
                     'get the values
                     aliasParam = aParam
                     aliasObjParam = aObjParam
-                    ' If either alias is missing from its dictionary, nothing is compared and the
+                    ' If both aliases are missing from their dictionaries, nothing is compared and the
                     ' position counts as matching.
-                    If myAliasDictionary.TryGetValue(aliasParam.AliasValue, aliasParamList) AndAlso objContainer.AliasDictionary.TryGetValue(aliasObjParam.AliasValue, aliasObjParamList) Then
+                    Dim foundParam As Boolean = myAliasDictionary.TryGetValue(aliasParam.AliasValue, aliasParamList)
+                    Dim foundObjParam As Boolean = objContainer.AliasDictionary.TryGetValue(aliasObjParam.AliasValue, aliasObjParamList)
+                    If foundParam <> foundObjParam Then
+                        Return False
+                    End If
+                    If foundParam AndAlso foundObjParam Then
                         'make sure each item is the same
                         'db1-4189 check that the lists are the same length first, otherwise sequence equal returns true if the first bit is the same
                         If aliasParamList.Count <> aliasObjParamList.Count Then
