@@ -171,19 +171,21 @@ Public MustInherit Class BaseMathSeriesMC
         End If
 
         If myTableName = "LapTable" Then
-            aWhereString &= " AND LapTable.Laptime>0 "
+            If aWhereString <> "" Then aWhereString &= " AND "
+            aWhereString &= "LapTable.Laptime>0 "
         End If
 
         If myTableName <> "" Then
             ' Column order matters because ReceiveData reads ids from DataStruct(0) as Integer and
             ' values from DataStruct(1) as Double. Rows with a value of zero or less are never
             ' fetched.
+            If aWhereString <> "" Then aWhereString &= " AND "
             Dim aMsg As New DB_SubmitSelectMessage(myClientID,
                                                    aTransactionId,
                                                    myTableName,
                                                    {myIdColumnName, myValueColumnName},
                                                    {GetType(Integer), GetType(Double)},
-                                                   aWhereString & " AND " & myValueColumnName.ToString & " > 0",
+                                                   aWhereString & myValueColumnName.ToString & " > 0",
                                                    Me,
                                                    -1, myValueColumnName,
                                                    aParamList)
@@ -261,6 +263,7 @@ Public MustInherit Class BaseMathSeriesMC
 
     Public Overrides ReadOnly Property EvaluatorReady() As Boolean
         Get
+            If myFunctionEvaluator Is Nothing Then Return Not myWaitingForDatabase
             Return myFunctionEvaluator.EvaluatorReady
         End Get
     End Property
@@ -322,7 +325,9 @@ Public MustInherit Class BaseMathSeriesMC
     Public MustOverride Sub RemoveLapsFasterThanBest(newBestLap As Double)
 
     Public Overrides Async Function InitializeEvaluator() As Task
-        Await myFunctionEvaluator.InitializeEvaluator
+        If myFunctionEvaluator IsNot Nothing Then
+            Await myFunctionEvaluator.InitializeEvaluator
+        End If
     End Function
 
     Public Overrides Function GetValueType() As Type
