@@ -22,6 +22,7 @@ Public Class BaseReplayInterface
   Private myStopReplay As Boolean = False
 
   Private myLockObject As New Object
+  Private myReplayLockObject As New Object
   Private myConnectionStatus As eCommunicationInterfaceStatus = eCommunicationInterfaceStatus.Disconnected
 
   Private myReplayTimer As Threading.Timer
@@ -97,6 +98,7 @@ Public Class BaseReplayInterface
     ' the previous pause state is restored at the end.
     PauseReplay()
 
+    SyncLock myReplayLockObject
     Dim IsBackwardsSeek As Boolean = False
     Dim SeekBufferMessageList As New List(Of BaseTimingMessage)
 
@@ -130,6 +132,7 @@ Public Class BaseReplayInterface
 
     ' All skipped messages go as one bulk message, with no replay delays between them.
     myMessageReceiver.AddSingleMessageToQueue(New BulkTimingMessage(IsBackwardsSeek, SeekBufferMessageList))
+    End SyncLock
 
     If IsPausedAtStartOfSeek = False Then
       ResumeReplay()
@@ -160,6 +163,8 @@ Public Class BaseReplayInterface
   ''' The initialization timer first fires after 2 s and re-arms itself every 2 s in its handler.
   ''' </summary>
   Public Function StartInterface() As Boolean Implements IReplayInterface.StartInterface
+    myStopInitializationRequestTimer = False
+    myStopReplay = False
     'start the timer to send the initialization messages
     myInitializationRequestTimer = New Threading.Timer(AddressOf HandleInitializationRequestTimerTick, Nothing, 2000, -1)
 
@@ -187,20 +192,20 @@ Public Class BaseReplayInterface
   ''' </summary>
   Protected Overridable Function AdvanceReplay() As Integer
     'send all the old messages
-    Do Until (TypeOf myBaseTimingMessageList(myCurrentIndexInList) Is ISessionTimeMessage AndAlso
+    Do Until myCurrentIndexInList >= myBaseTimingMessageList.Count OrElse
+              (TypeOf myBaseTimingMessageList(myCurrentIndexInList) Is ISessionTimeMessage AndAlso
               CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime.IsValid AndAlso
-              CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).ValidForReplayTimeCalculation = True) OrElse
-            myCurrentIndexInList >= myBaseTimingMessageList.Count - 1
+              CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).ValidForReplayTimeCalculation = True)
       myMessageReceiver.AddSingleMessageToQueue(myBaseTimingMessageList(myCurrentIndexInList))
       myCurrentIndexInList += 1
     Loop
 
-    If myCurrentIndexInList >= myBaseTimingMessageList.Count - 1 Then
+    If myCurrentIndexInList >= myBaseTimingMessageList.Count Then
       HandleReplayFinished()
       Return -1
     Else
       Dim NextTimerInterval As Integer = 1
-      ' The cast holds because the loop above only stops before the last index on a valid timed
+      ' The cast holds because the loop above only stops before the end of the list on a valid timed
       ' message.
       Dim PreviousSessionTime As Double = CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime
       myCurrentSessionTime = CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime
@@ -211,7 +216,7 @@ Public Class BaseReplayInterface
       myCurrentIndexInList += 1
 
       'keep adding messages until we reach another message that has a session time i.e. one we care about the timing of
-      Do Until myCurrentIndexInList >= myBaseTimingMessageList.Count - 1 OrElse
+      Do Until myCurrentIndexInList >= myBaseTimingMessageList.Count OrElse
               (TypeOf myBaseTimingMessageList(myCurrentIndexInList) Is ISessionTimeMessage AndAlso
               CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime > PreviousSessionTime + DesiredSpeed AndAlso
               CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime.IsValid AndAlso
@@ -222,8 +227,8 @@ Public Class BaseReplayInterface
       Loop
 
       'if we got to the end of the messages then don't schedule another time out
-      If myCurrentIndexInList < myBaseTimingMessageList.Count - 1 Then
-        ' The loop only ends before the last index on a timed message, so this cast holds.
+      If myCurrentIndexInList < myBaseTimingMessageList.Count Then
+        ' The loop only ends before the end of the list on a timed message, so this cast holds.
         myCurrentSessionTime = CType(myBaseTimingMessageList(myCurrentIndexInList), ISessionTimeMessage).SessionTime
 
         'the new message is the first message that we have no seen, and we care about the time of.  Set the timer based on the message, 
@@ -261,6 +266,7 @@ Public Class BaseReplayInterface
   ''' until ResumeReplay calls back in.
   ''' </summary>
   Protected Overridable Sub HandleDatabaseReplayTimerTick(state As Object)
+    SyncLock myReplayLockObject
     If myStopReplay = True Then
       Exit Sub
     End If
@@ -269,9 +275,9 @@ Public Class BaseReplayInterface
       Exit Sub
     End If
 
-    ' Reaching the last index counts as finished. Each tick that gets here raises ReplayFinished
+    ' Passing the last index counts as finished. Each tick that gets here raises ReplayFinished
     ' again.
-    If myCurrentIndexInList >= myBaseTimingMessageList.Count - 1 Then
+    If myCurrentIndexInList >= myBaseTimingMessageList.Count Then
       HandleReplayFinished()
       Exit Sub
     End If
@@ -280,6 +286,7 @@ Public Class BaseReplayInterface
     If NextTimerInterval > 0 Then
       myReplayTimer.Change(NextTimerInterval, -1)
     End If
+    End SyncLock
   End Sub
 
   Protected Sub HandleReplayFinished()

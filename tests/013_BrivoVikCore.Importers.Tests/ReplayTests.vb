@@ -34,9 +34,9 @@ Public Class ReplayTests
             Dim times = Replay(New DatabaseTextFileReplayInterface(receiver, parser, path), receiver)
 
             ' The header carries no message; the plain (not base64) line reaches the parser as it
-            ' stands. The last message of a replay is not sent.
+            ' stands. The last message of a replay is sent too.
             Assert.Equal({"", "socket1", "", ""}, parser.Tags)
-            Assert.Equal({10.5, 20.25, 30.5}, times)
+            Assert.Equal({10.5, 20.25, 30.5, 40.0}, times)
         Finally
             File.Delete(path)
         End Try
@@ -73,7 +73,7 @@ Public Class ReplayTests
             Dim receiver As New ReplayTestReceiver
             Dim times = Replay(New DatabaseReplayInterface(receiver, New ReplayTestParser, "Data Source=" & path, session, "sqlite"), receiver)
 
-            Assert.Equal({10.0, 20.0, 30.0}, times)
+            Assert.Equal({10.0, 20.0, 30.0, 40.0}, times)
         Finally
             File.Delete(path)
         End Try
