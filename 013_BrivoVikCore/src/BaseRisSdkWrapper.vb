@@ -65,6 +65,7 @@ Public MustInherit Class BaseRisSdkWrapper
             Await CreateAndSynchronizeDataSets(DataSets)
         Catch ex As Exception
             logger.Debug(ex, "{08F11956-F9E0-43A7-B62D-FF7A35121729}", "Failed to connect to RIS")
+            Throw
         End Try
     End Function
 
