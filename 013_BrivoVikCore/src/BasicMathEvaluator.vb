@@ -26,7 +26,7 @@ Public Class BasicMathEvaluator
     End Enum
     Public Sub New(aLeft As BaseFunctionEvaluator, aRight As BaseFunctionEvaluator, aMathOperator As eMathOperator)
         ' The base gets an empty name and no parameters. Hashing and equality for this class are
-        ' overridden below and use the operands instead.
+        ' overridden below and use the operands instead; equality also compares the operator.
         MyBase.New("", New ParameterManager, New Dictionary(Of String, String()), Nothing)
 
         myLeft = aLeft
@@ -61,7 +61,7 @@ Public Class BasicMathEvaluator
         'check if the left and the right are the same
         Dim castObj As BasicMathEvaluator = CType(obj, BasicMathEvaluator)
 
-        If Not myLeft.Equals(castObj.myLeft) OrElse Not myRight.Equals(castObj.myRight) Then
+        If Not myLeft.Equals(castObj.myLeft) OrElse Not myRight.Equals(castObj.myRight) OrElse myMathOperator <> castObj.myMathOperator Then
             Return False
         Else
             Return True
@@ -93,6 +93,7 @@ Public Class BasicMathEvaluator
     Private Sub HandleChildEvaluatorReadyChanged()
         'trigger evaluation if both children are ready
         If myLeft.EvaluatorReady AndAlso myRight.EvaluatorReady Then
+            myData.Clear()
             'check if we are outputting a scalar or an index
             If myLeft.FunctionReturnType = eFunctionReturnType.Scalar AndAlso myRight.FunctionReturnType = eFunctionReturnType.Scalar Then
                 'if we have 2 scalars then we output a scalar
@@ -242,9 +243,8 @@ Public Class BasicMathEvaluator
 
     'db3-4862
     Public Overrides Async Function InitializeEvaluator() As Task
-        ' The child tasks are not awaited, so this returns before they finish. Readiness arrives
-        ' only through the children's EvaluatorReadyChanged events.
-        myLeft.InitializeEvaluator()
-        myRight.InitializeEvaluator()
+        ' The child tasks run together and are awaited, so failures reach the caller. Readiness
+        ' arrives only through the children's EvaluatorReadyChanged events.
+        Await Task.WhenAll(myLeft.InitializeEvaluator(), myRight.InitializeEvaluator())
     End Function
 End Class
