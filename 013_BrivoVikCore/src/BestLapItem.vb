@@ -36,6 +36,7 @@ Public Class BestLapItem
     End Sub
 
     Public Sub AddSpeedTrapForBestLap(trapSpeed As Double, trapName As String)
+        If myBestSectorsInformation Is Nothing Then myBestSectorsInformation = New BestLapBestSectorsInformation()
         myBestSectorsInformation.SpeedTrapsFromBestLap.Add(New BestSectorTimeInfo(trapName, trapSpeed, New BestLapExtraInfo())) 
     End Sub
 
@@ -243,6 +244,8 @@ Public Class BestLapItem
         myBestIn = 0
         myBestLapElapsedTime = 0
         myBestBy = ""  
+        myBestID = Guid.Empty
+        myStintID = Guid.Empty
         myBestSectorsInformation = Nothing
     End Sub
 
@@ -281,6 +284,7 @@ Public Class BestLapItem
         Else
             If aNewTime > 0 AndAlso aNewTime < myValue Then
                 myValue = aNewTime
+                myBestLapElapsedTime = Double.MaxValue
                 myBestIn = aBestIn
                 myBestBy = aBestBy
                 myBestID = aLapID
