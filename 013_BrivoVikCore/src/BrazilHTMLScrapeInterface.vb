@@ -281,7 +281,9 @@ Public Class BrazilHTMLScrapeInterface
                                             anMsgList.Add(New PitOutMessage(aCar.ID, -1, -1, -1))
                                         End If
                                         aCar.LastSectorTimes(x) = aCurrentSectorTime
-                                        anMsgList.Add(New AdvSectorTimeLineCrossing(aCar.ID, CStr(x), -1, aCurrentSectorTime, x = mySectorList.Count - 1, myLastSessionTime, False))
+                                        If (mySectorList.Count > 1) Then
+                                            anMsgList.Add(New AdvSectorTimeLineCrossing(aCar.ID, CStr(x), -1, aCurrentSectorTime, x = mySectorList.Count - 1, myLastSessionTime, False))
+                                        End If
                                     End If
                                 End If
                             Next
