@@ -16,10 +16,10 @@ Public Class ByteArrayReceiverBuffer
         Dim myIndex As Integer = GetIndexOfDelimeter(myBuffer)
 
         ' A delimiter at the very start would give an empty message, so it is dropped instead.
-        If myIndex = 0 AndAlso myBuffer.Count >= 1 Then
+        Do While myIndex = 0 AndAlso myBuffer.Count >= 1
             myBuffer.RemoveRange(0, myDelimiter.Length)
             myIndex = GetIndexOfDelimeter(myBuffer)
-        End If
+        Loop
 
         Dim myPackages As New List(Of Byte())
         ' Bytes before each delimiter become one message, and bytes after the last delimiter
@@ -31,11 +31,11 @@ Public Class ByteArrayReceiverBuffer
             myIndex = GetIndexOfDelimeter(myBuffer)
             myPackages.Add(myTempPackage.ToArray)
 
-            If myIndex = 0 AndAlso myBuffer.Count >= myDelimiter.Length Then
+            Do While myIndex = 0 AndAlso myBuffer.Count >= myDelimiter.Length
                 'weird edge case...
                 myBuffer.RemoveRange(0, myDelimiter.Length)
                 myIndex = GetIndexOfDelimeter(myBuffer)
-            End If
+            Loop
         Loop
         Return myPackages
     End Function
