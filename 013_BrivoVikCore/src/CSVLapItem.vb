@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports BeldeVel.Core.NETStandard
 Imports BrivoVik.Core.Definitions.Enums
 
@@ -56,8 +57,8 @@ Public Class CSVLapItem
         Dim myLine As String = CarNumber + ","
         myLine += CategoryName + ","
         myLine += DriverName + ",,"
-        myLine += LapTime & ","
-        myLine += ElapsedTime & ","
+        myLine += LapTime.ToString(CultureInfo.InvariantCulture) & ","
+        myLine += ElapsedTime.ToString(CultureInfo.InvariantCulture) & ","
         If TrackStatus = eTrackStatus.Green Then
             myLine += "Green,"
         Else
@@ -69,10 +70,10 @@ Public Class CSVLapItem
             myLine += "Track,"
         End If
         For Each mySector In ListOfSectorTimes
-            myLine += mySector & ","
+            myLine += mySector.ToString(CultureInfo.InvariantCulture) & ","
         Next
         For Each mySpeedTrapSpeed In ListOfSpeedTrapSpeeds
-            myLine += mySpeedTrapSpeed & ","
+            myLine += mySpeedTrapSpeed.ToString(CultureInfo.InvariantCulture) & ","
         Next
 
         ' Only the trailing separators are removed. When there are no sectors or speeds, the row
@@ -108,6 +109,15 @@ Public Class CSVLapItem
             End If
 
             DriverName = myDriverName
+        End If
+
+        If LaptimeColumnIndex < myParts.Count Then
+            Dim myLapTimeString As String = myParts(LaptimeColumnIndex).Trim().Trim(""""c).Trim()
+            If myLapTimeString.Length = 0 Then
+                LapTime = -1
+            Else
+                LapTime = Helpers.LapTimeStrings.ConvertTimeStringToDouble(myLapTimeString)
+            End If
         End If
 
         If SessionElapsedTimeColumnIndex < myParts.Count Then
