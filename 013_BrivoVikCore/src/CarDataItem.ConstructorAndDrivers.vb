@@ -199,7 +199,7 @@ Partial Public Class CarDataItem
                 Return FunctionReturn.NoAction
             End If
             ' This index is set before AddDriver appends the new driver.
-            myCurrentDriverIndex = myListOfDrivers.Count - 1
+            myCurrentDriverIndex = myListOfDrivers.Count
             Me.UpdateDriverNameOnDGVRows(lastName, currentDriver IsNot Nothing AndAlso currentDriver.IsCoDriver)
             Return AddDriver("", lastName, rand, aCurrentSessionID, aStatsSettingsContainer, aReportName, aDriverCategorisation, isCoDriver)
         End If
