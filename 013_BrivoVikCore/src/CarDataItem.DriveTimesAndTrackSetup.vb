@@ -352,6 +352,14 @@ Partial Public Class CarDataItem
         Next
 
 
+        ' Bests are rebuilt from every stint's laps, completed stints first and the current
+        ' one last, now that the drivers have been reset.
+        For Each aStint As Stint In myListOfCompletedStints
+            UpdateDriversBestFromStint(aStint, anAllowFirstLapAsBest)
+        Next
+
+        UpdateDriversBestFromStint(myCurrentStint, anAllowFirstLapAsBest)
+
         'RefreshData
         RefreshAllDriveTimeCalculations(myStartFinishElapsedTime, New DrivingTimeCalculationSettingsContainer, drivingTimeSessionLength)
 
@@ -372,15 +380,6 @@ Partial Public Class CarDataItem
         If myBestLap IsNot Nothing Then
             myBestLap.SetBestByDriver(aCurrentDriverIDForBestLap)
         End If
-
-        ' Bests are rebuilt from every stint's laps, completed stints first and the current
-        ' one last, now that the drivers have been reset.
-        For Each aStint As Stint In myListOfCompletedStints
-            UpdateDriversBestFromStint(aStint, anAllowFirstLapAsBest)
-        Next
-
-        UpdateDriversBestFromStint(myCurrentStint, anAllowFirstLapAsBest)
-
 
         myUIUpdateMessageManager.EnqueueMessageToBothQueues(GetStintUIUpdateMessages2(Guid.Empty).ToArray)
     End Sub
@@ -447,7 +446,7 @@ Partial Public Class CarDataItem
                 ' "All" entry is used only when that category has none.
                 If Not aTrackMapDefinitionContainer.MainTrackContourContainer.SectorsPP(i).ExpectedTime.TryGetValue(myCurrentCategoryID, defaultAverage) Then
                     Dim defaultAll = 20.0
-                    aTrackMapDefinitionContainer.MainTrackContourContainer.SectorsPP(i).ExpectedTime.TryGetValue("All", defaultAll)
+                    If Not aTrackMapDefinitionContainer.MainTrackContourContainer.SectorsPP(i).ExpectedTime.TryGetValue("All", defaultAll) Then defaultAll = 20.0
                     defaultAverage = defaultAll
                 End If
                 mySectorInfoList(i).UpdateDefaultAverage(defaultAverage)
