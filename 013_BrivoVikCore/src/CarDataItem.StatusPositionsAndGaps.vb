@@ -190,9 +190,11 @@ Partial Public Class CarDataItem
 
             ElseIf lTrackStatusRecord.EndTime <= aStint.EndTime AndAlso lTrackStatusRecord.EndTime > aStint.StartTime Then
                 ' This branch covers a red that started before the stint and ended inside it. A
-                ' red that both starts before and ends after the stint matches neither branch and
-                ' adds nothing.
+                ' red that both starts before and ends after the stint is handled below and adds
+                ' the whole stint.
                 totalRedTime += lTrackStatusRecord.EndTime - aStint.StartTime
+            ElseIf lTrackStatusRecord.StartTime < aStint.StartTime AndAlso lTrackStatusRecord.EndTime > aStint.EndTime Then
+                totalRedTime += aStint.EndTime - aStint.StartTime
             End If
         Next
 
