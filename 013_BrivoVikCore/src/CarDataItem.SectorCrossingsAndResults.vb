@@ -447,7 +447,7 @@ Partial Public Class CarDataItem
         Dim needsInvalidation As Boolean = False
 
         If (message.NumberOfLaps >= 0) And (message.NumberOfLaps <> myNumberOfLapsCompleted) Then
-            If message.NumberOfLaps > myNumberOfLapsCompleted Then
+            If message.NumberOfLaps > myNumberOfLapsCompleted + 1 Then
                 'Lap was skipped, add this lap to the list of invalid laps
                 For i As Integer = myNumberOfLapsCompleted To message.NumberOfLaps
                     If Not myListOfInvalidLaps.Contains(i) Then myListOfInvalidLaps.Add(i)
