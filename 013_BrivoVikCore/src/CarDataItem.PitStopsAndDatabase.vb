@@ -321,7 +321,7 @@ Partial Public Class CarDataItem
             myDatabaseSharedMem.AddUpdateMessageToQueue(myUpdateMessage1)
 
             'This sets other stops to be work stops, ie. not fuel only stops. In the code this does not appear to be needed, as the update message before this already fills out this information.
-            Dim myUpdateMessage2 = New DB_GeneralUpdateMessage("PitStopTable", "FuelOnly=@FuelOnly", "CarID=@CarID AND SessionID=@SessionID AND StopTime>@FuelOnlyCutoffTime", {New GenericParameter("@FuelOnly", False), New GenericParameter("@CarID", myCarID), New GenericParameter("@SessionID", aCurrentSessionID), New GenericParameter("@FuelOnlyCutoffTime", aFuelOnlyCutoffTime)})
+            Dim myUpdateMessage2 = New DB_GeneralUpdateMessage("PitStopTable", "FuelOnly=@FuelOnly", "CarID=@CarID AND SessionID=@SessionID AND StopTime>=@FuelOnlyCutoffTime", {New GenericParameter("@FuelOnly", False), New GenericParameter("@CarID", myCarID), New GenericParameter("@SessionID", aCurrentSessionID), New GenericParameter("@FuelOnlyCutoffTime", aFuelOnlyCutoffTime)})
             myDatabaseSharedMem.AddUpdateMessageToQueue(myUpdateMessage2)
         End If
 
