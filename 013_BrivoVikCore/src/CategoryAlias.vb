@@ -60,18 +60,20 @@ Public Class CategoryAlias
                         If lDesc <> lDescription Then
                             ' Remove followed by Add replaces the existing entry for this ID.
                             myCategoryDictionary.Remove(anID)
-                            myCategoryDictionary.Add(anID, ReplaceInvalidChars(lDesc))
+                            lDescription = ReplaceInvalidChars(lDesc)
+                            myCategoryDictionary.Add(anID, lDescription)
                         End If
                     Else
                         myCategoryDictionary.Remove(anID)
-                        myCategoryDictionary.Add(anID, ReplaceInvalidChars(aDescription))
+                        lDescription = ReplaceInvalidChars(aDescription)
+                        myCategoryDictionary.Add(anID, lDescription)
                     End If
                 End If
             End If
 
 
-            ' When this call replaced the ID's entry, this returns the value found before the
-            ' replacement. The new value is returned from the next call on.
+            ' When this call replaced the ID's entry, this returns the new value, as do later
+            ' calls.
             Return lDescription
 
         End If
