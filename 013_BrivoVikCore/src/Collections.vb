@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Globalization
 Imports System.Xml
 Imports BrivoVik.Core.Definitions.DataContainers
 
@@ -232,14 +233,14 @@ Public Class PitThresholdItemDescription
         myThresholdsElement.AppendChild(myElem)
 
         myElem = myDoc.CreateElement("GreenThresholdTime")
-        ' The Double is turned into text by implicit conversion, which uses the current
-        ' culture. LoadFromXML parses it back the same way.
-        myElem.InnerText = GreenThresholdTime
+        ' The Double is written as round-trip text in the invariant culture. LoadFromXML
+        ' parses it back the same way.
+        myElem.InnerText = GreenThresholdTime.ToString("R", CultureInfo.InvariantCulture)
         'add it to the root element.
         myThresholdsElement.AppendChild(myElem)
 
         myElem = myDoc.CreateElement("YellowThresholdTime")
-        myElem.InnerText = YellowThresholdTime
+        myElem.InnerText = YellowThresholdTime.ToString("R", CultureInfo.InvariantCulture)
         'add it to the root element.
         myThresholdsElement.AppendChild(myElem)
 
@@ -263,12 +264,29 @@ Public Class PitThresholdItemDescription
                 Case "CategoryName"
                     CategoryName = aParentXMLElement.ChildNodes(i).InnerText
                 Case "GreenThresholdTime"
-                    GreenThresholdTime = aParentXMLElement.ChildNodes(i).InnerText
+                    GreenThresholdTime = ParseThresholdTime(aParentXMLElement.ChildNodes(i).InnerText)
                 Case "YellowThresholdTime"
-                    YellowThresholdTime = aParentXMLElement.ChildNodes(i).InnerText
+                    YellowThresholdTime = ParseThresholdTime(aParentXMLElement.ChildNodes(i).InnerText)
             End Select
         Next
     End Sub
+
+    Private Shared Function ParseThresholdTime(ByVal aText As String) As Double
+        Dim myValue As Double
+        Try
+            Try
+                myValue = Double.Parse(aText, NumberStyles.Float, CultureInfo.InvariantCulture)
+            Catch ex As FormatException
+                myValue = Double.Parse(aText, NumberStyles.Float, CultureInfo.CurrentCulture)
+            End Try
+        Catch ex As OverflowException
+            Return Double.MaxValue
+        End Try
+        If Double.IsPositiveInfinity(myValue) Then
+            Return Double.MaxValue
+        End If
+        Return myValue
+    End Function
 
     ''' <summary>
     ''' Returns the threshold of the first item whose CategoryName equals aClassName, so a
