@@ -15,6 +15,7 @@ Public Class CommunicationServerClient
   Public Property ClientId As Guid
   
   Private myContinueTimer As Boolean = True
+  Private ReadOnly myTimerLock As New Object
   ''' <summary>
   ''' Created without a due time, so it does not fire until the constructor arms it.
   ''' </summary>
@@ -70,7 +71,9 @@ Public Class CommunicationServerClient
         End Try
       Next
       ' Close may have run while this batch was processed. If so, the timer is not re-armed.
-      If myContinueTimer Then myProcessingTimer.Change(2000, -1)
+      SyncLock myTimerLock
+        If myContinueTimer Then myProcessingTimer.Change(2000, -1)
+      End SyncLock
     End If
   End Sub
   
@@ -123,11 +126,13 @@ Public Class CommunicationServerClient
   ''' Only the first call disposes the timer. Later calls do nothing.
   ''' </summary>
   Public Sub Close()
-    If myContinueTimer Then
-      myContinueTimer = False
-      myProcessingTimer.Dispose
-      myProcessingTimer = Nothing
-    End If
+    SyncLock myTimerLock
+      If myContinueTimer Then
+        myContinueTimer = False
+        myProcessingTimer.Dispose
+        myProcessingTimer = Nothing
+      End If
+    End SyncLock
   End Sub
   
   Public Sub AddIncomingMessage(message As String)
