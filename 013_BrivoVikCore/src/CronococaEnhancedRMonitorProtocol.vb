@@ -94,6 +94,28 @@ Public Class CronococaEnhancedRMonitorProtocol
     End Function
 
     ''' <summary>
+    ''' Split a CSV line on commas that are outside double quotes. Quote characters are kept in the fields.
+    ''' </summary>
+    Private Shared Function SplitQuotedCsv(line As String) As String()
+        Dim fields As New List(Of String)
+        Dim current As New System.Text.StringBuilder()
+        Dim inQuotes = False
+        For Each c In line
+            If c = """"c Then
+                inQuotes = Not inQuotes
+                current.Append(c)
+            ElseIf c = ","c AndAlso Not inQuotes Then
+                fields.Add(current.ToString())
+                current.Clear()
+            Else
+                current.Append(c)
+            End If
+        Next
+        fields.Add(current.ToString())
+        Return fields.ToArray()
+    End Function
+
+    ''' <summary>
     ''' Handle $L messages, treating those with SFT/SFP as potential new laps.
     ''' If the new SFT/SFP time is not greater than the last $SFT entry time, skip it.
     ''' </summary>
@@ -183,7 +205,7 @@ Public Class CronococaEnhancedRMonitorProtocol
     Private Function HandleRaceControlMessage(aString As String) As BaseTimingMessage()
 
         ' Parse CSV format
-        Dim parts = aString.Split(","c)
+        Dim parts = SplitQuotedCsv(aString)
 
         ' Lines with fewer than 5 fields yield only the raw message.
         If parts.Length < 5 Then
