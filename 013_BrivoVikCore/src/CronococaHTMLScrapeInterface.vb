@@ -54,13 +54,15 @@ Public Class CronococaHTMLScrapeInterface
                 If infoPair.Key IsNot Nothing Then
                     Select Case infoPair.Key
                         Case "Session Start Time"
-                            ' If parsing fails, TryParseExact writes Date.MinValue into the
-                            ' out argument, replacing the DateTime.Now default set above. The
-                            ' key must match exactly and the value must be in this 24-hour
-                            ' format.
-                            Date.TryParseExact(infoPair.Value, "yyyy-MM-dd HH:mm:ss",
+                            ' If parsing fails, the DateTime.Now default set above is kept.
+                            ' The key must match exactly and the value must be in one of these
+                            ' 24-hour formats.
+                            Dim parsedStartTime As Date
+                            If Date.TryParseExact(infoPair.Value, {"yyyy-MM-dd HH:mm:ss", "dd/MM/yyyy HH:mm:ss"},
                                                CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal,
-                                               mySessionStartTime)
+                                               parsedStartTime) Then
+                                mySessionStartTime = parsedStartTime
+                            End If
                     End Select
                 End If
             Next
@@ -578,7 +580,7 @@ Public Class CronococaHTMLScrapeInterface
         Dim driverChangeMarkInfo As New List(Of SectorInfo) From {}
 
         Dim defaultSpeedTrap As New SpeedTrapInfo("Speed1", 0)
-        Dim speedTrapInfo As New List(Of SpeedTrapInfo) From {}
+        Dim speedTrapInfo As New List(Of SpeedTrapInfo) From {defaultSpeedTrap}
         Return New AdvTrackInformationMessage(sectorinfo, minisectorInfo, driverChangeMarkInfo, speedTrapInfo,
                                               New List(Of SectorInfo),
                                               "Default Cronococa HTML Track", 3000, 3, "3", False)
