@@ -48,13 +48,13 @@ Public Class DB_WeatherMessage
         ' renaming either one means changing this binding too.
         aCMD.Parameters.AddWithValue("@TimeOfMeasurement", TimeOfDay)
         aCMD.Parameters.AddWithValue("@MeasurementSource", MeasurementSource)
-        aCMD.Parameters.AddWithValue("@SessionID", SessionID)
-        aCMD.Parameters.AddWithValue("@SessionTime", SessionTime)
-        aCMD.Parameters.AddWithValue("@WindSpeed", WindSpeed)
-        aCMD.Parameters.AddWithValue("@WindDirection", WindDirection)
-        aCMD.Parameters.AddWithValue("@AirTemperature", AirTemperature)
-        aCMD.Parameters.AddWithValue("@AirPressure", AirPressure)
-        aCMD.Parameters.AddWithValue("@Humidity", Humidity)
+        aCMD.Parameters.AddWithValue("@SessionID", If(CObj(SessionID), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@SessionTime", If(CObj(SessionTime), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@WindSpeed", If(CObj(WindSpeed), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@WindDirection", If(CObj(WindDirection), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@AirTemperature", If(CObj(AirTemperature), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@AirPressure", If(CObj(AirPressure), DBNull.Value))
+        aCMD.Parameters.AddWithValue("@Humidity", If(CObj(Humidity), DBNull.Value))
 
         Return aCMD
     End Function
