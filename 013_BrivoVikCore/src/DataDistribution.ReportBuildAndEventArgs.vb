@@ -65,7 +65,7 @@ Implements IUIUpdateControl
             ' mySoftwareMode is passed as is.
             Await reportGenerator.BuildReport2(reportName, carProfileManager, reportDataDefinitions, softwareMode <> 0, mySoftwareMode, reportProfile, ReportSummaryText)
 
-            If Not softwareMode Then
+            If softwareMode = 0 Then
                 databaseSharedMem.AddUpdateMessageToQueue(New DB_ReportStatusUpdateMessage(sessionID, Globals.SessionProcessingStatus.ProcessingCompleted))
                 newDatabaseInterface.ProcessAllDataBaseTimingMessages(Nothing, Nothing)
             End If
@@ -84,7 +84,7 @@ Implements IUIUpdateControl
             ' Listeners learn of the failure before the failed status is queued for the database.
             RaiseEvent AutoReportCreationFailed(Me, EventArgs.Empty)
 
-            If Not softwareMode Then
+            If softwareMode = 0 Then
                 databaseSharedMem.AddUpdateMessageToQueue(New DB_ReportStatusUpdateMessage(sessionID, Globals.SessionProcessingStatus.ProcessingFailed))
                 newDatabaseInterface.ProcessAllDataBaseTimingMessages(Nothing, Nothing)
             End If
