@@ -71,6 +71,7 @@ Partial Public Class DataDistribution
                         "Wrong Protocol",
                         MessageBoxButtons.OK,
                         MessageBoxIcon.Error)
+                    Return
                 End If
             End If
         ElseIf aReplayType = Globals.ReplayType.Textfile Then
