@@ -87,9 +87,9 @@ Partial Public Class DataDistribution
 
         SyncLock myLockObject
 
-            ' The return value alone decides which branches below run. Leaving this method's own
-            ' track, event and recovery parameters aside, it is passed the class fields.
-            lReturn = SessionInfo.HandleSessionInfoMessage(message, GetTrackName(), myEventID, myCurrentEventName, myRecoveryMode)
+            ' The return value alone decides which branches below run. It is passed this method's
+            ' own track, event and recovery parameters.
+            lReturn = SessionInfo.HandleSessionInfoMessage(message, aTrackName, anEventID, anEventName, anIsRecoveryMode)
 
             If lReturn = SessionInformation.SessionMessageReturnEnum.NewSession Then
                 ' False keeps SessionInfo intact, since it has just accepted the new session. The
