@@ -306,12 +306,12 @@ Partial Public Class DataScoreboard
                             End If
                         End If
 
-                        ' For timing data without session time, both session time and time of
-                        ' day are rebuilt as elapsed time plus sector time.
-                        If message.SessionTime = -1 AndAlso message.SessionTime = -1 Then
+                        ' For timing data without session time, the session time, and a missing
+                        ' time of day, are rebuilt as elapsed time plus sector time.
+                        If message.SessionTime = -1 Then
                             'backward compatibility
                             message.SessionTime = Me.myListOfCars(i).ElapsedTime + message.SectorTime
-                            message.TimelineCrossingTimeOfDay = Me.myListOfCars(i).ElapsedTime + message.SectorTime
+                            If message.TimelineCrossingTimeOfDay = -1 Then message.TimelineCrossingTimeOfDay = Me.myListOfCars(i).ElapsedTime + message.SectorTime
                         End If
 
                         If sectorTime > 0 Then
@@ -686,7 +686,7 @@ Partial Public Class DataScoreboard
 
                             If sectorLineCrossingResults.Speed > 0 AndAlso fromSectorInfo IsNot Nothing Then
                                 Dim sectorSpeed = myTrackInfo.GetSpeedSectorFromEndTimeLine(message.TimelineNumber)
-                                If driverDataItem IsNot Nothing Then
+                                If driverDataItem IsNot Nothing AndAlso sectorSpeed IsNot Nothing Then
                                     Dim speedTrapMessage = New SpeedTrapUIUpdateMessage(carDataItem.CarID, Guid.Empty, lapNum, lapID, sectorLineCrossingResults.Speed,
                                                                         sectorSpeed.SectorIndex, sectorSpeed.SectorName, driverDataItem.LastName, mySessionInfo.GetTrackStatus(),
                                                                         sessionTime1, eSectorTypes.SpeedTrap, bestType, stint1.StintIndex, stintLapNumber, stint1.StintID)
@@ -696,7 +696,7 @@ Partial Public Class DataScoreboard
 
                                 End If
 
-                                If bestType > eBestType.NoBest AndAlso driverDataItem IsNot Nothing Then
+                                If bestType > eBestType.NoBest AndAlso driverDataItem IsNot Nothing AndAlso sectorSpeed IsNot Nothing Then
                                     myUIUpdateManager.EnqueueMessageToBothQueues(New BestSpeedTrapUIUpdateMessage(Guid.Empty, carDataItem.CarID, carDataItem.CurrentCategoryID, lapNum, sectorLineCrossingResults.Speed, sectorSpeed.SectorIndex, sectorSpeed.SectorName, driverDataItem.LastName, bestType,
                                                                                                                       stint1.StintID))
                                 End If
