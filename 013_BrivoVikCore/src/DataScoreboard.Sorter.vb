@@ -125,7 +125,9 @@ Public Class DataScoreboardSorter
             End If
         ElseIf (x.HasFixedPosition) Then
             If (y.HasFixedPosition) Then
-                If (x.Position < y.Position) Then Return -1 Else Return 1
+                If (x.Position < y.Position) Then Return -1
+                If (x.Position > y.Position) Then Return 1
+                Return 0
             Else
                 Return 1
             End If
