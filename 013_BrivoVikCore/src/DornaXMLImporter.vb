@@ -111,6 +111,7 @@ Public Class DornaXMLImporter
                     End If
                     If (Not aTyreSetAdded) Then
                         anImportLap.StintTyreSet = aStintTyreSet
+                        aTyreSetAdded = True
                     End If
 
                     Dim aIsPitout As Boolean = aLapNode.Attribute("pit")?.Value = "1"
