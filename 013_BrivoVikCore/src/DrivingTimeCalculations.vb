@@ -75,7 +75,7 @@ Public Class DrivingTimeCalculations
 			' the remaining allowance. For example, 86400 - 10000 = 76400.
 			Dim TimeIHaveToBeOutOfCar = sessionLength - 14400
 			If maxDrivingTimeForDriver.HasValue Then
-				If currentDrivingTimeOfDriver + 14400 > TimeIHaveToBeOutOfCar Then
+				If maxDrivingTimeForDriver - currentDrivingTimeOfDriver < 14400 Then
 					Dim timeWithoutTotalDrivingTime = sessionLength
 					Dim TotalAvailableTime As Double? = maxDrivingTimeForDriver - currentDrivingTimeOfDriver
 					Dim timeThatICantGo As Double? = timeWithoutTotalDrivingTime - TotalAvailableTime
@@ -316,7 +316,7 @@ Public Class DrivingTimeCalculations
 			End If
 
 			' A calculation point before the last stint's end adds nothing.
-			If ageOfTime > 0 Then rTime += ageOfTime
+			If ageOfTime > 0 AndAlso stints.Last.DriverID = currentDriverId Then rTime += ageOfTime
 		Else
 			'Calculation goes through current race time.
 			rTime += currentLocationOfCalculation - currentRaceTime
@@ -356,9 +356,9 @@ Public Class DrivingTimeCalculations
 							timeDiff = stint.EndTime - startOfWindow
 							If timeDiff < 0 Then timeDiff = 0
 							rTime += timeDiff
-						ElseIf stint.EndTime > stint.StartTime + 21600 Then
+						ElseIf stint.EndTime >= startOfWindow + 21600 Then
 							'Only add part of stint.
-							timeDiff = (stint.StartTime + 21600) - stint.StartTime
+							timeDiff = (startOfWindow + 21600) - stint.StartTime
 							If timeDiff < 0 Then timeDiff = 0
 							rTime += timeDiff
 						End If
