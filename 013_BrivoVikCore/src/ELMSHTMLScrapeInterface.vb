@@ -432,8 +432,8 @@ Public Class ELMSHTMLScrapeInterface
 
                         ' The name is put into mixed-case-first order before it is stored and
                         ' sent.
+                        driverName = GetFlippedDriverName(driverName)
                         If driverName <> "" AndAlso driverName <> carMatch.DriverName Then
-                            driverName = GetFlippedDriverName(driverName)
 
                             carMatch.DriverName = driverName
                             returnList.Add(New DriverMessage("", driverName, carMatch.ID, True))
