@@ -185,7 +185,7 @@ Public Class F1SignalrMessageParser
             rawMessage(1) = JsonConvert.SerializeObject(serializedMessage, New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None})
             ' The payload is inserted as unquoted JSON, unlike ".z" data, which JsonConvert
             ' quotes as a string.
-            subMessages.Add(New RawTextMessage($"[""{rawMessage(0)}"",{rawMessage(1)},""{rawMessage(2)}""]"))
+            subMessages.Add(New RawTextMessage($"[""{rawMessage(0)}"", {rawMessage(1)}, ""{rawMessage(2)}""]"))
         End If
 
         Dim readMessageArray = ReadMessage(topic, serializedMessage, messageTime)
@@ -449,9 +449,9 @@ Public Class F1SignalrMessageParser
                 session_time = 0
             End If
             Dim cleartext_message As String = If(message_json.ContainsKey("Message"), message_json("Message"), Nothing)
-            Dim flagTime As Double
-            Dim yellowFlagTime As Double
-            Dim redFlagTime As Double
+            Dim flagTime As Double = 0
+            Dim yellowFlagTime As Double = 0
+            Dim redFlagTime As Double = 0
             Dim flagEvent As String = If(message_json.ContainsKey("Category"), message_json("Category"), Nothing)
 
             Select Case flagEvent
@@ -962,7 +962,7 @@ Public Class F1SignalrMessageParser
                 Throw New Net.WebException
             End If
 
-            streamFiles = feedIndex.Properties().ToDictionary(Function(f) f.Name, Function(f) CStr(If(f.Value.Values().Contains("StreamPath"), f.Value("StreamPath"), "")))
+            streamFiles = feedIndex.Properties().ToDictionary(Function(f) f.Name, Function(f) CStr(If(TypeOf f.Value Is JObject AndAlso DirectCast(f.Value, JObject).ContainsKey("StreamPath"), f.Value("StreamPath"), "")))
         Catch ex As System.Net.WebException
             streamFiles = fileNameMap
         End Try
@@ -1100,7 +1100,7 @@ Public Class F1SignalrMessageParser
     ''' This writes one line per raw message.
     ''' </summary>
     Private Sub CacheArchiveReplay(fileName As String, aRawLines As List(Of String))
-        Dim fileStream As New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+        Dim fileStream As New FileStream(fileName, FileMode.Create, FileAccess.Write, FileShare.None)
         Dim writer As New StreamWriter(fileStream)
         For Each aRawLine As String In aRawLines
             writer.WriteLine(aRawLine)
