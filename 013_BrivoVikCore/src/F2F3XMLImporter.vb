@@ -42,7 +42,7 @@ Public Class F2F3XMLImporter
                 New ProtocolFileDescription("T&&S Import File", "XML|*.xml", True),
                 New ProtocolImportParameterDescription("Session start time (HH:MM:SS.DDD)",
                     Function(aDescription As String, anInput As String)
-                        If Not Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") Then
+                        If Not Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") Then
                             MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                             Return False
                         Else
@@ -64,7 +64,7 @@ Public Class F2F3XMLImporter
                 New ProtocolFileDescription("Yellow Periods", "XML|*.xml", False),
                 New ProtocolImportParameterDescription("Session start time (HH:MM:SS.DDD)",
                     Function(aDescription As String, anInput As String)
-                        If Not Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") Then
+                        If Not Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") Then
                             MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                             Return False
                         Else
@@ -213,7 +213,7 @@ Public Class F2F3XMLImporter
         'Tries to create a reference name of the session based on two names in the file
         Dim myRaceTitleAttrib As XAttribute = myXMLDoc.Root.XPathSelectElement("/report").Attribute("racetitle")
         Dim myTitleAttrib As XAttribute = myXMLDoc.Root.XPathSelectElement("/report").Attribute("title")
-        mySessionName = myRaceTitleAttrib.Value & " - " & myTitleAttrib.Value
+        mySessionName = String.Join(" - ", New String() {myRaceTitleAttrib?.Value, myTitleAttrib?.Value}.Where(Function(s) Not String.IsNullOrEmpty(s)))
 
         'Gets all the elements in the report
         Dim mySectorElement As XElement = myXMLDoc.Root.XPathSelectElement("/report/sectoranalysis")
@@ -295,7 +295,7 @@ Public Class F2F3XMLImporter
                 ' With no lap time and no time of day, the lap gets a placeholder elapsed time 1 s
                 ' after the previous lap so the order is kept. It is then flagged so the next
                 ' valid lap can rebuild it. It needs an earlier lap for this car.
-                If myLapTime = -1 And myLapTimeOfDay = -1 Then
+                If myLapTime = -1 AndAlso myLapTimeOfDay = -1 AndAlso myImportCar.ListOfLaps.Count > 0 Then
                     myElapsedTime = myImportCar.ListOfLaps.Last.ElapsedTime + 1
                     myLastOutLap = True
                 End If
