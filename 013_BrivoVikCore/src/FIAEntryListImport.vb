@@ -25,7 +25,7 @@ Public Class FIAEntryListImport
 
             '2) Have the PDFReader process the content stream
             Dim s As String = iTextSharp.text.pdf.parser.PdfTextExtractor.GetTextFromPage(reader, page, strategy)
-            s = System.Text.Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(s)))
+            s = System.Text.Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(s)))
 
             '3) Now process the string any way you like
             Dim theExtractedTextSplit() As String
@@ -39,8 +39,9 @@ Public Class FIAEntryListImport
 
                If theCurrentLine.Contains("N°") Then
                   Dim theNatIndex As Integer = theCurrentLine.IndexOf(" NAT ")
-                  ' Takes the text from index 3 up to " NAT ". A header line without " NAT " makes
-                  ' Substring throw, which ends the whole import.
+                  ' Takes the text from index 3 up to " NAT ". A header line without " NAT " after
+                  ' index 3 is skipped and the current class is kept.
+                  If theNatIndex < 3 Then Continue For
                   theCurrentCategory = theCurrentLine.Substring(3, theNatIndex - 3)
                   ' Uses the alias description if there is one, otherwise the raw header text.
                   theCurrentCategory = myCategoryAlias.GetCategoryDescription(theCurrentCategory, theCurrentCategory)
@@ -64,6 +65,7 @@ Public Class FIAEntryListImport
                   For x = 0 To theMatches.Count - 1
                      Dim theArray = theMatches(x).ToString.Trim.Split(" ")
                      theNumber = theArray(0)
+                     theCar = ""
                      ' Skips the number and the last two tokens. Example: "12 ABC Racing XYZ M"
                      ' splits into 5 tokens, the loop covers 1..2, and the car is "ABC Racing".
                      For aNumber = 1 To theArray.Count - 3
@@ -109,7 +111,7 @@ Public Class FIAEntryListImport
                      End If
                   End If
 
-                  Dim theTyreFilter As String = "(M|MICHELIN|D|DUNLOP)\s{1,2}((\S{2,}|-)\s{1,2})+\([A-Z]{3}\)(°|\*)?\s{1,2}(P|G|S|B)?"
+                  Dim theTyreFilter As String = "(?<!\S)(M|MICHELIN|D|DUNLOP)\s{1,2}((\S{2,}|-)\s{1,2})+\([A-Z]{3}\)(°|\*)?\s{1,2}(P|G|S|B)?"
                   Dim theTyreMatches As MatchCollection = Regex.Matches(theCurrentLine, theTyreFilter)
                   Dim theTyre As String = ""
 
@@ -245,6 +247,9 @@ Public Class FIAEntryListImport
       ElseIf aString.Count = 2 Then
          Dim theNewDriver As DriverNameDatabaseItem = myDriverNameManager.GetDriverByFirstAndLastName(aString(0), aString(1))
          If theNewDriver Is Nothing Then
+            If anIsTopLevel Then
+               Return aString(0).Trim() & " " & aString(1).Trim().ToUpper()
+            End If
             Return Nothing
          End If
          Return theNewDriver.GetAlKamelName()
