@@ -278,6 +278,7 @@ Public Class FIMEWCMessageParser
                     ' rewritten with LAST and never carries FIRST.
                     rawDataList(0) = New RawTextMessage(rawDataList(0).MessageTime, rawDataList(0).MessageString, "FIRST")
                     rawDataList(rawDataList.Count - 1) = New RawTextMessage(rawDataList(rawDataList.Count - 1).MessageTime, rawDataList(rawDataList.Count - 1).MessageString, "LAST")
+                    ' Replay clears its lists after each LAST, so a batch without FIRST still starts empty.
                     ' Raw strings go ahead of the parsed messages in the same send.
                     messageList.InsertRange(0, rawDataList)
                 End If
@@ -327,8 +328,8 @@ Public Class FIMEWCMessageParser
     ''' <summary>
     ''' Replays archived raw strings. FIRST starts new lists. Every string is parsed into them,
     ''' and only LAST returns a result: untimed messages first, then the timed ones sorted by
-    ''' session time, with the last raw string inserted at the front. Every other call returns
-    ''' Nothing.
+    ''' session time, with the last raw string inserted at the front, and the lists are then
+    ''' emptied. Every other call returns Nothing.
     ''' </summary>
     Public Function ProcessDatabaseStream(streamData As String, socketID As String) As BaseTimingMessage() Implements IDatabaseReplayTSMessageParser.ProcessDatabaseStream
 
@@ -346,13 +347,16 @@ Public Class FIMEWCMessageParser
             timedDBMessages = timedDBMessages.OrderBy(Function(x) SessionTimeFromMessage(x)).ToList
             finalDBMessages.AddRange(timedDBMessages.ToList())
             finalDBMessages.Insert(0, New RawTextMessage(streamData))
-            Return finalDBMessages.ToArray
+            Dim result As BaseTimingMessage() = finalDBMessages.ToArray
+            finalDBMessages = New List(Of BaseTimingMessage)
+            timedDBMessages = New List(Of BaseTimingMessage)
+            Return result
         Else
             Return Nothing
         End If
     End Function
 
-    Private Function SessionTimeFromMessage(s As BaseTimingMessage) As Integer
+    Private Function SessionTimeFromMessage(s As BaseTimingMessage) As Double
         If TypeOf s Is ISessionTimeMessage Then
             Return CType(s, ISessionTimeMessage).SessionTime
         Else If TypeOf s Is LaptimeResultsUpdateMessage Then
@@ -379,12 +383,12 @@ Public Class FIMEWCMessageParser
             Dim sessionDataList As FimEwcSessionData() =
                 JsonConvert.DeserializeObject(Of FimEwcSessionData())(aMessage)
             If sessionDataList IsNot Nothing AndAlso sessionDataList.Length > 0 Then
-                ' Replay uses the first session of the stored list, not the auto or
-                ' user-selected one.
-                finalDBMessages.AddRange(HandleSessionMessage(sessionDataList(0), currentTime))
-                If sessionDataList(0).cfg IsNot Nothing Then
+                ' Replay selects the session from the stored list the same way as the live run.
+                Dim replaySession As FimEwcSessionData = SelectReplaySession(sessionDataList)
+                finalDBMessages.AddRange(HandleSessionMessage(replaySession, currentTime))
+                If replaySession.cfg IsNot Nothing Then
                     Dim sessionConfig As SessionConfigResponse = New SessionConfigResponse With {
-                        .cfg = sessionDataList(0).cfg
+                        .cfg = replaySession.cfg
                     }
                     finalDBMessages.AddRange(HandleConfigMessage(sessionConfig))
                 Else
@@ -407,6 +411,18 @@ Public Class FIMEWCMessageParser
             timedDBMessages.AddRange(HandleRaceInfoMessage(raceInfoObject))
         End If
     End Sub
+
+    Private Function SelectReplaySession(sessionDataList As FimEwcSessionData()) As FimEwcSessionData
+        If String.IsNullOrEmpty(_userDefinedSessionId) OrElse String.Equals(_userDefinedSessionId, "auto", StringComparison.OrdinalIgnoreCase) Then
+            Return sessionDataList.OrderByDescending(Function(s) s.last_update).FirstOrDefault()
+        End If
+        Dim selected As FimEwcSessionData = Nothing
+        Dim requestedId As Integer
+        If Integer.TryParse(_userDefinedSessionId, requestedId) Then
+            selected = sessionDataList.FirstOrDefault(Function(s) s.session_id = requestedId)
+        End If
+        Return If(selected, sessionDataList(0))
+    End Function
 
     Private Function HandleSessionMessage(aSessionData As FimEwcSessionData, aMessageReceiveTime As DateTime) As List(Of BaseTimingMessage)
         Dim sessionType As eSessionType = eSessionType.OTHER_SESSION
@@ -547,9 +563,10 @@ Public Class FIMEWCMessageParser
                         .DriverIndex = driverIndex,
                         .DriverName = driver
                     }
-                    ' Entries are appended on every competitor refresh without clearing.
-                    ' EmitDriverUpdateIfKnown takes the first entry found for an index.
+                    ' Each refresh replaces the entry for the same index, so
+                    ' EmitDriverUpdateIfKnown finds the latest name for an index.
                     If CarDriverNames.ContainsKey(r.number) Then
+                        CarDriverNames(r.number).RemoveAll(Function(d) d.DriverIndex = driverIndex)
                         CarDriverNames(r.number).Add(driverNameIndex)
                     Else
                         CarDriverNames.Add(r.number, New List(Of DriverNameIndex) From {driverNameIndex})
