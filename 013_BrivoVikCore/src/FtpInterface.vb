@@ -139,9 +139,11 @@ Public Class FtpInterface : Implements ICommunicationInterface
         Catch ex As TimeoutException
             logger.Error(ex, "{801F9D04-625B-4D12-8697-9CFDE0036942}", "Timeout connecting to FTP Interface")
             UpdateConnectionStatus(eCommunicationInterfaceStatus.ConnectTimeout, "")
+            Return False
         Catch ex As Exception
             logger.Error(ex, "{801F9D04-625B-4D12-8697-9CFDE0036942}", "Error connecting to Ftp Interface")
             UpdateConnectionStatus(eCommunicationInterfaceStatus.ConnectFailed, "")
+            Return False
         End Try
         Return True
     End Function
@@ -169,6 +171,7 @@ Public Class FtpInterface : Implements ICommunicationInterface
                 End If
 
                 If (aMessages Is Nothing) Then
+                    myTimer.Change(20, Timeout.Infinite)
                     Exit Sub
                 End If
 
@@ -178,7 +181,7 @@ Public Class FtpInterface : Implements ICommunicationInterface
 
             Catch ex As TimeoutException
                 logger.Error(ex, "{49401452-B033-4EEB-AFDB-231756A2223D}", "Timeout reading FTP server")
-                UpdateConnectionStatus(eCommunicationInterfaceStatus.ConnectTimeout, "")
+                UpdateConnectionStatus(eCommunicationInterfaceStatus.ReadTimeOut, "")
 
                 Try
 
@@ -194,7 +197,7 @@ Public Class FtpInterface : Implements ICommunicationInterface
 
                 Catch ex1 As TimeoutException
                     logger.Error(ex1, "{93EEE821-4A4E-4ADF-931C-ECDA3569A148}", "Timeout restarting FTP client")
-                    UpdateConnectionStatus(eCommunicationInterfaceStatus.ReadTimeOut, "")
+                    UpdateConnectionStatus(eCommunicationInterfaceStatus.ConnectTimeout, "")
                 Catch ex1 As Exception
                     logger.Error(ex1, "{93EEE821-4A4E-4ADF-931C-ECDA3569A148}", "Error restarting FTP client")
                     UpdateConnectionStatus(eCommunicationInterfaceStatus.FileNotFound, "")
@@ -209,6 +212,7 @@ Public Class FtpInterface : Implements ICommunicationInterface
                     DirectCast(myMessageParser, IFtpWebDAVTSMessageParser).RaiseErrorReceivedFromTSServer(ex.Message, $"{myHost}:{myPort.ToString}")
 
                     UpdateConnectionStatus(eCommunicationInterfaceStatus.InterfaceError, ex.Message)
+                    myTimer.Change(20, Timeout.Infinite)
                     Exit Sub
 
                 End If
