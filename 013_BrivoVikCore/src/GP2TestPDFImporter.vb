@@ -38,10 +38,10 @@ Partial Public Class GP2TestPDFImporter
 	Public Overloads Function StartDataImport(ByVal aFilePaths() As String, ByVal aStartNewSession As Boolean, ByVal aSessionType As eSessionType, ByVal aMergeSessions As Boolean) As DataImportResult Implements IDataImporter.StartDataImport
 		Dim lImportData As DataImportResult
 
-		' Qualifying reads several files in order: sector analysis first, the first-lap list
-		' second and an optional pit stop summary third. Other sessions read only the first
-		' path.
-		If aSessionType = eSessionType.Qualifying Then
+		' A race import reads several files in order: sector analysis first, the first-lap list
+		' second and an optional pit stop summary third. Imports with a single file read only
+		' the first path.
+		If aFilePaths.Length > 1 Then
 			lImportData = Me.StartCSVRead_MultipleFiles(aFilePaths.ToList, aStartNewSession, aSessionType)
 		Else
 			lImportData = Me.StartCSVRead(aFilePaths(0), aStartNewSession, aSessionType, aMergeSessions)
@@ -307,7 +307,7 @@ Partial Public Class GP2TestPDFImporter
 				Next
 			Next
 		End Using
-		' Returns Nothing when no page contains a "LAP 1" line.
-		Return Nothing
+		' Returns an empty list when no page contains a "LAP 1" line.
+		Return lListOfLapData
 	End Function
 End Class
