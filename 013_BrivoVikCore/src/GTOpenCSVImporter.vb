@@ -341,7 +341,7 @@ Public Class GTOpenCSVImporter
                 ' The lap number stays -1 when the field is missing or is not an integer.
                 Dim myLapNumber As Integer = -1
 
-                If LaptimeColumnIndex < aSplittedLine.Count Then
+                If LapNumberColumnIndex < aSplittedLine.Count Then
                     If Not Integer.TryParse(aSplittedLine(LapNumberColumnIndex), myLapNumber) Then
                         myLapNumber = -1
                     End If
