@@ -47,6 +47,7 @@ Public Class HHCSVEntryListImport
 
       ' A plain comma split with no quoting, so a field that contains a comma shifts every later
       ' column.
+      myListOfDriverIndexes.Clear()
       Dim theHeaderLine() As String = theFileContents(0).Split(",")
       For i As Integer = 0 To theHeaderLine.Count - 1
          ' The pattern is unanchored, so any header containing "Driver n Name" matches. "Report
