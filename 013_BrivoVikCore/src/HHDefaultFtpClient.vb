@@ -17,7 +17,7 @@ Public Class HHDefaultFtpClient : Inherits FtpClient : Implements IHHFtpWebDAVCl
         Dim bufferSize As Integer
 
         Using sourceStream As Stream = OpenRead(aFileName)
-            Using destinationStream As FileStream = File.Create(aTargetDirectory, CInt(sourceStream.Length))
+            Using destinationStream As FileStream = File.Create(aTargetDirectory)
                 Dim buffer(8191) As Byte
                 While InlineAssignHelper(bufferSize, sourceStream.Read(buffer, 0, buffer.Length)) > 0
                     destinationStream.Write(buffer, 0, bufferSize)
