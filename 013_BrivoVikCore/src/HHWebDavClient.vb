@@ -21,6 +21,9 @@ Public Class HHWebDavClient
 
 #Region "Get Data"
     Public Sub DownloadFile(aFileName As String, aTargetDirectory As String) Implements IHHFtpWebDAVClient.DownloadFile
+        Dim response As HttpWebResponse = Nothing
+        Dim responseStream As System.IO.Stream = Nothing
+        Dim fs As System.IO.FileStream = Nothing
         Try
 
             Dim request As HttpWebRequest = Nothing
@@ -44,13 +47,9 @@ Public Class HHWebDavClient
             request.Credentials = Credentials
             request.Method = "GET"
 
-            Dim response As HttpWebResponse = Nothing
-            Dim responseStream As System.IO.Stream = Nothing
-            Dim fs As System.IO.FileStream = Nothing
-
             response = CType(request.GetResponse, HttpWebResponse)
 
-            Dim ContentLength As Long = CLng(response.GetResponseHeader("Content-Length"))
+            Dim ContentLength As Long = response.ContentLength
 
             Dim bytes(4095) As Byte
             Dim read As Integer = 0
@@ -82,6 +81,11 @@ Public Class HHWebDavClient
 
         Catch ex As Exception
             logger.Error(ex, "{778FFC59-F7A6-4027-8411-32D02966A89C}", "Error Downloading File")
+            Throw
+        Finally
+            If responseStream IsNot Nothing Then responseStream.Dispose()
+            If fs IsNot Nothing Then fs.Dispose()
+            If response IsNot Nothing Then response.Close()
         End Try
 
     End Sub
@@ -182,9 +186,9 @@ Public Class HHWebDavClient
                         For Each xE2 As XElement In xE1.Elements
                             Select Case xE2.Name.LocalName
                                 Case "getlastmodified"
-                                    ' The date is parsed with the current culture and stored as
+                                    ' The date is parsed with the invariant culture and stored as
                                     ' UTC. If it is absent, Modified keeps the default Date.
-                                    datLastModified = DateTime.Parse(xE2.Value).ToUniversalTime
+                                    datLastModified = DateTime.Parse(xE2.Value, System.Globalization.CultureInfo.InvariantCulture).ToUniversalTime
                             End Select
                         Next
                     Next
@@ -218,6 +222,7 @@ Public Class HHWebDavClient
         Dim response As HttpWebResponse = Nothing
         Try
             response = CType(request.GetResponse, HttpWebResponse)
+            response.Close()
             Return True
         Catch ex As Exception
             logger.Error(ex, "{81D7B62B-66BB-4300-8659-01F6F5E32A53}", "Connection Error")
