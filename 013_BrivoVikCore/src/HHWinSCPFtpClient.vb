@@ -18,6 +18,7 @@ Public Class HHWinSCPFtpClient : Implements IHHFtpWebDAVClient
             .HostName = aHost,
             .UserName = anUsername,
             .Password = aPassword,
+            .PortNumber = aPortNumber,
             .TimeoutInMilliseconds = aTimeoutInMilliseconds,
             .FtpMode = FtpMode.Passive,
             .FtpSecure = FtpSecure.None
