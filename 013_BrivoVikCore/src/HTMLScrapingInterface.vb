@@ -69,16 +69,19 @@ Public Class HTMLScrapingInterface
         ' Stopping the timer first keeps a later Elapsed from starting a second read while this
         ' one runs, so the one-second gap counts from the end of each read.
         myReadTimer.Stop()
-        Dim myHTMLString = myHTMLScrapeStringRecevier.GetLatestString()
-        Dim myMessages = myMessageParser.ProcessHTMLPage(myHTMLString)
-        If myMessages IsNot Nothing Then
-            For Each myMessage In myMessages
-                Dim mySettings = New JsonSerializerSettings()
-                mySettings.TypeNameHandling = TypeNameHandling.Auto
-                myMessageReceiver.AddSingleMessageToQueue(myMessage)
-            Next
-        End If
-        myReadTimer.Start()
+        Try
+            Dim myHTMLString = myHTMLScrapeStringRecevier.GetLatestString()
+            Dim myMessages = myMessageParser.ProcessHTMLPage(myHTMLString)
+            If myMessages IsNot Nothing Then
+                For Each myMessage In myMessages
+                    Dim mySettings = New JsonSerializerSettings()
+                    mySettings.TypeNameHandling = TypeNameHandling.Auto
+                    myMessageReceiver.AddSingleMessageToQueue(myMessage)
+                Next
+            End If
+        Finally
+            If myContinueTimer Then myReadTimer.Start()
+        End Try
     End Sub
 
     Public Function StartInterface() As Boolean Implements ICommunicationInterface.StartInterface
@@ -95,6 +98,8 @@ Public Class HTMLScrapingInterface
     End Function
 
     Public Sub StopInterface() Implements ICommunicationInterface.StopInterface
+        myContinueTimer = False
+        SetCommunicationStatus(eCommunicationInterfaceStatus.Disconnected)
         If myReadTimer IsNot Nothing Then
             myReadTimer.Stop()
             myReadTimer.Dispose()
