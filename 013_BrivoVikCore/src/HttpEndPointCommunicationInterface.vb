@@ -17,7 +17,7 @@ Public Class HttpEndPointCommunicationInterface
     ''' </summary>
     Private _connectionStatus As New CommunicationInterfaceConnectionStatusChangedItem(eCommunicationInterfaceStatus.Connected, "1", "")
     Private Shared logger As ExtendedLogger = DirectCast(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
-    Private Shared _client As New Http.HttpClient()
+    Private _client As New Http.HttpClient()
     Private ReadOnly Property ICommunicationInterface_MessageParser As IMessageParser Implements ICommunicationInterface.MessageParser
         Get
             Return _parser
@@ -134,8 +134,8 @@ Public Class HttpEndPointCommunicationInterface
         Try
             If Not String.IsNullOrEmpty(getRequestInfo.Token) Then
 
-                ' The client is shared by every instance, so this token stays as the default
-                ' header for all later GETs and POSTs. An empty token leaves the previous header
+                ' The client belongs to this instance, so this token stays as the default
+                ' header for its later GETs and POSTs. An empty token leaves the previous header
                 ' in place.
                 _client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", getRequestInfo.Token)
             End If
@@ -148,23 +148,23 @@ Public Class HttpEndPointCommunicationInterface
 
         Catch ex As Exception
             logger.Error(ex, "{18586415-5FA0-4422-A5F8-D641E2CCB017}", "Error performing GET request")
-            ' Any exception, including a JSON error from FinishRequest, is logged and gives
-            ' Nothing. The status is not changed and no event is raised.
-            Return Nothing
+            ' Any exception, including a JSON error from FinishRequest, is logged, marks the
+            ' status Failed, raises the event and gives a failure response.
+            Return HandleError(ex, ex.Message)
         End Try
     End Function
 
     Private Async Function PerformPostRequest(postRequestInfo As HttpPostRequestInfo) As Task(Of BaseHttpResponse)
         Try
             ' No token is set for POSTs; they carry whatever Authorization header an earlier GET
-            ' left on the shared client.
+            ' left on this instance's client.
             Dim stringContent As StringContent = New StringContent(JsonConvert.SerializeObject(postRequestInfo.PostObject), System.Text.Encoding.UTF8, "application/json")
 
             Dim s As Http.HttpResponseMessage = Await _client.PostAsync($"{_host}{postRequestInfo.ApiPath}", stringContent)
             Return Await FinishRequest(s, postRequestInfo)
         Catch ex As Exception
             logger.Error(ex, "{DECDEBE3-88D0-4FA5-9CA7-99257D602E28}", "Error performing POST request")
-            Return Nothing
+            Return HandleError(ex, ex.Message)
         End Try
     End Function
     Private Async Function FinishRequest(ByVal response As System.Net.Http.HttpResponseMessage, requestInfo As BaseHttpRequest) As Task(Of BaseHttpResponse)
@@ -193,12 +193,13 @@ Public Class HttpEndPointCommunicationInterface
 
 
             Dim content As String = Await response.Content.ReadAsStringAsync()
+            Dim errorObject As Object = Nothing
             Try
-                JsonConvert.DeserializeObject(content, requestInfo.FailureResponseType)
+                errorObject = JsonConvert.DeserializeObject(content, requestInfo.FailureResponseType)
             Catch ex As Exception
                 logger.Error(ex, "{C26EE959-4FE4-4242-BF4B-F853156551A1}", $"Not able to deserialize {content}")
             End Try
-            Dim errorResult = HandleError(response, content)
+            Dim errorResult = HandleError(errorObject, content)
             Return errorResult
         End If
     End Function
