@@ -55,10 +55,10 @@ Public Class CarGapDataItem
 
     Public Sub AddNewLap(lapNumber As Integer, elapsedTime As Double)
 
-        ' Grows the list until Count > lapNumber, padding with -1 placeholders. For example,
-        ' AddNewLap(3, t) on an empty list makes 4 entries: laps 1, 2 and 4 are placeholders and
+        ' Grows the list until Count >= lapNumber, padding with -1 placeholders. For example,
+        ' AddNewLap(3, t) on an empty list makes 3 entries: laps 1 and 2 are placeholders and
         ' lap 3 is at index 2. A lapNumber of 0 or less would index below 0 and throw.
-        While myListOfGapDataPoints.Count <= lapNumber
+        While myListOfGapDataPoints.Count < lapNumber
             myListOfGapDataPoints.Add(New IndividualGapDataPoint(-1, -1, -1))
         End While
 
@@ -84,7 +84,7 @@ Public Class CarGapDataItem
     End Function
 
     ''' <summary>
-    ''' Counts placeholders too, so after AddNewLap(3, t) on an empty list this returns 4.
+    ''' Counts placeholders too, so after AddNewLap(3, t) on an empty list this returns 3.
     ''' </summary>
     Public Function NumberOfLapsInList() As Integer
         Return myListOfGapDataPoints.Count
