@@ -60,6 +60,8 @@ Public Class IMSACSVImporter
         ' Car tracking starts fresh for each import, so the first row of each car is detected
         ' again.
         myCarsSeen = New HashSet(Of String)
+        Me.myListOfSectors.Clear()
+        Me.myListOfSpeedTraps.Clear()
         Dim theTimingMessages As List(Of BaseTimingMessage) = New List(Of BaseTimingMessage)
         Dim theFileContents As String
         ' Only the first path is read, and the whole file is loaded into memory.
@@ -283,6 +285,8 @@ Public Class IMSACSVImporter
 
     Public Function GetListOfCSVLapItems(aFilePath As String) As List(Of CSVLapItem)
         Dim theReturnValue As List(Of CSVLapItem) = New List(Of CSVLapItem)
+        Me.myListOfSectors.Clear()
+        Me.myListOfSpeedTraps.Clear()
         Dim theFileContents As String
         Using theStreamReader As New IO.StreamReader(aFilePath)
             theFileContents = theStreamReader.ReadToEnd()
