@@ -231,6 +231,7 @@ Public Class IRacingInterface
             _currentSessionNumber = newSessionId
             _currentTrackDefinition = Nothing
             _hasRaceStarted = False
+            _raceStartTime = 0
             _isFirstTelemCall = True
             _cars.Clear()
         Else
