@@ -145,9 +145,9 @@ Public Class ITSMessageParser
 #Region "Session Messages"
             Dim response As BaseHttpResponse
             Dim sessionID As Integer = -1
-            ' "auto" in any letter case follows the latest session; any other value fixes the
-            ' session.
-            If _userDefinedSessionId.ToLower = "auto" Then
+            ' "auto" in any letter case, or no value, follows the latest session; any other
+            ' value fixes the session.
+            If String.IsNullOrEmpty(_userDefinedSessionId) OrElse _userDefinedSessionId.ToLower = "auto" Then
                 response = _httpRequestCallback(New HttpGetRequestInfo($"/GetLatestSession/{_championshipId}/{_seasonId}/{_eventId}", GetType(SessionData), GetType(ITS.ErrorObject)))
             Else
                 response = _httpRequestCallback(New HttpGetRequestInfo($"/GetSession/{_championshipId}/{_seasonId}/{_eventId}/{_userDefinedSessionId}", GetType(SessionData), GetType(ITS.ErrorObject)))
@@ -238,6 +238,7 @@ Public Class ITSMessageParser
                 Else
                     logger.Error("{DEA97B04-E10C-49CD-8740-1242DEA30B9E}", "Http Failure in RetrieveLastRanking")
                     ResetTimer()
+                    If newSession Then _currentSessionId = 0
                     Return
                 End If
             End If
@@ -246,6 +247,7 @@ Public Class ITSMessageParser
             Dim finalDBMessages As New List(Of BaseTimingMessage)
 
 #Region "RaceInfo Messages"
+            Dim fetchFailed As Boolean = False
             Dim isRaceInfoLoop As Boolean = True
             ' A page of exactly 1024 entries counts as full and triggers another request from
             ' the last data_id reached. Any shorter page, including an empty one, ends the
@@ -264,14 +266,14 @@ Public Class ITSMessageParser
                     finalDBMessages.AddRange(HandleRaceInfoMessage(CType(response.ResponseObject, ITS.RaceInfoObject()), isRaceInfoLoop, _lastRaceInfoId))
                 Else
                     logger.Error("{2117F2DD-F164-4BD4-BB97-466E50EC69D2}", "Http Failure in RetrieveDatas/race_info")
-                    ResetTimer()
-                    Return
+                    fetchFailed = True
+                    Exit While
                 End If
             End While
 #End Region
 
 #Region "RaceControl Messages"
-            Dim isMsgLoop As Boolean = True
+            Dim isMsgLoop As Boolean = Not fetchFailed
             While isMsgLoop
                 response = _httpRequestCallback(New HttpPostRequestInfo(New ItsDataRequestObject() With {.api_key = _apiKey,
                                                           .championship = _championshipId,
@@ -286,14 +288,14 @@ Public Class ITSMessageParser
                     finalDBMessages.AddRange(HandleRaceControlMessage(CType(response.ResponseObject, ITS.RaceControlMessageObject()), isMsgLoop, _lastMessageId))
                 Else
                     logger.Error("{A7638852-39B5-4A02-AA90-D0FACF016750}", "Http Failure in RetrieveDatas/msg")
-                    ResetTimer()
-                    Return
+                    fetchFailed = True
+                    Exit While
                 End If
             End While
 #End Region
 
 #Region "Car Passing Messages"
-            Dim isPassingLoop As Boolean = True
+            Dim isPassingLoop As Boolean = Not fetchFailed
             While isPassingLoop
                 response = _httpRequestCallback(New HttpPostRequestInfo(New ItsDataRequestObject() With {.api_key = _apiKey,
                                                           .championship = _championshipId,
@@ -317,8 +319,8 @@ Public Class ITSMessageParser
                     finalDBMessages.AddRange(HandlePassingMessage(CType(response.ResponseObject, ITS.PassingObject2()), isPassingLoop, _lastPassingId))
                 Else
                     logger.Error("{90FBA3E5-5996-45D7-B808-E3A81ED60F40}", "Http Failure in RetrieveDatas/passing")
-                    ResetTimer()
-                    Return
+                    fetchFailed = True
+                    Exit While
                 End If
             End While
 #End Region
@@ -387,12 +389,12 @@ Public Class ITSMessageParser
         Return Nothing
     End Function
 
-    Private finalDBMessages As List(Of BaseTimingMessage)
-    Private timedDBMessages As List(Of BaseTimingMessage)
+    Private finalDBMessages As New List(Of BaseTimingMessage)
+    Private timedDBMessages As New List(Of BaseTimingMessage)
 
 
     ''' <summary>
-    ''' Buffers are created on FIRST and filled on every call. Only LAST returns a result: that
+    ''' Buffers are created on FIRST and after each LAST, and filled on every call. Only LAST returns a result: that
     ''' raw message, then session, configuration and ranking messages, then the time-sorted
     ''' rest. Any other call returns Nothing.
     ''' </summary>
@@ -412,7 +414,10 @@ Public Class ITSMessageParser
             finalDBMessages.AddRange(timedDBMessages.Cast(Of BaseTimingMessage).ToList)
             finalDBMessages.Insert(0, New RawTextMessage(streamData))
 
-            Return finalDBMessages.ToArray
+            Dim aResult As BaseTimingMessage() = finalDBMessages.ToArray
+            finalDBMessages = New List(Of BaseTimingMessage)
+            timedDBMessages = New List(Of BaseTimingMessage)
+            Return aResult
         Else
             Return Nothing
         End If
@@ -593,6 +598,7 @@ Public Class ITSMessageParser
             If aRankingData.team Is Nothing Then aRankingData.team = ""
             If aRankingData.vehicle Is Nothing Then aRankingData.vehicle = ""
             aMessageList.Add(New CompetitorMessage(aRankingData.number, aRankingData.number, 1, 0, aClass, aRankingData.team, aRankingData.vehicle))
+            CarDriverNames.Remove(aRankingData.number)
             Dim driverIndex As Integer = 0
 
             ' Empty names and names equal to the team, compared case-insensitively, are
@@ -722,6 +728,7 @@ Public Class ITSMessageParser
 
         For Each aPassingObject In passingObjects
 
+            LastPassingId = aPassingObject.data_id
             If aPassingObject.number Is Nothing Then Continue For
 
             Dim carNumber As String = aPassingObject.number
@@ -730,8 +737,8 @@ Public Class ITSMessageParser
             Dim CarHasDoneJoker As Boolean = CType(JsonConvert.DeserializeObject(Of ITS.AllData)(aPassingObject.all_data), ITS.AllData).BoucleJoker = 1 AndAlso
                 Not myListOfCarsThatDidJokerLaps.Contains(carNumber)
 
-            ' Finished cars are skipped completely, including the cursor update and the
-            ' heartbeat.
+            ' Finished cars are skipped completely, the heartbeat included; only the cursor
+            ' moves.
             If Not _listOfCarsThatCrossedTheChequeredFlag.Contains(carNumber) Then
                 ' race_time is in milliseconds, so 125400 gives 125.4 s.
                 Dim sessionTime As Double = aPassingObject.race_time / 1000.0
@@ -740,7 +747,7 @@ Public Class ITSMessageParser
                 ' populated with the correct driver information. Only Changes are supported.
                 If CarCurrentDriver.ContainsKey(carNumber) Then
                     ' A driver message is emitted only when the car's driver index changes.
-                    If CarCurrentDriver(carNumber) <> aPassingObject.current_driver.Value Then
+                    If aPassingObject.current_driver.HasValue AndAlso CarCurrentDriver(carNumber) <> aPassingObject.current_driver.Value Then
                         CarCurrentDriver(carNumber) = aPassingObject.current_driver
 
                         ' Check if any of the configuration data needs to be updated for this change. Session Time for
@@ -756,7 +763,7 @@ Public Class ITSMessageParser
                         End If
 
                     End If
-                Else
+                ElseIf aPassingObject.current_driver.HasValue Then
                     ' The first passing of a car not seen in the ranking records its driver
                     ' and announces that driver.
                     CarCurrentDriver.Add(carNumber, aPassingObject.current_driver)
@@ -886,8 +893,8 @@ Public Class ITSMessageParser
 
 
                 aMessageList.Add(New HeartbeatMessage(eTrackStatus.Invalid, -1, -1.0, sessionTime, sessionTime))
-                ' The cursor advances only for processed passings. Passings with no car number
-                ' or from finished cars do not move it.
+                ' The cursor was already moved at the top of the loop, for skipped passings
+                ' too.
                 LastPassingId = aPassingObject.data_id
 
                 ' Any processed passing marks the car, pit and start/finish crossings
