@@ -104,7 +104,7 @@ Public Class ITSXLSImport
                     End If
 
                     carLaps(i).ElapsedTime = currentTime
-                ElseIf carLaps(i).LapTime <= 0 AndAlso i > 0 AndAlso carLaps(i) IsNot Nothing Then
+                ElseIf carLaps(i).LapTime <= 0 AndAlso i > 0 AndAlso carLaps(i) IsNot Nothing AndAlso carLaps(i).ElapsedTime > 0 AndAlso carLaps(i - 1).ElapsedTime > 0 Then
                     carLaps(i).LapTime = carLaps(i).ElapsedTime - carLaps(i - 1).ElapsedTime
                 End If
             Next
@@ -151,6 +151,7 @@ Public Class ITSXLSImport
             Using reader As New StreamReader(tmpFileName, Encoding.GetEncoding(28591))
                 TmpContent = reader.ReadToEnd()
             End Using
+            File.Delete(tmpFileName)
 
             ' Rows are split only on CRLF. A row ending in a bare LF stays joined to the next
             ' one. The "|" marker is used only as a split point.
@@ -284,7 +285,7 @@ Public Class ITSXLSImport
                     ' If a later name starts with the known name, it is reordered. For
                     ' example, a stored "ALPHA" and a row "ALPHA Ben" give "Ben ALPHA".
                     If driverName.StartsWith(lastName) Then
-                        CurrentDriver = driverName.Replace(lastName, String.Empty).Trim() & " " & lastName
+                        CurrentDriver = (driverName.Replace(lastName, String.Empty).Trim() & " " & lastName).Trim()
                         found = True
                         Exit For
                     End If
