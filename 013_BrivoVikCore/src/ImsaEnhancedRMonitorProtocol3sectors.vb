@@ -392,7 +392,7 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                                 If tempCarItem IsNot Nothing Then
                                     tempDriverMessage = tempCarItem.DriverMessage
                                     tempPitOutMessage = New PitOutMessage(tempCarNumber, -1, -1, tempLinecrossingTime)
-                                    tempStringBuilder.Add(tempDriverMessage)
+                                    If tempDriverMessage IsNot Nothing Then tempStringBuilder.Add(tempDriverMessage)
                                     tempStringBuilder.Add(tempPitOutMessage)
                                 End If
                             End If
@@ -453,7 +453,8 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                             Case "SFT"
                                 carLaps = True
                                 If Me.IsCarInPits(tempCarNumber) Then
-                                    Me.HandleCarLeavePits(tempCarNumber)
+                                    Dim tempSftCarItem = Me.HandleCarLeavePits(tempCarNumber)
+                                    If tempSftCarItem IsNot Nothing Then tempDriverMessage = tempSftCarItem.DriverMessage
                                     tempPitOutMessage = New PitOutMessage(tempCarNumber, -1, -1, tempLinecrossingTime)
                                 End If
 
@@ -582,10 +583,10 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
                     If pitSectorList.Count > 0 Then
                         pitSectorList.Clear()
 
-                        ' This walk ends only when some track sector ends at the pit exit line. It
-                        ' starts at the sector that begins at the pit entry line and wraps from
-                        ' the last index back to 0, so with no matching end line it never stops.
-                        While boundStartFound = True
+                        ' This walk ends when some track sector ends at the pit exit line, or once
+                        ' every track sector has been visited. It starts at the sector that begins
+                        ' at the pit entry line and wraps from the last index back to 0.
+                        While boundStartFound = True And tempCounterPit <= Me.tempTrackSectorList.Count
 
                             If Me.tempTrackSectorList(tempStartCount).EndTimeLine = pitEnd Then
                                 boundStartFound = False
@@ -740,12 +741,13 @@ Public Class ImsaEnhancedRMonitorProtocol3sectors : Inherits RMonitorProtocol
         Dim startTimeline As String = line(counter + 1).Trim(""""c).Trim()(1)
         Dim endTimeLine As String = line(counter + 2).Trim(""""c).Trim()(1)
         Dim sectorLen As Integer
-        ' A decimal length fails this integer parse and becomes -1. An integer is taken as inches
+        Dim sectorLenValue As Double
+        ' A length that is not a number becomes -1. A number is taken as inches
         ' and rounded to meters; for example, 5157 inches becomes 131.
-        If Integer.TryParse(line(counter + 3).Trim(), sectorLen) = False Then
+        If Double.TryParse(line(counter + 3).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, sectorLenValue) = False Then
             sectorLen = -1
         Else
-            sectorLen = CInt(Me.ConvertInchesToMeters(sectorLen))
+            sectorLen = CInt(Me.ConvertInchesToMeters(sectorLenValue))
         End If
 
         Return New SectorInfo(sectorName, startTimeline, endTimeLine, sectorLen, False, False)
