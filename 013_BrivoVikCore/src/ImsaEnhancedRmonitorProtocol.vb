@@ -90,6 +90,7 @@ Public Class ImsaEnhancedRMonitorProtocol
                         If myRecordTelemetryInDatabasemyRecordTelemetryInDatabase IsNot Nothing Then
                             _imsaTelemetryReader.RecordTelemetryInDatabase = myRecordTelemetryInDatabasemyRecordTelemetryInDatabase
                         End If
+                        If myEnergyRefillRate IsNot Nothing Then _imsaTelemetryReader.EnergyRefillRate = myEnergyRefillRate
                     End If
 
                 Case "record telemetry in the database"
@@ -566,7 +567,7 @@ Public Class ImsaEnhancedRMonitorProtocol
                                     aDriverMessage = aCarInPitsItem.DriverMessage
                                     aPitOutMessage = New PitOutMessage(aCarCrossingStartFinishID, -1, -1, aCrossingTime)
                                     If Not myListOfCarsThatHitTheTrack.Contains(aCarCrossingStartFinishID) Then myListOfCarsThatHitTheTrack.Add(aCarCrossingStartFinishID)
-                                    aDTMMessages.Add(aDriverMessage)
+                                    If aDriverMessage IsNot Nothing Then aDTMMessages.Add(aDriverMessage)
                                     aDTMMessages.Add(aPitOutMessage)
                                 End If
                             End If
@@ -634,7 +635,8 @@ Public Class ImsaEnhancedRMonitorProtocol
                                 IsLapSector = True
                                 '10/27/17; clear SF reference overhead screen's pit icon; in-car pit icon is working
                                 If IsCarInPits(aCarCrossingStartFinishID) Then
-                                    HandleCarLeavePits(aCarCrossingStartFinishID)
+                                    Dim aCarInPitsItem As CarInPitsItem = HandleCarLeavePits(aCarCrossingStartFinishID)
+                                    If aCarInPitsItem IsNot Nothing Then aDriverMessage = aCarInPitsItem.DriverMessage
                                     aPitOutMessage = New PitOutMessage(aCarCrossingStartFinishID, -1, -1, aCrossingTime)
                                 End If
 
@@ -789,7 +791,7 @@ Public Class ImsaEnhancedRMonitorProtocol
                             Next
                         End If
 
-                        Return {New RawTextMessage(aString), New AdvTrackInformationMessage(aSectorList, aPitCollection, aSpeedTrapSectionList, New List(Of SpeedTrapInfo), aCleanSectorList, aTrackName, aTrackLength, aTrackTemp, aTrackLoopName, False)}
+                        Return {New RawTextMessage(aString), New AdvTrackInformationMessage(aSectorList, aPitCollection, aSpeedTrapSectionList, aSpeedTrapList, aCleanSectorList, aLoopList, aTrackName, aTrackLength, aTrackTemp, aTrackLoopName, False)}
                     End If
                 Catch ex As Exception
                     Return {New RawTextMessage(aString)}
@@ -827,11 +829,11 @@ Public Class ImsaEnhancedRMonitorProtocol
         Dim aPointCounter As Integer = startIndex
         Dim aRawInfo As New List(Of RawSectionInfo)
 
-        While aPointCounter + 3 <= line.Count
+        While aPointCounter + 3 < line.Count
             Dim aSectionName = line(aPointCounter).Trim(""""c).Trim
             Dim aSectionStartLine = line(aPointCounter + 1).Trim(""""c).Trim
             Dim aSectionEndLine = line(aPointCounter + 2).Trim(""""c).Trim
-            Dim aSectionLength As Integer = line(aPointCounter + 3)
+            Dim aSectionLength As String = line(aPointCounter + 3)
 
             Dim aFixedSectionLength As Integer = 0
             If Integer.TryParse(aSectionLength, aFixedSectionLength) Then
