@@ -73,7 +73,7 @@ Public Class IndexFunction
     'db3-4862
     Public Overrides Async Function InitializeEvaluator() As Task
         If myFunctionEvaluator IsNot Nothing Then
-            myFunctionEvaluator.InitializeEvaluator()
+            Await myFunctionEvaluator.InitializeEvaluator()
         End If
     End Function
 End Class
