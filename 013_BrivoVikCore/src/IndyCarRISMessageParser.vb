@@ -10,6 +10,7 @@ Imports BrivoVik.Core.Definitions.Communication.Messages
 Imports BrivoVik.Core.Definitions.Communication.Implementation.Messages
 Imports IndyCarSchema.Types
 Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Serialization
 
 <TSMessageParserAttribute("{17BD7417-CB27-4B2F-BE73-9ADFCF6EBBFB}", "ValraVia RIS Server", "1.0.0", IsResetScoreboardRequiredWhenReadHistory:=True)>
 Public Class IndyCarRISMessageParser
@@ -27,6 +28,7 @@ Public Class IndyCarRISMessageParser
 
 
         mySerializeSettings.TypeNameHandling = TypeNameHandling.All
+        mySerializeSettings.SerializationBinder = New KnownTypesBinder()
 
         _timingSdk = New TimingRisSdkWrapper(Me, anOptions)
         _telemetrySdk = New TelemetryRisSdkWrapper(anOptions)
@@ -156,6 +158,38 @@ Public Class IndyCarRISMessageParser
             _timingSdk.ProcessHeartBeat(modifiedCustomObject.CustomObject)
         End If
     End Sub
+
+    Private Class KnownTypesBinder
+        Inherits DefaultSerializationBinder
+
+        Private Shared ReadOnly AllowedAssemblies As New HashSet(Of Reflection.Assembly) From {
+            GetType(BaseTimingMessage).Assembly, GetType(CarGpsPointMessage).Assembly, GetType(BulkCarGpsPointMessage).Assembly,
+            GetType(FullSessionInformation).Assembly, GetType(ReadHistoryResult).Assembly, GetType(CreatedCustomObject).Assembly,
+            GetType(ModifiedCustomObject).Assembly, GetType(TrackTemperatureInformation).Assembly, GetType(EntryListInformation).Assembly,
+            GetType(Results).Assembly, GetType(Lap).Assembly, GetType(LineCrossing).Assembly, GetType(Flag).Assembly,
+            GetType(Weather).Assembly, GetType(Message).Assembly, GetType(Run).Assembly, GetType(HeartBeat).Assembly,
+            GetType(IndyCarTelemetrySchema.Types.BaseTelemetryList).Assembly, GetType(IndyCarTelemetrySchema.Types.LocationTelemetryList).Assembly}
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim resolved As Type = MyBase.BindToType(assemblyName, typeName)
+            If resolved IsNot Nothing AndAlso IsKnownType(resolved) Then Return resolved
+            Throw New JsonSerializationException("Type is not permitted: " & typeName)
+        End Function
+
+        Private Shared Function IsKnownType(t As Type) As Boolean
+            If t.IsArray Then Return IsKnownType(t.GetElementType())
+            If t.IsGenericType Then
+                For Each arg As Type In t.GetGenericArguments()
+                    If Not IsKnownType(arg) Then Return False
+                Next
+                Dim definition As Type = t.GetGenericTypeDefinition()
+                If definition.Namespace = "System.Collections.Generic" OrElse definition Is GetType(Nullable(Of )) Then Return True
+            End If
+            If t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Object) OrElse t Is GetType(Decimal) OrElse
+               t Is GetType(DateTime) OrElse t Is GetType(DateTimeOffset) OrElse t Is GetType(TimeSpan) OrElse t Is GetType(Guid) Then Return True
+            Return AllowedAssemblies.Contains(t.Assembly)
+        End Function
+    End Class
 
     Public Function GetInitializationMessages() As BaseTimingMessage() Implements IMessageParser.GetInitializationMessages
         Return Nothing
