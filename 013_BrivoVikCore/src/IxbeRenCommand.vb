@@ -139,4 +139,11 @@ Public Class IxbeRenCommand
         Return (myCommand.ExecuteReader(behavior))
     End Function
 
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso myCommand IsNot Nothing Then
+            myCommand.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
 End Class
