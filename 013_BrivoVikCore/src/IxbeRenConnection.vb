@@ -101,4 +101,11 @@ Public Class IxbeRenConnection
         Return (myConnection.CreateCommand())
     End Function
 
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing AndAlso myConnection IsNot Nothing Then
+            myConnection.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
 End Class
