@@ -17,6 +17,7 @@ Public Class JSONParallelCoordinatesChartItem
         yAxes.Add(New JSONChartYAxis("", 50, 0, 100))
         yAxes.Add(New JSONChartYAxis("", 50, 0, 100))
         yAxes.Add(New JSONChartYAxis("", 50, 0, 100))
+        yAxes.Add(New JSONChartYAxis("", 50, 0, 100))
 
 
         series.Add(New JSONParallelCoordinatesSeries("Test", Drawing.Color.Red, New Double() {1, 2, 3, 4, 5, 6}.ToList()))
