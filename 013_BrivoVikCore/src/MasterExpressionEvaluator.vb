@@ -25,6 +25,8 @@ Public Class MasterExpressionEvaluator
             Throw New InvalidOperationException("There was a problem creating the root evaluator.")
         End If
 
+        AddHandler myRootEvalulator.EvaluatorReadyChanged, AddressOf HandleReportFunctionEvaluatorReadyChanged
+
     End Sub
 
     Public Sub InitializeEvaluator()
