@@ -71,9 +71,9 @@ Public Class MovingAverageGraphSeriesMC
             myRawValues(anId - 1).Y = aValue
             If valraViaBefore > 0 OrElse valraViaAfter > 0 Then
                 ' Only laps near the new value are recomputed, clamped to the raw list. Example:
-                ' anId 2, LapsBefore 3 and LapsAfter 1 with 5 raw values gives indices 0 to 2.
-                Dim aStartIndex As Integer = Math.Max(anId - 1 - valraViaBefore, 0)
-                Dim aEndIndex As Integer = Math.Min(anId - 1 + valraViaAfter, myRawValues.Count - 1)
+                ' anId 2, LapsBefore 3 and LapsAfter 1 with 5 raw values gives indices 0 to 4.
+                Dim aStartIndex As Integer = Math.Max(anId - 1 - valraViaAfter, 0)
+                Dim aEndIndex As Integer = Math.Min(anId - 1 + valraViaBefore, myRawValues.Count - 1)
                 UpdateProcessedResults(aStartIndex, aEndIndex)
             End If
         End If
