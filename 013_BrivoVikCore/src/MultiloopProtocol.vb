@@ -363,7 +363,7 @@ Public Class MultiloopProtocol
         If timelineName = "PI" Then
 
 
-            myListOfCarsInPit.Add(competitorID)
+            If Not myListOfCarsInPit.Contains(competitorID) Then myListOfCarsInPit.Add(competitorID)
 
             Dim piMsg As New PitInMessage(competitorID, sessionTime, -1)
             tempList.Add(piMsg)
@@ -432,7 +432,7 @@ Public Class MultiloopProtocol
                 car.LastLineCrossingsLookUp(timelineName) = advSecTLCross
             End If
 
-            If timelineName = "SFP" AndAlso myStartFinishLineName = "SF" Then
+            If car IsNot Nothing AndAlso timelineName = "SFP" AndAlso myStartFinishLineName = "SF" Then
                 If car.HasCrossedASectorOnTrack Then
                     car.LastElapsedTime = sectorTime
                     tempList.Add(New BasicTimeCrossingMessage(competitorID, Double.MaxValue, sectorTime, True, False))
@@ -442,7 +442,7 @@ Public Class MultiloopProtocol
                     ' unshifted.
                     car.FirstCrossingIsSFP = True
                 End If
-            Else
+            ElseIf car IsNot Nothing Then
                 car.HasCrossedASectorOnTrack = True
             End If
         ElseIf myHasPitCommitLines Then
@@ -1045,7 +1045,7 @@ Public Class MultiloopProtocol
                 'Local yellow lap deletion for Car 975 Lap 47.  Protesting Car 54
                 Dim carNumberMatch = Regex.Match(commentMessage, LAP_DELETION_CAR_MATCH_STRING)
                 Dim lapNumberMatch = Regex.Match(commentMessage, LAP_DELETION__NUMBER_MATCH_STRING)
-                If carNumberMatch IsNot Nothing AndAlso lapNumberMatch IsNot Nothing Then
+                If carNumberMatch.Success AndAlso lapNumberMatch.Success Then
                     ' Substring(4) removes "Car " and "Lap ". The first "Car" match is used,
                     ' so "Car 975 Lap 47.  Protesting Car 54" gives car "975" and lap 47. The
                     ' car number stays a string.
