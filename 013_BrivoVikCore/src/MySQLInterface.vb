@@ -26,6 +26,7 @@ Public Class MySQLInterface : Implements ICommunicationInterface
     Private myPassword As String
     Private myTimer As System.Threading.Timer
     Private myStopTimer As Boolean = False
+    Private myLock As New Object
 
     Private myConnectionStatus As eSocketConnectionStatus = eSocketConnectionStatus.NotConnected
 
@@ -102,6 +103,7 @@ Public Class MySQLInterface : Implements ICommunicationInterface
             End If
 
             ' Start the clock 
+            myStopTimer = False
             myTimer = New System.Threading.Timer(AddressOf HandleTimerTick, Nothing, 500, -1)
         Catch ex As Exception
             logger.Error(ex, "{42E55284-3D38-425C-BAA7-E134FF001ED8}", "Error connecting to MySQL Interface")
@@ -119,9 +121,12 @@ Public Class MySQLInterface : Implements ICommunicationInterface
     Sub StopInterface() Implements ICommunicationInterface.StopInterface
         ' The flag is set before the connection closes, so a tick that starts afterwards exits
         ' at once.
-        myStopTimer = True
-        myConnectionStatus = eSocketConnectionStatus.NotConnected
-        conn.Close()
+        SyncLock myLock
+            myStopTimer = True
+            myConnectionStatus = eSocketConnectionStatus.NotConnected
+            conn.Close()
+            myTimer?.Dispose()
+        End SyncLock
     End Sub
 
     '*******************************************************************************************************
@@ -130,6 +135,7 @@ Public Class MySQLInterface : Implements ICommunicationInterface
     Private Sub HandleTimerTick(state As Object)
         ' This is checked before touching conn, so a tick firing after StopInterface neither
         ' reopens the closed connection nor re-arms the timer, which ends polling.
+        SyncLock myLock
         If myStopTimer Then Exit Sub
 
         Try
@@ -139,8 +145,9 @@ Public Class MySQLInterface : Implements ICommunicationInterface
                 conn.Open()
             End If
             Dim myMsgs As BaseTimingMessage() = myMessageParser.ProcessStream(conn)
-            If myMsgs Is Nothing Then Exit Sub
-            myMessageReceiver.AddMessagesToQueue(myMsgs.ToList)
+            If myMsgs IsNot Nothing Then
+                myMessageReceiver.AddMessagesToQueue(myMsgs.ToList)
+            End If
         Catch ex As Exception
             logger.Error(ex, "{904DEB75-0D23-42EB-B01A-ADD0F840EDEC}", "Error reading MySQL database")
         End Try
@@ -148,6 +155,7 @@ Public Class MySQLInterface : Implements ICommunicationInterface
         ' overlap, and each one starts 500 ms after the previous one ends rather than at a
         ' fixed rate.
         myTimer.Change(500, -1)
+        End SyncLock
     End Sub
 
 End Class
