@@ -34,9 +34,9 @@ Public Class NASCARMultiloopProtocol
 
         For Each myItem In aConnectionOptions.AdditionalConnectionInformation
             If myItem.Key.ToLower() = "sf lines" AndAlso Not String.IsNullOrEmpty(myItem.Value) Then
-                ' Replaces the whole default list. Entries are not trimmed, so "SF, L11" gives "
-                ' L11", which never matches a loop name.
-                myListOfSF = myItem.Value.Split(",").ToList()
+                ' Replaces the whole default list. Entries are trimmed, so "SF, L11" gives "SF"
+                ' and "L11".
+                myListOfSF = myItem.Value.Split(",").Select(Function(s) s.Trim()).ToList()
                 Exit For
             End If
         Next
