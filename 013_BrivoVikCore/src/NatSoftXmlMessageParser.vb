@@ -1021,7 +1021,7 @@ Public Class NatSoftXmlMessageParser
                     End If
 
                     retArray.Add(New EventMessage(myCurrentSessionName, timeOfRawMessage))
-                    retArray.Add(New SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, mySessionType, Me, timeOfRawMessage, sessionLaps, mySessionLengthSeconds, myRaceLengthMode) With {.UTCOffset = myTimeOfDayOffsetSeconds / 3600.0, .RedMaxSeconds = redMaxSeconds, .SessionTimeOfDayMode = eSessionTimeOfDayMode.SessionDurationOnly, .SessionStartTime = mySessionStartTime - myTimeOfDayOffsetSeconds, .TimeCertainTimeOfDay = myTimeCertainTimeOfDay})
+                    retArray.Add(New SessionInfoMessage(myCurrentSessionName, myCurrentSessionName, mySessionType, Me, timeOfRawMessage, sessionLaps, mySessionLengthSeconds, myRaceLengthMode) With {.UTCOffset = myTimeOfDayOffsetSeconds / 3600.0, .RedMaxSeconds = redMaxSeconds, .SessionTimeOfDayMode = eSessionTimeOfDayMode.SessionDurationOnly, .SessionStartTime = If(mySessionStartTime > 0, mySessionStartTime - myTimeOfDayOffsetSeconds, New Double?()), .TimeCertainTimeOfDay = myTimeCertainTimeOfDay})
                     retArray.Add(CreateDefault3SectorTrack)
 
                 End If
@@ -1398,9 +1398,9 @@ Public Class NatSoftXmlMessageParser
 
                     ' On pit exit the Driver attribute names the driver now in the car. An ID
                     ' not listed for the car sends nothing.
-                    If myCarDictionary.ContainsKey(curCar.Number) AndAlso Drivever IsNot Nothing Then
+                    If myCarDictionary.ContainsKey(curCar.Id) AndAlso Drivever IsNot Nothing Then
 
-                        Dim selectedCar = myCarDictionary(curCar.Number)
+                        Dim selectedCar = myCarDictionary(curCar.Id)
 
                         If selectedCar.DriverIdNameDictionary.ContainsKey(Drivever.Value) Then
                             retArray.Add(New DriverMessage("", selectedCar.DriverIdNameDictionary(Drivever.Value).Name, selectedCar.Number, True, Drivever.Value <> "1"))
