@@ -132,7 +132,7 @@ Public Class ObjectFunctionEvaluator
         If myFunctionEvaluator.EvaluatorReady = True Then
             HandleEvaluatorReadyChanged()
         Else
-            myFunctionEvaluator.InitializeEvaluator()
+            Await myFunctionEvaluator.InitializeEvaluator()
         End If
     End Function
 End Class
