@@ -161,7 +161,7 @@ Public Class PCCAHTMLScrapeInterface
                                     thisCar.IsInPits = False
                                 End If
                             End If
-                            If IsInPits Then
+                            If IsInPits AndAlso Not thisCar.IsInPits Then
                                 thisCar.IsInPits = True
                                 outList.Add(New PitInMessage(thisCar.ID, timeSinceDataStart))
                             End If
