@@ -143,7 +143,7 @@ Public Class PerugiaAPIMessageProcessor
 
             SendMessages(messages)
         Catch ex As Exception
-
+            logger.Error(ex, "Error polling the Perugia API")
         Finally
             ResetTimer()
         End Try
@@ -244,10 +244,13 @@ Public Class PerugiaAPIMessageProcessor
                         heartbeatTimestamp = ts
                     End If
 
-                    trasitiRecordCrossingList.Add(New KeyValuePair(Of Double, BaseTimingMessage)(ts, New DriverMessage("", transito.iscritto.piloti.Where(Function(x) x.pilotaId = crossing.pilotaId).FirstOrDefault().nominativo, transito.iscritto.numero, True)))
+                    Dim crossingDriver = transito.iscritto.piloti.Where(Function(x) x.pilotaId = crossing.pilotaId).FirstOrDefault()
+                    If crossingDriver IsNot Nothing Then
+                        trasitiRecordCrossingList.Add(New KeyValuePair(Of Double, BaseTimingMessage)(ts, New DriverMessage("", crossingDriver.nominativo, transito.iscritto.numero, True)))
+                    End If
                     ' Main sector points are checked first, then point 0 as the finish line,
                     ' which also yields a lap crossing, and then the pit lines. A point
-                    ' matching none of these sends only the driver message.
+                    ' matching none of these sends only the driver message, if any.
                     If mySectorsTimeLine.Contains(crossing.puntoId) Then
                         trasitiRecordCrossingList.Add(New KeyValuePair(Of Double, BaseTimingMessage)(ts, New AdvSectorTimeLineCrossing(transito.iscritto.numero, crossing.puntoId, sectorTime, -1, False, ts, False)))
                     ElseIf crossing.puntoId = 0 Then
