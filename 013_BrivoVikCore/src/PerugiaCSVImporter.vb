@@ -33,8 +33,8 @@ Public Class PerugiaCSVImporter
     ' Indices that need to be determined from header
     Private _numberOfSectors As Integer = 3
     ''' <summary>
-    ''' These defaults only hold when the header line is empty, because ParseHeader overwrites every
-    ''' one of them. The local-time index also sets the minimum row length.
+    ''' These defaults hold when the header line is empty or lacks the column; ParseHeader sets -1
+    ''' for a missing IsBox or Speed column. The local-time index also sets the minimum row length.
     ''' </summary>
     Private _colLapTime As Integer = 8
     Private _colLapTimeValid As Integer = 9
@@ -146,11 +146,12 @@ Public Class PerugiaCSVImporter
         Next
 
         ' Find important columns
-        headerIndexes.TryGetValue("LapTime", _colLapTime)
-        headerIndexes.TryGetValue("LapTime_IsValid", _colLapTimeValid)
-        headerIndexes.TryGetValue("IsBox", _colIsBox)
-        headerIndexes.TryGetValue("Speed", _colSpeed)
-        headerIndexes.TryGetValue("LocalTime", _colLocalTime)
+        Dim index As Integer
+        If headerIndexes.TryGetValue("LapTime", index) Then _colLapTime = index
+        If headerIndexes.TryGetValue("LapTime_IsValid", index) Then _colLapTimeValid = index
+        _colIsBox = If(headerIndexes.TryGetValue("IsBox", index), index, -1)
+        _colSpeed = If(headerIndexes.TryGetValue("Speed", index), index, -1)
+        If headerIndexes.TryGetValue("LocalTime", index) Then _colLocalTime = index
 
     End Sub
 
@@ -193,7 +194,7 @@ Public Class PerugiaCSVImporter
             End If
 
             ' In-lap / Out-lap
-            If Not String.IsNullOrEmpty(fields(_colIsBox)) AndAlso
+            If _colIsBox >= 0 AndAlso Not String.IsNullOrEmpty(fields(_colIsBox)) AndAlso
                fields(_colIsBox).Trim().ToUpper() = "YES" Then
 
                 ' The current lap is already in the list, so Count - 2 is the previous lap. A
@@ -215,7 +216,7 @@ Public Class PerugiaCSVImporter
             End If
 
             ' Speed (optional)
-            If _colSpeed < fields.Length AndAlso Not String.IsNullOrEmpty(fields(_colSpeed)) Then
+            If _colSpeed >= 0 AndAlso _colSpeed < fields.Length AndAlso Not String.IsNullOrEmpty(fields(_colSpeed)) Then
                 Dim speed As Double = StringFunctions.ParseStringAsDouble(fields(_colSpeed))
                 If Not Double.IsNaN(speed) Then
                     importLap.ListOfSpeedTraps.Add(New ImportSpeedTrap("Speed1", speed))
