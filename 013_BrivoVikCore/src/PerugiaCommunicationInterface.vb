@@ -361,8 +361,8 @@ Public Class PerugiaCommunicationInterface
                 tokenValue = _signalRToken
             End SyncLock
 
-            ' A cached token is reused across passes and fetched only when empty. Nothing shown
-            ' clears it after an API failure.
+            ' A cached token is reused across passes and fetched only when empty. HandleApiFailure
+            ' clears it, so the pass after an API failure fetches a new one.
             If String.IsNullOrWhiteSpace(tokenValue) Then
                 tokenValue = RetrieveAuthenticationToken()
                 If String.IsNullOrWhiteSpace(tokenValue) Then
@@ -518,12 +518,13 @@ Public Class PerugiaCommunicationInterface
                 Return
             End If
 
-            ' The full passings reload and the SignalR (re)subscription run only when the active
-            ' session's ids differ from those held before this pass. A refresh for the same
-            ' session only re-pulls the event, entrants and schedule.
+            ' The full passings reload and the SignalR (re)subscription run when SignalR is not
+            ' connected or the active session's ids differ from those held before this pass. A
+            ' refresh for the same connected session only re-pulls the event, entrants and schedule.
             If hasActiveSession AndAlso
-               Not (String.Equals(previousSessionId, parsedSessionId, StringComparison.OrdinalIgnoreCase) AndAlso
-                    String.Equals(previousChampionshipId, parsedChampionshipId, StringComparison.OrdinalIgnoreCase)) Then
+               (Not _signalRConnected OrElse
+                Not (String.Equals(previousSessionId, parsedSessionId, StringComparison.OrdinalIgnoreCase) AndAlso
+                    String.Equals(previousChampionshipId, parsedChampionshipId, StringComparison.OrdinalIgnoreCase))) Then
 
                 ' Both resets make the new session's first standings rows and first live state
                 ' emit unconditionally.
@@ -576,6 +577,12 @@ Public Class PerugiaCommunicationInterface
                 ' the schedule polling on every tick.
                 _isFirstLoad = False
             End SyncLock
+
+            If _connectionStatus.ConnectionStatus = eCommunicationInterfaceStatus.ConnectionError Then
+                _connectionStatus.ConnectionStatus = eCommunicationInterfaceStatus.Connected
+                _connectionStatus.Message = String.Empty
+                RaiseEvent ConnectionStatusChanged(Me, New CommunicationInterfaceConnectionChangedEventArgs(ConnectionStatus, "Perugia Timing"))
+            End If
         Catch ex As Exception
             logger.Error(ex, "{86A64037-1F85-41CE-BA21-1BD3A05B8C45}",
                          "Error processing Perugia live timing data.")
@@ -651,6 +658,7 @@ Public Class PerugiaCommunicationInterface
         If Not _isStopping Then
             StopSignalRConnection()
             SyncLock _signalRLock
+                _signalRToken = String.Empty
                 _signalRRefreshRequested = True
             End SyncLock
         End If
