@@ -447,13 +447,13 @@ Public Class PerugiaLiveDataConnection
 
         ' Orders the crossing events of all cars by offset; each car's transits were gathered
         ' separately.
-        sessionEvents.Sort(Function(x, y) x.Key.CompareTo(y.Key)) ' Sort events by offset
-        ' The heartbeat at the newest offset is placed before the sorted crossing events.
+        sessionEvents = sessionEvents.OrderBy(Function(x) x.Key).ToList() ' Sort events by offset, keeping equal offsets in order
+        ' The heartbeat at the newest offset is placed after the sorted crossing events.
+        retMessages.AddRange(sessionEvents.Select(Function(kvp) kvp.Value))
+
         If maxMessageOffset > 0 Then
             retMessages.Add(New HeartbeatMessage(eTrackStatus.Green, -1, -1, maxMessageOffset, -1))
         End If
-
-        retMessages.AddRange(sessionEvents.Select(Function(kvp) kvp.Value))
 
         Return retMessages
     End Function
