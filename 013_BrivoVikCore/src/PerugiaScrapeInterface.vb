@@ -146,6 +146,7 @@ Public Class PerugiaScrapeInterface
         s1Index = -1
         s2Index = -1
         s3Index = -1
+        speedIndex = -1
         myCurrentSessionName = tSessionName
         ' Type is Race only when the name contains "race" in any case, and it is set only here;
         ' every other path sends Qualify.
@@ -573,6 +574,7 @@ Public Class PerugiaScrapeInterface
     Dim tTimedTrapsP2 As New List(Of SectorInfo)
     Dim tSpeedtrap1 As New SpeedTrapInfo("Speed1", 0)
     Dim tLSP As New List(Of SpeedTrapInfo)
+    tLSP.Add(tSpeedtrap1)
     Return New AdvTrackInformationMessage(tAdvSectors, tTimedTrapsP1, tTimedTrapsP2, tLSP, New List(Of SectorInfo), "Default SportResult Track", 1000, 1, "1", False)
   End Function
 
