@@ -106,9 +106,10 @@ Public Class PorscheSportsCupHTMLScrapeInterface : Implements IHTMLScrapeTSMessa
             If rows.Count > 1 Then
                 Dim PositionDriver As Integer = -1
                 For Each aRow In rows
+                  Try
                     Dim aColNodes = aRow.SelectNodes("td")
 
-                    If aColNodes.Count >= 8 Then
+                    If aColNodes IsNot Nothing AndAlso aColNodes.Count >= 8 Then
                         Dim CarId As String = aColNodes(myCarNumberColumn).InnerText.Trim
                         If CarId <> "" Then
                             ' Cars are keyed by the car number text and always carry three
@@ -212,9 +213,8 @@ Public Class PorscheSportsCupHTMLScrapeInterface : Implements IHTMLScrapeTSMessa
                             ' value is what gets passed as the position below.
                             Integer.TryParse(aColNodes(myNumberOfLapsColumn).InnerText.Trim, PositionDriver)
 
-                            ' This indexes the row's child nodes, not the td list used for the
-                            ' other columns.
-                            Dim bestLapTime = aRow.ChildNodes.Item(myBestLapColumn).InnerText.Trim
+                            ' This indexes the td list used for the other columns.
+                            Dim bestLapTime = aColNodes(myBestLapColumn).InnerText.Trim
 
                             ' Double.MaxValue stands for no best lap when the cell shows "-".
                             Dim BL As Double = Double.MaxValue
@@ -227,6 +227,9 @@ Public Class PorscheSportsCupHTMLScrapeInterface : Implements IHTMLScrapeTSMessa
                             aLs.Add(New LaptimeResultsUpdateMessage(aCar.ID, PositionDriver, LTFromHTML, BL, -1, -1))
                         End If
                     End If
+                  Catch ex As Exception
+                    logger.Error(ex, "{44FE135A-D313-41A7-B6F2-FEEC34B3D9A9}", "Error parsing HTML row")
+                  End Try
                 Next
             End If
         End If
