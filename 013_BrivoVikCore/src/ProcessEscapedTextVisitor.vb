@@ -119,6 +119,8 @@ Public Class ProcessEscapedTextVisitor
          Case "StintIndex"
             If myParamValues.Count > 0 Then
                myRetVal = HandleStintFunction(myFunctionName, myParamValues(0))
+            Else
+               myRetVal = "(Not found)"
             End If
          Case Else
             myRetVal = "(Unknown Function)"
