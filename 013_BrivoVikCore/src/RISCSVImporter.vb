@@ -235,7 +235,7 @@ Public Class RISCSVImporter
           Dim anImportCar As ImportCar
           anImportCar = GetImportCar(CurrentCarNumber)
 
-          Dim aDriverName As String = aSplit(DRIVER_NAME_COLUMN_INDEX).Trim
+          Dim aDriverName As String = If(aSplit.Count > DRIVER_NAME_COLUMN_INDEX, aSplit(DRIVER_NAME_COLUMN_INDEX).Trim, String.Empty)
 
           If String.IsNullOrEmpty(aDriverName) Then aDriverName = "Unknown"
           ' The car's driver is overwritten by every lap, so it ends up as the driver of its
