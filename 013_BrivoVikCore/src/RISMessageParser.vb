@@ -200,12 +200,14 @@ Public Class RISMessageParser
                 Dim lEventName = anArray(3).Trim()
                 Dim lSessionName = anArray(4).Trim()
 
-                ' A new session name resets pit and pit-count state. Driver lists and
-                ' chequered-flag state are kept.
+                ' A new session name resets pit, pit-count and chequered-flag state. Driver lists
+                ' are kept.
                 If lSessionName <> myLastSessionName Then
                     myListOfPitInTimes.Clear()
                     myListOfPitCrossingCars.Clear()
                     myDictOfNumberOfPitstops.Clear()
+                    myCarsThatCrossedChequeredFlag.Clear()
+                    myRaceIsFinished = False
                 End If
 
                 myLastSessionName = lSessionName
@@ -232,7 +234,7 @@ Public Class RISMessageParser
                 ' or time fails to parse, the previous start time is kept.
                 If Long.TryParse(anArray(6).Trim(), lTimestamp) Then
                     Dim lDate As Date
-                    If Date.TryParseExact(lDateOnly, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal, lDate) Then
+                    If Date.TryParseExact(lDateOnly, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, lDate) Then
 
                         ' Field 6 is milliseconds since midnight here. For example, 45296789 gives
                         ' 12:34:56.789. Mod 24 folds values past one day back into 0–23 hours.
@@ -250,10 +252,10 @@ Public Class RISMessageParser
 
                     Dim lDateTimeString = lDateOnly & " " & lTimeOnly
                     Dim lDateTime As Date
-                    If Date.TryParseExact(lDateTimeString, "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal, lDateTime) Then
+                    If Date.TryParseExact(lDateTimeString, "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, lDateTime) Then
                         mySessionStartTime = lDateTime
                         mySessionStartTimestamp = mySessionStartTime.GetUnixTimestampMillisecond()
-                    ElseIf Date.TryParseExact(lDateTimeString, "dd/MM/yyyy HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal, lDateTime) Then
+                    ElseIf Date.TryParseExact(lDateTimeString, "dd/MM/yyyy HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, lDateTime) Then
                         mySessionStartTime = lDateTime
                         mySessionStartTimestamp = mySessionStartTime.GetUnixTimestampMillisecond()
                     End If
@@ -309,15 +311,15 @@ Public Class RISMessageParser
                 Dim lCompetitor = New CompetitorMessage(lCarID, lCarID, CInt(lCarID), 0, lClass, fcNo, lPilote)
 
                 ' The -1 seed lets a first pit-out with a count of 0 or more pass the check in
-                ' $OUT. The key is added, not set, so each car is expected once per session name,
-                ' since the dictionary is cleared on a session change.
-                myDictOfNumberOfPitstops.Add(lCarID, -1)
+                ' $OUT. The seed is added only when the car has no count yet, so a repeated $PI
+                ' keeps the stored count; the dictionary is cleared on a session change.
+                If Not myDictOfNumberOfPitstops.ContainsKey(lCarID) Then myDictOfNumberOfPitstops.Add(lCarID, -1)
 
                 Dim lClassMsg = New ClassInformationMessage(lClass, lClass)
 
-                ' VB sizes the array by its upper bound, so this holds Count + 4 slots: raw,
-                ' class, competitor, then the drivers from index 3. The final slot stays Nothing.
-                Dim lNewArray(lDrivers.Count + 3) As BaseTimingMessage
+                ' VB sizes the array by its upper bound, so this holds Count + 3 slots: raw,
+                ' class, competitor, then the drivers from index 3.
+                Dim lNewArray(lDrivers.Count + 2) As BaseTimingMessage
                 lNewArray(0) = New RawTextMessage(Date.Now(), aRawString, aSocketID)
 
                 lNewArray(1) = lClassMsg
@@ -786,8 +788,7 @@ Public Class RISMessageParser
         ElseIf aRaceControl.Trim.ToLower() = "full course yellow" Then
             lMessages.Add(New HeartbeatMessage(Enums.eTrackStatus.FCY, -1, -1, aSessionTime, -1))
         ElseIf aRaceControl.Trim.ToLower() = "chequered flag" Then
-            ' This flag is never reset in this class, so it stays set for the rest of the parser's
-            ' life.
+            ' This flag stays set until a session line with a new session name resets it.
             myRaceIsFinished = True
             lMessages.Add(New HeartbeatMessage(Enums.eTrackStatus.CHEQUERED, -1, -1, aSessionTime, -1))
         End If
