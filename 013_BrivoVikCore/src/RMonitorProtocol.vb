@@ -295,6 +295,7 @@ Imports GalveZa.Core.Definitions.Communication.Messages
                             myFirstName = ""
                         Else 'has only one name
                             Dim mySpaceIndex As Integer = myFirstName.IndexOf(" ")
+                            If mySpaceIndex < 0 Then mySpaceIndex = 0
                             Dim myDriverFirstName As String = myFirstName.Substring(0, mySpaceIndex).Trim()
                             Dim myDriverLastName As String = myFirstName.Substring(mySpaceIndex).Trim()
                             myDriverMessages.Add(New DriverMessage(myDriverFirstName, myDriverLastName, myCarNumberString, True))
@@ -361,6 +362,7 @@ Imports GalveZa.Core.Definitions.Communication.Messages
 
                         Else 'has only one name
                             Dim mySpaceIndex As Integer = myFirstName.IndexOf(" ")
+                            If mySpaceIndex < 0 Then mySpaceIndex = 0
                             Dim myDriverFirstName As String = myFirstName.Substring(0, mySpaceIndex).Trim()
                             Dim myDriverLastName As String = myFirstName.Substring(mySpaceIndex).Trim()
                             myDriverMessages.Add(New DriverMessage(myDriverFirstName, myDriverLastName, myCarNumberString, True))
