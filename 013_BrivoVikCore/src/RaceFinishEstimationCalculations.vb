@@ -360,11 +360,11 @@ Public Class RaceFinishEstimationCalculations
     Private Function BuildEstimatedStintObjectForCurrentStint(aStateAtEndOfCurrentStint As RaceFinishEstimationCalculations.StintLength, aNumberOfLapsAlreadyCompleted As Integer, anEstimatedLapTime As Double, aCurrentElapsedTime As Double, aStateAtEndOfCurrentLap As RaceFinishEstimationCalculations.EndOfStintState, anEstimatedLapTimeDegradation As Double, aNumberOfLapsCompletedInCurrentStint As Integer, aMostRecentSFCrossingTime As Double, anInLapRatio As Double, anOutLapRatio As Double, isLastStint As Boolean, aCarStatus As Definitions.Enums.eCarStatus) As EstimatedStint
         Dim aElapsedTime As Double = aMostRecentSFCrossingTime
 
-        ' The base pace is lowered by half of the end state's lap count times the degradation, and
+        ' The base pace is lowered by half of the stint's lap count times the degradation, and
         ' each lap then adds the degradation once for every lap already driven in the stint.
-        ' Example: an end lap count of 20, 0.1 s degradation and a 100 s estimate give a 99 s
+        ' Example: a stint of 20 laps, 0.1 s degradation and a 100 s estimate give a 99 s
         ' base. The fifth lap of a fresh stint is then 99 + 4 × 0.1 = 99.4 s.
-        Dim aRunningAveragePace As Double = anEstimatedLapTime - (aStateAtEndOfCurrentStint.NumberOfLaps / 2 * anEstimatedLapTimeDegradation)
+        Dim aRunningAveragePace As Double = anEstimatedLapTime - ((aNumberOfLapsCompletedInCurrentStint + aStateAtEndOfCurrentStint.NumberOfLaps - aNumberOfLapsAlreadyCompleted) / 2 * anEstimatedLapTimeDegradation)
 
         Dim aEstimatedLapsInStint As New List(Of EstimatedLap)
         ' In the pit lane the in-lap ends at the stint end time and is listed first with the
@@ -565,7 +565,7 @@ Public Class RaceFinishEstimationCalculations
                         aStateAtEndOfCurrentStint = New EndOfStintState(aStateAtEndOfCurrentLap.Time + (lapsLeft * estimatedLapTime) - (estimatedLapTime * (1 - aRaceProjectionSettingsContainer.InLapRatio)), aStateAtEndOfCurrentLap.TotalNumberOfLaps + lapsLeft, aStateAtEndOfCurrentLap.StintNumberOfLaps + lapsLeft)
                     End If
 
-                    Dim aPitStopTime = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex + 1, aStateAtEndOfCurrentStint.StintNumberOfLaps, aStateAtEndOfCurrentStint.Time, aRaceFinishTime, officialRaceFinishTime))
+                    Dim aPitStopTime = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex, aStateAtEndOfCurrentStint.StintNumberOfLaps, aStateAtEndOfCurrentStint.Time, aRaceFinishTime, officialRaceFinishTime))
                     'Step 5. Check if when we pit, it is close to the finish time. If it is, skip the extra pit stop by adding an extra lap in the current stint and end the race after the lap has completed.
                     If aStateAtEndOfCurrentStint.Time < aRaceFinishTime AndAlso aStateAtEndOfCurrentStint.Time + aPitStopTime > aRaceFinishTime Then
                         hasOneLapBeenAdded = True
@@ -803,11 +803,11 @@ Public Class RaceFinishEstimationCalculations
                 ' Example: 250 s with 100 s laps gives 3 - 2.500001 = 0.499999.
                 Dim aFractionOfLap As Double = ((CurrentLapFractionToFinishLine) / aLapTime) + 0.000001
                 aFractionOfLap = Math.Ceiling(aFractionOfLap) - aFractionOfLap
-                Dim aLastBitOfStintTime2 As Double = Math.Max(1, aFractionOfLap) * anAverageLapTime * aRaceProjectionSettingsContainer.InLapRatio
+                Dim aLastBitOfStintTime2 As Double = Math.Max(1, aFractionOfLap) * aLapTime * aRaceProjectionSettingsContainer.InLapRatio
                 Dim aPitStopTime = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex + aNewEstimatedStints.Count, aNumberOfLapsCompletedInCurrentStint + 1, previousEndTime + aLastBitOfStintTime2, aRaceProjectionSettingsContainer.SessionLength, officialRaceLength))
 
                 aPrevLapNumber += 1
-                Dim aNewLapsList2 As List(Of EstimatedLap) = {New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber, previousEndTime + aLastBitOfStintTime2, anAverageLapTime)}.ToList()
+                Dim aNewLapsList2 As List(Of EstimatedLap) = {New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber, previousEndTime + aLastBitOfStintTime2, aLapTime)}.ToList()
                 Dim StintPace As EstimatedStint
 
                 StintPace = New EstimatedStint(aEstimate.EstimatedStints.First.StartTime, previousEndTime + aLastBitOfStintTime2, 1, aNewLapsList2)
@@ -825,7 +825,7 @@ Public Class RaceFinishEstimationCalculations
                     If (aPrevLapNumber <> -1) Then
                         For j = 1 To aNumberOfOddStints
                             aPrevLapNumber += 1
-                            aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber, previousStartFinishTime + (j * aLapTime), aLapTime))
+                            aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, j, previousStartFinishTime + (j * aLapTime), aLapTime))
                         Next
                     End If
 
@@ -841,10 +841,10 @@ Public Class RaceFinishEstimationCalculations
                 If (aPrevLapNumber <> -1) Then
                     For j = 1 To aNumberOfOddStints
                         aPrevLapNumber += 1
-                        aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber, previousStartFinishTime + (j * aLapTime), aLapTime))
+                        aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber + j, previousStartFinishTime + (j * aLapTime), aLapTime))
                     Next
                 End If
-                Dim anEstPitStopTime As Double = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex + 1 + aNewEstimatedStints.Count, aNumberOfOddStints, previousStartFinishTime + (aNumberOfOddStints * aLapTime), aRaceProjectionSettingsContainer.SessionLength, officialRaceLength))
+                Dim anEstPitStopTime As Double = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex + aNewEstimatedStints.Count, aNumberOfOddStints, previousStartFinishTime + (aNumberOfOddStints * aLapTime), aRaceProjectionSettingsContainer.SessionLength, officialRaceLength))
                 aNewEstimatedStints.Add(New EstimatedStint(aEstimate.EstimatedStints.First.StartTime, previousStartFinishTime + (aNumberOfOddStints * aLapTime) - (aLapTime * (1 - aRaceProjectionSettingsContainer.InLapRatio)), aNumberOfOddStints, aNewLapsList))
                 previousStartFinishTime += (aNumberOfOddStints * aLapTime) + anEstPitStopTime - (aLapTime * (1 - aRaceProjectionSettingsContainer.InLapRatio))
             End If
@@ -855,7 +855,7 @@ Public Class RaceFinishEstimationCalculations
 
                     For j = 1 To aEstimatedNumberOfLapsInMaxStint
                         aPrevLapNumber += 1
-                        aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, aPrevStintLapNumber, previousStartFinishTime + (j * aLapTime), aLapTime))
+                        aNewLapsList.Add(New EstimatedLap(aPrevLapNumber, j, previousStartFinishTime + (j * aLapTime), aLapTime))
                     Next
                 End If
 
@@ -864,7 +864,7 @@ Public Class RaceFinishEstimationCalculations
                 Dim stintPitStopTime As Double = GetEstimatedPitstopTime(New EstimatedPitStopCalculationParameters(aPitStopTimeCalculationSettings, aCurrentStintIndex + aNewEstimatedStints.Count, aEstimatedNumberOfLapsInMaxStint, previousStartFinishTime + aLastBitOfStintTime, aRaceProjectionSettingsContainer.SessionLength, officialRaceLength))
                 If i = aNumberOfStintsWithEvenLaptimes - 1 Then
                     'In the last stint the out lap is replaced by a full lap
-                    aLastBitOfStintTime = aLastBitOfStintTime - (anAverageLapTime * aRaceProjectionSettingsContainer.OutLapRatio) + anAverageLapTime
+                    aLastBitOfStintTime = aLastBitOfStintTime - (aLapTime * aRaceProjectionSettingsContainer.OutLapRatio) + aLapTime
                 End If
                 Dim aStint = New EstimatedStint(previousStartFinishTime, previousStartFinishTime + aLastBitOfStintTime, aEstimatedNumberOfLapsInMaxStint, aNewLapsList)
                 aNewEstimatedStints.Add(aStint)
