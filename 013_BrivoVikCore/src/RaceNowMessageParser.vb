@@ -121,31 +121,31 @@ Public Class RaceNowMessageParser
 			Return toReturn.ToArray
 		End If
 
-		Select Case messageType
+		Select Case If(_isSessionDefined OrElse messageType = "S", messageType, String.Empty)
 			Case "S"
 				' session info message
 				toReturn.AddRange(ProcessSessionJsonObject(jsonObj))
-			Case "F", _isSessionDefined ' flag object
+			Case "F" ' flag object
 				toReturn.AddRange(ProcessFlagJsonObject(jsonObj))
-			Case "D", _isSessionDefined ' driver roster
+			Case "D" ' driver roster
 				toReturn.AddRange(ProcessDriverJsonObject(jsonObj))
-			Case "K", _isSessionDefined ' speed info
+			Case "K" ' speed info
 				toReturn.AddRange(ProcessSpeedJsonObject(jsonObj))
-			Case "0", _isSessionDefined ' scoreboard object
+			Case "0" ' scoreboard object
 				toReturn.AddRange(ProcessScoreboardTableMessage(jsonObj))
-			Case "1", _isSessionDefined ' Sector 1 time
+			Case "1" ' Sector 1 time
 				toReturn.AddRange(ProcessSectorJsonObject(jsonObj, 1))
-			Case "2", _isSessionDefined ' Sector 2
+			Case "2" ' Sector 2
 				toReturn.AddRange(ProcessSectorJsonObject(jsonObj, 2))
-			Case "3", _isSessionDefined ' Sector 3
+			Case "3" ' Sector 3
 				toReturn.AddRange(ProcessSectorJsonObject(jsonObj, 3))
-			Case "L", _isSessionDefined ' Lap message
+			Case "L" ' Lap message
 				toReturn.AddRange(ProcessLapJsonObject(jsonObj))
-			Case "I", _isSessionDefined ' Pit In
+			Case "I" ' Pit In
 				toReturn.AddRange(ProcessPitInJsonObject(jsonObj))
-			Case "O", _isSessionDefined ' Pit Out
+			Case "O" ' Pit Out
 				toReturn.AddRange(ProcessPitOutJsonObject(jsonObj))
-			Case "T", _isSessionDefined ' Race Director Messages
+			Case "T" ' Race Director Messages
 				toReturn.AddRange(ProcessRaceDirectionMessages(jsonObj))
 
 		End Select
@@ -193,6 +193,8 @@ Public Class RaceNowMessageParser
 		_isSessionDefined = False
 		_lastRaceControlMessage = ""
 		_isLapLimited = False
+		_numberOfLaps = 0
+		_sessionLength = 0
 		_pitInFromLMessage.Clear()
 		_pitInFromIMessage.Clear()
 	End Sub
@@ -408,12 +410,13 @@ Public Class RaceNowMessageParser
 		If MessageHasRequiredFields(ajObj, "TIME_LAP") Then
 			'Only one of these is possible
 			If _isLapLimited Then
-				' Integer.Parse throws on a non-integer TIME_LAP. Nothing catches it here, so it
-				' leaves ProcessWebSocketData.
-				_numberOfLaps = Integer.Parse(CStr(ajObj("TIME_LAP")))
+				' A non-integer TIME_LAP leaves the lap count at 0.
+				Integer.TryParse(CStr(ajObj("TIME_LAP")), _numberOfLaps)
 			Else
 				' Minutes to seconds, e.g. TIME_LAP 30 gives 1800.
-				_sessionLength = Integer.Parse(CStr(ajObj("TIME_LAP"))) * 60
+				Dim sessionMinutes As Integer = 0
+				Integer.TryParse(CStr(ajObj("TIME_LAP")), sessionMinutes)
+				_sessionLength = sessionMinutes * 60
 			End If
 		End If
 
