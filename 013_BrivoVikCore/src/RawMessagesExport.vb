@@ -56,6 +56,8 @@ Public Class RawMessageExport
                 Dim socketIdDB As Object = reader.GetValue(reader.GetOrdinal("SocketId"))
                 If IsDBNull(socketIdDB) = False Then
                   SocketId = socketIdDB.ToString()
+                Else
+                  SocketId = Nothing
                 End If
                 Dim lineToWrite As String
                 If aEncodeData = True Then
