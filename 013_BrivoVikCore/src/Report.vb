@@ -648,6 +648,13 @@ Public Class Report
         lFinalOutput.PageMode = PdfPageMode.OpenOutlines
         lFinalOutput.Save(aPDFFilepath)
 
+        ' Delete the temporary files
+        Try
+            Directory.Delete(lBaseDir, True)
+        Catch ex As Exception
+
+        End Try
+
     End Sub
 
     ''' <summary>
