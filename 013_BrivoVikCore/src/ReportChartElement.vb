@@ -527,7 +527,7 @@ Public Class ReportChartElement
                         GroupedElement.Series.points.Sort(New AbstractJSONChartDataPointComparer)
                         Charts.Add(GroupedElement.Series)
                     Next
-                    Dim Chart As New JSONLineChartItem(Charts, GetEscapedTitle(aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), GetEscapedString(XAxisTitle, aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), GetEscapedString(YAxisTitle, aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), 200, 0.6, {Double.MaxValue, Double.MaxValue})
+                    Dim Chart As New JSONLineChartItem(Charts, GetEscapedTitle(aCarProfileManager, ListOfSeries(0).IDDictionary), GetEscapedString(XAxisTitle, aCarProfileManager, ListOfSeries(0).IDDictionary), GetEscapedString(YAxisTitle, aCarProfileManager, ListOfSeries(0).IDDictionary), 200, 0.6, {Double.MaxValue, Double.MaxValue})
                     Chart.PageOrientation = Orientation
                     Chart.xAxis.toolTipFormat = XValueFormatString
                     Chart.xAxis.axisTickFormat = XValueFormatString
@@ -658,7 +658,7 @@ Public Class ReportChartElement
 
                     If ListOfChartSeries.Count > 0 Then
                         ' Only this mode passes EnforcedYAxisLimits to the chart.
-                        Dim Chart As New JSONLineChartItem(ListOfChartSeries, GetEscapedTitle(aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), GetEscapedString(XAxisTitle, aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), GetEscapedString(YAxisTitle, aCarProfileManager, ListOfSeries(YIndexToPlot).IDDictionary), 200, 0.6, {Double.MaxValue, Double.MaxValue}, EnforcedYAxisLimits)
+                        Dim Chart As New JSONLineChartItem(ListOfChartSeries, GetEscapedTitle(aCarProfileManager, ListOfSeries(0).IDDictionary), GetEscapedString(XAxisTitle, aCarProfileManager, ListOfSeries(0).IDDictionary), GetEscapedString(YAxisTitle, aCarProfileManager, ListOfSeries(0).IDDictionary), 200, 0.6, {Double.MaxValue, Double.MaxValue}, EnforcedYAxisLimits)
                         Chart.PageOrientation = Orientation
 
                         Chart.xAxis.scale = "ordinal"
