@@ -34,7 +34,7 @@ Public Class ReportDefinition
     End Sub
 
     Public Sub LoadTemplateLibrary(aPath As String)
-        Dim xFullString As String = IO.File.ReadAllText("DefaultTemplateLibrary.tlib")
+        Dim xFullString As String = IO.File.ReadAllText(aPath)
 
         myReportTemplateLibrary = JsonConvert.DeserializeObject(Of TemplateLibrary)(xFullString)
 
@@ -43,17 +43,37 @@ Public Class ReportDefinition
 
     Public Sub LoadReportStructure(aPath As String)
 
-        Dim xFullString As String = IO.File.ReadAllText("reportStructure.txt")
+        Dim xFullString As String = IO.File.ReadAllText(aPath)
 
         Dim xSettings As New JsonSerializerSettings
 
         xSettings.TypeNameHandling = TypeNameHandling.All
+        xSettings.SerializationBinder = New ReportTypeBinder()
 
         myReportStructure = JsonConvert.DeserializeObject(Of ReportStructure)(xFullString, xSettings)
         InitializeReferences()
     End Sub
 
+    Private Class ReportTypeBinder
+        Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim xType As Type = MyBase.BindToType(assemblyName, typeName)
+            ' Arrays are judged by their element type; strings and value types are plain data.
+            Dim xElementType As Type = xType
+            While xElementType.IsArray
+                xElementType = xElementType.GetElementType()
+            End While
+            Dim xNamespace As String = If(xElementType.Namespace, "")
+            If xElementType Is GetType(String) OrElse xElementType.IsValueType OrElse xNamespace = "System.Collections.Generic" OrElse xNamespace.StartsWith("BeldeVel.") OrElse xNamespace.StartsWith("BrivoVik.") Then
+                Return xType
+            End If
+            Throw New JsonSerializationException("Type not permitted in report structure: " & typeName)
+        End Function
+    End Class
+
     Public Function InitializeReferences() As Boolean
+        Dim xAllFound As Boolean = True
 
         For Each xElement As BaseReportElement In myReportStructure.ReportElements
             For Each xTemplateInfo As TemplateInformation In xElement.TemplateInfo
@@ -62,11 +82,11 @@ Public Class ReportDefinition
                 If xTemplate IsNot Nothing Then
                     xElement.HandleTemplateInitialization(xTemplateInfo, xTemplate)
                 Else
-                    Return False
+                    xAllFound = False
                 End If
             Next
         Next
-        Return True
+        Return xAllFound
     End Function
 
     Public Sub BuildTimedTemplate(anIncludeSectionDivider As Boolean, aSectionDividerText As String,
