@@ -503,9 +503,11 @@ Public Class ReportFunctionEvaluator
 
             Dim lNumberOfSectors As Integer
             ' Parameter 0 must resolve to at least one session. Otherwise the result is
-            ' answered with False and the evaluator is not marked ready.
+            ' answered with False and the evaluator is marked ready with no data.
             Dim lValueArray() As String = BaseFunctionEvaluator.GetParameterValue(0, myParameterManager, myAliasDictionary)
             If lValueArray Is Nothing OrElse lValueArray.Count = 0 Then
+                myEvaluatorReady = True
+                RaiseEvaluatorReadyChanged()
                 Return False
             Else
                 Using lContext = BaseDatabaseInterface.GetDBContext(mySoftwareMode)
@@ -517,8 +519,10 @@ Public Class ReportFunctionEvaluator
                     Dim lSubQuery = (From sectors In lContext.TrackSectorTables Join tracks In lContext.TrackTables On sectors.TrackID Equals tracks.TrackID Join sessions In lContext.SessionTables On tracks.TrackID Equals sessions.TrackID Where sessions.ID = lValue And sectors.SectorType = 0)
                     lNumberOfSectors = lSubQuery.Count
                     ' For a track without type-0 sectors this returns with myData empty and
-                    ' without marking the evaluator ready.
+                    ' the evaluator marked ready.
                     If lNumberOfSectors = 0 Then
+                        myEvaluatorReady = True
+                        RaiseEvaluatorReadyChanged()
                         Return True
                     End If
                 End Using
@@ -540,8 +544,8 @@ Public Class ReportFunctionEvaluator
                     Dim lapNumber As Integer = message.DataStruct(0)(i)
                     Dim inLap As Boolean = message.DataStruct(3)(i)
                     Dim outLap As Boolean = message.DataStruct(4)(i)
-                    Dim carID As String = message.DataStruct(6)(i)
-                    Dim driverID As String = message.DataStruct(7)(i)
+                    Dim carID As String = message.DataStruct(1)(i)
+                    Dim driverID As String = message.DataStruct(2)(i)
                     Dim sectorID As Integer = message.DataStruct(8)(i)
 
                     ' Every reset branch clears all windows, so a rolling time never includes
@@ -596,7 +600,7 @@ Public Class ReportFunctionEvaluator
                     ' Updated after every row, whichever branch ran, so the next row is
                     ' compared against this one.
                     lastLapNumber = lapNumber
-                    lastCarID = driverID
+                    lastCarID = carID
                 Next
             End If
         Else
