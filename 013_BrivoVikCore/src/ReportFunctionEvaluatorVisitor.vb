@@ -260,9 +260,9 @@ Public Class ReportFunctionEvaluatorVisitor
                     ' This rewrites the call as MinXAvg over a count scaled by the percentage,
                     ' so MinXPercentAvg(LapTime, 20) becomes MinXAvg(LapTime,
                     ' Count(LapTime)*0.2). The fraction is written with InvariantCulture so
-                    ' that VisitNum reads the decimal point back. CDbl throws if the
+                    ' that VisitNum reads the decimal point back. Double.Parse throws if the
                     ' percentage text is not numeric.
-                    Return ParseTree("MinXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(0).RawString & ")*" & (CDbl(tmpPercentNumberString) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
+                    Return ParseTree("MinXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(0).RawString & ")*" & (Double.Parse(tmpPercentNumberString, CultureInfo.InvariantCulture) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
                                                                             mySoftwareMode, myListOfDefinedFunctions)
                 ElseIf aParamManager.NumberOfParameters = 3 Then
                     Dim tmpPercentNumberString As String = ""
@@ -287,7 +287,7 @@ Public Class ReportFunctionEvaluatorVisitor
 
                     ' With three parameters, the count is taken over the third parameter while
                     ' the average still runs over the first.
-                    Return ParseTree("MinXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(2).RawString & ")*" & (CDbl(tmpPercentNumberString) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
+                    Return ParseTree("MinXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(2).RawString & ")*" & (Double.Parse(tmpPercentNumberString, CultureInfo.InvariantCulture) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
                                                                             mySoftwareMode, myListOfDefinedFunctions)
                 Else
                     Return Nothing
@@ -315,7 +315,7 @@ Public Class ReportFunctionEvaluatorVisitor
                     End If
 
                     ' This is the same rewrite as MinXPercentAvg, but onto MaxXAvg.
-                    Return ParseTree("MaxXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(0).RawString & ")*" & (CDbl(tmpPercentNumberString) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
+                    Return ParseTree("MaxXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(0).RawString & ")*" & (Double.Parse(tmpPercentNumberString, CultureInfo.InvariantCulture) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
                                                                             mySoftwareMode, myListOfDefinedFunctions)
                 ElseIf aParamManager.NumberOfParameters = 3 Then
                     Dim tmpPercentNumberString As String = ""
@@ -337,7 +337,7 @@ Public Class ReportFunctionEvaluatorVisitor
                     Else
                         Return Nothing
                     End If
-                    Return ParseTree("MaxXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(2).RawString & ")*" & (CDbl(tmpPercentNumberString) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
+                    Return ParseTree("MaxXAvg(" & aParamManager.GetParameterByIndex(0).RawString & ", Count(" & aParamManager.GetParameterByIndex(2).RawString & ")*" & (Double.Parse(tmpPercentNumberString, CultureInfo.InvariantCulture) / 100).ToString(CultureInfo.InvariantCulture) & ")", myAliasDictionary, myDBContainer, myCarProfileList, myStatsSettingsContainer, myCarProfileManager,
                                                                             mySoftwareMode, myListOfDefinedFunctions)
                 Else
                     Return Nothing
