@@ -55,7 +55,7 @@ Public Class ReportSectionDivider
 	Public Sub AppendHtml(aParentNode As HtmlAgilityPack.HtmlNode) Implements IReportContent.AppendHtml
 		Dim lNode As HtmlAgilityPack.HtmlNode = aParentNode.OwnerDocument.CreateElement("h1")
 		lNode.SetAttributeValue("class", "section_divider")
-		lNode.InnerHtml = myTextToShow
+		lNode.InnerHtml = HtmlAgilityPack.HtmlDocument.HtmlEncode(myTextToShow)
 		If myID <> "" Then
 			lNode.SetAttributeValue("id", myID)
 		End If
@@ -92,9 +92,9 @@ Public Class ReportSectionDivider
 	Public Property Width_MM As Double Implements IReportContent.Width_MM
 
 	Public Overrides Function Clone() As BaseReportElement
-		' The clone carries only the text. Its ID is empty, so its heading has no anchor. Page
+		' The clone carries the text and the ID. Page
 		' settings go back to their defaults.
-		Return New ReportSectionDivider(myTextToShow)
+		Return New ReportSectionDivider(myTextToShow, myID)
 	End Function
 
 	Public ReadOnly Property id As String Implements IReportContent.id
