@@ -19,6 +19,7 @@ Public Class ReportSeriesItem
     Public Event SeriesInitializationCompleted()
     Private myEvaluatorX As MasterExpressionEvaluator
     Private myEvaluatorsY As New List(Of MasterExpressionEvaluator)
+    Private myInitializingEvaluators As Boolean
     Private myDBContainer As ReportDatabaseClassContainer
 
     Private myCarProfileList As List(Of CarProfileItem)
@@ -53,6 +54,7 @@ Public Class ReportSeriesItem
     ''' clearing it.
     ''' </summary>
     Public Sub InitializeEvaluators()
+        myInitializingEvaluators = True
 
         myEvaluatorX = New MasterExpressionEvaluator(myChannelTemplate.ChannelFunctionStringX, IDDictionary, myDBContainer, myCarProfileList, myCarProfileManager, myListOfDefinedFunctionEvaluators)
         ' The handler is attached before InitializeEvaluator so a ready signal raised from inside
@@ -71,6 +73,9 @@ Public Class ReportSeriesItem
 
             yEvaluator.InitializeEvaluator()
         Next
+
+        myInitializingEvaluators = False
+        HandleEvaluatorReady()
     End Sub
 
     ''' <summary>
@@ -91,6 +96,10 @@ Public Class ReportSeriesItem
     End Function
 
     Private Sub HandleEvaluatorReady()
+
+        If myInitializingEvaluators Then
+            Return
+        End If
 
         If AllEvaluatorsReady() Then
             RaiseEvent SeriesInitializationCompleted()
@@ -193,7 +202,7 @@ Public Class ReportSeriesItem
         Next
 
         ' Duplicate indices from several Y evaluators must become a single inserted row.
-        countListForEmptyPointsAddedToYList = countListForEmptyPointsAddedToYList.Distinct().ToList()
+        countListForEmptyPointsAddedToYList = countListForEmptyPointsAddedToYList.Distinct().OrderBy(Function(x) x).ToList()
 
 
         ' Each inserted empty row pushes later rows down by one, so the i-th index is offset by i.
