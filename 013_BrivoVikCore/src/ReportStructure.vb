@@ -328,6 +328,8 @@ Public Class ReportStructure
 
         newStruct.StructureName = StructureName
         newStruct.StructureID = StructureID
+        newStruct.MinimumNumberOfSessions = MinimumNumberOfSessions
+        newStruct.MaximumNumberOfSessions = MaximumNumberOfSessions
 
         For Each aReportElement In ReportElements
             newStruct.ReportElements.Add(aReportElement.Clone)
