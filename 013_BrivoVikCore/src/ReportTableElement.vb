@@ -144,6 +144,10 @@ Public Class ReportTableElement
                     End If
                 Next
 
+                If ListOfColumns Is Nothing Then
+                    ListOfColumns = GetTableColumns(ListOfSeries(0), aCarProfileManager)
+                End If
+
                 CalculateColumnWidths(ListOfColumns, ListOfRows)
 
                 Dim tableItem As JSONTableItem
@@ -647,6 +651,7 @@ Public Class ReportTableElement
                                               JoinString,
                                               SortColumn,
                                               SortDirection) With {.Orientation = Orientation,
+ .HideTitleRow = HideTitleRow,
  .AliasForRowHighlighting = AliasForRowHighlighting,
  .AliasForIDForRowHighlighting = AliasForIDForRowHighlighting,
  .IDForRowHighlighting = IDForRowHighlighting,
