@@ -431,7 +431,7 @@ Public Class SQLiteDatabaseInterface
     Public Shared Function GetDatabaseConnectionStringFromFilePath(aDatabasePath As String) As String
         ' The path is quoted so that spaces or semicolons in it stay part of the Data Source
         ' value.
-        Return "Data Source='" & aDatabasePath & "';"
+        Return "Data Source='" & aDatabasePath.Replace("'", "''") & "';"
     End Function
 
     ''' <summary>
