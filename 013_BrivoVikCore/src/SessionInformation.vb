@@ -1398,7 +1398,7 @@ Public Class SessionInformation
             ' for a car with no drivers, so one car can occur in several rows.
             Dim aSQLString As String = "SELECT CompetitorTable.ID AS CID, CompetitorTable.CategoryID AS CCategoryID, DriverTable.DriverID AS DDriverID, CompetitorTable.Manufacturer as CManufacturer FROM CompetitorTable " +
                                             "LEFT JOIN DriverTable ON (CompetitorTable.ID = DriverTable.CarID AND CompetitorTable.SessionID = DriverTable.SessionID) WHERE CompetitorTable.SessionID='" + aSessionID.ToString + "' ORDER BY ID"
-            Dim theSqlCommand = New IxbeRenCommand(aSQLString, sqlConn)
+            Using theSqlCommand As New IxbeRenCommand(aSQLString, sqlConn)
             Using myDataReader As System.Data.Common.DbDataReader = theSqlCommand.ExecuteReader()
                 If myDataReader.Read Then
                     Do
@@ -1417,6 +1417,7 @@ Public Class SessionInformation
                     Loop While myDataReader.Read
                 End If
             End Using
+            End Using
         End Using
 
 
@@ -1433,7 +1434,7 @@ Public Class SessionInformation
             ' literal.
             Dim aSQLString As String = "SELECT CompetitorTable.ID AS CID, CompetitorTable.CategoryID AS CCategoryID, DriverTable.DriverID AS DDriverID FROM CompetitorTable " +
                                             "LEFT JOIN DriverTable ON (CompetitorTable.ID = DriverTable.CarID AND CompetitorTable.SessionID = DriverTable.SessionID) WHERE CompetitorTable.SessionID='" + aSessionID.ToString + "' AND CompetitorTable.ID='" + Replace(aCarID, "'", "''") + "' ORDER BY ID"
-            Dim theSqlCommand = New IxbeRenCommand(aSQLString, sqlConn)
+            Using theSqlCommand As New IxbeRenCommand(aSQLString, sqlConn)
             Using myDataReader As System.Data.Common.DbDataReader = theSqlCommand.ExecuteReader()
                 If myDataReader.Read Then
                     Do
@@ -1448,6 +1449,7 @@ Public Class SessionInformation
 
                     Loop While myDataReader.Read
                 End If
+            End Using
             End Using
         End Using
 
