@@ -45,6 +45,7 @@ Public Class SignalrCommunicationInterface
 
 	Public Function StartInterface() As Boolean Implements ICommunicationInterface.StartInterface
 		Try
+			StopInterface()
 			_communicationInterfaceStatus = eCommunicationInterfaceStatus.Waiting
 			_hubConnection = New HubConnection(myHost)
 
@@ -63,6 +64,7 @@ Public Class SignalrCommunicationInterface
 			Return True
 		Catch ex As Exception
 			logger.Debug(ex, "{3CDC7A13-F56B-40C3-9A50-0E6113FEC98F}", "Error connecting to signalr interface")
+			StopInterface()
 			_communicationInterfaceStatus = eCommunicationInterfaceStatus.Error
 			Return False
 		End Try
