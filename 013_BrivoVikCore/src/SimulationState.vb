@@ -33,7 +33,7 @@ Public Class SimulationState
     ''' Tyres age first, so the next lap includes one more lap of wear.
     ''' </summary>
     Public Sub UpdateEndOfLap(aLapTimeOfCarInFront As Double, anIntervalToCarInFront As Double)
-        FuelLevel -= CurrentLapTime / 60 * 2.5
+        FuelLevel -= CurrentLapTime / 60 * FuelConsumption
         AgeOfFrontTyres += 1
         AgeOfRearTyres += 1
 
