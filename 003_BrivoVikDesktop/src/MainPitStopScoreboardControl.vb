@@ -626,7 +626,7 @@ Partial Public Class MainPitStopScoreboardControl
                                 If column.Name = sortedColumns(colIndex).Name Then
                                     ' Check if the cell value is not null before writing
                                     If myDGV.Rows(row).Cells(column.Index).Value IsNot Nothing Then
-                                        writer.Write("""" & myDGV.Rows(row).Cells(column.Index).Value.ToString() & """" & BrivoVik.Desktop.Globals.CSVSeparator)
+                                        writer.Write("""" & myDGV.Rows(row).Cells(column.Index).Value.ToString().Replace("""", """""") & """" & BrivoVik.Desktop.Globals.CSVSeparator)
                                     Else
                                         writer.Write("""""" & BrivoVik.Desktop.Globals.CSVSeparator)
                                     End If
@@ -713,7 +713,7 @@ Partial Public Class MainPitStopScoreboardControl
 
                         writer.Write("""Driver In""" & BrivoVik.Desktop.Globals.CSVSeparator)
                         For Each aVal In aDataItem.DriversIn
-                            writer.Write("""" & aVal.ToString() & """" & BrivoVik.Desktop.Globals.CSVSeparator)
+                            writer.Write("""" & aVal.ToString().Replace("""", """""") & """" & BrivoVik.Desktop.Globals.CSVSeparator)
                         Next
                         prevExists = True
                     End If
@@ -726,7 +726,7 @@ Partial Public Class MainPitStopScoreboardControl
 
                         writer.Write("""Driver Out""" & BrivoVik.Desktop.Globals.CSVSeparator)
                         For Each aVal In aDataItem.DriversOut
-                            writer.Write("""" & aVal.ToString() & """" & BrivoVik.Desktop.Globals.CSVSeparator)
+                            writer.Write("""" & aVal.ToString().Replace("""", """""") & """" & BrivoVik.Desktop.Globals.CSVSeparator)
                         Next
                         prevExists = True
                     End If
