@@ -47,4 +47,18 @@ Public Class DisplayTests
         Assert.Equal("50:00.000", lLabel.Text)
     End Sub
 
+    <Fact>
+    Public Sub TheSessionClockKeepsItsSessionLengthThroughTheProjectFile()
+        Dim lDoc As New Xml.XmlDocument()
+        Dim lElement As Xml.XmlElement = lDoc.AppendChild(lDoc.CreateElement("SessionClock"))
+        Using lSaved As New SessionClock With {.UserSuppliedTimeRemaining = 2.5}
+            lSaved.SaveToXML(lElement)
+        End Using
+
+        Using lLoaded As New SessionClock()
+            lLoaded.LoadFromXML(lElement)
+            Assert.Equal(2.5, lLoaded.UserSuppliedTimeRemaining)
+        End Using
+    End Sub
+
 End Class

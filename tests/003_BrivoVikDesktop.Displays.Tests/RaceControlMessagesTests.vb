@@ -43,4 +43,22 @@ Public Class RaceControlMessagesTests
         Assert.Equal(New String() {"Track clear", "Car 7 drive through penalty"}, MessageTexts(lGrid))
     End Sub
 
+    <Fact>
+    Public Sub MessagesHiddenByTheSearchTakeTheBackgroundChosenMeanwhile()
+        Dim lDisplay As New RaceControlMessagesDisplay With {.Dock = DockStyle.Fill, .BlackBackground = False}
+        myDataDistribution.ShowRegistered(myForm, lDisplay)
+        Dim lGrid = DirectCast(lDisplay.Controls.Find("DataGridViewX1", True).Single(), DataGridView)
+
+        myDataDistribution.Feed(RaceSession(),
+            New GeneralRaceControlMessage("Car 7 drive through penalty", 600, 43200.0),
+            New GeneralRaceControlMessage("Track clear", 660, 43260.0))
+        RunMessageLoopUntil(Function() MessageTexts(lGrid).Length >= 2)
+
+        lDisplay.Search = "Car 7"
+        lDisplay.BlackBackground = True
+        lDisplay.Search = ""
+
+        Assert.All(lGrid.Rows.Cast(Of DataGridViewRow)(), Sub(r) Assert.True(DirectCast(r.DataBoundItem, RaceControlMessage).BlackBackground))
+    End Sub
+
 End Class
