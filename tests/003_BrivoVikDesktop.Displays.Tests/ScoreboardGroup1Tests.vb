@@ -138,4 +138,25 @@ Public Class ScoreboardGroup1Tests
         Assert.Equal({"Lap Time"}, ShownBoards(lReopened))
     End Sub
 
+    <Fact>
+    Public Sub TheDriverScoreboardExportsADriverNameWithQuotesAsOneCsvField()
+        Dim lScoreboard As New DriverScoreboard()
+        myForm.Controls.Add(lScoreboard)
+        myForm.Show()
+        Dim lGrid = lScoreboard.Controls.OfType(Of ScoreboardDGVInternal(Of FullDriverScoreboardDataContainer)).Single()
+        Dim lCar As New CarUIUpdateMessage("7", Guid.Empty, "GT3", Drawing.Color.Red, CarUIUpdateMessage.MessageType.Add, "Team A", "", "", False, Guid.Empty, "#7", BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid, 1)
+        lScoreboard.FilterObject.ReceiveUIUpdateMessage(lCar)
+        lScoreboard.ReceiveUIUpdateMessage(lCar)
+        lScoreboard.ReceiveUIUpdateMessage(New DriverUIUpdateMessage("7", Guid.Empty, "Tom ""TJ"" Hale", "Gold", 12, 3600, 3500, 3600, Nothing, Nothing, Nothing, Nothing, Nothing, Double.MaxValue))
+        Application.DoEvents()
+
+        Dim lPath As String = IO.Path.GetTempFileName()
+        Try
+            lGrid.ExportScoreboardToCsv(lPath)
+            Assert.Contains("""Tom """"TJ"""" Hale""", IO.File.ReadAllText(lPath))
+        Finally
+            IO.File.Delete(lPath)
+        End Try
+    End Sub
+
 End Class
