@@ -1,6 +1,7 @@
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Desktop
+Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
@@ -59,6 +60,43 @@ Public Class DisplayTests
             lLoaded.LoadFromXML(lElement)
             Assert.Equal(2.5, lLoaded.UserSuppliedTimeRemaining)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A warning at 01:00 UTC under a feed offset of minus two hours shows 23:00 of the evening before.
+    ''' </summary>
+    <Fact>
+    Public Sub ATrackLimitsWarningAfterMidnightUnderANegativeOffsetShowsThePreviousEvening()
+        Dim lDisplay As New TLWsDisplay()
+        Dim lCar As New CarUIUpdateMessage("7", Guid.Empty, "GT3", Drawing.Color.Red, CarUIUpdateMessage.MessageType.Add, "Team A", "", "", False, Guid.Empty, "#7", BeldeVel.Core.NETStandard.Enums.eDashStyle.Solid, 1)
+        ' The filter hears of the car first, as when both are registered with DataDistribution.
+        lDisplay.FilterObject.ReceiveUIUpdateMessage(lCar)
+        lDisplay.ReceiveUIUpdateMessage(lCar)
+        lDisplay.ReceiveUIUpdateMessage(New TrackLimitsWarningUIUpdateMessage("7", 3, Guid.Empty, 600.0, 3600.0, 1, "T1", "Warning", "", False))
+
+        lDisplay.DeltaTimeFromFeed = -2
+
+        Dim lGrid = lDisplay.Controls.OfType(Of DataGridView)().Single()
+        Dim lRow = DirectCast(lGrid.DataSource, IEnumerable).Cast(Of TLWsDisplayDataContainer)().Single()
+        Assert.Equal(82800.0, lRow.TLWDayTime.Value)
+    End Sub
+
+    ''' <summary>
+    ''' A clock whose offset the user typed in keeps that offset through the saved layout.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTimeOfDayClocksOwnOffsetComesBackFromTheSavedLayout()
+        Dim lSaved As New TimeOfDayClock With {.ClockOffsetFromFeed = False, .TimeOfDayOffsetHours = -3}
+        Dim lDocument As New Xml.XmlDocument()
+        Dim lParent = lDocument.CreateElement("Worksheet")
+        lDocument.AppendChild(lParent)
+        lSaved.SaveToXML(lParent)
+
+        Dim lLoaded As New TimeOfDayClock()
+        lLoaded.LoadFromXML(lParent)
+
+        Assert.False(lLoaded.ClockOffsetFromFeed)
+        Assert.Equal(-3.0, lLoaded.TimeOfDayOffsetHours)
     End Sub
 
 End Class
