@@ -121,4 +121,20 @@ Public Class MainScoreboardTests
         Assert.Equal({102.0, 94.0}, lLaps().Select(Function(x) x.Laptime.Value).ToArray())
     End Sub
 
+    ''' <summary>
+    ''' A session reset from the feed clears the intervals to the car behind with those to the car ahead.
+    ''' </summary>
+    <Fact>
+    Public Sub ASessionResetClearsTheIntervalsToTheCarBehind()
+        Dim lScoreboard As New UIScoreboard()
+        myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject, aShowForm:=False)
+        FeedTwoLaps()
+        TickUntil(Function() Rows(lScoreboard).Count = 3 AndAlso Rows(lScoreboard).Any(Function(x) x.IntervalToCarBehind.Value <> Double.MaxValue))
+
+        myDataDistribution.Feed(New SessionResetUpdateMessage() With {.CreateNewSession = False})
+        TickUntil(Function() Rows(lScoreboard).All(Function(x) x.Interval.Value = Double.MaxValue))
+
+        Assert.All(Rows(lScoreboard), Sub(x) Assert.Equal(Double.MaxValue, x.IntervalToCarBehind.Value))
+    End Sub
+
 End Class
