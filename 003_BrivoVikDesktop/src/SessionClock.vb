@@ -182,7 +182,7 @@ Public Class SessionClock
                 Name = value
                 RaiseEvent WorksheetNameChanged(Me, value)
             End If
-            OnPropertyChanged("ClockName")
+            OnPropertyChanged(NameOf(WorksheetName))
         End Set
     End Property
 
