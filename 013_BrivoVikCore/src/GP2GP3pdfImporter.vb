@@ -37,7 +37,7 @@ Public Class GP2GP3pdfImporter
             Dim temp(1) As Object
             temp(0) = New ProtocolFileDescription("Sector Analysis", "PDF|*.pdf", True)
             temp(1) = New ProtocolImportParameterDescription("Session start time (HH:MM:SS.DDD)", Function(aDescription As String, anInput As String) As Boolean
-                                                                                                      If Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") = False Then
+                                                                                                      If Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") = False Then
                                                                                                           MessageBox.Show(String.Format("The {0} was not entered in the correct format.  The format should be HH:MM:SS.DDD.", aDescription))
                                                                                                           Return False
                                                                                                       End If

@@ -74,7 +74,7 @@ Public Class RISCSVImporter
                                                     ' Accepts text such as 14:05:30 or 14:05:30.250, as
                                                     ' the fraction is optional. Returning False rejects
                                                     ' the entry after the message is shown.
-                                                    If Not Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") Then
+                                                    If Not Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") Then
                                                       MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                                                       Return False
                                                     End If
@@ -95,7 +95,7 @@ Public Class RISCSVImporter
       Return {New ProtocolFileDescription("T&&S Import File", "CSV|*.csv", True),
            New ProtocolImportParameterDescription("Session start time (HH:MM:SS.DDD)",
                                                   Function(aDescription As String, anInput As String)
-                                                    If Not Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") Then
+                                                    If Not Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") Then
                                                       MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                                                       Return False
                                                     End If

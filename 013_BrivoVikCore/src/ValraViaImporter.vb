@@ -49,7 +49,7 @@ Public Class ValraViaImporter
 
                         ' When the input does not match, a message is shown and false is
                         ' returned.
-                        If Not Regex.IsMatch(anInput, "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?") Then
+                        If Not Regex.IsMatch(anInput, "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$") Then
                             MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                             lIsValid = False
                         Else

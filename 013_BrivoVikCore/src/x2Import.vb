@@ -36,7 +36,7 @@ Imports Newtonsoft.Json
                                                    Function(aDescription As String, anInput As String)
                                                        ' A False return shows the message and rejects the
                                                        ' entered start time.
-                                                       Dim myRegex = "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?"
+                                                       Dim myRegex = "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$"
                                                        If Not Regex.IsMatch(anInput, myRegex) Then
                                                            MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                                                            Return False
@@ -65,7 +65,7 @@ Imports Newtonsoft.Json
                 True),
             New ProtocolImportParameterDescription("Session start time (HH:MM:SS.DDD)",
                                          Function(aDescription As String, anInput As String)
-                                             Dim myRegex = "\d{1,2}:\d{2}:\d{2}(.\d{1,3})?"
+                                             Dim myRegex = "^\s*\d{1,2}:\d{2}:\d{2}(\.\d{1,3})?\s*$"
                                              If Not Regex.IsMatch(anInput, myRegex) Then
                                                  MessageBox.Show($"The {aDescription} was not entered in the correct format.  The format should be HH:MM:SS.DDD.")
                                                  Return False
