@@ -16,14 +16,14 @@ Public Class CsvImportTests
     ''' <summary>
     ''' As the program's start fills the registry and the import dialog picks an importer by ID.
     ''' </summary>
-    Friend Shared Function Import(anImporterID As Guid, aFileName As String, aLines As String(), Optional aSessionType As eSessionType = eSessionType.Race) As DataImportResult
+    Friend Shared Function Import(anImporterID As Guid, aFileName As String, aLines As String(), Optional aSessionType As eSessionType = eSessionType.Race, Optional aStartTime As String = Nothing) As DataImportResult
         DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), aFileName)
         Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
         ' Timing services hand out Windows files: CR LF at each line end.
         File.WriteAllText(path, String.Join(vbCrLf, aLines) & vbCrLf)
         Try
-            Return DataImportFactory.GetDataImporter(anImporterID).StartDataImport({path}, True, aSessionType, False)
+            Return DataImportFactory.GetDataImporter(anImporterID).StartDataImport(If(aStartTime Is Nothing, {path}, {path, aStartTime}), True, aSessionType, False)
         Finally
             Directory.Delete(IO.Path.GetDirectoryName(path), True)
         End Try
@@ -103,5 +103,42 @@ Public Class CsvImportTests
         Assert.Equal({"3", "9", "3"}, messages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
         ' Sector times stand for each full row, with the lap time missing or not.
         Assert.Equal(6, messages.OfType(Of AdvSectorTimeLineCrossing).Count())
+    End Sub
+
+    <Fact>
+    Public Sub OnlyLapsMissingFromTheFileGetAnEmptyLapUpdate()
+        Dim result = Import(AlKamelID, "Race.csv", {
+            "NUMBER;DRIVER_NUMBER;LAP_NUMBER;LAP_TIME;LAP_IMPROVEMENT;CROSSING_FINISH_LINE_IN_PIT;S1;S2;S3;ELAPSED;HOUR;DRIVER_NAME;PIT_TIME;CATEGORY;TEAM;MANUFACTURER;FLAG_AT_FL",
+            "7;1;1;1:40.000;0;;30.000;40.000;30.000;1:40.000;12:01:40.000;Anna BERG;;LMP2;Team Red;Oreca;GF",
+            "7;1;2;1:39.000;0;;29.000;40.000;30.000;3:19.000;12:03:19.000;Anna BERG;;LMP2;Team Red;Oreca;GF",
+            "7;1;4;1:39.000;0;;29.000;40.000;30.000;6:38.000;12:06:38.000;Anna BERG;;LMP2;Team Red;Oreca;GF"})
+
+        ' Lap 3 is not in the file; laps 1 and 2, already sent, keep their times.
+        Assert.Equal({3}, result.TimingMessages.OfType(Of LaptimeResultsUpdateMessage).Select(Function(u) u.NumberOfLaps))
+    End Sub
+
+    <Fact>
+    Public Sub AlKamelCsvWithQuotedFieldsKeepsTheFlagAndTakesAnEmptyPitTimeAsNoStop()
+        Dim result = Import(AlKamelID, "Race.csv", {
+            """NUMBER"";""DRIVER_NUMBER"";""LAP_NUMBER"";""LAP_TIME"";""LAP_IMPROVEMENT"";""CROSSING_FINISH_LINE_IN_PIT"";""S1"";""S2"";""S3"";""ELAPSED"";""HOUR"";""DRIVER_NAME"";""PIT_TIME"";""CATEGORY"";""TEAM"";""MANUFACTURER"";""FLAG_AT_FL""",
+            """7"";""1"";""1"";""1:40.000"";""0"";"""";""30.000"";""40.000"";""30.000"";""1:40.000"";""12:01:40.000"";""Anna BERG"";"""";""LMP2"";""Team Red"";""Oreca"";""GF""",
+            """7"";""1"";""2"";""1:39.000"";""0"";"""";""29.000"";""40.000"";""30.000"";""3:19.000"";""12:03:19.000"";""Anna BERG"";"""";""LMP2"";""Team Red"";""Oreca"";""FCY"""})
+
+        Dim messages = result.TimingMessages
+        Assert.Equal({100.0, 199.0}, messages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) c.SessionTime))
+        ' An empty quoted pit time is no pit stop.
+        Assert.Empty(messages.OfType(Of PitOutMessage))
+        Assert.Equal(eTrackStatus.FullCourseYellow, messages.OfType(Of HeartbeatMessage).Last().TrackStatus)
+    End Sub
+
+    <Fact>
+    Public Sub RisCsvLapLinesWithoutADriverColumnAreImported()
+        Dim result = Import(New Guid("271516B7-91B6-4B70-8F8B-BB8F36D019E5"), "Race.csv", {
+            "RIS export",
+            "7;Team Red",
+            ";1;30.000;40.000;30.000;1:40.000;14:01:40.000;;250",
+            ";2;29.000;40.000;30.000;1:39.000;14:03:19.000;;251"}, eSessionType.Race, "14:00:00")
+
+        Assert.Equal({100.0, 199.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
     End Sub
 End Class

@@ -29,5 +29,7 @@ Public Class XmlImportTests
         ' The pit lap comes in through the pits and goes out again after the line.
         Assert.True(crossings(2).IsCrossingInPits)
         Assert.Single(messages.OfType(Of PitOutMessage))
+        ' Each run's tyres start one stint: they go with its first lap only.
+        Assert.Equal({"7", "12"}, messages.OfType(Of StintTyresMessage).Select(Function(t) t.CarID))
     End Sub
 End Class
