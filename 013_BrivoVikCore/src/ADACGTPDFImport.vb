@@ -250,7 +250,7 @@ Public Class ADACGTPDFImport : Inherits AbstractCSVImporter : Implements IDataIm
       For lPage As Integer = 1 To lNumberOfPages
         Dim lStrategy As New iTextSharp.text.pdf.parser.SimpleTextExtractionStrategy()
         Dim lCurrentText As String = iTextSharp.text.pdf.parser.PdfTextExtractor.GetTextFromPage(reader, lPage, lStrategy)
-        lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(lCurrentText)))
+        lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(lCurrentText)))
 
         If lCurrentText.Contains("Result List") Then
           Dim lListOfLines() As String = lCurrentText.Split(vbLf)
@@ -688,7 +688,7 @@ Public Class ADACGTPDFImport : Inherits AbstractCSVImporter : Implements IDataIm
       For lPage As Integer = 1 To lNumberOfPages
         Dim lStrategy As New iTextSharp.text.pdf.parser.SimpleTextExtractionStrategy()
         Dim lCurrentText As String = iTextSharp.text.pdf.parser.PdfTextExtractor.GetTextFromPage(reader, lPage, lStrategy)
-        lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(lCurrentText)))
+        lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(lCurrentText)))
 
         ' Only pages with this heading are searched for pit stops.
         If lCurrentText.Contains("Pit Stops") Then

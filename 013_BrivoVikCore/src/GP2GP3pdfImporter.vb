@@ -182,7 +182,7 @@ Public Class GP2GP3pdfImporter
             For pageno As Integer = 1 To reader.NumberOfPages
                 Dim strategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
                 Dim str As String = PdfTextExtractor.GetTextFromPage(reader, pageno, strategy)
-                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(str)))
+                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(str)))
 
                 Dim lines = str.Split(vbLf)
 
@@ -302,7 +302,7 @@ Public Class GP2GP3pdfImporter
             For pageno As Integer = 1 To reader.NumberOfPages
                 Dim strategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
                 Dim str As String = PdfTextExtractor.GetTextFromPage(reader, pageno, strategy)
-                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(str)))
+                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(str)))
 
                 Dim lines = str.Split(vbLf)
 
@@ -523,7 +523,7 @@ Public Class GP2GP3pdfImporter
             For pageno As Integer = 1 To reader.NumberOfPages
                 Dim strategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
                 Dim str As String = PdfTextExtractor.GetTextFromPage(reader, pageno, strategy)
-                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(str)))
+                str = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(str)))
 
                 Dim lines = str.Split(vbLf)
 

@@ -129,7 +129,7 @@ Partial Public Class GP2TestPDFImporter
 				Dim lStrategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
 				Dim lCurrentText As String = PdfTextExtractor.GetTextFromPage(lPDFReader, index, lStrategy)
 
-				lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(lCurrentText)))
+				lCurrentText = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(lCurrentText)))
 				Dim lLines As String() = lCurrentText.Split(vbLf)
 				Dim lActImportCar As ImportCar
 				For lineIndex = 0 To lLines.Count - 1
@@ -206,7 +206,7 @@ Partial Public Class GP2TestPDFImporter
 				Dim lStrategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
 				Dim lCurrentText As String = PdfTextExtractor.GetTextFromPage(lPDFReader, index, lStrategy)
 
-				Dim lCurrentEncodedText As String = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(lCurrentText)))
+				Dim lCurrentEncodedText As String = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(lCurrentText)))
 
 				Dim lLines As String() = lCurrentEncodedText.Split(vbLf)
 
@@ -279,7 +279,7 @@ Partial Public Class GP2TestPDFImporter
 				Dim lStrategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
 				Dim lCurrentText As String = PdfTextExtractor.GetTextFromPage(lPDFReader, index, lStrategy)
 
-				Dim lCurrentEncodedText As String = Encoding.UTF8.GetString(Encoding.Convert(Encoding.Default, Encoding.UTF8, Encoding.Default.GetBytes(lCurrentText)))
+				Dim lCurrentEncodedText As String = Encoding.UTF8.GetString(Encoding.Convert(Encoding.UTF8, Encoding.UTF8, Encoding.UTF8.GetBytes(lCurrentText)))
 
 				Dim lLines As String() = lCurrentEncodedText.Split(vbLf)
 				For lineindex = 0 To lLines.Length - 1

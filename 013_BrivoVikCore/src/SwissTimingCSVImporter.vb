@@ -359,7 +359,7 @@ Partial Public Class SwissTimingCSVImporter
         For page As Integer = 1 To tReader.NumberOfPages
             Dim strategy As ITextExtractionStrategy = New SimpleTextExtractionStrategy()
             Dim tPageContent As String = PdfTextExtractor.GetTextFromPage(tReader, page, strategy)
-            tPageContent = System.Text.Encoding.UTF8.GetString(System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.UTF8, System.Text.Encoding.Default.GetBytes(tPageContent)))
+            tPageContent = System.Text.Encoding.UTF8.GetString(System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.UTF8, System.Text.Encoding.UTF8.GetBytes(tPageContent)))
             Dim tArrayOfLines() As String = tPageContent.Split(vbLf)
             For Each tString As String In tArrayOfLines
                 If IsPitInOnly(tString) Then
