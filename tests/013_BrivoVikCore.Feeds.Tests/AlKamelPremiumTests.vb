@@ -1,6 +1,7 @@
 Imports BrivoVik.Core
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports GalveZa.Core.Definitions.Communication.Messages
+Imports System.Collections.ObjectModel
 Imports Xunit
 
 ''' <summary>
@@ -39,6 +40,29 @@ Public Class AlKamelPremiumTests
 
         Assert.Equal(2, lMessages.Length)
         Assert.All(lMessages, Sub(m) Assert.IsType(Of RawTextMessage)(m))
+    End Sub
+
+    <Fact>
+    Public Sub SecondFeedPassingsAfterAShortRecordAreStillRead()
+        Dim lManager As New AlKamelPremiumDoubleFeedManager()
+
+        Dim lMessages = lManager.ProcessMessage("$PASSING;1#$PASSING;1700000000123;x;SF;7#", 1699999000)
+
+        Dim lCrossing = lMessages.OfType(Of LoopCrossingMessage).Single()
+        Assert.Equal("7 SF 1000.123", $"{lCrossing.CompetitorNumber} {lCrossing.LoopNumber} {lCrossing.CrossingSessionTime:0.000}")
+    End Sub
+
+    <Fact>
+    Public Sub ASectorStartingAtASpeedTrapEndDoesNotReuseAMissedCrossing()
+        Dim lManager As New AlKamelPremiumDoubleFeedManager()
+        lManager.Initialize(New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(
+                            New Dictionary(Of String, String) From {{"Trap", "A;B;100"}, {"BC", "B;C"}})), 0)
+
+        ' Lap one passes A, B and C; lap two misses B, so no BC time can be made from it.
+        lManager.ProcessMessage("$PASSING;1000;x;A;7#$PASSING;3000;x;B;7#$PASSING;10000;x;C;7#", 0)
+        Dim lLapTwo = lManager.ProcessMessage("$PASSING;100000;x;A;7#$PASSING;120000;x;C;7#", 0)
+
+        Assert.Empty(lLapTwo.OfType(Of AdvSectorTimeLineCrossing))
     End Sub
 
 End Class

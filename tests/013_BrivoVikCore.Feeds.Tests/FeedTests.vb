@@ -137,4 +137,14 @@ Public Class FeedTests
         Assert.Equal(New String() {"Bad login"}, lErrors.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AlKamelClassicDriverRecordGivesItsDriversAndNoEmptyEntry()
+        Dim lParser As ISocketTSMessageParser = New AlKamelStandardProtocol()
+
+        Dim lMessages = lParser.ProcessSocketStream("$PI;1;7;7;7;SMITH John;DOE Jane;;;x;GT3#", "test")
+
+        Assert.DoesNotContain(Nothing, lMessages)
+        Assert.Equal(2, lMessages.OfType(Of DriverMessage).Count())
+    End Sub
+
 End Class
