@@ -162,8 +162,7 @@ Public Class AlKamelStandardProtocol
     ''' </summary>
     Private myCarsThatCrossedChequeredFlag As New List(Of String)
     ''' <summary>
-    ''' Set by the "chequered flag" race control text. Nothing in this class clears it, so it stays
-    ''' set on this instance through later $ST messages.
+    ''' Set by the "chequered flag" race control text. A $ST with a new session name clears it.
     ''' </summary>
     Private myRaceIsFinished As Boolean = False
 
@@ -270,6 +269,8 @@ Public Class AlKamelStandardProtocol
                     'Then we reset the PitInList as we are assumign that no car can be in pits before a race or qualifying session. This is quite an assumption.
                     myListOfPitInTimes.Clear()
                     myListOfPitCrossingCars.Clear()
+                    myCarsThatCrossedChequeredFlag.Clear()
+                    myRaceIsFinished = False
                 End If
                 myLastSessionName = aSessionName
 
