@@ -1,3 +1,4 @@
+Imports Newtonsoft.Json.Linq
 Imports System.Collections.ObjectModel
 Imports System.Net
 Imports System.Net.Sockets
@@ -73,6 +74,18 @@ Public Class F1SignalrFeedTests
         Finally
             listener.Stop()
             feed.StopInterface()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LiveDriverListRecordedAsRawTextIsReadBackByTheFileParser()
+        Dim raw = New F1SignalrMessageParser().ProcessWebSocketData("DriverList", JObject.Parse("{""44"":{""FirstName"":""Lewis"",""LastName"":""Hamilton"",""TeamName"":""Mercedes""}}")).OfType(Of RawTextMessage).First().MessageString
+        Dim recording = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(recording, raw)
+        Try
+            Assert.Equal("44", New F1SignalrMessageParser().ParseFile(recording).OfType(Of CompetitorMessage).Single().CompetitorID)
+        Finally
+            IO.File.Delete(recording)
         End Try
     End Sub
 End Class

@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports BeldeVel.Core.NETStandard.Communication
 Imports BrivoVik.Core.Definitions.Communication
 Imports BrivoVik.Core.Definitions.Enums
@@ -87,14 +88,15 @@ Public Class FeedTests
     End Sub
 
     <Fact>
-    Public Sub RMonitorRecordThatFailsToParseGivesOnlyItsRawTextAndShortRecordsAreDropped()
+    Public Sub RMonitorSingleNameWithoutASpaceBecomesTheDriverAndShortRecordsAreDropped()
         Dim lParser As New RMonitorProtocol()
 
-        ' One name without a space cannot be split into first and last name.
-        Dim lBad = lParser.ProcessSocketStream("$A,""12"",""52474"",1,"""",""Max"",""GER"",2" & vbCrLf, "test")
+        ' One name without a space is taken whole as the driver's last name.
+        Dim lSingle = lParser.ProcessSocketStream("$A,""12"",""52474"",1,"""",""Max"",""GER"",2" & vbCrLf, "test")
         Dim lShort = lParser.ProcessSocketStream("$A,""12""" & vbCrLf & "no dollar" & vbCrLf, "test")
 
-        Assert.IsType(Of RawTextMessage)(lBad.Single())
+        Assert.Equal("12", lSingle.OfType(Of CompetitorMessage).Single().CompetitorID)
+        Assert.Equal("Max", lSingle.OfType(Of DriverMessage).Single().LastName)
         Assert.Empty(lShort)
     End Sub
 
@@ -145,6 +147,17 @@ Public Class FeedTests
 
         Assert.DoesNotContain(Nothing, lMessages)
         Assert.Equal(2, lMessages.OfType(Of DriverMessage).Count())
+    End Sub
+
+    <Fact>
+    Public Sub ImsaTrackWhosePitExitEndsNoTrackSectorIsReadWithoutHanging()
+        Dim lParser As New ImsaEnhancedRMonitorProtocol3sectors(New CommunicationInterfaceOptions(New Collections.ObjectModel.ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))))
+        Dim lLine = "$T,Track,1,3000,3,S01,L1,L2,1000,S02,L2,L3,1000,S03,L3,L1,1000,LAP,L1,L1,3000,PIT,L3,L9,500,SP1,L2,L3,100" & vbCrLf
+
+        Dim lRead = Task.Run(Function() lParser.ProcessSocketStream(lLine, "test"))
+
+        Assert.True(lRead.Wait(3000))
+        Assert.Single(lRead.Result.OfType(Of AdvTrackInformationMessage))
     End Sub
 
 End Class

@@ -100,4 +100,16 @@ Public Class RisMySqlFeedTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EntrantLineSentTwiceGivesItsMessagesWithoutEmptySlots()
+        Dim parser As New RISMessageParser(New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))))
+        Dim line = "$PI;1;1;;Team A;Car A;ALPHA Anna" & New String(";"c, 17) & "GT3"
+        parser.ProcessSingleRawMessage(line, "test")
+
+        Dim messages = parser.ProcessSingleRawMessage(line, "test")
+
+        Assert.DoesNotContain(Nothing, messages)
+        Assert.Equal("1", messages.OfType(Of CompetitorMessage).Single().CompetitorID)
+    End Sub
 End Class
