@@ -270,7 +270,7 @@ Public MustInherit Class GenericMultiloopProtocol
         ' A pit-in crossing at time 0 is ignored. The car then needs a pit start/finish
         ' crossing, which is either its own pit line or one made at pit out.
         If transponder = myPitInLineName AndAlso elapsedSeconds > 0 Then
-            myListOfCarsInPit.Add(carID)
+            If Not myListOfCarsInPit.Contains(carID) Then myListOfCarsInPit.Add(carID)
             Dim pitIn As New PitInMessage(carID, elapsedSeconds, -1)
             returnList.Add(pitIn)
             If Not myListOfCarsThatNeedPitSFCrossing.Contains(carID) Then

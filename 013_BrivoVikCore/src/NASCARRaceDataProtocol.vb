@@ -288,7 +288,7 @@ Public Class NASCARRaceDataProtocol
 
                 ' While a car is in this list, G and H records for it produce no lap result
                 ' update.
-                myListOfCarsInPit.Add(aCarID)
+                If Not myListOfCarsInPit.Contains(aCarID) Then myListOfCarsInPit.Add(aCarID)
                 Dim aPitInMessage = New PitInMessage(aCarID, aElapsedTime, -1)
                 aMessageList.Add(aPitInMessage)
 

@@ -288,7 +288,7 @@ Public Class USACWebSocketProtocol
             ' sector. It marks the car as in pit and as needing a start/finish crossing in the
             ' pits.
             If lLineName = myPitInLineName AndAlso (lSessionTime > 0 OrElse lCar.HasCrossedASector) Then
-                myListOfCarsInPit.Add(lCarID)
+                If Not myListOfCarsInPit.Contains(lCarID) Then myListOfCarsInPit.Add(lCarID)
                 Dim lPitInMessage As New PitInMessage(lCarID, lSessionTime, -1)
                 lMessageList.Add(lPitInMessage)
                 If Not myListOfCarsThatNeedPitSFCrossing.Contains(lCarID) Then
