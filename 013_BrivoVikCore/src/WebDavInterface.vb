@@ -66,6 +66,7 @@ Public Class WebDavInterface
 
       logger.Error(ex, "{FC6779F4-F851-4194-8668-287006767E79}", "Error connecting to WebDav Interface")
       myConnectionStatus = eSocketConnectionStatus.ConnectionError
+      Return False
 
     End Try
 
@@ -91,6 +92,7 @@ Public Class WebDavInterface
 
       Dim messagesList = CType(myMessageParser, IFtpWebDAVTSMessageParser).ProcessStream(myWebDavClient)
       If messagesList Is Nothing Then
+        myTimer.Change(20, Timeout.Infinite)
         Exit Sub
       End If
 
