@@ -266,9 +266,8 @@ Public Class PerugiaAPIMessageProcessor
             Next
         Next
 
-        ' List.Sort is not stable, so messages sharing a timestamp have no guaranteed order
-        ' after sorting.
-        trasitiRecordCrossingList.Sort(Function(x, y) x.Key.CompareTo(y.Key))
+        ' OrderBy is stable, so messages sharing a timestamp keep the order they were added in.
+        trasitiRecordCrossingList = trasitiRecordCrossingList.OrderBy(Function(x) x.Key).ToList()
 
         ' A heartbeat is sent only when at least one new crossing lies after the session
         ' start.
