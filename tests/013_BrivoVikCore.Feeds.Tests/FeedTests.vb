@@ -160,4 +160,28 @@ Public Class FeedTests
         Assert.Single(lRead.Result.OfType(Of AdvTrackInformationMessage))
     End Sub
 
+    <Fact>
+    Public Sub BrazilPageWithoutSectorColumnsGivesOneSectorCrossingPerLap()
+        Dim lPage = "<body><h1>Live</h1><h1>Corrida 1</h1><table>" & vbLf & "<tbody><tr><td>#</td><td>Name</td><td>Last Lap</td></tr>" &
+                    "<tr><td>7</td><td>Max Muster</td><td>1:30.000</td></tr></tbody></table></body>"
+
+        Dim lMessages = New BrazilHTMLScrapeInterface().ProcessHTMLPage(lPage)
+
+        Dim lCrossing = lMessages.OfType(Of AdvSectorTimeLineCrossing).Single()
+        Assert.Equal("1", lCrossing.TimelineNumber)
+        Assert.Equal(90.0, lCrossing.SectorTime, 3)
+    End Sub
+
+    <Fact>
+    Public Sub FimEwcReplayBatchWithOnlyALastStringGivesOnlyItsOwnMessages()
+        Dim lParser As New FIMEWCMessageParser(Nothing)
+        lParser.ProcessDatabaseStream("[{""session_id"":5,""folder_name"":""Le Mans"",""race_name"":""Race"",""race_type"":0,""last_update"":1}]", "FIRST")
+        Assert.Single(lParser.ProcessDatabaseStream("{""data_id"":1,""race_flag"":""GREEN FLAG"",""elapsed_time"":60000}", "LAST").OfType(Of SessionInfoMessage))
+
+        Dim lMessages = lParser.ProcessDatabaseStream("{""data_id"":2,""race_flag"":""GREEN FLAG"",""elapsed_time"":61000}", "LAST")
+
+        Assert.Empty(lMessages.OfType(Of SessionInfoMessage))
+        Assert.Equal(61.0, lMessages.OfType(Of HeartbeatMessage).Single().SessionTime, 3)
+    End Sub
+
 End Class

@@ -16,7 +16,7 @@ Public Class PerugiaHttpFeedTests
         """sessione"":{""descrizione"":""Race 1"",""orario"":""2026-12-15T10:00:00""},""transiti"":[{""iscritto"":{""numero"":""7"",""classe"":""GT3"",""team"":""Team A"",""mezzo"":""Ferrari""," &
         """piloti"":[{""pilotaId"":1,""nominativo"":""Rossi""}]},""transiti"":[{""orario"":""2026-12-15T10:01:00"",""pilotaId"":1,""puntoId"":0}]}]}}"
 
-    Private Shared Sub Serve(listener As HttpListener)
+    Private Shared Sub Serve(listener As HttpListener, Optional aCrossingsPage As String = CrossingsPage)
         While listener.IsListening
             Dim context As HttpListenerContext
             Try
@@ -26,7 +26,7 @@ Public Class PerugiaHttpFeedTests
             End Try
             Dim path = context.Request.Url.AbsolutePath
             Dim json = If(path.StartsWith("/api/user/"), "{""Result"":{""IsSuccess"":true,""Token"":""t""}}",
-                       If(path.StartsWith("/api/sessione/"), "{""result"":{""sessioniGara"":[]}}", CrossingsPage))
+                       If(path.StartsWith("/api/sessione/"), "{""result"":{""sessioniGara"":[]}}", aCrossingsPage))
             Dim bytes = Text.Encoding.UTF8.GetBytes(json)
             context.Response.ContentType = "application/json"
             context.Response.OutputStream.Write(bytes, 0, bytes.Length)
@@ -56,6 +56,31 @@ Public Class PerugiaHttpFeedTests
             Dim messages = receiver.GetMessagesFromQueue()
             Dim classIndex = messages.FindIndex(Function(m) TypeOf m Is ClassInformationMessage AndAlso DirectCast(m, ClassInformationMessage).ClassID = "GT3")
             Assert.InRange(classIndex, 0, messages.FindIndex(Function(m) TypeOf m Is CompetitorMessage) - 1)
+        Finally
+            feed.StopInterface()
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ACrossingByADriverNotListedForTheCarStillGivesItsLap()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim listener As New HttpListener()
+        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+        listener.Start()
+        Dim server As New Threading.Thread(Sub() Serve(listener, CrossingsPage.Replace("""pilotaId"":1,""puntoId""", """pilotaId"":2,""puntoId"""))) With {.IsBackground = True}
+        server.Start()
+
+        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(PerugiaAPIMessageProcessor).Assembly)
+        Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"EventId", "E1"}, {"ChampionshipId", "C1"}, {"SessionId", "S1"}}))
+        Dim receiver As New CollectingReceiver()
+        Dim feed = CommunicationInterfaceFactory.GetCommunicationInterfaceForLiveConnection(receiver, Nothing, New List(Of SocketConnectionInformation) From {New SocketConnectionInformation($"http://127.0.0.1:{port}", 1, False)}, New Guid("{A247EBD8-6513-4EDA-815B-7258E0FE1552}"), options)
+        feed.StartInterface()
+        Try
+            Assert.True(receiver.WaitFor(Function(m) m.OfType(Of BasicTimeCrossingMessage).Any()))
         Finally
             feed.StopInterface()
             listener.Stop()
