@@ -92,7 +92,7 @@ Partial Public Class Main
             ' one value.
             ' SQLite opens the file itself, past Mono's translation of backslashes, so the path
             ' takes the platform's separator.
-            Return "Data Source='" & (GetDatabasePath() & "\HHDatabase.ixberen2").Replace("\"c, IO.Path.DirectorySeparatorChar) & "';"
+            Return "Data Source='" & (GetDatabasePath() & "\HHDatabase.ixberen2").Replace("\"c, IO.Path.DirectorySeparatorChar).Replace("'", "''") & "';"
         Else
             Return "DataSource='" & GetDatabasePath() & "\HHDatabase.ixberen';Max Database Size=4091"
         End If

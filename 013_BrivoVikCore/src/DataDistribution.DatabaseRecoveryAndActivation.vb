@@ -46,7 +46,7 @@ Partial Public Class DataDistribution
     Public Sub ConnectToExistingDatabase(ByVal aDatabaseName As String, ByVal aConnectionString As String, ByVal aDatabasePath As String, ByVal anIsNewDatabase As Boolean)
         Dim lConnectionString As String = aConnectionString
         If Not aConnectionString.Contains(".ixberen2") Then
-            lConnectionString = "Data Source='" & IO.Path.Combine(aDatabasePath, aDatabaseName & ".ixberen2") & "';"
+            lConnectionString = "Data Source='" & IO.Path.Combine(aDatabasePath, aDatabaseName & ".ixberen2").Replace("'", "''") & "';"
         End If
         ConnectToExistingDatabase_SQLite(aDatabaseName, lConnectionString, anIsNewDatabase)
     End Sub
