@@ -43,6 +43,34 @@ Public Class ReplayTests
     End Sub
 
     <Fact>
+    Public Sub ExportedRawMessagesKeepEachRowsOwnSocket()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ixberen2")
+        Dim target = IO.Path.ChangeExtension(path, ".hhreplay")
+        Dim session = Guid.NewGuid()
+        Using connection As New SqliteConnection("Data Source=" & path)
+            connection.Open()
+            Using create = connection.CreateCommand()
+                create.CommandText = "CREATE TABLE RawMessagesTable (ID INTEGER, SessionID TEXT, ReceiveTime TEXT, MessageString TEXT, SocketId TEXT);" &
+                    "INSERT INTO RawMessagesTable VALUES (1, $s, 't1', '7;10', 'socket1'), (2, $s, 't2', '7;20', NULL)"
+                create.Parameters.AddWithValue("$s", session.ToString())
+                create.ExecuteNonQuery()
+            End Using
+        End Using
+        Try
+            Call New RawMessageExport().ProcessExport("Data Source=" & path, session, Guid.NewGuid(), target, True)
+
+            Dim receiver As New ReplayTestReceiver
+            Dim parser As New ReplayTestParser
+            Replay(New DatabaseTextFileReplayInterface(receiver, parser, target), receiver)
+
+            Assert.Equal({"socket1", ""}, parser.Tags)
+        Finally
+            File.Delete(path)
+            File.Delete(target)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SessionDatabaseReplayTakesTheSessionsRawMessagesInReceiveTimeOrder()
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ixberen2")
         Dim session = Guid.NewGuid()

@@ -286,6 +286,32 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub AnUnsetPitThresholdIsSavedAndLoadedBack()
+        Dim lDocument As New Xml.XmlDocument
+        Dim lRoot As Xml.XmlElement = lDocument.CreateElement("Track")
+        lDocument.AppendChild(lRoot)
+        Dim lSaved As New PitThresholdItemDescription("GT3", 120.5, Double.MaxValue)
+        lSaved.SaveToXML(lRoot)
+
+        Dim lLoaded As New PitThresholdItemDescription
+        lLoaded.LoadFromXML(CType(lRoot.FirstChild, Xml.XmlElement))
+
+        Assert.Equal(120.5, lLoaded.GreenThresholdTime)
+        Assert.Equal(Double.MaxValue, lLoaded.YellowThresholdTime)
+    End Sub
+
+    <Fact>
+    Public Sub ADriverTheFeedNamesNewInTheCarBecomesItsCurrentDriver()
+        Feed(RaceStart())
+        WaitFor(Function() Car("1") IsNot Nothing AndAlso Car("1").GetCurrentDriverLastName() = "Alpha")
+
+        Feed(New List(Of BaseTimingMessage) From {New DriverUpdateMessage("1", 0, "Delta")})
+        WaitFor(Function() Car("1").GetCurrentDriverLastName() <> "Alpha")
+
+        Assert.Equal("Delta", Car("1").GetCurrentDriverLastName())
+    End Sub
+
+    <Fact>
     Public Sub TheLapsAroundAStopComeAsItsInLapAndOutLapTimes()
         Dim lControl As New UIControlRecorder
         myDataDistribution.RegisterIUIUpdateControl(lControl)
