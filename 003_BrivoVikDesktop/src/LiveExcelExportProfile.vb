@@ -799,7 +799,7 @@ Public Class LiveExcelExportProfile
                     ' The UTC offset is in hours, so it is converted to seconds and the sum is
                     ' wrapped to one day. For example, TimeOfDay 82800 with offset 2 gives 82800 +
                     ' 7200 = 90000, and 90000 Mod 86400 = 3600, which prints as 01:00:00.000.
-                    WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat((aMessage.TimeOfDay + myUTCOffset * 3600) Mod 86400, True), "Time Of Day [hh:mm:ss.ddd]")
+                    WriteValueToWorkbook(aMessage.ItemID, aMessage.LapNumber, aMessage.StintNumber, aMessage.StintLapNumber, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(((aMessage.TimeOfDay + myUTCOffset * 3600) Mod 86400 + 86400) Mod 86400, True), "Time Of Day [hh:mm:ss.ddd]")
                 End If
 
                 ' Remaining time is session length minus this lap's elapsed time. For example,
