@@ -39,4 +39,27 @@ Public Class TemplateLibraryTests
         Assert.ThrowsAny(Of Exception)(Function() JsonConvert.DeserializeObject(Of TemplateLibrary)(lJson.Replace("""Min(LapTime(mainSession,mainCars))""", """Min(LapTime(mainSession,mainCars)""")))
     End Sub
 
+    <Fact>
+    Public Sub TheLibraryAndAStructureAreLoadedFromTheFilesTheyAreGiven()
+        Dim lLibrary As New TemplateLibrary
+        lLibrary.BuildListOfTemplates()
+        Dim lStructure As New ReportStructure
+        lStructure.BuildDTMRaceSessionStructure()
+        Dim lLibraryFile As String = Path.GetTempFileName()
+        Dim lStructureFile As String = Path.GetTempFileName()
+        File.WriteAllText(lLibraryFile, JsonConvert.SerializeObject(lLibrary))
+        ' As a structure file is saved: with the type of each element written in.
+        File.WriteAllText(lStructureFile, JsonConvert.SerializeObject(lStructure, New JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.All}))
+
+        Dim lDefinition As New ReportDefinition
+        lDefinition.LoadTemplateLibrary(lLibraryFile)
+        lDefinition.LoadReportStructure(lStructureFile)
+        File.Delete(lLibraryFile)
+        File.Delete(lStructureFile)
+
+        Assert.Equal(lLibrary.ListOfTemplates.Count, lDefinition.ListOfReportChannelTemplates.Count)
+        Assert.Equal(lStructure.ReportElements.Select(Function(e) e.Title), lDefinition.ListOfElements.Select(Function(e) e.Title))
+        Assert.Equal(1, DirectCast(lDefinition.ListOfElements(1), ReportChartElement).YIndexToPlot)
+    End Sub
+
 End Class
