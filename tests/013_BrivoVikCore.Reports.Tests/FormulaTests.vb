@@ -73,4 +73,19 @@ Public Class FormulaTests
         Assert.Equal(0, lEvaluator.NumberOfElements())
     End Sub
 
+    <Fact>
+    Public Sub AMovingAverageOverTheNextLapAveragesEachLapWithTheOneAfterIt()
+        ' Car 7's counted laps are 90.0, 92.0 and 91.0; the last one has no lap after it yet.
+        Dim lEvaluator As BaseFunctionEvaluator = ReportFunctionEvaluatorVisitor.ParseTree("MovingAverage(LapTime(mainSession,mainCars))",
+            New Dictionary(Of String, String()) From {{"mainSession", {myDatabase.SessionID.ToString()}}, {"mainCars", {"7"}}}, myDatabase.Container,
+            New List(Of CarProfileItem), New StatisticsSettingsContainer With {.MovingAverageLapsBefore = 0, .MovingAverageLapsAfter = 1},
+            New ServerCarProfileManager(1), BrivoVikCoreGlobals.eSoftwareMode.STANDALONE_SOFTWARE, New Dictionary(Of BaseFunctionEvaluatorContainer, BaseFunctionEvaluatorContainer))
+        lEvaluator.InitializeEvaluator()
+        myDatabase.WaitUntilReady(lEvaluator)
+
+        Assert.Equal(2, lEvaluator.NumberOfElements())
+        Assert.Equal(91.0, CDbl(lEvaluator.GetElementByIndex(0).ScalarValue()), 6)
+        Assert.Equal(91.5, CDbl(lEvaluator.GetElementByIndex(1).ScalarValue()), 6)
+    End Sub
+
 End Class

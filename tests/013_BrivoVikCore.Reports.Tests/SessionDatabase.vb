@@ -50,6 +50,14 @@ Public Class SessionDatabase
         Loop
     End Sub
 
+    Public Sub WaitUntilReady(anEvaluator As BaseFunctionEvaluator)
+        Dim lDeadline As DateTime = DateTime.Now.AddSeconds(20)
+        Do Until anEvaluator.EvaluatorReady OrElse DateTime.Now > lDeadline
+            Container.FlushDBResults()
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         myDatabase.ExitDatabase()
         Try
