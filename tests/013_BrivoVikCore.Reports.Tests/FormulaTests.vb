@@ -26,7 +26,7 @@ Public Class FormulaTests
     End Sub
 
     Private Function NewEvaluator(aFormula As String) As MasterExpressionEvaluator
-        Dim lAliases As New Dictionary(Of String, String()) From {{"mainSession", {myDatabase.SessionID.ToString()}}, {"mainCars", {"7"}}, {"otherCars", {"8"}}, {"BestX1", {"2"}}}
+        Dim lAliases As New Dictionary(Of String, String()) From {{"mainSession", {myDatabase.SessionID.ToString()}}, {"mainCars", {"7"}}, {"otherCars", {"8"}}, {"BestX1", {"2"}}, {"BestXPercent", {"66.7"}}}
         Return New MasterExpressionEvaluator(New ReportFunctionContainer("f1", aFormula, "Formula"), lAliases, myDatabase.Container,
                                              New List(Of CarProfileItem), New ServerCarProfileManager(1),
                                              New Dictionary(Of BaseFunctionEvaluatorContainer, BaseFunctionEvaluatorContainer))
@@ -86,6 +86,18 @@ Public Class FormulaTests
         Assert.Equal(2, lEvaluator.NumberOfElements())
         Assert.Equal(91.0, CDbl(lEvaluator.GetElementByIndex(0).ScalarValue()), 6)
         Assert.Equal(91.5, CDbl(lEvaluator.GetElementByIndex(1).ScalarValue()), 6)
+    End Sub
+
+    <Fact>
+    Public Sub AFractionalPercentageIsReadWithItsDecimalPointUnderAnyCulture()
+        Dim lCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ' 66.7 % of car 7's three counted laps: the two best, 90.0 and 91.0.
+            Assert.Equal(90.5, Evaluate("MinXPercentAvg(LapTime(mainSession,mainCars),BestXPercent)"), 6)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lCulture
+        End Try
     End Sub
 
 End Class
