@@ -475,7 +475,7 @@ Public Class StatisticalFunctionEvaluator
     ''' Starts the source evaluator. The results arrive later through HandleEvaluatorReadyChanged.
     ''' </summary>
     Public Overrides Async Function InitializeEvaluator() As Task
-        Me.myFunctionEvaluator.InitializeEvaluator()
+        Await Me.myFunctionEvaluator.InitializeEvaluator()
     End Function
 
 End Class

@@ -127,9 +127,7 @@ Public Class StatisticalFunctionEvaluatorArray
     End Function
 
     Public Overrides Async Function InitializeEvaluator() As Task
-        For Each theFunctionEvaluator In myFunctionEvaluators
-            theFunctionEvaluator.InitializeEvaluator()
-        Next
+        Await Task.WhenAll(myFunctionEvaluators.Select(Function(theFunctionEvaluator) theFunctionEvaluator.InitializeEvaluator()))
     End Function
 
 

@@ -240,9 +240,9 @@ Public Class StatisticalObjectFunctionEvaluator
     End Function
 
     ''' <summary>
-    ''' The inner call is not awaited. Results arrive through the ready event.
+    ''' The inner call is awaited. Results arrive through the ready event.
     ''' </summary>
     Public Overrides Async Function InitializeEvaluator() As Task
-        myFunctionEvaluator.InitializeEvaluator()
+        Await myFunctionEvaluator.InitializeEvaluator()
     End Function
 End Class

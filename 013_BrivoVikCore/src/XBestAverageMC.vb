@@ -420,10 +420,7 @@ Public Class XBestAverageMC
     End Sub
 
     Public Overrides Async Function InitializeEvaluator() As Task
-        MyBase.InitializeEvaluator()
-        If myQuantityFunctionEvaluator IsNot Nothing Then
-            myQuantityFunctionEvaluator.InitializeEvaluator()
-        End If
+        Await Task.WhenAll(MyBase.InitializeEvaluator(), If(myQuantityFunctionEvaluator IsNot Nothing, myQuantityFunctionEvaluator.InitializeEvaluator(), Task.CompletedTask))
     End Function
 
 End Class
