@@ -54,7 +54,7 @@ Public Class BasicMathEvaluator
     End Function
 
     Public Overloads Overrides Function Equals(obj As Object) As Boolean
-        If GetType(BasicMathEvaluator).IsAssignableFrom(obj.GetType) = False Then
+        If obj Is Nothing OrElse GetType(BasicMathEvaluator).IsAssignableFrom(obj.GetType) = False Then
             Return False
         End If
 
