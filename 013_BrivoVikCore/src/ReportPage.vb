@@ -222,7 +222,7 @@ Public Class ReportPage
         lPageFooterTitle.SetAttributeValue("class", "page-footer-title")
         ' The chapter title is appended after " - " only when it is not empty.
         If PageChapterTitle <> "" Then
-            lPageFooterTitle.InnerHtml = myPageTitle & " - " & PageChapterTitle
+            lPageFooterTitle.InnerHtml = myPageTitle & " - " & HtmlDocument.HtmlEncode(PageChapterTitle)
         Else
             lPageFooterTitle.InnerHtml = myPageTitle
         End If
