@@ -34,23 +34,31 @@ Public Class PerugiaHttpFeedTests
         End While
     End Sub
 
-    <Fact>
-    Public Sub ACarOfAClassComesAfterItsClass()
+    ''' <summary>Starts the server on a free port of 127.0.0.1 with aCrossingsPage and the feed on it.</summary>
+    Private Shared Function StartFeed(aCrossingsPage As String, receiver As CollectingReceiver, ByRef listener As HttpListener) As BrivoVik.Core.Definitions.Communication.ICommunicationInterface
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-        listener.Start()
-        Dim server As New Threading.Thread(Sub() Serve(listener)) With {.IsBackground = True}
+        Dim aListener As New HttpListener()
+        aListener.Prefixes.Add($"http://127.0.0.1:{port}/")
+        aListener.Start()
+        listener = aListener
+        Dim server As New Threading.Thread(Sub() Serve(aListener, aCrossingsPage)) With {.IsBackground = True}
         server.Start()
 
         CommunicationInterfaceFactory.RegisterMessageParsers(GetType(PerugiaAPIMessageProcessor).Assembly)
         Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"EventId", "E1"}, {"ChampionshipId", "C1"}, {"SessionId", "S1"}}))
-        Dim receiver As New CollectingReceiver()
         Dim feed = CommunicationInterfaceFactory.GetCommunicationInterfaceForLiveConnection(receiver, Nothing, New List(Of SocketConnectionInformation) From {New SocketConnectionInformation($"http://127.0.0.1:{port}", 1, False)}, New Guid("{A247EBD8-6513-4EDA-815B-7258E0FE1552}"), options)
         feed.StartInterface()
+        Return feed
+    End Function
+
+    <Fact>
+    Public Sub ACarOfAClassComesAfterItsClass()
+        Dim receiver As New CollectingReceiver()
+        Dim listener As HttpListener = Nothing
+        Dim feed = StartFeed(CrossingsPage, receiver, listener)
         Try
             Assert.True(receiver.WaitFor(Function(m) m.OfType(Of BasicTimeCrossingMessage).Any()))
             Dim messages = receiver.GetMessagesFromQueue()
@@ -64,21 +72,9 @@ Public Class PerugiaHttpFeedTests
 
     <Fact>
     Public Sub ACrossingByADriverNotListedForTheCarStillGivesItsLap()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-        listener.Start()
-        Dim server As New Threading.Thread(Sub() Serve(listener, CrossingsPage.Replace("""pilotaId"":1,""puntoId""", """pilotaId"":2,""puntoId"""))) With {.IsBackground = True}
-        server.Start()
-
-        CommunicationInterfaceFactory.RegisterMessageParsers(GetType(PerugiaAPIMessageProcessor).Assembly)
-        Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"EventId", "E1"}, {"ChampionshipId", "C1"}, {"SessionId", "S1"}}))
         Dim receiver As New CollectingReceiver()
-        Dim feed = CommunicationInterfaceFactory.GetCommunicationInterfaceForLiveConnection(receiver, Nothing, New List(Of SocketConnectionInformation) From {New SocketConnectionInformation($"http://127.0.0.1:{port}", 1, False)}, New Guid("{A247EBD8-6513-4EDA-815B-7258E0FE1552}"), options)
-        feed.StartInterface()
+        Dim listener As HttpListener = Nothing
+        Dim feed = StartFeed(CrossingsPage.Replace("""pilotaId"":1,""puntoId""", """pilotaId"":2,""puntoId"""), receiver, listener)
         Try
             Assert.True(receiver.WaitFor(Function(m) m.OfType(Of BasicTimeCrossingMessage).Any()))
         Finally
