@@ -47,10 +47,11 @@ Public Class SocketServerCommunicationInterface
     UpdateConnectionStatus(eCommunicationInterfaceStatus.Connecting)
     _Listener = New TcpListener(Net.IPAddress.Any, mySocketConnectionInformation.Port)
     _Listener.Start()
+    _Monitor = New MonitorInfo(_Listener, _Connections)
     ListenForClient()
     'according to https://msdn.microsoft.com/en-us/library/hh156550(v=vs.110).aspx Long running is appropriate for connection checking
     _ConnectionMontior = Task.Factory.StartNew(Sub() DoMonitorConnections(),
-                                               New MonitorInfo(_Listener, _Connections),
+                                               _Monitor,
                                                TaskCreationOptions.LongRunning)
     Return True
   End Function
@@ -75,7 +76,7 @@ Public Class SocketServerCommunicationInterface
 
   Private Sub DoAcceptClient(ByVal result As IAsyncResult)
     logger.Debug("accepting client")
-    Dim monitor As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+    Dim monitor As MonitorInfo = _Monitor
     If monitor.Listener IsNot Nothing AndAlso Not monitor.Cancel Then
       Dim info As ConnectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
       SyncLock myLockObject
@@ -104,7 +105,7 @@ Public Class SocketServerCommunicationInterface
   End Class
 
   Private Sub DoMonitorConnections()
-    Dim monitor As MonitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
+    Dim monitor As MonitorInfo = _Monitor
     Dim toDelete As List(Of ConnectionInfo)
     Do 'loop until canceled
       toDelete = New List(Of ConnectionInfo)
@@ -124,9 +125,12 @@ Public Class SocketServerCommunicationInterface
             monitor.Connections.Remove(toDelete(0))
             toDelete.RemoveAt(0)
           Loop
+          If monitor.Connections.Count = 0 AndAlso Not monitor.Cancel Then
+            UpdateConnectionStatus(eCommunicationInterfaceStatus.Connecting)
+          End If
         End If
       End SyncLock
-      _ConnectionMontior.Wait(1)
+      Thread.Sleep(1)
     Loop While Not monitor.Cancel
     SyncLock myLockObject
       For Each connection In monitor.Connections
@@ -145,6 +149,8 @@ Public Class SocketServerCommunicationInterface
     Private myQueueLock As New Object
 
     Private myQueueOfStrings As New Queue(Of String)
+    Private myClosed As Boolean = False
+    Private myDecoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
 
     Private myTimeServiceProtocol As Definitions.Communication.ISocketServerTSMessageParser
     Private myMessageReceiver As ITandSMessageRecevier
@@ -155,8 +161,6 @@ Public Class SocketServerCommunicationInterface
       _DataQueue = New Queue(Of Byte)
       myTimeServiceProtocol = aTimeServiceProtocol
       myMessageReceiver = aMessageReceiver
-
-      Task.Run(Sub() RunStringProcessing())
     End Sub
 
     Public ReadOnly Property Client As TcpClient
@@ -165,6 +169,7 @@ Public Class SocketServerCommunicationInterface
     Private Sub RunStringProcessing()
       Do
         Try
+          Dim wasClosed As Boolean = myClosed
           Dim count As Integer = 0
           SyncLock myQueueLock
             count = myQueueOfStrings.Count
@@ -191,6 +196,7 @@ Public Class SocketServerCommunicationInterface
               count = myQueueOfStrings.Count
             End SyncLock
           Loop
+          If wasClosed Then Exit Do
           Thread.Sleep(1000)
         Catch ex As Exception
           logger.Error(ex, "{AEDD0A47-FC88-49A6-8CAF-9E62EA98D36F}", "Error in RunStringProcessing")
@@ -203,6 +209,7 @@ Public Class SocketServerCommunicationInterface
       _Client = _Listener.EndAcceptTcpClient(result)
       If _Client IsNot Nothing AndAlso _Client.Connected Then
         _Stream = _Client.GetStream()
+        Task.Run(Sub() RunStringProcessing())
         Return True
       End If
       Return False
@@ -212,6 +219,8 @@ Public Class SocketServerCommunicationInterface
       Try
         _Stream.BeginRead(_Buffer, 0, _Buffer.Length, AddressOf DoReadData, Me)
       Catch ex As Exception
+        myClosed = True
+        If _Client IsNot Nothing Then _Client.Close()
       End Try
     End Sub
 
@@ -238,13 +247,16 @@ Public Class SocketServerCommunicationInterface
         If info.Stream IsNot Nothing AndAlso info.Stream.CanRead Then
           info._LastReadLength = info.Stream.EndRead(result)
           If info._LastReadLength = 0 Then
+            info.myClosed = True
             info.Client.Close()
             Exit Sub
           End If
           Dim data(info._LastReadLength - 1) As Byte
           Array.Copy(info._Buffer, data, info._LastReadLength)
 
-          Dim stringData As String = System.Text.Encoding.UTF8.GetString(data)
+          Dim chars(System.Text.Encoding.UTF8.GetMaxCharCount(info._LastReadLength) - 1) As Char
+          Dim charCount As Integer = info.myDecoder.GetChars(data, 0, data.Length, chars, 0)
+          Dim stringData As String = New String(chars, 0, charCount)
           SyncLock myQueueLock
             logger.Trace("{738CD144-E169-459F-BDD9-66583C96C281}", "Queuing the string")
             myQueueOfStrings.Enqueue(stringData)
@@ -252,10 +264,13 @@ Public Class SocketServerCommunicationInterface
           info.AwaitData()
         Else
           logger.Info("{5286246C-1CFC-4636-B22C-BE670587F71E}", "Disconnecting the client because we could not read the stream.")
+          info.myClosed = True
           info.Client.Close()
         End If
       Catch ex As Exception
         info._LastReadLength = -1
+        info.myClosed = True
+        info.Client.Close()
         logger.Error(ex, "{0F24E0F9-7B6C-4D3A-83BE-A7D83D2D807D}", "Error in DoReadData")
       End Try
     End Sub
@@ -276,6 +291,7 @@ Public Class SocketServerCommunicationInterface
   Private _Listener As TcpListener
   Private _Connections As New List(Of ConnectionInfo)
   Private _ConnectionMontior As Task
+  Private _Monitor As MonitorInfo
 
 #End Region
 
