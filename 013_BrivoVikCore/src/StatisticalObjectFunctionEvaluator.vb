@@ -190,6 +190,7 @@ Public Class StatisticalObjectFunctionEvaluator
                         While firstIndex < lNumElements AndAlso myFunctionEvaluator.GetElementByIndex(firstIndex).Empty
                             firstIndex += 1
                         End While
+                        If firstIndex < lNumElements Then
                         Dim lEl = myFunctionEvaluator.GetElementByIndex(firstIndex)
                         Dim lVal = lEl.GetValue(lByValue)
                         ' Each later output is its own value plus the previous output. For
@@ -205,6 +206,7 @@ Public Class StatisticalObjectFunctionEvaluator
                             End If
                             firstIndex += 1
                         End While
+                        End If
                     End If
                     RaiseEvaluatorReadyChanged()
                 Case "HistogramByValue"
