@@ -275,8 +275,8 @@ Public Class Stint
         SanitizedStintResult = GetStintAnalysisResult(mySanitizedLaps)
 
         ' Regressing Laptime on the three other columns needs more rows than parameters. With 3 or
-        ' 4 laps, only LapNumber and Laptime are kept.
-        If myAllLaps.Count = 3 OrElse myAllLaps.Count = 4 Then
+        ' 4 laps, or when IsValid is the same on every lap, only LapNumber and Laptime are kept.
+        If myAllLaps.Count = 3 OrElse myAllLaps.Count = 4 OrElse (myAllLaps.Count >= 5 AndAlso myAllLaps.Column(3).Variance = 0) Then
             Dim allLapsWithoutElapsedTime As Meta.Numerics.Statistics.MultivariateSample = New Meta.Numerics.Statistics.MultivariateSample("LapNumber", "Laptime")
             For i As Integer = 0 To myAllLaps.Count - 1
                 allLapsWithoutElapsedTime.Add(New Double() {myAllLaps.Column(0)(i), myAllLaps.Column(1)(i)})
