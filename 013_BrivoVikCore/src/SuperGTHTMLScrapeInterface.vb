@@ -181,6 +181,7 @@ Public Class SuperGTHTMLScrapeInterface : Implements IHTMLScrapeTSMessageParser
 
             'Reset column indexes
             carNumberIndex = -1
+            carStatusIndex = -1
             carClassIndex = -1
             teamDriverIndex = -1
             bestLapIndex = -1
