@@ -492,8 +492,13 @@ Public Class SuperGTLiveParser
 			logger.Error(ex, "{E2AC6D8A-F9C7-4DBE-A5C4-BB3D6FD7A321}", "Error in timer callback")
 		Finally
 			' Restart the timer if we're still running
-			If _isRunning AndAlso Not _isStopping AndAlso _timer IsNot Nothing Then
-				_timer.Change(_timerInterval, Threading.Timeout.Infinite)
+			Dim pollTimer As Timer = _timer
+			If _isRunning AndAlso Not _isStopping AndAlso pollTimer IsNot Nothing Then
+				Try
+					pollTimer.Change(_timerInterval, Threading.Timeout.Infinite)
+				Catch ex As ObjectDisposedException
+					' Timer was disposed by Stop; nothing to restart
+				End Try
 			End If
 		End Try
 	End Sub
@@ -725,10 +730,14 @@ Public Class SuperGTLiveParser
 					Dim driverSuffix As Integer = 0
 					Dim driverIdentifier As String = "A"
 
-					If lapData.Driver.ToUpper().Contains("B") Then
-						driverSuffix = 1
-						driverIdentifier = "B"
-					End If
+					Select Case lapData.Driver.Trim().ToUpper()
+						Case "B"
+							driverSuffix = 1
+							driverIdentifier = "B"
+						Case "C"
+							driverSuffix = 2
+							driverIdentifier = "C"
+					End Select
 
 					' Look up the correct driver name from hardcoded dictionary
 					Dim driverNameKey As (String, String) = (carNumber, driverIdentifier)
