@@ -141,10 +141,12 @@ Partial Public Class SwissTimingCSVImporter
                     tCar.ListOfLaps(tIndex).PitStop = tPit
                 End If
                 ' Walks back from the pit lap and sets every lap to the in driver until it
-                ' reaches a lap that already has that driver. Laps of an earlier stint with
-                ' another driver are overwritten too, so the result depends on the order of
-                ' the pit list.
+                ' reaches a lap that already has that driver or an earlier pit lap, so laps of
+                ' an earlier stint keep their driver.
                 For tLapIdx As Integer = tIndex To 0 Step -1
+                    If tLapIdx < tIndex AndAlso tCar.ListOfLaps(tLapIdx).PitStop IsNot Nothing Then
+                        Exit For
+                    End If
                     If tCar.ListOfLaps(tLapIdx).Driver = "Unknown" Or tCar.ListOfLaps(tLapIdx).Driver = "" Or tCar.ListOfLaps(tLapIdx).Driver <> tPit.InDriver Then
                         tCar.ListOfLaps(tLapIdx).Driver = tPit.InDriver
                     Else
@@ -172,6 +174,7 @@ Partial Public Class SwissTimingCSVImporter
         Else
             Dim tPreviousLap As ImportLap = Nothing
             For Each tCar In myListOfCars
+                tPreviousLap = Nothing
                 For tLapIdx As Integer = 0 To tCar.ListOfLaps.Count - 1
                     Dim tLap As ImportLap = tCar.ListOfLaps(tLapIdx)
                     'need to check for speed trap only at full laps to avoid treating half laps with lower speed trap speed as in laps
@@ -236,9 +239,8 @@ Partial Public Class SwissTimingCSVImporter
     End Function
 
     Private Function GetPitInLapIndex(aListOfLaps As List(Of ImportLap), anPitOutET As Double) As Integer
-        ' With fewer than two laps nothing matches, even when the single lap's window would
-        ' contain the pit-out time.
-        If aListOfLaps.Count < 2 Then
+        ' With no laps nothing matches; a single lap is checked through the last-lap window.
+        If aListOfLaps.Count < 1 Then
             Return -1
         End If
 
@@ -621,9 +623,10 @@ Partial Public Class SwissTimingCSVImporter
                 End If
 
                 If tryToReadPitStopFromSectorTimesFile AndAlso PitInColumnIndex >= 0 AndAlso PitInColumnIndex < tArrayRowData.Count Then
-                    ' Boolean.Parse accepts only True or False, in any case. An empty or
-                    ' numeric value throws FormatException out of StartDataImport.
-                    Dim tIsPitIn As Boolean = Boolean.Parse(tArrayRowData(PitInColumnIndex))
+                    ' Boolean.TryParse accepts only True or False, in any case. An empty or
+                    ' numeric value counts as False.
+                    Dim tIsPitIn As Boolean = False
+                    Boolean.TryParse(tArrayRowData(PitInColumnIndex), tIsPitIn)
                     tCurrentLap.IsInLap = tIsPitIn
                     tCurrentLap.PitOutRequiredAfterSF = tIsPitIn
                 End If
