@@ -969,13 +969,13 @@ Public Class SwissTimingMessageParser
     ''' <summary>
     ''' Elapsed session seconds with clock stops taken out. Example: start 14:00:00, a stop from
     ''' 14:10:00 to 14:15:00 (300 s recorded), a call at 14:20:00 gives 1200 - 300 = 900. While
-    ''' stopped it returns the stop instant minus the start. The first call past each "reset tlw
+    ''' stopped it returns the stop instant minus the start, less earlier stops. The first call past each "reset tlw
     ''' after" threshold also sets myResetTLW.
     ''' </summary>
     Private Function GetSessionElapsedTime(aCurrentDateTime As DateTime) As Double
         If myIsSessionTimeStopped Then
-            ' if stopped, return the difference between when it stopped & the start
-            GetSessionElapsedTime = (mySessionTimeStopped - mySessionStartTime).TotalSeconds
+            ' if stopped, return the difference between when it stopped & the start, less earlier stop periods
+            GetSessionElapsedTime = (mySessionTimeStopped - mySessionStartTime).TotalSeconds - mySessionStoppedPeriods.Sum()
         Else
             Dim currentTime As Double = (aCurrentDateTime - mySessionStartTime).TotalSeconds
             currentTime -= mySessionStoppedPeriods.Sum()
@@ -983,7 +983,7 @@ Public Class SwissTimingMessageParser
             ' Each threshold fires once for the life of the parser: its flag is set to true
             ' here and never cleared, not even on a session change.
             If myResetTLWElapsedTimes IsNot Nothing Then
-                For Each item In myResetTLWElapsedTimes
+                For Each item In myResetTLWElapsedTimes.ToList()
                     If currentTime > item.Key Then
                         If Not item.Value Then
                             ' The reset message itself is emitted by the caller ahead of the
@@ -1356,7 +1356,7 @@ Public Class SwissTimingMessageParser
             'need to consume the INVALID passings when not searching for invalid laps
             'so all laps that come out of here are considered valid
             If aSearchForInvalidLapsOnly Then
-                Dim myRecord As New XMLInvalid(anElem.ToString, ID) With {.CarID = myPassing.CarID, .TimeOfDay = myPassing.TimeOfDay, .LapTime = myPassing.LapTime, .IsValid = myPassing.IsValid}
+                Dim myRecord As New XMLInvalid(anElem.ToString, ID) With {.CarID = myPassing.CarID, .TimeOfDay = myPassing.TimeOfDay, .LapTime = myPassing.LapTime, .IsValid = myPassing.IsValid, .LapNumber = myPassing.LapNumber}
                 myListOfMessages.Clear()
                 myListOfMessages.Add(myRecord)
                 Return myListOfMessages.ToArray
@@ -1366,7 +1366,6 @@ Public Class SwissTimingMessageParser
             myListOfMessages.Add(myPassing)
         End If
 
-        myListOfMessages.Add(myPassing)
         Return myListOfMessages.ToArray
 
     End Function
