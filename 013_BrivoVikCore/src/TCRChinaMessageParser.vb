@@ -165,6 +165,7 @@ Public Class TCRChinaMessageParser
 
         For Each row In bodyNode.ChildNodes
             If row.Name = "tr" Then
+                row.ChildNodes.Where(Function(n) n.NodeType <> HtmlNodeType.Element).ToList().ForEach(Sub(n) n.Remove())
                 Dim carNumber As String = row.ChildNodes(myCarNumberColumn).InnerText.Trim()
                 If carNumber <> "" Then
                     Dim car As HTMLScrapeCar = GetCarByID(carNumber)
@@ -230,6 +231,7 @@ Public Class TCRChinaMessageParser
                     End If
 
                     If myPitOutWords.Contains(pitString.ToLower) AndAlso car.IsInPits Then
+                        car.IsInPits = False
                         Dim message As New PitOutMessage(car.ID, myLastSessionTime, -1, -1)
                         resultList.Add(message)
                     End If
