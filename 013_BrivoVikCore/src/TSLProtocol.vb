@@ -679,13 +679,14 @@ Public Class TSLProtocol
         Dim tTrack As String = CStr(ajObj("TrackDisplayName"))
         If tTrack IsNot Nothing Then track = tTrack
 
+        Dim displayEventName As String = myEventName
         If myEventName <> "" Then
-            myEventName = sSeries & " - " & myEventName
+            displayEventName = sSeries & " - " & myEventName
         ElseIf track <> "" Then
-            myEventName = sSeries & " - " & track
+            displayEventName = sSeries & " - " & track
         End If
 
-        returnValue.Add(New EventMessage(myEventName, aTimeOfReceipt))
+        returnValue.Add(New EventMessage(displayEventName, aTimeOfReceipt))
 
         Dim sessionInfo As New SessionInfoMessage(CStr(sessionID), sessionName, sessionType, Me, aTimeOfReceipt, New Integer?(-1), New Double?(myLengthTime), Nothing)
         sessionInfo.UTCOffset = myUTCOffset
