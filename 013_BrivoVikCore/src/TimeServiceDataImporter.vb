@@ -260,7 +260,7 @@ Public Class TimeServiceDataImporter
         Dim aTimeOfDay As Double = 0
         Dim aLapTime As Double = 0
 
-        If CAR_ID_COL_INDEX < lColumnList.Count Then
+        If CAR_ID_COL_INDEX >= 0 AndAlso CAR_ID_COL_INDEX < lColumnList.Count Then
             aCarNumber = lColumnList(CAR_ID_COL_INDEX).Trim().Trim(""""c).Trim()
             Dim lCar As ImportCar = GetImportCar(aCarNumber)
 
@@ -277,7 +277,7 @@ Public Class TimeServiceDataImporter
 
             ' An elapsed time below the previous lap's time is read as a wrap past 24 h. For
             ' example, a previous lap at 86,390 s and this value at 20 s gives 86,420 s.
-            If lCar.ListOfLaps.Count > 0 AndAlso aElapsedTime < lCar.ListOfLaps.Last.ElapsedTime Then
+            If aElapsedTime >= 0 AndAlso lCar.ListOfLaps.Count > 0 AndAlso aElapsedTime < lCar.ListOfLaps.Last.ElapsedTime Then
                 aElapsedTime += 60 * 60 * 24
             End If
 
@@ -296,11 +296,11 @@ Public Class TimeServiceDataImporter
             Dim aTimeOffset As Double = aTimeOfDay - aElapsedTime
 
             ' set identity information of team
-            If TEAM_NAME_COL_INDEX < lColumnList.Count AndAlso lColumnList(TEAM_NAME_COL_INDEX) IsNot Nothing AndAlso lColumnList(TEAM_NAME_COL_INDEX) <> "" Then
+            If TEAM_NAME_COL_INDEX >= 0 AndAlso TEAM_NAME_COL_INDEX < lColumnList.Count AndAlso lColumnList(TEAM_NAME_COL_INDEX) IsNot Nothing AndAlso lColumnList(TEAM_NAME_COL_INDEX) <> "" Then
                 lCar.TeamName = lColumnList(TEAM_NAME_COL_INDEX)
 
             End If
-            If CAR_MAKE_COL_INDEX < lColumnList.Count AndAlso lColumnList(CAR_MAKE_COL_INDEX) IsNot Nothing AndAlso lColumnList(CAR_MAKE_COL_INDEX) <> "" Then
+            If CAR_MAKE_COL_INDEX >= 0 AndAlso CAR_MAKE_COL_INDEX < lColumnList.Count AndAlso lColumnList(CAR_MAKE_COL_INDEX) IsNot Nothing AndAlso lColumnList(CAR_MAKE_COL_INDEX) <> "" Then
                 lCar.CarMake = lColumnList(CAR_MAKE_COL_INDEX)
 
                 ' These are case-sensitive substring checks, and the first match wins. A make
@@ -364,7 +364,7 @@ Public Class TimeServiceDataImporter
                 ' Values that are not above zero are stored as a -1 sector, so sector
                 ' positions stay aligned. Columns past the end of the row add nothing, so a
                 ' lap can have fewer than three sectors.
-                If S1_TIME_COL_INDEX + i < lColumnList.Count Then
+                If S1_TIME_COL_INDEX >= 0 AndAlso S1_TIME_COL_INDEX + i < lColumnList.Count Then
                     Dim aSectorTime As Double = LapTimeStrings.ConvertTimeStringToDouble(lColumnList(S1_TIME_COL_INDEX + i).Trim().Trim(""""c).Trim())
 
                     If aSectorTime > 0 Then
