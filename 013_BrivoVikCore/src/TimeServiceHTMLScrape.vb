@@ -375,7 +375,7 @@ Public Class TimeServiceHTMLScrape
                                 ' column is left out, which shifts later entries down.
                                 For iCounter = 1 To myNumberOfSectors
                                     Dim mySectorIndex As Integer
-                                    If myListOfSectorIndices.TryGetValue(iCounter, mySectorIndex) Then
+                                    If myListOfSectorIndices.TryGetValue(iCounter, mySectorIndex) AndAlso mySectorIndex < myTableRow.ChildNodes.Count Then
                                         Dim parsedSectorTime As Double = LapTimeStrings.ConvertTimeStringToDouble(myTableRow.ChildNodes(mySectorIndex).InnerText)
                                         myRowModel.ListOfSectorTimes.Add(parsedSectorTime)
                                     End If
