@@ -420,14 +420,20 @@ Public Class TimeServiceNL
 
         If (aDict.TryGetValue("TeamName", aTeamName)) Then
             aTeamName = aTeamName.Trim().Trim(""""c).Trim()
+        Else
+            aTeamName = "%^&*&^%"
         End If
 
         If (aDict.TryGetValue("VehicleBrand", aVehicleBrand)) Then
             aVehicleBrand = aVehicleBrand.Trim().Trim(""""c).Trim()
+        Else
+            aVehicleBrand = "%^&*&^%"
         End If
 
         If (aDict.TryGetValue("VehicleType", aVehicleType)) Then
             aVehicleType = aVehicleType.Trim().Trim(""""c).Trim()
+        Else
+            aVehicleType = "%^&*&^%"
         End If
 
         ' A ClassInformationMessage is sent only when RaceClass is present. Otherwise the
@@ -573,10 +579,10 @@ Public Class TimeServiceNL
         Dim pos As Integer = myMessageString.IndexOf(vbCrLf)
         ' A CRLF at the very start of the buffer would give pos = 0 and end the loop at once, so
         ' those two characters are dropped first.
-        If pos = 0 AndAlso myMessageString.Length >= 2 Then
+        Do While pos = 0 AndAlso myMessageString.Length >= 2
             myMessageString = myMessageString.Remove(0, 2)
             pos = myMessageString.IndexOf(vbCrLf)
-        End If
+        Loop
         Do While pos > 0
             Dim aString As String = myMessageString.Substring(0, pos)
             myMessageString = myMessageString.Remove(0, pos + 2)
@@ -587,10 +593,10 @@ Public Class TimeServiceNL
             End If
 
             pos = myMessageString.IndexOf(vbCrLf)
-            If pos = 0 AndAlso myMessageString.Length >= 2 Then
+            Do While pos = 0 AndAlso myMessageString.Length >= 2
                 myMessageString = myMessageString.Remove(0, 2)
                 pos = myMessageString.IndexOf(vbCrLf)
-            End If
+            Loop
         Loop
 
         Return Ret.ToArray()
