@@ -144,7 +144,7 @@ Public Class TimeServiceNL_MultipleSectors
 
                 Return xResult
             Case Else
-                xResult = MyBase.HandleMessage(aDataID, aDict, DateTime.Now)
+                xResult = MyBase.HandleMessage(aDataID, aDict, messageTime)
 
                 If (xResult IsNot Nothing) Then
                     'Also increment only the accumulated laps
