@@ -610,11 +610,11 @@ Public MustInherit Class TimeServiceTeamStreamBase
 
         Dim aCar As Car = Nothing
         If myListOfCars IsNot Nothing Then
-            ' If eid matches an enrolled car, the enrolled car number replaces the number in the
-            ' pass. When eid is absent, the car is looked up by number.
+            ' If eid matches an enrolled car with a number, the enrolled car number replaces the
+            ' number in the pass. When eid is absent, the car is looked up by number.
             If Not String.IsNullOrEmpty(ThisCarID) Then
                 aCar = (From x In myListOfCars Where x?.CarID = ThisCarID).FirstOrDefault
-                If aCar Is Nothing Then
+                If aCar Is Nothing OrElse String.IsNullOrEmpty(aCar.CarNumber) Then
                 Else
                     ThisCarNumber = aCar.CarNumber
                 End If
@@ -862,7 +862,7 @@ Public MustInherit Class TimeServiceTeamStreamBase
                 Else
                     Dim StringMillisecondSectorTimeValue As String = aPassElem.Element("inttime").Value
                     Dim DoubleTimeValue As Double = LapTimeStrings.ConvertTimeStringToDouble(StringMillisecondSectorTimeValue)
-                    If DoubleTimeValue > 0 Then
+                    If DoubleTimeValue > 0 AndAlso aSectionTimeLine IsNot Nothing Then
                         Dim aAdvSectorMessage As New AdvSectorTimeLineCrossing(ThisCarNumber, SectionIndex + 1, ReceivedTimeOfDay, DoubleTimeValue, False, myLaptimeDouble, False)
                         theseMessages.Add(aAdvSectorMessage)
                         theseMessages.AddRange(myFeedManager.ProcessExternalLoopCrossing(ThisCarNumber, SectionIndex + 1, 0, myLaptimeDouble))
