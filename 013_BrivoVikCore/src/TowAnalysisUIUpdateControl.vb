@@ -122,6 +122,8 @@ Public Class TowAnalysisUIUpdateControl
                     ReceiveUIUpdateMessage(myTempMessage, True)
                 Next
 
+                _tempListofUIUpdateMessages.Clear()
+
                 'Tow Recalculate
                 Recalculate()
 
@@ -207,6 +209,7 @@ Public Class TowAnalysisUIUpdateControl
             myListOfRawCrossings.Clear()
             myListOfBestGeneratedMessages.Clear()
             _tempListofUIUpdateMessages.Clear()
+            _allLoops.Clear()
         End If
 
     End Sub
