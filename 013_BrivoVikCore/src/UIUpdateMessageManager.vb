@@ -171,8 +171,10 @@ Public Class UIUpdateMessageManager
 	''' Returns a copy and empties the buffer, so each buffered message is handed out once.
 	''' </summary>
 	Public Function GetAllReplayUIUpdateMessages() As List(Of IUIUpdateMessage)
-		GetAllReplayUIUpdateMessages = myListOfReplayUIUpdateMessage.ToList
-		myListOfReplayUIUpdateMessage.Clear()
+		SyncLock myLockObject
+			GetAllReplayUIUpdateMessages = myListOfReplayUIUpdateMessage.ToList
+			myListOfReplayUIUpdateMessage.Clear()
+		End SyncLock
 	End Function
 
 	Public Sub RegiesterIUIUpdateControl(aControl As IUIUpdateControl, aListOfCars As List(Of CarDataItem), aListOfCategories As BindingList(Of CategoryCorrelationItem), aTrackInfo As TrackDefinition, aDataScoreboard As DataScoreboard, aStatsSettingsContainer As StatisticsSettingsContainer)
@@ -1249,7 +1251,7 @@ Public Class UIUpdateMessageManager
 						Dim tempNoteID As String = CType(message.DataStruct(1), Generic.List(Of String))(tempIdx)
 						Dim tempCarID As String = CType(message.DataStruct(0), Generic.List(Of String))(tempIdx)
 						Dim tempComment = CType(message.DataStruct(3), Generic.List(Of String))(tempIdx)
-						Dim tempTimeOfDayString As String = CType(message.DataStruct(2), Generic.List(Of String))(tempIdx)
+						Dim tempTimeOfDayString As String = CType(message.DataStruct(2), Generic.List(Of Double))(tempIdx).ToString("R")
 						Dim tempTimeOfDay As Double = -1
 						' When parsing fails, Double.TryParse sets the value to 0. An unparsable
 						' string therefore gives 0, not the -1 the value starts at.
@@ -1289,7 +1291,7 @@ Public Class UIUpdateMessageManager
 						Dim tempCarID As String = CType(message.DataStruct(0), Generic.List(Of String))(tempIdx)
 						Dim tempStintID As String = CType(message.DataStruct(1), Generic.List(Of String))(tempIdx)
 						Dim tempTagTypeID As String = CType(message.DataStruct(2), Generic.List(Of String))(tempIdx)
-						Dim tempValueRaw As String = CType(message.DataStruct(3), Generic.List(Of String))(tempIdx)
+						Dim tempValueRaw As String = CType(message.DataStruct(3), Generic.List(Of Double))(tempIdx).ToString("R")
 						Dim tempValue As Double = -1
 						' When parsing fails, Double.TryParse sets the value to 0, not -1.
 						Double.TryParse(tempValueRaw, tempValue)
@@ -1297,7 +1299,7 @@ Public Class UIUpdateMessageManager
 					Next
 
 					If tempUIRoutingObject.UseBulkMessage Then
-						Me.EnqueueMessageToBothQueues(New BulkRefreshDataUIUpdateMessage(tempUIRoutingObject.TargetControlID, tempListOfUIUpdateMessage, eBulkMessageSource.DatabaseInitialization))
+						Me.EnqueueMessageToBothQueues(New BulkRefreshDataUIUpdateMessage(tempUIRoutingObject.TargetControlID, tempListOfUIUpdateMessage, tempUIRoutingObject.RoutingId, eBulkMessageSource.DatabaseInitialization))
 					Else
 						Me.EnqueueMessageToBothQueues(tempListOfUIUpdateMessage.ToArray)
 					End If
