@@ -22,7 +22,7 @@ Public Class USACMultiloopProtocol
     Protected Overrides Function HandleDriverMessage(ByVal aMessage As String, ByVal splitMessage As String()) As BaseTimingMessage()
         ' Field 2 is compared by its numeric value, so leading zeros in the raw text don't
         ' matter. Text that isn't a number throws here.
-        Dim transponderNumber As String = Convert.ToInt32(splitMessage(2))
+        Dim transponderNumber As String = Convert.ToInt32(splitMessage(2), 16)
 
         Dim driverId As String = splitMessage(5)
 
