@@ -64,13 +64,15 @@ Public Class VLNHTMLScrapeInterface : Implements IHTMLScrapeTSMessageParser
         If aPageHTMl = "" Then Return Nothing
         Dim doc As New HtmlDocument()
         doc.LoadHtml(aPageHTMl)
+        Dim aPreviousSessionName As String = myCurrentSessionName
         Try
 
             Return ProcessHTMLDoc(doc)
 
         Catch ex As Exception
-            ' On any exception, every message built so far for this page is dropped. Session
-            ' name and car state may already be updated, so those changes are not sent again.
+            ' On any exception, every message built so far for this page is dropped. The session
+            ' name is restored so a new session is detected again on the next page.
+            myCurrentSessionName = aPreviousSessionName
             logger.Error(ex, "{44FE135A-D313-41A7-B6F2-FEEC34B3D9A9}", "Error parsing HTML document")
         End Try
         Return Nothing
@@ -120,7 +122,7 @@ Public Class VLNHTMLScrapeInterface : Implements IHTMLScrapeTSMessageParser
                     Dim aNumLaps As Integer = -1
                     For Each aRowNode As HtmlNode In rows
                         Dim cells As HtmlNodeCollection = aRowNode.SelectNodes("td")
-                        If cells IsNot Nothing AndAlso cells.Count >= 8 Then
+                        If cells IsNot Nothing AndAlso cells.Count > myS5TimeCOlumn Then
                             Dim aCarNumber = cells(myCarNumberColumn).InnerText.Trim()
                             If aCarNumber <> "" Then
                                 ' Cars are keyed by the trimmed car number text, and the list
