@@ -138,7 +138,7 @@ Public Class VLNHTMLScrapeInterface9Sectors
                 For Each aNode In bodyChildren
                     Dim tableCellNodesCollection = aNode.SelectNodes("td")
 
-                    If tableCellNodesCollection.Count >= 8 Then
+                    If tableCellNodesCollection IsNot Nothing AndAlso tableCellNodesCollection.Count > myS9TimeCOlumn Then
                         Dim carNumber = tableCellNodesCollection(myCarNumberColumn).InnerText.Trim()
                         ' Rows with an empty number cell are skipped.
                         If carNumber <> "" Then
@@ -293,7 +293,7 @@ Public Class VLNHTMLScrapeInterface9Sectors
                                 currentLapNum = lapNumber
                             End If
 
-                            Dim bestLapString = aNode.ChildNodes(myBestLapColumn).InnerText.Trim()
+                            Dim bestLapString = tableCellNodesCollection(myBestLapColumn).InnerText.Trim()
                             ' MaxValue stands for no best lap yet when the cell shows "-".
                             Dim bestLap As Double = Double.MaxValue
                             If bestLapString <> "-" Then
