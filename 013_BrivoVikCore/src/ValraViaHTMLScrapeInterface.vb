@@ -261,7 +261,7 @@ Public Class ValraViaHTMLScrapeInterface
                     Dim myTotalTimeStr As String = child?.Descendants.FirstOrDefault(Function(n) n.HasClass("datatable-cell-total-time"))?.FirstChild?.InnerHtml
                     If myTotalTimeStr <> "" Then myNewTotalTime = LapTimeStrings.ConvertTimeStringToDouble(myTotalTimeStr)
 
-                    Dim myLastLapTimeStr As String = child?.Descendants.FirstOrDefault(Function(n) n.HasClass("datatable-cell-last-lap-time"))?.FirstChild?.InnerHtml
+                    Dim myLastLapTimeStr As String = If(child?.Descendants.FirstOrDefault(Function(n) n.HasClass("datatable-cell-last-lap-time"))?.FirstChild?.InnerHtml, "-")
 
                     ' The pit words must match the whole lowercased last-lap cell exactly, so
                     ' "pit in" matches but "pit in 2" does not. The PitInMessage goes out
@@ -389,9 +389,9 @@ Public Class ValraViaHTMLScrapeInterface
                     If myCar Is Nothing Then
                         myCar = New HTMLScrapeCar(myNumber, "", "")
                         myListOfCars.Add(myCar)
-                        ' The classic layout reserves five sector slots whatever the
-                        ' configured sector count is.
-                        myCar.UpdateNumberOfSectors(5)
+                        ' The classic layout reserves at least five sector slots, or the
+                        ' configured sector count when that is larger.
+                        myCar.UpdateNumberOfSectors(Math.Max(5, myNumberOfSectors))
 
                         Dim myNewClass As String = ""
 
