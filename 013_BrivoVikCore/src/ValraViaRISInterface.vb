@@ -32,7 +32,7 @@ Public Class ValraViaRISInterface
                 End If
 
                 If _telemetrySdk IsNot Nothing Then
-                    retList.Add(New CommunicationInterfaceConnectionStatusChangedItem(_telemetrySdk.GetConnectionStatus(), myHost, _telemetrySdk.ConnectionStatusMessage))
+                    retList.Add(New CommunicationInterfaceConnectionStatusChangedItem(_telemetrySdk.GetConnectionStatus(), myTelemetryHost, _telemetrySdk.ConnectionStatusMessage))
                 End If
             End SyncLock
 
