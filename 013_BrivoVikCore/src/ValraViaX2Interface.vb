@@ -142,11 +142,16 @@ GetType(ExtendedLogger))
                 End If
                 If anOptions.AdditionalConnectionInformation.ContainsKey("X2 Config File Path") Then
                     myConfigFilePath = anOptions.AdditionalConnectionInformation.Item("X2 Config File Path")
-                    ' A missing file or bad JSON throws into the catch below. That also skips
-                    ' the start time and history options read after it.
-                    Dim jsonText As String = System.IO.File.ReadAllText(myConfigFilePath)
-                    myX2Config = JsonConvert.DeserializeObject(Of X2ConfigDefinition2)(jsonText)
-                    RefreshConfigurationMessages()
+                    ' A missing file or bad JSON is logged here, and the start time and history
+                    ' options read after it are still applied.
+                    Try
+                        Dim jsonText As String = System.IO.File.ReadAllText(myConfigFilePath)
+                        myX2Config = JsonConvert.DeserializeObject(Of X2ConfigDefinition2)(jsonText)
+                        RefreshConfigurationMessages()
+                    Catch ex As Exception
+                        logger.Error(ex, "{7D2E4A91-3C5B-4F08-9A6E-2B1C8D5F4E73}",
+                                     "Error reading the X2 config file")
+                    End Try
                 End If
                 If anOptions.AdditionalConnectionInformation.ContainsKey("Session Start Time") Then
                     ' The text must match this exact format. On failure TryParseExact sets
@@ -241,6 +246,8 @@ GetType(ExtendedLogger))
 
                 aData = myMTA.CreateEventDataLiveWithResend(aStartTimeUTC)
             Catch ex As Exception
+                logger.Error(ex, "{A4C61E2F-8B37-4D95-B0E2-6F1D3C7A9B58}", "Error creating the session history event data")
+                StopInterface()
                 Return False
             End Try
         Else
@@ -479,13 +486,13 @@ GetType(ExtendedLogger))
                         Function(x) Not String.IsNullOrEmpty(x.SecondaryTransponder) AndAlso
                                     CDbl(x.SecondaryTransponder) = item.TransponderID)
                     If aManualCar IsNot Nothing Then
-                        ' Exit Sub leaves the whole handler, not just this item. The remaining
-                        ' passings in passingList and every message already in
-                        ' aPassingMessages are dropped. This path is taken whenever a manual
-                        ' car reaches the same loop twice in a row, for example when its main
-                        ' and secondary transponders are both read there.
+                        ' Continue For skips only this item; the remaining passings in
+                        ' passingList and the messages already in aPassingMessages are kept.
+                        ' This path is taken whenever a manual car reaches the same loop twice
+                        ' in a row, for example when its main and secondary transponders are
+                        ' both read there.
                         If aManualCar.LastTransponderCrossing = item.LoopID Then
-                            Exit Sub
+                            Continue For
                         Else
                             aManualCar.LastTransponderCrossing = item.LoopID
                         End If
@@ -494,7 +501,7 @@ GetType(ExtendedLogger))
                     ' Same rule for the main transponder. LastTransponderCrossing is shared by
                     ' both transponders of the car.
                     If aManualCar.LastTransponderCrossing = item.LoopID Then
-                        Exit Sub
+                        Continue For
                     Else
                         aManualCar.LastTransponderCrossing = item.LoopID
                     End If
