@@ -98,7 +98,7 @@ Public Class Wige3Sectors
                 ' are returned.
                 If intTime > 0 Then
                     'Get the sector number from the type string
-                    If sessionTimeInSeconds = -1 Then Return Nothing
+                    If crossingTime < 0 Then Return Nothing
                     ' "IT1" gives "1", which is used both as the sector line id and in the
                     ' speed trap name "Spd1". These must match the ids in
                     ' CreateDefaultWigeTrack.
