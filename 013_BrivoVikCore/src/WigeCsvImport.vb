@@ -396,7 +396,7 @@ Public Class WigeCsvImport
         ' and driver name likewise take the last row's values.
         car.CarCategory = "Unknown"
 
-        If Not String.IsNullOrEmpty(columns(myCarCategoryColumnIndex).Trim) Then
+        If myCarCategoryColumnIndex < columns.Count AndAlso Not String.IsNullOrEmpty(columns(myCarCategoryColumnIndex).Trim) Then
             car.CarCategory = columns(myCarCategoryColumnIndex).Trim
         End If
 
@@ -413,8 +413,10 @@ Public Class WigeCsvImport
                     Dim driverFirstNameIndex As Int32 = myDriver1FIrstNameColumnIndex + (driverNumber - 1) * 8
                     Dim driverLastNameIndex As Int32 = myDriver1LastNameColumnIndex + (driverNumber - 1) * 8
 
-                    driverName = columns(driverFirstNameIndex).Trim & " " & columns(driverLastNameIndex).Trim
-                    car.DriverName = driverName
+                    If driverFirstNameIndex < columns.Count AndAlso driverLastNameIndex < columns.Count Then
+                        driverName = columns(driverFirstNameIndex).Trim & " " & columns(driverLastNameIndex).Trim
+                        car.DriverName = driverName
+                    End If
                 ElseIf myDriver1FIrstNameColumnIndex < columns.Count Then
                     driverName = columns(myDriver1FIrstNameColumnIndex).Trim & " " & columns(myDriver1LastNameColumnIndex).Trim
                     car.DriverName = driverName
@@ -427,8 +429,10 @@ Public Class WigeCsvImport
                     Dim driverFirstNameIndex As Int32 = myDriver1FIrstNameColumnIndex + (driverNumber - 1) * 2
                     Dim driverLastNameIndex As Int32 = myDriver1LastNameColumnIndex + (driverNumber - 1) * 2
 
-                    driverName = columns(driverFirstNameIndex).Trim & " " & columns(driverLastNameIndex).Trim
-                    car.DriverName = driverName
+                    If driverFirstNameIndex < columns.Count AndAlso driverLastNameIndex < columns.Count Then
+                        driverName = columns(driverFirstNameIndex).Trim & " " & columns(driverLastNameIndex).Trim
+                        car.DriverName = driverName
+                    End If
                 ElseIf myDriver1FIrstNameColumnIndex < columns.Count Then
                     driverName = columns(myDriver1FIrstNameColumnIndex).Trim & " " & columns(myDriver1LastNameColumnIndex).Trim
                     car.DriverName = driverName
@@ -530,7 +534,7 @@ Public Class WigeCsvImport
             If sectorTimeColumn < columns.Count Then
                 lap.ListOfSectors.Add(New ImportSector(LapTimeStrings.ConvertTimeStringToDouble(columns(sectorTimeColumn))))
 
-                Dim speedTrapValue As Double = StringFunctions.ParseStringAsDouble(columns(sectorTimeColumn + 2))
+                Dim speedTrapValue As Double = If(sectorTimeColumn + 2 < columns.Count, StringFunctions.ParseStringAsDouble(columns(sectorTimeColumn + 2)), Double.NaN)
                 If Double.IsNaN(speedTrapValue) = False Then
                     ' The name must match the speed trap names built in
                     ' CreateDefault3SectorTrack.
