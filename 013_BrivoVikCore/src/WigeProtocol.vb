@@ -229,9 +229,7 @@ Public Class WigeProtocol
                     Return messageToProcess
                 Else
                     lastMessage = ""
-                    GetStringToProcess(remainder)
-
-                    Return messageToProcess + remainder
+                    Return messageToProcess + GetStringToProcess(remainder)
                 End If
             End If
         Else
@@ -258,6 +256,7 @@ Public Class WigeProtocol
             Try
                 result.AddRange(HandleSessionNode(sessionNodes(i), curTime))
             Catch ex As Exception
+                logger.Error(ex, "{2F12AD2E-2EB7-42BB-B692-CAD70CD3DD1C}", "Error processing <SESSION> message.")
             End Try
         Next
 
@@ -682,7 +681,9 @@ Public Class WigeProtocol
         AskForDriverMessage()
         ' This is a one-shot timer. Each tick re-arms it for another 30 s while connected and
         ' until drivers arrive.
-        myDriverRequestTimer = New Threading.Timer(AddressOf HandleTimerTick, Nothing, DRIVER_REQUEST_TIMER_DURATION, Threading.Timeout.Infinite)
+        myDriverRequestTimer?.Dispose()
+        myDriverRequestTimer = New Threading.Timer(AddressOf HandleTimerTick)
+        myDriverRequestTimer.Change(DRIVER_REQUEST_TIMER_DURATION, Threading.Timeout.Infinite)
     End Sub
 
     Private Sub AskForDriverMessage()
@@ -699,6 +700,10 @@ Public Class WigeProtocol
     Private Sub HandleTimerTick(state As Object)
         ' This runs on a timer thread. Once drivers have been received, the timer is disposed
         ' instead of re-armed.
+        If state IsNot myDriverRequestTimer Then
+            Exit Sub
+        End If
+
         If myDriverMessageReceived Then
             myDriverRequestTimer.Dispose()
             myDriverRequestTimer = Nothing
@@ -711,6 +716,9 @@ Public Class WigeProtocol
         ' re-armed.
         If myIsConnected Then
             myDriverRequestTimer.Change(DRIVER_REQUEST_TIMER_DURATION, Threading.Timeout.Infinite)
+        Else
+            myDriverRequestTimer.Dispose()
+            myDriverRequestTimer = Nothing
         End If
     End Sub
 
