@@ -57,7 +57,7 @@ Public Class WigeTimingFeedImport
         End Try
 
         Dim listOfCars = (From x In xmlDriverDoc.Root.XPathSelectElements("/WIGE/SESSION/DRIVER")
-                         Select ReadDriverrElem(x)).ToList
+                         Select car = ReadDriverrElem(x) Where car IsNot Nothing).ToList
         ' The path is absolute, so the data file root must be FILE with WIGE/TIME beneath it.
         Dim lapTimeElems = xmlDataDoc.Root.XPathSelectElements("/FILE/WIGE/TIME")
 
