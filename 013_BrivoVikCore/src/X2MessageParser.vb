@@ -63,6 +63,9 @@ Public Class X2MessageParser
             ' that do not parse, such as a header, are skipped. Start 14:00:00 and BackTime
             ' 14:05:30.250 give SessionTime 330.25 and RelativTime 50730.25.
             If DateTime.TryParseExact(mySessionStartTime.ToString("yyyy-MM-dd") & " " & aBackTime, "yyyy-MM-dd H:mm:ss.fff", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, aTimeOfTheDay) Then
+                ' A time of day more than two hours before the start belongs to the next day (past
+                ' midnight); a crossing shortly before the start keeps a negative session time.
+                If (mySessionStartTime - aTimeOfTheDay).TotalHours > 2 Then aTimeOfTheDay = aTimeOfTheDay.AddDays(1)
                 Dim SessionTime As Double = (aTimeOfTheDay - mySessionStartTime).TotalSeconds
                 Dim RelativTime As Double = aTimeOfTheDay.TimeOfDay.TotalSeconds
                 ' We send  a HeartbeatMessage
@@ -96,7 +99,7 @@ Public Class X2MessageParser
                 If aGate = myX2Config.StartFinishLines(0) Then
                     ' Only the first InPitStartFinishLines entry marks a pit-out lap; other
                     ' in-pit lines still count as laps, unflagged.
-                    Dim aIsPitOutLap As Boolean = If(anOriginalGate = myX2Config.InPitStartFinishLines(0), True, False)
+                    Dim aIsPitOutLap As Boolean = If(myX2Config.InPitStartFinishLines.Any() AndAlso anOriginalGate = myX2Config.InPitStartFinishLines(0), True, False)
                     Dim aLapCrossingMessage As New BasicTimeCrossingMessage(aCarID, Double.MaxValue, SessionTime, aIsPitOutLap, False)
                     aMessages.Add(aLapCrossingMessage)
                 End If
