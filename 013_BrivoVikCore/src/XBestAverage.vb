@@ -291,11 +291,7 @@ Public Class XBestAverage
     ''' Always returns True.
     ''' </summary>
     Public Overrides Function ReceiveData(message As DB_SelectStatementResultMessage) As Boolean
-        If Not message.IsSuccessful Then
-            ' On failure the wait ends but held laps stay in the holding list.
-            myWaitingForDatabase = False
-            Return True
-        End If
+        ' On failure the wait ends and the held laps alone are merged into the kept list.
 
         ' A result that arrives when no read is pending and nothing is held is ignored.
         If Not myWaitingForDatabase AndAlso myDatabaseHoldingList.Count = 0 Then
@@ -305,18 +301,20 @@ Public Class XBestAverage
         'Now if the new value in the list is better than the currently stored value then
         'add that from the database with the better value.
         'This way we should always get the most up to date first laps in our best X.
-        For i As Integer = myDatabaseHoldingList.Count - 1 To 0 Step -1
-            ' Held laps already in the result are dropped, so each lap is counted once.
-            For j As Integer = 0 To message.DataStruct(0).Count - 1
-                If message.DataStruct(0)(j) = myDatabaseHoldingList(i).ItemID Then
-                    myDatabaseHoldingList.RemoveAt(i)
-                    Exit For
-                End If
+        If message.IsSuccessful Then
+            For i As Integer = myDatabaseHoldingList.Count - 1 To 0 Step -1
+                ' Held laps already in the result are dropped, so each lap is counted once.
+                For j As Integer = 0 To message.DataStruct(0).Count - 1
+                    If message.DataStruct(0)(j) = myDatabaseHoldingList(i).ItemID Then
+                        myDatabaseHoldingList.RemoveAt(i)
+                        Exit For
+                    End If
+                Next
             Next
-        Next
+        End If
 
         myXBestItems.Clear()
-        myXBestItems.AddRange(message.DataStruct(1))
+        If message.IsSuccessful Then myXBestItems.AddRange(message.DataStruct(1))
 
         For i As Integer = 0 To myDatabaseHoldingList.Count - 1
             myXBestItems.Add(myDatabaseHoldingList(i).ItemValue)
