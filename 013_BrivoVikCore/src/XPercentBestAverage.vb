@@ -97,7 +97,7 @@ Public Class XPercentBestAverage
                     Return CalculateXBestLapsAverage(myXPercentBestItemsSample)
                 End If
             End If
-        ElseIf myXPercentBestItems.Count = 0 And NumberOfLaps > 0 Then
+        ElseIf myXPercentBestItems.Count = 0 And NumberOfLaps > 0 And Not myWaitingForDatabase Then
             ' The first lap seeds the list, and the average of a single lap is that lap.
             myPercentOfBestLapsToKeep_NumberOfLaps = NumberOfLaps
             myXPercentBestItemsSample.Add(aValue)
@@ -189,8 +189,6 @@ Public Class XPercentBestAverage
                 myXPercentBestItems.RemoveAt(myXPercentBestItems.Count - 1)
             Next
             myPercentOfBestLapsToKeep_NumberOfLaps = NumberOfLaps
-            CalculateXBestLapsAverage(myXPercentBestItemsSample)
-            RaiseEvent AverageUpdateRequired(myComponentName, Average, myXPercentBestItems.Count)
             FinishXPercentBestLaps()
         ElseIf NumberOfLaps > myPercentOfBestLapsToKeep_NumberOfLaps Then
             'Request database for these laps
@@ -263,6 +261,7 @@ Public Class XPercentBestAverage
 
         myWaitingForDatabase = True
         myXPercentBestItems.Clear()
+        myXPercentBestItemsSample.Clear()
         myDatabaseHoldingList.Clear()
 
         Dim aTransactionID As Guid = Guid.NewGuid
