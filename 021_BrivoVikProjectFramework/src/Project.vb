@@ -10,6 +10,9 @@ Imports BeldeVel.ProjectFramework.Definitions
 Public Class Project
     Private Shared logger As ExtendedLogger = DirectCast(NLog.LogManager.GetCurrentClassLogger(GetType(ExtendedLogger)), ExtendedLogger)
     Dim myLockObject As New Object()
+    Private mySaveOrder As New Dictionary(Of String, Long)
+    Private myNextSaveOrder As Long
+    Private myLastCopiedSaveOrder As Long
     Dim myProjectFilePath As String
     Dim myProjectContentsDirectory As String
     Private myUseArchive As Boolean
@@ -248,6 +251,10 @@ Public Class Project
                 ' folder is "C:\Temp\abc12345" and the side archive is ProjectFilePath &
                 ' "12345".
                 Dim randString As String = CStr(RandomNumberGenerator.GLOBAL_RANDOM_OBJECT.Next())
+                SyncLock myLockObject
+                    myNextSaveOrder += 1
+                    mySaveOrder(randString) = myNextSaveOrder
+                End SyncLock
                 Dim tempDirectoryPath As String = myProjectContentsDirectory.TrimEnd("\"c) & randString
 
                 ' The snapshot must be complete before the background task starts, because
@@ -266,17 +273,25 @@ Public Class Project
                     ' The lock serialises overwrites of ProjectFilePath between this path and
                     ' any background fast save still running. Zip creation stays outside the
                     ' lock because each save writes to its own random-named file.
+                    Dim copyFailed As Boolean = False
                     SyncLock myLockObject
                         Try
-                            ' A failed overwrite is logged but not returned, so SaveProject
-                            ' still reports True.
-                            File.Copy(myProjectFilePath & randString, myProjectFilePath, True)
+                            ' A failed overwrite is logged and makes SaveProject report
+                            ' False.
+                            Dim saveOrder As Long = mySaveOrder(randString)
+                            mySaveOrder.Remove(randString)
+                            If saveOrder > myLastCopiedSaveOrder Then
+                                File.Copy(myProjectFilePath & randString, myProjectFilePath, True)
+                                myLastCopiedSaveOrder = saveOrder
+                            End If
                         Catch ex As Exception 'There was a problem saving the archived project file
                             logger.Error(ex, "{974BBA1C-9932-4122-A00A-658D31D44E43}", "Error saving archived project file")
+                            copyFailed = True
                         End Try
                     End SyncLock
                     If File.Exists(myProjectFilePath & randString) Then File.Delete(myProjectFilePath & randString)
                     Directory.Delete(tempDirectoryPath, True)
+                    If copyFailed Then Return False
                 End If
             Catch ex As Exception 'There was a problem saving the archived project file
                 logger.Error(ex, "{B8907F3D-5B00-4C13-8A9E-3A0968CE5B8C}", "Error saving archived project file")
@@ -296,7 +311,12 @@ Public Class Project
             ZipFile.CreateFromDirectory(aTempDirectoryPath, myProjectFilePath & aRandString, CompressionLevel.NoCompression, False)
             SyncLock myLockObject
                 Try
-                    File.Copy(myProjectFilePath & aRandString, myProjectFilePath, True)
+                    Dim saveOrder As Long = mySaveOrder(aRandString)
+                    mySaveOrder.Remove(aRandString)
+                    If saveOrder > myLastCopiedSaveOrder Then
+                        File.Copy(myProjectFilePath & aRandString, myProjectFilePath, True)
+                        myLastCopiedSaveOrder = saveOrder
+                    End If
                 Catch ex As Exception 'There was a problem saving the archived project file
                     logger.Error(ex, "{A6DB895D-FBA1-48F1-8DB7-1C348FDEF5C7}", "Error saving archived project file")
                 End Try
@@ -421,6 +441,8 @@ Public Class Project
         Catch ex As Exception
             logger.Debug(ex, "{96858A29-1422-4090-8B0A-4033EA2F528D}", "Error loading project")
             Return False
+        Finally
+            xmlReader.Close()
         End Try
 
     End Function
