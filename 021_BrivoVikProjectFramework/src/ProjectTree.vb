@@ -839,7 +839,7 @@ Public Class ProjectTree
 	''' removed here. Otherwise the id overload also drops the loaded object.
 	''' </summary>
 	Public Sub DeleteObject(selectedNode As Node)
-		If CType(selectedNode.Tag, ProjectTreeNodeItem).InMemoryId = Guid.Empty Then
+		If CType(selectedNode.Tag, ProjectTreeNodeItem).InMemoryId = Guid.Empty OrElse ReturnObject(CType(selectedNode.Tag, ProjectTreeNodeItem).InMemoryId) Is Nothing Then
 
 			Dim objectPath As String
 			Dim node As ProjectTreeNodeItem = CType(selectedNode.Tag, ProjectTreeNodeItem)
@@ -1104,10 +1104,11 @@ Public Class ProjectTree
 		For Each node As DevComponents.AdvTree.Node In nodeCol
 
 			If TypeOf node.Tag Is ProjectTreeFolder Then
-				RecursiveSaveAll(node.Nodes)
+				RecursiveSaveAllModified(node.Nodes)
 
 			ElseIf TypeOf node.Tag Is ProjectTreeNodeItem Then
-				If ReturnObject(CType(node.Tag, ProjectTreeNodeItem).InMemoryId).UpdatedSinceOpen Then
+				Dim modifiedObject As IProjectObject = ReturnObject(CType(node.Tag, ProjectTreeNodeItem).InMemoryId)
+				If modifiedObject IsNot Nothing AndAlso modifiedObject.UpdatedSinceOpen Then
 
 					CType(node.Tag, ProjectTreeNodeItem).SaveObject(ReturnObject(CType(node.Tag, ProjectTreeNodeItem).InMemoryId), GetNodeFilePath(node))
 				End If
@@ -1674,14 +1675,14 @@ Public Class ProjectTree
 	End Function
 
 	Private Sub AuxFolderRename(anode As Node, NewBasePath As String)
+		CType(anode.Tag, ProjectTreeFolder).FolderName = NewBasePath
 		If Not anode.HasChildNodes Then
-			CType(anode.Tag, ProjectTreeFolder).FolderName = NewBasePath
 			Return
 		End If
 
 		For Each node As Node In anode.Nodes
 			If TypeOf node.Tag Is ProjectTreeFolder Then
-				Me.AuxFolderRename(node, NewBasePath.TrimEnd("\"c) & "\" & node.Text)
+				Me.AuxFolderRename(node, node.Text)
 			End If
 		Next
 	End Sub
@@ -1709,9 +1710,9 @@ Public Class ProjectTree
 			'Ensuring the moved folder has a unique name
 			Do
 				If verificator <> 0 Then
-					destinationFolderPath = Microsoft.VisualBasic.FileIO.FileSystem.CombinePath(Me.MyPath(e.NewParentNode), Path.GetFileNameWithoutExtension(sourceFolderPath)) & verificator
+					destinationFolderPath = Microsoft.VisualBasic.FileIO.FileSystem.CombinePath(Me.MyPath(e.NewParentNode), Path.GetFileName(sourceFolderPath)) & verificator
 				Else
-					destinationFolderPath = Microsoft.VisualBasic.FileIO.FileSystem.CombinePath(Me.MyPath(e.NewParentNode), Path.GetFileNameWithoutExtension(sourceFolderPath))
+					destinationFolderPath = Microsoft.VisualBasic.FileIO.FileSystem.CombinePath(Me.MyPath(e.NewParentNode), Path.GetFileName(sourceFolderPath))
 				End If
 				If Not Microsoft.VisualBasic.FileIO.FileSystem.DirectoryExists(destinationFolderPath) Then
 					Exit Do
@@ -2030,10 +2031,13 @@ Public Class ProjectTree
 	End Function
 	''' <summary>
 	''' Gives a node's directory from node texts: the base path, then each ancestor up to the
-	''' first one that sits under a title, NO_FOLDER or root node, then the node itself. Title
-	''' &gt; folder A &gt; folder B gives base\A\B.
+	''' first one that sits under a title, NO_FOLDER or root node, then the node itself unless
+	''' it is a title or NO_FOLDER node. Title &gt; folder A &gt; folder B gives base\A\B.
 	''' </summary>
 	Public Function MyPath(ByVal myNode As Node) As String
+		If TypeOf myNode.Tag Is ProjectTreeTitleItem Or (TypeOf myNode.Tag Is String AndAlso myNode.Tag = "NO_FOLDER") Then
+			Return Me.FolderPathBuilder(myNode, "")
+		End If
 		Return Me.FolderPathBuilder(myNode, "").TrimEnd("\"c) & "\" & myNode.Text
 	End Function
 	''' <summary>
@@ -2229,10 +2233,10 @@ Public Class ProjectTree
 	Public Sub AddContextMenuToItem(ByVal anIndexList As List(Of Integer), aContextMenu As ContextMenuStrip)
 		Dim localIndexList = ProjectUtilities.GetNewIndexList(myMainTree, anIndexList)
 
-		Dim node As DevComponents.AdvTree.Node = myMainTree.Nodes(anIndexList(0))
+		Dim node As DevComponents.AdvTree.Node = myMainTree.Nodes(localIndexList(0))
 
-		For i As Integer = 1 To anIndexList.Count - 1
-			node = node.Nodes(anIndexList(i))
+		For i As Integer = 1 To localIndexList.Count - 1
+			node = node.Nodes(localIndexList(i))
 		Next
 
 		node.ContextMenu = aContextMenu
