@@ -86,7 +86,13 @@ Implements IXmlSerializable
         Dim ns As XmlSerializerNamespaces = New XmlSerializerNamespaces
         ns.Add("", "")
 
-        While Not reader.EOF
+        reader.MoveToContent()
+        Dim isEmptyItem As Boolean = reader.IsEmptyElement
+        Dim startDepth As Integer = reader.Depth
+        reader.ReadStartElement()
+        If isEmptyItem Then Return
+
+        While Not reader.EOF AndAlso Not (reader.NodeType = XmlNodeType.EndElement AndAlso reader.Depth = startDepth)
             Select Case reader.Name
                 ' The path is split into its parts, e.g. "Match.tim" gives ObjectFileName "Match"
                 ' and ObjectFileExtension ".tim".
@@ -118,6 +124,10 @@ Implements IXmlSerializable
                 ' checking element names. The order must match WriteXml.
                 Case "ActiveList"
                     Me.ActiveNodeInformationList.Clear()
+                    If reader.IsEmptyElement Then
+                        reader.Read()
+                        Exit Select
+                    End If
                     reader.ReadStartElement()
                     Dim cont As Boolean = True
                     While cont
@@ -137,6 +147,7 @@ Implements IXmlSerializable
                 Case Else : reader.Read()
             End Select
         End While
+        reader.ReadEndElement()
     End Sub
 
 	Sub WriteXml(ByVal writer As XmlWriter) Implements IXmlSerializable.WriteXml
