@@ -30,16 +30,22 @@ Implements IXmlSerializable
     End Function
 
 	''' <summary>
-	''' Reads until the reader is exhausted. Unknown element names are skipped one node at a time.
+	''' Reads the content of the current element only. Unknown elements are skipped whole.
 	''' </summary>
 	Sub ReadXml(ByVal reader As XmlReader) Implements IXmlSerializable.ReadXml
-        While Not reader.EOF
+        Dim isEmpty As Boolean = reader.IsEmptyElement
+        reader.ReadStartElement()
+        If isEmpty Then Return
+        reader.MoveToContent()
+        While reader.NodeType <> XmlNodeType.EndElement AndAlso Not reader.EOF
             Select Case reader.Name
                 Case "TitleItemName" : TitleItemName = reader.ReadElementContentAsString
                 Case "TitleItemId" : TitleItemId = reader.ReadElementContentAsString
-                Case Else : reader.Read()
+                Case Else : reader.Skip()
             End Select
+            reader.MoveToContent()
         End While
+        reader.ReadEndElement()
     End Sub
 
     ' Write our object to the stream
