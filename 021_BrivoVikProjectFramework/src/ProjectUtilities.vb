@@ -92,9 +92,9 @@ Public Class ProjectUtilities
 
     ''' <summary>
     ''' Drops as many leading entries as this tree's prefix has and puts 0 in front, so paths
-    ''' resolve under top-level node 0. E.g. {0,3,2,1} with prefix {0,3} gives {0,2,1}. Only the
-    ''' prefix length is used, not its values, and a list shorter than the prefix makes RemoveAt
-    ''' throw.
+    ''' resolve under top-level node 0. E.g. {0,3,2,1} with prefix {0,3} gives {0,2,1}. The
+    ''' prefix values must match the leading entries, otherwise an empty list is returned, as it
+    ''' is for a list shorter than the prefix.
     ''' </summary>
     Shared Function GetNewIndexList(ByVal aTree As AdvTree, ByVal anIndexList As List(Of Integer)) As List(Of Integer)
         Dim myNewNodeIndexList As New List(Of Integer)
@@ -104,6 +104,7 @@ Public Class ProjectUtilities
             myNewNodeIndexList.AddRange(anIndexList)
             Dim tag As TreeTagContainer = CType(aTree.Tag, TreeTagContainer)
             For i As Integer = 0 To tag.RootNodeIndexList.Count - 1
+                If myNewNodeIndexList.Count = 0 OrElse myNewNodeIndexList(0) <> tag.RootNodeIndexList(i) Then Return New List(Of Integer)
                 myNewNodeIndexList.RemoveAt(0)
             Next
             myNewNodeIndexList.Insert(0, 0)
