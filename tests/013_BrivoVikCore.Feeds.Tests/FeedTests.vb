@@ -184,4 +184,64 @@ Public Class FeedTests
         Assert.Equal(61.0, lMessages.OfType(Of HeartbeatMessage).Single().SessionTime, 3)
     End Sub
 
+    ''' <summary>A Time Service timing system connecting in to the socket server interface on a free port.</summary>
+    Private Shared Function StartSocketServer(aReceiver As CollectingReceiver, ByRef aPort As Integer) As SocketServerCommunicationInterface
+        Dim lProbe As New TcpListener(IPAddress.Loopback, 0)
+        lProbe.Start()
+        aPort = CType(lProbe.LocalEndpoint, IPEndPoint).Port
+        lProbe.Stop()
+        Dim lInterface As New SocketServerCommunicationInterface(aReceiver, New TimeServiceNL(), New SocketConnectionInformation("127.0.0.1", aPort, False))
+        lInterface.StartInterface()
+        Return lInterface
+    End Function
+
+    <Fact>
+    Public Sub SocketServerKeepsAUtf8CharacterSplitAcrossTwoReads()
+        Dim lReceiver As New CollectingReceiver()
+        Dim lPort As Integer
+        Dim lInterface = StartSocketServer(lReceiver, lPort)
+        Try
+            Using lClient As New TcpClient()
+                lClient.Connect(IPAddress.Loopback, lPort)
+                Dim lLine = "DataID=3,EnrollmentID=7,DriverID=1,NameF=Jörg,NameL=Müller"
+                Dim lBytes = Encoding.UTF8.GetBytes(lLine & vbCrLf)
+                Dim lSplit = Encoding.UTF8.GetByteCount("DataID=3,EnrollmentID=7,DriverID=1,NameF=J") + 1 'inside the two bytes of the o umlaut
+                lClient.GetStream().Write(lBytes, 0, lSplit)
+                Thread.Sleep(500)
+                lClient.GetStream().Write(lBytes, lSplit, lBytes.Length - lSplit)
+
+                Assert.True(lReceiver.WaitFor(Function(m) m.OfType(Of RawTextMessage).Any()))
+                Assert.Equal(lLine, lReceiver.GetMessagesFromQueue().OfType(Of RawTextMessage).Single().MessageString)
+            End Using
+        Finally
+            lInterface.StopInterface()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SocketServerGoesBackToConnectingWhenItsOnlyClientDisconnects()
+        Dim lReceiver As New CollectingReceiver()
+        Dim lPort As Integer
+        Dim lInterface = StartSocketServer(lReceiver, lPort)
+        Dim lStatus = Function() lInterface.ConnectionStatus(0).ConnectionStatus
+        Try
+            Dim lClient As New TcpClient()
+            lClient.Connect(IPAddress.Loopback, lPort)
+            Dim lDeadline = DateTime.UtcNow.AddSeconds(10)
+            Do Until lStatus() = eCommunicationInterfaceStatus.Connected OrElse DateTime.UtcNow > lDeadline
+                Thread.Sleep(50)
+            Loop
+            Assert.Equal(eCommunicationInterfaceStatus.Connected, lStatus())
+
+            lClient.Close()
+            lDeadline = DateTime.UtcNow.AddSeconds(10)
+            Do Until lStatus() = eCommunicationInterfaceStatus.Connecting OrElse DateTime.UtcNow > lDeadline
+                Thread.Sleep(50)
+            Loop
+            Assert.Equal(eCommunicationInterfaceStatus.Connecting, lStatus())
+        Finally
+            lInterface.StopInterface()
+        End Try
+    End Sub
+
 End Class
