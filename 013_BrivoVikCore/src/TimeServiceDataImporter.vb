@@ -264,7 +264,7 @@ Public Class TimeServiceDataImporter
             aCarNumber = lColumnList(CAR_ID_COL_INDEX).Trim().Trim(""""c).Trim()
             Dim lCar As ImportCar = GetImportCar(aCarNumber)
 
-            If ELAPSED_TIME_COL_INDEX < lColumnList.Count Then
+            If ELAPSED_TIME_COL_INDEX >= 0 AndAlso ELAPSED_TIME_COL_INDEX < lColumnList.Count Then
                 Dim aElapsedTimeStr As String = lColumnList(ELAPSED_TIME_COL_INDEX).Trim().Trim(""""c).Trim()
                 ' An empty elapsed time is stored as -1.
                 If aElapsedTimeStr.Length = 0 Then
@@ -281,7 +281,7 @@ Public Class TimeServiceDataImporter
                 aElapsedTime += 60 * 60 * 24
             End If
 
-            If TIME_OF_DAY_COL_INDEX < lColumnList.Count Then
+            If TIME_OF_DAY_COL_INDEX >= 0 AndAlso TIME_OF_DAY_COL_INDEX < lColumnList.Count Then
                 Dim aTimeOfDayStr As String = lColumnList(TIME_OF_DAY_COL_INDEX).Trim().Trim(""""c).Trim()
                 If aTimeOfDayStr.Length = 0 Then
                     aTimeOfDay = -1
@@ -342,7 +342,7 @@ Public Class TimeServiceDataImporter
             Dim aLapNumber As Integer = -1
             ' The lap number is not trimmed. Integer.TryParse accepts surrounding whitespace
             ' but not quotes, so a quoted lap number gives -1.
-            If LAP_NUMBER_COL_INDEX < lColumnList.Count AndAlso Not Integer.TryParse(lColumnList(LAP_NUMBER_COL_INDEX), aLapNumber) Then
+            If LAP_NUMBER_COL_INDEX >= 0 AndAlso LAP_NUMBER_COL_INDEX < lColumnList.Count AndAlso Not Integer.TryParse(lColumnList(LAP_NUMBER_COL_INDEX), aLapNumber) Then
                 aLapNumber = -1
             End If
             lLap.LapNumber = aLapNumber
@@ -398,7 +398,7 @@ Public Class TimeServiceDataImporter
             Next
 
             ' set lap time (only just before the end?)
-            If LAP_TIME_COL_INDEX < lColumnList.Count Then
+            If LAP_TIME_COL_INDEX >= 0 AndAlso LAP_TIME_COL_INDEX < lColumnList.Count Then
                 Dim aLapTimeStr As String = lColumnList(LAP_TIME_COL_INDEX).Trim().Trim(""""c).Trim()
                 aLapTime = LapTimeStrings.ConvertTimeStringToDouble(aLapTimeStr)
 
@@ -420,7 +420,7 @@ Public Class TimeServiceDataImporter
             End If
 
             ' Store pitOut times to assign later
-            If aLapNumber > 1 AndAlso TIME_OF_PIT_OUT_COL_INDEX < lColumnList.Count AndAlso
+            If aLapNumber > 1 AndAlso TIME_OF_PIT_OUT_COL_INDEX >= 0 AndAlso TIME_OF_PIT_OUT_COL_INDEX < lColumnList.Count AndAlso
                 lColumnList(TIME_OF_PIT_OUT_COL_INDEX) <> "" Then
                 ' The time is converted with this row's offset, not the offset of the pit-in
                 ' row.
@@ -429,7 +429,7 @@ Public Class TimeServiceDataImporter
             End If
 
             ' Store pitInTimes to assign later
-            If TIME_OF_PIT_IN_COL_INDEX < lColumnList.Count AndAlso
+            If TIME_OF_PIT_IN_COL_INDEX >= 0 AndAlso TIME_OF_PIT_IN_COL_INDEX < lColumnList.Count AndAlso
                 lColumnList(TIME_OF_PIT_IN_COL_INDEX) <> "" Then
 
                 ' PitStop with dummy data
