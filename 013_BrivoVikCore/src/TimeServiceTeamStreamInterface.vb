@@ -61,10 +61,10 @@ Public Class TimeServiceTeamStreamInterface
         myMessageString &= streamData
 
         endIndex = myMessageString.IndexOf(vbCrLf)
-        If endIndex = 0 AndAlso myMessageString.Length >= 2 Then
+        Do While endIndex = 0 AndAlso myMessageString.Length >= 2
             myMessageString = myMessageString.Remove(0, 2)
             endIndex = myMessageString.IndexOf(vbCrLf)
-        End If
+        Loop
 
         While endIndex > 0
 
@@ -77,10 +77,10 @@ Public Class TimeServiceTeamStreamInterface
             End If
 
             endIndex = myMessageString.IndexOf(vbCrLf)
-            If endIndex = 0 AndAlso myMessageString.Length >= 2 Then
+            Do While endIndex = 0 AndAlso myMessageString.Length >= 2
                 myMessageString = myMessageString.Remove(0, 2)
                 endIndex = myMessageString.IndexOf(vbCrLf)
-            End If
+            Loop
         End While
 
         Return toReturn.ToArray
