@@ -141,4 +141,32 @@ Public Class CsvImportTests
 
         Assert.Equal({100.0, 199.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
     End Sub
+
+    <Fact>
+    Public Sub TimeServiceSectorAnalysisWithoutOptionalColumnsAndAnEmptyRaceTimeKeepsLaterLapsInTheirRace()
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim resultFile = IO.Path.Combine(folder, "Race.csv")
+        Dim sectorFile = IO.Path.Combine(folder, "Sectors.csv")
+        File.WriteAllText(resultFile, "nr,class" & vbCrLf & "7,GT3" & vbCrLf)
+        ' No name, brand or pit columns; lap 2 has no race time.
+        File.WriteAllText(sectorFile, String.Join(vbCrLf, {
+            "nr,lapnumber,time_of_day,racetime,laptime,sector_1_time,sector_2_time,sector_3_time,drivername",
+            "7,1,12:01:40.000,1:40.000,1:40.000,30.000,40.000,30.000,Anna Berg",
+            "7,2,12:03:19.000,,1:39.000,29.000,40.000,30.000,Anna Berg",
+            "7,3,12:04:57.000,4:57.000,1:38.000,29.000,39.000,30.000,Anna Berg"}) & vbCrLf)
+        Dim result As DataImportResult
+        Try
+            result = DataImportFactory.GetDataImporter(New Guid("B44EA1DD-92C3-4D10-8F86-4A1C712841A4")).StartDataImport({resultFile, sectorFile}, True, eSessionType.Race, False)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+
+        Dim messages = result.TimingMessages
+        Assert.Equal("GT3", messages.OfType(Of CompetitorMessage).Single().CategoryID)
+        Assert.Equal(9, messages.OfType(Of AdvSectorTimeLineCrossing).Count())
+        ' The empty race time is no wrap past midnight: lap 3 stays at its own race time.
+        Assert.Equal(297.0, messages.OfType(Of BasicTimeCrossingMessage).Single(Function(c) c.LapTime = 98.0).SessionTime, 3)
+    End Sub
 End Class
