@@ -244,4 +244,26 @@ Public Class FeedTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TimeServiceStreamsReadTheLinesAfterARunOfBlankLines()
+        Dim lNL = New TimeServiceNL().ProcessSocketStream(vbCrLf & vbCrLf & "DataID=2,EnrollmentID=70,StartNumber=""7""" & vbCrLf & vbCrLf & vbCrLf & "DataID=2,EnrollmentID=71,StartNumber=""8""" & vbCrLf, "test")
+        Assert.Equal({"7", "8"}, lNL.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
+
+        Dim lTeamStream = New TimeServiceTeamStreamInterface().ProcessSocketStream(vbCrLf & vbCrLf & "<session><name>Spa</name></session>" & vbCrLf & vbCrLf & vbCrLf & "<session><name>Zolder</name></session>" & vbCrLf, "test")
+        Assert.Equal({"Spa", "Zolder"}, lTeamStream.OfType(Of SessionInfoMessage).Select(Function(s) s.SessionDescription))
+    End Sub
+
+    <Fact>
+    Public Sub TimeServiceTeamStreamPassOfACarEnrolledWithoutANumberKeepsItsOwnNumberAndNoFalseSplit()
+        Dim lParser As New TimeServiceTeamStreamInterface(New CommunicationInterfaceOptions(New Collections.ObjectModel.ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))))
+        Dim lPassMs = (New DateTime(2026, 12, 15, 10, 1, 0) - New DateTime(1970, 1, 1)).TotalMilliseconds
+        lParser.ProcessSocketStream("<session><name>Spa</name><start>15.12.2026 10:00:00</start><loop><id>1</id><name>FL</name><func>F</func></loop><enrollment><id>70</id><class>GT3</class></enrollment></session>" & vbCrLf, "test")
+
+        ' The finish loop closes no section, so its interval time is no sector time.
+        Dim lMessages = lParser.ProcessSocketStream($"<pass><nr>7</nr><eid>70</eid><ms>{lPassMs}</ms><loop>FL</loop><inttime>60.000</inttime></pass>" & vbCrLf, "test")
+
+        Assert.Equal("7", lMessages.OfType(Of LoopCrossingMessage).Single().CompetitorNumber)
+        Assert.Empty(lMessages.OfType(Of AdvSectorTimeLineCrossing))
+    End Sub
+
 End Class
