@@ -72,12 +72,15 @@ Public Class VLNHTMLScrapeInterface9Sectors
         If aPageHTMl <> "" Then
             Dim aDoc As New HtmlDocument
             aDoc.LoadHtml(aPageHTMl)
+            Dim aPreviousSessionName As String = myCurrentSessionName
 
             Try
                 Return Me.ProcessHTMLDoc(aDoc)
 
             Catch ex As Exception
-                ' Messages already built for this page are discarded when parsing fails.
+                ' Messages already built for this page are discarded when parsing fails. The
+                ' session name is restored so a new session is detected again on the next page.
+                myCurrentSessionName = aPreviousSessionName
                 logger.Error(ex, "{44FE135A-D313-41A7-B6F2-FEEC34B3D9A9}", "Error parsing HTML document")
             End Try
 

@@ -105,12 +105,14 @@ Public Class ValraViaHTMLScrapeInterface
         If aPageHTMl <> "" Then
             Dim myHTMLDoc As New HtmlDocument
             myHTMLDoc.LoadHtml(aPageHTMl)
+            Dim myPreviousSessionName As String = myCurrentSessionName
 
             Try
                 Return ProcessHTMLDoc(myHTMLDoc)
             Catch ex As Exception
-                ' Any exception drops the whole page's messages, but state changed before the
-                ' throw, such as the session name or car list, is kept.
+                ' Any exception drops the whole page's messages. The session name is restored so
+                ' a new session is detected, and announced, again on the next page.
+                myCurrentSessionName = myPreviousSessionName
                 logger.Error(ex, "{474F0167-69A5-4C74-81FF-F4C01437C059}", "Error parsing HTML document")
             End Try
 
