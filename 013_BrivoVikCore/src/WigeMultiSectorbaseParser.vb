@@ -252,7 +252,7 @@ Public MustInherit Class WigeMultiSectorbaseParser
             End If
             If lTimingSeconds > 0 Then
                 'Only real split crossings are considered here. If we have a zero time just ignore the crossing
-                If lTime = -1 Then
+                If lDayTimeDouble < 0 Then
                     Return Nothing
                 End If
                 ' The sector name is what follows "IT". "IT3" gives sector "3" and speed trap
