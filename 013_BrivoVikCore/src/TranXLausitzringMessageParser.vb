@@ -242,8 +242,8 @@ Public Class TranXLausitzringMessageParser
             Dim SectorId = trackID
             Dim oldTimelineId = trackID
             ' A crossing of the first in-pit start/finish line is counted on the first main
-            ' start/finish line. Both lists need at least one entry.
-            If SectorId = myX2Config.InPitStartFinishLines(0) Then SectorId = myX2Config.StartFinishLines(0)
+            ' start/finish line. The main list needs at least one entry.
+            If myX2Config.InPitStartFinishLines.Any AndAlso SectorId = myX2Config.InPitStartFinishLines(0) Then SectorId = myX2Config.StartFinishLines(0)
 
             Dim sectorDefiniton = myX2Config.Sectors.FirstOrDefault(Function(x) x.EndTimeLine = SectorId)
             If sectorDefiniton IsNot Nothing Then
@@ -275,7 +275,7 @@ Public Class TranXLausitzringMessageParser
 
                 ' The in-pit flag is true when the crossing came from the in-pit start/finish line
                 ' before remapping.
-                Dim basicTimeCrossing As New BasicTimeCrossingMessage(carID, Double.MaxValue, heartbeat.Item2, oldTimelineId = myX2Config.InPitStartFinishLines(0), False)
+                Dim basicTimeCrossing As New BasicTimeCrossingMessage(carID, Double.MaxValue, heartbeat.Item2, myX2Config.InPitStartFinishLines.Any AndAlso oldTimelineId = myX2Config.InPitStartFinishLines(0), False)
                 messageList.Add(basicTimeCrossing)
             End If
         End If

@@ -287,9 +287,9 @@ Public Class TranXMessageParser
         ' An empty HHCarID in the config suppresses all crossing and pit messages for that car.
         If Not String.IsNullOrEmpty(competitorId) Then
             Dim lineName = aCombSocketId
-            ' The in-pit start/finish line counts as the main start/finish line for sectors. Both
-            ' config lists need at least one entry, or Item(0) throws.
-            If lineName = myX2Config.InPitStartFinishLines.Item(0) Then lineName = myX2Config.StartFinishLines.Item(0)
+            ' The in-pit start/finish line counts as the main start/finish line for sectors. The main
+            ' start/finish list needs at least one entry, or Item(0) throws.
+            If myX2Config.InPitStartFinishLines.Any AndAlso lineName = myX2Config.InPitStartFinishLines.Item(0) Then lineName = myX2Config.StartFinishLines.Item(0)
             If myX2Config.Sectors.FirstOrDefault(Function(x) x.EndTimeLine = lineName) IsNot Nothing Then
                 Dim as1 As New AdvSectorTimeLineCrossing(competitorId, lineName, timeOfDay, -1, myX2Config.StartFinishLines.Contains(lineName), sessTime, False)
                 rval.Add(as1)
@@ -313,7 +313,7 @@ Public Class TranXMessageParser
             End If
             If lineName = myX2Config.StartFinishLines(0) Then
                 ' The in-pit flag is true only when the raw line is the in-pit start/finish line.
-                Dim aCrossing As New BasicTimeCrossingMessage(competitorId, Double.MaxValue, sessTime, linename2 = myX2Config.InPitStartFinishLines(0), False)
+                Dim aCrossing As New BasicTimeCrossingMessage(competitorId, Double.MaxValue, sessTime, myX2Config.InPitStartFinishLines.Any AndAlso linename2 = myX2Config.InPitStartFinishLines(0), False)
                 rval.Add(aCrossing)
             End If
         End If

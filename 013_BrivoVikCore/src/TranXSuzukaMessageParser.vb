@@ -237,9 +237,9 @@ Public Class TranXSuzukaMessageParser
         If Not String.IsNullOrEmpty(lCarNumber) Then
             Dim lSectorToUse = lNewHash
 
-            ' A pit-lane start/finish crossing is treated as the main start/finish line. Both
-            ' lists need at least one entry, or indexing (0) throws.
-            If lSectorToUse = myX2Config.InPitStartFinishLines(0) Then
+            ' A pit-lane start/finish crossing is treated as the main start/finish line. The
+            ' main list needs at least one entry, or indexing (0) throws.
+            If myX2Config.InPitStartFinishLines.Any AndAlso lSectorToUse = myX2Config.InPitStartFinishLines(0) Then
                 lSectorToUse = myX2Config.StartFinishLines(0)
             End If
 
@@ -266,7 +266,7 @@ Public Class TranXSuzukaMessageParser
             If lSectorToUse = myX2Config.StartFinishLines(0) Then
                 ' The in-pit flag is set when the raw line was the pit start/finish line, not the
                 ' remapped one.
-                Dim lBTCM = New BasicTimeCrossingMessage(lCarNumber, Double.MaxValue, lTimeData.Item2, lNewHash = myX2Config.InPitStartFinishLines(0), False)
+                Dim lBTCM = New BasicTimeCrossingMessage(lCarNumber, Double.MaxValue, lTimeData.Item2, myX2Config.InPitStartFinishLines.Any AndAlso lNewHash = myX2Config.InPitStartFinishLines(0), False)
                 lToReturn.Add(lBTCM)
             End If
         End If
