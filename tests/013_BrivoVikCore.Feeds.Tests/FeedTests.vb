@@ -266,4 +266,53 @@ Public Class FeedTests
         Assert.Empty(lMessages.OfType(Of AdvSectorTimeLineCrossing))
     End Sub
 
+    <Fact>
+    Public Sub Vln9SectorsPageWithLineBreaksBetweenRowsAndCellsGivesItsCarAndBestLap()
+        Dim lCells(30) As String
+        For i = 0 To 30
+            lCells(i) = If(i >= 14 AndAlso i Mod 2 = 0, "1:00.000", "-")
+        Next
+        lCells(2) = "7" : lCells(4) = "SP9" : lCells(6) = "Max Muster" : lCells(9) = "8:30.123" : lCells(10) = "8:30.123" : lCells(11) = "0" : lCells(12) = "Porsche"
+        Dim lRow = String.Join(vbLf, lCells.Select(Function(x) "<td>" & x & "</td>"))
+        Dim lPage = "<div id=""root""><div><div><div><div><div><h1>Rennen 1</h1></div></div>" &
+                    "<div><div><div><table><tbody>" & vbLf & "<tr>" & lRow & "</tr>" & vbLf & "</tbody></table></div></div></div></div></div></div></div>"
+
+        Dim lMessages = New VLNHTMLScrapeInterface9Sectors().ProcessHTMLPage(lPage)
+
+        Assert.Equal("7", lMessages.OfType(Of CompetitorMessage).Single().CompetitorID)
+        Assert.Equal(9, lMessages.OfType(Of AdvSectorTimeLineCrossing).Count())
+        Assert.Equal(510.123, lMessages.OfType(Of LaptimeResultsUpdateMessage).Single().BestLaptime, 3)
+    End Sub
+
+    <Fact>
+    Public Sub ValraViaAlternatePageWithACarWithoutALapYetGivesEveryCar()
+        Dim lRow = Function(aNumber As String, aLastLap As String) "<div class=""datatable-row""><div class=""datatable-cell-display-number"">" & aNumber & "</div>" &
+                       "<div class=""datatable-cell-competitor"">Team " & aNumber & "</div><div class=""datatable-cell-last-lap-time"">" & aLastLap & "</div>" &
+                       "<div class=""datatable-cell-laps"">" & If(aLastLap = "", "0", "1") & "</div></div>"
+        Dim lPage = "<body><div class=""session-name"">Practice 1</div><div class=""leaderboard-table"">" & lRow("7", "") & lRow("8", "1:30.000") & "</div></body>"
+
+        Dim lMessages = New ValraViaHTMLScrapeInterface(Nothing).ProcessHTMLPage(lPage)
+
+        Assert.Equal({"7", "8"}, lMessages.OfType(Of CompetitorMessage).Select(Function(x) x.CompetitorID))
+        Assert.Equal(90.0, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
+    End Sub
+
+    <Fact>
+    Public Sub X2ReplayWithoutInPitFinishLinesCountsLapsPastMidnight()
+        Dim lFolder = Path.Combine(Path.GetTempPath(), "BrivoVikCore.Feeds.Tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(lFolder)
+        Try
+            File.WriteAllText(Path.Combine(lFolder, "x2.json"), "{""StartFinishLines"":[""SF""]}")
+            File.WriteAllLines(Path.Combine(lFolder, "replay.csv"), {"""22:59:00.000"",""7"",,,,""SF""", """23:10:00.000"",""7"",,,,""SF""", """0:20:00.000"",""7"",,,,""SF"""})
+            Dim lParser As New X2MessageParser(New CommunicationInterfaceOptions(New Collections.ObjectModel.ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {
+                {"X2 Config File Path", Path.Combine(lFolder, "x2.json")}, {"Session Start Time", "2026-12-14 23:00:00"}})))
+
+            Dim lMessages = lParser.ParseFile(Path.Combine(lFolder, "replay.csv"))
+
+            Assert.Equal({-60.0, 600.0, 4800.0}, lMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(x) Math.Round(x.SessionTime, 3)))
+        Finally
+            Directory.Delete(lFolder, True)
+        End Try
+    End Sub
+
 End Class

@@ -19,4 +19,16 @@ Public Class WigeTests
         Assert.Equal(510.5, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
     End Sub
 
+    <Fact>
+    Public Sub ARecordSplitAcrossTwoChunksGivesItsLapWhenComplete()
+        Dim lParser As ISocketTSMessageParser = New WigeNurburgring24Hours5Sectors(New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String))))
+
+        Dim lFirst = lParser.ProcessSocketStream("<SESSION><EVENT>Nordschleife</EVENT><SERIE>24h</SERIE><STARTTIME>14.12.2026 14:00:00</STARTTIME><TYPE>RACE</TYPE><SESSIONNAME>Race</SESSIONNAME></SESSION>" &
+                                                 "<TIME><COUNT>1</COUNT><TYPE>ITZ</TYPE><STNR>7</STNR><LAP>1</LAP>", "test")
+        Dim lSecond = lParser.ProcessSocketStream("<LAPTIME>8:30.500</LAPTIME><INTTIME>2:10.100</INTTIME><DAYTIME>14:08:30.500</DAYTIME></TIME>", "test")
+
+        Assert.Empty(lFirst.OfType(Of BasicTimeCrossingMessage))
+        Assert.Equal(510.5, lSecond.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
+    End Sub
+
 End Class
