@@ -106,7 +106,7 @@ Public Class WigeSectorXMLImport
 
            Dim tResults = New DataImportResult() With {
                .TimingMessages = GetHHMessages(Path.GetFileNameWithoutExtension(aFilePaths(0)),
-                                               tNewCars.ToList(),
+                                               tNewCars.Where(Function(c) c IsNot Nothing).ToList(),
                                                tNewLaps,
                                                CreateDefault5SectorTrack(),
                                                aStartNewSession,
