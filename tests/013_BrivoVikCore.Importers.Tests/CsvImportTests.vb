@@ -29,6 +29,24 @@ Public Class CsvImportTests
         End Try
     End Function
 
+    ''' <summary>
+    ''' As Import, for importers that read more than one file: the paths go in the given order.
+    ''' </summary>
+    Friend Shared Function ImportFiles(anImporterID As Guid, ParamArray aFiles As String()()) As DataImportResult
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Try
+            Dim paths = aFiles.Select(Function(f, i) IO.Path.Combine(folder, $"File{i}.csv")).ToArray()
+            For i = 0 To aFiles.Length - 1
+                File.WriteAllText(paths(i), String.Join(vbCrLf, aFiles(i)) & vbCrLf)
+            Next
+            Return DataImportFactory.GetDataImporter(anImporterID).StartDataImport(paths, True, eSessionType.Race, False)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Function
+
     <Fact>
     Public Sub StartFillsTheRegistryFromTheImportersAttributes()
         DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
@@ -168,5 +186,83 @@ Public Class CsvImportTests
         Assert.Equal(9, messages.OfType(Of AdvSectorTimeLineCrossing).Count())
         ' The empty race time is no wrap past midnight: lap 3 stays at its own race time.
         Assert.Equal(297.0, messages.OfType(Of BasicTimeCrossingMessage).Single(Function(c) c.LapTime = 98.0).SessionTime, 3)
+    End Sub
+
+    Private Shared ReadOnly SwissTimingID As New Guid("2D23281B-089D-4D3E-AFBB-767CD8D8B379")
+    Private Const SwissTimingHeader As String = "Pos;Nr;Class;Driver;LapDriverId;Driver1;Driver2;Car;Lap;Time;Sector1Time;SpeedTrap1;Sector2Time;SpeedTrap2;Sector3Time;SpeedTrap3;TopSpeed"
+
+    ''' <summary>
+    ''' A SwissTiming sector row: three sectors with their speeds, and the given cells after the top speed.
+    ''' </summary>
+    Private Shared Function SwissTimingRow(aCar As String, aDriverId As String, aLap As Integer, ParamArray aMore() As String) As String
+        Return String.Join(";", {"1", aCar, "GT3", "", aDriverId, "Anna", "Ben", "Porsche", CStr(aLap), "1:40.000", "30.000", "250", "40.000", "200", "30.000", "260", "270"}.Concat(aMore))
+    End Function
+
+    <Fact>
+    Public Sub SwissTimingSectorFileTakesInLapsFromThePitInColumnOrADriverChangeOfTheSameCar()
+        ' An empty PitIn cell is a lap without a stop; only the lap marked True comes into the pits.
+        Dim result = Import(SwissTimingID, "Race.csv", {
+            SwissTimingHeader & ";PitIn",
+            SwissTimingRow("7", "1", 1, ""),
+            SwissTimingRow("7", "1", 2, "True"),
+            SwissTimingRow("7", "1", 3, "")})
+        Dim crossings = result.TimingMessages.OfType(Of BasicTimeCrossingMessage).ToList()
+        Assert.Equal({100.0, 200.0, 300.0}, crossings.Select(Function(c) c.SessionTime))
+        Assert.Equal({False, True, False}, crossings.Select(Function(c) c.IsCrossingInPits))
+
+        ' Without a PitIn column a driver change marks the lap before it, but only within one car:
+        ' car 7's last lap is no in lap because car 12 has another driver.
+        result = Import(SwissTimingID, "Race.csv", {
+            SwissTimingHeader,
+            SwissTimingRow("7", "1", 1),
+            SwissTimingRow("7", "1", 2),
+            SwissTimingRow("12", "2", 1),
+            SwissTimingRow("12", "2", 2)})
+        Assert.Empty(result.TimingMessages.OfType(Of PitInMessage))
+    End Sub
+
+    <Fact>
+    Public Sub SwissTimingPitListWithTwoStopsKeepsTheDriverOfEachStint()
+        ' No driver columns: the pit list names the drivers. Laps of 100 s, stops after laps 2 and 4.
+        Dim result = ImportFiles(SwissTimingID,
+            {SwissTimingHeader.Replace(";LapDriverId;Driver1;Driver2", ";a;b;c"),
+             SwissTimingRow("7", "", 1), SwissTimingRow("7", "", 2), SwissTimingRow("7", "", 3),
+             SwissTimingRow("7", "", 4), SwissTimingRow("7", "", 5)},
+            {"Car;In driver;;Pit in;Out driver;;Pit out;;",
+             "7;Anna;;3:25.000;Ben;;4:10.000;;",
+             "7;Ben;;7:05.000;Cleo;;7:50.000;;"})
+
+        Dim messages = result.TimingMessages
+        Dim crossings = messages.OfType(Of BasicTimeCrossingMessage).ToList()
+        Assert.Equal({False, True, False, True, False}, crossings.Select(Function(c) c.IsCrossingInPits))
+        ' Each lap's driver is the one named just before its crossing.
+        Dim drivers = crossings.Select(Function(c) messages.Take(messages.IndexOf(c)).OfType(Of DriverMessage).Last().LastName)
+        Assert.Equal({"Anna", "Anna", "Ben", "Ben", "Cleo"}, drivers)
+    End Sub
+
+    <Fact>
+    Public Sub WigeCsvRowsCutShortAreImportedWithWhatTheyHold()
+        ' The standard layout: car 0, driver number 2, driver names 3-10, team 12, lap 15, time of
+        ' day 16, lap time 19, class 21, then each sector's time with its speed two columns later.
+        Dim row = Function(aCar As String, aLap As Integer, aTimeOfDay As String, aLapTime As String, aLength As Integer) As String
+                      Dim cells = Enumerable.Repeat("", 34).ToArray()
+                      cells(0) = aCar : cells(2) = "1" : cells(3) = "Berg" : cells(4) = "Anna" : cells(12) = "Team Red"
+                      cells(15) = CStr(aLap) : cells(16) = aTimeOfDay : cells(19) = aLapTime : cells(21) = "GT3"
+                      cells(23) = "30.000" : cells(25) = "250" : cells(27) = "40.000" : cells(29) = "200" : cells(31) = "30.000" : cells(33) = "260"
+                      Return String.Join(";", cells.Take(aLength))
+                  End Function
+        ' The last two rows end early: car 7's second lap before its last speed, car 12's lap
+        ' before its class.
+        Dim result = Import(New Guid("75D1A2C2-EE9D-4335-AB4A-A100154F1325"), "Race.csv", {
+            "STNR;x;FAHRER_NR",
+            row("7", 1, "14:01:40.000", "1:40.000", 34),
+            row("7", 2, "14:03:20.000", "1:40.000", 32),
+            row("12", 1, "14:01:42.000", "1:42.000", 20)}, eSessionType.Race, "3")
+
+        Dim messages = result.TimingMessages
+        Dim crossings = messages.OfType(Of BasicTimeCrossingMessage).ToList()
+        Assert.Equal({"7", "12", "7"}, crossings.Select(Function(c) c.CarID))
+        Assert.Equal({100.0, 102.0, 200.0}, crossings.Select(Function(c) Math.Round(c.SessionTime, 3)))
+        Assert.Equal({"Speed1", "Speed2", "Speed3", "Speed1", "Speed2"}, messages.OfType(Of SpeedTrapCrossingMessage).Where(Function(s) s.CarID = "7").Select(Function(s) s.SpeedTrapName))
     End Sub
 End Class

@@ -32,4 +32,31 @@ Public Class XmlImportTests
         ' Each run's tyres start one stint: they go with its first lap only.
         Assert.Equal({"7", "12"}, messages.OfType(Of StintTyresMessage).Select(Function(t) t.CarID))
     End Sub
+
+    <Fact>
+    Public Sub WigeXmlEntriesWithoutACarNumberAreLeftOut()
+        ' Timing feed: the second DRIVER has no STNR.
+        Dim result = CsvImportTests.ImportFiles(New Guid("7EA9AE68-5AC3-4791-8BF8-318921436A09"),
+            {"<WIGE><SESSION><EVENT>Test Race</EVENT>",
+             "<DRIVER><STNR>7</STNR><CLASS>GT3</CLASS><ENTRANT>Team Red</ENTRANT></DRIVER>",
+             "<DRIVER><CLASS>GT3</CLASS><ENTRANT>Team Blue</ENTRANT></DRIVER>",
+             "</SESSION></WIGE>"},
+            {"<FILE><WIGE>",
+             "<TIME><STNR>7</STNR><LAP>1</LAP><TYPE>ITZ</TYPE><LAPTIME>1:40.000</LAPTIME><DAYTIME>14:01:40.000</DAYTIME></TIME>",
+             "<TIME><STNR>7</STNR><LAP>2</LAP><TYPE>ITZ</TYPE><LAPTIME>1:39.000</LAPTIME><DAYTIME>14:03:19.000</DAYTIME></TIME>",
+             "</WIGE></FILE>"})
+
+        Assert.Equal({"7"}, result.TimingMessages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
+        Assert.Equal({100.0, 199.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
+
+        ' Sector analysis: the second result has no nr.
+        result = CsvImportTests.Import(New Guid("96E97004-C8B4-42FC-B841-FF105C90B087"), "Race.xml", {
+            "<SectorAnalysis><Event><Name>Test</Name><Heat><Name>Race</Name><actual_start>2019-01-07 14:00:00</actual_start>",
+            "<result><nr>7</nr><name>Anna Berg</name><Lap><lapNum>1</lapNum><TOD>2019-01-07 - 14:01:40.000</TOD><lapTime>1:40.000</lapTime></Lap></result>",
+            "<result><name>Eva Fors</name><Lap><lapNum>1</lapNum><TOD>2019-01-07 - 14:01:42.000</TOD><lapTime>1:42.000</lapTime></Lap></result>",
+            "</Heat></Event></SectorAnalysis>"})
+
+        Assert.Equal({"7"}, result.TimingMessages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
+        Assert.Equal({100.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
+    End Sub
 End Class
