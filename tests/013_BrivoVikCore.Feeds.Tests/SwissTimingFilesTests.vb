@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.IO.Compression
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Communication.Implementation.Messages
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
 
@@ -44,6 +45,46 @@ Public Class SwissTimingFilesTests
 
             ' A list already read gives nothing the next time.
             Assert.Null(parser.ReadEntryList({older, newest}, Nothing))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    Private Shared Function WriteTimingFile(aFolder As String, aVersion As Integer, aXml As String) As String
+        Dim zipPath = Path.Combine(aFolder, $"EVENT_LIST_TOTAL_V_{aVersion}.zip")
+        Using zip = ZipFile.Open(zipPath, ZipArchiveMode.Create)
+            Using writer As New StreamWriter(zip.CreateEntry($"EVENT_LIST_TOTAL_V_{aVersion}.xml").Open())
+                writer.Write(aXml)
+            End Using
+        End Using
+        Return zipPath
+    End Function
+
+    Private Shared Function Pass(anId As Integer, aLap As Integer, anExtra As String) As String
+        Return $"<PASS><ST>f</ST><ID>3f2504e0-4f89-11d3-9a0c-0305e82c330{anId}</ID><BB>7</BB><DT>15.06.2024 14:01:30.000</DT><LP>{aLap}</LP><IT>30000</IT><LT>90000</LT>{anExtra}</PASS>"
+    End Function
+
+    <Fact>
+    Public Sub TimingFileLapGivesOneCrossingAndTheInvalidScanDeletesThatLap()
+        Dim folder = Path.Combine(Path.GetTempPath(), "SwissTimingFiles_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            ' The session is long past the one-hour track-limit reset when the laps arrive.
+            Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"reset tlw after", "1"}}))
+            Dim full = WriteTimingFile(folder, 1, "<Events>" & Pass(1, 3, "") & Pass(2, 4, "<INV />") & "</Events>")
+
+            Dim laps = New SwissTimingFtpMessageParser(options).ParseTimingDataFile(full, Nothing, False, False).OfType(Of BasicTimeCrossingMessage)().ToList()
+
+            ' Each lap is one crossing; the invalid one is kept out of best times.
+            Assert.Equal(2, laps.Count)
+            Assert.Equal(90.0, laps(0).LapTime, 3)
+            Assert.True(laps(1).IgnoreForBest)
+
+            ' The invalid-lap scan names the lap that the feed marked invalid.
+            Dim scan = WriteTimingFile(folder, 2, "<Events>" & Pass(2, 4, "<INV />") & "</Events>")
+            Dim deleted = New SwissTimingFtpMessageParser(options).ParseTimingDataFile(scan, Nothing, False, True).OfType(Of DeletedLapMessage)().Single()
+            Assert.Equal("7", deleted.CarID)
+            Assert.Equal(4, deleted.LapNumber)
         Finally
             Directory.Delete(folder, True)
         End Try
