@@ -172,6 +172,29 @@ Public Class FeedTests
         Assert.Equal(90.0, lCrossing.SectorTime, 3)
     End Sub
 
+    Private Shared Function TCRChinaPage(aRows As String) As String
+        Return "<body><div><div>TCR</div><div><fieldset><table><tbody><tr><th>Event</th><th><span>TCR China</span></th></tr><tr><th></th></tr>" &
+               "<tr><th>Session</th><th><span>Race 1</span></th></tr></tbody></table></fieldset><h4><label><span>10:00</span></label></h4>" &
+               "<div></div><div><table><thead><tr>" & vbLf & "<th>车号</th>" & vbLf & "<th>车手</th>" & vbLf & "<th>上圈时间</th>" & vbLf &
+               "<th>S1</th>" & vbLf & "<th>S2</th>" & vbLf & "<th>S3</th>" & vbLf & "</tr></thead><tbody>" & aRows & "</tbody></table></div></div></div></body>"
+    End Function
+
+    <Fact>
+    Public Sub TCRChinaRowWithSpacesBetweenCellsGivesTheCarAndItsPitExitOnce()
+        Dim lParser As New TCRChinaMessageParser()
+        Dim lRow = Function(aLast As String) "<tr>" & vbLf & "<td>7</td>" & vbLf & "<td>Max Muster</td>" & vbLf & "<td>" & aLast & "</td>" & vbLf &
+                                              "<td>30.000</td>" & vbLf & "<td>30.000</td>" & vbLf & "<td>30.000</td>" & vbLf & "</tr>"
+
+        Dim lFirst = lParser.ProcessHTMLPage(TCRChinaPage(lRow("pit")))
+
+        Assert.Equal("7", lFirst.OfType(Of CompetitorMessage).Single().CompetitorID)
+        Assert.Equal("Max Muster", lFirst.OfType(Of DriverMessage).Single().LastName)
+        Assert.Single(lFirst.OfType(Of PitInMessage))
+        ' The page keeps showing the pit-out word for a while; the car left the pits once.
+        Assert.Single(lParser.ProcessHTMLPage(TCRChinaPage(lRow("pit out"))).OfType(Of PitOutMessage))
+        Assert.Empty(lParser.ProcessHTMLPage(TCRChinaPage(lRow("pit out"))).OfType(Of PitOutMessage))
+    End Sub
+
     <Fact>
     Public Sub FimEwcReplayBatchWithOnlyALastStringGivesOnlyItsOwnMessages()
         Dim lParser As New FIMEWCMessageParser(Nothing)
