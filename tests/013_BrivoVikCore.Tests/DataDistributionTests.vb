@@ -361,6 +361,31 @@ Public Class DataDistributionTests
         Assert.Contains("No session start time was provided in the file.", lFinished.MessageToShowToUser)
     End Sub
 
+    Private Shared Function TowLap(aCarID As String, aLapNumber As Integer, anElapsedTime As Double) As LapUIUpdateMessage
+        Return New LapUIUpdateMessage(aCarID, Guid.Empty, Guid.NewGuid(), Guid.Empty, aLapNumber, 95.0, "Alpha", eTrackStatus.Green, anElapsedTime, False, False, 0, aLapNumber, True, 0, False, 36000 + anElapsedTime, 1, 1)
+    End Function
+
+    ''' <summary>
+    ''' The lap gaps the tow analysis hands a screen that opens now, one entry per gap it holds.
+    ''' </summary>
+    Private Shared Function TowLapGaps(aTow As TowAnalysisUIUpdateControl) As Integer()
+        Return aTow.GetInitializationMessages(Guid.Empty).OfType(Of TowLapGapUIUpdateMessage).Select(Function(x) x.LapNumber).OrderBy(Function(x) x).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TheTowAnalysisHoldsEachLapOnceAfterAReplayAndARefresh()
+        ' As Main registers it: the snapshot comes as one bulk, a Reset first, then the laps so far.
+        Dim lTow As New TowAnalysisUIUpdateControl
+        lTow.ReceiveUIUpdateMessage(New BulkRefreshDataUIUpdateMessage(lTow.ControlID, New List(Of IUIUpdateMessage) From {New ResetUIUpdateMessage(), TowLap("1", 1, 100.0)}, eBulkMessageSource.System))
+        ' An advanced replay hands on its updates as one bulk without a Reset.
+        lTow.ReceiveUIUpdateMessage(New BulkRefreshDataUIUpdateMessage(Guid.Empty, Guid.Empty, New List(Of IUIUpdateMessage) From {TowLap("1", 2, 195.0)}, eBulkMessageSource.FromMessageManager))
+        Assert.Equal({1, 2}, TowLapGaps(lTow))
+
+        ' Refreshing the screens sends the snapshot again: the old laps must not stay beside it.
+        lTow.ReceiveUIUpdateMessage(New BulkRefreshDataUIUpdateMessage(lTow.ControlID, New List(Of IUIUpdateMessage) From {New ResetUIUpdateMessage(), TowLap("1", 1, 100.0), TowLap("1", 2, 195.0)}, eBulkMessageSource.System))
+        Assert.Equal({1, 2}, TowLapGaps(lTow))
+    End Sub
+
     Private Shared Function ReadLaps(aConnectionString As String, aSessionID As String) As List(Of Tuple(Of String, Long, Double))
         Dim lResult As New List(Of Tuple(Of String, Long, Double))
         Using lConnection As New SqliteConnection(aConnectionString)
