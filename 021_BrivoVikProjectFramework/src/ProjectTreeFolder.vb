@@ -30,11 +30,14 @@ Implements IXmlSerializable
     End Function
 
 	''' <summary>
-	''' Reads until the reader is exhausted, so the reader should hold only this object's content.
-	''' Unknown element names are skipped one node at a time.
+	''' Reads the content of the current element only. Unknown elements are skipped whole.
 	''' </summary>
 	Public Overridable Sub ReadXml(ByVal reader As XmlReader) Implements IXmlSerializable.ReadXml
-        While Not reader.EOF
+        Dim isEmpty As Boolean = reader.IsEmptyElement
+        reader.ReadStartElement()
+        If isEmpty Then Return
+        reader.MoveToContent()
+        While reader.NodeType <> XmlNodeType.EndElement AndAlso Not reader.EOF
             Select Case reader.Name
                 Case "FolderName" : FolderName = reader.ReadElementContentAsString
                 ' The element name DragDropBlockID must stay in step with WriteXml even though the
@@ -42,9 +45,11 @@ Implements IXmlSerializable
                 Case "DragDropBlockID" : FolderID = reader.ReadElementContentAsString
                 ' The sort mode is stored as its integer value. Non-numeric text makes CInt throw.
                 Case "ChildrenSortMode" : ChildrenSortMode = CType(CInt(reader.ReadElementContentAsString), ProjectFolderChildSortMode)
-                Case Else : reader.Read()
+                Case Else : reader.Skip()
             End Select
+            reader.MoveToContent()
         End While
+        reader.ReadEndElement()
     End Sub
 
     ' Write our object to the stream

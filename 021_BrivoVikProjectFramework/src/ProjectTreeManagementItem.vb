@@ -108,16 +108,22 @@ Inherits ProjectTreeFolder
 	''' converted with CType, which accepts the "True"/"False" that WriteXml produces.
 	''' </summary>
 	Overrides Sub ReadXml(ByVal reader As XmlReader)
-        While Not reader.EOF
+        Dim isEmpty As Boolean = reader.IsEmptyElement
+        reader.ReadStartElement()
+        If isEmpty Then Return
+        reader.MoveToContent()
+        While reader.NodeType <> XmlNodeType.EndElement AndAlso Not reader.EOF
             Select Case reader.Name
                 Case "FolderName" : FolderName = reader.ReadElementContentAsString
                 Case "ManagementID" : ManagementID = reader.ReadElementContentAsString()
                 Case "BlockFolderChild" : BlockFolderChild = CType(reader.ReadElementContentAsString, Boolean)
                 Case "BlockFileChild" : BlockFileChild = CType(reader.ReadElementContentAsString, Boolean)
                 Case "BlockAllMod" : BlockAllMod = CType(reader.ReadElementContentAsString, Boolean)
-                Case Else : reader.Read()
+                Case Else : reader.Skip()
             End Select
+            reader.MoveToContent()
         End While
+        reader.ReadEndElement()
     End Sub
 
     ' Write our object to the stream
