@@ -99,6 +99,33 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub ItemOpenWhenSaved_IsDeletedAfterReload()
+        ' The item was open at the save, so its stored tag carries an id no loaded object has.
+        Dim lPath = Path.Combine(myDirectory, "Race.tproj")
+        CreateProjectWithFolderAndItem(lPath, False)
+        Dim lReloaded = OpenProject(lPath, False, False)
+        Dim lItemNode = lReloaded.GetTreeNodeUsingProjectPath("Car Configuration\Setups", "Base", GetType(SetupItem))
+
+        lReloaded.DeleteItem("Tree1", lItemNode)
+
+        Assert.Null(lReloaded.GetTreeNodeUsingProjectPath("Car Configuration\Setups", "Base", GetType(SetupItem)))
+        Assert.False(File.Exists(Path.Combine(myDirectory, "Car Configuration", "Setups", "Base.setup")))
+    End Sub
+
+    <Fact>
+    Public Sub RenamedFolder_GivesItemsInItsSubfoldersTheirPath()
+        Dim lProject = OpenProject(Path.Combine(myDirectory, "Race.tproj"), True, False)
+        Dim lSetups = lProject.AddNewFolder("Tree1", "Setups", ProjectUtilities.GenerateNodeIndexList(lProject.GetFolderNodeById("Tree1", "CarConfig")), ProjectFolderChildSortMode.Alphabetical)
+        Dim lWet = lProject.AddNewFolder("Tree1", "Wet", ProjectUtilities.GenerateNodeIndexList(lSetups), ProjectFolderChildSortMode.Alphabetical)
+
+        Assert.Equal("", lProject.RenameFolder("Tree1", lSetups, New CellEditEventArgs(Nothing, eTreeAction.Code, "Tyres")))
+        Dim lItemNode = lProject.AddNewItem("Tree1", lWet, "Base", GetType(SetupItem), False, False)
+
+        Dim lItemPath = lProject.Path(CType(lItemNode.Tag, ProjectTreeNodeItem).InMemoryId, "Tree1")
+        Assert.Equal(Path.Combine(myDirectory, "Car Configuration", "Tyres", "Wet", "Base"), lItemPath.Replace("\"c, Path.DirectorySeparatorChar))
+    End Sub
+
+    <Fact>
     Public Sub TakenNames_GetACounter()
         Dim lProject = OpenProject(Path.Combine(myDirectory, "Race.tproj"), True, False)
         Dim lCarConfig = lProject.GetFolderNodeById("Tree1", "CarConfig")
