@@ -269,37 +269,40 @@ Public Class XBestAverageMC
     End Sub
 
     ''' <summary>
-    ''' A failed read only clears the waiting flag; the kept list stays as CreateDatabaseRead
-    ''' left it. The result is True on every path.
+    ''' A failed read (also one that finds no rows) merges the queued values alone into the
+    ''' kept list. The result is True on every path.
     ''' </summary>
     Public Overrides Function ReceiveData(message As DB_SelectStatementResultMessage) As Boolean
-        If Not message.IsSuccessful Then
-            myWaitingForDatabase = False
-        ElseIf myWaitingForDatabase OrElse myDatabaseHoldingList.Count > 0 Then
+        If myWaitingForDatabase OrElse myDatabaseHoldingList.Count > 0 Then
             ' remove any laps in the holding list that appear in the database results.
             ' Also need to remove them from the myXBestItems list, but we can do that 
             ' if we just add all of the database results and then add in the local holding
             ' list results.
-            For i As Integer = myDatabaseHoldingList.Count - 1 To 0 Step -1
-                ' DataStruct(0) holds ids and DataStruct(1) values, in the order of the
-                ' selected columns. Queued laps already in the result are removed so that they
-                ' are not counted twice.
-                For j As Integer = 0 To message.DataStruct(0).Count - 1
-                    If message.DataStruct(0)(j) = myDatabaseHoldingList(i).ItemID Then
-                        myDatabaseHoldingList.RemoveAt(i)
-                        Exit For
-                    End If
+            If message.IsSuccessful Then
+                For i As Integer = myDatabaseHoldingList.Count - 1 To 0 Step -1
+                    ' DataStruct(0) holds ids and DataStruct(1) values, in the order of the
+                    ' selected columns. Queued laps already in the result are removed so that they
+                    ' are not counted twice.
+                    For j As Integer = 0 To message.DataStruct(0).Count - 1
+                        If message.DataStruct(0)(j) = myDatabaseHoldingList(i).ItemID Then
+                            myDatabaseHoldingList.RemoveAt(i)
+                            Exit For
+                        End If
+                    Next
                 Next
-            Next
+            End If
 
             myXBestItems.Clear()
-            myXBestItems.AddRange(message.DataStruct(1))
+            If message.IsSuccessful Then myXBestItems.AddRange(message.DataStruct(1))
             ' add all of the results in the holding list.
             For i As Integer = 0 To myDatabaseHoldingList.Count - 1
                 myXBestItems.Add(myDatabaseHoldingList(i).ItemValue)
             Next
             myDatabaseHoldingList.Clear()
             myXBestItems.Sort()
+            If myDirection = ComponentModel.ListSortDirection.Descending Then
+                myXBestItems.Reverse()
+            End If
 
 
             ' it is possible to read in more than the count of the best laps that we need to keep.
@@ -329,7 +332,7 @@ Public Class XBestAverageMC
 
     Protected Overrides Function CalculateXBestLapsAverage(ByVal aSample As Sample) As Double
         ' Never returns a partial mean: with N=5 and 3 values the result is Double.MaxValue.
-        Return If(aSample.Count < myNumberOfBestItemsToKeep, Double.MaxValue, aSample.Mean)
+        Return If(aSample.Count = 0 OrElse aSample.Count < myNumberOfBestItemsToKeep, Double.MaxValue, aSample.Mean)
     End Function
 
     Private Sub FinishXBestLaps()
