@@ -107,6 +107,10 @@ Public Class StatisticalFunctionEvaluator
                     ' the same order. Values outside the band become empty entries rather than
                     ' being dropped.
                     For theIndex = 0 To Me.myFunctionEvaluator.NumberOfElements - 1
+                        If Me.myFunctionEvaluator.GetElementByIndex(theIndex).Empty Then
+                            allData.Add(Double.NaN)
+                            Continue For
+                        End If
                         theValue = Me.myFunctionEvaluator.GetElementByIndex(theIndex).ScalarValue
                         allData.Add(theValue)
                         theSample.Add(theValue)
@@ -158,6 +162,10 @@ Public Class StatisticalFunctionEvaluator
 
                     Dim theValue2 As Double
                     For theIndex = 0 To Me.myFunctionEvaluator.NumberOfElements - 1
+                        If Me.myFunctionEvaluator.GetElementByIndex(theIndex).Empty Then
+                            allData.Add(Double.NaN)
+                            Continue For
+                        End If
                         theValue2 = Me.myFunctionEvaluator.GetElementByIndex(theIndex).ScalarValue
                         allData.Add(theValue2)
                         theSample.Add(theValue2)
@@ -172,7 +180,7 @@ Public Class StatisticalFunctionEvaluator
                         Dim theMaxVal = theSample.Minimum * (1.0 + theLimit / 100)
 
                         For Each theData In allData
-                            If theData > theMaxVal Then
+                            If Double.IsNaN(theData) OrElse theData > theMaxVal Then
                                 myData.Add(New EmptyReportReturnDataType)
                             Else
                                 Me.myData.Add(New BasicReportReturnDataType(theData))
@@ -207,6 +215,10 @@ Public Class StatisticalFunctionEvaluator
 
                     Dim theValue2 As Double
                     For theIndex = 0 To Me.myFunctionEvaluator.NumberOfElements - 1
+                        If Me.myFunctionEvaluator.GetElementByIndex(theIndex).Empty Then
+                            allData.Add(Double.NaN)
+                            Continue For
+                        End If
                         theValue2 = Me.myFunctionEvaluator.GetElementByIndex(theIndex).ScalarValue
                         allData.Add(theValue2)
                         theSample.Add(theValue2)
@@ -214,11 +226,11 @@ Public Class StatisticalFunctionEvaluator
 
                     ' Cutoff is the largest value less the limit percentage. With a maximum of 100
                     ' and a limit of 5, values below 95 become empty, and 95 and above are kept.
-                    Dim MaxVal = theSample.Max * (1.0 - theLimit / 100)
+                    Dim MaxVal = If(theSample.Count > 0, theSample.Max * (1.0 - theLimit / 100), 0.0)
 
 
                     For Each theData In allData
-                        If theData < MaxVal Then
+                        If Double.IsNaN(theData) OrElse theData < MaxVal Then
                             Me.myData.Add(New EmptyReportReturnDataType)
                         Else
                             Me.myData.Add(New BasicReportReturnDataType(theData))
@@ -381,8 +393,11 @@ Public Class StatisticalFunctionEvaluator
                         If theValue IsNot Nothing Then theData.Add(theValue)
                     Next
 
-                    ' Nothing values were skipped above; if none remain, Min throws
-                    ' InvalidOperationException.
+                    ' Nothing values were skipped above; if none remain there is nothing to
+                    ' bin.
+                    If theData.Count = 0 Then
+                        Exit Sub
+                    End If
                     Dim theMinValFirst = theData.Min
 
                     Dim theSample = New Meta.Numerics.Statistics.Sample
@@ -429,9 +444,9 @@ Public Class StatisticalFunctionEvaluator
                         End If
 
                         theDataPoint.Values.Add("BinMidPoint", theRange.Range.Midpoint)
-                        ' Density at the bin midpoint times total counts, with no bin-width
-                        ' factor: 100 counts at a density of 0.2 gives 20.
-                        theDataPoint.Values.Add("TheoreticalCount", theNormalDist.ProbabilityDensity(theRange.Range.Midpoint) * theHistogram.TotalCounts)
+                        ' Density at the bin midpoint times total counts and bin width: 100
+                        ' counts at a density of 0.2 with a width of 2 gives 40.
+                        theDataPoint.Values.Add("TheoreticalCount", theNormalDist.ProbabilityDensity(theRange.Range.Midpoint) * theHistogram.TotalCounts * theBinSize)
 
                         Me.myData.Add(theDataPoint)
                     Next
