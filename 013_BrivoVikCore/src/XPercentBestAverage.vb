@@ -297,15 +297,10 @@ Public Class XPercentBestAverage
     Public Overrides Function ReceiveData(ByVal message As DB_SelectStatementResultMessage) As Boolean
         'Return False means that the message is not consumed yet
 
-        If message.IsSuccessful = False Then
-            ' On failure the kept laps stay as they were. The message is still reported as
-            ' consumed.
-            myWaitingForDatabase = False
-            Return True
-        End If
-
-        Dim IDList As List(Of Integer) = message.DataStruct(0)
-        Dim XPercentBestLaps As List(Of Double) = message.DataStruct(1)
+        ' On failure (also a read that finds no rows) the kept laps stay as they were and the
+        ' held laps are merged into them.
+        Dim IDList As List(Of Integer) = If(message.IsSuccessful, message.DataStruct(0), New List(Of Integer))
+        Dim XPercentBestLaps As List(Of Double) = If(message.IsSuccessful, message.DataStruct(1), New List(Of Double)(myXPercentBestItems))
 
         ' Drop held laps whose ID came back from the database so they are not counted twice.
         ' The loop runs backwards because items are removed while iterating.
