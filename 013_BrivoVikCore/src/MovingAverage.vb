@@ -323,18 +323,18 @@ Public Class MovingAverage
     End Sub
 
     Public Overrides Function ReceiveData(message As DB_SelectStatementResultMessage) As Boolean
-        ' A failed read leaves myWaitingForDatabase set, so laps keep being held.
-        If Not message.IsSuccessful Then
-            Return True
-        End If
+        ' A failed read (also one that finds no rows) counts as an empty result, so the held laps
+        ' alone are merged and the wait ends.
+        Dim lIDs As IList = If(message.IsSuccessful, message.DataStruct(0), New List(Of Integer))
+        Dim lValues As IList = If(message.IsSuccessful, message.DataStruct(1), New List(Of Double))
 
         Dim tempList As List(Of Double)
 
         ' Walks backwards so RemoveAt does not skip entries. Held laps already returned by the
         ' database are dropped so they are not counted twice.
         For i As Integer = myDatabaseHoldingList.Count - 1 To 0 Step -1
-            For j As Integer = 0 To message.DataStruct(0).Count - 1
-                If message.DataStruct(0)(j) = myDatabaseHoldingList(i).ItemID Then
+            For j As Integer = 0 To lIDs.Count - 1
+                If lIDs(j) = myDatabaseHoldingList(i).ItemID Then
                     myDatabaseHoldingList.RemoveAt(i)
                     Exit For
                 End If
@@ -344,10 +344,10 @@ Public Class MovingAverage
         myDatabaseHoldingList.Sort(New MovingAvgSort)
 
         'Going to allow all data from database to now be entered into the moving average.
-        For i As Integer = message.DataStruct(1).count - 1 To 0 Step -1
+        For i As Integer = lValues.Count - 1 To 0 Step -1
             ' Rows arrive newest first (LapNumber DESC). Walking backwards enqueues the oldest
             ' first, which keeps the front of the queue the next to evict.
-            myQueue.Enqueue(message.DataStruct(1)(i))
+            myQueue.Enqueue(lValues(i))
         Next
 
         ' Laps that came in during the wait are appended after the database rows.
