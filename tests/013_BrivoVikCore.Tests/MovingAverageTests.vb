@@ -73,4 +73,44 @@ Public Class MovingAverageTests
                                 Function(x) x.CalculationType = XBestAverageUIUpdateMessage.CalculationTypeEnum.MovingAverage AndAlso x.ItemID = "1" AndAlso Math.Abs(x.AverageValue - 95.5) < 0.001)))
     End Sub
 
+    <Fact>
+    Public Sub ALapHeldDuringAReadThatFindsNoStoredLapStillCounts()
+        ' A read that finds no row comes back as the short, unsuccessful result, as the database
+        ' sends it, and the inbox hands it on.
+        Dim lSharedMem As New DatabaseSharedMem
+        Dim lInbox As New SelectResultInbox(lSharedMem)
+        Dim lAnswerNoRows = Sub(anAverage As AbstractBaseAverge(Of Integer))
+                                lSharedMem.AddSelectResultMessageToQueue(New DB_SelectStatementResultMessage(anAverage.ClientID, anAverage.TransactionIDList(0)))
+                                lInbox.FetchAndTryPushMessages()
+                            End Sub
+        Dim lSubject As String() = {"1", "R1"}
+        Dim lColumns As String() = {"CarID", "SessionID"}
+
+        ' Moving average widened from 10 to 20 laps, best 2: 95 and 96 come while the read is out.
+        Dim lMoving As New MovingAverage("Lap", 10, 2, "LapNumber", "Laptime", "LapTable", lSubject, lColumns, lInbox, ComponentModel.ListSortDirection.Ascending)
+        lMoving.UpdateMovingLaptimeAverageQuantities(20, 2)
+        lMoving.UpdateMovingLaptimeAverage(2, 95.0)
+        lMoving.UpdateMovingLaptimeAverage(3, 96.0)
+        lAnswerNoRows(lMoving)
+        Assert.Equal(95.5, lMoving.Average, 3)
+
+        ' Best 2 of 90 and 91, refreshed: 95 comes while the read is out, 96 after it.
+        Dim lXBest As New XBestAverage("Lap", 2, "LapNumber", "Laptime", "LapTable", lSubject, lColumns, lInbox, ComponentModel.ListSortDirection.Ascending, True, True)
+        lXBest.UpdateXBestAverage(2, 90.0)
+        lXBest.UpdateXBestAverage(3, 91.0)
+        lXBest.RefreshCalculation()
+        lXBest.UpdateXBestAverage(4, 95.0)
+        lAnswerNoRows(lXBest)
+        lXBest.UpdateXBestAverage(5, 96.0)
+        Assert.Equal(95.5, lXBest.Average, 3)
+
+        ' All laps (100 %), refreshed: 95 and 96 come while the reads are out.
+        Dim lPercent As New XPercentBestAverage("Lap", 100, "LapNumber", "Laptime", "LapTable", lSubject, lColumns, lInbox, ComponentModel.ListSortDirection.Ascending, True, True)
+        lPercent.RefreshCalculation(1)
+        lPercent.UpdateXPercentBestLapsAverage(2, 95.0, 1)
+        lPercent.UpdateXPercentBestLapsAverage(3, 96.0, 2)
+        lAnswerNoRows(lPercent)
+        Assert.Equal(95.5, lPercent.Average, 3)
+    End Sub
+
 End Class
