@@ -100,4 +100,23 @@ Public Class FormulaTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CleaningAlreadyCleanedLapsLeavesTheEmptyPointsOutOfTheBand()
+        ' Clean keeps car 7's laps within one deviation of their mean: empty, empty, 91.0. A second
+        ' filter over that output must not count the empty points as laps of 0.
+        For Each lFormula As String In {"CleanUpper(Clean(LapTime(mainSession,mainCars)))", "Clean(Clean(LapTime(mainSession,mainCars)))"}
+            Dim lEvaluator As BaseFunctionEvaluator = ReportFunctionEvaluatorVisitor.ParseTree(lFormula,
+                New Dictionary(Of String, String()) From {{"mainSession", {myDatabase.SessionID.ToString()}}, {"mainCars", {"7"}}}, myDatabase.Container,
+                New List(Of CarProfileItem), New StatisticsSettingsContainer, New ServerCarProfileManager(1), BrivoVikCoreGlobals.eSoftwareMode.STANDALONE_SOFTWARE,
+                New Dictionary(Of BaseFunctionEvaluatorContainer, BaseFunctionEvaluatorContainer))
+            lEvaluator.InitializeEvaluator()
+            myDatabase.WaitUntilReady(lEvaluator)
+
+            Assert.Equal(3, lEvaluator.NumberOfElements())
+            Assert.True(lEvaluator.GetElementByIndex(0).Empty)
+            Assert.True(lEvaluator.GetElementByIndex(1).Empty)
+            Assert.Equal(91.0, CDbl(lEvaluator.GetElementByIndex(2).ScalarValue()), 6)
+        Next
+    End Sub
+
 End Class
