@@ -11,10 +11,11 @@ Imports Xunit
 ''' </summary>
 Public Class SwissTimingFilesTests
 
-    Private Shared Function WriteEntryList(aFolder As String, aVersion As Integer, aXml As String) As String
-        Dim zipPath = Path.Combine(aFolder, $"ENTRY_LIST_V_{aVersion}.zip")
+    ''' <summary>Writes aName.zip holding aName.xml, as the timing system publishes its files.</summary>
+    Private Shared Function WriteZipped(aFolder As String, aName As String, aXml As String) As String
+        Dim zipPath = Path.Combine(aFolder, aName & ".zip")
         Using zip = ZipFile.Open(zipPath, ZipArchiveMode.Create)
-            Using writer As New StreamWriter(zip.CreateEntry($"ENTRY_LIST_V_{aVersion}.xml").Open())
+            Using writer As New StreamWriter(zip.CreateEntry(aName & ".xml").Open())
                 writer.Write(aXml)
             End Using
         End Using
@@ -30,8 +31,8 @@ Public Class SwissTimingFilesTests
         Dim folder = Path.Combine(Path.GetTempPath(), "SwissTimingFiles_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Try
-            Dim older = WriteEntryList(folder, 2, "<Entries>" & Entry("3", "GT4", "Old Team") & "</Entries>")
-            Dim newest = WriteEntryList(folder, 10, "<Entries>" & Entry("7", "GT3", "Team A") & Entry("11", "GT3", "Team B") & "</Entries>")
+            Dim older = WriteZipped(folder, "ENTRY_LIST_V_2", "<Entries>" & Entry("3", "GT4", "Old Team") & "</Entries>")
+            Dim newest = WriteZipped(folder, "ENTRY_LIST_V_10", "<Entries>" & Entry("7", "GT3", "Team A") & Entry("11", "GT3", "Team B") & "</Entries>")
             Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))
             Dim parser As New SwissTimingFtpMessageParser(options)
 
@@ -50,16 +51,6 @@ Public Class SwissTimingFilesTests
         End Try
     End Sub
 
-    Private Shared Function WriteTimingFile(aFolder As String, aVersion As Integer, aXml As String) As String
-        Dim zipPath = Path.Combine(aFolder, $"EVENT_LIST_TOTAL_V_{aVersion}.zip")
-        Using zip = ZipFile.Open(zipPath, ZipArchiveMode.Create)
-            Using writer As New StreamWriter(zip.CreateEntry($"EVENT_LIST_TOTAL_V_{aVersion}.xml").Open())
-                writer.Write(aXml)
-            End Using
-        End Using
-        Return zipPath
-    End Function
-
     Private Shared Function Pass(anId As Integer, aLap As Integer, anExtra As String) As String
         Return $"<PASS><ST>f</ST><ID>3f2504e0-4f89-11d3-9a0c-0305e82c330{anId}</ID><BB>7</BB><DT>15.06.2024 14:01:30.000</DT><LP>{aLap}</LP><IT>30000</IT><LT>90000</LT>{anExtra}</PASS>"
     End Function
@@ -71,7 +62,7 @@ Public Class SwissTimingFilesTests
         Try
             ' The session is long past the one-hour track-limit reset when the laps arrive.
             Dim options As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"reset tlw after", "1"}}))
-            Dim full = WriteTimingFile(folder, 1, "<Events>" & Pass(1, 3, "") & Pass(2, 4, "<INV />") & "</Events>")
+            Dim full = WriteZipped(folder, "EVENT_LIST_TOTAL_V_1", "<Events>" & Pass(1, 3, "") & Pass(2, 4, "<INV />") & "</Events>")
 
             Dim laps = New SwissTimingFtpMessageParser(options).ParseTimingDataFile(full, Nothing, False, False).OfType(Of BasicTimeCrossingMessage)().ToList()
 
@@ -81,7 +72,7 @@ Public Class SwissTimingFilesTests
             Assert.True(laps(1).IgnoreForBest)
 
             ' The invalid-lap scan names the lap that the feed marked invalid.
-            Dim scan = WriteTimingFile(folder, 2, "<Events>" & Pass(2, 4, "<INV />") & "</Events>")
+            Dim scan = WriteZipped(folder, "EVENT_LIST_TOTAL_V_2", "<Events>" & Pass(2, 4, "<INV />") & "</Events>")
             Dim deleted = New SwissTimingFtpMessageParser(options).ParseTimingDataFile(scan, Nothing, False, True).OfType(Of DeletedLapMessage)().Single()
             Assert.Equal("7", deleted.CarID)
             Assert.Equal(4, deleted.LapNumber)
