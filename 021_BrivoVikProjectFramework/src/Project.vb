@@ -278,12 +278,7 @@ Public Class Project
                         Try
                             ' A failed overwrite is logged and makes SaveProject report
                             ' False.
-                            Dim saveOrder As Long = mySaveOrder(randString)
-                            mySaveOrder.Remove(randString)
-                            If saveOrder > myLastCopiedSaveOrder Then
-                                File.Copy(myProjectFilePath & randString, myProjectFilePath, True)
-                                myLastCopiedSaveOrder = saveOrder
-                            End If
+                            CopyIfNewestSave(randString)
                         Catch ex As Exception 'There was a problem saving the archived project file
                             logger.Error(ex, "{974BBA1C-9932-4122-A00A-658D31D44E43}", "Error saving archived project file")
                             copyFailed = True
@@ -303,6 +298,19 @@ Public Class Project
     End Function
 
     ''' <summary>
+    ''' Copies the zipped side file over the project file unless a later save was copied already,
+    ''' so an older background save cannot overwrite a newer one. Called under myLockObject.
+    ''' </summary>
+    Private Sub CopyIfNewestSave(aRandString As String)
+        Dim saveOrder As Long = mySaveOrder(aRandString)
+        mySaveOrder.Remove(aRandString)
+        If saveOrder > myLastCopiedSaveOrder Then
+            File.Copy(myProjectFilePath & aRandString, myProjectFilePath, True)
+            myLastCopiedSaveOrder = saveOrder
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Runs on a thread pool thread and touches no UI. Each cleanup step has its own Try, so a
     ''' failed zip or copy still lets the side file and snapshot folder be removed.
     ''' </summary>
@@ -311,12 +319,7 @@ Public Class Project
             ZipFile.CreateFromDirectory(aTempDirectoryPath, myProjectFilePath & aRandString, CompressionLevel.NoCompression, False)
             SyncLock myLockObject
                 Try
-                    Dim saveOrder As Long = mySaveOrder(aRandString)
-                    mySaveOrder.Remove(aRandString)
-                    If saveOrder > myLastCopiedSaveOrder Then
-                        File.Copy(myProjectFilePath & aRandString, myProjectFilePath, True)
-                        myLastCopiedSaveOrder = saveOrder
-                    End If
+                    CopyIfNewestSave(aRandString)
                 Catch ex As Exception 'There was a problem saving the archived project file
                     logger.Error(ex, "{A6DB895D-FBA1-48F1-8DB7-1C348FDEF5C7}", "Error saving archived project file")
                 End Try
