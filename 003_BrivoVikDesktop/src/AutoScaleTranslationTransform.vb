@@ -78,13 +78,13 @@ Partial Public Class AutoScaleTranslationTransform
 
   Public ReadOnly Property MinDimension As Integer
     Get
-      Return CInt(Math.Min(TrackWidth, TrackHeight))
+      Return Math.Min(TrackWidth, TrackHeight)
     End Get
   End Property
 
   Public ReadOnly Property MaxDimension As Integer
     Get
-      Return CInt(Math.Max(TrackWidth, TrackHeight))
+      Return Math.Max(TrackWidth, TrackHeight)
     End Get
   End Property
 
@@ -102,7 +102,7 @@ Partial Public Class AutoScaleTranslationTransform
 
   Private ReadOnly Property MaxListDimension As Double
     Get
-      Return CDbl(Math.Max(ListHeight, ListWidth))
+      Return Math.Max(ListHeight, ListWidth)
     End Get
   End Property
 
