@@ -761,7 +761,7 @@ Public Class CarProjectItem
             If includeDriverSubNodes Then
                 Dim aDriverNode As New Node With {
                 .Text = aDriver.ID,
-                .Name = aDriver.ID.ToString,
+                .Name = aDriver.ID,
                 .Tag = "Driver",
                 .CheckBoxVisible = True,
                 .Checked = isCheckedByDefault
