@@ -72,8 +72,8 @@ Public Class CarStopwatch
             ' Each ";"-separated entry is the pit-stall time for the sector with the same index.
             ' An empty string still yields one entry. The getter joins the list with ";" again, so
             ' the value round-trips through the layout XML.
-            Dim MyStr = value.Split({";"}, StringSplitOptions.None)
-            myTimeToPitStallSector.AddRange(MyStr.Select(Function(x) LapTimeStrings.ConvertTimeStringToDouble(x)))
+            Dim lEntries = value.Split({";"}, StringSplitOptions.None)
+            myTimeToPitStallSector.AddRange(lEntries.Select(Function(x) LapTimeStrings.ConvertTimeStringToDouble(x)))
         End Set
     End Property
 
