@@ -937,12 +937,12 @@ Public Class CircleTrackMap2
                 End If
 
                 ' Also set gap to local car for json reporting snapshot to work!!
-                Dim carTwo = myGapCars.FirstOrDefault(Function(x) x.CarID = _gapToCarAhead.CarID)
-                If carTwo IsNot Nothing Then
-                    If carTwo.GapsToCarsBehind.ContainsKey(trackGapMessage.ItemID) Then
-                        carTwo.GapsToCarsBehind(trackGapMessage.ItemID) = _gapToCarAhead.Gap * -1
+                Dim otherCar = myGapCars.FirstOrDefault(Function(x) x.CarID = _gapToCarAhead.CarID)
+                If otherCar IsNot Nothing Then
+                    If otherCar.GapsToCarsBehind.ContainsKey(trackGapMessage.ItemID) Then
+                        otherCar.GapsToCarsBehind(trackGapMessage.ItemID) = _gapToCarAhead.Gap * -1
                     Else
-                        carTwo.GapsToCarsBehind.Add(trackGapMessage.ItemID, _gapToCarAhead.Gap * -1)
+                        otherCar.GapsToCarsBehind.Add(trackGapMessage.ItemID, _gapToCarAhead.Gap * -1)
                     End If
                 End If
             Next
