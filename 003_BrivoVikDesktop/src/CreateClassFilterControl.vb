@@ -30,11 +30,11 @@ Public Class CreateClassFilterControl
         target.BaseTypes.Add(GetType(UserControl))
         targetNamespace.Types.Add(target)
 
-        Dim createMe As CodeConstructor = New CodeConstructor()
-        createMe.Statements.Add(New CodeMethodInvokeExpression(New CodeThisReferenceExpression(), "InitializeComponent",
+        Dim constructor As CodeConstructor = New CodeConstructor()
+        constructor.Statements.Add(New CodeMethodInvokeExpression(New CodeThisReferenceExpression(), "InitializeComponent",
                                                                New CodeExpression(-1) {}))
-        createMe.Attributes = MemberAttributes.Public
-        target.Members.Add(createMe)
+        constructor.Attributes = MemberAttributes.Public
+        target.Members.Add(constructor)
 
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
