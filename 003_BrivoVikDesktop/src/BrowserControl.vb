@@ -503,8 +503,7 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
                     Dim argsEl As JsonElement
                     If Not recordObj.TryGetProperty("arguments", argsEl) OrElse
                        argsEl.ValueKind <> JsonValueKind.Array OrElse argsEl.GetArrayLength() = 0 Then Continue For
-                    Dim payload_obj = argsEl(0)
-                    Dim payloadJson = payload_obj.ToString()
+                    Dim payloadJson = argsEl(0).ToString()
                     ' Build the message string in the format expected by all parsers:
                     '   unixtime|hubName|target|jsonPayload
                     Dim messageString = $"{unixNow}|{hubName}|{target}|[{payloadJson}]"
