@@ -63,9 +63,9 @@ Partial Public Class FullTrackMap2
             If Value = myCarPositionMode Then Exit Property
             myCarPositionMode = Value
             OnPropertyChanged(NameOf(CarPositionMode))
-            ' The logger must be an ExtendedLogger, or DirectCast throws. The log entry is written
-            ' after listeners have been notified and before the map redraws.
-            DirectCast(logger, BeldeVel.Core.NETStandard.Logging.ExtendedLogger).InfoExt("{771D23AF-C1C5-4A44-983E-159108EDA3E1}", "Car Position Mode " & CStr(myCarPositionMode))
+            ' The log entry is written after listeners have been notified and before the map
+            ' redraws.
+            logger.InfoExt("{771D23AF-C1C5-4A44-983E-159108EDA3E1}", "Car Position Mode " & CStr(myCarPositionMode))
             ' Refresh comes last, so the redraw follows both the stored mode and anything
             ' listeners changed in response to the notification.
             Refresh()
