@@ -331,7 +331,7 @@ Partial Public Class Main
                 Directory.CreateDirectory(aTargetDir)
             End If
         Catch ex As Exception
-            DesktopAlert.Show(CStr("Error updating the " & aFileTypeDescription & "."), CType(10, eDesktopAlertColor), CType(2, eAlertPosition))
+            DesktopAlert.Show("Error updating the " & aFileTypeDescription & ".", CType(10, eDesktopAlertColor), CType(2, eAlertPosition))
             If completedAction IsNot Nothing Then
                 completedAction.Invoke()
             End If
