@@ -55,11 +55,11 @@ Partial Public Class Main
         If projectObject IsNot Nothing AndAlso GetType(FilterObject).IsAssignableFrom(projectObject.GetType) Then
             Dim filterObject As FilterObject = CType(projectObject, FilterObject)
             For Each aControl As IFilterableControl In myListOfFilterableControls
-                Dim control = aControl.FilterObject
+                Dim controlFilterObject = aControl.FilterObject
                 ' Controls without a filter object are skipped and keep their current
                 ' filtering.
-                If control IsNot Nothing Then
-                    control.ApplyFilterProjectObjectToControl(CType(projectObject, FilterObject))
+                If controlFilterObject IsNot Nothing Then
+                    controlFilterObject.ApplyFilterProjectObjectToControl(CType(projectObject, FilterObject))
                 End If
             Next
             For Each aControl As IFilterAppliableControl In myListOfFilterAppliableControls
