@@ -349,16 +349,16 @@ Partial Public Class Main
         End If
 
         'Add the name of open tables
-        Dim list2 As List(Of IReportJsonTableProvider) = myDataDistribution.UIUpdateManager.GetAllIReportJsonTableProvider
-        For Each provider As IReportJsonTableProvider In list2
+        Dim tableProviderList As List(Of IReportJsonTableProvider) = myDataDistribution.UIUpdateManager.GetAllIReportJsonTableProvider
+        For Each provider As IReportJsonTableProvider In tableProviderList
             If GetType(IWorksheetControl).IsAssignableFrom(provider.GetType) = True Then
                 aProfile.AddNewItem(New ReportProfileItem(CType(provider, IWorksheetControl).WorksheetName, ReportingGlobals.PageOrientation.Portrait))
             End If
         Next
 
         'Add the name of open best sector scoreboards
-        Dim list3 As List(Of IBestSectorScoreboardProvider) = myDataDistribution.UIUpdateManager.GetAllIBestSectorScoreboardProvider
-        For Each provider As IBestSectorScoreboardProvider In list3
+        Dim bestSectorScoreboardProviderList As List(Of IBestSectorScoreboardProvider) = myDataDistribution.UIUpdateManager.GetAllIBestSectorScoreboardProvider
+        For Each provider As IBestSectorScoreboardProvider In bestSectorScoreboardProviderList
             If GetType(IWorksheetControl).IsAssignableFrom(provider.GetType) = True Then
                 aProfile.AddNewItem(New ReportProfileItem(CType(provider, IWorksheetControl).WorksheetName, ReportingGlobals.PageOrientation.Landscape))
             End If
@@ -537,9 +537,9 @@ Partial Public Class Main
         End If
 
 
-        Dim list2 As List(Of IReportJsonTableProvider) = myDataDistribution.UIUpdateManager.GetAllIReportJsonTableProvider
+        Dim tableProviderList As List(Of IReportJsonTableProvider) = myDataDistribution.UIUpdateManager.GetAllIReportJsonTableProvider
 
-        For Each provider As IReportJsonTableProvider In list2
+        For Each provider As IReportJsonTableProvider In tableProviderList
             If GetType(IWorksheetControl).IsAssignableFrom(provider.GetType) = True Then
                 If CType(provider, IWorksheetControl).WorksheetName = aName Then
                     Return provider
@@ -547,9 +547,9 @@ Partial Public Class Main
             End If
         Next
 
-        Dim list3 As List(Of IBestSectorScoreboardProvider) = myDataDistribution.UIUpdateManager.GetAllIBestSectorScoreboardProvider
+        Dim bestSectorScoreboardProviderList As List(Of IBestSectorScoreboardProvider) = myDataDistribution.UIUpdateManager.GetAllIBestSectorScoreboardProvider
 
-        For Each provider As IBestSectorScoreboardProvider In list3
+        For Each provider As IBestSectorScoreboardProvider In bestSectorScoreboardProviderList
             If GetType(IWorksheetControl).IsAssignableFrom(provider.GetType) = True Then
                 If CType(provider, IWorksheetControl).WorksheetName = aName Then
                     Return provider
