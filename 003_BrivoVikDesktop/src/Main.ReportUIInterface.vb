@@ -61,13 +61,13 @@ Partial Public Class Main
                     End If
                     ' Speed traps and closed sectors have no Order By, so they come in whatever
                     ' order the database returns them.
-                    Dim theList2 = (From speedTraps In theDBContext.TrackSectorTables
+                    Dim theSpeedTrapList = (From speedTraps In theDBContext.TrackSectorTables
                                    Join sessions In theDBContext.SessionTables
                                   On speedTraps.TrackID Equals sessions.TrackID
                                    Where (sessions.ID = theSessionID) And (speedTraps.SectorType = CInt(TrackDefinition.SectorType.SpeedTrap) Or speedTraps.SectorType = CInt(TrackDefinition.SectorType.ClosedSector))
                                    Select speedTraps.SectorName).ToList
-                    If theList2 IsNot Nothing AndAlso theList2.Count > 0 Then
-                        For Each theSpeedTrapName In theList2
+                    If theSpeedTrapList IsNot Nothing AndAlso theSpeedTrapList.Count > 0 Then
+                        For Each theSpeedTrapName In theSpeedTrapList
                             theReportUIInterface.AddAtLevel("SpeedTrap1", New String() {theSpeedTrapName}, Nothing, Nothing, -1)
                         Next
                     End If
