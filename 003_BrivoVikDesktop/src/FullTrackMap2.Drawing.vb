@@ -458,10 +458,10 @@ Partial Public Class FullTrackMap2
                             ' The back rectangle starts 1 pixel up and left of the text and is 1
                             ' pixel smaller. For text 40 by 20 it is 39 by 19, drawn at (leftX -
                             ' 1, topY - 1).
-                            Dim const0 As Single = 1
-                            Dim sizeReduction As Single = const0 * -1
-                            Dim backLeftX As Single = leftX - const0
-                            Dim backTopY As Single = topY - const0
+                            Dim backOffset As Single = 1
+                            Dim sizeReduction As Single = backOffset * -1
+                            Dim backLeftX As Single = leftX - backOffset
+                            Dim backTopY As Single = topY - backOffset
 
                             Using fillBrush As New SolidBrush(Me.BackColor)
                                 Using textBrush As New SolidBrush(heatMapColours(sectorAbbr).Colour)
@@ -477,8 +477,8 @@ Partial Public Class FullTrackMap2
                         Dim sectorNameMaxWidth As Double = 0
                         Dim sectorTimeMaxWidth As Double = 0
                         Dim maxTextHeight As Double = 0
-                        ' const2 = margin after sector name text
-                        Dim const2 As Double = 5 * generalScalingMultiplier
+                        ' nameToTimeMargin = margin after sector name text
+                        Dim nameToTimeMargin As Double = 5 * generalScalingMultiplier
 
                         For Each sectorAbbr In heatMapColours.Keys
                             Dim sectorNameString As String = $"{sectorAbbr} ({heatMapColours(sectorAbbr).Rank})"
@@ -498,10 +498,10 @@ Partial Public Class FullTrackMap2
                             maxTextHeight = Math.Max(heatMapColours(sectorAbbr).SectorTimeTextSize.Height, maxTextHeight)
                         Next
 
-                        ' const1 = margin of the text block from the right border of the map
-                        Dim const1 As Double = 10 * generalScalingMultiplier
-                        ' const2 = margin between sector name and sector time
-                        Dim rightX As Double = Me.Width - sectorNameMaxWidth - sectorTimeMaxWidth - const1 - const2
+                        ' rightMargin = margin of the text block from the right border of the map
+                        Dim rightMargin As Double = 10 * generalScalingMultiplier
+                        ' nameToTimeMargin = margin between sector name and sector time
+                        Dim rightX As Double = Me.Width - sectorNameMaxWidth - sectorTimeMaxWidth - rightMargin - nameToTimeMargin
                         Dim topY As Integer = 35
 
                         For Each sectorAbbr In heatMapColours.Keys
@@ -511,7 +511,7 @@ Partial Public Class FullTrackMap2
                                 ' Draw sector name (rank) text
                                 graphics.DrawString(sectorNameString, heatMapFont, textBrush, New PointF(CSng(rightX), topY))
                                 ' Draw sector time text
-                                graphics.DrawString(heatMapColours(sectorAbbr).SectorTimeString, heatMapFont, textBrush, New PointF(CSng(rightX + const2 + sectorNameMaxWidth), topY))
+                                graphics.DrawString(heatMapColours(sectorAbbr).SectorTimeString, heatMapFont, textBrush, New PointF(CSng(rightX + nameToTimeMargin + sectorNameMaxWidth), topY))
                             End Using
 
                             ' This is the move to the next line in the text block
