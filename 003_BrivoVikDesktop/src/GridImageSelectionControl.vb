@@ -82,10 +82,10 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
                 myImageString = Value
 
                 Dim s As String = myImageString
-                Dim people_img As Image = ImageHelpers.Base64ToImage(s)
+                Dim newImg As Image = ImageHelpers.Base64ToImage(s)
 
                 Dim oldImg As Image = PictureBox1.Image
-                PictureBox1.Image = people_img
+                PictureBox1.Image = newImg
                 If oldImg IsNot Nothing Then oldImg.Dispose()
 
             End If
@@ -150,10 +150,10 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
 
             myImageString = _Cell.Value
             Dim s As String = myImageString
-            Dim people_img As Image = ImageHelpers.Base64ToImage(s)
+            Dim newImg As Image = ImageHelpers.Base64ToImage(s)
 
             Dim oldImg As Image = PictureBox1.Image
-            PictureBox1.Image = people_img
+            PictureBox1.Image = newImg
             If oldImg IsNot Nothing Then oldImg.Dispose()
         End If
 
@@ -245,20 +245,20 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         ' An empty path leaves both the cell and the picture unchanged.
         If file = "" Then Exit Sub
 
-        Dim peopleImg As Image
+        Dim newImg As Image
         Using loadedImg As Image = Image.FromFile(file)
-            peopleImg = New Bitmap(loadedImg)
+            newImg = New Bitmap(loadedImg)
         End Using
 
         ' A JPEG source is stored as PNG, so the stored text can differ in size from the file.
-        Dim myImageString As String = ImageHelpers.ImageToBase64(peopleImg, Imaging.ImageFormat.Png)
+        Dim myImageString As String = ImageHelpers.ImageToBase64(newImg, Imaging.ImageFormat.Png)
 
         ' The local variable shadows the field, so Me. is needed to update the field.
         Me.myImageString = myImageString
 
         ' Update the control display.
         Dim oldImg As Image = PictureBox1.Image
-        PictureBox1.Image = peopleImg
+        PictureBox1.Image = newImg
         If oldImg IsNot Nothing Then oldImg.Dispose()
         ' While updates are suspended, the picture and the field change but the cell is neither
         ' written nor notified.
