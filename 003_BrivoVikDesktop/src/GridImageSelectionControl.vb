@@ -81,8 +81,7 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
 
                 myImageString = Value
 
-                Dim s As String = myImageString
-                Dim newImg As Image = ImageHelpers.Base64ToImage(s)
+                Dim newImg As Image = ImageHelpers.Base64ToImage(myImageString)
 
                 Dim oldImg As Image = PictureBox1.Image
                 PictureBox1.Image = newImg
@@ -149,8 +148,7 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         If myImageString <> _Cell.Value Then
 
             myImageString = _Cell.Value
-            Dim s As String = myImageString
-            Dim newImg As Image = ImageHelpers.Base64ToImage(s)
+            Dim newImg As Image = ImageHelpers.Base64ToImage(myImageString)
 
             Dim oldImg As Image = PictureBox1.Image
             PictureBox1.Image = newImg
