@@ -249,10 +249,9 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         End Using
 
         ' A JPEG source is stored as PNG, so the stored text can differ in size from the file.
-        Dim myImageString As String = ImageHelpers.ImageToBase64(newImg, Imaging.ImageFormat.Png)
+        Dim imageString As String = ImageHelpers.ImageToBase64(newImg, Imaging.ImageFormat.Png)
 
-        ' The local variable shadows the field, so Me. is needed to update the field.
-        Me.myImageString = myImageString
+        Me.myImageString = imageString
 
         ' Update the control display.
         Dim oldImg As Image = PictureBox1.Image
@@ -261,7 +260,7 @@ Public Class GridImageSelectionControl : Implements IGridCellEditControl
         ' While updates are suspended, the picture and the field change but the cell is neither
         ' written nor notified.
         If Not _SuspendUpdate Then
-            _Cell.Value = myImageString
+            _Cell.Value = imageString
             _Cell.EditorValueChanged(Me)
         End If
 
