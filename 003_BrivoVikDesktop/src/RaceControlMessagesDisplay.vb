@@ -335,12 +335,12 @@ Partial Public Class RaceControlMessagesDisplay
         Me.DataGridViewX1.ClearSelection()
     End Sub
 
-    Private Sub HandleCellClick(Optionalsender As Object, e As DataGridViewCellEventArgs)
+    Private Sub HandleCellClick(sender As Object, e As DataGridViewCellEventArgs)
         ' Removes the new tick bar on the particular message
         myBindingList(e.RowIndex).CancelNewItemTick()
 
     End Sub
-    Private Sub HandleCellDoubleClick(Optionalsender As Object, e As DataGridViewCellEventArgs)
+    Private Sub HandleCellDoubleClick(sender As Object, e As DataGridViewCellEventArgs)
         ' Resets the Car Colouring on double-click, or set the car to a certain colour
         Dim aMessage As RaceControlMessage = myBindingList(e.RowIndex)
 
