@@ -207,10 +207,10 @@ Public Class TLWsDisplayControl
 			' queued.
 			Dim aBaseUICar = myListOfCars.FirstOrDefault(Function(c) c.CarID = aMessage.ItemID)
 			If aBaseUICar IsNot Nothing Then
-				Dim istherAnycar = myReferenceCars.Contains(aBaseUICar.CarID)
+				Dim isReferenceCar = myReferenceCars.Contains(aBaseUICar.CarID)
 				' The combined offset is passed in so a new row shows the same shifted time as
 				' rows updated through DeltaTime.
-				dataContainer = New TLWsDisplayDataContainer(aMessage.ItemID, aBaseUICar.CategoryID, aBaseUICar.CarColor, aBaseUICar.TyreManufacturerID, aMessage.DayTime.Value, aMessage.SessionTime.Value, aMessage.LapNumber, aMessage.Location, aMessage.DriverName, myDeltaTime + myDeltaTimeFromFeed, istherAnycar)
+				dataContainer = New TLWsDisplayDataContainer(aMessage.ItemID, aBaseUICar.CategoryID, aBaseUICar.CarColor, aBaseUICar.TyreManufacturerID, aMessage.DayTime.Value, aMessage.SessionTime.Value, aMessage.LapNumber, aMessage.Location, aMessage.DriverName, myDeltaTime + myDeltaTimeFromFeed, isReferenceCar)
 				MyBase.AddNewItem(dataContainer, anAllowRefresh)
 			End If
 		End If
