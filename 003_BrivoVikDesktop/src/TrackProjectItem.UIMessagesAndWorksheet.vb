@@ -27,7 +27,7 @@ Partial Public Class TrackProjectItem
     ''' values not yet sent are not included.
     ''' </summary>
     Public Function GetUIInitializationMessages(aTargetControlID As Guid, aSourceID As Guid) As List(Of IUIUpdateMessage)
-        Dim lTemp As New List(Of IUIUpdateMessage)
+        Dim lInitializationMessages As New List(Of IUIUpdateMessage)
         Dim lMessage As New ManualStrategyParameterUIUpdateMessage(
             "All",
             aTargetControlID,
@@ -38,12 +38,12 @@ Partial Public Class TrackProjectItem
             ManualValuesForStrategyPrediction1.SafetyCarFuelConsumptionRatio,
             ManualValuesForStrategyPrediction1.LapTimeDegradationManualParameterEntryControl1.LastSentContainer
         )
-        lTemp.Add(lMessage)
+        lInitializationMessages.Add(lMessage)
         ' ToList gives the message its own list, so later additions or removals in the ghost entry
         ' control do not alter it.
-        lTemp.Add(New CustomGhostsUIUpdateMessage("All", CustomGhostsEntryForm.CustomGhosts.ToList))
-        lTemp.Add(GetTrackOptionsUIUpdateMessage(aSourceID, aTargetControlID))
-        Return lTemp
+        lInitializationMessages.Add(New CustomGhostsUIUpdateMessage("All", CustomGhostsEntryForm.CustomGhosts.ToList))
+        lInitializationMessages.Add(GetTrackOptionsUIUpdateMessage(aSourceID, aTargetControlID))
+        Return lInitializationMessages
     End Function
 
 
