@@ -208,7 +208,7 @@ Public Class TLWsDisplayDataContainer
 
     Public ReadOnly Property SecondarySortID As String Implements IIdentifiableDataContainer.SecondarySortID
         Get
-            Return myCarID.ToString
+            Return myCarID
         End Get
     End Property
 
