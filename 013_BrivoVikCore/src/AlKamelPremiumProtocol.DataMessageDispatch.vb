@@ -151,10 +151,10 @@ Partial Public Class AlKamelPremiumProtocol
                     ' buffered heartbeats instead of being emitted now.
                     If lTokenFlags IsNot Nothing AndAlso TypeOf (lTokenFlags) Is JObject AndAlso myHasReceivedTimingMessage = False Then
                         'dealing with historical Flag Messages
-                        Dim mylalaObject As Dictionary(Of String, AlKamelFlagObject)
-                        mylalaObject = lTokenFlags.ToObject(Of Dictionary(Of String, AlKamelFlagObject))
+                        Dim lFlagObjects As Dictionary(Of String, AlKamelFlagObject)
+                        lFlagObjects = lTokenFlags.ToObject(Of Dictionary(Of String, AlKamelFlagObject))
 
-                        For Each iFlag In mylalaObject.Values
+                        For Each iFlag In lFlagObjects.Values
 
                             If iFlag IsNot Nothing Then
 
