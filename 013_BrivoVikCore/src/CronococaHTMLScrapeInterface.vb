@@ -149,7 +149,7 @@ Public Class CronococaHTMLScrapeInterface
                          "Error processing Session Name in Cronococa HTML scrape")
         End Try
 
-        Dim sessionBlockThing = False
+        Dim isNewSession = False
 
         ' A title starting with "race", in any case, gives a Race session; anything else gives
         ' Practice. For a new session, the Contains check below also turns any title
@@ -176,7 +176,7 @@ Public Class CronococaHTMLScrapeInterface
             usableMessagesToSend.Add(
                 New SessionInfoMessage(myCurrentSessionName, newEventName + " - " + myCurrentSessionName, newSessionType,
                                        Me, DateTime.Now))
-            sessionBlockThing = True
+            isNewSession = True
         End If
 
         ' Without a session title element, only the messages built so far are returned. That
@@ -187,10 +187,10 @@ Public Class CronococaHTMLScrapeInterface
 
         ' The default track is sent on a new session and on the first page processed. It must
         ' go after the session info message added above.
-        If sessionBlockThing OrElse Not myTableInitialized Then
+        If isNewSession OrElse Not myTableInitialized Then
             ' This branch sends a throwaway session with random names and then the current
             ' session again, before the track is re-sent.
-            If Not sessionBlockThing AndAlso myTrackMessageSent Then
+            If Not isNewSession AndAlso myTrackMessageSent Then
                 usableMessagesToSend.Add(
                     New SessionInfoMessage(Guid.NewGuid().ToString(), Guid.NewGuid().ToString(), newSessionType, Me,
                                            DateTime.Now))
