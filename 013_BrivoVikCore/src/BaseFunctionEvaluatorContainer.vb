@@ -79,10 +79,10 @@ Public Class BaseFunctionEvaluatorContainer
             Dim aParam = ParamManager.GetParameterByIndex(i)
             If TypeOf aParam Is AliasParameter Then
                 'use the actual parameter only
-                Dim asasParam = CType(aParam, AliasParameter)
+                Dim aliasParam = CType(aParam, AliasParameter)
                 Dim aliasValuesList As String() = New String() {}
                 ' An alias that is not in the dictionary adds nothing to the string.
-                If myAliasDictionary.TryGetValue(asasParam.AliasValue, aliasValuesList) Then
+                If myAliasDictionary.TryGetValue(aliasParam.AliasValue, aliasValuesList) Then
                     For j As Integer = 0 To aliasValuesList.Count - 1
                         calcString &= aliasValuesList(j)
                     Next
