@@ -162,19 +162,19 @@ Partial Public Class AlKamelPremiumProtocol
 
                                 If lNewTrackStatus <> eTrackStatus.Unknown Then
 
-                                    ' Flag time is in milliseconds and becomes seconds despite the
-                                    ' variable name. For example, 3,725,000 ms gives 3725 s, and
+                                    ' Flag time is in milliseconds and becomes seconds.
+                                    ' For example, 3,725,000 ms gives 3725 s, and
                                     ' with mySessionStartTime = 3600 the session time is 125 s.
                                     ' The remaining time is then mySessionLength - 125.
-                                    Dim lSessionTimeString As Double = iFlag.time / 1000
-                                    Dim lSessionTime As Double = lSessionTimeString - mySessionStartTime
+                                    Dim lFlagTimeSeconds As Double = iFlag.time / 1000
+                                    Dim lSessionTime As Double = lFlagTimeSeconds - mySessionStartTime
 
                                     Dim lMessageWrapper As New MessageWrapper()
                                     lMessageWrapper.SessionTime = lSessionTime
                                     ' This follows dictionary iteration order, so it holds the
                                     ' last flag visited, not necessarily the latest one.
                                     myLastFlagMessageTime = lSessionTime
-                                    lMessageWrapper.Message.Add(New HeartbeatMessage(lNewTrackStatus, myNumberOfRemainingLaps, mySessionLength - lSessionTime, lSessionTime, lSessionTimeString))
+                                    lMessageWrapper.Message.Add(New HeartbeatMessage(lNewTrackStatus, myNumberOfRemainingLaps, mySessionLength - lSessionTime, lSessionTime, lFlagTimeSeconds))
                                     ' These heartbeats are only buffered. They reach the output
                                     ' when an analysis section sorts and flushes the history
                                     ' collection.
