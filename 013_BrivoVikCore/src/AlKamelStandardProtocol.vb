@@ -191,8 +191,7 @@ Public Class AlKamelStandardProtocol
         ' Linear interpolation from the last two samples, which carries on past the newer one.
         ' Example: session 100 s at clock 1000 s and 110 s at clock 1010 s; at clock 1015 s this
         ' returns 100 + 10 * (15 / 10) = 115 s.
-        Dim aReturnTime = myPenultimateSessionTime + (myLastSessionTime - myPenultimateSessionTime) * ((aCurrentTimeOfDay - myPenultimateTimeOfDay) / (myLastTimeOfDay - myPenultimateTimeOfDay))
-        Return aReturnTime
+        Return myPenultimateSessionTime + (myLastSessionTime - myPenultimateSessionTime) * ((aCurrentTimeOfDay - myPenultimateTimeOfDay) / (myLastTimeOfDay - myPenultimateTimeOfDay))
     End Function
 
     ''' <summary>
