@@ -85,8 +85,7 @@ Public MustInherit Class BaseReportElement
         Dim theVisitor = New ProcessEscapedTextVisitor(aCarProfileManager, anIDDictionary)
         ' The result is whatever the visitor returns for the tree, so callers receive an
         ' Object rather than a String.
-        Dim theResult As Object = theVisitor.Visit(theTree)
-        Return theResult
+        Return theVisitor.Visit(theTree)
     End Function
 
     Public Sub AddNewTemplate(aTemplate As ReportChannelTemplate)
