@@ -282,8 +282,7 @@ Public Class CommunicationInterfaceFactory
         ' No type check precedes this CType. If the created parser does not implement
         ' IChromeCDPMessageParser, InvalidCastException is thrown, so check with
         ' IsChromeCDPProtocol first.
-        Dim lParser As IChromeCDPMessageParser = CType(lcidi.MessageParserCreator.Invoke(anOptions), IChromeCDPMessageParser)
-        Return lParser
+        Return CType(lcidi.MessageParserCreator.Invoke(anOptions), IChromeCDPMessageParser)
     End Function
 
     Public Shared Function GetProtocolDefinition(ByVal aProtocolID As Guid) As CommunicationInterfaceDefinition
