@@ -500,8 +500,7 @@ Partial Public Class DataScoreboard
     End Sub
 
     Public Sub UpdateNLSPitStopTimesDefinition(ByVal aMessage As NLSStopTimesUIUpdateMessage)
-        Dim PitStopTimesDefinition As NLSStopTimesUIUpdateMessage = aMessage
-        myNLSPitStopTimesDefinition = PitStopTimesDefinition.NLSPitStopTimesDefinition
+        myNLSPitStopTimesDefinition = aMessage.NLSPitStopTimesDefinition
         For Each aCar In myListOfAllCars
             aCar.UpdateNLSPitStopTimesDefinition(myNLSPitStopTimesDefinition)
         Next
