@@ -75,8 +75,7 @@ Public MustInherit Class BaseReportElement
         If ListOfSeries.Count <= 0 Then
             Return aString
         End If
-        Dim theFunctionsString = aString
-        Dim inS = New AntlrInputStream(theFunctionsString)
+        Dim inS = New AntlrInputStream(aString)
         Dim theLexer = New BrivoVikTextLexer(inS)
         Dim theParser = New BrivoVikTextParser(New CommonTokenStream(theLexer))
         Dim theTree As IParseTree = theParser.init()
