@@ -265,14 +265,14 @@ Partial Public Class AlKamelPremiumProtocol
                     If JsonHelpers.MessageHasRequiredFields(hObj, "lapTime") Then
                         ' lapTime is in milliseconds, e.g. 95432 gives 95.432 s. A null lapTime
                         ' leaves bestLap empty.
-                        If hObj("lapTime").Type <> JTokenType.Null Then bestLap = CDbl(CType(hObj("lapTime"), Long) / 1000)
+                        If hObj("lapTime").Type <> JTokenType.Null Then bestLap = CType(hObj("lapTime"), Long) / 1000
                     End If
 
                     If JsonHelpers.MessageHasRequiredFields(hObj, "gapFirstTime") Then
                         Dim value As JValue = DirectCast(hObj("gapFirstTime"), JValue)
                         ' Only an integer gap is used. Any other value type keeps the previous gap
                         ' value.
-                        If value.Type = JTokenType.[Integer] Then gapToFirst = CDbl(CType(value, Long) / 1000)
+                        If value.Type = JTokenType.[Integer] Then gapToFirst = CType(value, Long) / 1000
                     End If
 
                     ' Overall standings fill the overall position and overall gap arguments, and
@@ -310,13 +310,13 @@ Partial Public Class AlKamelPremiumProtocol
 
                             If pos = 1 Then gapToFirst = Double.MaxValue
                             If JsonHelpers.MessageHasRequiredFields(hObj, "lapTime") Then
-                                If hObj("lapTime").Type <> JTokenType.Null Then bestLap = CDbl(CType(hObj("lapTime"), Long) / 1000)
+                                If hObj("lapTime").Type <> JTokenType.Null Then bestLap = CType(hObj("lapTime"), Long) / 1000
                             End If
 
                             If JsonHelpers.MessageHasRequiredFields(hObj, "gapFirstTime") Then
                                 ' As in the overall handler, only an integer gap is cast to Long
                                 ' here.
-                                If hObj("gapFirstTime").Type = JTokenType.[Integer] Then gapToFirst = CDbl(CType(hObj("gapFirstTime"), Long) / 1000)
+                                If hObj("gapFirstTime").Type = JTokenType.[Integer] Then gapToFirst = CType(hObj("gapFirstTime"), Long) / 1000
                             End If
 
                             ' Class standings fill the class position and class gap arguments, and
