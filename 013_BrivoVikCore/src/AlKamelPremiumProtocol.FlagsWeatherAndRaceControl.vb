@@ -322,18 +322,18 @@ Partial Public Class AlKamelPremiumProtocol
                 Dim aTrackTemp As Double?
 
 
-                Dim aTemp As Double
+                Dim aParsedValue As Double
                 ' Invariant culture is used so decimal points parse the same on any machine. A
                 ' missing field stays null rather than becoming zero.
-                If Double.TryParse(CType(aWeatherObj("windSpeed"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aWindSpeed = aTemp
-                If Double.TryParse(CType(aWeatherObj("windDirection"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aWindDirection = aTemp
+                If Double.TryParse(CType(aWeatherObj("windSpeed"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aWindSpeed = aParsedValue
+                If Double.TryParse(CType(aWeatherObj("windDirection"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aWindDirection = aParsedValue
 
-                If Double.TryParse(CType(aWeatherObj("ambientTemperature"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aAirTemp = aTemp
+                If Double.TryParse(CType(aWeatherObj("ambientTemperature"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aAirTemp = aParsedValue
 
-                If Double.TryParse(CType(aWeatherObj("pressure"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aPressure = aTemp
-                If Double.TryParse(CType(aWeatherObj("humidity"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aHumidity = aTemp
+                If Double.TryParse(CType(aWeatherObj("pressure"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aPressure = aParsedValue
+                If Double.TryParse(CType(aWeatherObj("humidity"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aHumidity = aParsedValue
 
-                If Double.TryParse(CType(aWeatherObj("trackTemperature"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aTemp) Then aTrackTemp = aTemp
+                If Double.TryParse(CType(aWeatherObj("trackTemperature"), String), NumberStyles.Any, CultureInfo.InvariantCulture, aParsedValue) Then aTrackTemp = aParsedValue
 
                 ' Pressure is divided by 10, so 10132 becomes 1013.2. A missing value stays
                 ' null.
