@@ -391,17 +391,17 @@ Partial Public Class DataDistribution
     End Sub
 
     Private Sub HandleSpeedTrapCrossingMessage(message As SpeedTrapCrossingMessage)
-        Dim lTemp() As DB_AbstractInsertionMessage
+        Dim lDBMessages() As DB_AbstractInsertionMessage
 
         SyncLock myLockObject
             ' The scoreboard is updated the same way in recovery; only the queueing below is
             ' skipped.
-            lTemp = myDataScoreboard.HandleSpeedTrapCrossing(message, OptionsSettingsContainer)
+            lDBMessages = myDataScoreboard.HandleSpeedTrapCrossing(message, OptionsSettingsContainer)
         End SyncLock
 
-        If lTemp IsNot Nothing And myRecoveryMode = False Then
-            For lIndex = 0 To lTemp.Count - 1
-                myDatabaseSharedMem.AddInsertMessageToQueue(lTemp(lIndex))
+        If lDBMessages IsNot Nothing And myRecoveryMode = False Then
+            For lIndex = 0 To lDBMessages.Count - 1
+                myDatabaseSharedMem.AddInsertMessageToQueue(lDBMessages(lIndex))
             Next
         End If
     End Sub
