@@ -56,7 +56,7 @@ Partial Public Class AlKamelPremiumProtocol
 
             ' The third argument is the remaining time, for example 3600 - 1200.5 = 2399.5.
             ' With no known start it becomes mySessionLength + 1.
-            aReturnList.Add(New HeartbeatMessage(CType(trackStatus, eTrackStatus), -1, mySessionLength - aSessionTime, aSessionTime, aMessageDayTime))
+            aReturnList.Add(New HeartbeatMessage(trackStatus, -1, mySessionLength - aSessionTime, aSessionTime, aMessageDayTime))
         End If
 
         ' History counts as received only when a green flag's day time exactly equals the

@@ -171,8 +171,8 @@ Partial Public Class AlKamelPremiumProtocol
         If mySessionStartTime = Double.MaxValue Then Return Nothing
         Dim retList = New List(Of BaseTimingMessage)
 
-        Dim sectionTime As Double = CType(CType(ajObj("time"), Long) / 1000, Double)
-        Dim accurracyTOD As Double = CType(CType(ajObj("dayTime"), Long) / 1000, Double)
+        Dim sectionTime As Double = CType(ajObj("time"), Long) / 1000
+        Dim accurracyTOD As Double = CType(ajObj("dayTime"), Long) / 1000
         Dim accuracyElapsed As Double = accurracyTOD - mySessionStartTime
 
         Dim carId As String = ajObj("participant")
@@ -375,7 +375,7 @@ Partial Public Class AlKamelPremiumProtocol
 
             If carExists IsNot Nothing Then
                 ' After lap N is completed the car is on lap N + 1.
-                carExists.CurrentLapNumber = CType(lapNumber, Integer) + 1
+                carExists.CurrentLapNumber = lapNumber + 1
             End If
 
             'fix the lap time for the outlap in P/Q sessions (to avoid that the outlap into pitlane influences the real lap time)

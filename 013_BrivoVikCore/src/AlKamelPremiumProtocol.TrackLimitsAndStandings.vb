@@ -67,7 +67,7 @@ Partial Public Class AlKamelPremiumProtocol
                 End If
 
                 Dim hLapsJObj = TryCast(hProp.Value("affectedLaps"), JObject)
-                Dim hName2 = TryCast(hProp.Value("trackLimitsName")?.ToString(), String)
+                Dim hName2 = hProp.Value("trackLimitsName")?.ToString()
                 rawEntries.Add(New TrackLimitWarning() With {.Index = hName, .Participant = hParticipant, .Time = hTime, .Name = hName2, .AffectedLaps = hLapsJObj})
             End If
         Next
