@@ -78,7 +78,7 @@ Public Class BasicMathEvaluator
         If anIndex >= myData.Count Then
             Return Nothing
         Else
-            Return CType(myData.Item(anIndex), BasicReportReturnDataType)
+            Return myData.Item(anIndex)
         End If
     End Function
     Public Overrides Function NumberOfElements() As Integer
