@@ -43,7 +43,7 @@ Public Class ImsaEnhancedRMonitorProtocol
     Private _throttleSFCrossingsInPits As Boolean = False
 
 
-    Private myRecordTelemetryInDatabasemyRecordTelemetryInDatabase As System.Nullable(Of Boolean)
+    Private myRecordTelemetryInDatabase As System.Nullable(Of Boolean)
     Private myEnergyRefillRate As System.Nullable(Of Double)
 
     Protected myListOfCarsInPits As New List(Of CarInPitsItem)
@@ -87,8 +87,8 @@ Public Class ImsaEnhancedRMonitorProtocol
                         _imsaTelemetryReader = New ImsaTelemetryReader(Sub(x) RaiseRequestSendTimingData(x))
                         ' A record flag given before telemetry was enabled is held in the nullable
                         ' field and handed over here.
-                        If myRecordTelemetryInDatabasemyRecordTelemetryInDatabase IsNot Nothing Then
-                            _imsaTelemetryReader.RecordTelemetryInDatabase = myRecordTelemetryInDatabasemyRecordTelemetryInDatabase
+                        If myRecordTelemetryInDatabase IsNot Nothing Then
+                            _imsaTelemetryReader.RecordTelemetryInDatabase = myRecordTelemetryInDatabase
                         End If
                         If myEnergyRefillRate IsNot Nothing Then _imsaTelemetryReader.EnergyRefillRate = myEnergyRefillRate
                     End If
@@ -96,7 +96,7 @@ Public Class ImsaEnhancedRMonitorProtocol
                 Case "record telemetry in the database"
                     If aKVPair.Value IsNot Nothing Then
                         If _imsaTelemetryReader Is Nothing Then
-                            myRecordTelemetryInDatabasemyRecordTelemetryInDatabase = aKVPair.Value.ToLower = "true"
+                            myRecordTelemetryInDatabase = aKVPair.Value.ToLower = "true"
                         Else
                             _imsaTelemetryReader.RecordTelemetryInDatabase = aKVPair.Value.ToLower = "true"
                         End If
