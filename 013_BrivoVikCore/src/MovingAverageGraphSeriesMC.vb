@@ -9,18 +9,18 @@ Public Class MovingAverageGraphSeriesMC
     Inherits BaseMathSeriesMC
 
 
-    Private valraViaBefore As Integer
-    Private valraViaAfter As Integer
+    Private myLapsBefore As Integer
+    Private myLapsAfter As Integer
 
     Private myRawValues As New List(Of DataPoint)
 
     Public Property LapsBefore() As Integer
         Get
-            Return valraViaBefore
+            Return myLapsBefore
         End Get
         Set(ByVal value As Integer)
-            If valraViaBefore <> value Then
-                valraViaBefore = value
+            If myLapsBefore <> value Then
+                myLapsBefore = value
                 ' Every window changes with the count, so the processed list is rebuilt from
                 ' scratch.
                 myListOfPostProcessedValues.Clear()
@@ -31,11 +31,11 @@ Public Class MovingAverageGraphSeriesMC
 
     Public Property LapsAfter() As Integer
         Get
-            Return valraViaAfter
+            Return myLapsAfter
         End Get
         Set(ByVal value As Integer)
-            If valraViaAfter <> value Then
-                valraViaAfter = value
+            If myLapsAfter <> value Then
+                myLapsAfter = value
                 myListOfPostProcessedValues.Clear()
                 UpdateProcessedResults()
             End If
@@ -46,14 +46,14 @@ Public Class MovingAverageGraphSeriesMC
         MyBase.New(aFunctionName, aParamManager, anAliasDictionary, aDBContainer)
         ' Window sizes are read once from the settings, and later changes go through the
         ' properties.
-        valraViaAfter = aStatsSettingsContainer.MovingAverageLapsAfter
-        valraViaBefore = aStatsSettingsContainer.MovingAverageLapsBefore
+        myLapsAfter = aStatsSettingsContainer.MovingAverageLapsAfter
+        myLapsBefore = aStatsSettingsContainer.MovingAverageLapsBefore
     End Sub
 
     Public Sub New(ByVal aComponentName As String, ByVal anIdColumnName As String, ByVal aValueColumnName As String, ByVal aTableName As String, ByVal aSubjectId() As String, ByVal aSubjectIdColumn() As String, ByVal aDbInbox As SelectResultInbox, ByVal aSeries As LineSeries, ByVal aGraphID As Guid, ByVal aDriverId As String, ByVal aYAxisType As Integer, ByVal aStatsSettingsContainer As StatisticsSettingsContainer)
         MyBase.New(aComponentName, anIdColumnName, aValueColumnName, aTableName, aSubjectId, aSubjectIdColumn, aDbInbox, aSeries, aGraphID, aDriverId, aYAxisType)
-        valraViaAfter = aStatsSettingsContainer.MovingAverageLapsAfter
-        valraViaBefore = aStatsSettingsContainer.MovingAverageLapsBefore
+        myLapsAfter = aStatsSettingsContainer.MovingAverageLapsAfter
+        myLapsBefore = aStatsSettingsContainer.MovingAverageLapsBefore
     End Sub
 
     Public Overloads Overrides Sub AddNewItem(ByVal anId As Integer, ByVal aValue As Double)
@@ -69,18 +69,18 @@ Public Class MovingAverageGraphSeriesMC
                 myRawValues.Add(New DataPoint(myRawValues.Count, Double.MaxValue))
             Loop
             myRawValues(anId - 1).Y = aValue
-            If valraViaBefore > 0 OrElse valraViaAfter > 0 Then
+            If myLapsBefore > 0 OrElse myLapsAfter > 0 Then
                 ' Only laps near the new value are recomputed, clamped to the raw list. Example:
                 ' anId 2, LapsBefore 3 and LapsAfter 1 with 5 raw values gives indices 0 to 4.
-                Dim aStartIndex As Integer = Math.Max(anId - 1 - valraViaAfter, 0)
-                Dim aEndIndex As Integer = Math.Min(anId - 1 + valraViaBefore, myRawValues.Count - 1)
+                Dim aStartIndex As Integer = Math.Max(anId - 1 - myLapsAfter, 0)
+                Dim aEndIndex As Integer = Math.Min(anId - 1 + myLapsBefore, myRawValues.Count - 1)
                 UpdateProcessedResults(aStartIndex, aEndIndex)
             End If
         End If
     End Sub
 
     Private Overloads Sub UpdateProcessedResults()
-        If valraViaBefore > 0 OrElse valraViaAfter > 0 Then
+        If myLapsBefore > 0 OrElse myLapsAfter > 0 Then
             UpdateProcessedResults(0, myRawValues.Count - 1)
         End If
     End Sub
@@ -89,12 +89,12 @@ Public Class MovingAverageGraphSeriesMC
         For aRawIndex = aStartIndex To anEndIndex
             If myRawValues(aRawIndex).Y <> Double.MaxValue Then
                 'We have a value for this index
-                Dim aFirstIndex As Integer = Math.Max(aRawIndex - valraViaBefore, 0)
+                Dim aFirstIndex As Integer = Math.Max(aRawIndex - myLapsBefore, 0)
                 ' The window is cut at the first lap but not at the end, so a lap whose window
                 ' runs past the last raw value gets no average until later laps arrive. Example
                 ' with one lap each side over 10, 20, 30, 40, 50: the averages are 15, 20, 30, 40,
                 ' and the last lap stays empty.
-                Dim aLastIndex As Integer = aRawIndex + valraViaAfter
+                Dim aLastIndex As Integer = aRawIndex + myLapsAfter
                 If aLastIndex < myRawValues.Count Then
                     Dim aValueSum As Double = 0.0
                     Dim aValueCount As Integer = 0
