@@ -792,18 +792,18 @@ Public MustInherit Class GenericMultiloopProtocol
     Private Function HandleAnnouncementMessage(aMessageString As String, aMessageElems() As String) As BaseTimingMessage()
         'Format is $M 0000361d 00004fa1 0000361d‡Manufacturer Points: 1. Chevrolet: 840, 2. Ford: 790, 3. Toyota:â
         Dim timestamp As String = aMessageElems(4)
-        Dim sessionElapsedHexString As String = aMessageElems(6)
-        Dim announcementId = timestamp & "-" & sessionElapsedHexString
+        Dim commentMessage As String = aMessageElems(6)
+        Dim announcementId = timestamp & "-" & commentMessage
         ' The duplicate key is field 4 plus the text in field 6. Manufacturer points texts
         ' produce no race-control message.
-        If announcementList.Contains(announcementId) OrElse sessionElapsedHexString.StartsWith("Manufacturer Points:") Then
+        If announcementList.Contains(announcementId) OrElse commentMessage.StartsWith("Manufacturer Points:") Then
             Return {New RawTextMessage(aMessageString)}
         Else
             announcementList.Add(announcementId)
             Dim sessionElapsed As Integer = 0 'Time in thousands of a second that marks when the beginning of this message is
 
-            If sessionElapsedHexString.StartsWith("Green Flag at:") OrElse sessionElapsedHexString.StartsWith("Yellow Flag at:") OrElse sessionElapsedHexString.StartsWith("Red Flag at:") Then
-                sessionElapsed = ParseFlagTime(sessionElapsedHexString, timestamp)
+            If commentMessage.StartsWith("Green Flag at:") OrElse commentMessage.StartsWith("Yellow Flag at:") OrElse commentMessage.StartsWith("Red Flag at:") Then
+                sessionElapsed = ParseFlagTime(commentMessage, timestamp)
             Else
                 sessionElapsed = Convert.ToInt32(timestamp, 16)
             End If
@@ -812,7 +812,7 @@ Public MustInherit Class GenericMultiloopProtocol
             ' seconds.
             Dim sessionElapsedSeconds As Double = sessionElapsed / CDbl(TIME_PRECISION) - mySessionStartTime
 
-            Return {New RawTextMessage(aMessageString), New GeneralRaceControlMessage(sessionElapsedHexString, sessionElapsedSeconds, False)}
+            Return {New RawTextMessage(aMessageString), New GeneralRaceControlMessage(commentMessage, sessionElapsedSeconds, False)}
         End If
     End Function
 
