@@ -96,16 +96,16 @@ Public Module RaisingAverageGraphTypeModule
         InitialiseRaisingAverageGraphTypeModule()
         For i = 0 To aSectorInfoList.Count - 1
             ' Key is 13 + i + 1, so i = 2 gives 16.
-            RaisingAverageGraphDictionary.Add(aSectorInfoList(i).SectorName, NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1)
-            RaisingAverageGraphDictionary_GraphType_To_String.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, aSectorInfoList(i).SectorName)
-            RaisingAverageGraphEnumerationToDatabaseColumn.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, "SectorTime")
-            RaisingAverageGraphEnumerationToDatabaseColumnType.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, GetType(Double))
-            RaisingAverageGraphEnumerationToDatabaseTable.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, "LapTable INNER JOIN LapSectorTable ON LapTable.LapID = LapSectorTable.LapID")
-            RaisingAverageGraphEnumerationToAdditionalSubjectID.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, {"SectorName"})
-            RaisingAverageGraphEnumerationToAdditionalSubjectIDColumn.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, {aSectorInfoList(i).SectorName})
-            RaisingAverageGraphEnumerationToDirection.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, ListSortDirection.Ascending)
-            RaisingAverageGraphEnumerationToExcludeInInlap.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, aSectorInfoList(i).BlockBestOnInLap)
-            RaisingAverageGraphEnumerationToExcludeInOutlap.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + CType(i, Integer) + 1, aSectorInfoList(i).BlockBestOnOutLap)
+            RaisingAverageGraphDictionary.Add(aSectorInfoList(i).SectorName, NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1)
+            RaisingAverageGraphDictionary_GraphType_To_String.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, aSectorInfoList(i).SectorName)
+            RaisingAverageGraphEnumerationToDatabaseColumn.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, "SectorTime")
+            RaisingAverageGraphEnumerationToDatabaseColumnType.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, GetType(Double))
+            RaisingAverageGraphEnumerationToDatabaseTable.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, "LapTable INNER JOIN LapSectorTable ON LapTable.LapID = LapSectorTable.LapID")
+            RaisingAverageGraphEnumerationToAdditionalSubjectID.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, {"SectorName"})
+            RaisingAverageGraphEnumerationToAdditionalSubjectIDColumn.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, {aSectorInfoList(i).SectorName})
+            RaisingAverageGraphEnumerationToDirection.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, ListSortDirection.Ascending)
+            RaisingAverageGraphEnumerationToExcludeInInlap.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, aSectorInfoList(i).BlockBestOnInLap)
+            RaisingAverageGraphEnumerationToExcludeInOutlap.Add(NUMBER_OF_RAISING_AVERAGE_GRAPH_TYPES + i + 1, aSectorInfoList(i).BlockBestOnOutLap)
         Next
 
         Dim INT_SpeedSectorPassed As Boolean = False
