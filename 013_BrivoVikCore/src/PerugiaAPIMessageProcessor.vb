@@ -236,10 +236,10 @@ Public Class PerugiaAPIMessageProcessor
                     Dim startOfDay As New DateTime(crossing.orario.Year, crossing.orario.Month, crossing.orario.Day)
                     ' Seconds since midnight of the crossing's date. For example, 14:30:05.250
                     ' gives 52205.25.
-                    Dim sectorTime As Double = CType(crossing.orario - startOfDay, TimeSpan).TotalMilliseconds / 1000
+                    Dim sectorTime As Double = (crossing.orario - startOfDay).TotalMilliseconds / 1000
                     ' Seconds since session start. For example, a start of 14:00:00 and a
                     ' crossing at 14:30:05.250 give 1805.25.
-                    Dim ts As Double = (CType((crossing.orario - mySessionStartTime), TimeSpan)).TotalMilliseconds / 1000
+                    Dim ts As Double = (crossing.orario - mySessionStartTime).TotalMilliseconds / 1000
                     If (ts > heartbeatTimestamp) Then
                         heartbeatTimestamp = ts
                     End If
