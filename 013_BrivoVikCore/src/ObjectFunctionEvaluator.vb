@@ -90,7 +90,7 @@ Public Class ObjectFunctionEvaluator
         If anIndex >= myData.Count Then
             Return Nothing
         Else
-            Return CType(myData.Item(anIndex), IReportReturnDataPoint)
+            Return myData.Item(anIndex)
         End If
     End Function
     Public Overrides Function NumberOfElements() As Integer
