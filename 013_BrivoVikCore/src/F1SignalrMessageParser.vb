@@ -297,8 +297,7 @@ Public Class F1SignalrMessageParser
         Dim destinationString As New IO.MemoryStream
         decompressedStream.CopyTo(destinationString)
         Dim decompressedBuffer() As Byte = destinationString.ToArray
-        Dim str = System.Text.UTF8Encoding.UTF8.GetString(decompressedBuffer)
-        Return str
+        Return System.Text.UTF8Encoding.UTF8.GetString(decompressedBuffer)
     End Function
 
 
