@@ -380,8 +380,7 @@ Public Class F2F3WebSocketMessageParser
         Next
         ' The finish line is "3", matching the sector-3 trigger that the lap logic above relies
         ' on.
-        Dim vTrackInformationMessage = New AdvTrackInformationMessage(vSectors, vShortCutInfo, vWideTurnInfo, vSpeedTraps, vSubSectorInfo, "Default F2/F3 Track", 3000.0, 3, "3", False)
-        Return vTrackInformationMessage
+        Return New AdvTrackInformationMessage(vSectors, vShortCutInfo, vWideTurnInfo, vSpeedTraps, vSubSectorInfo, "Default F2/F3 Track", 3000.0, 3, "3", False)
 
     End Function
 
