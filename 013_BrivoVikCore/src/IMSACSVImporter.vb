@@ -136,8 +136,7 @@ Public Class IMSACSVImporter
             Next
 
         End If
-        Dim theResult As DataImportResult = New DataImportResult() With {.TimingMessages = theTimingMessages}
-        Return theResult
+        Return New DataImportResult() With {.TimingMessages = theTimingMessages}
     End Function
 
     Private Function ReadLine(aLine As String) As List(Of BaseTimingMessage)
