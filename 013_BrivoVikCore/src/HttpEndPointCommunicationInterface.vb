@@ -143,8 +143,7 @@ Public Class HttpEndPointCommunicationInterface
             Dim response = Await _client.GetAsync($"{_host}{getRequestInfo.ApiPath}")
 
 
-            Dim s = Await FinishRequest(response, getRequestInfo)
-            Return s
+            Return Await FinishRequest(response, getRequestInfo)
 
         Catch ex As Exception
             logger.Error(ex, "{18586415-5FA0-4422-A5F8-D641E2CCB017}", "Error performing GET request")
@@ -199,8 +198,7 @@ Public Class HttpEndPointCommunicationInterface
             Catch ex As Exception
                 logger.Error(ex, "{C26EE959-4FE4-4242-BF4B-F853156551A1}", $"Not able to deserialize {content}")
             End Try
-            Dim errorResult = HandleError(errorObject, content)
-            Return errorResult
+            Return HandleError(errorObject, content)
         End If
     End Function
 
