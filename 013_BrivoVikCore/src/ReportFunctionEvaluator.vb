@@ -449,11 +449,11 @@ Public Class ReportFunctionEvaluator
     ''' <param name="anIndex"></param>
     ''' <returns></returns>
     Public Overrides Function GetElementByIndex(anIndex As Integer) As IReportReturnDataPoint
-        ' When myFunctionReturnType is 0 the function yields a single value, so the index is
+        ' When myFunctionReturnType is Scalar the function yields a single value, so the index is
         ' ignored and the first point is returned, or Nothing if there is none. Otherwise the
         ' index goes straight to the list, and an index outside 0 to NumberOfElements - 1
         ' throws ArgumentOutOfRangeException.
-        If myFunctionReturnType = 0 Then
+        If myFunctionReturnType = BeldeVel.ReportGeneration.Globals.eFunctionReturnType.Scalar Then
             If myData.Count = 0 Then
                 Return Nothing
             Else
