@@ -1802,12 +1802,12 @@ Public Class ProjectTree
 	''' Nothing when no item has the id.
 	''' </summary>
 	Public Function ReturnNode(ByVal objectId As Guid) As DevComponents.AdvTree.Node
-		Dim foo As DevComponents.AdvTree.Node = Me.myNode(objectId, Me.myMainTree.Nodes)
-		Return If(foo IsNot Nothing, foo, Nothing)
+		Dim foundNode As DevComponents.AdvTree.Node = Me.myNode(objectId, Me.myMainTree.Nodes)
+		Return If(foundNode IsNot Nothing, foundNode, Nothing)
 	End Function
 	Public Function ReturnNode(ByVal objectId As Guid, ByVal aTree As AdvTree) As DevComponents.AdvTree.Node
-		Dim foo As DevComponents.AdvTree.Node = Me.myNode(objectId, aTree.Nodes)
-		Return If(foo IsNot Nothing, foo, Nothing)
+		Dim foundNode As DevComponents.AdvTree.Node = Me.myNode(objectId, aTree.Nodes)
+		Return If(foundNode IsNot Nothing, foundNode, Nothing)
 	End Function
 
 	Private Function myNode(ByVal id As Guid, ByVal Nodes As DevComponents.AdvTree.NodeCollection) As DevComponents.AdvTree.Node
