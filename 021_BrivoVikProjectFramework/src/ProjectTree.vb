@@ -1802,21 +1802,21 @@ Public Class ProjectTree
 	''' Nothing when no item has the id.
 	''' </summary>
 	Public Function ReturnNode(ByVal objectId As Guid) As DevComponents.AdvTree.Node
-		Dim foundNode As DevComponents.AdvTree.Node = Me.myNode(objectId, Me.myMainTree.Nodes)
+		Dim foundNode As DevComponents.AdvTree.Node = Me.FindNode(objectId, Me.myMainTree.Nodes)
 		Return If(foundNode IsNot Nothing, foundNode, Nothing)
 	End Function
 	Public Function ReturnNode(ByVal objectId As Guid, ByVal aTree As AdvTree) As DevComponents.AdvTree.Node
-		Dim foundNode As DevComponents.AdvTree.Node = Me.myNode(objectId, aTree.Nodes)
+		Dim foundNode As DevComponents.AdvTree.Node = Me.FindNode(objectId, aTree.Nodes)
 		Return If(foundNode IsNot Nothing, foundNode, Nothing)
 	End Function
 
-	Private Function myNode(ByVal id As Guid, ByVal Nodes As DevComponents.AdvTree.NodeCollection) As DevComponents.AdvTree.Node
+	Private Function FindNode(ByVal id As Guid, ByVal Nodes As DevComponents.AdvTree.NodeCollection) As DevComponents.AdvTree.Node
 		For Each Node As DevComponents.AdvTree.Node In Nodes
 			If TypeOf Node.Tag Is ProjectTreeFolder Or
 			   TypeOf Node.Tag Is ProjectTreeTitleItem Or
 			   (TypeOf Node.Tag Is String AndAlso Node.Tag = "NO_FOLDER") Then
 				Dim result As Object = Nothing
-				result = Me.myNode(id, Node.Nodes)
+				result = Me.FindNode(id, Node.Nodes)
 				If TypeOf Node.Tag Is ProjectTreeManagementItem Then
 					If result IsNot Nothing Then
 						Return CType(result, DevComponents.AdvTree.Node)
