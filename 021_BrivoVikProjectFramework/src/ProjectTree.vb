@@ -1853,7 +1853,7 @@ Public Class ProjectTree
 				Else
 					Dim result = Me.ReturnFolderNode(aFolderName, Node.Nodes)
 					If result IsNot Nothing Then
-						Return CType(result, DevComponents.AdvTree.Node)
+						Return result
 					End If
 				End If
 			End If
