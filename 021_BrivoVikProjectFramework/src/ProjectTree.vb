@@ -2582,9 +2582,9 @@ Public Class ProjectTree
 				Next
 
 			Else
-				Dim foo = Me.GetActiveNode(node, anActiveString)
-				If foo IsNot Nothing Then
-					Return foo
+				Dim activeNode = Me.GetActiveNode(node, anActiveString)
+				If activeNode IsNot Nothing Then
+					Return activeNode
 				End If
 
 			End If
