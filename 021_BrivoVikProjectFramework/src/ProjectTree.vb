@@ -2396,9 +2396,9 @@ Public Class ProjectTree
 				Dim nextName As String
 				nextName = itemPath.Substring(0, itemPath.IndexOf("\"))
 				If aNode.Text = nextName Then
-					Dim foo As String = itemPath.Substring(itemPath.IndexOf("\") + 1)
+					Dim remainingPath As String = itemPath.Substring(itemPath.IndexOf("\") + 1)
 					For Each bar As Node In aNode.Nodes
-						Dim result As String = GetItemProjectPath(foo, bar)
+						Dim result As String = GetItemProjectPath(remainingPath, bar)
 						' A miss in one child is not final; the next child is tried.
 						If Not result.Contains("*****") Then
 							Return aNode.Text.TrimEnd("\"c) & "\" & result
