@@ -2397,8 +2397,8 @@ Public Class ProjectTree
 				nextName = itemPath.Substring(0, itemPath.IndexOf("\"))
 				If aNode.Text = nextName Then
 					Dim remainingPath As String = itemPath.Substring(itemPath.IndexOf("\") + 1)
-					For Each bar As Node In aNode.Nodes
-						Dim result As String = GetItemProjectPath(remainingPath, bar)
+					For Each childNode As Node In aNode.Nodes
+						Dim result As String = GetItemProjectPath(remainingPath, childNode)
 						' A miss in one child is not final; the next child is tried.
 						If Not result.Contains("*****") Then
 							Return aNode.Text.TrimEnd("\"c) & "\" & result
@@ -2407,8 +2407,8 @@ Public Class ProjectTree
 				End If
 				Return "*****"
 			Else
-				For Each bar As Node In aNode.Nodes
-					Dim result As String = GetItemProjectPath(itemPath, bar)
+				For Each childNode As Node In aNode.Nodes
+					Dim result As String = GetItemProjectPath(itemPath, childNode)
 					If Not result.Contains("*****") Then
 						Return aNode.Text.TrimEnd("\"c) & "\" & result
 					End If
@@ -2418,8 +2418,8 @@ Public Class ProjectTree
 		ElseIf TypeOf aNode.Tag Is ProjectTreeNodeItem AndAlso aNode.Text = itemPath Then
 			Return aNode.Text
 		ElseIf TypeOf aNode.Tag Is String And CType(aNode.Tag, Object).ToString = "NO_FOLDER" Or TypeOf aNode.Tag Is ProjectTreeTitleItem Then
-			For Each bar As Node In aNode.Nodes
-				Dim result As String = GetItemProjectPath(itemPath, bar)
+			For Each childNode As Node In aNode.Nodes
+				Dim result As String = GetItemProjectPath(itemPath, childNode)
 				If Not result.Contains("*****") Then
 					Return aNode.Text.TrimEnd("\"c) & "\" & result
 				End If
