@@ -23,9 +23,9 @@ Public Class StringWithVarsEvaluator
                 ' The template is wrapped in braces before lexing, and parsing starts at the
                 ' grammar's init rule over that wrapped text.
                 Dim chars = New Antlr4.Runtime.AntlrInputStream("{" & template & "}")
-                Dim lextest = New BrivoVikTextLexer(chars)
+                Dim lexer = New BrivoVikTextLexer(chars)
 
-                Dim delimeteredTokens = New Antlr4.Runtime.CommonTokenStream(lextest)
+                Dim delimeteredTokens = New Antlr4.Runtime.CommonTokenStream(lexer)
                 Dim parser = New BrivoVikTextParser(delimeteredTokens)
                 Dim tree As Antlr4.Runtime.Tree.IParseTree = parser.init
                 ' Variables are resolved against the car profile manager and the alias dictionary.
