@@ -338,14 +338,14 @@ Public Class TowAnalysisUIUpdateControl
                 SendAllCarsBestMessages()
             End If
 
-            Dim mynew = myCarItem.GetCarLastCrossingMessage
-            If mynew Is Nothing = False Then
+            Dim lastCrossingMessage = myCarItem.GetCarLastCrossingMessage
+            If lastCrossingMessage Is Nothing = False Then
 
                 ' Slow crossings still update the car but are not published as raw crossings.
                 If (AddTimeLineCrossing) = False Then
 
-                    Me.myListOfMessages.Add(mynew)
-                    Me.myListOfRawCrossings.Add(mynew)
+                    Me.myListOfMessages.Add(lastCrossingMessage)
+                    Me.myListOfRawCrossings.Add(lastCrossingMessage)
 
                 End If
 
