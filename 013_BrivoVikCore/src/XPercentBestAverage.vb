@@ -57,11 +57,11 @@ Public Class XPercentBestAverage
         ElseIf percentage < 0 Then
             Return 0
         Else
-            Dim sub1 As Integer = CInt(Math.Floor(totalNumberOfLaps * (percentage / 100.0)))
-            If sub1 <= 0 Then
+            Dim lapCount As Integer = CInt(Math.Floor(totalNumberOfLaps * (percentage / 100.0)))
+            If lapCount <= 0 Then
                 Return 1
             Else
-                Return sub1
+                Return lapCount
             End If
         End If
     End Function
