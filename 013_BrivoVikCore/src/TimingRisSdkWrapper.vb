@@ -188,18 +188,18 @@ Public Class TimingRisSdkWrapper
     End Function
 
     Private Sub HandleCustomObjectCreated(ByVal identifier As String, ByVal type As Type, ByVal customObject As Object)
-        Dim gmm As New List(Of BaseTimingMessage)
+        Dim timingMessages As New List(Of BaseTimingMessage)
         Try
             If TypeOf customObject Is Lap Then
-                gmm.AddRange(ProcessLap(CType(customObject, Lap), Me._currentVersion))
+                timingMessages.AddRange(ProcessLap(CType(customObject, Lap), Me._currentVersion))
             ElseIf TypeOf customObject Is LineCrossing Then
-                gmm.AddRange(ProcessLineCrossing(CType(customObject, LineCrossing), False, Me._currentVersion))
+                timingMessages.AddRange(ProcessLineCrossing(CType(customObject, LineCrossing), False, Me._currentVersion))
             ElseIf TypeOf customObject Is Weather Then
-                gmm.AddRange(ProcessWeather(CType(customObject, Weather)))
+                timingMessages.AddRange(ProcessWeather(CType(customObject, Weather)))
             ElseIf TypeOf customObject Is IndyCarSchema.Types.Message Then
-                gmm.AddRange(ProcessRaceControlMessage(CType(customObject, IndyCarSchema.Types.Message)))
+                timingMessages.AddRange(ProcessRaceControlMessage(CType(customObject, IndyCarSchema.Types.Message)))
             ElseIf TypeOf customObject Is Flag Then
-                gmm.AddRange(ProcessFlag(CType(customObject, Flag)))
+                timingMessages.AddRange(ProcessFlag(CType(customObject, Flag)))
             ElseIf TypeOf customObject Is Competitor OrElse TypeOf customObject Is Driver Then
                 ' A competitor or driver change resends the whole entry list. The method returns
                 ' before the generic created-object container is sent.
@@ -216,36 +216,36 @@ Public Class TimingRisSdkWrapper
         End Try
         ' This is also reached after an exception, so the object is still forwarded with whatever
         ' messages were built before the failure.
-        SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(gmm, New CreatedCustomObject(customObject), DateTime.Now), True)
+        SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(timingMessages, New CreatedCustomObject(customObject), DateTime.Now), True)
     End Sub
 
     Private Sub HandleCustomObjectModified(ByVal identifier As String, ByVal type As Type, ByVal customObject As Object)
 
-        Dim gmm As New List(Of BaseTimingMessage)
+        Dim timingMessages As New List(Of BaseTimingMessage)
 
         Try
             ' A track temperature change only refreshes the cache that later weather messages
             ' average. It sends the temperature snapshot with no timing messages.
             If TypeOf customObject Is TrackTemperature Then
                 Dim ic As TrackTemperatureInformation = ProcessTrackTemperature()
-                SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(gmm, ic, DateTime.Now), True)
+                SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(timingMessages, ic, DateTime.Now), True)
                 Return
             ElseIf TypeOf customObject Is Run Then
-                gmm.AddRange(ProcessRun(CType(customObject, Run), True, DateTime.Now, Me._currentVersion))
+                timingMessages.AddRange(ProcessRun(CType(customObject, Run), True, DateTime.Now, Me._currentVersion))
             ElseIf TypeOf customObject Is Results Then
-                gmm.AddRange(ProcessResults(CType(customObject, Results)))
+                timingMessages.AddRange(ProcessResults(CType(customObject, Results)))
             ElseIf TypeOf customObject Is HeartBeat Then
                 ' A heartbeat only advances the feed time of day, which ProcessRun uses to pace
                 ' run heartbeats. It adds no message.
                 ProcessHeartBeat(CType(customObject, HeartBeat))
             ElseIf TypeOf customObject Is Lap Then
                 Dim l As Lap = CType(customObject, Lap)
-                gmm.AddRange(HandleModifiedLap(l))
+                timingMessages.AddRange(HandleModifiedLap(l))
             End If
         Catch ex As Exception
             logger.Error(ex, "{B95ECBF0-6659-492D-AE73-7B77883EE321}", $"Error processing message of type {[type]}")
         End Try
-        SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(gmm, New ModifiedCustomObject(customObject), DateTime.Now), True)
+        SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(timingMessages, New ModifiedCustomObject(customObject), DateTime.Now), True)
     End Sub
 
     Public Function HandleModifiedLap(ByVal lap As Lap) As List(Of BaseTimingMessage)
