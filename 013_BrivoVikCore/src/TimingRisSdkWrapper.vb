@@ -203,11 +203,11 @@ Public Class TimingRisSdkWrapper
             ElseIf TypeOf customObject Is Competitor OrElse TypeOf customObject Is Driver Then
                 ' A competitor or driver change resends the whole entry list. The method returns
                 ' before the generic created-object container is sent.
-                Dim ic As (EntryListInformation, List(Of BaseTimingMessage))? = GetEntryListMessages()
-                If Not ic.HasValue Then
+                Dim entryListMessages As (EntryListInformation, List(Of BaseTimingMessage))? = GetEntryListMessages()
+                If Not entryListMessages.HasValue Then
                     Return
                 Else
-                    SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(ic.Value.Item2, ic.Value.Item1, DateTime.Now), True)
+                    SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(entryListMessages.Value.Item2, entryListMessages.Value.Item1, DateTime.Now), True)
                 End If
                 Return
             End If
