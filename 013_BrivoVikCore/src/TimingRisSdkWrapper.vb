@@ -227,8 +227,8 @@ Public Class TimingRisSdkWrapper
             ' A track temperature change only refreshes the cache that later weather messages
             ' average. It sends the temperature snapshot with no timing messages.
             If TypeOf customObject Is TrackTemperature Then
-                Dim ic As TrackTemperatureInformation = ProcessTrackTemperature()
-                SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(timingMessages, ic, DateTime.Now), True)
+                Dim trackTemperatureInformation As TrackTemperatureInformation = ProcessTrackTemperature()
+                SendMessages($"V{_currentVersion}-Timing", New RISMessageContainer(timingMessages, trackTemperatureInformation, DateTime.Now), True)
                 Return
             ElseIf TypeOf customObject Is Run Then
                 timingMessages.AddRange(ProcessRun(CType(customObject, Run), True, DateTime.Now, Me._currentVersion))
