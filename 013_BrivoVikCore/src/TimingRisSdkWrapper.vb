@@ -76,8 +76,8 @@ Public Class TimingRisSdkWrapper
             Return
         End If
 
-        Dim vm = _trackClientDataSet.All(Of TrackSolution).SingleOrDefault(Function(x) x.Item2.Id = _activeRun.TrackSolutionId).Item2
-        If vm Is Nothing Then
+        Dim runTrackSolution = _trackClientDataSet.All(Of TrackSolution).SingleOrDefault(Function(x) x.Item2.Id = _activeRun.TrackSolutionId).Item2
+        If runTrackSolution Is Nothing Then
             logger.InfoExt("{F472143C-BD5F-436E-B271-C7949604A264}", $"RIS: Could not find track solution {_activeRun.TrackSolutionId} for run {_activeRun.Id}")
             Return
         End If
@@ -85,16 +85,16 @@ Public Class TimingRisSdkWrapper
         Dim thisDriverList As IEnumerable(Of Driver) = _clientDataSet.All(Of Driver).Select(Function(x) x.Item2)
         Dim thisEntrantList As IEnumerable(Of Entrant) = _clientDataSet.All(Of Entrant).Select(Function(x) x.Item2)
         Dim thisTeamList As IEnumerable(Of Team) = _clientDataSet.All(Of Team).Select(Function(x) x.Item2)
-        Dim track = _trackClientDataSet.All(Of Track).FirstOrDefault(Function(x) x.Item2.Id = vm.TrackId).Item2
+        Dim track = _trackClientDataSet.All(Of Track).FirstOrDefault(Function(x) x.Item2.Id = runTrackSolution.TrackId).Item2
         ' Sections are made unique first by Id, then by Name, so a second section with the same
         ' name is dropped.
-        Dim sections = _trackClientDataSet.All(Of Section).Where(Function(x) x.Item2.TrackSolutionId = vm.Id).Select(Function(x) x.Item2).GroupBy(Function(x) x.Id).Select(Function(g) g.First()).GroupBy(Function(x) x.Name).Select(Function(g) g.First())
+        Dim sections = _trackClientDataSet.All(Of Section).Where(Function(x) x.Item2.TrackSolutionId = runTrackSolution.Id).Select(Function(x) x.Item2).GroupBy(Function(x) x.Id).Select(Function(g) g.First()).GroupBy(Function(x) x.Name).Select(Function(g) g.First())
         ' Loops are made unique by Id, which keeps the Dictionary.Add in
         ' HandleFullSessionInformation from throwing on this path.
         Dim loops = _trackClientDataSet.All(Of [Loop]).Select(Function(x) x.Item2).GroupBy(Function(x) x.Id).Select(Function(g) g.First()).GroupBy(Function(x) x.Name).Select(Function(g) g.First())
         Dim competitors = _clientDataSet.All(Of Competitor).Where(Function(x) x.Item2.RunId.HasValue AndAlso x.Item2.RunId.Value = _activeRun.Id).Select(Function(x) x.Item2)
         Dim receiveTime As DateTime = DateTime.Now
-        Dim fullSessionInformation As New FullSessionInformation(_activeRun, vm, thisEvent, competitors.ToList, thisDriverList.ToList, thisEntrantList.ToList, thisTeamList.ToList, track, sections.ToList, loops.ToList)
+        Dim fullSessionInformation As New FullSessionInformation(_activeRun, runTrackSolution, thisEvent, competitors.ToList, thisDriverList.ToList, thisEntrantList.ToList, thisTeamList.ToList, track, sections.ToList, loops.ToList)
         Dim timingMessages As BaseTimingMessage() = HandleFullSessionInformation(fullSessionInformation, receiveTime)
         ' The session, track and entry list go out before any history, so receivers know the cars
         ' and loops before replayed crossings arrive.
