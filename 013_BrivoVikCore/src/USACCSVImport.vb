@@ -242,7 +242,7 @@ Public Class USACCSVImport
       End If
 
       ' For any session type other than value 0, lap 1 is marked as a pit out.
-      If mySessionType <> 0 Then
+      If mySessionType <> eSessionType.Undefined Then
         If lLapNumber = 1 Then
           lLap.IsPitOut = True
         End If
