@@ -634,12 +634,10 @@ Public Class SectorTimeInfo
     End Sub
 
     Public Function GetBestLapExtraInfo() As BestLapExtraInfo
-        Dim bxi = New BestLapExtraInfo(myLatchedSectorPowerMode)
-        Return bxi
+        Return New BestLapExtraInfo(myLatchedSectorPowerMode)
     End Function
     Public Function GetBestLapExtraInfoNTS() As BestLapExtraInfo
-        Dim bxi = New BestLapExtraInfo(myUnresetedLatchedSectorPowerMode)
-        Return bxi
+        Return New BestLapExtraInfo(myUnresetedLatchedSectorPowerMode)
     End Function
 #End Region
 
