@@ -260,8 +260,7 @@ Public Class SwissTimingMessageParser
         myMostRecentTimingData = myMostRecentTimingFileNumber
 
         logger.DebugExt("{CED901B2-A513-441F-91F5-43F0B0E22D11}", "Reading full timing file: " & myMostRecentTimingFile)
-        Dim myResult() As BaseTimingMessage = ParseTimingDataFile(myMostRecentTimingFile, aFTPClient, False, aSearchForInvalidLapsOnly)
-        Return myResult
+        Return ParseTimingDataFile(myMostRecentTimingFile, aFTPClient, False, aSearchForInvalidLapsOnly)
 
     End Function
 
