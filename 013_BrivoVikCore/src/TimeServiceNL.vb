@@ -105,8 +105,7 @@ Public Class TimeServiceNL
             Return Nothing
         End If
 
-        Dim Ret As BaseTimingMessage() = HandleMessage(aDataID, keyValuePairList, messageTime)
-        Return Ret
+        Return HandleMessage(aDataID, keyValuePairList, messageTime)
     End Function
 
     Protected Overridable Function HandleMessage(ByVal aDataID As Integer, ByVal aDict As Dictionary(Of String, String), ByVal messageTime As DateTime) As BaseTimingMessage()
