@@ -555,8 +555,7 @@ Public Class ValraViaHTMLScrapeInterface
         Dim aString As String = aNode?.SelectSingleNode("div[2]/span[1]")?.InnerHtml
         ' Returns -1 when the time span is missing.
         If aString Is Nothing Then Return -1
-        Dim myTime As Double = LapTimeStrings.ConvertTimeStringToDouble(aString)
-        Return myTime
+        Return LapTimeStrings.ConvertTimeStringToDouble(aString)
     End Function
 
     Private Function IsTitleError(aDoc As HtmlDocument) As Boolean
