@@ -1363,7 +1363,7 @@ Public Class ProjectTree
 			newLongName = "Copy of " & newLongName
 		End If
 
-		Dim formString As String = Path.Combine(destinSystemPath, newLongName.ToString)
+		Dim formString As String = Path.Combine(destinSystemPath, newLongName)
 		Dim increment As Integer = 1
 		Dim returnVal As String = newLongName
 		While Directory.Exists(formString)
