@@ -99,8 +99,8 @@ Public Class SignalrCommunicationInterface
 										End If
 									Next
 								ElseIf TypeOf element Is JObject Then
-									Dim tt As JObject = TryCast(element, JObject)
-									HandleParsedObject(aHubName, methodName, tt)
+									Dim elementObject As JObject = TryCast(element, JObject)
+									HandleParsedObject(aHubName, methodName, elementObject)
 								End If
 							Next
 						ElseIf TypeOf data Is JObject Then
