@@ -745,7 +745,7 @@ namespace BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
                 int secondsToShow = myMaxGap - myMinGap;
                 // The MaxGap and MinGap setters keep MinGap below MaxGap, so secondsToShow is
                 // positive and this division is defined.
-                float pixelsPerSecond = (float)trackLength / secondsToShow;
+                float pixelsPerSecond = trackLength / secondsToShow;
 
                 // Every car, safety car and ghost drawn on this line receives this list, so it
                 // gathers all labels for one lap line. Each line starts a fresh list.
@@ -959,7 +959,7 @@ namespace BrivoVik.WinFormsControls.TrackMaps.GapTrackMap
 
             float trackLength = x2 - x1;
             int secondsToShow = myMaxGap - myMinGap;
-            float pixelsPerSecond = (float)trackLength / secondsToShow;
+            float pixelsPerSecond = trackLength / secondsToShow;
 
             var referencCar = GetReferenceCar();
             if (referencCar == null)
