@@ -392,7 +392,7 @@ namespace BrivoVik.WinFormsControls.Scoreboards
         /// <remarks>Should be called in EVERY instance where a new row is added to the Scoreboards!</remarks>
         public void AddNewItem(INotifyColumnChanged aNewItem)
         {
-            AddNewItem(aNewItem as INotifyColumnChanged, true);
+            AddNewItem(aNewItem, true);
         }
 
         public void AddNewItem(INotifyColumnChanged aNewItem, bool anAllowUpdate)
