@@ -1229,8 +1229,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.BaseItems
                     // to None.
                     if (shape.DraggingMode == eDraggingMode.Position)
                     {
-                        var draggingModeTemp = shape.DraggingMode;
-                        ItemDraggingCompleted(shape, draggingModeTemp, e);
+                        ItemDraggingCompleted(shape, shape.DraggingMode, e);
                         shape.DraggingMode = eDraggingMode.None;
                     }
                 }
