@@ -145,9 +145,9 @@ namespace BrivoVik.WinFormsControls.Scoreboards
 
             // Assigning an unchanged width raises no resize, so a different width is set first to
             // make the grid lay itself out again.
-            int temp = Width;
+            int originalWidth = Width;
             this.Width = 10;
-            this.Width = temp;
+            this.Width = originalWidth;
         }
 
         /// <summary>
