@@ -95,12 +95,12 @@ public class SessionNotesScoreboardControl:BaseScoreboardControl<SessionNotesDat
 		{
 			if (existingMatchingSessionNote == null)
 			{
-				var temp = new SessionNotesDataContainer(aMessage.NoteID, aMessage.ItemID, aMessage.Comments,
+				var newNote = new SessionNotesDataContainer(aMessage.NoteID, aMessage.ItemID, aMessage.Comments,
 					aMessage.SessionTime);
 				// Notes that arrive by message are subscribed too, so later edits to them are
 				// queued like local ones.
-				temp.SessionNoteChanged += HandleSessionNoteChanged;
-				AddNewItem(temp, anAllowRefresh);
+				newNote.SessionNoteChanged += HandleSessionNoteChanged;
+				AddNewItem(newNote, anAllowRefresh);
 				_list.RefreshSort();
 			}
 			else
