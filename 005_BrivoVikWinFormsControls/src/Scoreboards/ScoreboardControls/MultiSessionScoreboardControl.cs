@@ -339,9 +339,9 @@ public class MultiSessionScoreboardControl : BaseScoreboardControl<MultiSessionS
                 }
             }
 
-            foreach (var tmp in toBeRemoved)
+            foreach (var sessionId in toBeRemoved)
             {
-                row.BestLapTimeDictionary.Remove(tmp);
+                row.BestLapTimeDictionary.Remove(sessionId);
             }
 
             UpdateRowBestLapTimeInformation(row);
