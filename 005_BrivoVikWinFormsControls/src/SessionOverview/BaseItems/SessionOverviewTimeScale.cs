@@ -70,9 +70,9 @@ private string GetLabelString(double xValue)
     {
         case eXAxisMode.Time:
             // Seconds become h:mm with rounded minutes, so 5400 gives "1:30".
-            double manyHour = xValue / 3600;
-            int iHour = (int)manyHour;
-            double restMin = (manyHour - iHour) * 60;
+            double hours = xValue / 3600;
+            int iHour = (int)hours;
+            double restMin = (hours - iHour) * 60;
             return iHour.ToString() + ":" + Convert.ToInt32(restMin).ToString("D2");
         case eXAxisMode.Distance:
             return ((int)Math.Round(xValue)).ToString();
@@ -131,23 +131,23 @@ private void CalculateTimeScale()
         // stops once the distance grows and steps back one. For example, 18 s/px gives 0.5 h, so n
         // = 2 and the step is 1800 s.
         double[] aSmallTimeScalesInHours = { 2, 3, 4, 6, 12, 30, 60, 120, 180, 240, 360, 720 };
-        bool aStop = true;
+        bool searching = true;
         int i = 0;
         double myDistance = double.MaxValue;
-        while(aStop)
+        while(searching)
         {
-            double dTemp = Math.Abs(1 / aSmallTimeScalesInHours[i] - aValue);
-            if(dTemp > myDistance)
+            double distance = Math.Abs(1 / aSmallTimeScalesInHours[i] - aValue);
+            if(distance > myDistance)
             {
                 i--;
-                aStop = false;
+                searching = false;
             }
             else
             {
-                myDistance = dTemp;
+                myDistance = distance;
                 if(i == aSmallTimeScalesInHours.Count() - 1)
                 {
-                    aStop = false;
+                    searching = false;
                 }
                 else
                 {
