@@ -286,12 +286,12 @@ namespace BrivoVik.WinFormsControls.Filtering
                 {
                     case "ListOfDrivers":
                         {
-                            var withBlock = anElem.ChildNodes[i];
-                            for (int j = 0; j <= withBlock.ChildNodes.Count - 1; j++)
+                            var driversNode = anElem.ChildNodes[i];
+                            for (int j = 0; j <= driversNode.ChildNodes.Count - 1; j++)
                             {
-                                if (withBlock.ChildNodes[j].Name == "Driver")
+                                if (driversNode.ChildNodes[j].Name == "Driver")
                                 {
-                                    var aDriver = withBlock.ChildNodes[j];
+                                    var aDriver = driversNode.ChildNodes[j];
                                     var driverId = string.Empty;
                                     var carId = string.Empty;
                                     for (int k = 0; k <= aDriver.ChildNodes.Count - 1; k++)
@@ -316,34 +316,34 @@ namespace BrivoVik.WinFormsControls.Filtering
                         }
                     case "ListOfCars":
                         {
-                            var withBlock1 = anElem.ChildNodes[i];
-                            for (int j = 0; j <= withBlock1.ChildNodes.Count - 1; j++)
+                            var carsNode = anElem.ChildNodes[i];
+                            for (int j = 0; j <= carsNode.ChildNodes.Count - 1; j++)
                             {
                                 // Repeated Car entries are kept as repeated list items.
-                                if (withBlock1.ChildNodes[j].Name == "Car")
-                                    ListOfCars.Add(withBlock1.ChildNodes[j].InnerText);
+                                if (carsNode.ChildNodes[j].Name == "Car")
+                                    ListOfCars.Add(carsNode.ChildNodes[j].InnerText);
                             }
 
                             break;
                         }
                     case "ListOfCategories":
                         {
-                            var withBlock2 = anElem.ChildNodes[i];
-                            for (int j = 0; j <= withBlock2.ChildNodes.Count - 1; j++)
+                            var categoriesNode = anElem.ChildNodes[i];
+                            for (int j = 0; j <= categoriesNode.ChildNodes.Count - 1; j++)
                             {
-                                if (withBlock2.ChildNodes[j].Name == "Category")
-                                    ListOfCategories.Add(withBlock2.ChildNodes[j].InnerText);
+                                if (categoriesNode.ChildNodes[j].Name == "Category")
+                                    ListOfCategories.Add(categoriesNode.ChildNodes[j].InnerText);
                             }
 
                             break;
                         }
                     case "ListOfKnownCategories":
                         {
-                            var withBlock3 = anElem.ChildNodes[i];
-                            for (int j = 0; j <= withBlock3.ChildNodes.Count - 1; j++)
+                            var knownCategoriesNode = anElem.ChildNodes[i];
+                            for (int j = 0; j <= knownCategoriesNode.ChildNodes.Count - 1; j++)
                             {
-                                if (withBlock3.ChildNodes[j].Name == "Category")
-                                    _listOfKnownCategories.Add(withBlock3.ChildNodes[j].InnerText);
+                                if (knownCategoriesNode.ChildNodes[j].Name == "Category")
+                                    _listOfKnownCategories.Add(knownCategoriesNode.ChildNodes[j].InnerText);
                             }
 
                             break;
@@ -383,11 +383,11 @@ namespace BrivoVik.WinFormsControls.Filtering
                         }
                     case "ListOfClassesToShowLeader":
                         {
-                            var withBlock4 = anElem.ChildNodes[i];
-                            for (int j = 0; j < withBlock4.ChildNodes.Count; j++)
+                            var classesNode = anElem.ChildNodes[i];
+                            for (int j = 0; j < classesNode.ChildNodes.Count; j++)
                             {
-                                if (withBlock4.ChildNodes[j].Name == "Class")
-                                    ClassesToShowLeader.Add(withBlock4.ChildNodes[j].InnerText);
+                                if (classesNode.ChildNodes[j].Name == "Class")
+                                    ClassesToShowLeader.Add(classesNode.ChildNodes[j].InnerText);
                             }
 
                             break;
