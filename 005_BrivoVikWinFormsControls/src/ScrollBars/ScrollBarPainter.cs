@@ -118,8 +118,7 @@ internal class ScrollBarPainter
     {
         int drawLocationX = aBounds.Location.X + aBounds.Width / 2 - aBitmap.Width / 2;
         int drawLocationY = aBounds.Location.Y + aBounds.Height / 2 - aBitmap.Height / 2;
-        Point answer = new Point(drawLocationX, drawLocationY);
-        return answer;
+        return new Point(drawLocationX, drawLocationY);
     }
 
     public virtual void PaintTrackVertical(Graphics g, Rectangle bounds, eScrollBarState state, bool isBlackBackground)
