@@ -98,8 +98,7 @@ namespace BrivoVik.WinFormsControls.SessionOverview.StrategyOverview
             }
             // Always saved at alpha 128, half transparent, whatever alpha the picker holds.
             System.Drawing.Color _SelectedColor =  System.Drawing.Color.FromArgb(128, cbxColorPicker.SelectedColor);
-            string result = tbxLabel.Text.Replace(";", ",") + ";" + Convert.ToString(tsxStartTime.Seconds) + ";" + Convert.ToString(tsxEndTime.Seconds) + ";" + Convert.ToString(_SelectedColor.ToArgb());
-            return result;
+            return tbxLabel.Text.Replace(";", ",") + ";" + Convert.ToString(tsxStartTime.Seconds) + ";" + Convert.ToString(tsxEndTime.Seconds) + ";" + Convert.ToString(_SelectedColor.ToArgb());
 
         }
         public System.Windows.Forms.Control ParameterDisplayControl
