@@ -136,7 +136,7 @@ public virtual void DrawOffsetted(Graphics g, int aYOffset = 0)
     {
         using(SolidBrush aBrush = new SolidBrush(aColor))
         {
-            g.FillRectangle(aBrush, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, Convert.ToSingle(myHeight));
+            g.FillRectangle(aBrush, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, myHeight);
         }
     }
     else
@@ -144,7 +144,7 @@ public virtual void DrawOffsetted(Graphics g, int aYOffset = 0)
         // Waving is the only status drawn hatched, with green as the second colour.
         using(HatchBrush aBrush = new HatchBrush(HatchStyle.ForwardDiagonal, aColor, Color.Green))
         {
-            g.FillRectangle(aBrush, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, Convert.ToSingle(myHeight));
+            g.FillRectangle(aBrush, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, myHeight);
         }
     }
     
@@ -153,7 +153,7 @@ public virtual void DrawOffsetted(Graphics g, int aYOffset = 0)
     {
         using (Pen aPen = new Pen(Color.Black))
         {
-            g.DrawRectangle(aPen, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, Convert.ToSingle(myHeight));
+            g.DrawRectangle(aPen, myTopLeftLocation.X, Convert.ToSingle(aYOffset), myWidth, myHeight);
         }
     }
 }
