@@ -46,7 +46,7 @@ namespace BeldeVel.DataFileAccess.Pi
                 var SECONDARY_UUID = new byte[] { 0x4f, 0xf6, 0xc5, 0x35, 0x67, 0xb6, 0xa9, 0xb1 };
 
                 // Version number, always 1
-                writer.Write((int)1);
+                writer.Write(1);
 
                 // Seek to UUID position, write UUID
                 writer.BaseStream.Seek(4, SeekOrigin.Begin);
@@ -164,10 +164,10 @@ namespace BeldeVel.DataFileAccess.Pi
 
                 // Session and outing numbers
                 writer.BaseStream.Seek(readerProps.ADDRESS_SESSION_NUMBER, SeekOrigin.Begin);
-                writer.Write(Convert.ToInt32(dataFile.FileProperties.SessionNumber));
+                writer.Write(dataFile.FileProperties.SessionNumber);
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_OUTING_NUMBER, SeekOrigin.Begin);
-                writer.Write(Convert.ToInt32(dataFile.FileProperties.OutingNumber));
+                writer.Write(dataFile.FileProperties.OutingNumber);
 
                 var lapMarkerOffset = dataFile.FileProperties.LapsOffset;
 
@@ -202,15 +202,15 @@ namespace BeldeVel.DataFileAccess.Pi
 
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_FIRST_LAP, SeekOrigin.Begin);
-                writer.Write(Convert.ToInt32(firstLap));
+                writer.Write(firstLap);
 
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_LAST_LAP, SeekOrigin.Begin);
-                writer.Write(Convert.ToInt32(lastLap));
+                writer.Write(lastLap);
 
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_BEST_LAP, SeekOrigin.Begin);
-                writer.Write(Convert.ToInt32(bestLap));
+                writer.Write(bestLap);
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_BEST_LAP_TIME, SeekOrigin.Begin);
                 // Converts seconds to 100 ns ticks, so 92.5 s becomes 925,000,000. Times above
