@@ -179,7 +179,7 @@ namespace BeldeVel.DataFileAccess.Pi
                                 // first lap. Example: first lap 5 with three markers gives 5, 6,
                                 // 7.
                                 binaryWriter.BaseStream.Seek((long)lapMarkersAddress + (long)i * (long)_readerProperties.LENGTH_LAP_MARKER + (long)_readerProperties.OFFSET_LAP_NUMBER, SeekOrigin.Begin);
-                                binaryWriter.Write(Convert.ToInt32(i + (int)value));
+                                binaryWriter.Write(i + (int)value);
                             }
                             break;
                         }
