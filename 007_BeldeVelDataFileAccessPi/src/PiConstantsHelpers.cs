@@ -248,7 +248,7 @@ namespace BeldeVel.DataFileAccess.Pi
                 }
                 long dataBlockStart = writer.BaseStream.Position;
                 // ValuesStartAddress is the old address, so this length includes the names shift.
-                long valueBlockLength = (long)dataBlockStart - fileInfo.ValuesStartAddress;
+                long valueBlockLength = dataBlockStart - fileInfo.ValuesStartAddress;
 
                 //copy rest of the file
                 PiFileHelpers.WriteBytesIntoFile(reader, writer, fileInfo.ValuesEndAddress, reader.BaseStream.Length -
