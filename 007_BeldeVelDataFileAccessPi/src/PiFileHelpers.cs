@@ -156,8 +156,8 @@ namespace BeldeVel.DataFileAccess.Pi
             reader.BaseStream.Seek(startAddress, SeekOrigin.Begin);
             if (length > int.MaxValue)
             {
-                long numberOfIterations = Convert.ToInt64(length) / Int32.MaxValue;
-                long intermediateLength = Convert.ToInt64(length % Int32.MaxValue);
+                long numberOfIterations = length / Int32.MaxValue;
+                long intermediateLength = length % Int32.MaxValue;
                 // 100 * 21474836 + 47 = 2147483647, so each outer pass copies exactly int.MaxValue
                 // bytes and intermediateLength covers the rest.
                 int writeChunk = 21474836;
