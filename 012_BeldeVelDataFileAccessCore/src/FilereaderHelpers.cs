@@ -127,8 +127,6 @@ public static class DataFileHelpers
 	    rExponent = 1;
 	}
 
-	var returnValue = Math.Pow(-1, rSign) * Math.Pow(2, -15 + rExponent) * (implicitNumber + rMantissa / 1024.0);
-
-	return returnValue;
+	return Math.Pow(-1, rSign) * Math.Pow(2, -15 + rExponent) * (implicitNumber + rMantissa / 1024.0);
     }       
 }
