@@ -141,14 +141,14 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
 
             try
             {
-                RawImsaWebsocketMessage? tmp = message.Deserialize<RawImsaWebsocketMessage>();
-                ImsaSubscriptionPayload? sub = tmp?.Payload?.Data?.Subscribe;
+                RawImsaWebsocketMessage? rawMessage = message.Deserialize<RawImsaWebsocketMessage>();
+                ImsaSubscriptionPayload? sub = rawMessage?.Payload?.Data?.Subscribe;
                 List<GtpTelemetryMessage>? telem = null;
                 // Event is tried before the subscribe payload. It holds a JSON string whose Data
                 // is base64.
-                if (!string.IsNullOrEmpty(tmp.Event))
+                if (!string.IsNullOrEmpty(rawMessage.Event))
                 {
-                    var evt = tmp.Event.Deserialize<ImsaSubscriptionPayload>();
+                    var evt = rawMessage.Event.Deserialize<ImsaSubscriptionPayload>();
                     string data = evt.Data;
                     telem = Encoding.UTF8.GetString(Convert.FromBase64String(data)).Deserialize<List<GtpTelemetryMessage>>();
                 }
