@@ -149,13 +149,11 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
                 if (!string.IsNullOrEmpty(rawMessage.Event))
                 {
                     var evt = rawMessage.Event.Deserialize<ImsaSubscriptionPayload>();
-                    string data = evt.Data;
-                    telem = Encoding.UTF8.GetString(Convert.FromBase64String(data)).Deserialize<List<GtpTelemetryMessage>>();
+                    telem = Encoding.UTF8.GetString(Convert.FromBase64String(evt.Data)).Deserialize<List<GtpTelemetryMessage>>();
                 }
                 else if (sub != null && !string.IsNullOrEmpty(sub.Data))
                 {
-                    string data = sub.Data;
-                    telem = Encoding.UTF8.GetString(Convert.FromBase64String(data)).Deserialize<List<GtpTelemetryMessage>>();
+                    telem = Encoding.UTF8.GetString(Convert.FromBase64String(sub.Data)).Deserialize<List<GtpTelemetryMessage>>();
                 }
                 else
                 {
