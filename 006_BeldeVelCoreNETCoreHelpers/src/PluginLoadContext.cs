@@ -28,9 +28,9 @@ public class PluginLoadContext : AssemblyLoadContext {
     /// Last resort: returns any already-loaded assembly with the same simple name, whatever its
     /// version.
     /// </summary>
-    private Assembly PluginLoadContext_Resolving(AssemblyLoadContext arg1, AssemblyName arg2) {
+    private Assembly PluginLoadContext_Resolving(AssemblyLoadContext context, AssemblyName assemblyName) {
         //this is something that helps for .NET Framwork plugins
-        return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(x => x.GetName().Name == arg2.Name);
+        return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(x => x.GetName().Name == assemblyName.Name);
     }
 
     /// <summary>
