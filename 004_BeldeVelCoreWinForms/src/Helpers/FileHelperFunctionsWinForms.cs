@@ -239,8 +239,7 @@ namespace BeldeVel.Core.WinForms.Helpers
         {
             foreach (char ic in Path.GetInvalidFileNameChars())
             {
-                var invalidChar = ic;
-                UserInput = UserInput.Replace(invalidChar.ToString(), string.Empty);
+                UserInput = UserInput.Replace(ic.ToString(), string.Empty);
             }
             return UserInput;
         }
