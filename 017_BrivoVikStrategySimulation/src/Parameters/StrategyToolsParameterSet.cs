@@ -776,19 +776,19 @@ namespace BrivoVik.StrategySimulation.Parameters
                         // Maps are read into a separate list first, so if LoadISaveableList
                         // throws, the bound list still holds the old maps. Only after it returns
                         // is the bound list cleared and refilled.
-                        List<EngineMapParameters> temp1 = [];
-                        XMLHelperFunctions.LoadISaveableList(temp1, ele, "EngineMap");
+                        List<EngineMapParameters> loadedEngineMaps = [];
+                        XMLHelperFunctions.LoadISaveableList(loadedEngineMaps, ele, "EngineMap");
                         EngineMapsBindable.Clear();
-                        foreach (EngineMapParameters parameter in temp1)
+                        foreach (EngineMapParameters parameter in loadedEngineMaps)
                         {
                             EngineMapsBindable.Add(parameter);
                         }
                         break;
                     case "TyreSpecs":
-                        List<TyreSpecParameters> temp2 = [];
-                        XMLHelperFunctions.LoadISaveableList(temp2, ele, "TyreSpec");
+                        List<TyreSpecParameters> loadedTyreSpecs = [];
+                        XMLHelperFunctions.LoadISaveableList(loadedTyreSpecs, ele, "TyreSpec");
                         TyreSpecsBindable.Clear();
-                        foreach (TyreSpecParameters parameter in temp2)
+                        foreach (TyreSpecParameters parameter in loadedTyreSpecs)
                         {
                             TyreSpecsBindable.Add(parameter);
                         }
