@@ -628,9 +628,8 @@ namespace BrivoVik.CalvaLor
                     string PosTrend2 = null;
                     if (_carLapsGrid.Rows[e.RowIndex].DataBoundItem is DataRowView Drv2)
                         PosTrend2 = Drv2.Row["_PosTrend"] as string;
-                    object PosObj = e.Value;
                     // DBNull is not an int, so a missing position reaches the drawer as null.
-                    int? Pos2 = (PosObj is int P2 ? new int?(P2) : ((int?)null));
+                    int? Pos2 = (e.Value is int P2 ? new int?(P2) : ((int?)null));
                     ReportWorksheetControl.DrawPositionTrend(e.Graphics, e.CellBounds, PosTrend2, Pos2,
                         _carLapsGrid.Font, IsSelected ? Color.White : Color.Black);
                     e.Handled = true;
@@ -655,8 +654,7 @@ namespace BrivoVik.CalvaLor
                     if (e.ColumnIndex != _carLapsEnergyColumn.Index)
                         return;
                     e.Paint(e.CellBounds, DataGridViewPaintParts.Background | DataGridViewPaintParts.Border | DataGridViewPaintParts.SelectionBackground);
-                    object value = e.Value;
-                    double? percent = (value is double d
+                    double? percent = (e.Value is double d
                         ? ((double?)d)
                         : ((double?)null));
                     ReportWorksheetControl.DrawEnergyBar(e.Graphics, e.CellBounds, percent, false, _carLapsGrid.Font);
@@ -720,8 +718,7 @@ namespace BrivoVik.CalvaLor
                         string PosTrend = null;
                         if (_carPitsGrid.Rows[e.RowIndex].DataBoundItem is DataRowView Drv)
                             PosTrend = Drv.Row["_PosTrend"] as string;
-                        object ObjPos = e.Value;
-                        int? Pos = (ObjPos is int P ? ((int?)P) : ((int?)null));
+                        int? Pos = (e.Value is int P ? ((int?)P) : ((int?)null));
                         ReportWorksheetControl.DrawPositionTrend(e.Graphics, e.CellBounds, PosTrend, Pos,
                             _carPitsGrid.Font, IsSelected ? Color.White : Color.Black);
                         e.Handled = true;
