@@ -54,9 +54,9 @@ Public Class LapOverviewCar
         End If
       Next
       Dim aLapsByStint As LapOverviewStint = Nothing
-      If Not valraViaByStint.TryGetValue(aMessage.StintID, aLapsByStint) Then
+      If Not myLapsByStint.TryGetValue(aMessage.StintID, aLapsByStint) Then
         aLapsByStint = New LapOverviewStint(aMessage.StintID)
-        valraViaByStint.Add(aMessage.StintID, aLapsByStint)
+        myLapsByStint.Add(aMessage.StintID, aLapsByStint)
       End If
       'New Message!
       Dim aNewLap As New LapOverviewLap(aMessage.LapID, DrawingColour, aMessage.LapNumber, aMessage.IsInLap, aMessage.IsOutLap, aMessage.Laptime, aTimeInSeconds, aMessage.DriverName, aMessage.StintID, aLapsByStint, myAllLaps, Options, GetDriverReportName(aMessage.DriverName), TrackLength)
@@ -100,7 +100,7 @@ Public Class LapOverviewCar
     Return myDriverReportNames(aDriverID)
   End Function
 
-  Private valraViaByStint As New Dictionary(Of Guid, LapOverviewStint)
+  Private myLapsByStint As New Dictionary(Of Guid, LapOverviewStint)
   ''' <summary>
   ''' Stint with an empty ID that collects all laps of the car.
   ''' </summary>
@@ -117,9 +117,9 @@ Public Class LapOverviewCar
       End If
     Next
     Dim aLapsByStint As LapOverviewStint = Nothing
-    If Not valraViaByStint.TryGetValue(aMessage.StintID, aLapsByStint) Then
+    If Not myLapsByStint.TryGetValue(aMessage.StintID, aLapsByStint) Then
       aLapsByStint = New LapOverviewStint(aMessage.StintID)
-      valraViaByStint.Add(aMessage.StintID, aLapsByStint)
+      myLapsByStint.Add(aMessage.StintID, aLapsByStint)
     End If
     'New Message!
     Dim aNewLap As New LapOverviewLap(aMessage.BestLapID, DrawingColour, aMessage.BestLapIn, False, False, aMessage.LapTime, aTimeInSeconds, aMessage.BestDriver, aMessage.StintID, aLapsByStint, myAllLaps, Options, GetDriverReportName(aMessage.BestDriver), TrackLength)
