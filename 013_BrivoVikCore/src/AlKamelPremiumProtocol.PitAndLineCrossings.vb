@@ -336,12 +336,12 @@ Partial Public Class AlKamelPremiumProtocol
 
         'Avoid duplicate lap time crossing from Al Kamel messages
         Dim newLaptimeIndex As String = carId & CType(accuracyElapsedLong, String) & CType(accurracyTODLong, String)
-        If valraViaHashSet.Contains(newLaptimeIndex) Then
+        If myLapsHashSet.Contains(newLaptimeIndex) Then
             ' A duplicate returns Nothing, so the heartbeat and driver message are dropped too.
             ' The car state changes made above have already happened.
             Return Nothing
         Else
-            valraViaHashSet.Add(newLaptimeIndex)
+            myLapsHashSet.Add(newLaptimeIndex)
         End If
 
         'manage invalidated laps

@@ -285,7 +285,7 @@ Partial Public Class AlKamelPremiumProtocol
 
     Protected Sub ResetVariables()
         myCars.Clear()
-        valraViaHashSet.Clear()
+        myLapsHashSet.Clear()
         myLoopIndexNameDictionary.Clear()
         ' These are starting values: MaxValue for the start time, MinValue for the highest history
         ' time, and -1 for the last message times.

@@ -67,7 +67,7 @@ Partial Public Class AlKamelPremiumProtocol
     ''' <summary>
     ''' A HashSet ignores a key that is added twice.
     ''' </summary>
-    Private valraViaHashSet As New HashSet(Of String)
+    Private myLapsHashSet As New HashSet(Of String)
     ''' <summary>
     ''' Starts at Double.MinValue so that the first received time is always greater and is never
     ''' treated as already fed.
