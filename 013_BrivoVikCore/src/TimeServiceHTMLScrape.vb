@@ -365,8 +365,8 @@ Public Class TimeServiceHTMLScrape
                             End If
 
                             If myNumberOfLapsColumnIndex >= 0 Then
-                                Dim valraViaString As String = myTableRow.ChildNodes(myNumberOfLapsColumnIndex).InnerText
-                                Integer.TryParse(valraViaString, myRowModel.LapsCompleted)
+                                Dim myLapsString As String = myTableRow.ChildNodes(myNumberOfLapsColumnIndex).InnerText
+                                Integer.TryParse(myLapsString, myRowModel.LapsCompleted)
                             End If
 
                             If myNumberOfSectors > 0 Then
