@@ -17,7 +17,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		
 		protected eTrackStatus myTrackStatus;
 
-		protected int valraViaToGo;
+		protected int myLapsToGo;
 
 		protected double myTimeToGo;
 
@@ -80,8 +80,8 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 
 		[JsonPropertyName("ltg")]
 		public int LapsToGo {
-			get { return valraViaToGo; }
-			set { valraViaToGo = value; }
+			get { return myLapsToGo; }
+			set { myLapsToGo = value; }
 		}
 
 		/// <summary>
@@ -114,7 +114,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		public HeartbeatMessage(eTrackStatus aTrackStatus, int aLapsToGo, double aTimeToGo, double aRaceTime, double aTimeOfDay)
 		{
 			myTrackStatus = aTrackStatus;
-			valraViaToGo = aLapsToGo;
+			myLapsToGo = aLapsToGo;
 			myTimeToGo = aTimeToGo;
 			myRaceTime = aRaceTime;
 			myTimeOfDay = aTimeOfDay;
@@ -124,7 +124,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		public HeartbeatMessage(eTrackStatus aTrackStatus, int aLapsToGo, double aTimeToGo, double aRaceTime, double aTimeOfDay, double aGreenTime, double aYellowTime, double aRedTime)
 		{
 			myTrackStatus = aTrackStatus;
-			valraViaToGo = aLapsToGo;
+			myLapsToGo = aLapsToGo;
 			myTimeToGo = aTimeToGo;
 			myRaceTime = aRaceTime;
 			myTimeOfDay = aTimeOfDay;
@@ -137,7 +137,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		public HeartbeatMessage(eTrackStatus aTrackStatus, int aLapsToGo, double aTimeToGo, double aRaceTime, double aTimeOfDay, bool aIsValidForTimeCorrelation)
 		{
 			myTrackStatus = aTrackStatus;
-			valraViaToGo = aLapsToGo;
+			myLapsToGo = aLapsToGo;
 			myTimeToGo = aTimeToGo;
 			myRaceTime = aRaceTime;
 			myTimeOfDay = aTimeOfDay;
@@ -150,7 +150,7 @@ namespace GalveZa.Core.Definitions.Communication.Messages
 		/// </summary>
 		public override string ToString()
 		{
-			return "HEARTBEAT --> Track Status: " + myTrackStatus.ToString() + "; Laps To Go: " + valraViaToGo.ToString() + "; Time To Go: " +
+			return "HEARTBEAT --> Track Status: " + myTrackStatus.ToString() + "; Laps To Go: " + myLapsToGo.ToString() + "; Time To Go: " +
 				   myTimeToGo.ToString() + "; Race Time: " + myRaceTime.ToString();
 		}
 		
