@@ -779,7 +779,7 @@ Public Class CarScoreboard3
             ' Guarantees at least PitStopIndex rows before the search below, so an in or out lap
             ' arriving before its pit stop message still has a row to land in.
             While myListOfPitstops.Count < aMessage.PitStopIndex
-                Dim newPitstop As New PitStopScoreboardDataContainer(aMessage.PitStopIndex)
+                Dim newPitstop As New PitStopScoreboardDataContainer(myListOfPitstops.Count + 1)
                 AddHandler newPitstop.NotifyColumnChangedEvent, AddressOf NotifyPitStopColumnChanged
                 myListOfPitstops.Add(newPitstop)
             End While
@@ -837,7 +837,7 @@ CreateNewPitStop:
                         ' appended stop takes position PitStopIndex-1. Example: with an empty list
                         ' and index 3, two placeholders are added, then stop 3.
                         While myListOfPitstops.Count < aMessage.PitStopIndex - 1
-                            Dim newPitstop As New PitStopScoreboardDataContainer(aMessage.PitStopIndex)
+                            Dim newPitstop As New PitStopScoreboardDataContainer(myListOfPitstops.Count + 1)
                             AddHandler newPitstop.NotifyColumnChangedEvent, AddressOf NotifyPitStopColumnChanged
                             myListOfPitstops.Add(newPitstop)
                         End While
@@ -875,7 +875,7 @@ ResetPitStopBindingSource:
                     Next
                 Case PitstopUIUpdateMessage.PitStopMessageType.PitIn
                     While myListOfPitstops.Count < aMessage.PitStopIndex - 1
-                        Dim newPitstop As New PitStopScoreboardDataContainer(aMessage.PitStopIndex)
+                        Dim newPitstop As New PitStopScoreboardDataContainer(myListOfPitstops.Count + 1)
                         AddHandler newPitstop.NotifyColumnChangedEvent, AddressOf NotifyPitStopColumnChanged
                         myListOfPitstops.Add(newPitstop)
                     End While

@@ -103,6 +103,21 @@ Public Class LiveSessionTests
     End Sub
 
     <Fact>
+    Public Sub ACarScoreboardGivesAnOutDriverToItsStopWhenEarlierStopsAreMissing()
+        Dim lCarScoreboard As New CarScoreboard3("1")
+        myForm.Controls.Add(lCarScoreboard)
+        Dim lPitGrid = lCarScoreboard.Controls.Find("pan_PitStops", True).Single().Controls.OfType(Of DataGridView)().Single()
+
+        ' Stop 3 comes first (stops 1 and 2 were missed), then its out driver.
+        lCarScoreboard.ReceiveUIUpdateMessage(New PitstopUIUpdateMessage("1", Guid.Empty, 3, 30, 60.0, 3000.0, 39000.0, 3060.0, 39060.0, "Anna", "", eTrackStatus.Green, PitstopUIUpdateMessage.PitStopMessageType.NewStop, False, 60.0, 31, 10))
+        lCarScoreboard.ReceiveUIUpdateMessage(New PitstopUIUpdateMessage("1", Guid.Empty, 3, 30, 60.0, 3000.0, 39000.0, 3060.0, 39060.0, "Anna", "Ben", eTrackStatus.Green, PitstopUIUpdateMessage.PitStopMessageType.UpdateOutDriver, False, 60.0, 31, 10))
+
+        Dim lStops = Rows(Of PitStopScoreboardDataContainer)(lPitGrid)
+        Assert.Equal({1, 2, 3}, lStops.Select(Function(x) x.PitStopIndex).ToArray())
+        Assert.Equal("Ben", lStops(2).FullOutDriverName)
+    End Sub
+
+    <Fact>
     Public Sub TheBestSectorScoreboardShowsEachCarsBestSector()
         Dim lScoreboard As New BestSectorScoreboard()
         myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)
