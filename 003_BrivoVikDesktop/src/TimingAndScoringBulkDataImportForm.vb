@@ -71,8 +71,8 @@ Public Class TimingAndScoringBulkDataImportForm
         ' Cancel is the default, so closing by the Cancel button or the title bar returns Cancel;
         ' only OK sets OK.
         DialogResult = DialogResult.Cancel
-        If Not myProtocols.Contains(My.Settings.SelectedProtocolForImport) Then
-            My.Settings.SelectedProtocolForImport = myProtocols(0)
+        If Not myProtocols.Contains(My.Settings.SelectedProtocolForBulkImport) Then
+            My.Settings.SelectedProtocolForBulkImport = myProtocols(0)
         End If
         cmb_Protocols.DataSource = myProtocols
 

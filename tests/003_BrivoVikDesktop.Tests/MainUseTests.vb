@@ -103,6 +103,23 @@ Partial Public Class MainTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A protocol name saved by an older version for the bulk import is not offered any more.
+    ''' </summary>
+    <Fact>
+    Public Sub TheBulkImportWindowReplacesASavedProtocolItDoesNotOffer()
+        Dim mySettings = DirectCast(GetType(Main).Assembly.GetType("BrivoVik.Desktop.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
+        Dim mySaved = mySettings("SelectedProtocolForBulkImport")
+        mySettings("SelectedProtocolForBulkImport") = "TSL Timing"
+        Try
+            Using myForm As New TimingAndScoringBulkDataImportForm()
+                Assert.Equal(New Guid("335AF1CC-835F-477F-8D1A-321478172E7B"), myForm.GetProtocol())
+            End Using
+        Finally
+            mySettings("SelectedProtocolForBulkImport") = mySaved
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ASavedTemplateIsOfferedByTheNewProjectWindow()
         Dim myTemplate As String = "Template " & Guid.NewGuid().ToString("N")
