@@ -249,6 +249,9 @@ Public Class TimeOfDayClock
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         ' Draw the rectangles.
         Dim gr As System.Drawing.Graphics = e.Graphics
+        ' With no width or height (e.g. docked in a collapsed panel) there is nothing to paint, and
+        ' the gradient brush refuses an empty rectangle.
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then Exit Sub
 
         ' The gradient runs at 45 degrees across the whole control, from color1 to color2.
         Using lg1 As New System.Drawing.Drawing2D.LinearGradientBrush( _

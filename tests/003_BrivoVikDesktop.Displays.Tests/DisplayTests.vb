@@ -99,4 +99,18 @@ Public Class DisplayTests
         Assert.Equal(-3.0, lLoaded.TimeOfDayOffsetHours)
     End Sub
 
+    ''' <summary>
+    ''' A clock docked in a panel that is collapsed to no height still paints.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTimeOfDayClockPaintsInACollapsedPanel()
+        Dim lPanel As New Panel With {.Dock = DockStyle.Top, .Height = 0}
+        Dim lClock As New TimeOfDayClock With {.Dock = DockStyle.Fill}
+        lPanel.Controls.Add(lClock)
+        myForm.Controls.Add(lPanel)
+        Using lPicture As New Drawing.Bitmap(1, 1), lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lPicture)
+            GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lClock, {New PaintEventArgs(lGraphics, lClock.ClientRectangle)})
+        End Using
+    End Sub
+
 End Class
