@@ -45,4 +45,14 @@ public class StrategyOverviewTests
         Assert.Equal(1080, StintsOf(overview, "7")[0].EndTime);
         Assert.DoesNotContain(overview.ElementOwners.OriginalList.Cast<StrategyOverviewCar>(), c => c.ItemID == "9");
     }
+
+    // With the x axis on auto, the leader's estimate of a lap-based race end puts the axis in laps.
+    [Fact]
+    public void AutoAxisShowsLapsForALapBasedRace()
+    {
+        using var overview = new StrategyOverview(3600, 40) { AutoXAxisMode = true };
+        overview.ReceiveUIUpdateMessage(new EstimatedTimeRemainingUIUpdateMessage { EstimatedFinishingPosition = 1, CurrentEstimatedRace = new EstimatedRace { RaceEndMode = eRaceEndMode.LapBased } });
+
+        Assert.True(overview.DistanceMode);
+    }
 }

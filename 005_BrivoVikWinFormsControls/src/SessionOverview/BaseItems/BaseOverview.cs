@@ -563,11 +563,11 @@ public class BaseOverview<idType, optionsType, S, T> : BaseRaceVisualiser<option
         {
             if (_mostRecentRaceEndMode == eRaceEndMode.LapBased)
             {
-                DistanceMode = false;
+                DistanceMode = true;
             }
             else if (_mostRecentRaceEndMode == eRaceEndMode.TimeBased)
             {
-                DistanceMode = true;
+                DistanceMode = false;
             }
         }
     }
