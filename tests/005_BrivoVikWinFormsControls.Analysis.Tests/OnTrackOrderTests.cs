@@ -42,4 +42,20 @@ public class OnTrackOrderTests
         Assert.False(manager.HandleSectorUIUpdateMessage(Crossing("9", 2, 100)));
         Assert.Equal(0, cars[0].LastSectorIndexCrossing);
     }
+
+    // Cars that first arrive in a bulk refresh are still laid out in car-number order.
+    [Fact]
+    public void TheDashboardSortsCarsFirstSeenInABulkRefresh()
+    {
+        using var dashboard = new Push2PassDashboardControl { Size = new System.Drawing.Size(400, 200) };
+        var bulk = new BulkRefreshDataUIUpdateMessage();
+        foreach (string car in new[] { "10", "2" })
+            bulk.ListOfUIUpdateMessages.Add(new CarUIUpdateMessage(car, Guid.Empty, "GT3", System.Drawing.Color.Red, CarUIUpdateMessage.MessageType.Add, "Team", "Make", "Tyres", false, Guid.Empty, car, default, 1));
+        bulk.ListOfUIUpdateMessages.ForEach(dashboard.FilterObject.ReceiveUIUpdateMessage);
+        dashboard.ReceiveUIUpdateMessage(bulk);
+        dashboard.Width = 401;
+
+        var tiles = dashboard.Controls.OfType<Push2PassCarView>().OrderBy(v => v.Left);
+        Assert.Equal(new[] { "2", "10" }, tiles.Select(v => v.Push2PassCarModel.CarID));
+    }
 }

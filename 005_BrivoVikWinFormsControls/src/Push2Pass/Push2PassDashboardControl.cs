@@ -373,11 +373,10 @@ namespace BrivoVik.WinFormsControls.Push2Pass
         {
             if (_carManager.HandleCarUIUpdateMessage(message) == eCarMessageResult.ItemAdded)
             {
+                _isSortRequiredRecord[eP2PDashboardSortMode.CarNumber] = true;
+
                 if (!blockRefresh)
-                {
-                    _isSortRequiredRecord[eP2PDashboardSortMode.CarNumber] = true;
                     SetRefreshFlag();
-                }
             }
         }
 
