@@ -81,9 +81,7 @@ internal class PiChannelSubInfo
       this.channelId = channelId;
       this.frequency = frequency;
       DataStartAddress = dataStartAddress;
-      // DataLength keeps one less than the passed count, so 101 gives 100. SampleCountCalculated
-      // and the enumerator's read bound both use this reduced value.
-      dataLengthDataPoints = dataLength - 1;
+      dataLengthDataPoints = dataLength;
       
       this.dataStartTime = dataStartTime;
       // Must stay after the assignments above, since it reads DataLength, Frequency and

@@ -16,14 +16,13 @@ public class PiFileTests : IDisposable
         if (File.Exists(_path)) File.Delete(_path);
     }
 
-    // Speed at 10 Hz and Rpm at 5 Hz over 5 s, two laps ending at 2 s and 5 s. A channel record
-    // keeps one sample less than written (see PiChannelSubInfo), so one extra sample is written.
+    // Speed at 10 Hz and Rpm at 5 Hz over 5 s, two laps ending at 2 s and 5 s.
     private static DataFile MakeFile()
     {
         var speed = new ChannelProperties { Name = "Speed", Frequency = 10, Dimension = eDimension.eNumeric, Unit = "", DataType = eChannelDataType.Double };
         var rpm = new ChannelProperties { Name = "Rpm", Frequency = 5, Dimension = eDimension.eNumeric, Unit = "", DataType = eChannelDataType.Double };
-        for (var i = 0; i <= 50; i++) speed.ChannelData.Add(i);
-        for (var i = 0; i <= 25; i++) rpm.ChannelData.Add(1000 + i);
+        for (var i = 0; i < 50; i++) speed.ChannelData.Add(i);
+        for (var i = 0; i < 25; i++) rpm.ChannelData.Add(1000 + i);
         var file = new DataFile
         {
             LapElapsedTimes = new List<double> { 2.0, 5.0 },
@@ -75,6 +74,25 @@ public class PiFileTests : IDisposable
             Assert.True(double.IsNaN(speed[3].Value));
             Assert.Equal(Enumerable.Range(4, 46).Select(i => (double?)i), speed.Skip(4));
             Assert.Equal(Enumerable.Range(1000, 25).Select(i => (double?)i), read.GetChannelData("Rpm"));
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
+
+    [Fact]
+    public void LongChannel_ReadsBackWholeAcrossItsRecords()
+    {
+        // A channel record holds at most 4095 samples; at 105 Hz the second record starts at 39 s.
+        var file = MakeFile();
+        var longChannel = new ChannelProperties { Name = "Long", Frequency = 105, Dimension = eDimension.eNumeric, Unit = "", DataType = eChannelDataType.Double };
+        for (var i = 0; i < 4200; i++) longChannel.ChannelData.Add(i);
+        file.ChannelProperties.Add(longChannel);
+        var read = WriteAndRead(file);
+        try
+        {
+            Assert.Equal(Enumerable.Range(0, 4200).Select(i => (double?)i), read.GetChannelData("Long"));
         }
         finally
         {
