@@ -135,9 +135,8 @@ namespace BeldeVel.DataFileAccess.Pi
                 return constantValues_EndAddress;
             }
 
-            // AddressOfValueBlockStart holds the value's address, so this is 8 bytes past the
-            // first block's start.
-            return constants.Select(item => item.AddressOfValue).Min();
+            // The lowest name address is where the names region starts (NamesStartAddress).
+            return constants.Select(item => item.AddressOfName).Min();
         }
 
 

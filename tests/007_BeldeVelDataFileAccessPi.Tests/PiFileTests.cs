@@ -163,4 +163,28 @@ public class PiFileTests : IDisposable
             read.Close();
         }
     }
+
+    [Fact]
+    public void HHPdsFileCreator_RewritesTheConstantsAndKeepsTheData()
+    {
+        WriteAndRead().Close();
+
+        var length = new FileInfo(_path).Length;
+
+        new HHPdsFileCreator(_path).GenerateFile(new List<PiConstantItem> { new PiConstantItem("Mass", 750, 0, 0), new PiConstantItem("Fuel", 50, 0, 0) }, "", "");
+
+        // The added constant takes its name (4 chars and a terminator) and one 40-byte value block.
+        Assert.Equal(length + 10 + 40, new FileInfo(_path).Length);
+
+        var read = new PiFileReader().ReadDataFile(new List<string> { _path });
+        try
+        {
+            Assert.Equal("Mass=750,Fuel=50", string.Join(",", read.ConstantProperties.Select(c => c.Name + "=" + c.Value)));
+            Assert.Equal(Enumerable.Range(0, 50).Select(i => (double?)i), read.GetChannelData("Speed"));
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
 }
