@@ -115,6 +115,22 @@ public class PiFileTests : IDisposable
         }
     }
 
+    private static void AddPcodeChannel(IDataFile read, string channelName, string formula)
+    {
+        var assembly = typeof(PiFileReader).Assembly;
+        var channels = (IDictionary)read.GetType().GetProperty("PiChannelProperties").GetValue(read);
+        var channelList = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(assembly.GetType("BeldeVel.DataFileAccess.Pi.IPiChannel")));
+        foreach (var channel in channels.Values) channelList.Add(channel);
+        var pcode = Activator.CreateInstance(assembly.GetType("BeldeVel.DataFileAccess.Pi.Pcode.PiPcodeChannelProperties"),
+            channelName, "", eDataFormat.Double, formula, channelList);
+        foreach (var node in (IEnumerable)pcode.GetType().GetProperty("AllChannelNodes").GetValue(pcode))
+        {
+            var name = (string)node.GetType().GetProperty("ChannelName").GetValue(node);
+            node.GetType().GetProperty("Channel").SetValue(node, channels[name]);
+        }
+        channels.Add(channelName, pcode);
+    }
+
     [Fact]
     public void PcodeMathChannel_CalculatesFromTheChannelsOfTheFile()
     {
@@ -123,21 +139,25 @@ public class PiFileTests : IDisposable
         {
             // The reader builds Pcode channels from formulas found in Pi Toolbox files; here one is
             // built the same way from its formula and joined to the file's channels by name.
-            var assembly = typeof(PiFileReader).Assembly;
-            var channels = (IDictionary)read.GetType().GetProperty("PiChannelProperties").GetValue(read);
-            var channelList = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(assembly.GetType("BeldeVel.DataFileAccess.Pi.IPiChannel")));
-            foreach (var channel in channels.Values) channelList.Add(channel);
-            const string formula = "<Pcode><N ID=\"Sub\"><N ID=\"Mul\"><N ID=\"ChannelValue\" ChannelName=\"Speed\" /><N ID=\"Num\" Value=\"2\" /></N><N ID=\"Num\" Value=\"1\" /></N></Pcode>";
-            var pcode = Activator.CreateInstance(assembly.GetType("BeldeVel.DataFileAccess.Pi.Pcode.PiPcodeChannelProperties"),
-                "Doubled", "", eDataFormat.Double, formula, channelList);
-            foreach (var node in (IEnumerable)pcode.GetType().GetProperty("AllChannelNodes").GetValue(pcode))
-            {
-                var name = (string)node.GetType().GetProperty("ChannelName").GetValue(node);
-                node.GetType().GetProperty("Channel").SetValue(node, channels[name]);
-            }
-            channels.Add("Doubled", pcode);
+            AddPcodeChannel(read, "Doubled", "<Pcode><N ID=\"Sub\"><N ID=\"Mul\"><N ID=\"ChannelValue\" ChannelName=\"Speed\" /><N ID=\"Num\" Value=\"2\" /></N><N ID=\"Num\" Value=\"1\" /></N></Pcode>");
 
             Assert.Equal(Enumerable.Range(0, 50).Select(i => (double?)(2 * i - 1)), read.GetChannelData("Doubled"));
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
+
+    [Fact]
+    public void PcodeIf_ScalarConditionPickingAChannel_GivesThatChannelToAbs()
+    {
+        var read = WriteAndRead();
+        try
+        {
+            AddPcodeChannel(read, "Picked", "<Pcode><N ID=\"Abs\"><N><N ID=\"If\"><N><N ID=\"Num\" Value=\"1\" /><N ID=\"ChannelValue\" ChannelName=\"Speed\" /><N ID=\"Num\" Value=\"0\" /></N></N></N></N></Pcode>");
+
+            Assert.Equal(Enumerable.Range(0, 50).Select(i => (double?)i), read.GetChannelData("Picked"));
         }
         finally
         {

@@ -50,14 +50,15 @@ namespace BeldeVel.DataFileAccess.Pi.Pcode
             bool dataStructureScalarFalse = _falseNode.DataStructure == ePIFunctionDataStructure.Scalar;
             if (dataStructureScalarCondition)
             {
-                _dataStructure = ePIFunctionDataStructure.Scalar;
                 // Only a condition of exactly 1.0 selects the true branch. Any other value,
                 // including null, selects false.
                 if (conditionData.Single() == 1.0)
                 {
+                    _dataStructure = _trueNode.DataStructure;
                     _freq = _trueNode.Frequency;
                     return trueData;
                 }
+                _dataStructure = _falseNode.DataStructure;
                 _freq = _falseNode.Frequency;
                 return falseData;
             }
