@@ -85,8 +85,8 @@ internal class PiChannelSubInfo
       
       this.dataStartTime = dataStartTime;
       // Must stay after the assignments above, since it reads DataLength, Frequency and
-      // DataStartTime. Only whole seconds are added: 250 points at 100 Hz give start + 2 s.
-      channelEndTime = DataStartTime + Math.Floor(Convert.ToDouble(DataLength) / Frequency);
+      // DataStartTime. 250 points at 100 Hz give start + 2.5 s.
+      channelEndTime = DataStartTime + Convert.ToDouble(DataLength) / Frequency;
    }
 
    /// <summary>

@@ -101,6 +101,22 @@ public class PiFileTests : IDisposable
     }
 
     [Fact]
+    public void ChannelEndingBetweenWholeSeconds_ReadsBackWhole()
+    {
+        var file = MakeFile();
+        for (var i = 50; i < 55; i++) ((ChannelProperties)file.ChannelProperties[0]).ChannelData.Add(i);
+        var read = WriteAndRead(file);
+        try
+        {
+            Assert.Equal(Enumerable.Range(0, 55).Select(i => (double?)i), read.GetChannelData("Speed"));
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
+
+    [Fact]
     public void LapRead_ReturnsTheSamplesOfThatLap()
     {
         var read = WriteAndRead();
