@@ -314,8 +314,8 @@ Partial Public Class AlKamelPremiumProtocol
 
 
             ' Live events are handled directly when history is not read, when it has already been
-            ' read, or in file replay. Otherwise liveEvents objects are kept until the history has
-            ' been processed.
+            ' read, or in file replay. Otherwise timing objects with liveEvents are kept until the
+            ' history has been processed.
             If myReadHistoryMode = eReadHistory.No OrElse myHasReceivedReadHistory = True OrElse myIsFileReplay = True Then
                 HandleLiveEvent(lResList, lTimingMessageObject)
             Else
@@ -323,8 +323,7 @@ Partial Public Class AlKamelPremiumProtocol
                 'so the read mode is still to be set
                 If myHasReceivedReadHistory = False Then
                     If lTimingMessageObject("liveEvents") IsNot Nothing AndAlso TypeOf (lTimingMessageObject("liveEvents")) Is JObject Then
-                        Dim lLiveEventObject As JObject = lTimingMessageObject("liveEvents")
-                        myWaitingLiveObjects.Add(lLiveEventObject)
+                        myWaitingLiveObjects.Add(lTimingMessageObject)
                     End If
                 End If
             End If

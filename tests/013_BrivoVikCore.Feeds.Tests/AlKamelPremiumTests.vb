@@ -43,6 +43,18 @@ Public Class AlKamelPremiumTests
     End Sub
 
     <Fact>
+    Public Sub ALiveEventHeldWhileHistoryIsReadIsGivenOutOnceAcrossAnalysisFrames()
+        Dim lParser As New AlKamelPremiumProtocol(New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(
+                                                  New Dictionary(Of String, String) From {{"read history", "true"}})))
+        Dim lAnalysis = "JSON:::{""timing"":{""analysis"":{}}}" & vbCrLf
+
+        lParser.ProcessSocketStream("JSON:::{""timing"":{""liveEvents"":{""flag"":{""dayTime"":36600000,""type"":""RED""}}}}" & vbCrLf, "test")
+        Dim lMessages = lParser.ProcessSocketStream(lAnalysis, "test").Concat(lParser.ProcessSocketStream(lAnalysis, "test"))
+
+        Assert.Single(lMessages.OfType(Of HeartbeatMessage))
+    End Sub
+
+    <Fact>
     Public Sub SecondFeedPassingsAfterAShortRecordAreStillRead()
         Dim lManager As New AlKamelPremiumDoubleFeedManager()
 
