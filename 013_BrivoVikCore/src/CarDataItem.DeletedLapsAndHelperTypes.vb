@@ -89,9 +89,9 @@ Partial Public Class CarDataItem
             Return newBestLap
         End If
 
-        ' The stint rows are only rescanned and best and second-best only recomputed when the
-        ' deleted lap is the current best. Otherwise only the database and the display are
-        ' told.
+        ' Best and second-best are only recomputed when the deleted lap is the current best.
+        ' Otherwise the lap is only marked invalid in its stint rows, so a later recompute
+        ' cannot pick it.
         If lapNumber = BestLapIn Then
             ' Both start at Double.MaxValue. If no valid lap remains, newBestLap stays Nothing
             ' and second-best is sent as Double.MaxValue.
@@ -154,6 +154,15 @@ Partial Public Class CarDataItem
 
             SecondBestLap = secondBestTime
             myUIUpdateMessageManager.EnqueueMessageToBothQueues(New SecondBestLapUIUpdateMessage(Guid.Empty, aMessage.CarID, CategoryName, secondBestTime))
+        Else
+            For Each aStint As Stint In myListOfCompletedStints.Append(myCurrentStint)
+                Dim stintSample As New MultivariateSample({"LapNumber", "Laptime", "ElapsedTime", "IsValid"})
+                For Each lap As Double() In aStint.AllLaps
+                    If lap(0) = lapNumber Then lap(3) = 0
+                    stintSample.Add(lap)
+                Next
+                aStint.AllLaps = stintSample
+            Next
         End If
 
         myUIUpdateMessageManager.EnqueueMessageToBothQueues(New LapValidationUIUpdateMessage(aMessage.CarID, Guid.Empty, lapNumber, LapValidationStatus.Invalid))

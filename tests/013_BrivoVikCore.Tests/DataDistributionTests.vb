@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports BrivoVik.Core
+Imports BrivoVik.Core.Definitions.Communication.Implementation.Messages
 Imports BrivoVik.Core.Definitions.DataContainers
 Imports BrivoVik.Core.Definitions.Enums
 Imports BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
@@ -125,6 +126,22 @@ Public Class DataDistributionTests
         Assert.Equal(3, LastOf(Of StintUIUpdateMessage)(lControl, "1").TotalNumberOfLaps)
 
         Assert.Equal(eTrackStatus.Yellow, myDataDistribution.SessionInfo.GetTrackStatus())
+    End Sub
+
+    <Fact>
+    Public Sub ALapDeletedEarlierDoesNotComeBackWhenTheBestLapIsDeleted()
+        Feed(RaceStart())
+        Feed(New List(Of BaseTimingMessage) From {
+            New BasicTimeCrossingMessage("1", 95.0, 2, 195.0, False, True),
+            New BasicTimeCrossingMessage("1", 96.0, 3, 291.0, False, True),
+            New BasicTimeCrossingMessage("1", 97.0, 4, 388.0, False, True),
+            New DeletedLapMessage("1", 3, DateTime.Now, 291.0),
+            New DeletedLapMessage("1", 2, DateTime.Now, 195.0)})
+        WaitFor(Function() Car("1") IsNot Nothing AndAlso Car("1").NumberOfLapsCompleted = 4 AndAlso Car("1").BestLapIn <> 2)
+
+        Assert.Equal(4, Car("1").BestLapIn)
+        Assert.Equal(97.0, Car("1").BestLap)
+        Assert.Equal(100.0, Car("1").SecondBestLap)
     End Sub
 
     <Fact>
