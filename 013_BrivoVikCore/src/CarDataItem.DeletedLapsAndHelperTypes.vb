@@ -98,7 +98,7 @@ Partial Public Class CarDataItem
             Dim bestTime As Double = Double.MaxValue
             Dim secondBestTime As Double = Double.MaxValue
 
-            If myCurrentStint IsNot Nothing AndAlso myCurrentStint.StartingLap <= lapNumber Then
+            If myCurrentStint IsNot Nothing AndAlso Not myListOfCompletedStints.Contains(myCurrentStint) Then
                 ' Each row holds {LapNumber, Laptime, ElapsedTime, IsValid}, with IsValid 1
                 ' for valid and 0 for invalid. The stint's sample is replaced by one rebuilt
                 ' from the updated rows.

@@ -145,6 +145,24 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub ABestLapDeletedFromAnEarlierStintGivesWayToTheCurrentStintsBest()
+        Feed(RaceStart())
+        Feed(New List(Of BaseTimingMessage) From {
+            New BasicTimeCrossingMessage("1", 94.0, 2, 194.0, False, True),
+            New BasicTimeCrossingMessage("1", 96.0, 3, 290.0, False, True),
+            New PitInMessage("1", 380.0),
+            New BasicTimeCrossingMessage("1", 100.0, 4, 390.0, True, True),
+            New PitOutMessage("1", 392.0, 2.0, -1),
+            New BasicTimeCrossingMessage("1", 110.0, 5, 500.0, False, True),
+            New BasicTimeCrossingMessage("1", 95.5, 6, 595.5, False, True),
+            New DeletedLapMessage("1", 2, DateTime.Now, 194.0)})
+        WaitFor(Function() Car("1") IsNot Nothing AndAlso Car("1").NumberOfLapsCompleted = 6 AndAlso Car("1").BestLapIn <> 2)
+
+        Assert.Equal(6, Car("1").BestLapIn)
+        Assert.Equal(95.5, Car("1").BestLap)
+    End Sub
+
+    <Fact>
     Public Sub ARegisteredControlReceivesItsInitializationAndThenTheUpdates()
         Feed(RaceStart())
         WaitFor(Function() AllCarsCompleted(1))
