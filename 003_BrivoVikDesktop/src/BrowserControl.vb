@@ -617,11 +617,15 @@ Public Class BrowserControl : Implements IWorksheetControlInternal, Global.Brivo
 
     Private Async Function InitializeAsync() As Task
         Dim options As CoreWebView2EnvironmentOptions = Nothing
+        Dim aUserDataFolder As String = "WebViewDataFolder"
         If Me.myIFrameReadRequired = True Then
             options = New CoreWebView2EnvironmentOptions() With {.AdditionalBrowserArguments = "--disable-site-isolation-trials --disable-web-security"}
+            ' Browsers that share a user data folder share one browser process and its arguments, so the
+            ' browser without web security gets a folder of its own and the other browsers keep theirs.
+            aUserDataFolder = "WebViewDataFolderIFrameRead"
         End If
 
-        Dim Env As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(userDataFolder:=IO.Path.Combine(Globals.APP_DATA_FOLDER, "WebViewDataFolder"), options:=options)
+        Dim Env As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(userDataFolder:=IO.Path.Combine(Globals.APP_DATA_FOLDER, aUserDataFolder), options:=options)
         Await webView2.EnsureCoreWebView2Async(Env)
 
         ' Bind the Text property of tb_Address to the URL property of this control
