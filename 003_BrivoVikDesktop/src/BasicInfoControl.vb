@@ -187,6 +187,9 @@ Public Class BasicInfoControl
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         Dim g As Graphics = e.Graphics
+        ' With no width or height (e.g. docked in a collapsed panel) there is nothing to paint, and
+        ' the gradient brush refuses an empty rectangle.
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then Exit Sub
 
         ' The 45 degree angle runs the gradient diagonally from color1 to color2.
         Using gradientBrush As New LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)

@@ -434,6 +434,9 @@ Public Class IndyCarClock
 
     Protected Overloads Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
         Dim g As Graphics = e.Graphics
+        ' With no width or height (e.g. docked in a collapsed panel) there is nothing to paint, and
+        ' the gradient brush refuses an empty rectangle.
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then Exit Sub
         ' The gradient runs at 45 degrees from color1 to color2 over the full control size.
         Dim lg As New System.Drawing.Drawing2D.LinearGradientBrush(New System.Drawing.Rectangle(New System.Drawing.Point(0, 0), _
                 New System.Drawing.Size(Me.Width, Me.Height)), color1, color2, 45.0F)

@@ -460,6 +460,9 @@ Public Class SessionClock
 
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         Dim g As Graphics = e.Graphics
+        ' With no width or height (e.g. docked in a collapsed panel) there is nothing to paint, and
+        ' the gradient brush refuses an empty rectangle.
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then Exit Sub
         ' The colour runs from color1 to color2 at 45 degrees across the whole control.
         Using gradientBrush As New Drawing2D.LinearGradientBrush(New Rectangle(New Point(0, 0), New Size(Me.Width, Me.Height)), color1, color2, 45)
             g.FillRectangle(gradientBrush, Me.ClientRectangle)

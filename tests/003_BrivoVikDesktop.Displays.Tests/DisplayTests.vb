@@ -103,14 +103,16 @@ Public Class DisplayTests
     ''' A clock docked in a panel that is collapsed to no height still paints.
     ''' </summary>
     <Fact>
-    Public Sub TheTimeOfDayClockPaintsInACollapsedPanel()
-        Dim lPanel As New Panel With {.Dock = DockStyle.Top, .Height = 0}
-        Dim lClock As New TimeOfDayClock With {.Dock = DockStyle.Fill}
-        lPanel.Controls.Add(lClock)
-        myForm.Controls.Add(lPanel)
-        Using lPicture As New Drawing.Bitmap(1, 1), lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lPicture)
-            GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lClock, {New PaintEventArgs(lGraphics, lClock.ClientRectangle)})
-        End Using
+    Public Sub TheClocksPaintInACollapsedPanel()
+        For Each lClock As Control In New Control() {New TimeOfDayClock, New SessionClock, New IndyCarClock, New BasicInfoControl, New BrivoVik.WinFormsControls.Counters.GreenTimeCounter}
+            Dim lPanel As New Panel With {.Dock = DockStyle.Top, .Height = 0}
+            lClock.Dock = DockStyle.Fill
+            lPanel.Controls.Add(lClock)
+            myForm.Controls.Add(lPanel)
+            Using lPicture As New Drawing.Bitmap(1, 1), lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lPicture)
+                GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lClock, {New PaintEventArgs(lGraphics, lClock.ClientRectangle)})
+            End Using
+        Next
     End Sub
 
 End Class

@@ -258,6 +258,9 @@ namespace BrivoVik.WinFormsControls.Counters
         protected override void OnPaint(System.Windows.Forms.PaintEventArgs e)
         {
             Graphics g1 = e.Graphics;
+            // With no width or height (e.g. docked in a collapsed panel) there is nothing to paint, and
+            // the gradient brush refuses an empty rectangle.
+            if (Width <= 0 || Height <= 0) return;
             // A 45-degree gradient from color1 to color2 across the whole control.
             LinearGradientBrush linearGradientBrush1 = new LinearGradientBrush(new System.Drawing.Rectangle(new Point(0, 0), new Size(Width, this.Height)), color1, color2, 45);
             g1.FillRectangle(linearGradientBrush1, ClientRectangle);
