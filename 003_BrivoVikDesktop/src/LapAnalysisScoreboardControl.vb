@@ -961,7 +961,7 @@ Public Class LapAnalysisScoreboardControl
     ''' Inserts or overwrites without comparing against the stored value, so the last write wins
     ''' even when it is slower.
     ''' </summary>
-    Public Sub UpdateSector(carID As Double, time As Double, sectorName As String, driverName As String, mode As eLapAnalysisScoreboardTimeMode)
+    Public Sub UpdateSector(carID As String, time As Double, sectorName As String, driverName As String, mode As eLapAnalysisScoreboardTimeMode)
         Dim lKey As New CarNumberSectorNameDriverNameAndTimeMode(carID, sectorName, driverName, mode)
         If myBestTimesDictionary.ContainsKey(lKey) Then
             myBestTimesDictionary(lKey) = time
@@ -974,7 +974,7 @@ Public Class LapAnalysisScoreboardControl
     ''' Returns -1 both when the key is missing and when it holds the Double.MaxValue "no time"
     ''' marker. Callers treat any value of zero or below as no value.
     ''' </summary>
-    Public Function GetBestTime(currentMode As eLapAnalysisScoreboardTimeMode, carID As Double, sectorName As String, driverName As String) As Double
+    Public Function GetBestTime(currentMode As eLapAnalysisScoreboardTimeMode, carID As String, sectorName As String, driverName As String) As Double
         Dim lKey As New CarNumberSectorNameDriverNameAndTimeMode(carID, sectorName, driverName, currentMode)
         If myBestTimesDictionary.ContainsKey(lKey) AndAlso myBestTimesDictionary(lKey) <> Double.MaxValue Then
             Return myBestTimesDictionary(lKey)

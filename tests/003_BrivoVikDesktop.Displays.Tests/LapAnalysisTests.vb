@@ -39,4 +39,14 @@ Public Class LapAnalysisTests
         Assert.Equal({"1", "2"}, lCarRows())
     End Sub
 
+    <Fact>
+    Public Sub EachCarNumberKeepsItsOwnBestTimeAsWritten()
+        Dim lControl As New LapAnalysisScoreboardControl()
+        For Each lCar In {("7", 81.5), ("07", 82.5), ("7A", 83.5)}
+            lControl.UpdateSector(lCar.Item1, lCar.Item2, "Best Lap", Nothing, eLapAnalysisScoreboardTimeMode.BestLap)
+        Next
+
+        Assert.Equal({81.5, 82.5, 83.5}, {"7", "07", "7A"}.Select(Function(x) lControl.GetBestTime(eLapAnalysisScoreboardTimeMode.BestLap, x, "Best Lap", Nothing)))
+    End Sub
+
 End Class
