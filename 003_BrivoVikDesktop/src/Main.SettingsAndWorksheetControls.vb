@@ -236,7 +236,7 @@ Partial Public Class Main
         Else
             Dim lNewControl = myProjectFactory.GetWorksheetControlForProjectObject(lOpenItem)
             ' The control is initialized but not added to a workbook; the caller places it.
-            InitializeControl(lNewControl, True)
+            If lNewControl IsNot Nothing Then InitializeControl(lNewControl, True)
             Return lNewControl
         End If
 

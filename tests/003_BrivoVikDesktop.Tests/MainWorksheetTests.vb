@@ -97,6 +97,24 @@ Partial Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub ALayoutNodeGivesNoWorksheet()
+        Dim myFolder As String = NewProjectWithABoard("Monza", "Layout Board")
+        Try
+            AddHandler Application.Idle, AddressOf AnswerAddNewItemForm
+            myMain.AddNewLayoutToProject()
+            RemoveHandler Application.Idle, AddressOf AnswerAddNewItemForm
+            Dim myNode = AllNodes(TreeOf(myMain.ListOfWorkbooks(0)).Nodes).Single(Function(x) x.Text = "New Layout")
+
+            ' Opening a layout loads it (the question whether to save the current one is closed).
+            AddHandler Application.Idle, AddressOf CloseMessageBoxes
+            Assert.Null(myMain.GetWorksheetForProjectNode(myNode))
+        Finally
+            RemoveHandler Application.Idle, AddressOf CloseMessageBoxes
+            CloseProjectAndDelete(myFolder)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FullScreenFillsTheScreenWithTheWorkbookAndGivesItBack()
         Dim myWorkbook As Workbook = myMain.ListOfWorkbooks(0)
         Dim myBounds As Drawing.Rectangle = myWorkbook.Bounds
