@@ -1515,13 +1515,14 @@ Public Class LiveExcelExportProfile
             ' Double.MaxValue means no offset was supplied, so the previous offset is kept. The
             ' field starts at 0.
             If aSessionUIUpdateMessage.UTCOffset <> Double.MaxValue Then myUTCOffset = aSessionUIUpdateMessage.UTCOffset
+            ' Characters that Excel does not allow in worksheet names (\ / * [ ] : ?) become
+            ' spaces. For example, "FP1: Run?" becomes "FP1  Run ". The cleaned name is the one
+            ' compared and stored.
+            Dim lSessionName As String = System.Text.RegularExpressions.Regex.Replace(If(aSessionUIUpdateMessage.UserAppliedSessionName, ""), "[\\/*\[\]:?]", " ")
             ' myCurrentSessionName starts as Nothing. Visual Basic treats Nothing as equal to "",
             ' so an empty session name does not count as a change.
-            If myCurrentSessionName <> aSessionUIUpdateMessage.UserAppliedSessionName Then
-                ' Characters that Excel does not allow in worksheet names (\ / * [ ] : ?) become
-                ' spaces. For example, "FP1: Run?" becomes "FP1  Run ". The comparison above uses
-                ' the raw name, while the stored name is the cleaned one.
-                myCurrentSessionName = System.Text.RegularExpressions.Regex.Replace(aSessionUIUpdateMessage.UserAppliedSessionName, "[\\/*\[\]:?]", " ")
+            If myCurrentSessionName <> lSessionName Then
+                myCurrentSessionName = lSessionName
                 ' When auto worksheets are on during an export, each session rename queues a copy
                 ' of the template under the new session name. Nothing is copied while not
                 ' exporting.

@@ -26,6 +26,27 @@ Public Class LiveExcelExportTests
         End Sub
     End Class
 
+    ''' <summary>Notes what a profile hands the writer.</summary>
+    Private Class RecordingWriter
+        Implements ILiveExcelExportWriter
+
+        Public ReadOnly Elements As New List(Of BaseExcelExportElement)
+
+        Public Sub AddElementToWrite(anElement As BaseExcelExportElement) Implements ILiveExcelExportWriter.AddElementToWrite
+            Elements.Add(anElement)
+        End Sub
+
+        Public Function RegisterClient(aSender As IExcelWriterClient, aSenderID As Guid, aWorkbookPath As String, aNotifyUserOfError As Boolean, AutoWorksheetEnabled As Boolean, TemplateWorksheetName As String) As Boolean Implements ILiveExcelExportWriter.RegisterClient
+            Return True
+        End Function
+
+        Public Sub AddControlToQuit(aSourceControlID As Guid) Implements ILiveExcelExportWriter.AddControlToQuit
+        End Sub
+
+        Public Sub StopProcessing() Implements ILiveExcelExportWriter.StopProcessing
+        End Sub
+    End Class
+
     Private Shared Function NewWorkbookFile(ParamArray sheetNames As String()) As String
         Dim myPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
         Using myBook As New XLWorkbook()
@@ -161,6 +182,33 @@ Public Class LiveExcelExportTests
         Finally
             Dim myOpen As Excel.Workbook = Excel.Workbooks.FindOpen(myPath)
             If myOpen IsNot Nothing Then myOpen.Close(False)
+            myProfile.Dispose()
+            File.Delete(myPath)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASessionNameExcelCannotHoldGetsOneWorksheetFromTheTemplate()
+        UserOptions.Initialize(UserOptions.UserOptionsMode.Local)
+        Dim myPath As String = NewWorkbookFile("Template")
+        Dim myWriter As New RecordingWriter
+        Dim myRealWriter As ILiveExcelExportWriter = LiveExcelExportWriter.Instance
+        Dim myProfile As New LiveExcelExportProfile(Nothing)
+        Try
+            LiveExcelExportWriter.Instance = myWriter
+            myProfile.WorkbookPath = myPath
+            myProfile.AutoWorksheetEnabled = True
+            myProfile.TemplateWorksheetName = "Template"
+            myProfile.GetRibbonBar().SelectMany(Function(aBar) aBar.Items.Cast(Of DevComponents.DotNetBar.BaseItem)()).OfType(Of DevComponents.DotNetBar.ButtonItem)().First(Function(anItem) anItem.Name = "btn_StartExport").PerformClick()
+
+            ' The session's status comes again and again under a name with a colon.
+            For i As Integer = 1 To 3
+                myProfile.ReceiveUIUpdateMessage(New SessionStatusUIUpdateMessage With {.UserAppliedSessionName = "FP1: Run"})
+            Next
+
+            Assert.Equal({"FP1  Run"}, myWriter.Elements.OfType(Of CopyWorksheetExcelExportElement)().Select(Function(x) x.NewWorksheetName))
+        Finally
+            LiveExcelExportWriter.Instance = myRealWriter
             myProfile.Dispose()
             File.Delete(myPath)
         End Try
