@@ -100,14 +100,17 @@ Public Class TimingAndScoringBulkDataImportForm
 
     ''' <summary>
     ''' Forcing Checked here means a click on the already-chosen button never clears it, so one
-    ''' session type stays selected.
+    ''' session type stays selected. Clearing the other button keeps the pair in step where the
+    ''' binding does not refresh it (Mono refreshes a binding only on a &lt;Name&gt;Changed event).
     ''' </summary>
     Private Sub btn_TimedSession_Click(sender As Object, e As EventArgs) Handles btn_TimedSession.Click
         btn_TimedSession.Checked = True
+        btn_RaceSession.Checked = False
     End Sub
 
     Private Sub btn_RaceSession_Click(sender As Object, e As EventArgs) Handles btn_RaceSession.Click
         btn_RaceSession.Checked = True
+        btn_TimedSession.Checked = False
     End Sub
 
     Private Sub btn_Ok_Click(sender As Object, e As EventArgs) Handles btn_Ok.Click

@@ -100,13 +100,16 @@ Public Class TimingAndScoringDataImportForm
     End Sub
 
     Private Sub btn_TimedSession_Click(sender As Object, e As EventArgs) Handles btn_TimedSession.Click
-        ' Checking the button writes the session property through its binding, and the inputs are
-        ' then rebuilt for that session type.
+        ' Checking the button writes the session property through its binding, and clearing the
+        ' other keeps the pair in step where the binding does not refresh it (Mono refreshes a
+        ' binding only on a <Name>Changed event). The inputs are then rebuilt for that session type.
         btn_TimedSession.Checked = True
+        btn_RaceSession.Checked = False
         UpdateForm()
     End Sub
     Private Sub btn_RaceSession_Click(sender As Object, e As EventArgs) Handles btn_RaceSession.Click
         btn_RaceSession.Checked = True
+        btn_TimedSession.Checked = False
         UpdateForm()
     End Sub
     Private Sub UpdateForm()

@@ -120,6 +120,28 @@ Partial Public Class MainTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Timed and then Race in the bulk import window leaves only Race checked and the session a race.
+    ''' </summary>
+    <Fact>
+    Public Sub TheBulkImportWindowKeepsRaceAndTimedInStep()
+        Dim mySettings = DirectCast(GetType(Main).Assembly.GetType("BrivoVik.Desktop.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
+        Dim mySaved = mySettings("IsRaceForBulkImport")
+        Try
+            Using myForm As New TimingAndScoringBulkDataImportForm()
+                myForm.Show()
+                Dim myRace = DirectCast(myForm.Controls.Find("btn_RaceSession", True)(0), DevComponents.DotNetBar.ButtonX)
+                Dim myTimed = DirectCast(myForm.Controls.Find("btn_TimedSession", True)(0), DevComponents.DotNetBar.ButtonX)
+                myTimed.PerformClick()
+                myRace.PerformClick()
+                Assert.True(myForm.SessionIsRace)
+                Assert.False(myTimed.Checked)
+            End Using
+        Finally
+            mySettings("IsRaceForBulkImport") = mySaved
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ASavedTemplateIsOfferedByTheNewProjectWindow()
         Dim myTemplate As String = "Template " & Guid.NewGuid().ToString("N")
