@@ -60,7 +60,12 @@ namespace VALRAVIA.Fmsg.Networking
                 catch (Exception ex)
                 {
                     _Logger.Debug($"Connect to {networkAddr}:{port} failed: {ex.Message}");
-                    RaiseState(FmsgStreamState.Error, ex.Message);
+                    // A Disconnect made while the attempt was pending has already reported
+                    // Disconnected, so its late failure is not reported as an Error.
+                    if (!_Closing)
+                    {
+                        RaiseState(FmsgStreamState.Error, ex.Message);
+                    }
                 }
             });
         }
