@@ -63,7 +63,7 @@ Public Class LiveSessionTests
         ' The stored laps come from the session database.
         Dim lDirectory As String = myDataDistribution.ConnectNewSessionDatabase()
         FeedTwoLaps()
-        myDataDistribution.TickUntil(Function() myDataDistribution.DataScoreboard.ListOfCars.Any(Function(x) x.CarID = "1" AndAlso x.NumberOfLapsCompleted = 2), aRunMessageLoop:=False)
+        myDataDistribution.TickUntil(Function() myDataDistribution.DataScoreboard.ListOfCars.ToArray().Any(Function(x) x.CarID = "1" AndAlso x.NumberOfLapsCompleted = 2), aRunMessageLoop:=False)
 
         Dim lCarScoreboard As New CarScoreboard3("1")
         myDataDistribution.ShowRegistered(myForm, lCarScoreboard, aShowForm:=False)

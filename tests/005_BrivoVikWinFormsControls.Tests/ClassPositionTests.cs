@@ -51,7 +51,7 @@ public class ClassPositionTests : IDisposable
             Crossing("1", 89.0, 2, 179.0),
             Crossing("7", 98.0, 2, 198.0),
             Crossing("12", 98.0, 2, 199.0));
-        myDataDistribution.TickUntil(() => ShownCars(grid).Length == 4 && myDataDistribution.ListOfCars.All(x => x.NumberOfLapsCompleted == 2));
+        myDataDistribution.TickUntil(() => ShownCars(grid).Length == 4 && myDataDistribution.ListOfCars.ToArray().All(x => x.NumberOfLapsCompleted == 2));
 
         scoreboard.FilterObject.ListOfCategories.Remove("LMP2");
         scoreboard.FilterObject.ClassesToShowLeader.Add("LMP2");

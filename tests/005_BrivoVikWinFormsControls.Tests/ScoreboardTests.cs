@@ -70,7 +70,7 @@ public class ScoreboardTests : IDisposable
     public void AScoreboardOpenedMidRaceIsBroughtUpToTheRaceOrderWhenRegistered()
     {
         FeedThreeLaps();
-        myDataDistribution.TickUntil(() => myDataDistribution.ListOfCars.Count == 3 && myDataDistribution.ListOfCars.All(x => x.NumberOfLapsCompleted == 3));
+        myDataDistribution.TickUntil(() => myDataDistribution.ListOfCars.Count == 3 && myDataDistribution.ListOfCars.ToArray().All(x => x.NumberOfLapsCompleted == 3));
 
         var scoreboard = new AttackModeScoreboardUserInterface();
         myDataDistribution.ShowRegistered(myForm, scoreboard);

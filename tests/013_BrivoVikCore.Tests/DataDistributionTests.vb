@@ -85,11 +85,11 @@ Public Class DataDistributionTests
     End Sub
 
     Private Function Car(aCarID As String) As CarDataItem
-        Return myDataDistribution.ListOfCars.FirstOrDefault(Function(x) x.CarID = aCarID)
+        Return myDataDistribution.ListOfCars.ToArray().FirstOrDefault(Function(x) x.CarID = aCarID)
     End Function
 
     Private Function AllCarsCompleted(aLaps As Integer) As Boolean
-        Return myDataDistribution.ListOfCars.Count = 3 AndAlso myDataDistribution.ListOfCars.All(Function(x) x.NumberOfLapsCompleted >= aLaps)
+        Return myDataDistribution.ListOfCars.Count = 3 AndAlso myDataDistribution.ListOfCars.ToArray().All(Function(x) x.NumberOfLapsCompleted >= aLaps)
     End Function
 
     Private Shared Function LastOf(Of T As IUIUpdateMessage)(aControl As UIControlRecorder, aCarID As String, Optional aFilter As Func(Of T, Boolean) = Nothing) As T
@@ -199,7 +199,7 @@ Public Class DataDistributionTests
             New BasicTimeCrossingMessage("2", 91.0, 1, 91.0, False, True),
             New BasicTimeCrossingMessage("1", 95.0, 2, 185.0, False, False),
             New BasicTimeCrossingMessage("2", 96.0, 2, 187.0, False, True)})
-        WaitFor(Function() myDataDistribution.ListOfCars.Count = 2 AndAlso myDataDistribution.ListOfCars.All(Function(x) x.NumberOfLapsCompleted = 2))
+        WaitFor(Function() myDataDistribution.ListOfCars.Count = 2 AndAlso myDataDistribution.ListOfCars.ToArray().All(Function(x) x.NumberOfLapsCompleted = 2))
 
         Assert.Equal(95.0, Car("1").BestLap)
         Assert.Equal(91.0, Car("2").BestLap)

@@ -47,14 +47,14 @@ Public Class RelayTests
                 New DriverMessage("Anna", "Alpha", "1", True)}
             Assert.True(WaitFor(Function()
                                     lServer.TandSMessageReceiver.AddMessagesToQueue(lEntry)
-                                    Return lClient.ListOfCars.Any(Function(c) c.CarID = "1")
+                                    Return lClient.ListOfCars.ToArray().Any(Function(c) c.CarID = "1")
                                 End Function))
             lServer.TandSMessageReceiver.AddMessagesToQueue(New List(Of BaseTimingMessage) From {
                 New BasicTimeCrossingMessage("1", 100.0, 1, 100.0, False, True),
                 New BasicTimeCrossingMessage("1", 95.0, 2, 195.0, False, True)})
 
-            Assert.True(WaitFor(Function() lServer.ListOfCars.Any(Function(c) c.CarID = "1" AndAlso c.NumberOfLapsCompleted = 2) AndAlso
-                                           lClient.ListOfCars.Any(Function(c) c.CarID = "1" AndAlso c.NumberOfLapsCompleted = 2)))
+            Assert.True(WaitFor(Function() lServer.ListOfCars.ToArray().Any(Function(c) c.CarID = "1" AndAlso c.NumberOfLapsCompleted = 2) AndAlso
+                                           lClient.ListOfCars.ToArray().Any(Function(c) c.CarID = "1" AndAlso c.NumberOfLapsCompleted = 2)))
             Assert.Equal(95.0, lClient.ListOfCars.Single().BestLap, 3)
         Finally
             ' As Main, which lets the user disconnect only once the connection attempt has completed.
