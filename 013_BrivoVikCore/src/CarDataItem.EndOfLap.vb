@@ -341,7 +341,7 @@ Partial Public Class CarDataItem
     Public Function FinaliseEndOfLap(aSessionID As Guid, aDrivingTimeOptions As DrivingTimeCalculationSettingsContainer, drivingTimesessionLength As Double) As DB_StintMessage
         If myClassPosition = 1 Then
             myNumberOfLapsLeadClass += 1
-            If myOverallPosition = 1 Then myNumberOfLapsLeadClass += 1
+            If myOverallPosition = 1 Then myNumberOfLapsLeadOverall += 1
         End If
         'remember the actual run that that lap was in
         myCurrentStint.DriverID = GetCurrentDriverID()
