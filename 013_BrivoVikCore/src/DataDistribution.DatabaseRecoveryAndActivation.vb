@@ -321,15 +321,22 @@ Partial Public Class DataDistribution
         myUIUpdateManager.ClearUIUpdateQueue()
         RefreshAllUIControls()
 
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Session activate completed.", True, eMessageStyleToShowToUser.Toast))
+        ' An exception from DoWork arrives here as e.Error: the session was loaded only in part.
+        If e.Error IsNot Nothing Then
+            logger.Error(e.Error, "{9C7B5DA3-9EA3-48AC-98E9-AC5A7942162B}", "Exception thrown during session activate.")
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("The session activate has not completed successfully.  Please contact support to report the issue if this keeps happening.", False, eMessageStyleToShowToUser.ShowMessageBox))
+        Else
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Session activate completed.", True, eMessageStyleToShowToUser.Toast))
+        End If
         RaiseEvent ReadSessionType()
 
         StartUIUpdateTimer()
         StartScoreboardMessageProcessingTimer()
         myDatabaseInterface.StartTimer()
 
-        ' The software state becomes SessionRecording only after all timers have restarted.
-        mySoftwareState = Enums.eSoftwareState.SessionRecording
+        ' The software state becomes SessionRecording only after all timers have restarted, and
+        ' only when the session was loaded in full.
+        If e.Error Is Nothing Then mySoftwareState = Enums.eSoftwareState.SessionRecording
         UpdateSoftwareState()
     End Sub
 

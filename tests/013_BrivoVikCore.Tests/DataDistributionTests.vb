@@ -381,6 +381,18 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub ActivatingASessionTheDatabaseDoesNotHoldEndsWithAFailure()
+        Dim lConnectionString As String = ConnectNewSessionDatabase()
+        Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
+        AddHandler myDataDistribution.BackgroundProcessFinished, Sub(sender, e) lFinished = e
+
+        myDataDistribution.ActivateSession(Guid.NewGuid(), "R1", "Race 1", lConnectionString, "")
+        WaitFor(Function() lFinished IsNot Nothing)
+
+        Assert.False(lFinished.IsSuccessful)
+    End Sub
+
+    <Fact>
     Public Sub AWigeFileWithoutAStartTimeEndsWithTheImportersMessage()
         ConnectNewSessionDatabase()
         Dim lFile As String = Path.Combine(myDirectory, "Sectors.xml")
