@@ -602,7 +602,13 @@ Partial Public Class DataDistribution
         StartScoreboardMessageProcessingTimer()
         Me.myDatabaseInterface.StartTimer()
 
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Entry list import completed.", True, eMessageStyleToShowToUser.ShowMessageBox))
+        ' An exception from DoWork arrives here as e.Error.
+        If e.Error IsNot Nothing Then
+            logger.Error(e.Error, "{8508E61B-CF33-4AA1-B33C-7899C2611C52}", "Exception thrown during entry list import.")
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("The entry list import has not completed successfully.  Please contact support to report the issue if this keeps happening.", False, eMessageStyleToShowToUser.ShowMessageBox))
+        Else
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Entry list import completed.", True, eMessageStyleToShowToUser.ShowMessageBox))
+        End If
 
     End Sub
 

@@ -381,6 +381,21 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub AnEntryListFileThatCannotBeReadEndsWithAFailure()
+        ConnectNewSessionDatabase()
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim lImporter = DataImportFactory.EntryListImporterDefinitions.Values.Single(Function(x) x.InterfaceType Is GetType(HHCSVEntryListImport))
+        Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
+        AddHandler myDataDistribution.BackgroundProcessFinished, Sub(sender, e) lFinished = e
+
+        ' The file picked is no longer there when the import reads it.
+        myDataDistribution.ImportEntryList({Path.Combine(myDirectory, "EntryList.csv")}, lImporter.ID)
+        WaitFor(Function() lFinished IsNot Nothing)
+
+        Assert.False(lFinished.IsSuccessful)
+    End Sub
+
+    <Fact>
     Public Sub ActivatingASessionTheDatabaseDoesNotHoldEndsWithAFailure()
         Dim lConnectionString As String = ConnectNewSessionDatabase()
         Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
