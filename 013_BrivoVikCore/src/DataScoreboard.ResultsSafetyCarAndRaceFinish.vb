@@ -183,6 +183,10 @@ Partial Public Class DataScoreboard
 
     Private Sub CheckAndSort(ByVal carIndex As Integer)
 
+        ' Keep the reference before sorting, because carIndex can point at a different car once
+        ' the list is re-sorted.
+        Dim lCarDataItem As CarDataItem = myListOfCars.Item(carIndex)
+
         'Make sure the car list is still in the correct order if required
         If IsSortNeeded(carIndex) Then
             ' Sorting is skipped when the updated car is still in order, so most updates cost no
@@ -190,12 +194,12 @@ Partial Public Class DataScoreboard
             myListOfCars.Sort(myScoreboardSorter)
         End If
 
-        UpdateCarPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
-        UpdateCarClassPositionAndInterval(myListOfCars.Item(carIndex), Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
+        UpdateCarPositionAndInterval(lCarDataItem, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
+        UpdateCarClassPositionAndInterval(lCarDataItem, Definitions.UIUpdate.Implementations.Messages.eGapUpdateType.AtStartFinish)
 
         ' The WEC qualifying message is sent only outside race mode.
         If (Not myIsRaceMode And myIsWecQualiMode) Then
-            myUIUpdateManager.EnqueueMessageToBothQueues(myListOfCars.Item(carIndex).GetWECQualiResultUIUpdateMessage(Guid.Empty))
+            myUIUpdateManager.EnqueueMessageToBothQueues(lCarDataItem.GetWECQualiResultUIUpdateMessage(Guid.Empty))
         End If
 
     End Sub ' CheckAndSort

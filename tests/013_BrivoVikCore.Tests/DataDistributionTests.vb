@@ -206,6 +206,28 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub ABestLapResultThatMovesACarUpdatesItsOwnClassPosition()
+        Feed(New List(Of BaseTimingMessage) From {
+            New SessionInfoMessage("P1", "Practice 1", eSessionType.Practice, New RMonitorProtocol(), DateTime.Now),
+            New ClassInformationMessage("GT3", "GT3"),
+            New ClassInformationMessage("LMP2", "LMP2"),
+            New CompetitorMessage("1", "1", 0, 0, "GT3", "Team A", "Porsche"),
+            New CompetitorMessage("2", "2", 0, 0, "LMP2", "Team B", "Oreca"),
+            New CompetitorMessage("3", "3", 0, 0, "GT3", "Team C", "BMW"),
+            New SessionResultsUpdateMessage(False, "1", 2, 100.0, 200.0),
+            New SessionResultsUpdateMessage(False, "2", 2, 101.0, 201.0),
+            New SessionResultsUpdateMessage(False, "3", 2, 102.0, 202.0),
+            New SessionResultsUpdateMessage(False, "3", 3, 99.0, 301.0),
+            New DriverMessage("Carl", "Gamma", "3", True)})
+        ' The driver comes after the results, so once it is in, the results are handled.
+        WaitFor(Function() Car("3") IsNot Nothing AndAlso Car("3").GetCurrentDriverLastName() = "Gamma")
+
+        ' Car 3 moves from last to first, past the LMP2 car: its own class is re-sorted.
+        Assert.Equal({2, 3, 1}, {Car("1").Position, Car("2").Position, Car("3").Position})
+        Assert.Equal({2, 1, 1}, {Car("1").PositionInClass, Car("2").PositionInClass, Car("3").PositionInClass})
+    End Sub
+
+    <Fact>
     Public Sub TheRaceIsRecordedIntoASessionDatabaseMadeFromTheTemplate()
         ' A new project copies the shipped template into its database folder.
         Dim lFile As String = Path.Combine(myDirectory, "HHDatabase.ixberen2")
