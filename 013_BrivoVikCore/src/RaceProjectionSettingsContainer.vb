@@ -98,16 +98,16 @@ Public Class RaceProjectionSettingsContainer
   ''' value.
   ''' </summary>
   Public Function Clone() As RaceProjectionSettingsContainer
-    ' The StrategyParameterContainer properties go to the new instance without being cloned
-    ' here.
-    Return New RaceProjectionSettingsContainer(UserEnteredStintLengths, MaxStintLengthTime, StintLengthLimit,
-                                               UserEnteredAverageLapTimes, NumberOfLapsInSession, RaceLengthMode,
+    ' The StrategyParameterContainer properties are cloned too, so an edit on the copy leaves
+    ' this instance as it is.
+    Return New RaceProjectionSettingsContainer(UserEnteredStintLengths?.Clone(), MaxStintLengthTime, StintLengthLimit,
+                                               UserEnteredAverageLapTimes?.Clone(), NumberOfLapsInSession, RaceLengthMode,
                                                SessionLength, ExtraTime, ManuallyEnteredPitStopTime,
                                                PitStopLengthMode, YellowFlagFuelConsumptionScalingFactor,
                                                MinimumNumberOfPitStops, MinimumNumberOfPitStopsEnforced,
-                                               DisableCalculations, RaceFinishMode, LapTimeDegradation,
+                                               DisableCalculations, RaceFinishMode, LapTimeDegradation?.Clone(),
                                                InLapRatio, OutLapRatio,
-                                               DefaultRefuelRate, UserEnteredRefuelRate,
+                                               DefaultRefuelRate, UserEnteredRefuelRate?.Clone(),
                                                PitLaneTime, TimeForTyreChange, FuelTyresInParallel, RaceFinishTimeOfDay, UseTimeOfDayForTimedSession, ExtraLapAfterTimeCertain)
   End Function
 

@@ -358,6 +358,17 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub AValueEnteredOnACopyOfTheProjectionSettingsLeavesTheOriginal()
+        Dim lCopy As RaceProjectionSettingsContainer = myDataDistribution.RaceProjSettingsContainer.Clone()
+        lCopy.UserEnteredStintLengths.AddCarValue("1", 30)
+        lCopy.LapTimeDegradation.AddCategoryValue("GT3", 0.1)
+
+        Assert.Equal(Integer.MaxValue, myDataDistribution.RaceProjSettingsContainer.UserEnteredStintLengths.GetCarValue("1"))
+        Assert.Equal(Double.MaxValue, myDataDistribution.RaceProjSettingsContainer.LapTimeDegradation.GetCategoryValue("GT3"))
+        Assert.Equal(30, lCopy.UserEnteredStintLengths.GetCarValue("1"))
+    End Sub
+
+    <Fact>
     Public Sub ADriverTheFeedNamesNewInTheCarBecomesItsCurrentDriver()
         Feed(RaceStart())
         WaitFor(Function() Car("1") IsNot Nothing AndAlso Car("1").GetCurrentDriverLastName() = "Alpha")

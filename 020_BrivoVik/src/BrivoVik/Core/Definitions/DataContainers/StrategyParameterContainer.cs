@@ -106,6 +106,18 @@ namespace BrivoVik.Core.Definitions.DataContainers
             return this.myOverallValue;
         }
 
+        /// <summary>
+        /// A copy with its own car and category values, so a value added to one does not reach
+        /// the other.
+        /// </summary>
+        public StrategyParameterContainer<T> Clone()
+        {
+            StrategyParameterContainer<T> copy = (StrategyParameterContainer<T>)this.MemberwiseClone();
+            copy.myCategoryValues = new Dictionary<string, T>(this.myCategoryValues);
+            copy.myCarValues = new Dictionary<string, T>(this.myCarValues);
+            return copy;
+        }
+
         #endregion
 
         #region Helpers
