@@ -92,9 +92,9 @@ Public Class MovingAverage
                 End If
             End While
 
-            ' The best list is rebuilt from the whole window only when an evicted value was in it
-            ' or it is not at its target size.
-            If itemIsInWorkingSet Or myList.Count <> myBestWindowSize Then
+            ' The best list is rebuilt from the whole window only when an evicted value was in it,
+            ' it is not at its target size or the new lap beats its worst value.
+            If itemIsInWorkingSet Or myList.Count <> myBestWindowSize OrElse (myList.Count > 0 AndAlso If(Me.Direction = ComponentModel.ListSortDirection.Descending, aValue > myList.Min, aValue < myList.Max)) Then
                 Dim tempListToSort As List(Of Double) = myQueue.ToList
                 tempListToSort.Sort()
 

@@ -74,6 +74,17 @@ Public Class MovingAverageTests
     End Sub
 
     <Fact>
+    Public Sub ANewBestLapCountsWhenTheLapLeavingTheWindowWasNotABestOne()
+        ' Three laps, the best two: 92 leaves the window as 89 comes, so the best are 89 and 90.
+        Dim lMoving As New MovingAverage("Lap", 3, 2, "LapNumber", "Laptime", "LapTable", {"1", "R1"}, {"CarID", "SessionID"}, New SelectResultInbox(New DatabaseSharedMem), ComponentModel.ListSortDirection.Ascending)
+        lMoving.UpdateMovingLaptimeAverage(1, 92.0)
+        lMoving.UpdateMovingLaptimeAverage(2, 90.0)
+        lMoving.UpdateMovingLaptimeAverage(3, 91.0)
+
+        Assert.Equal(89.5, lMoving.UpdateMovingLaptimeAverage(4, 89.0), 3)
+    End Sub
+
+    <Fact>
     Public Sub ALapHeldDuringAReadThatFindsNoStoredLapStillCounts()
         ' A read that finds no row comes back as the short, unsuccessful result, as the database
         ' sends it, and the inbox hands it on.
