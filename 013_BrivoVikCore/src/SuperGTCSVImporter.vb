@@ -356,6 +356,8 @@ Public Class SuperGTCSVImporter
       Else
         anElapsedTimeIndex = 8
       End If
+      ' A row that ends before its elapsed time is dropped like one without a lap time.
+      If anElapsedTimeIndex >= aSplit.Length Then Continue While
 
       Dim anElapsedTime = aSplit(anElapsedTimeIndex).Replace("'", ":")
 

@@ -188,6 +188,31 @@ Public Class CsvImportTests
         Assert.Equal(297.0, messages.OfType(Of BasicTimeCrossingMessage).Single(Function(c) c.LapTime = 98.0).SessionTime, 3)
     End Sub
 
+    <Fact>
+    Public Sub SuperGTLapsRowEndingBeforeItsElapsedTimeIsLeftOutAndTheOtherLapsImported()
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim mainFile = IO.Path.Combine(folder, "Race.csv")
+        File.WriteAllText(mainFile, "CarNo,Cat,a,b,c,d,e,f,Team,g,Car" & vbCrLf & "7,GT300,,,,,,,Team Red,,Toyota" & vbCrLf)
+        ' Elapsed time sits four columns after Sector3; lap 2 ends with its last sector.
+        File.WriteAllText(IO.Path.Combine(folder, "CarNo7.csv"), String.Join(vbCrLf, {
+            "LapNo,x,Box,Driver,LapTime,Sector1,Sector2,Sector3,a,b,c,Elapsed,Speed",
+            "1,,,1,1'40.000,30.000,40.000,30.000,,,,1'40.000,250",
+            "2,,,1,1'39.000,29.000,40.000,30.000",
+            "3,,,1,1'38.000,29.000,39.000,30.000,,,,4'57.000,251"}) & vbCrLf)
+        Dim result As DataImportResult
+        Try
+            result = DataImportFactory.GetDataImporter(New Guid("CB509717-9AB6-47B8-A182-06C28EE41806")).StartDataImport({mainFile}, True, eSessionType.Race, False)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+
+        Dim messages = result.TimingMessages
+        Assert.Equal({100.0, 297.0}, messages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
+        Assert.Equal({2}, messages.OfType(Of LaptimeResultsUpdateMessage).Select(Function(u) u.NumberOfLaps))
+    End Sub
+
     Private Shared ReadOnly SwissTimingID As New Guid("2D23281B-089D-4D3E-AFBB-767CD8D8B379")
     Private Const SwissTimingHeader As String = "Pos;Nr;Class;Driver;LapDriverId;Driver1;Driver2;Car;Lap;Time;Sector1Time;SpeedTrap1;Sector2Time;SpeedTrap2;Sector3Time;SpeedTrap3;TopSpeed"
 
