@@ -192,7 +192,7 @@ Public Class SuperTaikyuHTMLScrapeInterface
 
         myNewSessionType = myCurrentSessionType
         Dim scoreboardNode = aDoc.DocumentNode.SelectSingleNode("/body/article/section[1]/div[2]/table")
-        Dim tableHeadingNode = scoreboardNode.SelectSingleNode("tr")
+        Dim tableHeadingNode = scoreboardNode?.SelectSingleNode("tr")
         If tableHeadingNode IsNot Nothing AndAlso tableHeadingNode.SelectNodes("th") IsNot Nothing Then
 
             ' Headers are matched on exact lowercased inner text with no trimming, so any

@@ -308,6 +308,16 @@ Public Class FeedTests
     End Sub
 
     <Fact>
+    Public Sub SuperTaikyuPageWithASessionNameButNoScoreboardYetGivesTheSessionAndAHeartbeat()
+        Dim lPage = "<body><article><div>Race 1</div></article><div></div><div><img src=""pages/images/green_on.png""></div></body>"
+
+        Dim lMessages = New SuperTaikyuHTMLScrapeInterface().ProcessHTMLPage(lPage)
+
+        Assert.Equal(eSessionType.Race, lMessages.OfType(Of SessionInfoMessage).Single().SessionType)
+        Assert.Equal(eTrackStatus.Green, lMessages.OfType(Of HeartbeatMessage).Single().TrackStatus)
+    End Sub
+
+    <Fact>
     Public Sub ValraViaAlternatePageWithACarWithoutALapYetGivesEveryCar()
         Dim lRow = Function(aNumber As String, aLastLap As String) "<div class=""datatable-row""><div class=""datatable-cell-display-number"">" & aNumber & "</div>" &
                        "<div class=""datatable-cell-competitor"">Team " & aNumber & "</div><div class=""datatable-cell-last-lap-time"">" & aLastLap & "</div>" &
