@@ -476,7 +476,8 @@ Public Class ELMSHTMLScrapeInterface
                                     returnList.Add(New LaptimeResultsUpdateMessage(carMatch.ID, lastLapNumber, -1, -1, -1, -1))
                                 End If
 
-                                If bestLapTime <> -1 AndAlso bestLapNumber <> -1 Then
+                                ' No column gives the best lap's number, so the time is sent with -1 (not known).
+                                If bestLapTime <> -1 Then
                                     returnList.Add(New LaptimeResultsUpdateMessage(carMatch.ID, -1, -1, bestLapTime, bestLapNumber, -1))
                                 End If
 

@@ -308,6 +308,18 @@ Public Class FeedTests
     End Sub
 
     <Fact>
+    Public Sub ElmsPageRowWithABestLapGivesItsBestLapTime()
+        Dim lPage = "<body><div><div></div><div></div><div><div><h1>Live on ELMS / Race 1</h1><div></div><div></div>" &
+                    "<div><div><div></div><div></div><div></div><div><div><table><tbody><tr>" & Cells(1, "7", 3, "LMP2", 11, "1:40.000") & "</tr></tbody></table>" &
+                    "</div></div></div></div></div></div></div></body>"
+
+        Dim lMessages = New ELMSHTMLScrapeInterface().ProcessHTMLPage(lPage)
+
+        Assert.Equal("7", lMessages.OfType(Of CompetitorMessage).Single().CompetitorID)
+        Assert.Equal(100.0, lMessages.OfType(Of LaptimeResultsUpdateMessage).Single().BestLaptime, 3)
+    End Sub
+
+    <Fact>
     Public Sub SuperTaikyuPageWithASessionNameButNoScoreboardYetGivesTheSessionAndAHeartbeat()
         Dim lPage = "<body><article><div>Race 1</div></article><div></div><div><img src=""pages/images/green_on.png""></div></body>"
 
