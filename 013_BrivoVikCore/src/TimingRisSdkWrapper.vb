@@ -966,9 +966,9 @@ Public Class TimingRisSdkWrapper
                 ' lines do not arm SFP lap timing.
                 If Not lineCrossing.IsInPit AndAlso Not IsPitLap AndAlso Not IsPitCommitLine Then carObject.HasCrossedASectorOnTrack = True
             End If
-            ' If no lap message is queued for this lap, the lap-counter crossing itself supplies a
-            ' basic time crossing so the lap is not lost.
-            If carObject.ExtraCrossingMessages.Any = False AndAlso looop.IsLapCounter AndAlso carObject.HasCrossedASectorOnTrack Then
+            ' If no lap message is queued for this lap, a lap-counter crossing other than SFP (which
+            ' sent its own above) supplies a basic time crossing so the lap is not lost.
+            If carObject.ExtraCrossingMessages.Any = False AndAlso looop.IsLapCounter AndAlso Not IsSFP(looop) AndAlso carObject.HasCrossedASectorOnTrack Then
                 carObject.ExtraCrossingMessages.Add(New BasicTimeCrossingMessage(lineCrossing.CarNo,
                                                             carObject.HandleSFCrossing(timeOfDayUtc),
                                                             elapsedSeconds,

@@ -6,7 +6,10 @@ Imports System.Text
 Imports System.Threading
 Imports BeldeVel.Core.NETStandard.Communication
 Imports BrivoVik.Core.Definitions.Communication
+Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Google.Protobuf
+Imports IndyCarSchema.EnumTypes
+Imports IndyCarSchema.Types
 Imports VALRAVIA.RIS.Protocol.v1
 Imports Xunit
 
@@ -68,6 +71,20 @@ Public Class ValraViaRisTests
         lListener.Stop()
 
         Assert.Equal(eCommunicationInterfaceStatus.Connected, lStatus)
+    End Sub
+
+    <Fact>
+    Public Sub APitLapCounterCrossingAfterATrackSectorInPracticeGivesOneLapTime()
+        Dim lOptions As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))
+        Dim lWrapper As New TimingRisSdkWrapper(New IndyCarRISMessageParser(lOptions), lOptions)
+        Dim lLoops As New List(Of [Loop]) From {New [Loop] With {.Id = 1, .Name = "S1"}, New [Loop] With {.Id = 2, .Name = "SFP", .IsInPit = True, .IsLapCounter = True}}
+        lWrapper.HandleFullSessionInformation(New FullSessionInformation(New Run With {.Id = 5, .Name = "P1", .RunType = RunType.Practice}, New TrackSolution With {.Name = "T"}, New [Event] With {.Name = "E"},
+                                                                         New List(Of Competitor), New List(Of Driver), New List(Of Entrant), New List(Of Team), New Track(), New List(Of Section), lLoops), DateTime.Now)
+        ' An on-track sector, then the pit lane's lap counter 90 s later, with no lap queued.
+        lWrapper.ProcessLineCrossing(New LineCrossing With {.RunId = 5, .CarNo = "7", .LoopId = 1, .LineCrossingTimeTicks = TimeSpan.FromSeconds(36000).Ticks, .ElapsedTime = TimeSpan.FromSeconds(100), .Telemetry = New CarTelemetry()}, False, 3)
+        Dim lMessages = lWrapper.ProcessLineCrossing(New LineCrossing With {.RunId = 5, .CarNo = "7", .LoopId = 2, .LineCrossingTimeTicks = TimeSpan.FromSeconds(36090).Ticks, .ElapsedTime = TimeSpan.FromSeconds(190), .IsInPit = True, .Telemetry = New CarTelemetry()}, False, 3)
+
+        Assert.Equal(90.0, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime)
     End Sub
 
 End Class
