@@ -36,6 +36,7 @@ namespace LiveDataConnection.Models
                 sessioneGara.Sessione.OrarioInizioUTC = sessioneGara.Sessione.OrarioInizio == null ? null : _utilityClass.CustomToUniversalTime((DateTime)sessioneGara.Sessione.OrarioInizio, Manifestazione.FusoOrario);
                 sessioneGara.Sessione.OrarioFineUTC = sessioneGara.Sessione.OrarioFine == null ? null : _utilityClass.CustomToUniversalTime((DateTime)sessioneGara.Sessione.OrarioFine, Manifestazione.FusoOrario);
                 sessioneGara.Sessione.OrarioStartUTC = sessioneGara.Sessione.OrarioStart == null ? null : _utilityClass.CustomToUniversalTime((DateTime)sessioneGara.Sessione.OrarioStart, Manifestazione.FusoOrario);
+                sessioneGara.Sessione.OrarioBandieraScacchiUTC = sessioneGara.Sessione.OrarioBandieraScacchi == null ? null : _utilityClass.CustomToUniversalTime((DateTime)sessioneGara.Sessione.OrarioBandieraScacchi, Manifestazione.FusoOrario);
             }
         }
     }

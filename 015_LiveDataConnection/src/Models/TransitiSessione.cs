@@ -39,6 +39,7 @@ namespace LiveDataConnection.Models
             Sessione.OrarioInizioUTC = Sessione.OrarioInizio == null ? null : _utilityClass.CustomToUniversalTime((DateTime)Sessione.OrarioInizio, Manifestazione.FusoOrario);
             Sessione.OrarioFineUTC = Sessione.OrarioFine == null ? null : _utilityClass.CustomToUniversalTime((DateTime)Sessione.OrarioFine, Manifestazione.FusoOrario);
             Sessione.OrarioStartUTC = Sessione.OrarioStart == null ? null : _utilityClass.CustomToUniversalTime((DateTime)Sessione.OrarioStart, Manifestazione.FusoOrario);
+            Sessione.OrarioBandieraScacchiUTC = Sessione.OrarioBandieraScacchi == null ? null : _utilityClass.CustomToUniversalTime((DateTime)Sessione.OrarioBandieraScacchi, Manifestazione.FusoOrario);
         }
 
 
