@@ -69,6 +69,21 @@ public class PlannerOverviewTests
     }
 
     [Fact]
+    public void ProjectedVscIsSimulatedAsAVscNotAsAFullCourseYellow()
+    {
+        var options = MakeOptions();
+        var fcy = new StrategyPlannerControl(options, 4);
+        fcy.Overview.GenerateStrategy();
+        fcy.Overview.AddTrackStatusPlan(new StrategyPlannerProjectedFcyPeriod(System.Guid.NewGuid(), 1800, 1800, options));
+        var vsc = new StrategyPlannerControl(options, 4);
+        vsc.Overview.GenerateStrategy();
+
+        vsc.Overview.AddTrackStatusPlan(new StrategyPlannerProjectedVscPeriod(System.Guid.NewGuid(), 1800, 1800, options));
+
+        Assert.NotEqual(fcy.Overview.SelectedStrategy.NumberOfLaps, vsc.Overview.SelectedStrategy.NumberOfLaps);
+    }
+
+    [Fact]
     public void SavedScenarioLoadsBackWithItsStrategyStintsAndTrackStatusPlan()
     {
         var options = MakeOptions();

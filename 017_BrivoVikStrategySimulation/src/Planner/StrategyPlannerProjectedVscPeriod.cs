@@ -15,7 +15,7 @@ namespace BrivoVik.StrategySimulation.Planner
         /// </summary>
         public StrategyPlannerProjectedVscPeriod(System.Guid anID, double aStartTime,
             double aDuration, IStrategyPlannerOptions anOptions)
-            : base (anID, eTrackStatus.FCYRegular, aStartTime,
+            : base (anID, eTrackStatus.VirtualSafetyCar, aStartTime,
                     aDuration, anOptions)
         {
             
