@@ -1,5 +1,7 @@
+using System;
 using System.Collections.Generic;
 using BrivoVik.Core.Definitions.DataContainers;
+using BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages;
 using Xunit;
 
 namespace BrivoVik.Tests
@@ -71,6 +73,20 @@ namespace BrivoVik.Tests
             Assert.Equal(new[] { "S1" }, copy.Sectors[0].GetEndTimeLines());
             Assert.Single(copy.AdditionalContours["Pit"].Corners);
             Assert.Equal(new[] { "PO" }, Assert.Single(copy.AdditionalContours["Pit"].SlowZoneSectors).GetEndTimeLines());
+        }
+
+        [Fact]
+        public void ClonedChampionshipParametersKeepTheirTargetAndSender()
+        {
+            var target = Guid.NewGuid();
+            var sender = Guid.NewGuid();
+            var message = new ChampionshipParametersUIUpdateMessage(target, sender, true, new Dictionary<int, double> { { 1, 25 } });
+
+            var copy = (ChampionshipParametersUIUpdateMessage)message.Clone();
+
+            Assert.Equal(target, copy.TargetControlID);
+            Assert.Equal(sender, copy.SenderID);
+            Assert.True(copy.CanChangeTyresAndReFuelInParallel);
         }
     }
 }

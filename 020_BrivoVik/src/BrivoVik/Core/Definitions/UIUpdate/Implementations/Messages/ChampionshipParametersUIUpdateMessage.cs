@@ -33,7 +33,7 @@ namespace BrivoVik.Core.Definitions.UIUpdate.Implementations.Messages
         /// </summary>
         public override IUIUpdateMessage Clone()
         {
-            return new ChampionshipParametersUIUpdateMessage(Guid.Empty, Guid.Empty, CanChangeTyresAndReFuelInParallel, ChampionshipPointsStructure);
+            return new ChampionshipParametersUIUpdateMessage(TargetControlID, SenderID, CanChangeTyresAndReFuelInParallel, ChampionshipPointsStructure);
         }
     }
 }
