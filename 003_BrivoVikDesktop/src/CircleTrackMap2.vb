@@ -511,6 +511,9 @@ Public Class CircleTrackMap2
         SetCircleDiameter()
 
         If myListOfSectors IsNot Nothing Then
+            ' The renderer places the sectors in its own direction on every paint, so it is made
+            ' again here to follow a change of IsClockwise.
+            myTrackRenderer = New CircleTrackRenderer(myListOfSectors, IsClockwise)
             For Each sector As CircleTrackMapSector In myListOfSectors
                 sector.UpdateSectorDimensions(myCircleGeometry, IsClockwise)
             Next

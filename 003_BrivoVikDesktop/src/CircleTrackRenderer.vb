@@ -54,6 +54,9 @@ Public Class CircleTrackRenderer
     ' The pen is disposed after the loop, so Draw must not keep a reference to it.
     Using sectorPen As New Pen(penColor, penWidth)
       For Each sector As CircleTrackMapSector In Me._sectors
+        ' Each sector is placed on this geometry first, so a resize or a new sector list draws
+        ' where the circle is.
+        sector.UpdateSectorDimensions(geometry, _isClockwise)
         sector.Draw(graphics, sectorPen, brush)
       Next
     End Using

@@ -231,4 +231,23 @@ Public Class TrackMapTests
         Assert.Equal(-56.7, lY, 6)
     End Sub
 
+    ''' <summary>
+    ''' The circle track map's renderer places each sector line from the geometry it is given and
+    ''' the track's direction: on an anticlockwise track a sector ending a quarter turn round lies
+    ''' at the circle's left, not its right.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCircleTrackRendererDrawsASectorLineWhereTheGeometryAndDirectionPutIt()
+        Dim lSectors As New List(Of CircleTrackMapSector) From {New CircleTrackMapSector("S1", 1000, Math.PI / 2, Math.PI / 2)}
+        Using lPicture As New Drawing.Bitmap(100, 100), lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lPicture)
+            lGraphics.Clear(Drawing.Color.White)
+            Assert.True(New CircleTrackRenderer(lSectors, False).RenderTrack(lGraphics, New CircleGeometry(50, 50, 60), Drawing.Color.Red, Drawing.Brushes.Blue, 8))
+
+            ' The line runs from 10 inside to 10 outside the radius of 30, so at its outer end it
+            ' is clear of the circle's pen.
+            Assert.Equal(Drawing.Color.Red.ToArgb(), lPicture.GetPixel(12, 50).ToArgb())
+            Assert.Equal(Drawing.Color.White.ToArgb(), lPicture.GetPixel(88, 50).ToArgb())
+        End Using
+    End Sub
+
 End Class
