@@ -1097,7 +1097,7 @@ Public Class LiveExcelExportProfile
     End Sub
 
     Private Sub HandleTrackGapUIUpdateMessage(ByVal aMessage As TrackGapUIUpdateMessage)
-        If aMessage.ListOfGapsBehind IsNot Nothing Then
+        If myIsExporting AndAlso aMessage.ListOfGapsBehind IsNot Nothing Then
 
 
             ' myOverallLeader stays empty until a position message names a leader. Until then,
@@ -1535,7 +1535,7 @@ Public Class LiveExcelExportProfile
             aSafetyCarMessage = CType(anUpdateMessage, SafetyCarUIUpdateMessage)
             ' The safety-car value is written under item id "SC", with lap, stint and stint lap
             ' all 0. A parameter needs Car # "SC" to receive it.
-            If aSafetyCarMessage.AverageLapTime <> Double.MaxValue Then WriteValueToWorkbook("SC", 0, 0, 0, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(aSafetyCarMessage.AverageLapTime, True), "Safety Car Lap Time [mm:ss.ddd]")
+            If myIsExporting AndAlso aSafetyCarMessage.AverageLapTime <> Double.MaxValue Then WriteValueToWorkbook("SC", 0, 0, 0, Helpers.LapTimeStrings.ConvertSecondsToTruncatedStringTimeFormat(aSafetyCarMessage.AverageLapTime, True), "Safety Car Lap Time [mm:ss.ddd]")
         ElseIf TypeOf (anUpdateMessage) Is ResetUIUpdateMessage Then
             ' Reset clears the per-car and per-lap caches only. The overall leader id, session
             ' length, UTC offset, session name and the cached weather and track-status messages

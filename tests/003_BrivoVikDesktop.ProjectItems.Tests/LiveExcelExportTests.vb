@@ -188,6 +188,34 @@ Public Class LiveExcelExportTests
     End Sub
 
     <Fact>
+    Public Sub TrackGapsAndSafetyCarTimesAreNotWrittenWhileNoExportRuns()
+        UserOptions.Initialize(UserOptions.UserOptionsMode.Local)
+        Dim myWriter As New RecordingWriter
+        Dim myRealWriter As ILiveExcelExportWriter = LiveExcelExportWriter.Instance
+        Dim myProfile As New LiveExcelExportProfile(Nothing)
+        Try
+            LiveExcelExportWriter.Instance = myWriter
+            For Each myMap In {("7", "Track Gap To Leader Ahead"), ("SC", "Safety Car Lap Time [mm:ss.ddd]")}
+                Dim myParameter As New ExcelExportProfileParameter With {.ItemID = myMap.Item1, .ParameterName = myMap.Item2, .WorksheetName = "Live", .InitialOffsetRow = 2, .InitialOffsetColumn = 2}
+                myParameter.ListOfRules.Add(New ParameterExportRule)
+                myProfile.ListOfExportParameters.Add(myParameter)
+            Next
+
+            ' Car 7 has a lap and leads; its track gap and a safety car lap come in, and the export
+            ' was never started.
+            myProfile.ReceiveUIUpdateMessage(New LapUIUpdateMessage("7", Guid.Empty, Guid.NewGuid(), Guid.NewGuid(), 1, 83.4567, "Ann", BrivoVik.Core.Definitions.Enums.eTrackStatus.None, 83.4567, False, True, 1, 1, True, 0, False, False, 0, 1, 1))
+            myProfile.ReceiveUIUpdateMessage(New PositionUIUpdateMessage("7", Guid.Empty, 1, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap))
+            myProfile.ReceiveUIUpdateMessage(New TrackGapUIUpdateMessage("7", Guid.Empty, New List(Of BrivoVik.Core.Definitions.DataContainers.GapInformationItem), False))
+            myProfile.ReceiveUIUpdateMessage(New SafetyCarUIUpdateMessage("SC", True, 0, 0, 0, 0, 120.0, False))
+
+            Assert.Empty(myWriter.Elements)
+        Finally
+            LiveExcelExportWriter.Instance = myRealWriter
+            myProfile.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ASessionNameExcelCannotHoldGetsOneWorksheetFromTheTemplate()
         UserOptions.Initialize(UserOptions.UserOptionsMode.Local)
         Dim myPath As String = NewWorkbookFile("Template")
