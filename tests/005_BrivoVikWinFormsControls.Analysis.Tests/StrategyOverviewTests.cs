@@ -46,6 +46,30 @@ public class StrategyOverviewTests
         Assert.DoesNotContain(overview.ElementOwners.OriginalList.Cast<StrategyOverviewCar>(), c => c.ItemID == "9");
     }
 
+    private class CountingOverview : StrategyOverview
+    {
+        public int Refreshes;
+        public CountingOverview() : base(3600, 40) { }
+        public override void Refresh() { Refreshes++; base.Refresh(); }
+        public void Tick() => typeof(StrategyOverviewDesignable).BaseType
+            .GetMethod("HandleRefreshTimer", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(this, new object[] { this, EventArgs.Empty });
+    }
+
+    // A filter tree edit is applied on the next refresh tick, which then repaints the hidden row.
+    [Fact]
+    public void DeferredFilterEditRepaintsOnTheNextTick()
+    {
+        using var overview = new CountingOverview();
+        overview.ReceiveUIUpdateMessage(CarAdd("7"));
+        overview.Tick();
+        overview.FilterObject.RaiseFilterChanged(BrivoVik.WinFormsControls.Filtering.eFilterObjectUpdateSource.FilterTreeUpdated);
+        overview.Refreshes = 0;
+        overview.Tick();
+
+        Assert.False(overview.ElementOwners.OriginalList.Single().Visible);
+        Assert.Equal(1, overview.Refreshes);
+    }
+
     // With the x axis on auto, the leader's estimate of a lap-based race end puts the axis in laps.
     [Fact]
     public void AutoAxisShowsLapsForALapBasedRace()

@@ -166,11 +166,12 @@ public class BaseOverview<idType, optionsType, S, T> : BaseRaceVisualiser<option
 
 
         // This applies filter edits that RefreshFilter(object, ...) deferred. It does not repaint
-        // by itself; a repaint comes only from the refresh flag below.
+        // by itself; it sets the refresh flag below, which repaints after the sort.
         if (myIsRefreshFilterRequired)
         {
             RefreshFilter(false);
             myIsRefreshFilterRequired = false;
+            myIsRefreshRequired = true;
         }
 
         // Position messages change Position without re-sorting, so the row order is brought up to
