@@ -558,7 +558,7 @@ Partial Public Class DataDistribution
 
         myDatabaseInterface.ClearDBSharedMem()
 
-        ' ImportEntryList_RunWorkerFinished does not reset this flag.
+        ' ImportEntryList_RunWorkerFinished resets this flag.
         Me.myRecoveryMode = True
         Me.myEventBlockEnabled = False
 
@@ -598,6 +598,7 @@ Partial Public Class DataDistribution
     Private Sub ImportEntryList_RunWorkerFinished(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
         RefreshAllUIControls()
+        Me.myRecoveryMode = False
         StartUIUpdateTimer()
         StartScoreboardMessageProcessingTimer()
         Me.myDatabaseInterface.StartTimer()

@@ -414,6 +414,24 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub TheLapsOfAFeedConnectedAfterAnEntryListImportAreRecorded()
+        Dim lConnectionString As String = ConnectNewSessionDatabase()
+        Dim lFile As String = Path.Combine(myDirectory, "EntryList.csv")
+        File.WriteAllLines(lFile, {"Car #,Car Report Name,Class,Tyre Manufacturer,Team Name,Car Make,Car Colour,Driver 1 Name, Driver 1 Report Name", "1,Car 1,GT3,Michelin,Team A,Porsche,#FF0000,Anna Alpha,A. ALPHA"})
+        DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
+        Dim lImporter = DataImportFactory.EntryListImporterDefinitions.Values.Single(Function(x) x.InterfaceType Is GetType(HHCSVEntryListImport))
+        Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
+        AddHandler myDataDistribution.BackgroundProcessFinished, Sub(sender, e) lFinished = e
+        myDataDistribution.ImportEntryList({lFile}, lImporter.ID)
+        WaitFor(Function() lFinished IsNot Nothing)
+
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+
+        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1", myDataDistribution.SessionInfo.CurrentSessionID.ToString())) = 3)
+    End Sub
+
+    <Fact>
     Public Sub AnEntryListFileThatCannotBeReadEndsWithAFailure()
         ConnectNewSessionDatabase()
         DataImportFactory.LoadDataImporterDefinitions(GetType(DataImportFactory).Assembly.GetTypes())
