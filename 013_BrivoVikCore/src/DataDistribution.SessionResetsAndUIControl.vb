@@ -102,6 +102,9 @@ Partial Public Class DataDistribution
 
                 'Update all caches that need to be updated as soon as a new message comes in (particularly Leaderboards so it clears the current display)
                 myDataScoreboard.UpdateSessionID(SessionInfo.CurrentSessionID)
+                ' The reset cleared the kept cars' sector lists; as after a reset on connect, they
+                ' are given the track again.
+                myDataScoreboard.UpdateTrackInfoForAllCars(SessionInfo.CurrentSessionID, StatsSettingsContainer)
                 myDataScoreboard.UpdateRaceMode(SessionInfo.IsRaceModeSelected, SessionInfo.IsWecQualiMode)
 
                 'Submit all Database Timing Messages to datbase - flushes all existing values to database

@@ -428,7 +428,8 @@ Public Class DataDistributionTests
         Feed(RaceStart())
         WaitFor(Function() AllCarsCompleted(1))
 
-        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1", myDataDistribution.SessionInfo.CurrentSessionID.ToString())) = 3)
+        ' Car 1, kept from the entry list through the feed's new session, times its lap too.
+        WaitFor(Function() CLng(Scalar(lConnectionString, "SELECT COUNT(*) FROM LapTable WHERE SessionID = @SessionID AND LapNumber = 1 AND Laptime > 0", myDataDistribution.SessionInfo.CurrentSessionID.ToString())) = 3)
     End Sub
 
     <Fact>
