@@ -366,8 +366,8 @@ Public Class TimingRisSdkWrapper
         End If
 
         If Not results.Marker = TrackMarker.Tow Then
-            If results.TotalTime < Integer.MaxValue Then
-                ret.Add(New PushToPassMessage(results.CarNo, TimeSpan.FromTicks(CLng(results.TotalTime)).Seconds, CInt(results.Telemetry.OvertakeRemaining)))
+            If results.TotalTime < Long.MaxValue Then
+                ret.Add(New PushToPassMessage(results.CarNo, TimeSpan.FromTicks(CLng(results.TotalTime)).TotalSeconds, CInt(results.Telemetry.OvertakeRemaining)))
             End If
 
             ' Unrecognised tyre values stay "U". The same compound fills all four wheels.

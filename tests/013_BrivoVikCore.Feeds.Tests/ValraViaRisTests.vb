@@ -87,4 +87,16 @@ Public Class ValraViaRisTests
         Assert.Equal(90.0, lMessages.OfType(Of BasicTimeCrossingMessage).Single().LapTime)
     End Sub
 
+    <Fact>
+    Public Sub AResultsUpdateInARaceGivesPushToPassAtTheWholeRaceTime()
+        Dim lOptions As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))
+        Dim lWrapper As New TimingRisSdkWrapper(New IndyCarRISMessageParser(lOptions), lOptions)
+        lWrapper.HandleFullSessionInformation(New FullSessionInformation(New Run With {.Id = 5, .Name = "R", .RunType = RunType.Race}, New TrackSolution With {.Name = "T"}, New [Event] With {.Name = "E"},
+                                                                         New List(Of Competitor), New List(Of Driver), New List(Of Entrant), New List(Of Team), New Track(), New List(Of Section), New List(Of [Loop])), DateTime.Now)
+        ' 5 minutes 30 seconds into the race.
+        Dim lMessages = lWrapper.ProcessResults(New Results With {.RunId = 5, .CarNo = "7", .TotalTime = TimeSpan.FromSeconds(330).Ticks, .Points = New Points(), .Telemetry = New CarTelemetry With {.OvertakeRemaining = 100}})
+
+        Assert.Equal(330.0, lMessages.OfType(Of PushToPassMessage).Single().TimeInSession)
+    End Sub
+
 End Class
