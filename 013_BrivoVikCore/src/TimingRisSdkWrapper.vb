@@ -547,16 +547,15 @@ Public Class TimingRisSdkWrapper
                 Dim FlagRedTimeSeconds As Double = 0
 
                 If run.FlagTotalTime IsNot Nothing Then
-                    ' Flag totals at or above 2147483647 ticks (about 214.7 s) stay 0. CInt needs
-                    ' the value below that bound.
-                    If (run.FlagTotalTime.Green < 2147483647) Then
-                        FlagGreenTimeSeconds = TimeSpan.FromTicks(CInt(run.FlagTotalTime.Green)).TotalSeconds
+                    ' A flag total of Long.MaxValue means no time and stays 0.
+                    If (run.FlagTotalTime.Green < Long.MaxValue) Then
+                        FlagGreenTimeSeconds = TimeSpan.FromTicks(run.FlagTotalTime.Green).TotalSeconds
                     End If
-                    If (run.FlagTotalTime.Yellow < 2147483647) Then
-                        FlagYellowTimeSeconds = TimeSpan.FromTicks(CInt(run.FlagTotalTime.Yellow)).TotalSeconds
+                    If (run.FlagTotalTime.Yellow < Long.MaxValue) Then
+                        FlagYellowTimeSeconds = TimeSpan.FromTicks(run.FlagTotalTime.Yellow).TotalSeconds
                     End If
-                    If (run.FlagTotalTime.Red < 2147483647) Then
-                        FlagRedTimeSeconds = TimeSpan.FromTicks(CInt(run.FlagTotalTime.Red)).TotalSeconds
+                    If (run.FlagTotalTime.Red < Long.MaxValue) Then
+                        FlagRedTimeSeconds = TimeSpan.FromTicks(run.FlagTotalTime.Red).TotalSeconds
                     End If
                 End If
 

@@ -99,4 +99,20 @@ Public Class ValraViaRisTests
         Assert.Equal(330.0, lMessages.OfType(Of PushToPassMessage).Single().TimeInSession)
     End Sub
 
+    <Fact>
+    Public Sub ARunHeartbeatGivesFlagTotalsLongerThanThreeAndAHalfMinutes()
+        Dim lOptions As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))
+        Dim lWrapper As New TimingRisSdkWrapper(New IndyCarRISMessageParser(lOptions), lOptions)
+        Dim lRun As New Run With {.Id = 5, .Name = "R", .RunType = RunType.Race}
+        lWrapper.HandleFullSessionInformation(New FullSessionInformation(lRun, New TrackSolution With {.Name = "T"}, New [Event] With {.Name = "E"},
+                                                                         New List(Of Competitor), New List(Of Driver), New List(Of Entrant), New List(Of Team), New Track(), New List(Of Section), New List(Of [Loop])), DateTime.Now)
+        lWrapper.ProcessHeartBeat(New HeartBeat With {.TimeOfDay = TimeSpan.FromSeconds(36000).Ticks})
+        lRun.FlagTotalTime = New FlagTotalTime With {.Green = TimeSpan.FromSeconds(600).Ticks, .Yellow = TimeSpan.FromSeconds(300).Ticks, .Red = Long.MaxValue}
+        lRun.TimeToGo = Long.MaxValue
+
+        Dim lHeartbeat = lWrapper.ProcessRun(lRun, False, DateTime.Now, 3).OfType(Of HeartbeatMessage).Single()
+
+        Assert.Equal({600.0, 300.0, 0.0}, {lHeartbeat.GreenTime, lHeartbeat.YellowTime, lHeartbeat.RedTime})
+    End Sub
+
 End Class
