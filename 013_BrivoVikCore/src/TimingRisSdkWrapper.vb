@@ -161,6 +161,8 @@ Public Class TimingRisSdkWrapper
         mySpeedTrapCalculator.Reset()
         _loopIdLookup.Clear()
         myListOfCars.Clear()
+        myIsOneSectorTrack = False
+        myHasPitCommitLines = False
         _activeRun = fullSessionInformation.Run
         _risTrack = fullSessionInformation.Track
         For Each l As [Loop] In fullSessionInformation.Loops

@@ -115,4 +115,21 @@ Public Class ValraViaRisTests
         Assert.Equal({600.0, 300.0, 0.0}, {lHeartbeat.GreenTime, lHeartbeat.YellowTime, lHeartbeat.RedTime})
     End Sub
 
+    <Fact>
+    Public Sub ARunWithLapSectionsAfterAOneSectorRunGivesNoSectorOneCrossing()
+        Dim lOptions As New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String)))
+        Dim lWrapper As New TimingRisSdkWrapper(New IndyCarRISMessageParser(lOptions), lOptions)
+        Dim lLoops As New List(Of [Loop]) From {New [Loop] With {.Id = 1, .Name = "SF", .IsLapCounter = True}}
+        Dim lSections As New List(Of Section) From {New Section With {.Name = "S1", .LapSection = True, .EntryLoopId = 1, .ExitLoopId = 1}}
+        For Each lRun In {New Run With {.Id = 4, .Name = "R1", .RunType = RunType.Race}, New Run With {.Id = 5, .Name = "R2", .RunType = RunType.Race}}
+            lWrapper.HandleFullSessionInformation(New FullSessionInformation(lRun, New TrackSolution With {.Name = "T"}, New [Event] With {.Name = "E"}, New List(Of Competitor), New List(Of Driver), New List(Of Entrant), New List(Of Team),
+                                                                             New Track(), If(lRun.Id = 4, New List(Of Section), lSections), lLoops), DateTime.Now)
+        Next
+        lWrapper.ProcessLineCrossing(New LineCrossing With {.RunId = 5, .CarNo = "7", .LoopId = 1, .LineCrossingTimeTicks = TimeSpan.FromSeconds(36000).Ticks, .ElapsedTime = TimeSpan.FromSeconds(100), .Telemetry = New CarTelemetry()}, False, 3)
+        lWrapper.ProcessLap(New Lap With {.RunId = 5, .CarNo = "7", .LapCount = 1, .LapTime = 90000000, .EntryTime = TimeSpan.FromSeconds(36000).Ticks, .ElapsedTime = TimeSpan.FromSeconds(190)}, 3)
+        Dim lMessages = lWrapper.ProcessLineCrossing(New LineCrossing With {.RunId = 5, .CarNo = "7", .LoopId = 1, .LineCrossingTimeTicks = TimeSpan.FromSeconds(36090).Ticks, .ElapsedTime = TimeSpan.FromSeconds(190), .Telemetry = New CarTelemetry()}, False, 3)
+
+        Assert.Equal({"SF"}, lMessages.OfType(Of AdvSectorTimeLineCrossing).Select(Function(m) m.TimelineNumber))
+    End Sub
+
 End Class
