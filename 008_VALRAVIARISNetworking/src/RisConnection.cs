@@ -289,9 +289,10 @@ namespace VALRAVIA.RIS.Networking
 
                 StartConnecting(username, password, encryptionMethod, information, address, port);
                 DoAuthenticate();
-                // Exactly one message is read on this thread, expected to be the login reply,
-                // before the background loop exists.
-                HandleFmsgClientConnectionMessageReceived(new FmsgClientConnectionReceivedMessageEventArgs(_FmsgClientConnection.ReceiveMsg()));
+                // Messages are read on this thread until the login reply ends Authenticating,
+                // before the background loop exists. Others before it go on to MessageReceived.
+                while (ConnectionState == RisConnectionState.Authenticating)
+                    HandleFmsgClientConnectionMessageReceived(new FmsgClientConnectionReceivedMessageEventArgs(_FmsgClientConnection.ReceiveMsg()));
                 
                 WaitUntilSuccessOrError();
 

@@ -126,6 +126,20 @@ namespace VALRAVIA.RIS.Networking.Tests
         }
 
         [Fact]
+        public void Connect_AnotherMessageBeforeTheLoginReply_StillStreams()
+        {
+            string loginId = null;
+            using (var server = new LoginServer(request => { loginId = request.ConversationId; return new CommandResponse { ConversationId = "other" }; },
+                stream => LoginServer.WriteFrame(stream, typeof(CommandResponse).FullName, new CommandResponse { ConversationId = loginId }.ToByteArray())))
+            using (var connection = new RisConnection(new NoOpLogger()))
+            {
+                connection.Connect(server.Address, "user", "secret", EncryptionMethod.None, Client());
+
+                Assert.Equal(RisConnectionState.Streaming, connection.ConnectionState);
+            }
+        }
+
+        [Fact]
         public void Connect_RefusedLogin_FailsAuthentication()
         {
             using (var server = new LoginServer(request => new ExceptionResponse()))
