@@ -260,7 +260,7 @@ Public MustInherit Class WigeMultiSectorbaseParser
                 Dim lSectorName As String = lMessageType.Replace("IT", "")
                 Dim lReturnMsg As New AdvSectorTimeLineCrossing(lTransponder, lSectorName, lDayTimeDouble, lTimingSeconds, False, lTime, True)
                 lReturnList.Add(New WigeTSMessageContainer(lDayTimeDouble, lReturnMsg))
-                For Each item In myFeedManager.ProcessExternalLoopCrossing(lTransponder, myNumberOfSectors.ToString, mySessionStartTime.ToOADate, lDayTimeDouble)
+                For Each item In myFeedManager.ProcessExternalLoopCrossing(lTransponder, lSectorName, mySessionStartTime.ToOADate, lDayTimeDouble)
                     lReturnList.Add(New WigeTSMessageContainer(lDayTimeDouble, item))
                 Next
 

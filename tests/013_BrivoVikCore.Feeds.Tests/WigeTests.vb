@@ -31,4 +31,16 @@ Public Class WigeTests
         Assert.Equal(510.5, lSecond.OfType(Of BasicTimeCrossingMessage).Single().LapTime, 3)
     End Sub
 
+    <Fact>
+    Public Sub ASplitCrossingEndsACustomSectorFromTheStartFinishLine()
+        ' Custom sector "Mid" runs from the start/finish line (5) to the third split (3).
+        Dim lParser As ISocketTSMessageParser = New WigeNurburgring24Hours5Sectors(New CommunicationInterfaceOptions(New ReadOnlyDictionary(Of String, String)(New Dictionary(Of String, String) From {{"Mid", "5;3"}})))
+
+        lParser.ProcessSocketStream("<SESSION><EVENT>Nordschleife</EVENT><SERIE>24h</SERIE><STARTTIME>14.12.2026 14:00:00</STARTTIME><TYPE>RACE</TYPE><SESSIONNAME>Race</SESSIONNAME></SESSION>" &
+                                    "<TIME><COUNT>1</COUNT><TYPE>ITZ</TYPE><STNR>7</STNR><LAP>1</LAP><LAPTIME>8:30.500</LAPTIME><INTTIME>2:10.100</INTTIME><DAYTIME>14:08:30.500</DAYTIME></TIME>", "test")
+        Dim lMessages = lParser.ProcessSocketStream("<TIME><COUNT>2</COUNT><TYPE>IT3</TYPE><STNR>7</STNR><LAP>2</LAP><INTTIME>1:00.000</INTTIME><DAYTIME>14:12:00.000</DAYTIME></TIME>", "test")
+
+        Assert.Equal(209.5, lMessages.OfType(Of AdvSectorTimeLineCrossing).Single(Function(x) x.TimelineNumber = "Mid").SectorTime, 3)
+    End Sub
+
 End Class
