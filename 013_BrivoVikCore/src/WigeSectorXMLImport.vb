@@ -63,11 +63,9 @@ Public Class WigeSectorXMLImport
 
            Dim tSessionStartTime As DateTime = DateTime.MinValue
 
-           If (tSessionStartTimeElement IsNot Nothing) Then
-               ' If the value does not parse, TryParse leaves the start time at
-               ' DateTime.MinValue, and every lap's elapsed time is then measured from that.
-               DateTime.TryParse(tSessionStartTimeElement.Value, tSessionStartTime)
-           Else
+           ' A start time that does not parse fails the import as a missing one does, since
+           ' every lap's elapsed time is measured from it.
+           If (tSessionStartTimeElement Is Nothing) OrElse Not DateTime.TryParse(tSessionStartTimeElement.Value, tSessionStartTime) Then
                Dim tResult As DataImportResult = New DataImportResult With {
              .IsSuccessful = False,
              .ImportInformation = New List(Of DataImportInformationElement)

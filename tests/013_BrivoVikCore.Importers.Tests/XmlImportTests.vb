@@ -59,4 +59,15 @@ Public Class XmlImportTests
         Assert.Equal({"7"}, result.TimingMessages.OfType(Of CompetitorMessage).Select(Function(c) c.CompetitorID))
         Assert.Equal({100.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
     End Sub
+
+    <Fact>
+    Public Sub WigeSectorXmlWithAnUnreadableStartTimeFailsTheImport()
+        Dim result = CsvImportTests.Import(New Guid("96E97004-C8B4-42FC-B841-FF105C90B087"), "Race.xml", {
+            "<SectorAnalysis><Event><Name>Test</Name><Heat><Name>Race</Name><actual_start>soon</actual_start>",
+            "<result><nr>7</nr><name>Anna Berg</name><Lap><lapNum>1</lapNum><TOD>2019-01-07 - 14:01:40.000</TOD><lapTime>1:40.000</lapTime></Lap></result>",
+            "</Heat></Event></SectorAnalysis>"})
+
+        Assert.Null(result.TimingMessages)
+        Assert.Equal("No session start time was provided in the file.", result.ImportInformation.Single().UserInformation)
+    End Sub
 End Class
