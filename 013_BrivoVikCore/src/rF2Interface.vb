@@ -48,6 +48,7 @@ Public Class rF2Interface
     Public Sub StopInterface() Implements ICommunicationInterface.StopInterface
         _communicationInterfaceStatus = eCommunicationInterfaceStatus.Disconnected
         myIsRunning = False
+        RaiseEvent ConnectionStatusChanged(Me, New CommunicationInterfaceConnectionChangedEventArgs(ConnectionStatus, ""))
     End Sub
 
     Public Function StartInterface() As Boolean Implements ICommunicationInterface.StartInterface
@@ -62,6 +63,7 @@ Public Class rF2Interface
         ' never overlap and the state below needs no locking.
         myTimer.Change(_timerInterval, -1)
         _communicationInterfaceStatus = eCommunicationInterfaceStatus.Connected
+        RaiseEvent ConnectionStatusChanged(Me, New CommunicationInterfaceConnectionChangedEventArgs(ConnectionStatus, ""))
 
         Return True
     End Function

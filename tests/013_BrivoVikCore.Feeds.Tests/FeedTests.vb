@@ -8,6 +8,7 @@ Imports BrivoVik.Core.Definitions.Communication
 Imports BrivoVik.Core.Definitions.Enums
 Imports GalveZa.Core.Definitions.Communication.Messages
 Imports Xunit
+Imports InterfaceStatus = BrivoVik.Core.Definitions.Communication.eCommunicationInterfaceStatus
 
 Public Class FeedTests
 
@@ -358,6 +359,18 @@ Public Class FeedTests
         Finally
             Directory.Delete(lFolder, True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub RFactor2InterfaceTellsItsSubscribersWhenItStartsAndStops()
+        Dim lInterface As New rF2Interface(New CommunicationInterfaceSharedMem(), New rF2MessageParser(), Nothing)
+        Dim lStatuses As New List(Of InterfaceStatus)
+        AddHandler lInterface.ConnectionStatusChanged, Sub(s, e) lStatuses.Add(e.Statuses.Single().ConnectionStatus)
+
+        lInterface.StartInterface()
+        lInterface.StopInterface()
+
+        Assert.Equal(New List(Of InterfaceStatus) From {InterfaceStatus.Connected, InterfaceStatus.NotConnected}, lStatuses)
     End Sub
 
 End Class
