@@ -418,7 +418,7 @@ Public Class TemplateLibrary
         ListOfTemplates.Add(template40b)
 
         Dim template40c = New ReportChannelTemplate("movingAverageLapTime_ET", "{CarReportName(mainCars)}")
-        template40c.AddNewXFunction("Session Time", $"SessionStartTime(mainSession)+ElapsedTime(mainSession,mainCars)", New ChannelTemplateOptions With {.FormatString = "time"})
+        template40c.AddNewXFunction("Session Time", $"ElapsedTime(mainSession,mainCars)", New ChannelTemplateOptions With {.FormatString = "time"})
         template40c.AddNewYFunction("", $"MovingAverage(CleanUpper(LapTime(mainSession,mainCars),cleanUpperThreshold))", New ChannelTemplateOptions With {.FormatString = "0.000"})
         ListOfTemplates.Add(template40c)
 

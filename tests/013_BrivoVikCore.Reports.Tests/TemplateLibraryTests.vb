@@ -62,4 +62,30 @@ Public Class TemplateLibraryTests
         Assert.Equal(1, DirectCast(lDefinition.ListOfElements(1), ReportChartElement).YIndexToPlot)
     End Sub
 
+    ''' <summary>
+    ''' Evaluates a formula of one of the library's own templates over a recorded session.
+    ''' </summary>
+    Private Shared Function Evaluate(aDatabase As SessionDatabase, aFormula As String, anAliases As Dictionary(Of String, String())) As MasterExpressionEvaluator
+        Dim lEvaluator As New MasterExpressionEvaluator(New ReportFunctionContainer("f1", aFormula, "Formula"), anAliases, aDatabase.Container, New List(Of CarProfileItem),
+                                                        New ServerCarProfileManager(1), New Dictionary(Of BaseFunctionEvaluatorContainer, BaseFunctionEvaluatorContainer))
+        lEvaluator.InitializeEvaluator()
+        aDatabase.WaitUntilReady(lEvaluator)
+        Return lEvaluator
+    End Function
+
+    <Fact>
+    Public Sub TheElapsedTimeMovingAverageIsDrawnOverTheSessionTime()
+        Dim lLibrary As New TemplateLibrary
+        lLibrary.BuildListOfTemplates()
+        Using lDatabase As New SessionDatabase
+            lDatabase.RecordLaps("7", 95.0, 90.0)
+            Dim lX As MasterExpressionEvaluator = Evaluate(lDatabase, lLibrary.ListOfTemplates.First(Function(t) t.ChannelTemplateName = "movingAverageLapTime_ET").ChannelFunctionStringX.FunctionString,
+                New Dictionary(Of String, String()) From {{"mainSession", {lDatabase.SessionID.ToString()}}, {"mainCars", {"7"}}})
+
+            ' Its laps end 95 s and 185 s into the session.
+            Assert.Equal(95.0, CDbl(lX.GetElementByIndex(0).ScalarValue()), 6)
+            Assert.Equal(185.0, CDbl(lX.GetElementByIndex(1).ScalarValue()), 6)
+        End Using
+    End Sub
+
 End Class
