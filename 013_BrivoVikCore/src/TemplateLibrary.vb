@@ -475,7 +475,7 @@ Public Class TemplateLibrary
         template43a.AddNewYFunction("Best", $"(Min(LapTime(mainSession,specificCars,specificCars_Driver)) - Min(LapTime(mainSession,specificCars))) / Min(LapTime(mainSession,specificCars)) * 100", New ChannelTemplateOptions With {.FormatString = "0.0"})
         template43a.AddNewYFunction("Best {DirectSubstitution(BestX2)}", $"(MinXAvg(LapTime(mainSession,specificCars,specificCars_Driver),BestX2) - MinXAvg(LapTime(mainSession,specificCars),BestX2)) / MinXAvg(LapTime(mainSession,specificCars),BestX2) * 100", New ChannelTemplateOptions With {.FormatString = "0.0"})
         template43a.AddNewYFunction("{DirectSubstitution(SectorName1)}", $"(Min(SectorTime(mainSession,specificCars,specificCars_Driver,SectorName1)) - Min(SectorTime(mainSession,specificCars,SectorName1))) / Min(SectorTime(mainSession,specificCars,SectorName1)) * 100", New ChannelTemplateOptions With {.FormatString = "0.0"})
-        template43a.AddNewYFunction("{DirectSubstitution(SpeedTrap1)}", $"(Max(TrapSpeed(mainSession,specificCars,SpeedTrap1)) - Max(TrapSpeed(mainSession,specificCars,specificCars_Driver,SpeedTrap1))) / Min(TrapSpeed(mainSession,specificCars,SpeedTrap1)) * 100", New ChannelTemplateOptions With {.FormatString = "0.0"})
+        template43a.AddNewYFunction("{DirectSubstitution(SpeedTrap1)}", $"(Max(TrapSpeed(mainSession,specificCars,SpeedTrap1)) - Max(TrapSpeed(mainSession,specificCars,specificCars_Driver,SpeedTrap1))) / Max(TrapSpeed(mainSession,specificCars,SpeedTrap1)) * 100", New ChannelTemplateOptions With {.FormatString = "0.0"})
         ListOfTemplates.Add(template43a)
 
         Dim template43b = New ReportChannelTemplate("stintSummary", "{CarReportName(mainCars)}")

@@ -88,4 +88,24 @@ Public Class TemplateLibraryTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheDriversTrapSpeedDeficitIsAPercentageOfTheCarsBest()
+        Dim lLibrary As New TemplateLibrary
+        lLibrary.BuildListOfTemplates()
+        Using lDatabase As New SessionDatabase
+            ' Car 7: D1 reaches 300 km/h on lap 2, D2 270 km/h on lap 3.
+            Dim lStintID As Guid = Guid.NewGuid()
+            For Each lLap In {(2, "D1", 300.0), (3, "D2", 270.0)}
+                Dim lLapID As Guid = Guid.NewGuid()
+                lDatabase.SharedMem.AddInsertMessageToQueue(New DB_LapMessage(lLapID, lDatabase.SessionID.ToString(), "7", lLap.Item2, 90.0, CInt(Enums.eTrackStatus.Green), False, 1, 1, 90.0 * lLap.Item1, lLap.Item1, 0, 0, False, False, lStintID, True, -1, False, False, 36000 + 90.0 * lLap.Item1))
+                lDatabase.SharedMem.AddInsertMessageToQueue(New DB_SpeedTrapMessage("ST1", lLapID, lLap.Item3, CInt(Enums.eTrackStatus.Green), 90.0 * lLap.Item1 - 10, 0))
+            Next
+            Dim lTrap As MasterExpressionEvaluator = Evaluate(lDatabase, lLibrary.ListOfTemplates.First(Function(t) t.ChannelTemplateName = "specificDriverPerformanceSummary").ChannelFunctionStringY(3).FunctionString,
+                New Dictionary(Of String, String()) From {{"mainSession", {lDatabase.SessionID.ToString()}}, {"specificCars", {"7"}}, {"specificCars_Driver", {"D2"}}, {"SpeedTrap1", {"ST1"}}})
+
+            ' D2 is 30 km/h, 10 %, below the car's best.
+            Assert.Equal(10.0, CDbl(lTrap.GetElementByIndex(0).ScalarValue()), 6)
+        End Using
+    End Sub
+
 End Class
