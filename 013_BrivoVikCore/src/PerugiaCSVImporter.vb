@@ -21,7 +21,7 @@ Public Class PerugiaCSVImporter
 
     ''' <summary>
     ''' Reset at the start of every file read. Until the first valid lap sets it, elapsed times are
-    ''' measured from 0.
+    ''' measured from 0; that lap moves the rows read before it to the start it sets.
     ''' </summary>
     Private mySessionStartTime As Double = 0.0
     Private _sessionStartTimeSet As Boolean = False
@@ -245,10 +245,15 @@ Public Class PerugiaCSVImporter
                 If Not _sessionStartTimeSet Then
                     ' The start is worked back from the first valid lap, so that lap's elapsed
                     ' time equals its lap time: local 3690.5 with lap 90.5 gives start 3600. Rows
-                    ' before it use a start of 0, so their elapsed time is the raw local time.
+                    ' before it were read with a start of 0 and are moved to this start too.
                     If isLapTimeValid AndAlso importLap.LapTime > 0 Then
                         mySessionStartTime = currentTime - importLap.LapTime
                         _sessionStartTimeSet = True
+                        For Each car As ImportCar In myListOfCars
+                            For Each lap As ImportLap In car.ListOfLaps
+                                If lap.ElapsedTime <> Double.MaxValue Then lap.ElapsedTime -= mySessionStartTime
+                            Next
+                        Next
                     End If
                 End If
 

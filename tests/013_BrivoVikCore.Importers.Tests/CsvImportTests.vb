@@ -213,6 +213,18 @@ Public Class CsvImportTests
         Assert.Equal({2}, messages.OfType(Of LaptimeResultsUpdateMessage).Select(Function(u) u.NumberOfLaps))
     End Sub
 
+    <Fact>
+    Public Sub PerugiaCsvOutLapBeforeTheFirstValidLapIsTimedFromTheSameStart()
+        ' The out lap's time is not flagged valid; the start comes from lap 2: 10:03:50 less 1:40.
+        Dim result = Import(New Guid("37F1A7CF-146E-4F94-85ED-B3214656026B"), "Race.csv", {
+            "Number,Lap,S1,S1_IsValid,S2,S2_IsValid,S3,S3_IsValid,LapTime,LapTime_IsValid,IsBox,Speed,LocalTime",
+            "7,1,40.000,YES,50.000,YES,40.000,YES,2:10.000,NO,,250,10:02:10.000",
+            "7,2,30.000,YES,40.000,YES,30.000,YES,1:40.000,YES,,250,10:03:50.000",
+            "7,3,30.000,YES,40.000,YES,30.000,YES,1:40.000,YES,,250,10:05:30.000"})
+
+        Assert.Equal({0.0, 100.0, 200.0}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) Math.Round(c.SessionTime, 3)))
+    End Sub
+
     Private Shared ReadOnly SwissTimingID As New Guid("2D23281B-089D-4D3E-AFBB-767CD8D8B379")
     Private Const SwissTimingHeader As String = "Pos;Nr;Class;Driver;LapDriverId;Driver1;Driver2;Car;Lap;Time;Sector1Time;SpeedTrap1;Sector2Time;SpeedTrap2;Sector3Time;SpeedTrap3;TopSpeed"
 
