@@ -178,8 +178,10 @@ Partial Public Class SwissTimingCSVImporter
                 For tLapIdx As Integer = 0 To tCar.ListOfLaps.Count - 1
                     Dim tLap As ImportLap = tCar.ListOfLaps(tLapIdx)
                     'need to check for speed trap only at full laps to avoid treating half laps with lower speed trap speed as in laps
-                    If tLap.ListOfSpeedTraps.Count = 2 AndAlso
-                       tLap.ListOfSpeedTraps.Find(Function(x) x.SpeedTrapName = "Sp3") Is Nothing Then
+                    ' An empty speed cell is read as 0, so the in lap is the one with Sp1 and Sp2
+                    ' measured and Sp3 not.
+                    If tLap.ListOfSpeedTraps.Where(Function(x) (x.SpeedTrapName = "Sp1" OrElse x.SpeedTrapName = "Sp2") AndAlso x.Speed > 0).Count = 2 AndAlso
+                       Not tLap.ListOfSpeedTraps.Exists(Function(x) x.SpeedTrapName = "Sp3" AndAlso x.Speed > 0) Then
                         tLap.IsInLap = True
                         tLap.PitOutRequiredAfterSF = True
                         ' The in lap takes the previous lap's driver, so a driver change shows

@@ -278,6 +278,17 @@ Public Class CsvImportTests
     End Sub
 
     <Fact>
+    Public Sub SwissTimingLapWithoutAThirdTrapSpeedIsAnInLap()
+        ' No pit list and no PitIn column: on lap 2 the car turned into the pit lane before the third trap.
+        Dim result = Import(SwissTimingID, "Race.csv", {
+            SwissTimingHeader,
+            SwissTimingRow("7", "1", 1),
+            SwissTimingRow("7", "1", 2).Replace(";260;", ";;"),
+            SwissTimingRow("7", "1", 3)})
+        Assert.Equal({False, True, False}, result.TimingMessages.OfType(Of BasicTimeCrossingMessage).Select(Function(c) c.IsCrossingInPits))
+    End Sub
+
+    <Fact>
     Public Sub WigeCsvRowsCutShortAreImportedWithWhatTheyHold()
         ' The standard layout: car 0, driver number 2, driver names 3-10, team 12, lap 15, time of
         ' day 16, lap time 19, class 21, then each sector's time with its speed two columns later.
