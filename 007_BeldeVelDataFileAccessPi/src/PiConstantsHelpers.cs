@@ -434,8 +434,8 @@ namespace BeldeVel.DataFileAccess.Pi
 
 
             binaryReader.BaseStream.Seek(readerProperties.ADDRESS_BEST_LAP_TIME, SeekOrigin.Begin);
-            // The stored Int32 is divided by 10^7, so 905000000 gives 90.5.
-            properties.BestLapTime = ((double)binaryReader.ReadInt32()) / 10000000d;
+            // The stored Int64 is divided by 10^7, so 905000000 gives 90.5.
+            properties.BestLapTime = ((double)binaryReader.ReadInt64()) / 10000000d;
 
 
             return properties;

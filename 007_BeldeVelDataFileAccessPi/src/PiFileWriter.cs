@@ -213,9 +213,9 @@ namespace BeldeVel.DataFileAccess.Pi
                 writer.Write(bestLap);
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_BEST_LAP_TIME, SeekOrigin.Begin);
-                // Converts seconds to 100 ns ticks, so 92.5 s becomes 925,000,000. Times above
-                // about 214.7 s exceed Int32 and make Convert throw OverflowException.
-                writer.Write(Convert.ToInt32(fastestLap * 10000000));
+                // Converts seconds to 100 ns ticks, so 92.5 s becomes 925,000,000. The field is 8
+                // bytes wide, as the other tick times of the file are.
+                writer.Write(Convert.ToInt64(fastestLap * 10000000));
 
 
                 writer.BaseStream.Seek(readerProps.ADDRESS_OUTING_TIME, SeekOrigin.Begin);

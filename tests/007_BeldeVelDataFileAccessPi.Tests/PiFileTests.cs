@@ -62,6 +62,23 @@ public class PiFileTests : IDisposable
     }
 
     [Fact]
+    public void BestLapLongerThan215Seconds_IsWrittenAndReadBack()
+    {
+        var file = MakeFile();
+        file.LapElapsedTimes = new List<double> { 250.0, 510.0 };
+        file.FileTimeLength = 510.0;
+        var read = WriteAndRead(file);
+        try
+        {
+            Assert.Equal(250.0, ((PiFileProperties)read.FileProperties).BestLapTime);
+        }
+        finally
+        {
+            read.Close();
+        }
+    }
+
+    [Fact]
     public void NullSample_KeepsItsPlaceAndTheLaterChannel()
     {
         var file = MakeFile();
