@@ -257,32 +257,36 @@ Partial Public Class DataDistribution
         If sender IsNot Nothing Then tempWorker = DirectCast(sender, BackgroundWorker)
 
         myUIUpdateManager.SetAdvancingReplayStatus(True)
-        'first check to see if this is a reset message - if it is then clear everything out to get ready to process more messages into the scoreboard
-        If tempMessage.ShouldReset Then
-            'Carry out reset as passed in from bulk message, but preserve current database tables
-            CarryOutReset_NoNewSession(True)
-            DeleteSessionFromDatabase(SessionInfo.CurrentSessionID)
-        End If
-
-        'enumerate the list of messages and process them on at a time
-        Dim tempIndex As Double = 1
-        Dim tempTotalNumberOfMessages As Integer = tempMessage.AllMessages.Count
-        For Each tempSingleMessage As BaseTimingMessage In tempMessage.AllMessages
-            If tempWorker IsNot Nothing Then
-                ' Progress is tempIndex / total * 100 with a Double index starting at 1, so the
-                ' last message reports 100. With 4 messages the reports are 25, 50, 75 and 100,
-                ' and a value such as 33.33 is rounded to an Integer on the call. An empty list
-                ' skips the loop, so nothing is divided by zero.
-                If tempWorker.WorkerReportsProgress Then tempWorker.ReportProgress((tempIndex / tempTotalNumberOfMessages) * 100)
+        Try
+            'first check to see if this is a reset message - if it is then clear everything out to get ready to process more messages into the scoreboard
+            If tempMessage.ShouldReset Then
+                'Carry out reset as passed in from bulk message, but preserve current database tables
+                CarryOutReset_NoNewSession(True)
+                DeleteSessionFromDatabase(SessionInfo.CurrentSessionID)
             End If
 
-            SingleMessageProcessing(tempSingleMessage) 'after checking for bulk call the single message processing function directly to avoid duplicate code in this function - with the added benefit of bypassing any windows caused sleeps from the bulk entry function that avoids blocking the windows UI thread
+            'enumerate the list of messages and process them on at a time
+            Dim tempIndex As Double = 1
+            Dim tempTotalNumberOfMessages As Integer = tempMessage.AllMessages.Count
+            For Each tempSingleMessage As BaseTimingMessage In tempMessage.AllMessages
+                If tempWorker IsNot Nothing Then
+                    ' Progress is tempIndex / total * 100 with a Double index starting at 1, so the
+                    ' last message reports 100. With 4 messages the reports are 25, 50, 75 and 100,
+                    ' and a value such as 33.33 is rounded to an Integer on the call. An empty list
+                    ' skips the loop, so nothing is divided by zero.
+                    If tempWorker.WorkerReportsProgress Then tempWorker.ReportProgress((tempIndex / tempTotalNumberOfMessages) * 100)
+                End If
 
-            tempIndex = tempIndex + 1
-        Next
-        ' Replay status is turned off before the accumulated replay UI messages are collected and
-        ' sent as one bulk refresh.
-        myUIUpdateManager.SetAdvancingReplayStatus(False)
+                SingleMessageProcessing(tempSingleMessage) 'after checking for bulk call the single message processing function directly to avoid duplicate code in this function - with the added benefit of bypassing any windows caused sleeps from the bulk entry function that avoids blocking the windows UI thread
+
+                tempIndex = tempIndex + 1
+            Next
+        Finally
+            ' Replay status is turned off before the accumulated replay UI messages are collected
+            ' and sent as one bulk refresh, and also when the replay throws, so that later UI
+            ' updates are not held back in the replay buffer.
+            myUIUpdateManager.SetAdvancingReplayStatus(False)
+        End Try
 
         'send out a UI update message with all of the updates so that the UI can do a refresh
         SendUIUpdateMessage(New BulkRefreshDataUIUpdateMessage(Guid.Empty, ControlID, myUIUpdateManager.GetAllReplayUIUpdateMessages, eBulkMessageSource.FromMessageManager))
@@ -290,7 +294,13 @@ Partial Public Class DataDistribution
 
     Private Sub RunReplayBGWorkerFinished(sender As Object, e As RunWorkerCompletedEventArgs)
         'raise a worker completed event to tell everyone that we are done and they can do any cleanup work
-        RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.ShowMessageBox, False))
+        ' An exception from DoWork arrives here as e.Error: the replay was advanced only in part.
+        If e.Error IsNot Nothing Then
+            logger.Error(e.Error, "{4E0C2B7A-6F3D-4B8E-9A51-2D7C8E1F0B63}", "Exception thrown while advancing replay.")
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Advancing the replay has not completed successfully.  Please contact support to report the issue if this keeps happening.", False, eMessageStyleToShowToUser.ShowMessageBox))
+        Else
+            RaiseEvent BackgroundProcessFinished(Me, New BackgroundWorkerFinishedEventArgs("Finished advancing replay", True, eMessageStyleToShowToUser.ShowMessageBox, False))
+        End If
 
         StartScoreboardMessageProcessingTimer()
         myDatabaseInterface.StartTimer()

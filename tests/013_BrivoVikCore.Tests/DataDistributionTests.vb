@@ -460,6 +460,25 @@ Public Class DataDistributionTests
     End Sub
 
     <Fact>
+    Public Sub AReplayBulkThatThrowsEndsWithAFailureAndTheScreensGetTheNextLaps()
+        ConnectNewSessionDatabase()
+        Feed(RaceStart())
+        WaitFor(Function() AllCarsCompleted(1))
+        Dim lControl As New UIControlRecorder
+        myDataDistribution.RegisterIUIUpdateControl(lControl)
+        Dim lFinished As BackgroundWorkerFinishedEventArgs = Nothing
+        AddHandler myDataDistribution.BackgroundProcessFinished, Sub(sender, e) lFinished = e
+
+        ' A bulk without its list of messages throws in the replay worker.
+        Feed(New List(Of BaseTimingMessage) From {New BulkTimingMessage(False, Nothing)})
+        WaitFor(Function() lFinished IsNot Nothing)
+        Assert.False(lFinished.IsSuccessful)
+
+        Feed(RaceRest())
+        WaitFor(Function() LastOf(Of LapUIUpdateMessage)(lControl, "3", Function(x) x.LapNumber = 3) IsNot Nothing)
+    End Sub
+
+    <Fact>
     Public Sub AWigeFileWithoutAStartTimeEndsWithTheImportersMessage()
         ConnectNewSessionDatabase()
         Dim lFile As String = Path.Combine(myDirectory, "Sectors.xml")
