@@ -874,6 +874,19 @@ ResetPitStopBindingSource:
                         End If
                     Next
                 Case PitstopUIUpdateMessage.PitStopMessageType.PitIn
+                    If aMessage.PitStopIndex > 0 AndAlso myListOfPitstops.Count >= aMessage.PitStopIndex Then
+                        ' An in or out lap that came first already made this stop's row at
+                        ' position PitStopIndex-1; the pit-in values go into that row.
+                        Dim aPitstop = myListOfPitstops(aMessage.PitStopIndex - 1)
+                        aPitstop.LapNumber = aMessage.LapNumber
+                        myPitstopDGV.UpdateTimeDataTypeValue(aPitstop.StopSessionElapsedTime, aPitstop, "StopSessionElapsedTime", aMessage.PitInSessionTime)
+                        aPitstop.InDriverName = GetDriverReportNameFromID(aMessage.InDriverName)
+                        aPitstop.FullInDriverName = aMessage.InDriverName
+                        aPitstop.SetFuelOnly(aMessage.IsFuelOnly)
+                        BackfillPitStopEnergyFromStints(aPitstop)
+                        myLapScoreboard.HandlePitMessage(aMessage)
+                        Return
+                    End If
                     While myListOfPitstops.Count < aMessage.PitStopIndex - 1
                         Dim newPitstop As New PitStopScoreboardDataContainer(myListOfPitstops.Count + 1)
                         AddHandler newPitstop.NotifyColumnChangedEvent, AddressOf NotifyPitStopColumnChanged

@@ -118,6 +118,22 @@ Public Class LiveSessionTests
     End Sub
 
     <Fact>
+    Public Sub ACarScoreboardPutsAPitInIntoTheStopRowItsInLapMade()
+        Dim lCarScoreboard As New CarScoreboard3("1")
+        myForm.Controls.Add(lCarScoreboard)
+        Dim lPitGrid = lCarScoreboard.Controls.Find("pan_PitStops", True).Single().Controls.OfType(Of DataGridView)().Single()
+
+        ' The in lap of stop 1 comes before its pit-in, then stop 2 ends.
+        lCarScoreboard.ReceiveUIUpdateMessage(New InOutLapUIUpdateMessage("1", Guid.Empty, eInOutLapType.InLap, 1, 110.0, 10, 10))
+        lCarScoreboard.ReceiveUIUpdateMessage(New PitstopUIUpdateMessage("1", Guid.Empty, 1, 10, 1000.0, 37000.0, PitstopUIUpdateMessage.PitStopMessageType.PitIn, 10, "Anna", eTrackStatus.Green))
+        lCarScoreboard.ReceiveUIUpdateMessage(New PitstopUIUpdateMessage("1", Guid.Empty, 2, 20, 60.0, 2000.0, 38000.0, 2060.0, 38060.0, "Anna", "Ben", eTrackStatus.Green, PitstopUIUpdateMessage.PitStopMessageType.NewStop, False, 60.0, 21, 10))
+
+        Dim lStops = Rows(Of PitStopScoreboardDataContainer)(lPitGrid)
+        Assert.Equal({1, 2}, lStops.Select(Function(x) x.PitStopIndex).ToArray())
+        Assert.Equal({10, 20}, lStops.Select(Function(x) x.LapNumber).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub TheBestSectorScoreboardShowsEachCarsBestSector()
         Dim lScoreboard As New BestSectorScoreboard()
         myDataDistribution.ShowRegistered(myForm, lScoreboard, lScoreboard.FilterObject)
