@@ -159,7 +159,18 @@ Public Class BasicInfoControl
 
         myTrackStatus = aStatus
 
+        ' The chequered flag flashes the background each second; any other status stops the
+        ' flashing and brings back the plain colours.
+        If aStatus = BrivoVik.Core.Definitions.Enums.eTrackStatus.Chequered Then
+            myCheckersTimer.Start()
+        Else
+            myCheckersTimer.Stop()
+            color1 = Color.Silver
+            color2 = Color.FromArgb(64, 64, 64)
+            Me.Invalidate()
+        End If
 
+        RaiseEvent TrackStatusChanged(aStatus)
     End Sub
 
     Private checkersWhite As Boolean

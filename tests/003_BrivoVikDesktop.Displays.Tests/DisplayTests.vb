@@ -115,4 +115,19 @@ Public Class DisplayTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub TheBasicInfoControlFlashesAtTheChequeredFlagAndTellsOfEachChange()
+        Dim lControl As New BasicInfoControl
+        Dim lStatuses As New List(Of Integer)
+        AddHandler lControl.TrackStatusChanged, Sub(x) lStatuses.Add(x)
+        Dim lTimer = DirectCast(GetType(BasicInfoControl).GetField("myCheckersTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(lControl), Windows.Forms.Timer)
+
+        lControl.SetTrackStatus(eTrackStatus.Chequered)
+        Assert.True(lTimer.Enabled)
+        lControl.SetTrackStatus(eTrackStatus.Green)
+
+        Assert.False(lTimer.Enabled)
+        Assert.Equal({CInt(eTrackStatus.Chequered), CInt(eTrackStatus.Green)}, lStatuses)
+    End Sub
+
 End Class
