@@ -58,4 +58,23 @@ public class ScatterPlotTests
         Assert.Equal(new double?[] { 100, null, 99 }, car.CarSeries.DataPoints.Select(p => p.Y));
         Assert.Empty(car.CarLinearRegressionSeries.Points);
     }
+
+    private class Plot : ScatterPlotUserControl
+    {
+        public List<DataPoint> PointsOf(string car) => _cars.Single(c => c.CarID == car).CarSeries.Series.Points;
+    }
+
+    // A position change after the lap is plotted moves that lap's point on a position axis.
+    [Fact]
+    public void APositionChangeMovesThePlottedPointOfTheLastLap()
+    {
+        var cache = new ScatterPlotDataCache();
+        using var plot = new Plot { YAxisModeId = "Position" };
+        plot.FilterObject.ListOfCars.Add("7");
+        cache.ReceiveUIUpdateMessage(new CarUIUpdateMessage("7", Guid.Empty, "LMP2", Color.Red, CarUIUpdateMessage.MessageType.Add, "Team", "", "", false, Guid.Empty, "#7", eDashStyle.Solid, 1));
+        cache.ReceiveUIUpdateMessage(Lap(1, 100));
+        cache.ReceiveUIUpdateMessage(new PositionUIUpdateMessage("7", Guid.Empty, 3, PositionUIUpdateMessage.PositionType.Overall, PositionUIUpdateMessage.PositionUpdateLocationEnum.Lap));
+
+        Assert.Equal(new[] { new DataPoint(1, 3) }, plot.PointsOf("7"));
+    }
 }

@@ -421,8 +421,8 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		if(allowRefresh) {
 			if(IsFullLapGraph()) {
 				if(_xAxisMode?.Name==paramName||_yAxisMode?.Name==paramName) {
-					UpdateSeries(lap,true);
-					return new MessageProcessingResult(true,lap.ReferenceValue,lap.DriverName);
+					bool isFullUpdate = UpdateSeries(lap,true);
+					return new MessageProcessingResult(true,isFullUpdate ? -1 : lap.ReferenceValue,lap.DriverName);
 				}
 			}
 		}
@@ -443,8 +443,8 @@ public partial class ScatterPlotCarItem:BaseUICar {
 		if(allowRefresh) {
 			if(IsFullLapGraph()) {
 				if(_xAxisMode?.Name==paramName||_yAxisMode?.Name==paramName) {
-					UpdateSeries(lap,true);
-					return new MessageProcessingResult(true,lap.ReferenceValue,lap.DriverName);
+					bool isFullUpdate = UpdateSeries(lap,true);
+					return new MessageProcessingResult(true,isFullUpdate ? -1 : lap.ReferenceValue,lap.DriverName);
 				}
 			}
 		}

@@ -2207,6 +2207,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
             if (!result.UpdateNeeded || !_filterObject.ShouldCarBeShown(car.CarID, false))
                 return;
 
+            RefreshSingleDataPoint(car, result.ReferenceNumber, result.DriverId);
             RefreshGraph(false);
         }
 
@@ -2219,6 +2220,7 @@ namespace BrivoVik.WinFormsControls.Graphing.ScatterPlot
             if (!result.UpdateNeeded || !_filterObject.ShouldCarBeShown(car.CarID, false))
                 return;
 
+            RefreshSingleDataPoint(car, result.ReferenceNumber, result.DriverId);
             RefreshGraph(false);
         }
 
