@@ -79,4 +79,16 @@ public class StrategyOverviewTests
 
         Assert.True(overview.DistanceMode);
     }
+
+    // A track message also reaches the cars the filter hides, so they have the length when shown.
+    [Fact]
+    public void ATrackMessageGivesItsLengthToHiddenCarsToo()
+    {
+        using var overview = new StrategyOverview(3600, 40);
+        overview.ReceiveUIUpdateMessage(CarAdd("7"));
+        overview.RefreshFilter(false);
+        overview.ReceiveUIUpdateMessage(new TrackUIUpdateMessage("All", 0, new BrivoVik.Core.Definitions.DataContainers.TrackDefinition(new(), new(), new(), new(), new(), new(), "T", 4.2, 10, "PSF")));
+
+        Assert.Equal(4.2, overview.ElementOwners.OriginalList.Single().TrackLength);
+    }
 }

@@ -519,9 +519,9 @@ public class BaseOverview<idType, optionsType, S, T> : BaseRaceVisualiser<option
         else if (anUpdateMessage is TrackUIUpdateMessage trackMessage)
         {
             _trackDefinition = trackMessage.TrackDefinition;
-            // Only owners present now get the length. Owners added later do not receive it from
-            // this message.
-            foreach (T elementOwner in ElementOwners)
+            // Only owners present now get the length, hidden ones too. Owners added later do not
+            // receive it from this message.
+            foreach (T elementOwner in ElementOwners.OriginalList)
             {
                 elementOwner.TrackLength = _trackDefinition.TrackLength;
             }
