@@ -91,4 +91,16 @@ public class StrategyOverviewTests
 
         Assert.Equal(4.2, overview.ElementOwners.OriginalList.Single().TrackLength);
     }
+
+    // A closed (disposed) overview's refresh timer no longer ticks.
+    [Fact]
+    public void DisposingTheOverviewStopsItsRefreshTimer()
+    {
+        var overview = new StrategyOverview(3600, 40);
+        var timer = (System.Windows.Forms.Timer)typeof(StrategyOverviewDesignable).BaseType
+            .GetField("myRefreshTimer", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(overview);
+        overview.Dispose();
+
+        Assert.False(timer.Enabled);
+    }
 }

@@ -95,7 +95,8 @@ public class BaseOverview<idType, optionsType, S, T> : BaseRaceVisualiser<option
         // this sort.
         ElementOwners.ApplySort("Position"); // initial sort
 
-        myRefreshTimer = new();
+        // The timer is part of components, so disposing the control stops and releases it.
+        myRefreshTimer = new(components);
         // The interval is 3500 ms shifted by a random amount, about 3.2 to 3.8 s. Instances
         // created together therefore do not tick in lockstep.
         myRefreshTimer.Interval = 3500 + RandomNumberGenerator.GetRandomNumber(-300, 300);
