@@ -931,7 +931,7 @@ namespace BrivoVik.Core.CS.CommunicationInterfaces
             double secondsTime;
             // A lap is reported only once the last sector has a positive time. An empty or zero
             // value means the lap is still running.
-            if (!double.TryParse(s: line.Sectors.Last().Value, style: NumberStyles.Float, provider: CultureInfo.InvariantCulture, result: out secondsTime) || secondsTime <= 0)
+            if (!double.TryParse(s: line.Sectors?.LastOrDefault()?.Value, style: NumberStyles.Float, provider: CultureInfo.InvariantCulture, result: out secondsTime) || secondsTime <= 0)
                 return; // This is false for sectors that have either just been marked (new sector from lap+1) or that don't have a time recorded
 
             // For lap messages, we require both lapTime AND sessionTime

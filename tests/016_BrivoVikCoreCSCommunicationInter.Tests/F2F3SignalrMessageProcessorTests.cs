@@ -38,6 +38,17 @@ public class F2F3SignalrMessageProcessorTests
     }
 
     [Fact]
+    public void TimingPageLineWithoutSectors_DoesNotStopTheOtherLines()
+    {
+        var page = TimingPage.Replace("\"Lines\":[{", "\"Lines\":[{\"Driver\":{\"RacingNumber\":\"9\"},\"Sectors\":[]},{");
+
+        var messages = NewProcessor().ProcessWebSocketData("", "1700000000|page1hub|timingDataPageUpdate|" + page);
+
+        Assert.Equal(new[] { "9", "7" }, messages.OfType<DriverMessage>().Select(d => d.CarID).ToArray());
+        Assert.Equal("7", Assert.Single(messages.OfType<BasicTimeCrossingMessage>()).CarID);
+    }
+
+    [Fact]
     public void TimingPageOnPage5Hub_AndMalformedLines_GiveNoTiming()
     {
         var processor = NewProcessor();
